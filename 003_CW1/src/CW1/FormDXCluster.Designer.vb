@@ -1,0 +1,69 @@
+Namespace CW1
+Partial Class FormDXCluster
+    Inherits ClassRemoteControlV2FormBase
+
+    Friend WithEvents TabSelector As ClassRemoteControlV2TabStrip
+    Friend WithEvents TabMain As ClassRemoteControlV2TabHost
+    Friend WithEvents TabSpots As TabPage
+    Friend WithEvents TlpSpots As TableLayoutPanel
+    Friend WithEvents TlpStatusRow As TableLayoutPanel
+    Friend WithEvents LblStatus As Label
+    Friend WithEvents CmbServer As ComboBox
+    Friend WithEvents BtnConnect As ClassRemoteControlV2RigButton
+    Friend WithEvents TlpFilter As TableLayoutPanel
+    Friend WithEvents TxtFilterFreq As TextBox
+    Friend WithEvents TxtFilterDXCall As TextBox
+    Friend WithEvents TxtFilterSpotter As TextBox
+    Friend WithEvents TxtFilterComment As TextBox
+    Friend WithEvents LvSpots As ListView
+    Friend WithEvents ColFreq As ColumnHeader
+    Friend WithEvents ColDXCall As ColumnHeader
+    Friend WithEvents ColSpotter As ColumnHeader
+    Friend WithEvents ColComment As ColumnHeader
+    Friend WithEvents ColTime As ColumnHeader
+    Friend WithEvents ColQSY As ColumnHeader
+    Friend WithEvents TxtRawOutput As TextBox
+    Friend WithEvents TlpCommandRow As TableLayoutPanel
+    Friend WithEvents TxtCommand As TextBox
+    Friend WithEvents BtnSend As ClassRemoteControlV2RigButton
+    Friend WithEvents TabSettings As TabPage
+    Friend WithEvents TlpSettings As TableLayoutPanel
+    Friend WithEvents LblCallsign As Label
+    Friend WithEvents TxtCallsign As TextBox
+    Friend WithEvents LblServersTitle As Label
+    Friend WithEvents LvServers As ListView
+    Friend WithEvents ColServerName As ColumnHeader
+    Friend WithEvents ColServerHost As ColumnHeader
+    Friend WithEvents ColServerPort As ColumnHeader
+    Friend WithEvents LblServerName As Label
+    Friend WithEvents TxtServerName As TextBox
+    Friend WithEvents LblServerHost As Label
+    Friend WithEvents TxtServerHost As TextBox
+    Friend WithEvents LblServerPort As Label
+    Friend WithEvents TxtServerPort As TextBox
+    Friend WithEvents FlpServerButtons As FlowLayoutPanel
+    Friend WithEvents BtnAdd As ClassRemoteControlV2RigButton
+    Friend WithEvents BtnUpdate As ClassRemoteControlV2RigButton
+    Friend WithEvents BtnDelete As ClassRemoteControlV2RigButton
+    Friend WithEvents LblOptionsTitle As Label
+    Friend WithEvents ChkAutoReconnect As ClassRemoteControlV2CheckBox
+    Friend WithEvents ChkBlockBeacon As ClassRemoteControlV2CheckBox
+    Friend WithEvents FlpMaxAge As FlowLayoutPanel
+    Friend WithEvents ChkMaxAge As ClassRemoteControlV2CheckBox
+    Friend WithEvents NumMaxAge As NumericUpDown
+    Friend WithEvents LblMaxAgeUnit As Label
+    Friend WithEvents LblRawOutput As Label
+    Friend WithEvents LblSpotFilterTitle As Label
+    Friend WithEvents FlpContinents As FlowLayoutPanel
+    Friend WithEvents ChkContAF As ClassRemoteControlV2CheckBox
+    Friend WithEvents ChkContAS As ClassRemoteControlV2CheckBox
+    Friend WithEvents ChkContEU As ClassRemoteControlV2CheckBox
+    Friend WithEvents ChkContNA As ClassRemoteControlV2CheckBox
+    Friend WithEvents ChkContOC As ClassRemoteControlV2CheckBox
+    Friend WithEvents ChkContSA As ClassRemoteControlV2CheckBox
+    Friend WithEvents FlpSkimmer As FlowLayoutPanel
+    Friend WithEvents ChkSkimmerEnable As ClassRemoteControlV2CheckBox
+    Friend WithEvents ChkSkimmerOnly As ClassRemoteControlV2CheckBox
+    Friend WithEvents LblRigFreq As Label
+End Class
+End Namespace

@@ -1,0 +1,65 @@
+Namespace CW1
+    Partial Class FormRemoteConnectAuxDevice
+        Inherits ClassRemoteControlV2FormBase
+        Friend WithEvents lblUbFreq As Label
+        Friend WithEvents lblUbBand As Label
+        Friend WithEvents lblUbOrientation As Label
+        Friend WithEvents lblUbMotorStatus As Label
+        Friend WithEvents lblUbCommandedFreq As Label
+        Friend WithEvents lblUbFault As Label
+        Friend WithEvents lblUbControlTitle As Label
+        Friend WithEvents btnUbOriNormal As ClassRemoteControlV2RigButton
+        Friend WithEvents btnUbOri180 As ClassRemoteControlV2RigButton
+        Friend WithEvents btnUbOriBidir As ClassRemoteControlV2RigButton
+        Friend WithEvents btnUbRetract As ClassRemoteControlV2RigButton
+        Friend WithEvents tabRf2ks As TabPage
+        Friend WithEvents cardRf2ksAmp As ClassRemoteControlV2CardPanel
+        Friend WithEvents cardRf2ksTuner As ClassRemoteControlV2CardPanel
+        Friend WithEvents lblRf2ksAmpTitle As Label
+        Friend WithEvents barRf2ksPwr As ClassRemoteControlV2AmpBargraph
+        Friend WithEvents barRf2ksSwr As ClassRemoteControlV2AmpBargraph
+        Friend WithEvents lblRf2ksBand As Label
+        Friend WithEvents lblRf2ksStatus As Label
+        Friend WithEvents lblRf2ksFault As Label
+        Friend WithEvents lblRf2ksTemp As Label
+        Friend WithEvents btnRf2ksOperate As ClassRemoteControlV2RigButton
+        Friend WithEvents btnRf2ksStandby As ClassRemoteControlV2RigButton
+        Friend WithEvents btnRf2ksAnt1 As ClassRemoteControlV2RigButton
+        Friend WithEvents btnRf2ksAnt2 As ClassRemoteControlV2RigButton
+        Friend WithEvents btnRf2ksAnt3 As ClassRemoteControlV2RigButton
+        Friend WithEvents btnRf2ksErrorReset As ClassRemoteControlV2RigButton
+        Friend WithEvents lblRf2ksTunerTitle As Label
+        Friend WithEvents lblRf2ksTunerSwr As Label
+        Friend WithEvents lblRf2ksTunerAnt As Label
+        Friend WithEvents lblRf2ksBypass As Label
+        Friend WithEvents lblRf2ksInTune As Label
+        Friend WithEvents tabJuma As TabPage
+        Friend WithEvents cardJumaAmp As ClassRemoteControlV2CardPanel
+        Friend WithEvents lblJumaAmpTitle As Label
+        Friend WithEvents barJumaPwr As ClassRemoteControlV2AmpBargraph
+        Friend WithEvents barJumaSwr As ClassRemoteControlV2AmpBargraph
+        Friend WithEvents lblJumaBand As Label
+        Friend WithEvents lblJumaTemp As Label
+        Friend WithEvents lblJumaFault As Label
+        Friend WithEvents lblJumaStatus As Label
+        Friend WithEvents lblJumaGain As Label
+        Friend WithEvents lblJumaVoltCurrent As Label
+        Friend WithEvents btnJumaOperate As ClassRemoteControlV2RigButton
+        Friend WithEvents btnJumaStandby As ClassRemoteControlV2RigButton
+        Friend WithEvents btnJumaGainUp As ClassRemoteControlV2RigButton
+        Friend WithEvents btnJumaGainDn As ClassRemoteControlV2RigButton
+        Friend WithEvents btnJumaAuto As ClassRemoteControlV2RigButton
+        Friend WithEvents tabOmPower As TabPage
+        Friend WithEvents cardOmPowerAmp As ClassRemoteControlV2CardPanel
+        Friend WithEvents barOmPowerPwr As ClassRemoteControlV2AmpBargraph
+        Friend WithEvents barOmPowerSwr As ClassRemoteControlV2AmpBargraph
+        Friend WithEvents lblOmPowerBand As Label
+        Friend WithEvents lblOmPowerFreq As Label
+        Friend WithEvents lblOmPowerTemp As Label
+        Friend WithEvents lblOmPowerFault As Label
+        Friend WithEvents lblOmPowerStatus As Label
+        Friend WithEvents lblOmPowerAnt As Label
+        Friend WithEvents lblOmPowerVoltCurrent As Label
+        Friend WithEvents btnOmPowerPower As ClassRemoteControlV2RigButton
+    End Class
+End Namespace

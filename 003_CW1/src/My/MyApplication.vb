@@ -1,0 +1,32 @@
+Imports CW1
+
+Namespace My
+    Partial Class MyApplication
+
+        Private Sub MyApplication_ApplyApplicationDefaults(sender As Object, e As ApplicationServices.ApplyApplicationDefaultsEventArgs) Handles Me.ApplyApplicationDefaults
+            e.HighDpiMode = Global.System.Windows.Forms.HighDpiMode.DpiUnaware
+        End Sub
+
+        Private Sub MyApplication_Startup(sender As Object, e As ApplicationServices.StartupEventArgs) Handles Me.Startup
+            ' These two calls run outside any Try, so their exceptions escape Startup.
+            ClassContainerDataRescue.RunOnce()
+            ClassNetworkPathPolicy.InitializeAtStartup()
+            ' One Try covers both refreshes, so a failure in the remote shortcuts also skips the
+            ' CwLink refresh.
+            Try
+                ClassRemoteShortcutManager.RefreshExistingShortcuts()
+                ClassCwLinkShortcutManager.RefreshExistingShortcuts()
+            Catch
+            End Try
+            Try
+                ClassThirdPartyNotices.EnsureDeployed()
+            Catch
+            End Try
+            Try
+                FormSplash.ShowSplash(False)
+            Catch
+            End Try
+        End Sub
+
+    End Class
+End Namespace
