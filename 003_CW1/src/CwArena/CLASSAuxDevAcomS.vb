@@ -2,7 +2,7 @@ Imports System.IO.Ports
 Imports System.Text
 Imports System.Threading
 
-Namespace CwArena
+Namespace CW1
 ''' <summary>
 ''' Aux device adapter for the ACOM S-series amplifiers (500S/600S/700S/1200S/1400S/2020S).
 ''' Uses a 9600 8N1 serial link. The adapter requests telemetry from the amplifier,

@@ -1,6 +1,6 @@
 Imports Newtonsoft.Json.Linq
 
-Namespace CwArena
+Namespace CW1
     Partial Public Class ChatService
 
         ''' <summary>

@@ -5,7 +5,7 @@ Imports System.Net.NetworkInformation
 Imports System.Text.Json
 Imports Newtonsoft.Json.Linq
 
-Namespace CwArena
+Namespace CW1
 Partial Public Class ChatService
 
     ' ═══════════════════════════════════════════════════════════════════════════

@@ -1,6 +1,6 @@
 Imports System.Threading
 
-Namespace CwArena
+Namespace CW1
     ''' <summary>One on-the-air station of the band simulator. Persistent: cycles
     ''' CQ → reply → QSO → leave → (maybe) come back. The band Form supplies
     ''' <see cref="Op"/>, <see cref="Persona"/>, <see cref="FrequencyHz"/> and

@@ -1,7 +1,7 @@
 Imports NAudio.CoreAudioApi
 Imports NAudio.Wave
 
-Namespace CwArena
+Namespace CW1
 Public NotInheritable Class ClassBluetoothCwKeepAlive
     Implements IDisposable
     Public Const PreparationMs As Integer = 150

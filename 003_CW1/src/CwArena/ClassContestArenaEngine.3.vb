@@ -1,4 +1,4 @@
-Namespace CwArena
+Namespace CW1
 Partial Public Class ClassContestArenaEngine
     ' ══════════════════════════════════════════════════════════════════
     '  Smart TX shortcuts — F-key dispatching

@@ -3,7 +3,7 @@ Option Explicit On
 Imports System.Threading
 Imports System.Threading.Tasks
 
-Namespace CwArena
+Namespace CW1
 Partial Public Class ClassContestArenaEngine
     Implements IQsoTrainingEngine
 

@@ -1,4 +1,4 @@
-Namespace CwArena
+Namespace CW1
 Partial Friend Class ClassContestCallerPool
 
     ''' <summary>The user finished a transmission. Decides which callers heard it and how they react.</summary>

@@ -1,4 +1,4 @@
-Namespace CwArena
+Namespace CW1
 Partial Friend Class ClassContestCallerPool
 
     ' The user-scheduled hook: a caller reacts to what the user keyed. It asks

@@ -1,6 +1,6 @@
 Imports System.Threading
 
-Namespace CwArena
+Namespace CW1
 Partial Friend Class ClassContestCallerPool
 
     ' ================================================================

@@ -1,7 +1,7 @@
 Imports System.Globalization
 Imports System.Text
 
-Namespace CwArena
+Namespace CW1
 ''' <summary>
 ''' FlexRadio 6xxx vendor extension: answers selected rigctl semantic commands
 ''' by translating them into SmartSDR ZZ/Kenwood CAT commands, sending them

@@ -1,4 +1,4 @@
-Namespace CwArena
+Namespace CW1
 ''' <summary>
 ''' Pure translator from Elecraft K4 pan packets / CAT lines into the app's
 ''' spectrum model. No radio I/O, no UI, no timers — the connection service

@@ -1,6 +1,6 @@
 Imports System.Threading
 
-Namespace CwArena
+Namespace CW1
 ''' <summary>
 ''' No-op <see cref="IListenPublisher"/>. Acts as a black hole: PCM frames
 ''' are dropped, and every state transition is emitted as a synthetic event

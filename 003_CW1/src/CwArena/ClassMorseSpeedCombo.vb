@@ -1,4 +1,4 @@
-Namespace CwArena
+Namespace CW1
 ''' <summary>
 ''' Helper class to handle a ComboBox filled with WPM values.
 ''' </summary>

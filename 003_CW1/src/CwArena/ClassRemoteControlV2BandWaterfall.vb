@@ -1,6 +1,6 @@
 Imports System.Drawing.Drawing2D
 
-Namespace CwArena
+Namespace CW1
 ''' <summary>
 ''' Band waterfall: a live spectrum reading on top, a fixed frequency scale
 ''' below it and a rolling time×frequency history strip underneath.

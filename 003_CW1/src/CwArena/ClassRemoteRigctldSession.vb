@@ -6,7 +6,7 @@ Imports System.Text.RegularExpressions
 Imports System.Threading
 
 
-Namespace CwArena
+Namespace CW1
 Public NotInheritable Class ClassRemoteRigctldSession
     Private ReadOnly _host As String
     Private ReadOnly _port As Integer

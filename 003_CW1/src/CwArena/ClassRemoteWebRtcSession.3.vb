@@ -7,7 +7,7 @@ Imports Concentus.Structs
 Imports NAudio.CoreAudioApi
 Imports SIPSorcery.Net
 Imports SIPSorceryMedia.Abstractions
-Namespace CwArena
+Namespace CW1
 Partial Public Class ClassRemoteWebRtcSession
     Implements IAuxDevCommandSink
 

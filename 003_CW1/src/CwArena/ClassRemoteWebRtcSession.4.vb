@@ -3,7 +3,7 @@ Option Explicit On
 
 Imports Newtonsoft.Json.Linq
 
-Namespace CwArena
+Namespace CW1
 Partial Public Class ClassRemoteWebRtcSession
     Implements IAuxDevCommandSink
 

@@ -4,7 +4,7 @@ Imports System.Net.Http
 Imports System.Runtime.InteropServices
 Imports System.Threading
 
-Namespace CwArena
+Namespace CW1
 Partial Public Class ClassRemoteWebRtcSession
     Implements IAuxDevCommandSink
 

@@ -5,7 +5,7 @@ Imports System.Threading.Channels
 Imports SIPSorceryMedia.Abstractions
 Imports NAudio.Wave
 
-Namespace CwArena
+Namespace CW1
 Partial Public Class ClassRemoteWebRtcSession
     Implements IAuxDevCommandSink
 

@@ -7,7 +7,7 @@ Imports SIPSorcery.Net
 Imports Supabase.Gotrue.Exceptions
 Imports Supabase.Realtime.Exceptions
 
-Namespace CwArena
+Namespace CW1
 Partial Public Class ClassRemoteWebRtcSession
     Implements IAuxDevCommandSink
 

@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 
-Namespace CwArena
+Namespace CW1
 Public Class ClassRxGroupsSheet
     Inherits ScrollableControl
 

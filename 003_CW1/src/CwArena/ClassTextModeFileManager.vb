@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Text
 
-Namespace CwArena
+Namespace CW1
 Public Class ClassTextModeFileManager
 
     ''' <summary>

@@ -1,4 +1,4 @@
-Namespace CwArena
+Namespace CW1
 Public Class ClassTrainerSessionAggregate
     Public Sub New()
 

@@ -1,8 +1,8 @@
 Imports System.Media
 Imports System.Text.Json
-Imports CwArena.RadioOps
+Imports CW1.RadioOps
 
-Namespace CwArena
+Namespace CW1
 Partial Public Class FormAdvancedTrainer
     Inherits ClassRemoteControlV2FormBase
 

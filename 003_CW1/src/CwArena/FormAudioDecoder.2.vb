@@ -1,11 +1,11 @@
-Imports CwArena.ClassLanguage
+Imports CW1.ClassLanguage
 Imports System.IO.Ports
 Imports System.Text.RegularExpressions
 Imports NAudio.Wave
 Imports Newtonsoft.Json.Linq
 Imports System.Collections.Concurrent
 
-Namespace CwArena
+Namespace CW1
 Partial Public Class FormAudioDecoder : Inherits ClassRemoteControlV2FormBase
 
     Private _filterMinWpm As Integer

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Runtime.InteropServices
 
-Namespace CwArena
+Namespace CW1
 Partial Public Class FormAudioDecoder
     Inherits ClassRemoteControlV2FormBase
 

@@ -2,7 +2,7 @@ Imports System.Threading
 
 Imports Newtonsoft.Json.Linq
 
-Namespace CwArena
+Namespace CW1
 Partial Public Class FormChat
     Inherits ClassRemoteControlV2FormBase
 

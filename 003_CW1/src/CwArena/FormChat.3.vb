@@ -1,6 +1,6 @@
 Imports Supabase.Gotrue
 
-Namespace CwArena
+Namespace CW1
 Partial Public Class FormChat
     Inherits ClassRemoteControlV2FormBase
 

@@ -1,4 +1,4 @@
-Namespace CwArena
+Namespace CW1
 Partial Class FormChatSelection
     Inherits ClassRemoteControlV2FormBase
 

@@ -1,4 +1,4 @@
-Namespace CwArena
+Namespace CW1
 Partial Class FormContestArena
     Inherits ClassRemoteControlV2FormBase
 

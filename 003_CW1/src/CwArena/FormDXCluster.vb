@@ -3,7 +3,7 @@ Imports System.Runtime.CompilerServices
 Imports System.Text.Json
 Imports Newtonsoft.Json
 
-Namespace CwArena
+Namespace CW1
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class FormDXCluster
     Inherits ClassRemoteControlV2FormBase

@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-Namespace CwArena
+Namespace CW1
 Partial Public Class FormDecoding
     Inherits ClassRemoteControlV2FormBase
 

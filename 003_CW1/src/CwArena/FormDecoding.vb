@@ -2,7 +2,7 @@ Imports System.ComponentModel
 Imports System.IO.Pipes
 Imports System.Text.Json
 
-Namespace CwArena
+Namespace CW1
 Partial Public Class FormDecoding
 	Inherits ClassRemoteControlV2FormBase
 

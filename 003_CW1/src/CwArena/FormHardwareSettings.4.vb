@@ -8,7 +8,7 @@ Imports System.IO.Ports
 Imports System.Net.Sockets
 Imports System.Media
 
-Namespace CwArena
+Namespace CW1
 Partial Public Class FormHardwareSettings
     Inherits ClassRemoteControlV2FormBase
 

@@ -10,7 +10,7 @@ Imports NAudio.CoreAudioApi
 Imports NAudio.Wave
 Imports Newtonsoft.Json
 
-Namespace CwArena
+Namespace CW1
 Partial Public Class FormHardwareSettings
     Inherits ClassRemoteControlV2FormBase
 

@@ -1,6 +1,6 @@
-Imports CwArena.ClassCatSdrDatabase
-Imports CwArena.Radio
-Imports CwArena.ClassControllerProfile
+Imports CW1.ClassCatSdrDatabase
+Imports CW1.Radio
+Imports CW1.ClassControllerProfile
 Imports System.Text.Encodings.Web
 Imports System.Text.Json
 Imports System.Text.Json.Serialization
@@ -16,7 +16,7 @@ Imports NAudio.Wave
 Imports NAudio.Wave.SampleProviders
 Imports NAudio.CoreAudioApi
 
-Namespace CwArena
+Namespace CW1
 Partial Public Class FormHardwareSettings
     Inherits ClassRemoteControlV2FormBase
 

@@ -2,7 +2,7 @@ Imports System.Windows.Forms
 Imports System.Threading.Channels
 Imports System.Net.Sockets
 Imports System.Text.Json
-Namespace CwArena
+Namespace CW1
 Partial Public Class FormHardwareSettings
     Inherits ClassRemoteControlV2FormBase
 

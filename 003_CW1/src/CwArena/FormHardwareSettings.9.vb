@@ -5,7 +5,7 @@ Imports Newtonsoft.Json
 Imports NAudio.CoreAudioApi
 Imports NAudio.Wave
 
-Namespace CwArena
+Namespace CW1
 Partial Public Class FormHardwareSettings
     Inherits ClassRemoteControlV2FormBase
 

@@ -1,7 +1,7 @@
 Imports System.IO.Ports
 Imports System.Text.RegularExpressions
 
-Namespace CwArena
+Namespace CW1
 <Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class FormHardwareSettings
     Inherits ClassRemoteControlV2FormBase

@@ -1,4 +1,4 @@
-Namespace CwArena
+Namespace CW1
 Partial Public Class FormMorseTrainer
     Inherits ClassRemoteControlV2FormBase
 

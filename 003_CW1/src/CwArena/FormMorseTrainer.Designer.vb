@@ -1,4 +1,4 @@
-Namespace CwArena
+Namespace CW1
 Partial Class FormMorseTrainer
     Inherits ClassRemoteControlV2FormBase
     ''' <summary>Required method for Designer support - do not modify

@@ -15,7 +15,7 @@ Imports TableLayoutPanel = System.Windows.Forms.TableLayoutPanel
 Imports FlowLayoutPanel = System.Windows.Forms.FlowLayoutPanel
 #End If
 
-Namespace CwArena
+Namespace CW1
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Public Class FormMorseTrainer
     Inherits ClassRemoteControlV2FormBase

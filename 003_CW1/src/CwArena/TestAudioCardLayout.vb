@@ -3,7 +3,7 @@ Imports System.Drawing.Imaging
 Imports System.Reflection
 Imports System.Text
 
-Namespace CwArena
+Namespace CW1
 Module TestAudioCardLayout
 
     ''' <summary>Checks the layout of the Operate tab's Audio card and of the

@@ -3,7 +3,7 @@ Imports System.Reflection
 Imports System.Text
 Imports System.Threading
 
-Namespace CwArena
+Namespace CW1
 Module TestBoxIdleLinkSerial
     'Button "run tests": the idle path of ClassBoxIdleLink plus the refusal rule on a
     'real port pair. com0com has created the ports COM25 and COM26; the link holds one

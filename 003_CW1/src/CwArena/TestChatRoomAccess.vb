@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Reflection
 Imports Newtonsoft.Json.Linq
-Namespace CwArena
+Namespace CW1
 
 ''' <summary>Headless checks for managed room access and its one fixed dialog.</summary>
 Public Module TestChatRoomAccess

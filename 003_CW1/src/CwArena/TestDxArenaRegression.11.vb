@@ -1,4 +1,4 @@
-Namespace CwArena
+Namespace CW1
 Partial Module TestDxArenaRegression
 
     ''' <summary>The plain answer, end to end: a W/VE caller in ARRL DX asks NR?, PWR?

@@ -1,6 +1,6 @@
 Imports System.Reflection
 
-Namespace CwArena
+Namespace CW1
 
 Partial Module TestDxArenaRegression
 

@@ -3,7 +3,7 @@ Option Strict On
 
 Imports System.Threading
 
-Namespace CwArena
+Namespace CW1
 Partial Module TestDxArenaRegression
 
     ''' <summary>Aborting the Box keyer while a message is being prepared or

@@ -1,7 +1,7 @@
 Imports System.Reflection
 Imports System.Threading
 
-Namespace CwArena
+Namespace CW1
 Partial Module TestDxArenaRegression
 
     '''<summary>The Arena band in search and pounce: the switch between Run

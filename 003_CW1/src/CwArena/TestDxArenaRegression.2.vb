@@ -1,7 +1,7 @@
 Imports System.Threading
 Imports NAudio.Wave
 
-Namespace CwArena
+Namespace CW1
 Partial Module TestDxArenaRegression
 
     Private Sub TestArenaWaterfallKeying()

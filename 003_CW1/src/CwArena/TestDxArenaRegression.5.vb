@@ -3,7 +3,7 @@ Option Explicit On
 
 Imports System.Text
 
-Namespace CwArena
+Namespace CW1
 
     Partial Module TestDxArenaRegression
 

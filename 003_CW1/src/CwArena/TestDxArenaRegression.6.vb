@@ -2,7 +2,7 @@ Option Strict On
 Option Explicit On
 Imports System.Reflection
 
-Namespace CwArena
+Namespace CW1
 Partial Module TestDxArenaRegression
 
     Private Sub TestCutNumbers()

@@ -1,7 +1,7 @@
 Imports System.Threading
 Imports System.Text.RegularExpressions
 
-Namespace CwArena
+Namespace CW1
 Partial Module TestDxArenaRegression
 
     ' ------------------------------------------------------------------- '

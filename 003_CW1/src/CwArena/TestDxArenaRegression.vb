@@ -1,7 +1,7 @@
 Imports System.Net
 Imports System.Net.Sockets
 
-Namespace CwArena
+Namespace CW1
 Partial Module TestDxArenaRegression
 
     Private Sub TestHostSimulatorBands()

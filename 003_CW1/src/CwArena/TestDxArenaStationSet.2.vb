@@ -1,4 +1,4 @@
-Namespace CwArena
+Namespace CW1
 Partial Module TestDxArenaStationSet
 
     ' One band, the VFO case: when the VFO is on, the engine holds the

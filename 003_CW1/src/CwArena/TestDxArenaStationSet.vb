@@ -1,4 +1,4 @@
-Namespace CwArena
+Namespace CW1
     Partial Module TestDxArenaStationSet
 
         ''' <summary>IARU HQ share of each band's running population, HQ stations on several bands at once,

@@ -1,9 +1,9 @@
 Imports System.Net.Sockets
 Imports System.Text
 Imports System.Threading
-Imports CwArena.ClassIcomSpectrumProcessor
+Imports CW1.ClassIcomSpectrumProcessor
 
-Namespace CwArena
+Namespace CW1
 ''' <summary>
 ''' The waterfall and the rig control working one rig at the same time over
 ''' one serial port: the waterfall source takes a side channel on the port

@@ -1,7 +1,7 @@
 Imports System.Reflection
 Imports System.Text
 
-Namespace CwArena
+Namespace CW1
 Public Module TestIcomVendorExtension
     Public Function RunTests() As String
         Dim output As New StringBuilder()

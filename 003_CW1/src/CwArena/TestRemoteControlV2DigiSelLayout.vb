@@ -1,6 +1,6 @@
 Imports System.Text
 
-Namespace CwArena
+Namespace CW1
 ''' <summary>
 ''' Geometry check for the DIGI-SEL button and its CENTER slider, and for the
 ''' IP+ button, in the AUDIO tab. DIGI-SEL sits in the PREAMP row, right of

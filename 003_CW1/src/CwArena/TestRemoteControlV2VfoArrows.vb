@@ -1,6 +1,6 @@
 Imports System.Reflection
 
-Namespace CwArena
+Namespace CW1
 '==============================================================================================================================================
 ' Rendering tests for the VFO arrow buttons in RemoteControl-V2 (MAIN tab): the A→B, B→A and A↔B buttons
 ' draw their arrow in a larger font than the letters.

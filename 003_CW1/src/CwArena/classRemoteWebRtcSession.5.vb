@@ -1,7 +1,7 @@
 Imports System.Threading
 Imports SIPSorcery.Net
 
-Namespace CwArena
+Namespace CW1
 Partial Public Class ClassRemoteWebRtcSession
     Implements IAuxDevCommandSink
 
