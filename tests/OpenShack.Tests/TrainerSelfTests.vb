@@ -1,0 +1,16 @@
+Imports CW1
+
+''' <summary>The trainers' first-commit self-test modules.</summary>
+Public Class TrainerSelfTests
+
+    <Fact>
+    Public Sub AdvancedDrill()
+        SelfTestReport.AssertPassed(TestAdvancedDrill.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub BalloonAnswerEntry()
+        SelfTestReport.AssertPassed(TestBalloonAnswerEntry.RunTests())
+    End Sub
+
+End Class
