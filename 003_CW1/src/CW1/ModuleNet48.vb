@@ -1,0 +1,164 @@
+Imports System.Collections.Concurrent
+Imports System.Net
+Imports System.Net.Http
+Imports System.Net.Sockets
+Imports System.Runtime.CompilerServices
+Imports System.Threading
+
+Namespace CW1
+
+''' <summary>
+''' The few .NET 5+ APIs that the code uses and net48 lacks, in one place. Instance members
+''' come as extension methods (the calls stay as written); static ones are called here by name.
+''' </summary>
+Public Module ModuleNet48
+
+    Private ReadOnly _sharedRandom As New ThreadLocal(Of Random)(Function() New Random(Guid.NewGuid().GetHashCode()))
+    Private ReadOnly _clock As Stopwatch = Stopwatch.StartNew()
+    Private ReadOnly _tickBase As Long = Environment.TickCount
+
+    ''' <summary>Random.Shared: one generator a thread, safe to call from any thread.</summary>
+    Public ReadOnly Property SharedRandom As Random
+        Get
+            Return _sharedRandom.Value
+        End Get
+    End Property
+
+    ''' <summary>Environment.TickCount64: milliseconds that never wrap.</summary>
+    Public ReadOnly Property TickCount64 As Long
+        Get
+            Return _tickBase + _clock.ElapsedMilliseconds
+        End Get
+    End Property
+
+    Public Function Clamp(value As Integer, min As Integer, max As Integer) As Integer
+        Return If(value < min, min, If(value > max, max, value))
+    End Function
+
+    Public Function Clamp(value As Long, min As Long, max As Long) As Long
+        Return If(value < min, min, If(value > max, max, value))
+    End Function
+
+    Public Function Clamp(value As Single, min As Single, max As Single) As Single
+        Return If(value < min, min, If(value > max, max, value))
+    End Function
+
+    Public Function Clamp(value As Double, min As Double, max As Double) As Double
+        Return If(value < min, min, If(value > max, max, value))
+    End Function
+
+    Public Function IsFinite(value As Double) As Boolean
+        Return Not Double.IsNaN(value) AndAlso Not Double.IsInfinity(value)
+    End Function
+
+    Public Function FromHexString(hex As String) As Byte()
+        If hex.Length Mod 2 <> 0 Then Throw New FormatException("Hex string has an odd length.")
+        Dim result(hex.Length \ 2 - 1) As Byte
+        For i = 0 To result.Length - 1
+            result(i) = Convert.ToByte(hex.Substring(i * 2, 2), 16)
+        Next
+        Return result
+    End Function
+
+    Public Function ToHexString(bytes As Byte()) As String
+        Return BitConverter.ToString(bytes).Replace("-", "")
+    End Function
+
+    ''' <summary>RandomNumberGenerator.GetBytes(count).</summary>
+    Public Function RandomBytes(count As Integer) As Byte()
+        Dim bytes(count - 1) As Byte
+        Using rng = Global.System.Security.Cryptography.RandomNumberGenerator.Create()
+            rng.GetBytes(bytes)
+        End Using
+        Return bytes
+    End Function
+
+    ''' <summary>File.Move(source, target, overwrite).</summary>
+    Public Sub MoveFile(source As String, target As String, overwrite As Boolean)
+        If overwrite AndAlso File.Exists(target) Then File.Delete(target)
+        File.Move(source, target)
+    End Sub
+
+    <Extension>
+    Public Async Function WaitAsync(task As Task, timeout As TimeSpan) As Task
+        If Await Task.WhenAny(task, Task.Delay(timeout)).ConfigureAwait(False) IsNot task Then Throw New TimeoutException()
+        Await task.ConfigureAwait(False)
+    End Function
+
+    <Extension>
+    Public Async Function WaitAsync(Of T)(task As Task(Of T), timeout As TimeSpan) As Task(Of T)
+        If Await Task.WhenAny(task, Task.Delay(timeout)).ConfigureAwait(False) IsNot task Then Throw New TimeoutException()
+        Return Await task.ConfigureAwait(False)
+    End Function
+
+    <Extension>
+    Public Async Function WaitAsync(task As Task, ct As CancellationToken) As Task
+        If Await Task.WhenAny(task, Task.Delay(Timeout.Infinite, ct)).ConfigureAwait(False) IsNot task Then ct.ThrowIfCancellationRequested()
+        Await task.ConfigureAwait(False)
+    End Function
+
+    <Extension>
+    Public Async Function WaitAsync(Of T)(task As Task(Of T), ct As CancellationToken) As Task(Of T)
+        If Await Task.WhenAny(task, Task.Delay(Timeout.Infinite, ct)).ConfigureAwait(False) IsNot task Then ct.ThrowIfCancellationRequested()
+        Return Await task.ConfigureAwait(False)
+    End Function
+
+    <Extension>
+    Public Function Split(text As String, separator As Char, options As StringSplitOptions) As String()
+        Return text.Split(New Char() {separator}, options)
+    End Function
+
+    <Extension>
+    Public Function Contains(text As String, value As String, comparison As StringComparison) As Boolean
+        Return text.IndexOf(value, comparison) >= 0
+    End Function
+
+    <Extension>
+    Public Sub Clear(Of T)(queue As ConcurrentQueue(Of T))
+        Dim item As T = Nothing
+        While queue.TryDequeue(item)
+        End While
+    End Sub
+
+    ''' <summary>The cancellable accept: cancelling stops the listener, as the callers do on shutdown.</summary>
+    <Extension>
+    Public Async Function AcceptTcpClientAsync(listener As TcpListener, ct As CancellationToken) As Task(Of TcpClient)
+        Using ct.Register(Sub() listener.Stop())
+            Try
+                Return Await listener.AcceptTcpClientAsync().ConfigureAwait(False)
+            Catch ex As Exception When ct.IsCancellationRequested
+                Throw New OperationCanceledException(ct)
+            End Try
+        End Using
+    End Function
+
+    <Extension>
+    Public Async Function ReceiveAsync(client As UdpClient, ct As CancellationToken) As Task(Of UdpReceiveResult)
+        Return Await client.ReceiveAsync().WaitAsync(ct).ConfigureAwait(False)
+    End Function
+
+    <Extension>
+    Public Async Function ConnectAsync(client As TcpClient, host As String, port As Integer, ct As CancellationToken) As Task
+        Using ct.Register(Sub() client.Close())
+            Try
+                Await client.ConnectAsync(host, port).ConfigureAwait(False)
+            Catch ex As Exception When ct.IsCancellationRequested
+                Throw New OperationCanceledException(ct)
+            End Try
+        End Using
+    End Function
+
+    <Extension>
+    Public Function ReadAsStreamAsync(content As HttpContent, ct As CancellationToken) As Task(Of Stream)
+        Return content.ReadAsStreamAsync()
+    End Function
+
+    <Extension>
+    Public Sub AddOrUpdate(Of TKey As Class, TValue As Class)(table As ConditionalWeakTable(Of TKey, TValue), key As TKey, value As TValue)
+        table.Remove(key)
+        table.Add(key, value)
+    End Sub
+
+End Module
+
+End Namespace
