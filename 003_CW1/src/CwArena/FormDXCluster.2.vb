@@ -119,7 +119,7 @@ Partial Public Class FormDXCluster
     Private Async Sub BtnConnect_Click(sender As Object, e As EventArgs) Handles BtnConnect.Click
         ' In any state other than Disconnected, the button disconnects, and the flag keeps the
         ' reconnect timer from reconnecting.
-        If _linkState <> DxLinkState.Disconnected Then
+        If _linkState <> DXClusterLinkState.Disconnected Then
             _userDisconnected = True
             _reconnectTimer.Stop()
             Await DisconnectActiveSourceAsync()
