@@ -5,8 +5,6 @@ Partial Public Class FormDXCluster
     Partial Private Class SpotListViewComparer
         Implements IComparer
 
-        Private ReadOnly _column As Integer
-        Private ReadOnly _ascending As Boolean
 
         Public Function Compare(x As Object, y As Object) As Integer Implements IComparer.Compare
             Dim lv1 = TryCast(x, ListViewItem)

@@ -1,0 +1,10 @@
+#!/usr/bin/env bash
+# Stand-in DX cluster node (a telnet server this machine can't reach): listens on
+# 127.0.0.1:${PORT:-7300}, asks for a login, then sends the spot lines of the file it is given
+# (one "DX de ..." line each) and keeps the link open. Needs Debian's socat.
+# usage: stubs/dxcluster-node/node.sh spots.txt [port]
+set -euo pipefail
+spots="$(realpath "${1:?spot file}")"
+port="${2:-${PORT:-7300}}"
+exec socat TCP-LISTEN:"$port",bind=127.0.0.1,reuseaddr,fork \
+  SYSTEM:"printf 'login: '; read -r call; printf 'Hello %s, this is the stand-in node\r\n' \"\$call\"; sed 's/\$/\r/' '$spots'; sleep 3600"
