@@ -17,8 +17,8 @@ Friend NotInheritable Class ClassCwMarkedBuffer
     Friend Sub New(format As WaveFormat)
         ' Both buffers share a format, and every add and read uses the same byte counts, so they
         ' stay aligned frame for frame.
-        _audio = New BufferedWaveProvider(format, TimeSpan.FromSeconds(10)) With {.DiscardOnBufferOverflow = True}
-        _marks = New BufferedWaveProvider(format, TimeSpan.FromSeconds(10)) With {.DiscardOnBufferOverflow = True}
+        _audio = New BufferedWaveProvider(format) With {.BufferDuration = TimeSpan.FromSeconds(10), .DiscardOnBufferOverflow = True}
+        _marks = New BufferedWaveProvider(format) With {.BufferDuration = TimeSpan.FromSeconds(10), .DiscardOnBufferOverflow = True}
     End Sub
 
     Friend ReadOnly Property BufferedDuration As TimeSpan

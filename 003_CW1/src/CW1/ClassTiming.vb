@@ -15,6 +15,7 @@ Public Class ClassTiming
     Public Property IsDebounced As Boolean
     Public Property IsVirtual As Boolean
     Public Property Checked As Boolean
+    Public Property DitMicroseconds As Long
 
     Public Function Clone() As ClassTiming
         Return DirectCast(MemberwiseClone(), ClassTiming)
