@@ -500,7 +500,7 @@ Public Class ClassAuxDevAcom2000A
                 _operate = ledStatus.Operate
                 ' A status without protection clears a fault only once the fault is over 5 s old.
                 ' A status arriving just after the error does not wipe it.
-                If ledStatus.Protection = Acom2000AProtection.None AndAlso _faultText.Length > 0 Then
+                If ledStatus.Protection = Acom2000ALedState.Off AndAlso _faultText.Length > 0 Then
                     If (nowUtc - _faultUtc).TotalMilliseconds > FaultClearDelayMs Then
                         ClearFault()
                         changed = True

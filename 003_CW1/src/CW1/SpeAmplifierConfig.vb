@@ -1,0 +1,6 @@
+Namespace CW1
+Public Class SpeAmplifierConfig
+    Public Property Enabled As Boolean = False
+    Public Property ComPort As String = ""
+End Class
+End Namespace
