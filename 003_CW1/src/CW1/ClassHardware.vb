@@ -18,7 +18,7 @@ Public NotInheritable Class ClassHardware
     Private Const BOOT_BAUD_RATE As Integer = 1200
     Private Const RENREDEX_BAUD_RATE As Integer = 115200
     Private Const BOOT_WAKE_COMMAND As String = "+++RENREDEX+++"
-    Private Const NETWORK_PORT As Integer = 7373
+    Friend Const NETWORK_PORT As Integer = 7373
     Private Const READ_TIMEOUT_MS As Integer = 2000
     Private Const WAKE_SETTLE_MS As Integer = 500
     Private Const BATTERY_WAIT_MS As Integer = 500
@@ -105,7 +105,7 @@ Public NotInheritable Class ClassHardware
     End Function
 
     ''' <summary>The saved port setting holds the number only: "3" is COM3.</summary>
-    Private Shared Function ConfiguredPortName() As String
+    Friend Shared Function ConfiguredPortName() As String
         Dim setting As String = If(CStr(ClassGeneralSettingsStore.ComboBoxLocalKeyerComPort), "").Trim()
         If setting = "" Then Return ""
         Return If(IsNumeric(setting), "COM" & setting, setting)
