@@ -1,0 +1,13 @@
+Namespace CW1
+''' <summary>
+''' The per-user data folder of the app: %LOCALAPPDATA%\OpenShack. Every store keeps its files
+''' below it.
+''' </summary>
+Public Module ClassAppDataPaths
+
+    Public Function GetRoot() As String
+        Return IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "OpenShack")
+    End Function
+
+End Module
+End Namespace
