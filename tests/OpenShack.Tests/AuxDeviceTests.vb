@@ -18,4 +18,13 @@ Public Class AuxDeviceTests
         SelfTestReport.AssertPassed(TestMicroHamStackMax.RunTests())
     End Sub
 
+    ''' <summary>The module needs the com0com pair COM25/COM26, which only Windows has; without
+    ''' it the module reports SKIPPED and so does this test.</summary>
+    <SkippableFact>
+    Public Sub Kat500Power()
+        Dim report = TestKat500Power.RunTests()
+        Skip.If(report.Contains("SKIPPED:"), report)
+        SelfTestReport.AssertPassed(report)
+    End Sub
+
 End Class

@@ -83,7 +83,9 @@ Public MustInherit Class ClassAuxDeviceAdapterBase
 
         Dim displayName = If(String.IsNullOrWhiteSpace(portName), "The COM port", portName)
         If TypeOf ex Is UnauthorizedAccessException Then Return $"{displayName} is in use by another program"
-        If TypeOf ex Is IO.FileNotFoundException OrElse TypeOf ex Is IO.DirectoryNotFoundException _
+        ' Mono reports a missing device as a plain IOException with the ENOENT text.
+        If TypeOf ex Is IO.FileNotFoundException OrElse TypeOf ex Is IO.DirectoryNotFoundException OrElse
+            (TypeOf ex Is IO.IOException AndAlso ex.Message = "No such file or directory") _
             Then Return $"{displayName} not found - check the USB cable and the power"
         If TypeOf ex Is ArgumentException Then Return $"{displayName} is not a valid COM port name"
         Return $"{displayName} cannot be opened: {ex.Message}"
