@@ -49,7 +49,7 @@ Public Class ClassCwopsRosterService
             If _rotation Is Nothing OrElse _rotation.Count = 0 Then
                 ' Sorting on a random key gives each member one slot per cycle, so no one repeats
                 ' until the whole roster has been handed out.
-                _rotation = New Queue(Of CwopsMember)(_members.OrderBy(Function(m) System.Random.Shared.Next()).ToList())
+                _rotation = New Queue(Of CwopsMember)(_members.OrderBy(Function(m) SharedRandom.Next()).ToList())
             End If
             Return _rotation.Dequeue()
         End SyncLock
