@@ -22,28 +22,10 @@ Partial Public Class FormKeyer
         If ClassDesignerHelper.IsInDesignerHost() Then Exit Sub
         _suppressValueEvents = True
         Try
-            _settings.Load()
-            _voiceSettings.Load()
-            NumWpm.Value = Math.Max(NumWpm.Minimum, Math.Min(NumWpm.Maximum, _settings.Wpm))
-            NumSidetoneGain.Value = Math.Max(NumSidetoneGain.Minimum, Math.Min(NumSidetoneGain.Maximum, _settings.SidetoneGain))
-            For i As Integer = 1 To 10
-                MacroBox(i).Text = _settings.Macros(i - 1)
-                VoiceNameBox(i).Text = _voiceSettings.Names(i - 1)
-            Next
-            ChkImmediateSend.Checked = _settings.ImmediateSend
-            SwCommandListener.Checked = _settings.CommandListenerEnabled
-            SwVoicePttToggle.Checked = _voiceSettings.PttToggle
-            SliderVoiceMonitor.Value = Math.Max(SliderVoiceMonitor.Minimum, Math.Min(SliderVoiceMonitor.Maximum, _voiceSettings.MonitorVolume))
             FillVoiceDevices()
         Finally
             _suppressValueEvents = False
         End Try
-        If Not _voiceNameHandlersWired Then
-            For i As Integer = 1 To 10
-                AddHandler VoiceNameBox(i).TextChanged, AddressOf VoiceName_TextChanged
-            Next
-            _voiceNameHandlersWired = True
-        End If
         _sidetoneMorsePlayer = New ClassMorsePlayer With {.Volume = CSng(NumSidetoneGain.Value / 100D)}
         _immediateSendTimer = New Timer With {.Interval = ImmediateSendDelayMs}
         AddHandler _immediateSendTimer.Tick, AddressOf ImmediateSendTimer_Tick
@@ -68,7 +50,6 @@ Partial Public Class FormKeyer
 
     Private Sub FormKeyer_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
         If ClassDesignerHelper.IsInDesignerHost() Then Exit Sub
-        SaveSettings()
         StopCommandListener()
         StopCw()
         StopVoiceRecording()
@@ -117,31 +98,8 @@ Partial Public Class FormKeyer
         If TabMain.SelectedTab Is TabCw Then TxtSend.Focus()
     End Sub
 
-    Private Sub SaveSettings()
-        For i As Integer = 1 To 10
-            _settings.Macros(i - 1) = MacroBox(i).Text
-            _voiceSettings.Names(i - 1) = VoiceNameBox(i).Text
-        Next
-        _settings.Wpm = CInt(NumWpm.Value)
-        _settings.SidetoneGain = CInt(NumSidetoneGain.Value)
-        _settings.ImmediateSend = ChkImmediateSend.Checked
-        _settings.CommandListenerEnabled = SwCommandListener.Checked
-        _voiceSettings.PttToggle = SwVoicePttToggle.Checked
-        _voiceSettings.MonitorVolume = SliderVoiceMonitor.Value
-        Try
-            _settings.Save()
-            _voiceSettings.Save()
-        Catch ex As Exception
-            Log("Settings not saved: " & ex.Message)
-        End Try
-    End Sub
-
     Private Function MacroBox(slot As Integer) As TextBox
         Return {TxtMacro1, TxtMacro2, TxtMacro3, TxtMacro4, TxtMacro5, TxtMacro6, TxtMacro7, TxtMacro8, TxtMacro9, TxtMacro10}(slot - 1)
-    End Function
-
-    Private Function VoiceNameBox(slot As Integer) As TextBox
-        Return {TxtVoiceName1, TxtVoiceName2, TxtVoiceName3, TxtVoiceName4, TxtVoiceName5, TxtVoiceName6, TxtVoiceName7, TxtVoiceName8, TxtVoiceName9, TxtVoiceName10}(slot - 1)
     End Function
 
     Private Sub Log(message As String)
@@ -221,7 +179,6 @@ Partial Public Class FormKeyer
 
     Private Sub ChkImmediateSend_CheckedChanged(sender As Object, e As EventArgs) Handles ChkImmediateSend.CheckedChanged
         _immediateSentLength = TxtSend.TextLength
-        If Not _suppressValueEvents Then SaveSettings()
     End Sub
 
     Private Sub BtnCwStop_Click(sender As Object, e As EventArgs) Handles BtnCwStop.Click
@@ -247,10 +204,6 @@ Partial Public Class FormKeyer
         NumWpm.Value = Math.Min(NumWpm.Maximum, NumWpm.Value + 1)
     End Sub
 
-    Private Sub NumWpm_ValueChanged(sender As Object, e As EventArgs) Handles NumWpm.ValueChanged
-        If Not _suppressValueEvents AndAlso _isUiInitialized Then SaveSettings()
-    End Sub
-
     Private Sub BtnGainMinus_Click(sender As Object, e As EventArgs) Handles BtnGainMinus.Click
         NumSidetoneGain.Value = Math.Max(NumSidetoneGain.Minimum, NumSidetoneGain.Value - 5)
     End Sub
@@ -262,7 +215,6 @@ Partial Public Class FormKeyer
     Private Async Sub NumSidetoneGain_ValueChanged(sender As Object, e As EventArgs) Handles NumSidetoneGain.ValueChanged
         If _sidetoneMorsePlayer IsNot Nothing Then _sidetoneMorsePlayer.Volume = CSng(NumSidetoneGain.Value / 100D)
         If _suppressValueEvents OrElse Not _isUiInitialized Then Exit Sub
-        SaveSettings()
         If BoxService.IsConnected Then Await BoxService.SendCommandAsync("SIDETONE:GAIN:" & CInt(NumSidetoneGain.Value))
     End Sub
 
@@ -331,7 +283,6 @@ Partial Public Class FormKeyer
     Private Sub SwCommandListener_CheckedChanged(sender As Object, e As EventArgs) Handles SwCommandListener.CheckedChanged
         If _suppressValueEvents Then Exit Sub
         If SwCommandListener.Checked Then StartCommandListener() Else StopCommandListener()
-        SaveSettings()
     End Sub
 
     Private Sub StartCommandListener()
@@ -390,29 +341,12 @@ Partial Public Class FormKeyer
         CmbVoiceSource.Items.AddRange(_voiceCaptureDevices.ToArray())
         CmbVoiceTarget.Items.Clear()
         CmbVoiceTarget.Items.AddRange(_voiceRenderDevices.ToArray())
-        CmbVoiceSource.SelectedIndex = Math.Max(_voiceCaptureDevices.FindIndex(Function(d) d.Id = _voiceSettings.SourceDeviceId), If(_voiceCaptureDevices.Count > 0, 0, -1))
-        CmbVoiceTarget.SelectedIndex = Math.Max(_voiceRenderDevices.FindIndex(Function(d) d.Id = _voiceSettings.TargetDeviceId), If(_voiceRenderDevices.Count > 0, 0, -1))
-    End Sub
-
-    Private Sub CmbVoiceSource_SelectedIndexChanged(sender As Object, e As EventArgs) Handles CmbVoiceSource.SelectedIndexChanged
-        If _suppressValueEvents Then Exit Sub
-        _voiceSettings.SourceDeviceId = TryCast(CmbVoiceSource.SelectedItem, ClassRemoteAudioDevice)?.Id
-        SaveSettings()
-    End Sub
-
-    Private Sub CmbVoiceTarget_SelectedIndexChanged(sender As Object, e As EventArgs) Handles CmbVoiceTarget.SelectedIndexChanged
-        If _suppressValueEvents Then Exit Sub
-        _voiceSettings.TargetDeviceId = TryCast(CmbVoiceTarget.SelectedItem, ClassRemoteAudioDevice)?.Id
-        SaveSettings()
+        CmbVoiceSource.SelectedIndex = If(_voiceCaptureDevices.Count > 0, 0, -1)
+        CmbVoiceTarget.SelectedIndex = If(_voiceRenderDevices.Count > 0, 0, -1)
     End Sub
 
     Private Sub SliderVoiceMonitor_ValueChanged(sender As Object, e As EventArgs) Handles SliderVoiceMonitor.ValueChanged
         If _voiceMonitorReader IsNot Nothing Then _voiceMonitorReader.Volume = SliderVoiceMonitor.Value / CSng(SliderVoiceMonitor.Maximum)
-        If Not _suppressValueEvents AndAlso _isUiInitialized Then SaveSettings()
-    End Sub
-
-    Private Sub VoiceName_TextChanged(sender As Object, e As EventArgs)
-        If Not _suppressValueEvents Then SaveSettings()
     End Sub
 
     Private Sub BtnVoiceRecordMode_Click(sender As Object, e As EventArgs) Handles BtnVoiceRecordMode.Click
@@ -529,7 +463,6 @@ Partial Public Class FormKeyer
 
     Private Sub SwVoicePttToggle_CheckedChanged(sender As Object, e As EventArgs) Handles SwVoicePttToggle.CheckedChanged
         UpdateVoicePttUi()
-        If Not _suppressValueEvents Then SaveSettings()
     End Sub
 
     ''' <summary>Keys PTT on the Box; the timeout drops it after <see cref="_voicePttTimeoutSeconds"/>.</summary>
