@@ -28,7 +28,6 @@ Partial Class FormHardwareSettings
     Friend WithEvents swAudioPaOff As CW1.ClassRemoteControlV2CheckBox
     Friend WithEvents lblAudioPaRuntimeWarn As Label
     Friend WithEvents lblBtHeader As Label
-    Friend WithEvents swBluetoothAudio As CW1.ClassRemoteControlV2CheckBox
     Friend WithEvents lblBtWifiHint As Label
     Friend WithEvents lblBtStatus As Label
     Friend WithEvents lblBtSerialOnlyHint As Label
@@ -39,7 +38,6 @@ Partial Class FormHardwareSettings
     Friend WithEvents ttBluetooth As ToolTip
     Friend WithEvents tabBluetooth As TabPage
     Friend WithEvents lblBleHeader As Label
-    Friend WithEvents swBle As CW1.ClassRemoteControlV2CheckBox
     Friend WithEvents btnBlePair As CW1.ClassRemoteControlV2RigButton
 
     Friend WithEvents btnBleKick As CW1.ClassRemoteControlV2RigButton
@@ -53,16 +51,10 @@ Partial Class FormHardwareSettings
     Friend WithEvents btnBleBondsClear As CW1.ClassRemoteControlV2RigButton
 
     Friend WithEvents lblPaddle As Label
-    Friend WithEvents cmbPaddle As ComboBox
     Friend WithEvents lblOrient As Label
-    Friend WithEvents cmbOrient As ComboBox
     Friend WithEvents lblWpm As Label
-    Friend WithEvents nudWpm As NumericUpDown
     Friend WithEvents lblSwitchpoint As Label
-    Friend WithEvents nudSwitchpoint As NumericUpDown
     Friend WithEvents lblSwitchpointDash As Label
-    Friend WithEvents nudSwitchpointDash As NumericUpDown
-    Friend WithEvents swPauseMemory As CW1.ClassRemoteControlV2CheckBox
 
     Friend WithEvents btnKeyerApply As CW1.ClassRemoteControlV2RigButton
 

@@ -28,183 +28,10 @@ Partial Public Class FormHardwareSettings
     'Required by the Windows Form Designer
     Private components As System.ComponentModel.IContainer
 
-    Friend WithEvents PanelTop As Panel
-    Friend WithEvents btnConnect As ClassRemoteControlV2RigButton
-    Friend WithEvents lblStatus As Label
-    Friend WithEvents btnRefresh As ClassRemoteControlV2RigButton
     ''' <summary>
     ''' These three, and lblWifiStatus below, are declared as TextBox and not Label despite the
     ''' prefix. Code that touches them gets TextBox members.
     ''' </summary>
-    Friend WithEvents lblFirmwareVersion As TextBox
-    Friend WithEvents lblMacAddress As TextBox
-    Friend WithEvents lblBoardType As TextBox
-    Friend WithEvents lblBatteryStatus As Label
-    Friend WithEvents lblConnectionHint As Label
-    Friend WithEvents tabSelector As ClassRemoteControlV2TabStrip
-    Friend WithEvents tabMain As TabControl
-    Friend WithEvents tabConnection As TabPage
-    Friend WithEvents TlpConnection As TableLayoutPanel
-    Friend WithEvents LabelComHw As Label
-    Friend WithEvents ComboBoxLocalKeyerComPort As ComboBox
-    Friend WithEvents LabelHardwareIP As Label
-    Friend WithEvents TxtHardwareIP As TextBox
-    Friend WithEvents ChkConnectNetwork As ClassRemoteControlV2CheckBox
-    Friend WithEvents btnApplyConnection As ClassRemoteControlV2RigButton
-    Friend WithEvents lblConnectionTabHint As Label
-    Friend WithEvents tabWifi As TabPage
-    Friend WithEvents tabAudio As TabPage
-    Friend WithEvents tabKeyer As TabPage
-    Friend WithEvents tabPttCw As TabPage
-    Friend WithEvents tabMacros As TabPage
-    Friend WithEvents tabLog As TabPage
-    Friend WithEvents lblWifiStatus As TextBox
-    Friend WithEvents lblSsid As Label
-    Friend WithEvents cmbWifiSsid As ComboBox
-    Friend WithEvents btnWifiScan As ClassRemoteControlV2RigButton
-    Friend WithEvents lvWifiScan As ListView
-    Friend WithEvents txtWifiPassword As TextBox
-    Friend WithEvents swWifiDhcp As ClassRemoteControlV2CheckBox
-    Friend WithEvents swWifiIpv6 As ClassRemoteControlV2CheckBox
-    Friend WithEvents lblWifiIpv6Caption As Label
-    Friend WithEvents txtWifiIpv6 As TextBox
-    Friend WithEvents txtWifiIp As TextBox
-    Friend WithEvents txtWifiMask As TextBox
-    Friend WithEvents txtWifiGw As TextBox
-    Friend WithEvents txtWifiDns As TextBox
-    Friend WithEvents btnWifiApply As ClassRemoteControlV2RigButton
-    Friend WithEvents btnWifiConnect As ClassRemoteControlV2RigButton
-    Friend WithEvents btnWifiDisconnect As ClassRemoteControlV2RigButton
-    Friend WithEvents btnWifiClear As ClassRemoteControlV2RigButton
-    Friend WithEvents swWifiOnOff As ClassRemoteControlV2CheckBox
-    Friend WithEvents lblWifiBtHint As Label
-    Friend WithEvents lblSidetoneHeader As Label
-    Friend WithEvents swSidetone As ClassRemoteControlV2CheckBox
-    Friend WithEvents lblSidetoneFreq As Label
-    Friend WithEvents nudSidetoneFreq As NumericUpDown
-    Friend WithEvents lblSidetoneGain As Label
-    Friend WithEvents nudSidetoneGain As NumericUpDown
-    Friend WithEvents lblSidetoneMixHp As Label
-    Friend WithEvents nudSidetoneMixHp As NumericUpDown
-    Friend WithEvents lblSidetoneMixSpk As Label
-    Friend WithEvents nudSidetoneMixSpk As NumericUpDown
-    Friend WithEvents lblSidetoneRamp As Label
-    Friend WithEvents nudSidetoneRamp As NumericUpDown
-    Friend WithEvents btnSidetoneApply As ClassRemoteControlV2RigButton
-    Friend WithEvents lblSidetoneShape As Label
-    Friend WithEvents btnKeyerReset As ClassRemoteControlV2RigButton
-    Friend WithEvents swCwPolarity As ClassRemoteControlV2CheckBox
-    Friend WithEvents swPttPolarity As ClassRemoteControlV2CheckBox
-    Friend WithEvents swFarnsworth As ClassRemoteControlV2CheckBox
-    Friend WithEvents nudFarnsworth As NumericUpDown
-    Friend WithEvents lblWeight As Label
-    Friend WithEvents nudWeight As NumericUpDown
-    Friend WithEvents lblRatio As Label
-    Friend WithEvents nudRatio As NumericUpDown
-    Friend WithEvents lblComp As Label
-    Friend WithEvents nudComp As NumericUpDown
-    Friend WithEvents swWatchdog As ClassRemoteControlV2CheckBox
-    Friend WithEvents nudWatchdog As NumericUpDown
-    Friend WithEvents lblUltiPriority As Label
-    Friend WithEvents cmbUltiPriority As ComboBox
-    Friend WithEvents swAutospace As ClassRemoteControlV2CheckBox
-    Friend WithEvents lblAnnounceHeader As Label
-    Friend WithEvents txtAnnounce As TextBox
-    Friend WithEvents btnAnnounce As ClassRemoteControlV2RigButton
-    Friend WithEvents swKeyout As ClassRemoteControlV2CheckBox
-    Friend WithEvents lblKeyoutWarn As Label
-    Friend WithEvents swPtt As ClassRemoteControlV2CheckBox
-    Friend WithEvents lblPttWarn As Label
-    Friend WithEvents swCwWorldCwPttOut As ClassRemoteControlV2CheckBox
-    Friend WithEvents lblPttDelay As Label
-    Friend WithEvents nudPttDelay As NumericUpDown
-    Friend WithEvents lblPttLead As Label
-    Friend WithEvents nudPttLead As NumericUpDown
-    Friend WithEvents lbl1stExtension As Label
-    Friend WithEvents nud1stExtension As NumericUpDown
-    Friend WithEvents btnPttDelayLeadApply As ClassRemoteControlV2RigButton
-    Friend WithEvents btnPttApply As ClassRemoteControlV2RigButton
-    Friend WithEvents btnPttRx As ClassRemoteControlV2RigButton
-    Friend WithEvents lblPttDuration As Label
-    Friend WithEvents nudPttDuration As NumericUpDown
-    Friend WithEvents swFootswitch As ClassRemoteControlV2CheckBox
-    Friend WithEvents lblFsWarn As Label
-    Friend WithEvents lblTuneDuration As Label
-    Friend WithEvents nudTuneDuration As NumericUpDown
-    Friend WithEvents btnTune As ClassRemoteControlV2RigButton
-    Friend WithEvents btnTuneOff As ClassRemoteControlV2RigButton
-    Friend WithEvents lblKey3 As Label
-    Friend WithEvents cmbKey3 As ComboBox
-    Friend WithEvents lblKey4 As Label
-    Friend WithEvents cmbKey4 As ComboBox
-    Friend WithEvents txtMacro1 As TextBox
-    Friend WithEvents btnMacro1Set As ClassRemoteControlV2RigButton
-    Friend WithEvents btnMacro1Clear As ClassRemoteControlV2RigButton
-    Friend WithEvents txtMacro2 As TextBox
-    Friend WithEvents btnMacro2Set As ClassRemoteControlV2RigButton
-    Friend WithEvents btnMacro2Clear As ClassRemoteControlV2RigButton
-    Friend WithEvents lblKey5 As Label
-    Friend WithEvents cmbKey5 As ComboBox
-    Friend WithEvents lblKey6 As Label
-    Friend WithEvents cmbKey6 As ComboBox
-    Friend WithEvents txtMacro3 As TextBox
-    Friend WithEvents btnMacro3Set As ClassRemoteControlV2RigButton
-    Friend WithEvents btnMacro3Clear As ClassRemoteControlV2RigButton
-    Friend WithEvents txtMacro4 As TextBox
-    Friend WithEvents btnMacro4Set As ClassRemoteControlV2RigButton
-    Friend WithEvents btnMacro4Clear As ClassRemoteControlV2RigButton
-    Friend WithEvents txtOutput As TextBox
-    Friend WithEvents PanelLogBottom As Panel
-    Friend WithEvents txtLogInput As TextBox
-    Friend WithEvents btnLogSend As ClassRemoteControlV2RigButton
-    Friend WithEvents MaterialLabel1 As Label
-    Friend WithEvents MaterialLabel5 As Label
-    Friend WithEvents MaterialLabel3 As Label
-    Friend WithEvents MaterialLabel2 As Label
-    Friend WithEvents lblBtSwitchConnHint As Label
-    Friend WithEvents MaterialLabel7 As Label
-    Friend WithEvents MaterialLabel8 As Label
-    Friend WithEvents lblBtGainCaption As Label
-    Friend WithEvents tabEthernet As TabPage
-    Friend WithEvents swEthOnOff As ClassRemoteControlV2CheckBox
-    Friend WithEvents lblEthStatus As Label
-    Friend WithEvents swEthDhcp As ClassRemoteControlV2CheckBox
-    Friend WithEvents txtEthIp As TextBox
-    Friend WithEvents txtEthMask As TextBox
-    Friend WithEvents txtEthGw As TextBox
-    Friend WithEvents txtEthDns As TextBox
-    Friend WithEvents btnEthApply As ClassRemoteControlV2RigButton
-    Friend WithEvents btnEthShow As ClassRemoteControlV2RigButton
-    Friend WithEvents btnEthClear As ClassRemoteControlV2RigButton
-    Friend WithEvents lblEthReply As Label
-    Friend WithEvents lblEthLiveHeader As Label
-    Friend WithEvents txtEthLive As TextBox
-    Friend WithEvents lblEthInfo As Label
-    Friend WithEvents lblBtS3Notice As Label
-    Friend WithEvents lblAudioPaLive As Label
-    Friend WithEvents lblAudioKeyHeader As Label
-    Friend WithEvents lblAudioKeyRuntimeWarn As Label
-    Friend WithEvents swAudioKey As ClassRemoteControlV2CheckBox
-    Friend WithEvents lblAudioKeyFreq As Label
-    Friend WithEvents nudAudioKeyFreq As NumericUpDown
-    Friend WithEvents lblAudioKeyBw As Label
-    Friend WithEvents nudAudioKeyBw As NumericUpDown
-    Friend WithEvents lblAudioKeyWpm As Label
-    Friend WithEvents nudAudioKeyWpm As NumericUpDown
-    Friend WithEvents swAudioKeyAfc As ClassRemoteControlV2CheckBox
-    Friend WithEvents btnAudioKeyApply As ClassRemoteControlV2RigButton
-    Friend WithEvents btnAudioKeyCenter As ClassRemoteControlV2RigButton
-    Friend WithEvents btnAudioKeyStatsReset As ClassRemoteControlV2RigButton
-    Friend WithEvents lblAudioKeyLive As Label
-    Friend WithEvents lblAudioKeyStats As Label
-    Friend WithEvents tabS3Board As TabPage
-    Friend WithEvents lblS3BoardHeader As Label
-    Friend WithEvents lblS3BoardInfo As Label
-    Friend WithEvents lblS3UsbHeader As Label
-    Friend WithEvents lblS3UsbInfo As Label
-    Friend WithEvents lblS3ButtonsHeader As Label
-    Friend WithEvents lblS3ButtonsInfo As Label
-    Friend WithEvents lblS3LedHeader As Label
     Friend WithEvents lblS3LedInfo As Label
     Friend WithEvents btnS3LedRed As ClassRemoteControlV2RigButton
     Friend WithEvents btnS3LedGreen As ClassRemoteControlV2RigButton
@@ -246,7 +73,6 @@ Partial Public Class FormHardwareSettings
     ''' </summary>
     Private _boardToneMinHz As Integer
     Private _boardToneMaxHz As Integer
-    Private _showAllPending As Boolean
     Private _boardCheckGeneration As Integer
     Private _boardTabsDetached As Boolean
     Private _fwName As String
@@ -328,38 +154,21 @@ Partial Public Class FormHardwareSettings
 
     Private Const FORM_TITLE As String = "OpenShack Box Settings"
 
-    Private _network As ClassNetwork
     ''' <summary>
     ''' SerialPort raises DataReceived and ErrorReceived on a secondary thread, not the UI thread.
     ''' Handlers on this field must marshal to the form before touching any control.
     ''' </summary>
-    Friend WithEvents _serialPort As SerialPort
-    Private _isNetworkMode As Boolean
-    Private _isConnected As Boolean
     ''' <summary>
     ''' A String is immutable, so each append creates a new instance. Locking on _lineBuffer itself
     ''' would lock a different object each time, which is why a separate lock object exists.
     ''' </summary>
-    Private _lineBuffer As String
     ''' <summary>
     ''' ReadOnly keeps the lock object's identity fixed for the form's lifetime. Every read and
     ''' write of _lineBuffer must take this same lock.
     ''' </summary>
-    Private ReadOnly _bufferLock As Object
-    Private _suppressUiEvents As Boolean
-    Private _disconnecting As Boolean
-    Private _wifiScanInProgress As Boolean
-    Private _wifiEnabled As Boolean
-    Private _bluetoothRadioActive As Boolean
-    Private _wifiLastStatus As String
-    Private _wifiIpv6On As Boolean
     Private _wifiSsidUserPicked As Boolean
-    Private _keyerApplyInProgress As Boolean
     Private _bleReported As Boolean
     Private _bleCheckGeneration As Integer
-    Private _boxRestartPending As Boolean
-    Private _boxRestartSeen As Boolean
-    Private _boxRestartCancelled As Boolean
     Private _ctrlText As String
     Private _bleDiagText As String
     Private _pttStateBeforeXmit As Boolean
@@ -372,8 +181,6 @@ Partial Public Class FormHardwareSettings
     ''' ReadOnly, so these Regex instances are created once, in the declaration or a constructor,
     ''' and reused for every match.
     ''' </summary>
-    Private ReadOnly _timingRegex As Regex
-    Private ReadOnly _chkRegex As Regex
     ''' <summary>
     ''' The two baud rates differ by a factor of 96 (115200 / 1200). A port opened at one rate sees
     ''' the other side's bytes as garbage, so the rate must match the box's current mode.
