@@ -11,6 +11,11 @@ Public Class KeyerTests
         SelfTestReport.AssertPassed(TestHardwareSerialRecovery.RunTests())
     End Sub
 
+    <Fact>
+    Public Sub ChatBoxAudio()
+        SelfTestReport.AssertPassed(TestChatBoxAudio.RunTests())
+    End Sub
+
     ''' <summary>PRINERIO's command line reaches the Keyer's receiver on 50444 as one command.</summary>
     <Fact>
     Public Sub CommandReceiverTakesPrinerioCommand()

@@ -44,7 +44,7 @@ Public Class ClassChatBoxAudio
     End Sub
 
     Public Shared Function ClampFrequency(ByVal hz As Integer) As Integer
-        Return Math.Clamp(hz, 550, 750)
+        Return Clamp(hz, 550, 750)
     End Function
 
     Private Shared Function ReadNumber(ByVal line As String, ByVal field As String) As Double

@@ -180,7 +180,7 @@ Module TestChatBoxAudio
             Await Player3.PlayAsync(Timings, requested, CancellationToken.None).ConfigureAwait(False)
             ' Requests outside 550 to 750 Hz are clamped, for example 400 becomes 550 and 800
             ' becomes 750.
-            Check(Box.Frequency = Math.Clamp(requested, 550, 750), $"{requested} Hz uses the requested clamp")
+            Check(Box.Frequency = Clamp(requested, 550, 750), $"{requested} Hz uses the requested clamp")
             Check(Box.Commands.Where(Function(c) Regex.IsMatch(c, "^TX:\d+ ")).
                   SequenceEqual({"TX:0 0 37000", "TX:1 1 89000", "TX:2 0 143000"}), "Uneven hand-key durations preserved")
             Await Player3.FinishAsync(CancellationToken.None).ConfigureAwait(False)
@@ -317,7 +317,7 @@ Module TestChatBoxAudio
 
     Private Async Function CheckCancellationAsync(Check As Action(Of Boolean, String)) As Task
         Dim Timings = Enumerable.Range(0, 300).Select(Function(i) New ClassTiming With {.TimingType = i Mod 2, .TimingMicroSeconds = 40000}).ToList()
-        For Each Command In {"PTT:OFF", "SIDETONE:FREQ:650", "TX:CACHE:1000"}
+        For Each Command As String In {"PTT:OFF", "SIDETONE:FREQ:650", "TX:CACHE:1000"}
             Dim Box = New FakeBox() With {.HoldCommand = Command}
             Dim Player4 = Box.Player()
             Dim SetupTask = Player4.PlayAsync(Timings, 650, CancellationToken.None)
