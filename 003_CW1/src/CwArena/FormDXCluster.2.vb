@@ -5,8 +5,6 @@ Partial Public Class FormDXCluster
     Partial Private Class SpotListViewComparer
         Implements IComparer
 
-        Private ReadOnly _column As Integer
-        Private ReadOnly _ascending As Boolean
 
         Public Function Compare(x As Object, y As Object) As Integer Implements IComparer.Compare
             Dim lv1 = TryCast(x, ListViewItem)
@@ -119,7 +117,7 @@ Partial Public Class FormDXCluster
     Private Async Sub BtnConnect_Click(sender As Object, e As EventArgs) Handles BtnConnect.Click
         ' In any state other than Disconnected, the button disconnects, and the flag keeps the
         ' reconnect timer from reconnecting.
-        If _linkState <> DxLinkState.Disconnected Then
+        If _linkState <> DXClusterLinkState.Disconnected Then
             _userDisconnected = True
             _reconnectTimer.Stop()
             Await DisconnectActiveSourceAsync()
