@@ -186,7 +186,6 @@ Partial Class FormN1mmBridgeSetup
     Private Sub BtnBrowse_Click(sender As Object, e As EventArgs) Handles BtnBrowse.Click
         Using dlg As New FolderBrowserDialog()
             dlg.Description = "Choose the N1MM+ user folder (it holds N1MM Logger.ini)"
-            dlg.UseDescriptionForTitle = True
             ' Only an existing folder seeds the dialog, so a partly typed or missing path is
             ' ignored.
             If IO.Directory.Exists(CurrentUserDir) Then
