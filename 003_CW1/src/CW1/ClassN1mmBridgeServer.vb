@@ -21,6 +21,8 @@ Public NotInheritable Class ClassN1mmBridgeServer
 
     Private ReadOnly _clients As New List(Of StreamWriter)
     Private _cts As CancellationTokenSource
+    ' The instance waiting for the next bridge; disposing it ends the wait.
+    Private _listening As NamedPipeServerStream
 
     Public Sub StartServer()
         StopServer()
@@ -32,10 +34,12 @@ Public NotInheritable Class ClassN1mmBridgeServer
 
     ''' <summary>Stops listening and closes every bridge connection.</summary>
     Public Sub StopServer()
-        Try : _cts?.Cancel() : Catch : End Try
-        _cts = Nothing
         Dim open As StreamWriter()
         SyncLock _clients
+            _cts?.Cancel()
+            _cts = Nothing
+            _listening?.Dispose()
+            _listening = Nothing
             open = _clients.ToArray()
             _clients.Clear()
         End SyncLock
@@ -63,17 +67,23 @@ Public NotInheritable Class ClassN1mmBridgeServer
 
     Private Sub AcceptLoop(token As CancellationToken)
         While Not token.IsCancellationRequested
-            Dim pipe As NamedPipeServerStream = Nothing
+            Dim pipe As NamedPipeServerStream
             Try
-                pipe = New NamedPipeServerStream(PipeName, PipeDirection.InOut,
-                                                 NamedPipeServerStream.MaxAllowedServerInstances,
-                                                 PipeTransmissionMode.Byte, PipeOptions.Asynchronous)
-                pipe.WaitForConnectionAsync(token).Wait()
-            Catch
+                SyncLock _clients
+                    If token.IsCancellationRequested Then Return
+                    pipe = New NamedPipeServerStream(PipeName, PipeDirection.InOut,
+                                                     NamedPipeServerStream.MaxAllowedServerInstances,
+                                                     PipeTransmissionMode.Byte, PipeOptions.Asynchronous)
+                    _listening = pipe
+                End SyncLock
+                pipe.WaitForConnection()
+            Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is ObjectDisposedException
                 ' Stopped, or the pipe could not be opened.
-                pipe?.Dispose()
                 Return
             End Try
+            SyncLock _clients
+                If _listening Is pipe Then _listening = Nothing
+            End SyncLock
             Dim connected = pipe
             Dim clientThread = New Thread(Sub() Serve(connected, token)) With {.IsBackground = True, .Name = "N1MMBridgeClient"}
             clientThread.Start()
