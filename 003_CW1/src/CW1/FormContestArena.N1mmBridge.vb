@@ -13,6 +13,10 @@ Partial Public Class FormContestArena
     Private _bridgeLinkActive As Boolean
     ' N1MM+'s run length in minutes (its DURATION); 0 keeps the DURATION box.
     Private _bridgeDurationMinutes As Integer
+    ' N1MM+'s Contact Broadcast: with it set up at link-on, the QSOs logged in N1MM+ write the log.
+    Private _contactListener As ClassN1mmContactListener
+    Private ReadOnly _contactReconciler As New ClassArenaContactReconciler()
+    Private _n1mmLogFromBroadcast As Boolean
 
     Private Sub ChkN1MMBridge_CheckedChanged(sender As Object, e As EventArgs) Handles ChkN1MMBridge.CheckedChanged
         If ClassDesignerHelper.IsInDesignerHost() Then Return
@@ -49,12 +53,25 @@ Partial Public Class FormContestArena
         AddHandler _engine.TransmissionStateChanged, AddressOf BridgeServer_TransmissionStateChanged
         _bridgeServer.StartServer()
         _bridgeLinkActive = True
+        _n1mmLogFromBroadcast = ClassN1mmContactListener.IsBroadcastSetUp(userDir)
+        If _n1mmLogFromBroadcast Then
+            _contactListener = New ClassN1mmContactListener()
+            AddHandler _contactListener.ContactReceived, AddressOf ContactListener_ContactReceived
+            Dim problem = _contactListener.Start()
+            If problem.Length > 0 Then AppendConversation(ClassTrainerConsoleTheme.ErrorText, "· ", problem)
+        End If
         AppendConversation(ClassTrainerConsoleTheme.NoteText, "· ",
             "N1MM+ LINK ON — START MORSERUNNER MODE IN N1MM+")
     End Sub
 
     Private Sub StopBridgeLink()
         _bridgeLinkActive = False
+        _n1mmLogFromBroadcast = False
+        If _contactListener IsNot Nothing Then
+            RemoveHandler _contactListener.ContactReceived, AddressOf ContactListener_ContactReceived
+            _contactListener.Dispose()
+            _contactListener = Nothing
+        End If
         If _bridgeServer Is Nothing Then Return
         RemoveHandler _bridgeServer.ClientConnected, AddressOf BridgeServer_ClientConnected
         RemoveHandler _bridgeServer.ClientDisconnected, AddressOf BridgeServer_ClientDisconnected
@@ -77,6 +94,16 @@ Partial Public Class FormContestArena
 
     Private Sub BridgeServer_CommandReceived(radio As String, verb As String, arg As String)
         PostToUi(Sub() OnBridgeCommand(verb, arg))
+    End Sub
+
+    Private Sub ContactListener_ContactReceived(contact As N1mmContact)
+        PostToUi(Sub() OnN1mmContact(contact))
+    End Sub
+
+    ''' <summary>A QSO logged, edited or deleted in N1MM+ does the same in DX Arena's log.</summary>
+    Private Sub OnN1mmContact(contact As N1mmContact)
+        If contact Is Nothing OrElse Not _n1mmLogFromBroadcast Then Return
+        LoggerLink_ContactApplied(contact, _contactReconciler.Apply(contact, _engine, SelectedStyle().Id))
     End Sub
 
     ' Only DX Arena's own transmitter reaches N1MM+; a station sending does not.
