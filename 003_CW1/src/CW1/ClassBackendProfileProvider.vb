@@ -17,6 +17,8 @@ Public Class ClassBackendProfileProvider
         Public Property LicenseServerUrl As String = ""
         ''' <summary>Base address of the version/news server that the home screen asks.</summary>
         Public Property NotifyServerUrl As String = ""
+        ''' <summary>Address of the OpenShack DX spot feed that the DX Cluster window lists first.</summary>
+        Public Property SpotFeedUrl As String = ""
         Public Property ResolvedRegion As String = ""
         ''' <summary>ICE server URLs (stun:/turn:) for remote sessions.</summary>
         Public Property PreparedIceServers As New List(Of String)()
