@@ -239,7 +239,10 @@ Public Class ClassMorsePlayer
         Public Function Read(buffer() As Single, offset As Integer, count As Integer) As Integer Implements ISampleProvider.Read
             Dim position = CInt(Interlocked.Read(_position))
             Dim n = Math.Max(0, Math.Min(count, _samples.Length - position))
-            Array.Copy(_samples, position, buffer, offset, n)
+            ' Element by element: the buffer may be the byte array of a WaveBuffer, which Array.Copy refuses.
+            For i = 0 To n - 1
+                buffer(offset + i) = _samples(position + i)
+            Next
             Interlocked.Add(_position, n)
             Return n
         End Function
