@@ -69,6 +69,16 @@ Public Class AudioTests
     End Function
 
     <Fact>
+    Public Sub TimingAudioRendererSelfTest()
+        SelfTestReport.AssertPassed(TestTimingAudioRenderer.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub ListenPipelineSelfTest()
+        SelfTestReport.AssertPassed(TestListenPipeline.RunTests())
+    End Sub
+
+    <Fact>
     Public Sub MorsePlayerKeysWordAtDotLengthOfSpeed()
         ' PARIS at 20 WPM: dot 60 ms, dash 180 ms, 60 ms inside a letter, 180 ms between letters.
         Dim runs = ToneRuns(Play("PARIS", 20, -1))

@@ -220,7 +220,7 @@ Namespace CW1
         ''' the tally is reset. Must be called with _segLock held.</summary>
         Private Function TryBuildDropReportLocked() As String
             If _pendingDropSegments <= 0 Then Return Nothing
-            Dim now As Long = Environment.TickCount64
+            Dim now As Long = TickCount64
             ' _lastDropReportTicks starts at 0, so the first drop is normally reported at once.
             ' Later reports come at most every 2000 ms.
             If now - _lastDropReportTicks < DropReportIntervalMs Then Return Nothing
