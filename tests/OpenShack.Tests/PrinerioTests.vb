@@ -2,6 +2,7 @@ Imports System.Net
 Imports System.Net.Sockets
 
 ''' <summary>PRINERIO hands its command line to the Keyer's receiver as one UDP datagram.</summary>
+<Collection("UDP 50444")>
 Public Class PrinerioTests
 
     <Fact>
