@@ -115,7 +115,7 @@ Public Class ClassRigctldCommandHub
 
     Private Sub StartInitializationIfReady()
         SyncLock _sync
-            If _initStarted OrElse Not _transportReady OrElse _consumers.Count = 0 Then Return
+            If _initStarted OrElse Not _transportReady OrElse (_consumers.Count = 0 AndAlso _activeConsumers.Count = 0) Then Return
             _initStarted = True
             _queue.Insert(0, New HubCommand With {.Consumer = HubConsumer, .Text = "\chk_vfo", .Wire = "\chk_vfo", .Internal = True})
             _queue.Insert(1, New HubCommand With {.Consumer = HubConsumer, .Text = "\dump_caps", .Wire = "\dump_caps", .Internal = True, .TimeoutMs = DumpCapsTimeoutMs})
