@@ -11,6 +11,16 @@ Public Class RigControlTests
         SelfTestReport.AssertPassed(TestRigctldCommandHub.RunTests())
     End Sub
 
+    <Fact>
+    Public Sub IcomVendorExtension()
+        SelfTestReport.AssertPassed(TestIcomVendorExtension.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub ElecraftVendorExtension()
+        SelfTestReport.AssertPassed(TestElecraftVendorExtension.RunTests())
+    End Sub
+
     ''' <summary>A QSY through the hub reaches Hamlib's dummy rig: rigctl reads the new frequency back.</summary>
     <Fact>
     Public Sub QsyThroughHubSetsRigctldFrequency()

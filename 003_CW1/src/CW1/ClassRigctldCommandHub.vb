@@ -168,6 +168,8 @@ Public Class ClassRigctldCommandHub
                 Deliver(consumer, Encoding.ASCII.GetBytes("0" & Lf), line)
                 Continue For
             End If
+            Dim verb = FirstToken(NormalizeCommandForHubSemantics(line))
+            If verb.Length = 1 AndAlso Char.IsUpper(verb(0)) Then QueueSetCacheEffects(line)
             Dim vendor = _vendor
             If vendor IsNot Nothing Then
                 Dim semantic = VendorClaimSemantic(line)
@@ -182,8 +184,6 @@ Public Class ClassRigctldCommandHub
     End Sub
 
     Private Sub Enqueue(consumer As String, line As String)
-        Dim verb = FirstToken(NormalizeCommandForHubSemantics(line))
-        If verb.Length = 1 AndAlso Char.IsUpper(verb(0)) Then QueueSetCacheEffects(line)
         SyncLock _sync
             _queue.Add(New HubCommand With {.Consumer = consumer, .Text = line, .Wire = AdaptForWire(line)})
         End SyncLock
@@ -421,7 +421,8 @@ Public Class ClassRigctldCommandHub
 
     ''' <summary>Every maker extension the hub can pick from; the highest priority that matches wins.</summary>
     Private Shared Function CreateVendorExtensions() As IRigVendorExtension()
-        Return New IRigVendorExtension() {}
+        Return New IRigVendorExtension() {New ClassIcomVendorExtension(), New ClassElecraftVendorExtension(),
+                                          New ClassKenwoodVendorExtension(), New ClassFlexVendorExtension()}
     End Function
 
     Public Function GetVendorExtension() As IRigVendorExtension

@@ -824,7 +824,7 @@ Public Class ClassFlexVendorExtension
         End If
 
         Dim ok = True
-        For Each command In sequence
+        For Each command As String In sequence
             ' Sending stops at the first failure. Commands already sent, such as the ZZMD, stay
             ' applied.
             If Not Await WriteCatAsync(hub, command).ConfigureAwait(False) Then

@@ -1,0 +1,56 @@
+Namespace CW1
+Partial Public Class FormRemoteControlV2
+
+    ' Reads the value up to maximumAttempts times, pausing retryDelayMs
+    ' between reads, and stops as soon as the rig reports the requested value.
+    ' Returns the last value read, or Nothing when no read succeeded.
+    Friend Shared Async Function ReadNoiseBlankerUntilRequestedAsync(requestedValue As Integer, maximumAttempts As Integer, retryDelayMs As Integer, readValueAsync As Func(Of Task(Of Integer?)), Optional onAttempt As Action(Of Integer, Integer?) = Nothing) As Task(Of Integer?)
+        If readValueAsync Is Nothing Then
+            Throw New ArgumentNullException("readValueAsync")
+        End If
+        ' Zero or negative limits still read once. A negative delay is treated as no delay.
+        Dim attemptLimit As Integer = Math.Max(1, maximumAttempts)
+        Dim retryDelay As Integer = Math.Max(0, retryDelayMs)
+        Dim lastValue As Integer? = Nothing
+        For attempt As Integer = 1 To attemptLimit
+            Dim value As Integer? = Await readValueAsync().ConfigureAwait(False)
+            If onAttempt IsNot Nothing Then
+                onAttempt(attempt, value)
+            End If
+            ' A failed read does not overwrite an earlier value. Reads 5, Nothing, Nothing return
+            ' 5.
+            If value.HasValue Then
+                lastValue = value
+                If value.Value = requestedValue Then
+                    Return value
+                End If
+            End If
+            ' No pause after the final attempt.
+            If attempt < attemptLimit AndAlso retryDelay > 0 Then
+                Await Task.Delay(retryDelay).ConfigureAwait(False)
+            End If
+        Next
+        Return lastValue
+    End Function
+
+    ''' <summary>Keeps a RIT/XIT offset inside the rig's limit in both directions; a limit of 0 is no limit.</summary>
+    Friend Shared Function ClampOffsetHz(offsetHz As Integer, limitHz As Integer) As Integer
+        If limitHz <= 0 Then Return offsetHz
+        Return Math.Max(-limitHz, Math.Min(limitHz, offsetHz))
+    End Function
+
+    ''' <summary>The offset the readout shows: the one being tuned, else XIT when only XIT is on, else RIT.</summary>
+    Friend Shared Function SelectOffsetReadback(tuning As String, ritOn As Boolean, xitOn As Boolean) As String
+        If Not String.IsNullOrEmpty(tuning) Then Return tuning
+        Return If(xitOn AndAlso Not ritOn, "XIT", "RIT")
+    End Function
+
+    ''' <summary>What the lower knob tunes: VFO B with SPLIT on, then RIT, then XIT, else the VFO ("").</summary>
+    Friend Shared Function KnobLowerTarget(splitOn As Boolean, ritOn As Boolean, xitOn As Boolean) As String
+        If splitOn Then Return "VFOB"
+        If ritOn Then Return "RIT"
+        If xitOn Then Return "XIT"
+        Return ""
+    End Function
+End Class
+End Namespace
