@@ -310,7 +310,7 @@ Friend NotInheritable Class ClassArenaBandOutput
 			Dim pending = _voices.MixerInputs.ToList()
 			_voices.RemoveAllMixerInputs()
 			_mixer.RemoveAllMixerInputs()
-			For Each input In pending
+			For Each input As ISampleProvider In pending
 				Try
 					RaiseEvent InputEnded(input)
 				Catch

@@ -4,7 +4,7 @@ Namespace CW1
     Friend Interface IArenaSetHolder
         Sub EndPile()
         ReadOnly Property HoldsSetMember As Boolean
-        Property SetLease As ArenaSetLease
+        ReadOnly Property SetLease As ArenaSetLease
     End Interface
 
 End Namespace

@@ -14,6 +14,16 @@ Namespace CW1
         ''' <summary>The callsign claim this station holds at the band.</summary>
         Friend ReadOnly SetLease As ArenaSetLease
 
+        Private ReadOnly Property HeldSetLease As ArenaSetLease Implements IArenaSetHolder.SetLease
+            Get
+                Return SetLease
+            End Get
+        End Property
+
+        ''' <summary>A band station keeps its set member while it is on the air, whatever pile ends.</summary>
+        Friend Sub EndPile() Implements IArenaSetHolder.EndPile
+        End Sub
+
         Private _offBand As Boolean
 
         Friend Sub MarkOffBand()

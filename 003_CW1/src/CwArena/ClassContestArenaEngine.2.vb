@@ -4,15 +4,10 @@ Partial Public Class ClassContestArenaEngine
 
     Private _arrlUserIsWve As Boolean
 
-    Private ReadOnly _sessionLog As List(Of QsoLogEntry)
-    Private _cfg As ContestArenaSessionConfig
 
-    Private _band As ClassArenaBand
-    Private _conditions As ClassArenaBandConditions
 
     Private ReadOnly _bandStack As Dictionary(Of Integer, Long)
 
-    Friend Const KeptClearReleaseSeconds As Double = 30.0
     Friend Const UkCallerShareForUkUser As Double = 0.85
     Friend Const CourtesyWindowSeconds As Integer = 40
     Friend Const DupeCallerShare As Double = 0.02
@@ -20,7 +15,6 @@ Partial Public Class ClassContestArenaEngine
 
 #Region "Station set"
 
-    Private _set As ClassArenaStationSet
     Private _setBandHandler As ClassArenaBand.StationRemovedEventHandler
 
     ''' <summary>
@@ -635,7 +629,6 @@ Partial Public Class ClassContestArenaEngine
 
     Private ReadOnly _q2Outcomes As Integer()
     Private ReadOnly _q2BandOperatorOutcomes As Integer()
-    Private Shared ReadOnly _rnd As Random
 
 #End Region
 

@@ -9,11 +9,8 @@ Partial Public Class ClassContestArenaEngine
 
     Partial Friend NotInheritable Class AutoIdleContext
 
-        Public StartToken As CancellationToken
 
-        Public StartEngine As ClassContestArenaEngine
 
-        Public StartGeneration As Integer
 
         Friend Async Function RunIdleWatchAsync() As Task
             ' The watch ends when the engine stops, the token is cancelled, a partner appears, or
@@ -45,9 +42,7 @@ Partial Public Class ClassContestArenaEngine
     End Class
 
     Public Delegate Sub AutoLogFieldsSuggestedEventHandler(callsign As String, field1 As String, field2 As String, rstRcvd As String, uncertain As Boolean, callJustKeyed As Boolean)
-    Public Delegate Sub BandChangedEventHandler()
     Public Delegate Sub KeyedCallSuggestedEventHandler(callsign As String)
-    Public Delegate Sub OperatingModeChangedEventHandler()
     Public Delegate Sub OwnWpmAdoptedEventHandler(wpm As Integer)
     Public Delegate Sub QsoLogEntryChangedEventHandler(entry As QsoLogEntry, index As Integer)
     Public Delegate Sub ScoreChangedEventHandler(score As Integer, qsos As Integer, mults As Integer, ratePerHour As Integer)
