@@ -51,7 +51,7 @@ Friend NotInheritable Class ClassArenaStationSet
     ' ============================================================
 
     Friend Sub New(Optional rnd As Random = Nothing, Optional now As Func(Of DateTime) = Nothing, Optional liveSerials As Boolean = False)
-        _rnd = If(rnd, Random.Shared)
+        _rnd = If(rnd, SharedRandom)
         ' All lease times and SinceUtc values come from this clock, which defaults to UTC now.
         _now = If(now, Function() DateTime.UtcNow)
         Me.LiveSerials = liveSerials

@@ -296,7 +296,7 @@ Public NotInheritable Class ClassCommonwealthService
         ' The number of tries is bounded. If every pick shares the user's area, or both are UK,
         ' the result is Nothing.
         For i = 1 To 200
-            Dim candidate = calls(Random.Shared.Next(calls.Count))
+            Dim candidate = calls(SharedRandom.Next(calls.Count))
             If Not ReferenceEquals(candidate.Area, area) AndAlso
                (Not area.IsUk OrElse Not candidate.Area.IsUk) Then Return candidate.Call
         Next
@@ -365,7 +365,7 @@ Public NotInheritable Class ClassCommonwealthService
             ' therefore never reads a half-written file.
             Dim temp = DownloadedPath & ".tmp"
             IO.File.WriteAllText(temp, header & list, System.Text.Encoding.UTF8)
-            IO.File.Move(temp, DownloadedPath, True)
+            MoveFile(temp, DownloadedPath, True)
             SyncLock _lock
                 ' The cache is replaced only after the file has been written. If the write fails,
                 ' the old list stays active.

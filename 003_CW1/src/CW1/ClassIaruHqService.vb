@@ -134,8 +134,8 @@ Public NotInheritable Class ClassIaruHqService
                 ' shuffled. Ten societies give ten picks before any society repeats on that band.
                 If Not _rotations.TryGetValue(bandMeters, queue) OrElse queue.Count = 0 Then
                     Dim bySociety = _active.Stations.GroupBy(Function(s) s.Society).
-                                                      Select(Function(g) g.ElementAt(Random.Shared.Next(g.Count()))).
-                                                      OrderBy(Function(s) Random.Shared.Next()).ToList()
+                                                      Select(Function(g) g.ElementAt(SharedRandom.Next(g.Count()))).
+                                                      OrderBy(Function(s) SharedRandom.Next()).ToList()
                     queue = New Queue(Of HqStation)(bySociety)
                     _rotations(bandMeters) = queue
                 End If

@@ -92,7 +92,7 @@ Public NotInheritable Class ClassIotaService
             If _active Is Nothing OrElse Not _active.IsValid OrElse _active.Stations.Count = 0 Then Return Nothing
             ' The queue is refilled with a fresh random order only when it runs empty, so no
             ' station repeats within one pass.
-            If _rotation Is Nothing OrElse _rotation.Count = 0 Then _rotation = New Queue(Of IotaStation)(_active.Stations.OrderBy(Function(s) Random.Shared.Next()))
+            If _rotation Is Nothing OrElse _rotation.Count = 0 Then _rotation = New Queue(Of IotaStation)(_active.Stations.OrderBy(Function(s) SharedRandom.Next()))
             Return _rotation.Dequeue()
         End SyncLock
     End Function

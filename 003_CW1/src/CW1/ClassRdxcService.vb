@@ -123,7 +123,7 @@ Public NotInheritable Class ClassRdxcService
         End If
         ' An empty list is cached as well, so there is no retry until a refresh resets it.
         If calls.Count = 0 Then Return Nothing
-        Return calls(Random.Shared.Next(calls.Count))
+        Return calls(SharedRandom.Next(calls.Count))
     End Function
 
     Private Shared Function SafeResolve(callsign As String) As CtyMatch
@@ -330,7 +330,7 @@ Public NotInheritable Class ClassRdxcService
             ' never reads a half-written table.
             Dim tmp = DownloadedPath & ".tmp"
             File.WriteAllText(tmp, content, Encoding.UTF8)
-            File.Move(tmp, DownloadedPath, True)
+            MoveFile(tmp, DownloadedPath, True)
             SyncLock _lock
                 ' The cached Russian calls were filtered against the old table, so the list is
                 ' dropped and rebuilt on next use.
