@@ -256,7 +256,7 @@ Public NotInheritable Class ClassN1mmCallHistoryFile
             System.IO.File.WriteAllText(tempPath, tagged, System.Text.Encoding.UTF8)
             ' The temp file is moved over the cache in one step, so a failed write leaves the
             ' previous cache in place.
-            System.IO.File.Move(tempPath, destination, True)
+            MoveFile(tempPath, destination, True)
             Return True
         End Using
     End Function

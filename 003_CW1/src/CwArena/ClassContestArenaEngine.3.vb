@@ -57,7 +57,7 @@ Partial Public Class ClassContestArenaEngine
     Public Async Function SendFunctionKeyAsync(index As Integer,
                                                keySet As QsoFunctionKeySet,
                                                fields As QsoEntryFieldsSnapshot,
-                                               Optional onCompleted As System.Action = Nothing) As Task
+                                               Optional onCompleted As System.Action = Nothing) As Task Implements IQsoTrainingEngine.SendFunctionKeyAsync
         ' Every guard returns silently, so a refused key press leaves all state unchanged.
         If Not IsRunning OrElse _cfg Is Nothing OrElse RefuseKeyboardInPaddleCompetition("F-KEY") Then Return
         ' The index is zero-based. Out-of-range values are ignored, not thrown.
@@ -135,7 +135,7 @@ Partial Public Class ClassContestArenaEngine
     ''' </summary>
     Public Async Function SendHisCallAndExchAsync(keySet As QsoFunctionKeySet,
                                                    fields As QsoEntryFieldsSnapshot,
-                                                   Optional onCallSent As System.Action = Nothing) As Task
+                                                   Optional onCallSent As System.Action = Nothing) As Task Implements IQsoTrainingEngine.SendHisCallAndExchAsync
         ' Unlike SendFunctionKeyAsync, this path has no empty-text guard before the QRZ check.
         If Not IsRunning OrElse _cfg Is Nothing OrElse RefuseKeyboardInPaddleCompetition("HIS CALL + EXCHANGE") Then Return
         ' Both keys ("{HISCALL}" and the exchange key, normally "{RST} {NR}",
@@ -200,7 +200,7 @@ Partial Public Class ClassContestArenaEngine
     ''' "end of QSO" pour l'opérateur, elle joint les deux. Pas de cascade
     ''' de réaction (c'est un acquittement, pas un nouvel échange).
     ''' </summary>
-    Public Async Function SendTuAndLogAsync(keySet As QsoFunctionKeySet, fields As QsoEntryFieldsSnapshot) As Task
+    Public Async Function SendTuAndLogAsync(keySet As QsoFunctionKeySet, fields As QsoEntryFieldsSnapshot) As Task Implements IQsoTrainingEngine.SendTuAndLogAsync
         If Not IsRunning OrElse _cfg Is Nothing OrElse RefuseKeyboardInPaddleCompetition("TU + LOG") Then Return
 
         ' This needs at least three keys, because index 2 is read without a bounds check.

@@ -87,7 +87,7 @@ Partial Public Class ClassContestArenaEngine
 
     ''' <summary>Keys plain text over CW and reacts to it like a finished own over. The
     ''' router approves it first; an aborted send keeps only the words that went out.</summary>
-    Public Async Function SendFreeTextAsync(text As String) As Task
+    Public Async Function SendFreeTextAsync(text As String) As Task Implements IQsoTrainingEngine.SendFreeTextAsync
         If Not IsRunning OrElse _cfg Is Nothing OrElse RefuseKeyboardInPaddleCompetition("FREE TX") OrElse
            String.IsNullOrWhiteSpace(text) Then Return
 
