@@ -42,7 +42,7 @@ Public Class ArenaBandContext
     ''' <summary>
     ''' Random.Shared may be called from several threads.
     ''' </summary>
-    Public Property Rnd As Random = Random.Shared
+    Public Property Rnd As Random = SharedRandom
 
     Public Property StationLeft As Action(Of ClassArenaBandStation)
 

@@ -168,10 +168,10 @@ Public Class ClassArenaBand
         Dim spot = FindFreeSpot(MinSpacingHz, 0L)
         If spot.HasValue Then Return spot.Value
         ' A full band: scan for the first slot that still fits.
-        Dim f = _segment.StartHz + MinSpacingHz
-        While f < _segment.EndHz
-            If IsFree(f, MinSpacingHz) AndAlso Not IsKeptClear(f) Then Return f
-            f += 50
+        Dim scanHz = _segment.StartHz + MinSpacingHz
+        While scanHz < _segment.EndHz
+            If IsFree(scanHz, MinSpacingHz) AndAlso Not IsKeptClear(scanHz) Then Return scanHz
+            scanHz += 50
         End While
         Return _segment.StartHz + CLng(_rnd.NextDouble() * _segment.WidthHz)
     End Function

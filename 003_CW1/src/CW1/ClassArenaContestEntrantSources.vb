@@ -700,7 +700,7 @@ Friend NotInheritable Class ClassArenaContestEntrantSources
         Dim cookies As New CookieContainer
         ' One client and one cookie jar serve every source in turn, so cookies a site sets on its
         ' first page go with its later requests.
-        Using http As New HttpClient(New HttpClientHandler() With {.AutomaticDecompression = DecompressionMethods.All, .CookieContainer = cookies, .UseCookies = True})
+        Using http As New HttpClient(New HttpClientHandler() With {.AutomaticDecompression = DecompressionMethods.GZip Or DecompressionMethods.Deflate, .CookieContainer = cookies, .UseCookies = True})
             http.Timeout = HttpTimeout
             http.DefaultRequestHeaders.UserAgent.ParseAdd($"OpenShack-DXArena/{ClassAppVersion.GetInstalledVersion()}")
             Dim tasks As New List(Of (label As String, file As String, fetch As Func(Of Task(Of (String, List(Of ClassArenaContestEntrants.Entrant)))))) From {
@@ -930,7 +930,7 @@ Friend NotInheritable Class ClassArenaContestEntrantSources
                 If missingIsNothing AndAlso response.StatusCode = HttpStatusCode.NotFound Then Return Nothing
                 ' Any other failure status throws here, and so does a 429 or 503 on the third
                 ' attempt; only those two codes are retried.
-                If (response.StatusCode <> HttpStatusCode.TooManyRequests AndAlso
+                If (response.StatusCode <> CType(429, HttpStatusCode) AndAlso
                     response.StatusCode <> HttpStatusCode.ServiceUnavailable) OrElse
                    attempt = 3 Then response.EnsureSuccessStatusCode()
                 ' Only a Retry-After given as a delta is used. A date form or a missing header

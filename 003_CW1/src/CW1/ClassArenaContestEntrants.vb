@@ -542,7 +542,7 @@ Public NotInheritable Class ClassArenaContestEntrants
         ' file never replaces the downloaded one.
         Dim tmp = DownloadedPath & ".tmp"
         File.WriteAllText(tmp, result.Text, New UTF8Encoding(False))
-        File.Move(tmp, DownloadedPath, True)
+        MoveFile(tmp, DownloadedPath, True)
         File.WriteAllText(AttemptPath, $"{DateTime.UtcNow:O} ok", Encoding.UTF8)
         Reload()
         AddNews($"CONTEST ENTRANTS: NEW LIST FROM THE RESULTS — {SourceInfo}{failNote}")

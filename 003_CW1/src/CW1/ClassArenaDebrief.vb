@@ -166,7 +166,7 @@ Public Class ClassArenaDebrief
     Shared Function NextStepForQso(styleId As String, levelId As String, wpm As Integer, log As IList(Of QsoLogEntry)) As String
         Dim logged = If(log?.Count, 0)
         If logged < 3 Then Return ""
-        Dim cleanShare = CleanShare(log)
+        Dim cleanShare = ClassArenaDebrief.CleanShare(log)
         If logged >= 5 AndAlso cleanShare >= 0.8 Then
             If styleId = "rst" Then Return "NEXT STEP: TRY STANDARD QSO — ADD NAME AND QTH"
             If QsoLevelPreset.NormalizeLevelId(levelId) = "beginner" Then Return "NEXT STEP: TRY LEVEL REALISTIC"
@@ -183,7 +183,7 @@ Public Class ClassArenaDebrief
         If mode = ContestArenaMode.Competition Then Return ""
         Dim logged = If(log?.Count, 0)
         If logged < 5 Then Return ""
-        Dim cleanShare = CleanShare(log)
+        Dim cleanShare = ClassArenaDebrief.CleanShare(log)
         If logged >= 10 AndAlso cleanShare >= 0.9 Then Return $"NEXT STEP: TRY {Math.Min(60, wpm + 2)} WPM — OR A COMPETITION RUN FOR YOUR PERSONAL BEST"
         If cleanShare < 0.6 AndAlso wpm > 10 Then Return $"TIP: SLOW DOWN TO {Math.Max(8, wpm - 2)} WPM UNTIL MOST QSOS ARE CLEAN"
         Return ""

@@ -30,7 +30,7 @@ Namespace CW1
         ''' <summary>The DX side of a pile-up: the DX listens up, split.</summary>
         Public Property SplitDxSide As Boolean
         Public Property UsesDok As Boolean
-        ''' <summary>"entity" (DXCC entities), "lastchar" (last suffix character) or "none".</summary>
+        ''' <summary>"entity" (DXCC entities), "prefix" (WPX prefixes), "lastchar" (last suffix character) or "none".</summary>
         Public Property MultiplierKind As String = "entity"
         Public Property PointsPerQso As Integer = 1
         ''' <summary>Only UK and Crown Dependency stations may be worked.</summary>
@@ -160,7 +160,7 @@ Namespace CW1
         Public Shared Function BuiltIns() As List(Of ClassContestDefinition)
             Dim serial = Function(id As String, name As String) New ClassContestDefinition With {
                 .Id = id, .DisplayName = name, .Kind = ContestExchangeKind.WpxSerial,
-                .Field1Label = "NR", .Field1Numeric = True, .SentExchangeTemplate = "{SENTRSTCUT} #"}
+                .Field1Label = "NR", .Field1Numeric = True, .MultiplierKind = "prefix", .SentExchangeTemplate = "{SENTRSTCUT} #"}
             Dim list As New List(Of ClassContestDefinition) From {
                 New ClassContestDefinition With {.Id = "cqww", .DisplayName = "CQ WW", .Kind = ContestExchangeKind.CqZone,
                     .Field1Label = "ZONE", .Field1Numeric = True, .SentExchangeTemplate = "{SENTRSTCUT} {MYZONE}"},

@@ -138,7 +138,7 @@ Public NotInheritable Class ClassDarcDokService
         EnsureLoaded()
 
         ' About 10% of calls try a non-member first. If the pool is empty, a member is returned.
-        If Random.Shared.NextDouble() < NonMemberShare Then
+        If SharedRandom.NextDouble() < NonMemberShare Then
             Dim nonMember As String = NextNonMemberCall()
             If nonMember IsNot Nothing Then Return New WagStation With {.Callsign = nonMember, .Dok = NonMemberDok}
         End If
@@ -148,7 +148,7 @@ Public NotInheritable Class ClassDarcDokService
             If _rotation Is Nothing OrElse _rotation.Count = 0 Then
                 ' Shuffled queue: every station is handed out once before any repeats. It is
                 ' rebuilt when it is empty or after a reload.
-                _rotation = New Queue(Of WagStation)(_active.Stations.OrderBy(Function(s) Random.Shared.Next()))
+                _rotation = New Queue(Of WagStation)(_active.Stations.OrderBy(Function(s) SharedRandom.Next()))
             End If
             Return _rotation.Dequeue()
         End SyncLock
@@ -174,7 +174,7 @@ Public NotInheritable Class ClassDarcDokService
             End SyncLock
         End If
         If pool.Count = 0 Then Return Nothing
-        Return pool(Random.Shared.Next(pool.Count))
+        Return pool(SharedRandom.Next(pool.Count))
     End Function
     Public Shared Sub StartBackgroundRefresh()
         EnsureLoaded()
