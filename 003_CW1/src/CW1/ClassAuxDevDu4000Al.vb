@@ -1,0 +1,182 @@
+Imports System.Net.Sockets
+Imports System.Threading
+
+Namespace CW1
+''' <summary>
+''' DU4000AL automatic tuner and antenna switch behind its network serial server, reached over
+''' TCP. Commands and answers are text lines ending in CR: "ST" asks the status, answered as
+''' "ST pos,cat,power,fault" (switch position 1 .. 9, CAT A active or P passive, power 1 or 0,
+''' fault code, 0 for none). "POS n", "CAT A", "CAT P", "PWR 1" and "PWR 0" set them.
+''' </summary>
+Public Class ClassAuxDevDu4000Al
+    Inherits ClassAuxDeviceAdapterBase
+
+    Private Const ConnectTimeoutMs As Integer = 3000
+    Private Const PollMs As Integer = 1000
+    Private Const RetryMs As Integer = 10000
+
+    Private ReadOnly _host As String
+    Private ReadOnly _tcpPort As Integer
+    Private ReadOnly _model As AuxTunerModel
+    Private ReadOnly _stateLock As New Object()
+    Private _client As TcpClient
+    Private _stream As NetworkStream
+    Private _published As AuxTunerModel
+    Private _rx As String = ""
+
+    Public Sub New(config As Du4000AlConfig)
+        MyBase.New("", 0)
+        _host = If(config?.IpAddress, "").Trim()
+        _tcpPort = If(config Is Nothing, 0, config.Port)
+        _model = New AuxTunerModel() With {.DeviceName = "DU4000AL", .Standby = True, .AntCount = 9}
+    End Sub
+
+    Public Sub SetSlot(slotNr As Integer)
+        SyncLock _stateLock
+            _model.ModelId = $"TUNER_{slotNr}"
+        End SyncLock
+    End Sub
+
+    Public Overrides Function StartAsync() As Task
+        If IsRunning Then Return Task.CompletedTask
+        If _host.Length = 0 Then
+            MarkUnreachable("No IP address set in the aux device settings")
+            Return Task.CompletedTask
+        End If
+        _cts = New CancellationTokenSource()
+        IsRunning = True
+        Dim token As CancellationToken = _cts.Token
+        Task.Run(Function() RunAsync(token))
+        Return Task.CompletedTask
+    End Function
+
+    Public Overrides Sub [Stop]()
+        CloseConnection()
+        MyBase.Stop()
+    End Sub
+
+    Private Async Function RunAsync(ct As CancellationToken) As Task
+        While Not ct.IsCancellationRequested
+            Try
+                _client = New TcpClient()
+                Dim connect As Task = _client.ConnectAsync(_host, _tcpPort)
+                If Await Task.WhenAny(connect, Task.Delay(ConnectTimeoutMs, ct)).ConfigureAwait(False) IsNot connect Then Throw New TimeoutException()
+                Await connect.ConfigureAwait(False)
+                _stream = _client.GetStream()
+                SyncLock _stateLock
+                    _model.LinkFault = ""
+                    _rx = ""
+                End SyncLock
+                RaiseDebugMessage($"DU4000AL: connected to {_host}:{_tcpPort}.")
+                Dim buffer(511) As Byte
+                Dim pending As Task(Of Integer) = Nothing
+                While Not ct.IsCancellationRequested
+                    Send("ST")
+                    If pending Is Nothing Then pending = _stream.ReadAsync(buffer, 0, buffer.Length, ct)
+                    If Await Task.WhenAny(pending, Task.Delay(PollMs, ct)).ConfigureAwait(False) Is pending Then
+                        Dim count As Integer = Await pending.ConfigureAwait(False)
+                        pending = Nothing
+                        If count = 0 Then Exit While
+                        Receive(Text.Encoding.ASCII.GetString(buffer, 0, count))
+                        Await Task.Delay(PollMs, ct).ConfigureAwait(False)
+                    End If
+                End While
+            Catch ex As Exception When Not ct.IsCancellationRequested
+                RaiseDebugMessage($"DU4000AL: {_host}:{_tcpPort} - {ex.Message}")
+            End Try
+            CloseConnection()
+            If ct.IsCancellationRequested Then Exit While
+            MarkUnreachable($"No connection to {_host}:{_tcpPort} - tuner off, or another program connected")
+            Try
+                Await Task.Delay(RetryMs, ct).ConfigureAwait(False)
+            Catch
+                Exit While
+            End Try
+        End While
+    End Function
+
+    Private Sub Receive(chunk As String)
+        Dim lines As New List(Of String)
+        SyncLock _stateLock
+            _rx &= chunk
+            Dim cr As Integer = _rx.IndexOf(vbCr)
+            While cr >= 0
+                lines.Add(_rx.Substring(0, cr).Trim())
+                _rx = _rx.Substring(cr + 1)
+                cr = _rx.IndexOf(vbCr)
+            End While
+        End SyncLock
+        For Each line As String In lines
+            If Not line.StartsWith("ST ", StringComparison.Ordinal) Then Continue For
+            Dim f As String() = line.Substring(3).Split(","c)
+            If f.Length < 4 Then Continue For
+            SyncLock _stateLock
+                _model.SwitchPosition = CInt(Val(f(0)))
+                _model.AntActive = _model.SwitchPosition
+                _model.Passive = (f(1).Trim() = "P")
+                _model.Standby = (f(2).Trim() <> "1")
+                _model.Fault = If(Val(f(3)) = 0, "OK", "FAULT " & f(3).Trim())
+            End SyncLock
+        Next
+        Publish()
+    End Sub
+
+    Public Overrides Function SendCommandAsync(command As String) As Task
+        Dim c As String = If(command, "").Trim().ToUpperInvariant()
+        RaiseDebugMessage($"DU4000AL: command '{c}'.")
+        If c.StartsWith("POS_", StringComparison.Ordinal) Then
+            Send("POS " & c.Substring(4))
+        Else
+            Select Case c
+                Case "CAT_ACTIVE" : Send("CAT A")
+                Case "CAT_PASSIVE" : Send("CAT P")
+                Case "POWER_ON" : Send("PWR 1")
+                Case "POWER_OFF" : Send("PWR 0")
+                Case Else : RaiseDebugMessage($"DU4000AL: command '{c}' not supported.")
+            End Select
+        End If
+        Return Task.CompletedTask
+    End Function
+
+    Private Sub Send(line As String)
+        Try
+            Dim data As Byte() = Text.Encoding.ASCII.GetBytes(line & vbCr)
+            _stream?.Write(data, 0, data.Length)
+        Catch ex As Exception
+            RaiseDeviceError($"Send failed: {ex.Message}")
+        End Try
+    End Sub
+
+    Private Sub MarkUnreachable(reason As String)
+        SyncLock _stateLock
+            _model.MarkUnreachable(reason)
+            _published = Nothing
+        End SyncLock
+        Publish()
+    End Sub
+
+    Private Sub Publish()
+        Dim outgoing As AuxTunerModel = Nothing
+        SyncLock _stateLock
+            If _model.HasChangedFrom(_published) Then
+                _published = _model.Clone()
+                outgoing = _model.Clone()
+            End If
+        End SyncLock
+        If outgoing IsNot Nothing Then RaiseTunerModelUpdated(outgoing)
+    End Sub
+
+    Private Sub CloseConnection()
+        Try : _stream?.Dispose() : Catch : End Try
+        Try : _client?.Close() : Catch : End Try
+        _stream = Nothing
+        _client = Nothing
+    End Sub
+
+    ''' <summary>Unused: the connection loop polls the tuner itself.</summary>
+    Protected Overrides Function PollDeviceAsync(ct As CancellationToken) As Task
+        Return Task.CompletedTask
+    End Function
+
+End Class
+End Namespace
