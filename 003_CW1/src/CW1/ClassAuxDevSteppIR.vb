@@ -1,0 +1,130 @@
+Imports System.Threading
+
+Namespace CW1
+''' <summary>
+''' SteppIR antenna controller on its serial port. "?A" and CR asks the status; the answer is
+''' "@A", the frequency in 10 Hz steps (three bytes, high first), the motors moving, the
+''' direction (0 normal, 1 reverse, 2 bidirectional) and CR. "@A", the frequency, a zero byte,
+''' the direction, "1" and CR moves the elements there; "@A" with command "S" retracts them.
+''' </summary>
+Public Class ClassAuxDevSteppIR
+    Inherits ClassAuxDeviceAdapterBase
+
+    Private Const ReplyWaitMs As Integer = 400
+
+    Private ReadOnly _model As AuxAntennaModel
+    Private ReadOnly _stateLock As New Object()
+    Private ReadOnly _rxBuffer As New List(Of Byte)
+    Private _published As AuxAntennaModel
+
+    Public Sub New(config As SteppIRConfig)
+        MyBase.New(If(config?.ComPort, ""), If(config Is Nothing OrElse config.BaudRate <= 0, 9600, config.BaudRate))
+        Dim model As String = If(config?.Model, "").Trim()
+        _model = New AuxAntennaModel() With {
+            .DeviceName = ("SteppIR " & model).Trim(),
+            .SupportedBands = BandsOfModel(model)
+        }
+    End Sub
+
+    Private Shared Function BandsOfModel(model As String) As String
+        Select Case model.ToUpperInvariant()
+            Case "DB36" : Return "30;20;17;15;12;10;6"
+            Case "DB42", "BIGIR" : Return "40;30;20;17;15;12;10;6"
+            Case Else : Return "20;17;15;12;10;6"
+        End Select
+    End Function
+
+    Public Sub SetSlot(slotNr As Integer)
+        SyncLock _stateLock
+            _model.ModelId = $"ANT_{slotNr}"
+        End SyncLock
+    End Sub
+
+    Protected Overrides Sub OnPortUnavailable(reason As String)
+        SyncLock _stateLock
+            _model.Fault = reason
+        End SyncLock
+        Publish()
+    End Sub
+
+    Protected Overrides Sub OnPortOpened()
+        SyncLock _stateLock
+            _model.Fault = ""
+            _rxBuffer.Clear()
+        End SyncLock
+        Publish()
+    End Sub
+
+    Protected Overrides Async Function PollDeviceAsync(ct As CancellationToken) As Task
+        WriteToPort("?A" & vbCr)
+        Dim deadline As Date = Date.UtcNow.AddMilliseconds(ReplyWaitMs)
+        Do
+            If Port IsNot Nothing AndAlso Port.IsOpen AndAlso Port.BytesToRead > 0 Then
+                Dim data(Port.BytesToRead - 1) As Byte
+                Dim count As Integer = Port.Read(data, 0, data.Length)
+                _rxBuffer.AddRange(data.Take(count))
+            End If
+            Dim start As Integer = FindAnswer()
+            If start >= 0 Then
+                Dim a As List(Of Byte) = _rxBuffer.GetRange(start, 8)
+                _rxBuffer.RemoveRange(0, start + 8)
+                SyncLock _stateLock
+                    _model.FrequencyKhz = ((a(2) << 16) + (a(3) << 8) + a(4)) \ 100
+                    _model.MotorsMoving = a(5)
+                    _model.Orientation = a(6)
+                End SyncLock
+                Exit Do
+            End If
+            Await Task.Delay(20, ct).ConfigureAwait(False)
+        Loop While Date.UtcNow < deadline
+        Publish()
+    End Function
+
+    Private Function FindAnswer() As Integer
+        For i As Integer = 0 To _rxBuffer.Count - 8
+            If _rxBuffer(i) = AscW("@"c) AndAlso _rxBuffer(i + 1) = AscW("A"c) AndAlso _rxBuffer(i + 7) = 13 Then Return i
+        Next
+        Return -1
+    End Function
+
+    ''' <summary>ORI_NORMAL, ORI_180, ORI_BIDIR keep the frequency; FREQ=kHz keeps the
+    ''' direction; RETRACT folds the elements.</summary>
+    Public Overrides Function SendCommandAsync(command As String) As Task
+        Dim c As String = If(command, "").Trim().ToUpperInvariant()
+        RaiseDebugMessage($"SteppIR: command '{c}'.")
+        Dim freq As Integer, direction As Integer
+        SyncLock _stateLock
+            freq = _model.FrequencyKhz
+            direction = _model.Orientation
+        End SyncLock
+        Dim action As Byte = AscW("1"c)
+        Select Case c
+            Case "ORI_NORMAL" : direction = 0
+            Case "ORI_180" : direction = 1
+            Case "ORI_BIDIR" : direction = 2
+            Case "RETRACT" : action = AscW("S"c)
+            Case Else
+                If Not c.StartsWith("FREQ=", StringComparison.Ordinal) OrElse Not Integer.TryParse(c.Substring(5), freq) Then
+                    RaiseDebugMessage($"SteppIR: command '{c}' not supported.")
+                    Return Task.CompletedTask
+                End If
+        End Select
+        Dim steps As Integer = freq * 100
+        WriteBytesToPort({AscW("@"c), AscW("A"c), CByte((steps >> 16) And &HFF), CByte((steps >> 8) And &HFF), CByte(steps And &HFF),
+                          0, CByte(direction), action, 0, 13})
+        Return Task.CompletedTask
+    End Function
+
+    Private Sub Publish()
+        Dim outgoing As AuxAntennaModel = Nothing
+        SyncLock _stateLock
+            If _model.HasChangedFrom(_published) Then
+                _published = _model.Clone()
+                outgoing = _model.Clone()
+            End If
+        End SyncLock
+        If outgoing IsNot Nothing Then RaiseAntennaModelUpdated(outgoing)
+    End Sub
+
+End Class
+End Namespace
