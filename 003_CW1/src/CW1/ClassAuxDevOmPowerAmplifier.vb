@@ -52,7 +52,7 @@ Public Class ClassAuxDevOmPowerAmplifier
     Public Shared Function RatedPowerFromModel(model As String) As Integer
         Dim m As Match = Regex.Match(If(model, ""), "\d{3,4}")
         If Not m.Success Then Return 0
-        Return CInt(m.Value) \ 100 * 100
+        Return (CInt(m.Value) \ 100) * 100
     End Function
 
     Public Overrides Function StartAsync() As Task
