@@ -12,6 +12,11 @@ Public Class KeyerTests
     End Sub
 
     <Fact>
+    Public Sub SerialKeying()
+        SelfTestReport.AssertPassed(TestSerialKeying.RunTests())
+    End Sub
+
+    <Fact>
     Public Sub ChatBoxAudio()
         SelfTestReport.AssertPassed(TestChatBoxAudio.RunTests())
     End Sub
