@@ -17,6 +17,11 @@ Public Class RigControlTests
     End Sub
 
     <Fact>
+    Public Sub RemoteControlReplyParser()
+        SelfTestReport.AssertPassed(TestRemoteControlReplyParser.RunTests())
+    End Sub
+
+    <Fact>
     Public Sub ElecraftVendorExtension()
         SelfTestReport.AssertPassed(TestElecraftVendorExtension.RunTests())
     End Sub

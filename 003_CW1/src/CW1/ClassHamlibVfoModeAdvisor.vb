@@ -63,8 +63,7 @@ Namespace CW1
             ' without rigctl.
             If modelId = FlexRadio6xxxModel Then Return RecommendFromCaps(modelId, "")
             If modelId <= 0 Then Return Nothing
-            Dim exePath = If(rigctlPath, Path.Combine(AppDomain.CurrentDomain.BaseDirectory,
-                                                      "Dependencies", "hamlib", "rigctl.exe"))
+            Dim exePath = If(rigctlPath, ClassRigctldProcessManager.HamlibToolPath("rigctl"))
             If Not File.Exists(exePath) Then Return Nothing
             ' WaitForExit blocks for up to 5 s, so it runs off the caller's thread.
             Return Await Task.Run(Of Recommendation?)(Function()

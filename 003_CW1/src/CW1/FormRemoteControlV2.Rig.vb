@@ -52,5 +52,23 @@ Partial Public Class FormRemoteControlV2
         If xitOn Then Return "XIT"
         Return ""
     End Function
+    ''' <summary>A VOX delay slider percent on the rig's level range; the ends of the slider are the ends of the range.</summary>
+    Friend Shared Function VoxDelayPercentToLevel(percent As Integer, minLevel As Integer, maxLevel As Integer) As Integer
+        Dim clamped = Math.Max(0, Math.Min(100, percent))
+        Return minLevel + CInt(Math.Round(clamped * (maxLevel - minLevel) / 100.0, MidpointRounding.AwayFromZero))
+    End Function
+
+    ''' <summary>The slider percent of a rig level; an empty range reads 0 %.</summary>
+    Friend Shared Function VoxDelayLevelToPercent(level As Integer, minLevel As Integer, maxLevel As Integer) As Integer
+        If maxLevel <= minLevel Then Return 0
+        Dim percent = CInt(Math.Round((level - minLevel) * 100.0 / (maxLevel - minLevel), MidpointRounding.AwayFromZero))
+        Return Math.Max(0, Math.Min(100, percent))
+    End Function
+
+    ''' <summary>The level or function name of an extended get_level / get_func header, with or without its VFO ("Main:STRENGTH").</summary>
+    Friend Shared Function ExtendedHeaderKeyword(header As String) As String
+        Dim text = If(header, "")
+        Return text.Substring(text.LastIndexOf(":"c) + 1).Trim().ToUpperInvariant()
+    End Function
 End Class
 End Namespace
