@@ -63,7 +63,7 @@ Public Class ClassTs2000CatResponder
             _commandBuffer.Append(json)
         End SyncLock
 
-        For Each command In completeCommands
+        For Each command As String In completeCommands
             ProcessCommand(command, responseSink)
         Next
     End Sub
