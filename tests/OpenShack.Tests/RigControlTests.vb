@@ -26,14 +26,29 @@ Public Class RigControlTests
         SelfTestReport.AssertPassed(TestElecraftVendorExtension.RunTests())
     End Sub
 
+    ''' <summary>Starts Hamlib's dummy rig on a free loopback port.</summary>
+    Private Shared Function StartDummyRig(ByRef port As Integer) As Process
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        port = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Return ClassRigctldProcessManager.StartRigctld($"-m 1 -T 127.0.0.1 -t {port}")
+    End Function
+
+    ''' <summary>What Hamlib's rigctl reads back from the rig.</summary>
+    Private Shared Function RigctlRead(port As Integer, command As String) As String
+        Dim rigctl = Process.Start(New ProcessStartInfo(ClassRigctldProcessManager.HamlibToolPath("rigctl"), $"-m 2 -r 127.0.0.1:{port} {command}") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim output = rigctl.StandardOutput.ReadToEnd().Trim()
+        rigctl.WaitForExit()
+        Return output
+    End Function
+
     ''' <summary>A QSY through the hub reaches Hamlib's dummy rig: rigctl reads the new frequency back.</summary>
     <Fact>
     Public Sub QsyThroughHubSetsRigctldFrequency()
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-        Using rigctld = ClassRigctldProcessManager.StartRigctld($"-m 1 -T 127.0.0.1 -t {port}")
+        Dim port As Integer
+        Using rigctld = StartDummyRig(port)
             Try
                 Dim hub As New ClassRigctldCommandHub()
                 Dim replies As New Concurrent.ConcurrentQueue(Of String)
@@ -55,13 +70,34 @@ Public Class RigControlTests
                 Assert.Equal(7025000L, hub.GetCachedVfoAFrequency())
                 Assert.Contains(replies, Function(r) r.StartsWith("+f=get_freq:") AndAlso r.Contains("Frequency: 7025000"))
                 backend.Close()
-
-                Dim rigctl = Process.Start(New ProcessStartInfo(ClassRigctldProcessManager.HamlibToolPath("rigctl"), $"-m 2 -r 127.0.0.1:{port} f") With {
-                    .UseShellExecute = False, .RedirectStandardOutput = True})
-                Dim readBack = rigctl.StandardOutput.ReadToEnd().Trim()
-                rigctl.WaitForExit()
-                Assert.Equal("7025000", readBack)
+                Assert.Equal("7025000", RigctlRead(port, "f"))
             Finally
+                rigctld.Kill()
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>The remote station host reads the rig through its tap, and a QSY request tunes it (frequency and mode).</summary>
+    <Fact>
+    Public Sub HostTapReadsRigAndQsyTunesIt()
+        Dim port As Integer
+        Using rigctld = StartDummyRig(port)
+            Dim tap As New ClassHostRigFrequencyTap() With {.TrackMode = True}
+            Try
+                tap.Configure("127.0.0.1", port)
+                tap.Start()
+                Dim until = DateTime.UtcNow.AddSeconds(10)
+                While Not tap.IsRigAnswering() AndAlso DateTime.UtcNow < until
+                    Threading.Thread.Sleep(50)
+                End While
+                Assert.True(tap.IsRigAnswering())
+                Assert.Equal(145000000L, tap.GetCurrentFrequencyHz())
+                Assert.Equal("", tap.RequestQsyAsync(7030000, "CW", Threading.CancellationToken.None).GetAwaiter().GetResult())
+                Assert.Equal("7030000", RigctlRead(port, "f"))
+                Assert.StartsWith("CW", RigctlRead(port, "m"))
+                Assert.Contains("out of range", tap.RequestQsyAsync(5, "CW", Threading.CancellationToken.None).GetAwaiter().GetResult())
+            Finally
+                tap.Stop()
                 rigctld.Kill()
             End Try
         End Using
