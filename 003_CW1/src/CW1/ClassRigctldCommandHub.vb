@@ -185,7 +185,7 @@ Public Class ClassRigctldCommandHub
 
     Private Sub Enqueue(consumer As String, line As String)
         SyncLock _sync
-            _queue.Add(New HubCommand With {.Consumer = consumer, .Text = line, .Wire = AdaptForWire(line)})
+            _queue.Add(New HubCommand With {.Consumer = consumer, .Text = line})
         End SyncLock
     End Sub
 
@@ -230,7 +230,7 @@ Public Class ClassRigctldCommandHub
             ArmGrace("FA", "FB", "MA", "MB")
         End SyncLock
         SyncLock _sync
-            _queue.Add(New HubCommand With {.Consumer = consumer, .Text = "G XCHG", .Wire = AdaptForWire("G XCHG")})
+            _queue.Add(New HubCommand With {.Consumer = consumer, .Text = "G XCHG"})
         End SyncLock
         RaiseEvent FrequencyChanged()
         Pump()
@@ -244,6 +244,8 @@ Public Class ClassRigctldCommandHub
             If _inFlight IsNot Nothing OrElse Not _transportReady OrElse _backend Is Nothing OrElse _queue.Count = 0 Then Return
             command = _queue(0)
             _queue.RemoveAt(0)
+            ' The VFO argument is added only now, once chk_vfo has told whether rigctld wants it.
+            If command.Wire Is Nothing Then command.Wire = AdaptForWire(command.Text)
             _inFlight = command
             _inFlightSeq += 1
             seq = _inFlightSeq
