@@ -27,12 +27,12 @@ Public Class RigControlTests
     End Sub
 
     ''' <summary>Starts Hamlib's dummy rig on a free loopback port.</summary>
-    Private Shared Function StartDummyRig(ByRef port As Integer) As Process
+    Private Shared Function StartDummyRig(ByRef port As Integer, Optional vfoMode As Boolean = False) As Process
         Dim probe As New TcpListener(IPAddress.Loopback, 0)
         probe.Start()
         port = CType(probe.LocalEndpoint, IPEndPoint).Port
         probe.Stop()
-        Return ClassRigctldProcessManager.StartRigctld($"-m 1 -T 127.0.0.1 -t {port}")
+        Return ClassRigctldProcessManager.StartRigctld($"-m 1{If(vfoMode, " --vfo", "")} -T 127.0.0.1 -t {port}")
     End Function
 
     ''' <summary>What Hamlib's rigctl reads back from the rig.</summary>
@@ -44,11 +44,16 @@ Public Class RigControlTests
         Return output
     End Function
 
-    ''' <summary>A QSY through the hub reaches Hamlib's dummy rig: rigctl reads the new frequency back.</summary>
-    <Fact>
-    Public Sub QsyThroughHubSetsRigctldFrequency()
+    ''' <summary>
+    ''' A QSY through the hub reaches Hamlib's dummy rig: rigctl reads the new frequency back. With
+    ''' --vfo the hub adds the VFO argument that the consumer leaves out.
+    ''' </summary>
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub QsyThroughHubSetsRigctldFrequency(vfoMode As Boolean)
         Dim port As Integer
-        Using rigctld = StartDummyRig(port)
+        Using rigctld = StartDummyRig(port, vfoMode)
             Try
                 Dim hub As New ClassRigctldCommandHub()
                 Dim replies As New Concurrent.ConcurrentQueue(Of String)
