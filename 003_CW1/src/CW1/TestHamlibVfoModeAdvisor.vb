@@ -129,10 +129,8 @@ Public Module TestHamlibVfoModeAdvisor
 
         ' == Live: the bundled rigctl.exe ==================================
         out.AppendLine("== Live: bundled rigctl.exe -u ==")
-        ' Looked up next to the built assembly, so Dependencies\hamlib must be copied to the
-        ' output folder.
-        Dim rigctlExe = Path.Combine(Path.GetDirectoryName(GetType(ClassHamlibVfoModeAdvisor).Assembly.Location),
-                                     "Dependencies", "hamlib", "rigctl.exe")
+        ' Looked up where the program finds Hamlib: Dependencies\hamlib beside it on Windows.
+        Dim rigctlExe = ClassRigctldProcessManager.HamlibToolPath("rigctl")
         ' Missing binaries give a SKIP line that counts as neither pass nor fail.
         If Not File.Exists(rigctlExe) Then
             out.AppendLine("SKIP: no rigctl.exe at " & rigctlExe)
@@ -189,8 +187,7 @@ Public Module TestHamlibVfoModeAdvisor
         ' The verdict must come from the reply in BOTH cases (a single
         ' case would still pass if --vfo were appended along the way).
         out.AppendLine("== Live: rig session asks rigctld chk_vfo ==")
-        Dim rigctldExe = Path.Combine(Path.GetDirectoryName(GetType(ClassHamlibVfoModeAdvisor).Assembly.Location),
-                                      "Dependencies", "hamlib", "rigctld.exe")
+        Dim rigctldExe = ClassRigctldProcessManager.HamlibToolPath("rigctld")
         If Not File.Exists(rigctldExe) Then
             out.AppendLine("SKIP: no rigctld.exe at " & rigctldExe)
         Else

@@ -917,10 +917,8 @@ Module TestSerialKeying
     ''' test pair is missing.
     ''' </summary>
     Private Sub RunRigctldThroughPassThrough(check As Action(Of Boolean, String), output As StringBuilder)
-        ' rigctld.exe is looked up under Dependencies\hamlib beside the assembly, and the test
-        ' skips without it.
-        Dim rigctld = Path.Combine(Path.GetDirectoryName(GetType(ClassSerialKeyingBox).Assembly.Location),
-                                   "Dependencies", "hamlib", "rigctld.exe")
+        ' rigctld is looked up where the program finds Hamlib, and the test skips without it.
+        Dim rigctld = ClassRigctldProcessManager.HamlibToolPath("rigctld")
         Dim names = SerialPort.GetPortNames().Select(Function(n) n.ToUpperInvariant()).ToList()
         If Not File.Exists(rigctld) OrElse
            Not names.Contains(RadioPort) OrElse Not names.Contains(ObserverPort) Then

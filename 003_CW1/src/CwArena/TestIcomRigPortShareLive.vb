@@ -43,11 +43,7 @@ Friend Module TestIcomRigPortShareLive
                                                       log.AppendLine(If(ok, "PASS ", "FAIL ") & name)
                                                   End Sub
 
-        Dim rigctldPath As String = IO.Path.Combine(
-            IO.Path.GetDirectoryName(GetType(ClassRigPortPassThrough).Assembly.Location),
-            "Dependencies",
-            "hamlib",
-            "rigctld.exe")
+        Dim rigctldPath As String = ClassRigctldProcessManager.HamlibToolPath("rigctld")
         If Not IO.File.Exists(rigctldPath) Then
             ' A missing rigctld.exe is reported as a failure, not as a skip.
             Return "Icom rig port share live: 0 passed, 1 failed." & vbCrLf &
