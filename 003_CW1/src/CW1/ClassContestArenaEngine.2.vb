@@ -8,7 +8,7 @@ Partial Public Class ClassContestArenaEngine
 
     Private _cfg As ContestArenaSessionConfig
     Private _sessionCts As Threading.CancellationTokenSource
-    Private ReadOnly _ownTxQueue As Queue(Of PendingOwnTx)
+    Private ReadOnly _ownTxQueue As New Queue(Of PendingOwnTx)
 
     Private _IsRunning As Boolean
 
@@ -36,13 +36,13 @@ Partial Public Class ClassContestArenaEngine
         Public Property OutsideSegment As Boolean
     End Class
 
-    Private Shared ReadOnly _rnd As Random
+    Private Shared ReadOnly _rnd As New Random()
 
     ' How often the band is followed and the station set ticks.
-    Friend Shared ReadOnly BandFollowInterval As TimeSpan
+    Friend Shared ReadOnly BandFollowInterval As TimeSpan = TimeSpan.FromMinutes(1)
 
     ' The mean length of one search before a searching member moves on.
-    Friend Shared ReadOnly MeanSearchLength As TimeSpan
+    Friend Shared ReadOnly MeanSearchLength As TimeSpan = TimeSpan.FromMinutes(10)
 
     Private Async Function FollowSunAsync(cfg As ContestArenaSessionConfig, ct As Threading.CancellationToken) As Task
         Do While Not ct.IsCancellationRequested

@@ -4,8 +4,8 @@ Namespace CW1
 Partial Public Class ClassContestArenaEngine
 
     Private ReadOnly _router As ClassQsoAudioRouter
-    Private ReadOnly _sessionLog As List(Of QsoLogEntry)
-    Private ReadOnly _debrief As ClassArenaDebrief
+    Private ReadOnly _sessionLog As New List(Of QsoLogEntry)
+    Private ReadOnly _debrief As New ClassArenaDebrief()
     Private _pool As ClassContestCallerPool
     Private _lastSentHisCall As String
     Private _deliveredCall As String
@@ -39,7 +39,7 @@ Partial Public Class ClassContestArenaEngine
     Private _qsoBand As ClassArenaBand
     Private _spStation As ClassArenaBandStation
     Private _activatorRefHintShown As Boolean
-    Private ReadOnly _qsoPileUp As List(Of ClassContestCaller)
+    Private ReadOnly _qsoPileUp As New List(Of ClassContestCaller)
 
     ''' <summary>Creates a QSO persona from the session settings; an activator
     ''' station takes its identity from a live SOTA spot when one is available.</summary>

@@ -6,7 +6,7 @@ Partial Public Class ClassContestArenaEngine
 
 
 
-    Private ReadOnly _bandStack As Dictionary(Of Integer, Long)
+    Private ReadOnly _bandStack As New Dictionary(Of Integer, Long)
 
     Friend Const UkCallerShareForUkUser As Double = 0.85
     Friend Const CourtesyWindowSeconds As Integer = 40
@@ -627,8 +627,8 @@ Partial Public Class ClassContestArenaEngine
 
 #Region "QSO-style day model"
 
-    Private ReadOnly _q2Outcomes As Integer()
-    Private ReadOnly _q2BandOperatorOutcomes As Integer()
+    Private ReadOnly _q2Outcomes As Integer() = New Integer(3) {}
+    Private ReadOnly _q2BandOperatorOutcomes As Integer() = New Integer(3) {}
 
 #End Region
 

@@ -9,14 +9,14 @@ Namespace CW1
         Private ReadOnly _createPersona As Func(Of QsoPersona)
         Private ReadOnly _note As Action(Of String)
         Private ReadOnly _logLine As Action(Of String, String)
-        Private ReadOnly _lock As Object
-        Private ReadOnly _callers As List(Of ClassContestCaller)
+        Private ReadOnly _lock As New Object()
+        Private ReadOnly _callers As New List(Of ClassContestCaller)()
 
         Private _ct As CancellationToken
 
         Private _userTransmitting As Boolean
 
-        Private ReadOnly _missedUserOver As HashSet(Of ClassContestCaller)
+        Private ReadOnly _missedUserOver As New HashSet(Of ClassContestCaller)()
 
         Private Class QrmEpisodeState
             Public Persona As QsoPersona
@@ -60,8 +60,8 @@ Namespace CW1
         Private _standingBy As ClassContestCaller
         Private _leftBehind As ClassContestCaller
         Private _leftBehindCts As CancellationTokenSource
-        Private ReadOnly _oneShotVoices As HashSet(Of Object)
-        Private Shared ReadOnly _rnd As Random
+        Private ReadOnly _oneShotVoices As New HashSet(Of Object)()
+        Private Shared ReadOnly _rnd As New Random()
 
         Private Sub SlowDownForQrs(missed As HashSet(Of ClassContestCaller))
             Dim targets As List(Of ClassContestCaller)
