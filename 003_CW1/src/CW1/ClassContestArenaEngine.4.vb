@@ -21,7 +21,7 @@ Partial Public Class ClassContestArenaEngine
         ' shows alongside the partner's responses.
         If postRawText Then
             Dim displayText As String = rawText & If(hadErrorSign, "  (EEEE — WORD RETRACTED)", "")
-            Post(Sub() RaiseEvent Conversation(displayKind, displayText))
+            Post(Sub() RaiseEvent ConversationAppend(displayKind, displayText))
             LogLine("TX", $"(PADDLE) {displayText}")
         End If
 
@@ -104,7 +104,7 @@ Partial Public Class ClassContestArenaEngine
             ' Only call-bearing actions raise KeyedCall.
             If intent.Action = QsoUserActionKind.HisCallOnly OrElse intent.Action = QsoUserActionKind.HisCallAndExchange Then
                 Dim keyedCall As String = intent.PartnerCallText
-                Post(Sub() RaiseEvent KeyedCall(keyedCall))
+                Post(Sub() RaiseEvent KeyedCallSuggested(keyedCall))
             End If
         End If
 

@@ -1,0 +1,358 @@
+Imports System.IO
+Imports System.Text.RegularExpressions
+Imports System.Threading
+
+Namespace CW1
+Partial Public Class ClassContestArenaEngine
+
+#Region "Events"
+
+    Public Event ConversationAppend(kind As QsoConversationKind, text As String) Implements IQsoTrainingEngine.ConversationAppend
+    ''' <summary>What the parser understood from the user's over, with its notes.</summary>
+    Public Event OverUnderstood(kind As QsoConversationKind, description As String, annotations As String)
+    Public Event BandSoundingChanged()
+    Public Event QsoLogged(entry As QsoLogEntry)
+    Public Event QsoLogEntryChanged As QsoLogEntryChangedEventHandler
+    Public Event ScoreChanged As ScoreChangedEventHandler
+    Public Event SessionStateChanged()
+    Public Event SessionSummaryReady(lines As List(Of String))
+    Public Event OwnWpmAdopted As OwnWpmAdoptedEventHandler
+    Public Event AutoLogFieldsSuggested As AutoLogFieldsSuggestedEventHandler
+
+#End Region
+
+#Region "Posting and logging"
+
+    ' The creator's thread (the window's), where the events are raised.
+    Private ReadOnly _uiContext As SynchronizationContext = SynchronizationContext.Current
+    Private ReadOnly _runLogLock As New Object()
+    Private _runLogPath As String
+
+    ''' <summary>Runs an action on the creator's thread; at once where there is none.</summary>
+    Private Sub Post(action As Action)
+        If action Is Nothing Then Return
+        Dim context = _uiContext
+        If context Is Nothing OrElse context Is SynchronizationContext.Current Then
+            action()
+        Else
+            context.Post(Sub(state) action(), Nothing)
+        End If
+    End Sub
+
+    ''' <summary>A note in the conversation (and the run log).</summary>
+    Friend Sub PostNote(text As String)
+        If String.IsNullOrWhiteSpace(text) Then Return
+        LogLine("··", text)
+        Post(Sub() RaiseEvent ConversationAppend(QsoConversationKind.Note, text))
+    End Sub
+
+    ''' <summary>A station's over in the conversation, with its call in front where it is given.</summary>
+    Private Sub PostStationText(callsign As String, text As String)
+        If String.IsNullOrWhiteSpace(text) Then Return
+        Dim line = If(String.IsNullOrEmpty(callsign), text, callsign & ": " & text)
+        Post(Sub() RaiseEvent ConversationAppend(QsoConversationKind.Note, line))
+    End Sub
+
+    ''' <summary>A line of the run log: time, a short tag and the text.</summary>
+    Friend Sub LogLine(tag As String, text As String)
+        Dim logPath = _runLogPath
+        If logPath Is Nothing Then Return
+        Dim line = $"{DateTime.UtcNow:HH:mm:ss.fff} {tag,-3} {text}"
+        Try
+            SyncLock _runLogLock
+                File.AppendAllText(logPath, line & Environment.NewLine)
+            End SyncLock
+        Catch ex As IOException
+        Catch ex As UnauthorizedAccessException
+        End Try
+    End Sub
+
+    Private Sub LogDiagnostic(text As String)
+        LogLine("DBG", text)
+        Debug.WriteLine("ContestArenaEngine: " & text)
+    End Sub
+
+    ''' <summary>The run log's file name: qso_trainer_ for the QSO styles, contest_arena_ for the contests.</summary>
+    Friend Shared Function RunLogFileName(cfg As ContestArenaSessionConfig, runDate As DateTime) As String
+        Dim prefix = If(cfg IsNot Nothing AndAlso cfg.IsQsoStyle, "qso_trainer_", "contest_arena_")
+        Return prefix & runDate.ToString("yyyyMMdd_HHmmss") & ".log"
+    End Function
+
+    ''' <summary>The run log's header: the QSO header for the QSO styles, the contest header otherwise;
+    ''' a resumed run notes that it goes on.</summary>
+    Friend Shared Function RunLogHeader(cfg As ContestArenaSessionConfig, resumed As Boolean) As List(Of String)
+        Dim lines As List(Of String)
+        If cfg.IsQsoStyle Then
+            lines = QsoRunLogHeader(cfg)
+        Else
+            lines = New List(Of String) From {
+                "=== OpenShack DX Arena Contest Run Log ===",
+                $"Program : {ClassAppVersion.GetDiagnosticsDescription()}",
+                $"Started : {DateTime.Now:yyyy-MM-dd HH:mm:ss}",
+                $"Station : {cfg.MyCall}  {cfg.Wpm} WPM  {cfg.ToneHz:0} HZ",
+                $"Contest : {cfg.Contest?.DisplayName}   Mode: {cfg.Mode}   Duration: {cfg.DurationMinutes} MIN"}
+            lines.AddRange(If(cfg.RunLogSettings, Array.Empty(Of String)()))
+            lines.Add(New String("="c, 72))
+        End If
+        If resumed Then lines.Insert(1, "(resumed)")
+        Return lines
+    End Function
+
+    Private Sub StartRunLog(cfg As ContestArenaSessionConfig)
+        Try
+            Dim folder = Path.Combine(ClassAppDataPaths.GetRoot(), "Logs")
+            Directory.CreateDirectory(folder)
+            Dim logPath = Path.Combine(folder, RunLogFileName(cfg, DateTime.Now))
+            File.WriteAllLines(logPath, RunLogHeader(cfg, False))
+            _runLogPath = logPath
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
+            _runLogPath = Nothing
+        End Try
+    End Sub
+
+    ''' <summary>m:ss of a time span.</summary>
+    Private Shared Function FormatMinSec(span As TimeSpan) As String
+        Dim total = CInt(Math.Max(0, Math.Floor(span.TotalSeconds)))
+        Return $"{total \ 60}:{total Mod 60:00}"
+    End Function
+
+#End Region
+
+#Region "Session state"
+
+    Public ReadOnly Property IsRunning As Boolean
+        Get
+            Return _IsRunning
+        End Get
+    End Property
+
+    Public Property HisCallSent As Boolean
+    Public Property ExchSent As Boolean
+    Public Property TuSent As Boolean
+
+    Private _sessionStartUtc As DateTime
+    Private _lastSessionEndUtc As DateTime
+
+    Public ReadOnly Property LastSessionEndUtc As DateTime
+        Get
+            Return _lastSessionEndUtc
+        End Get
+    End Property
+
+    ''' <summary>The time run: up to now while running, frozen at the stop afterwards.</summary>
+    Public ReadOnly Property SessionElapsed As TimeSpan
+        Get
+            If _sessionStartUtc = DateTime.MinValue Then Return TimeSpan.Zero
+            Dim [end] = If(_IsRunning, DateTime.UtcNow, _lastSessionEndUtc)
+            Return If([end] > _sessionStartUtc, [end] - _sessionStartUtc, TimeSpan.Zero)
+        End Get
+    End Property
+
+    Private ReadOnly Property IsQsoStyleSession As Boolean
+        Get
+            Return _cfg IsNot Nothing AndAlso _cfg.IsQsoStyle
+        End Get
+    End Property
+
+    Private ReadOnly Property IsArrlDx As Boolean
+        Get
+            Return _cfg?.Contest IsNot Nothing AndAlso _cfg.Contest.Kind = ContestExchangeKind.ArrlDx
+        End Get
+    End Property
+
+    Private ReadOnly Property IsRdxc As Boolean
+        Get
+            Return _cfg?.Contest IsNot Nothing AndAlso _cfg.Contest.Kind = ContestExchangeKind.Rdxc
+        End Get
+    End Property
+
+    Private ReadOnly Property IsDokContest As Boolean
+        Get
+            Return _cfg?.Contest IsNot Nothing AndAlso _cfg.Contest.UsesDok
+        End Get
+    End Property
+
+    ''' <summary>The session's ACTIVITY (1..9).</summary>
+    Private ReadOnly Property Activity As Integer
+        Get
+            Return Math.Max(1, Math.Min(9, If(_cfg Is Nothing, 3, _cfg.Activity)))
+        End Get
+    End Property
+
+#End Region
+
+#Region "ESM and the entry"
+
+    Public Function BuildEsmState(fields As QsoEntryFieldsSnapshot) As EsmState Implements IQsoTrainingEngine.BuildEsmState
+        If IsQsoStyleSession Then Return BuildQsoEsmState(fields)
+        Return New EsmState() With {
+            .IsRunMode = EffectiveRunMode,
+            .CallsignEmpty = String.IsNullOrWhiteSpace(fields.Callsign),
+            .ExchangeValid = IsExchangeValid(fields),
+            .HisCallSent = HisCallSent,
+            .ExchSent = ExchSent,
+            .TuSent = TuSent,
+            .IsDupe = IsDupe(fields.Callsign),
+            .CursorInExchange = fields.CursorInExchange}
+    End Function
+
+    ''' <summary>Whether the entry holds what the QSO needs to be logged: the report and the
+    ''' contest's exchange fields (an optional second field may stay empty). An FOC contest also
+    ''' takes a report-only QSO with a non-member.</summary>
+    Public Function IsExchangeValid(fields As QsoEntryFieldsSnapshot) As Boolean
+        If fields Is Nothing OrElse String.IsNullOrWhiteSpace(fields.Callsign) Then Return False
+        If IsQsoStyleSession Then Return IsQsoExchangeValid(fields)
+        Dim contest = _cfg?.Contest
+        Dim rst = NormalizeRst(fields.RstRcvd)
+        Dim rstValid = rst.Length >= 2 AndAlso rst.Length <= 3 AndAlso rst.All(AddressOf Char.IsDigit)
+        If contest Is Nothing Then Return rstValid
+        If contest.IsFocContest AndAlso rstValid AndAlso
+           String.IsNullOrWhiteSpace(fields.OpName) AndAlso String.IsNullOrWhiteSpace(fields.Qth) Then Return True
+        If contest.UsesRst AndAlso Not rstValid Then Return False
+        If contest.UsesField1 AndAlso String.IsNullOrWhiteSpace(fields.OpName) Then Return False
+        If contest.UsesField2 AndAlso Not contest.Field2Optional AndAlso String.IsNullOrWhiteSpace(fields.Qth) Then Return False
+        Return True
+    End Function
+
+    ''' <summary>Whether the call is in the log already (on the current band, where bands count).</summary>
+    Public Function IsDupe(callsign As String) As Boolean
+        Dim c = If(callsign, "").Trim().ToUpperInvariant()
+        If c.Length = 0 Then Return False
+        Dim meters = CurrentLogBandMeters()
+        SyncLock _sessionLog
+            Return _sessionLog.Any(Function(e) String.Equals(e.Callsign, c, StringComparison.OrdinalIgnoreCase) AndAlso
+                                               (meters = 0 OrElse e.BandMeters = meters))
+        End SyncLock
+    End Function
+
+    ''' <summary>The band the next QSO is logged on: the session band with BANDS, else 0.</summary>
+    Private Function CurrentLogBandMeters() As Integer
+        Dim cfg = _cfg
+        Dim band = If(_band, _qsoBand)
+        If cfg Is Nothing OrElse Not cfg.BandsEnabled OrElse band Is Nothing Then Return 0
+        Return band.Segment.Meters
+    End Function
+
+    ''' <summary>A report as digits: cut numbers back to digits (5NN → 599, ENN → 599), blanks off.</summary>
+    Private Shared Function NormalizeRst(text As String) As String
+        Dim t = If(text, "").Trim().ToUpperInvariant().Replace(" ", "")
+        If t.Length = 0 Then Return ""
+        Dim chars = t.ToCharArray()
+        For i = 0 To chars.Length - 1
+            Select Case chars(i)
+                Case "N"c : chars(i) = "9"c
+                Case "E"c : chars(i) = "5"c
+                Case "T"c, "O"c : chars(i) = "0"c
+                Case "A"c : chars(i) = "1"c
+            End Select
+        Next
+        Return New String(chars)
+    End Function
+
+#End Region
+
+#Region "Reading an over"
+
+    ''' <summary>The over without its keying markup: bracketed speed and pause marks such as {QRS}
+    ''' or [+5] and the error sign's 8 dits; blanks collapsed.</summary>
+    Friend Shared Function StripKeyingMarkup(text As String) As String
+        If String.IsNullOrEmpty(text) Then Return ""
+        Dim t = Regex.Replace(text, "\{[^}]*\}|\[[^\]]*\]", " ")
+        Return String.Join(" ", t.Split(New Char() {" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries))
+    End Function
+
+    ''' <summary>The over's words, upper-cased.</summary>
+    Private Shared Function OverWords(text As String) As List(Of String)
+        Return StripKeyingMarkup(text).ToUpperInvariant().Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries).ToList()
+    End Function
+
+    ''' <summary>The over as the parser's tokens, one a word.</summary>
+    Private Shared Function TokensFromText(text As String) As List(Of CwToken)
+        Return OverWords(text).Select(Function(w) New CwToken(w, "")).ToList()
+    End Function
+
+    ' A report: R 1..5 (or E), S 1..9 (or N), T 1..9 (or N), at the start of a word.
+    Private Shared ReadOnly _reportShape As New Regex("^[1-5E][1-9N][1-9N](.*)$", RegexOptions.Compiled)
+
+    ''' <summary>Whether the over carries a signal report (599, 5NN, ENN, 57N ...), also run
+    ''' together with the exchange after it (5NN14, 599A4) — but not as the start of a call (EN9ABC).</summary>
+    Friend Shared Function OverCarriesReport(text As String) As Boolean
+        For Each w In OverWords(text)
+            Dim m = _reportShape.Match(w)
+            If Not m.Success Then Continue For
+            Dim rest = m.Groups(1).Value
+            If rest.Length = 0 OrElse rest.Any(AddressOf Char.IsDigit) OrElse rest.All(Function(c) "TNAEO".IndexOf(c) >= 0) Then Return True
+        Next
+        Return False
+    End Function
+
+    ''' <summary>Whether the over carries the user's own call.</summary>
+    Private Function OverCarriesMyCall(text As String) As Boolean
+        Dim myCall = If(_cfg?.MyCall, "").Trim().ToUpperInvariant()
+        Return myCall.Length > 0 AndAlso OverWords(text).Contains(myCall)
+    End Function
+
+    ''' <summary>A speed request in the over: QRS or QRQ as a request ("PSE QRS"), not as a
+    ''' question ("QRS?"); "" for none.</summary>
+    Friend Shared Function SpeedRequestIn(text As String) As String
+        For Each w In OverWords(text)
+            If w = "QRS" OrElse w = "QRQ" Then Return w
+        Next
+        Return ""
+    End Function
+
+    ''' <summary>What a keyboard over in a competition sends as the call: a bare fragment of the
+    ''' call is the partial query (EA → EA?), a call typed out stays as keyed.</summary>
+    Friend Shared Function CompetitionKeyboardCall(keyed As String, parsed As CwParsedTransmission) As String
+        Dim k = If(keyed, "").Trim().ToUpperInvariant()
+        If k.Length = 0 OrElse parsed Is Nothing Then Return k
+        Dim partnerCall = If(parsed.PartnerCallText, "")
+        If partnerCall.EndsWith("?") AndAlso partnerCall.TrimEnd("?"c) = k Then Return partnerCall
+        ' A fragment without a digit is no call: it is the query for the rest.
+        If Not k.Any(AddressOf Char.IsDigit) AndAlso Not k.EndsWith("?") Then Return k & "?"
+        Return k
+    End Function
+
+#End Region
+
+#Region "Boards"
+
+    ''' <summary>The leaderboard a run goes on: the contest's name, its band run as a board of its
+    ''' own (the DX side is split and always its own), then the run's details.</summary>
+    Friend Shared Function BoardName(contest As ClassContestDefinition, details As String, bandRun As Boolean) As String
+        Dim name = If(contest?.DisplayName, "")
+        If bandRun AndAlso contest IsNot Nothing AndAlso Not contest.SplitDxSide Then name &= " · Band"
+        If Not String.IsNullOrEmpty(details) Then name &= " · " & details
+        Return name
+    End Function
+
+    ''' <summary>The run's id on the online boards: the contest's, with -band for a band run.</summary>
+    Friend Shared Function OnlineContestId(contest As ClassContestDefinition, bandRun As Boolean) As String
+        If contest Is Nothing Then Return ""
+        Return contest.Id & If(bandRun AndAlso Not contest.SplitDxSide, "-band", "")
+    End Function
+
+    ''' <summary>Every board id that is ranked online.</summary>
+    Friend Shared ReadOnly Property RankedContestIds As List(Of String)
+        Get
+            Dim ids As New List(Of String)
+            For Each c In ClassContestDefinition.ArenaBuiltIns()
+                ids.Add(OnlineContestId(c, False))
+                If Not c.SplitDxSide Then ids.Add(OnlineContestId(c, True))
+            Next
+            Return ids
+        End Get
+    End Property
+
+    ' UK and Crown Dependency calls: G, M and 2 with their regional letters (GM, MW, 2E ...).
+    Private Shared ReadOnly _ukCdShape As New Regex("^(G|M|2)[A-Z]?[0-9]", RegexOptions.Compiled)
+
+    ''' <summary>A call of the UK or a Crown Dependency (G/M/2 in all seven entities).</summary>
+    Friend Shared Function IsUkCdCall(callsign As String) As Boolean
+        Return _ukCdShape.IsMatch(If(callsign, "").Trim().ToUpperInvariant())
+    End Function
+
+#End Region
+
+End Class
+End Namespace
