@@ -1,0 +1,189 @@
+Imports System.Threading
+
+Namespace CW1
+
+    Partial Friend Class ClassContestCallerPool
+
+        Private ReadOnly _stationText As Action(Of String, String)
+        Private ReadOnly _fillRequested As Action
+        Private ReadOnly _abandoned As Action
+        ' The caller whose QSO completed last (for a repeat of its final or a late question).
+        Private _lastCompleted As ClassContestCaller
+
+        ''' <summary>How long after its over a caller confirms the QSO at the earliest, in ms.</summary>
+        Private Const ConfirmLeadMs As Integer = 300
+        ''' <summary>The share of non-members an FOC member refuses.</summary>
+        Friend Const MembersOnlyRefusalShare As Double = 0.5
+
+        ''' <param name="cfg">the pool's session settings</param>
+        ''' <param name="audio">the band audio the callers are heard through (Nothing: no sound)</param>
+        ''' <param name="ct">ends the pool's waits</param>
+        ''' <param name="createPersona">makes the next caller</param>
+        ''' <param name="note">a note for the conversation</param>
+        ''' <param name="logLine">a line of the run log (tag, text)</param>
+        ''' <param name="stationText">a station's over for the conversation (call, text)</param>
+        ''' <param name="fillRequested">a caller asked for a fill</param>
+        ''' <param name="abandoned">a caller gave up on the QSO</param>
+        Friend Sub New(cfg As ContestPoolConfig, audio As ClassContestBandAudio, ct As CancellationToken,
+                       createPersona As Func(Of QsoPersona), note As Action(Of String), logLine As Action(Of String, String),
+                       stationText As Action(Of String, String), fillRequested As Action, abandoned As Action)
+            _cfg = If(cfg, New ContestPoolConfig())
+            _audio = audio
+            _ct = ct
+            _createPersona = createPersona
+            _note = If(note, Sub(t) Return)
+            _logLine = If(logLine, Sub(a, b) Return)
+            _stationText = If(stationText, Sub(a, b) Return)
+            _fillRequested = If(fillRequested, Sub() Return)
+            _abandoned = If(abandoned, Sub() Return)
+        End Sub
+
+        ''' <summary>The caller the user is working, or Nothing.</summary>
+        Friend ReadOnly Property ActiveCaller As ClassContestCaller
+            Get
+                SyncLock _lock
+                    Return _callers.FirstOrDefault(Function(c) c.State = ContestCallerState.Active)
+                End SyncLock
+            End Get
+        End Property
+
+        ''' <summary>The caller in the QSO now, else the one completed last.</summary>
+        Friend ReadOnly Property Current As ClassContestCaller
+            Get
+                Return If(ActiveCaller, _lastCompleted)
+            End Get
+        End Property
+
+        Friend ReadOnly Property HasActive As Boolean
+            Get
+                Return ActiveCaller IsNot Nothing
+            End Get
+        End Property
+
+        Friend ReadOnly Property LastCompletedCaller As ClassContestCaller
+            Get
+                Return _lastCompleted
+            End Get
+        End Property
+
+        ''' <summary>The waiting callers hold back while a QSO is on.</summary>
+        Private ReadOnly Property CallersSilenced As Boolean
+            Get
+                SyncLock _lock
+                    Return _callers.Any(Function(c) c.State = ContestCallerState.Active)
+                End SyncLock
+            End Get
+        End Property
+
+        ''' <summary>A delay scaled by the session's pace.</summary>
+        Private Function Pace(ms As Integer) As Integer
+            Return CInt(Math.Max(0, ms * If(_cfg.PaceScale > 0, _cfg.PaceScale, 1.0)))
+        End Function
+
+        ''' <summary>A normal draw around mean, cut at two deviations.</summary>
+        Private Shared Function RndGaussLim(mean As Double, deviation As Double) As Double
+            Dim u1 = 1.0 - _rnd.NextDouble()
+            Dim u2 = _rnd.NextDouble()
+            Dim z = Math.Sqrt(-2.0 * Math.Log(u1)) * Math.Cos(2.0 * Math.PI * u2)
+            Return mean + deviation * Math.Max(-2.0, Math.Min(2.0, z))
+        End Function
+
+        ''' <summary>The call with one character miscopied (a letter for a letter, a digit for a digit).</summary>
+        Private Shared Function MangleOneChar(callsign As String) As String
+            Dim c = If(callsign, "").ToUpperInvariant().ToCharArray()
+            If c.Length = 0 Then Return ""
+            Dim i = _rnd.Next(c.Length)
+            Dim pool = If(Char.IsDigit(c(i)), "0123456789", "ABCDEFGHIJKLMNOPQRSTUVWXYZ")
+            Dim replacement As Char
+            Do
+                replacement = pool(_rnd.Next(pool.Length))
+            Loop While replacement = c(i)
+            c(i) = replacement
+            Return New String(c)
+        End Function
+
+        ''' <summary>How long an over takes to copy: its Morse length at the speed.</summary>
+        Private Shared Function ConfirmationMs(text As String, wpm As Integer) As Integer
+            Return ClassArenaBand.MorseDurationMs(text, wpm)
+        End Function
+
+        ''' <summary>The length of the user's last over, in ms (0 before the first).</summary>
+        Private Function UserOverMs() As Double
+            If Not _userHasTransmitted OrElse _userTxEndUtc < _userTxStartUtc Then Return 0
+            Return (_userTxEndUtc - _userTxStartUtc).TotalMilliseconds
+        End Function
+
+        ''' <summary>Whether a station that stopped sending this long into the user's over heard most
+        ''' of it: at most a third of the over went under its own sending.</summary>
+        Private Shared Function HeardMostOfOver(clipMs As Double, overMs As Double) As Boolean
+            If overMs <= 0 OrElse clipMs <= 0 Then Return True
+            Return clipMs <= overMs / 3.0
+        End Function
+
+        ''' <summary>The user's TX frequency (the VFO's, else the band's run frequency).</summary>
+        Private Function UserTxHz() As Long
+            Dim vfo = _cfg.Vfo
+            If vfo IsNot Nothing Then Return vfo.TxHz
+            Return If(_cfg.Band?.Segment, ClassArenaBandPlan.Band20).RunStartHz
+        End Function
+
+        ''' <summary>The band frequency of a voice at this pitch offset from the user's.</summary>
+        Private Function BandHzFor(pitchOffsetHz As Integer) As Long
+            Dim vfo = _cfg.Vfo
+            Return If(vfo IsNot Nothing, vfo.RxHz, UserTxHz()) + pitchOffsetHz
+        End Function
+
+        ''' <summary>Whether a one-shot voice at this frequency is in the user's passband.</summary>
+        Private Function OneShotAudible(hz As Long) As Boolean
+            Return _audio Is Nothing OrElse _audio.IsAudible(hz)
+        End Function
+
+        ''' <summary>Whether the QRM stranger hears a signal on this frequency (within its filter).</summary>
+        Private Shared Function StrangerHears(ep As QrmEpisodeState, hz As Long) As Boolean
+            Return ep IsNot Nothing AndAlso Math.Abs(hz - ep.StationHz) <= 500
+        End Function
+
+        ''' <summary>A caller standing by who takes the user's TU (or exchange) as his: it comes back
+        ''' into the QSO when it heard the over.</summary>
+        Private Function TakeStandingBy(heardCallers As IEnumerable(Of ClassContestCaller), onTu As Boolean) As ClassContestCaller
+            SyncLock _lock
+                Dim st = _standingBy
+                If st Is Nothing OrElse st.State = ContestCallerState.Gone Then Return Nothing
+                If heardCallers IsNot Nothing AndAlso Not heardCallers.Contains(st) Then Return Nothing
+                If _callers.Any(Function(c) c.State = ContestCallerState.Active AndAlso c IsNot st) Then Return Nothing
+                _standingBy = Nothing
+                st.State = ContestCallerState.Active
+                st.Parked = False
+                Return st
+            End SyncLock
+        End Function
+
+        ''' <summary>Whether a call query fits the active caller's call, allowing one miscopied character.</summary>
+        Private Function IsActiveCallConfirm(checkCall As String, checker As ClassContestCaller,
+                                             heardCallers As IEnumerable(Of ClassContestCaller)) As Boolean
+            If checker Is Nothing OrElse checker.State <> ContestCallerState.Active Then Return False
+            Dim a = If(checkCall, "").Trim().TrimEnd("?"c).ToUpperInvariant()
+            Dim b = checker.Persona.Callsign.ToUpperInvariant()
+            If a.Length <> b.Length OrElse a.Length < 3 Then Return False
+            Dim diffs = 0
+            For i = 0 To a.Length - 1
+                If a(i) <> b(i) Then diffs += 1
+            Next
+            Return diffs <= 1
+        End Function
+
+        ''' <summary>A non-member the user called (a prefix of his call is in the over) and who heard it.</summary>
+        Private Function MatchesUnclubbedPrefix(c As ClassContestCaller, missed As HashSet(Of ClassContestCaller), words As String()) As Boolean
+            If c Is Nothing OrElse c.Persona.ClubMember Then Return False
+            If missed IsNot Nothing AndAlso missed.Contains(c) Then Return False
+            Return words.Any(Function(w) w.Length >= 2 AndAlso c.Persona.Callsign.StartsWith(w.TrimEnd("?"c), StringComparison.OrdinalIgnoreCase))
+        End Function
+
+        ''' <summary>How strongly callers come in: a weak pile brings fewer.</summary>
+        Private Function BandArrivalScale() As Double
+            Return If(_cfg.WeakPile, 0.5, 1.0) * Math.Max(1, _cfg.Activity) / 3.0
+        End Function
+
+    End Class
+
+End Namespace
