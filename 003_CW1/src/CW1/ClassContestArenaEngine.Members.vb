@@ -315,6 +315,34 @@ Partial Public Class ClassContestArenaEngine
 
 #End Region
 
+#Region "Calls"
+
+    ''' <summary>How far apart two calls are: the edits (a character changed, added or dropped) from
+    ''' one to the other.</summary>
+    Friend NotInheritable Class CallMatcher
+        Friend Function Distance(a As String, b As String) As Integer
+            Return Levenshtein(a, b)
+        End Function
+
+        Friend Shared Function Levenshtein(a As String, b As String) As Integer
+            Dim s = If(a, "").ToUpperInvariant(), t = If(b, "").ToUpperInvariant()
+            Dim prev(t.Length) As Integer, cur(t.Length) As Integer
+            For j = 0 To t.Length : prev(j) = j : Next
+            For i = 1 To s.Length
+                cur(0) = i
+                For j = 1 To t.Length
+                    cur(j) = Math.Min(Math.Min(cur(j - 1) + 1, prev(j) + 1), prev(j - 1) + If(s(i - 1) = t(j - 1), 0, 1))
+                Next
+                Dim swap = prev : prev = cur : cur = swap
+            Next
+            Return prev(t.Length)
+        End Function
+    End Class
+
+    Private ReadOnly _callMatcher As New CallMatcher()
+
+#End Region
+
 #Region "Boards"
 
     ''' <summary>The leaderboard a run goes on: the contest's name, its band run as a board of its

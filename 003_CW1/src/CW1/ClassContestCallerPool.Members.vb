@@ -66,12 +66,13 @@ Namespace CW1
             End Get
         End Property
 
-        ''' <summary>The waiting callers hold back while a QSO is on.</summary>
+        ''' <summary>QSOs in a row closed without the user's own call: from the third the pile thins,
+        ''' from the eighth nobody calls.</summary>
+        Friend Property OwnCallGapQsos As Integer
+
         Private ReadOnly Property CallersSilenced As Boolean
             Get
-                SyncLock _lock
-                    Return _callers.Any(Function(c) c.State = ContestCallerState.Active)
-                End SyncLock
+                Return OwnCallGapQsos >= 8
             End Get
         End Property
 
@@ -158,18 +159,19 @@ Namespace CW1
             End SyncLock
         End Function
 
-        ''' <summary>Whether a call query fits the active caller's call, allowing one miscopied character.</summary>
+        ''' <summary>Whether a call query is taken as a check of the station being worked: it misses his
+        ''' call by at most half its characters, and no waiting caller fits it better.</summary>
         Private Function IsActiveCallConfirm(checkCall As String, checker As ClassContestCaller,
                                              heardCallers As IEnumerable(Of ClassContestCaller)) As Boolean
-            If checker Is Nothing OrElse checker.State <> ContestCallerState.Active Then Return False
-            Dim a = If(checkCall, "").Trim().TrimEnd("?"c).ToUpperInvariant()
-            Dim b = checker.Persona.Callsign.ToUpperInvariant()
-            If a.Length <> b.Length OrElse a.Length < 3 Then Return False
-            Dim diffs = 0
-            For i = 0 To a.Length - 1
-                If a(i) <> b(i) Then diffs += 1
-            Next
-            Return diffs <= 1
+            If checker Is Nothing Then Return False
+            Dim query = If(checkCall, "").Trim().TrimEnd("?"c).ToUpperInvariant()
+            If query.Length < 3 Then Return False
+            Dim distance = ClassContestArenaEngine.CallMatcher.Levenshtein(query, checker.Persona.Callsign)
+            If distance > checker.Persona.Callsign.Length \ 2 Then Return False
+            SyncLock _lock
+                Return Not _callers.Any(Function(c) c IsNot checker AndAlso c.State = ContestCallerState.Waiting AndAlso
+                                            ClassContestArenaEngine.CallMatcher.Levenshtein(query, c.Persona.Callsign) < distance)
+            End SyncLock
         End Function
 
         ''' <summary>A non-member the user called (a prefix of his call is in the over) and who heard it.</summary>
@@ -182,6 +184,53 @@ Namespace CW1
         ''' <summary>How strongly callers come in: a weak pile brings fewer.</summary>
         Private Function BandArrivalScale() As Double
             Return If(_cfg.WeakPile, 0.5, 1.0) * Math.Max(1, _cfg.Activity) / 3.0
+        End Function
+
+        ''' <summary>How likely a caller copies the user, by the user's strength at his end: S9 gives the
+        ''' base, each S-unit less 3 % less, each dB over S9 0.2 % more; deep QSB up to 5 % less; never
+        ''' under 80 % of the base.</summary>
+        Friend Shared Function CopyProbabilityFor(baseProbability As Double, amplitude As Double, qsbPercent As Double) As Double
+            Dim s = ClassQsoContentGenerator.MeterSUnits(amplitude)
+            Dim p = baseProbability + If(s < 9, -0.03 * (9 - s), 0.002 * (s - 9)) - 0.05 * Math.Max(0, Math.Min(100, qsbPercent)) / 100.0
+            Return Math.Max(0.8 * baseProbability, Math.Min(0.99, p))
+        End Function
+
+        ''' <summary>The first re-call window: the operator's reaction time, 2.8 to 4.2 s at 25 WPM (a
+        ''' skilled operator at the short end), scaled with the speed, never under 2.4 s.</summary>
+        Friend Shared Function FirstReplyWindowMsFor(skill As Integer, speedScale As Double) As Integer
+            Dim center = 3400 + (2 - Math.Max(1, Math.Min(3, skill))) * 300
+            Dim ms = (center + (_rnd.NextDouble() * 2.0 - 1.0) * 300) * speedScale
+            Return CInt(Math.Max(2400, ms))
+        End Function
+
+        ''' <summary>A caller's pitch: spread around the user's, at most 150 Hz off.</summary>
+        Friend Shared Function RandomCallerPitchHz(centerHz As Double, level As QsoLevelPreset, rnd As Random) As Double
+            Dim spread = If(level IsNot Nothing AndAlso level.Id = QsoLevelPreset.BeginnerId, 60.0, 150.0)
+            Return centerHz + (rnd.NextDouble() * 2.0 - 1.0) * spread
+        End Function
+
+        ''' <summary>When a silent user gets the next nudge from this caller, by the policy.</summary>
+        Friend Function NextNudgeDelayMs(caller As ClassContestCaller) As Integer
+            Return _cfg.Policy.SilenceNudgeDelayMs(caller.QuietNudges, Not caller.Op.HasSentExchange, _rnd)
+        End Function
+
+        ''' <summary>What a caller repeats to a silent user: its whole last over, with the user's call
+        ''' (as it copied it) in front.</summary>
+        Friend Function SilenceNudgeText(caller As ClassContestCaller) As String
+            If caller Is Nothing OrElse String.IsNullOrWhiteSpace(caller.OverText) Then Return Nothing
+            Dim heardCall = If(caller.BustedMyCall, If(caller.PartialMyCall, _cfg.UserCall))
+            Dim over = caller.OverText.Trim()
+            Return If(over.StartsWith(heardCall & " ", StringComparison.OrdinalIgnoreCase), over, heardCall & " " & over)
+        End Function
+
+        ''' <summary>A question for the part of the user's call a runner caught: a piece of it (at least
+        ''' two characters, never the whole call) and "?".</summary>
+        Friend Function MyCallQueryText() As String
+            Dim myCall = If(_cfg.UserCall, "").Trim().ToUpperInvariant()
+            If myCall.Length < 3 Then Return "?"
+            Dim length = 2 + _rnd.Next(myCall.Length - 2)
+            Dim start = _rnd.Next(myCall.Length - length + 1)
+            Return myCall.Substring(start, length) & "?"
         End Function
 
     End Class
