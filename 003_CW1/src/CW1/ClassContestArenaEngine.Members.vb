@@ -315,6 +315,53 @@ Partial Public Class ClassContestArenaEngine
 
 #End Region
 
+#Region "Own call discipline and aborts"
+
+    ''' <summary>QSOs in a row the user closed in a run without his own call.</summary>
+    Public ReadOnly Property QsosSinceOwnCall As Integer
+        Get
+            Return _qsosSinceOwnCall
+        End Get
+    End Property
+
+    Private _qsosSinceOwnCall As Integer
+
+    ''' <summary>Counts a run QSO closed without the own call (a TU, R or EE over while a caller is
+    ''' worked); the own call in the over starts the count again. The pile hears the gap.</summary>
+    Friend Sub UpdateOwnCallDiscipline(action As QsoUserActionKind, tuThenCq As Boolean, overText As String)
+        If Not EffectiveRunMode Then Return
+        If OverCarriesMyCall(overText) Then
+            _qsosSinceOwnCall = 0
+        ElseIf action = QsoUserActionKind.Tu AndAlso Not tuThenCq AndAlso _pool IsNot Nothing AndAlso _pool.HasActive Then
+            _qsosSinceOwnCall += 1
+        Else
+            Return
+        End If
+        If _pool IsNot Nothing Then _pool.OwnCallGapQsos = _qsosSinceOwnCall
+    End Sub
+
+    ''' <summary>Esc: the own transmission stops, what is queued is dropped and the sent marks roll
+    ''' back, so the next Enter sends the call and the exchange again.</summary>
+    Public Sub AbortTransmissions() Implements IQsoTrainingEngine.AbortTransmissions
+        Interlocked.Increment(_ownAbortGeneration)
+        _ownTxQueue.Clear()
+        Try
+            _router?.AbortAll()
+        Catch ex As Exception
+            LogDiagnostic("Abort failed: " & ex.Message)
+        End Try
+        ResetInterruptedTxProgress()
+    End Sub
+
+    ''' <summary>Rolls back the marks of a transmission that did not go out whole.</summary>
+    Private Sub ResetInterruptedTxProgress()
+        HisCallSent = False
+        ExchSent = False
+        TuSent = False
+    End Sub
+
+#End Region
+
 #Region "Calls"
 
     ''' <summary>How far apart two calls are: the edits (a character changed, added or dropped) from
