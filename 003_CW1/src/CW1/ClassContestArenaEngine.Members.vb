@@ -315,6 +315,69 @@ Partial Public Class ClassContestArenaEngine
 
 #End Region
 
+#Region "Settings of the run"
+
+    ''' <summary>How far (Hz) the RIT reaches, and the spread of a pile's call-in delays (ms).</summary>
+    Friend Const RigTuningMaxHz As Integer = 500
+    ''' <summary>How far from the marked run frequency a station may sit before the mark is released.</summary>
+    Friend Const KeptClearReleaseDistanceHz As Integer = 1000
+    ''' <summary>Diagnostics kept while no run log is open.</summary>
+    Private Const PendingDiagnosticsMax As Integer = 50
+
+    ''' <summary>The stations' behaviour for the session's style: conversational for the QSO styles,
+    ''' the contest policy otherwise.</summary>
+    Private ReadOnly Property StationPolicy As ClassArenaStationPolicy
+        Get
+            Dim style = _cfg?.Style
+            Return If(style IsNot Nothing AndAlso Not style.IsContest, ClassArenaStationPolicy.ForStyle(style), ClassArenaStationPolicy.Contest)
+        End Get
+    End Property
+
+    ''' <summary>Enter sends what the QSO needs next (ESM).</summary>
+    Public Property EsmEnabled As Boolean = True
+
+    ' When the auto-mode idle watch comes due.
+    Private _autoIdle As DateTime = DateTime.MaxValue
+
+    ''' <summary>Whether the idle watch on this operator is due.</summary>
+    Private Shared Function DueNow(watched As ClassQsoSimOperator, dueUtc As DateTime) As Boolean
+        Return watched IsNot Nothing AndAlso DateTime.UtcNow >= dueUtc
+    End Function
+
+    ''' <summary>Shows the user's own over in the conversation.</summary>
+    Private Sub ShowOwnInTx(text As String)
+        If String.IsNullOrWhiteSpace(text) Then Return
+        RaiseEvent ConversationAppend(QsoConversationKind.OwnTx, text)
+    End Sub
+
+    ''' <summary>The user's speed: PgUp/PgDn (by the user) or what the keyer or logger reports.</summary>
+    Public Sub SetOwnWpm(wpm As Integer, byUser As Boolean)
+        If _cfg Is Nothing OrElse wpm < 5 OrElse wpm > 99 OrElse wpm = _cfg.Wpm Then Return
+        _cfg.Wpm = wpm
+        If _router IsNot Nothing Then _router.OwnWpm = wpm
+        LogLine("··", $"OWN SPEED {wpm} WPM" & If(byUser, "", " (REPORTED)"))
+        If Not byUser Then Post(Sub() ApplyWpm(wpm))
+    End Sub
+
+    ''' <summary>Tells the window the speed the session took over.</summary>
+    Private Sub ApplyWpm(wpm As Integer)
+        RaiseEvent OwnWpmAdopted(wpm)
+    End Sub
+
+    ''' <summary>A band station's text as the session's style sends it.</summary>
+    Private Function DxText(body As String) As String
+        Return If(body, "").Trim()
+    End Function
+
+    ''' <summary>Where an S&amp;P station of the QSO styles is heard: on the user's RX frequency.</summary>
+    Private ReadOnly Property SpStationHz As Long
+        Get
+            Return If(_vfo IsNot Nothing, _vfo.RxHz, _nextVfoHz)
+        End Get
+    End Property
+
+#End Region
+
 #Region "Own call discipline and aborts"
 
     ''' <summary>QSOs in a row the user closed in a run without his own call.</summary>
