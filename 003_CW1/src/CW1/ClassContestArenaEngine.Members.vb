@@ -315,6 +315,83 @@ Partial Public Class ClassContestArenaEngine
 
 #End Region
 
+#Region "Logging a QSO"
+
+    ''' <summary>Logs what the user typed (the same path as TU + log).</summary>
+    Public Sub LogManually(fields As QsoEntryFieldsSnapshot)
+        LogQso(fields)
+    End Sub
+
+    ''' <summary>The caller a logged call is graded against: the one in the QSO, else the one
+    ''' completed last.</summary>
+    Private Function TruthCallerFor() As ClassContestCaller
+        Dim pool = _pool
+        Return If(pool Is Nothing, Nothing, pool.Current)
+    End Function
+
+    ''' <summary>Logs the entry: graded against the caller's truth (his call, report and exchange as
+    ''' the contest expects them), counted by the scorer, numbered and reported.</summary>
+    Private Sub LogQso(fields As QsoEntryFieldsSnapshot)
+        If fields Is Nothing OrElse String.IsNullOrWhiteSpace(fields.Callsign) Then Return
+        If IsQsoStyleSession Then
+            LogQsoStyleQso(fields)
+            Return
+        End If
+        Dim contest = If(_cfg?.Contest, ClassContestDefinition.Dxpedition())
+        Dim entry As New QsoLogEntry With {
+            .TimeUtc = DateTime.UtcNow,
+            .Callsign = fields.Callsign.Trim().ToUpperInvariant(),
+            .RstSent = If(fields.RstSent, ""),
+            .SerialSent = SerialInPlay,
+            .RstRcvd = If(fields.RstRcvd, "").Trim().ToUpperInvariant(),
+            .OpName = If(fields.OpName, "").Trim().ToUpperInvariant(),
+            .Qth = If(fields.Qth, "").Trim().ToUpperInvariant(),
+            .Comment = If(fields.Comment, "")}
+        Dim p = SentPersona(TruthCallerFor())
+        If p IsNot Nothing Then
+            entry.HasTruth = True
+            entry.TrueCall = p.Callsign.ToUpperInvariant()
+            entry.TrueRst = p.RstGiven.ToString()
+            entry.TrueName = contest.ExpectedField1(p)
+            entry.TrueQth = contest.ExpectedField2(p)
+            entry.CallOk = entry.Callsign = entry.TrueCall
+            entry.RstOk = Not contest.UsesRst OrElse NormalizeRst(entry.RstRcvd) = entry.TrueRst
+            entry.NameOk = Not contest.UsesField1 OrElse ClassContestDefinition.FieldMatches(entry.OpName, entry.TrueName, contest.Field1Numeric)
+            entry.QthOk = Not contest.UsesField2 OrElse ClassContestDefinition.FieldMatches(entry.Qth, entry.TrueQth, contest.Field2Numeric)
+            If contest.IsFocContest AndAlso entry.OpName.Length = 0 AndAlso entry.Qth.Length = 0 Then
+                ' A report-only QSO with a non-member: nothing to grade but the call.
+                entry.NameOk = True
+                entry.QthOk = True
+            End If
+            If entry.CallOk AndAlso entry.RstOk AndAlso entry.NameOk AndAlso entry.QthOk Then _cleanQsos += 1
+        End If
+        entry.BandMeters = CurrentLogBandMeters()
+        SyncLock _sessionLog
+            _sessionLog.Add(entry)
+        End SyncLock
+        _scorer?.AddQso(entry)
+        _serial += 1
+        HisCallSent = False : ExchSent = False : TuSent = False
+        _lastSentHisCall = "" : _deliveredCall = "" : _exchangeDelivered = False : _tuDelivered = False
+        _deliveredLoggedCall = "" : _myCallDelivered = False
+        If _vfo IsNot Nothing Then
+            SyncLock _logFrequencies
+                _logFrequencies(entry) = _vfo.TxHz
+            End SyncLock
+        End If
+        LogLine("LOG", If(entry.HasTruth,
+            $"CALL {entry.Callsign} vs {entry.TrueCall} [{If(entry.CallOk, "OK ", "ERR")}]  RST {entry.RstRcvd}/{entry.TrueRst}  " &
+            $"EXCH '{entry.OpName}' '{entry.Qth}' / '{entry.TrueName}' '{entry.TrueQth}' [{If(entry.NameOk AndAlso entry.QthOk, "OK ", "ERR")}]",
+            $"{entry.Callsign}  (no truth — manual log)"))
+        Dim score = Me.Score, qsos = QsoCount, mults = Multipliers, rate = RatePerHour
+        Post(Sub()
+                 RaiseEvent QsoLogged(entry)
+                 RaiseEvent ScoreChanged(score, qsos, mults, rate)
+             End Sub)
+    End Sub
+
+#End Region
+
 #Region "Settings of the run"
 
     ''' <summary>How far (Hz) the RIT reaches, and the spread of a pile's call-in delays (ms).</summary>
