@@ -110,10 +110,10 @@ Partial Public Class ClassContestArenaEngine
         End Try
     End Sub
 
-    ''' <summary>m:ss of a time span.</summary>
+    ''' <summary>A time span as minutes and seconds, e.g. "12M 03S".</summary>
     Private Shared Function FormatMinSec(span As TimeSpan) As String
         Dim total = CInt(Math.Max(0, Math.Floor(span.TotalSeconds)))
-        Return $"{total \ 60}:{total Mod 60:00}"
+        Return $"{total \ 60}M {total Mod 60:00}S"
     End Function
 
 #End Region
@@ -311,6 +311,80 @@ Partial Public Class ClassContestArenaEngine
         ' A fragment without a digit is no call: it is the query for the rest.
         If Not k.Any(AddressOf Char.IsDigit) AndAlso Not k.EndsWith("?") Then Return k & "?"
         Return k
+    End Function
+
+#End Region
+
+#Region "Stopping a session"
+
+    ' When the run's time is up (DateTime.MinValue: no limit).
+    Private _sessionDeadlineUtc As DateTime = DateTime.MinValue
+    Private _lastRunCompleted As Boolean
+
+    ''' <summary>Whether the last run reached its time, rather than being stopped before.</summary>
+    Public ReadOnly Property LastRunCompleted As Boolean
+        Get
+            Return _lastRunCompleted
+        End Get
+    End Property
+
+    ''' <summary>Ends the session: the clock freezes (at the deadline for a run that reached it), the
+    ''' stations stop and the summary goes out once. A Stop without a session does nothing.</summary>
+    Public Sub StopSession()
+        If Not _IsRunning Then Return
+        Dim nowUtc = DateTime.UtcNow
+        Dim completed = _sessionDeadlineUtc <> DateTime.MinValue AndAlso nowUtc >= _sessionDeadlineUtc
+        _lastRunCompleted = completed
+        _lastSessionEndUtc = If(completed AndAlso _sessionDeadlineUtc > _sessionStartUtc, _sessionDeadlineUtc, nowUtc)
+        _IsRunning = False
+        Try
+            _sessionCts?.Cancel()
+            _bandCts?.Cancel()
+        Catch ex As ObjectDisposedException
+        End Try
+        Try
+            _pool?.StopAll()
+            StopSpStation()
+        Catch ex As Exception
+            LogDiagnostic("Stop failed: " & ex.Message)
+        End Try
+        Dim lines = If(IsQsoStyleSession, BuildQsoSummaryLines(), BuildContestSummaryLines(completed))
+        For Each line In lines
+            LogLine("SUM", line)
+        Next
+        _runLogPath = Nothing
+        Post(Sub()
+                 RaiseEvent SessionSummaryReady(lines)
+                 RaiseEvent SessionStateChanged()
+             End Sub)
+    End Sub
+
+    ''' <summary>The contest run's summary: QSOs and time, clean unique QSOs and dupes, the score,
+    ''' the average rates (raw and clean) and the best full minute.</summary>
+    Private Function BuildContestSummaryLines(completed As Boolean) As List(Of String)
+        Dim log As List(Of QsoLogEntry)
+        SyncLock _sessionLog
+            log = _sessionLog.ToList()
+        End SyncLock
+        Dim n = log.Count
+        Dim lines As New List(Of String) From {
+            $"{If(completed, "RUN COMPLETE", "RUN STOPPED BEFORE THE END")} — {n} QSO{If(n = 1, "", "S")} IN {FormatMinSec(SessionElapsed)}"}
+        Dim unique = log.GroupBy(Function(e) e.Callsign.ToUpperInvariant() & "|" & e.BandMeters.ToString()).Select(Function(g) g.First()).ToList()
+        Dim clean = unique.Where(Function(e) e.HasTruth AndAlso e.CallOk AndAlso e.RstOk AndAlso e.NameOk AndAlso e.QthOk).ToList()
+        Dim pct = If(unique.Count = 0, 0, CInt(Math.Round(100.0 * clean.Count / unique.Count)))
+        lines.Add($"CLEAN {clean.Count}/{unique.Count} ({pct}%) · DUPES {n - unique.Count}")
+        If _scorer IsNot Nothing Then lines.Add($"SCORE {Score} ({VerifiedScore} VERIFIED) · {Multipliers} MULT")
+        Dim hours = Math.Max(1.0 / 60.0, SessionElapsed.TotalHours)
+        lines.Add($"AVERAGE {CInt(unique.Count / hours)}/H · CLEAN AVERAGE {CInt(clean.Count / hours)}/H")
+        Dim bestMinute = 0
+        For Each e In log
+            Dim t0 = e.TimeUtc
+            bestMinute = Math.Max(bestMinute, log.Where(Function(x) x.TimeUtc >= t0 AndAlso x.TimeUtc < t0.AddMinutes(1)).Count())
+        Next
+        lines.Add($"BEST FULL MINUTE {bestMinute} QSO{If(bestMinute = 1, "", "S")}")
+        Dim nextStep = ClassArenaDebrief.NextStepForContest(If(_cfg Is Nothing, ContestArenaMode.SingleCalls, _cfg.Mode), If(_cfg Is Nothing, 0, _cfg.Wpm), log)
+        If nextStep.Length > 0 Then lines.Add(nextStep)
+        Return lines
     End Function
 
 #End Region
