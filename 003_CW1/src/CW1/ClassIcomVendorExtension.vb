@@ -173,18 +173,26 @@ Public Class ClassIcomVendorExtension
         Return reply IsNot Nothing AndAlso IsCivAcknowledged(reply)
     End Function
 
-    ''' <summary>Switches a 16 xx function (DIGI-SEL, IP+) and returns whether the rig acknowledged it.</summary>
-    Public Async Function SetFunctionSwitchAsync(hub As ClassRigctldCommandHub, subCommand As Byte, switchOn As Boolean) As Task(Of Boolean)
-        If hub Is Nothing OrElse Not _civAddr.HasValue Then Return False
-        Dim request = BuildFunctionSwitchFrame(_civAddr.Value, subCommand, switchOn)
-        Dim reply = Await SendFrameAsync(hub, request, request.Length + 6).ConfigureAwait(False)
-        Return reply IsNot Nothing AndAlso IsCivAcknowledged(reply)
+    Public Function SetDigiSelEnabledAsync(hub As ClassRigctldCommandHub, enabled As Boolean) As Task(Of Boolean)
+        Return SetFunctionSwitchAsync(hub, DigiSelSubCommand, enabled)
     End Function
 
-    Public Async Function ReadFunctionSwitchAsync(hub As ClassRigctldCommandHub, subCommand As Byte) As Task(Of Boolean?)
-        If hub Is Nothing OrElse Not _civAddr.HasValue Then Return Nothing
-        Dim request = Frame(_civAddr.Value, {&H16, subCommand})
-        Return ParseFunctionSwitchReply(Await SendRawAsync(hub, request, request.Length + 8).ConfigureAwait(False), _civAddr.Value, subCommand)
+    Public Function SetIpPlusAsync(hub As ClassRigctldCommandHub, enabled As Boolean) As Task(Of Boolean)
+        Return SetFunctionSwitchAsync(hub, IpPlusSubCommand, enabled)
+    End Function
+
+    Public Function ReadIpPlusAsync(hub As ClassRigctldCommandHub) As Task(Of Boolean?)
+        Return ReadFunctionSwitchAsync(hub, IpPlusSubCommand)
+    End Function
+
+    ''' <summary>DIGI-SEL on or off and its shift; Nothing unless the radio answered both.</summary>
+    Public Async Function ReadDigiSelAsync(hub As ClassRigctldCommandHub) As Task(Of (Enabled As Boolean, Shift As Integer)?)
+        Dim enabled = Await ReadFunctionSwitchAsync(hub, DigiSelSubCommand).ConfigureAwait(False)
+        If Not enabled.HasValue Then Return Nothing
+        Dim request = Frame(_civAddr.Value, {&H14, &H13})
+        Dim shift = ParseDigiSelShiftReply(Await SendRawAsync(hub, request, request.Length + 9).ConfigureAwait(False), _civAddr.Value)
+        If Not shift.HasValue Then Return Nothing
+        Return (enabled.Value, shift.Value)
     End Function
 
     Public Async Function SetDigiSelShiftAsync(hub As ClassRigctldCommandHub, center As Integer) As Task(Of Boolean)
@@ -195,10 +203,18 @@ Public Class ClassIcomVendorExtension
         Return reply IsNot Nothing AndAlso IsCivAcknowledged(reply)
     End Function
 
-    Public Async Function ReadDigiSelShiftAsync(hub As ClassRigctldCommandHub) As Task(Of Integer?)
+    ''' <summary>Switches a 16 xx function (DIGI-SEL, IP+) and returns whether the rig acknowledged it.</summary>
+    Private Async Function SetFunctionSwitchAsync(hub As ClassRigctldCommandHub, subCommand As Byte, switchOn As Boolean) As Task(Of Boolean)
+        If hub Is Nothing OrElse Not _civAddr.HasValue Then Return False
+        Dim request = BuildFunctionSwitchFrame(_civAddr.Value, subCommand, switchOn)
+        Dim reply = Await SendFrameAsync(hub, request, request.Length + 6).ConfigureAwait(False)
+        Return reply IsNot Nothing AndAlso IsCivAcknowledged(reply)
+    End Function
+
+    Private Async Function ReadFunctionSwitchAsync(hub As ClassRigctldCommandHub, subCommand As Byte) As Task(Of Boolean?)
         If hub Is Nothing OrElse Not _civAddr.HasValue Then Return Nothing
-        Dim request = Frame(_civAddr.Value, {&H14, &H13})
-        Return ParseDigiSelShiftReply(Await SendRawAsync(hub, request, request.Length + 9).ConfigureAwait(False), _civAddr.Value)
+        Dim request = Frame(_civAddr.Value, {&H16, subCommand})
+        Return ParseFunctionSwitchReply(Await SendRawAsync(hub, request, request.Length + 8).ConfigureAwait(False), _civAddr.Value, subCommand)
     End Function
 
     ''' <summary>Sends a frame as rigctld escapes (\0xFE...) and returns rigctld's reply text as bytes.</summary>

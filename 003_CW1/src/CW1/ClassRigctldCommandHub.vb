@@ -71,7 +71,6 @@ Public Class ClassRigctldCommandHub
     Private _ptt As Boolean
     Private ReadOnly _graceUntil As New Dictionary(Of String, DateTime)
 
-    Private _caps As ClassDumpCapsInfo
     Private _targetable As String
     Private _maxRitHz As Integer
     Private _maxXitHz As Integer
@@ -143,7 +142,6 @@ Public Class ClassRigctldCommandHub
             _splitState = 0
             _ptt = False
             _graceUntil.Clear()
-            _caps = Nothing
             _targetable = Nothing
             _maxRitHz = 0 : _maxXitHz = 0
             _vendor = Nothing
@@ -407,7 +405,6 @@ Public Class ClassRigctldCommandHub
         Next
         Dim vendor = CreateVendorExtensions().Where(Function(e) e.Matches(info)).OrderByDescending(Function(e) e.Priority).FirstOrDefault()
         SyncLock _sync
-            _caps = info
             _targetable = targetable
             _maxRitHz = maxRit
             _maxXitHz = maxXit
@@ -429,11 +426,6 @@ Public Class ClassRigctldCommandHub
 
     Public Function GetVendorExtension() As IRigVendorExtension
         Return _vendor
-    End Function
-
-    ''' <summary>The rig of the last caps dump, Nothing before one.</summary>
-    Public Function GetDumpCaps() As ClassDumpCapsInfo
-        Return _caps
     End Function
 
     Public Sub LogVendorExtensionEvent(extensionKey As String, eventTag As String, detail As String)
