@@ -3,11 +3,11 @@ Namespace CW1
 ''' The per-user data folder of the app: %LOCALAPPDATA%\OpenShack. Every store keeps its files
 ''' below it.
 ''' </summary>
-Public Module ClassAppDataPaths
+Public NotInheritable Class ClassAppDataPaths
 
-    Public Function GetRoot() As String
+    Public Shared Function GetRoot() As String
         Return IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "OpenShack")
     End Function
 
-End Module
+End Class
 End Namespace

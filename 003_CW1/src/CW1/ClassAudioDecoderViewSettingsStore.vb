@@ -6,7 +6,7 @@ Namespace CW1
 ''' %LOCALAPPDATA%\OpenShack\AudioDecoderView.json. Read failures give defaults; write failures
 ''' are ignored.
 ''' </summary>
-Public Module ClassAudioDecoderViewSettingsStore
+Public NotInheritable Class ClassAudioDecoderViewSettingsStore
 
     Private Class ViewState
         Public Property Mode As Integer = -1
@@ -15,13 +15,13 @@ Public Module ClassAudioDecoderViewSettingsStore
         Public Property TextHeight As Integer
     End Class
 
-    Private ReadOnly Property FilePath As String
+    Private Shared ReadOnly Property FilePath As String
         Get
             Return IO.Path.Combine(ClassAppDataPaths.GetRoot(), "AudioDecoderView.json")
         End Get
     End Property
 
-    Private Function LoadState() As ViewState
+    Private Shared Function LoadState() As ViewState
         Try
             If IO.File.Exists(FilePath) Then
                 Dim state = JsonConvert.DeserializeObject(Of ViewState)(IO.File.ReadAllText(FilePath))
@@ -32,7 +32,7 @@ Public Module ClassAudioDecoderViewSettingsStore
         Return New ViewState()
     End Function
 
-    Private Sub WriteState(state As ViewState)
+    Private Shared Sub WriteState(state As ViewState)
         Try
             IO.Directory.CreateDirectory(ClassAppDataPaths.GetRoot())
             IO.File.WriteAllText(FilePath, JsonConvert.SerializeObject(state, Formatting.Indented))
@@ -40,27 +40,27 @@ Public Module ClassAudioDecoderViewSettingsStore
         End Try
     End Sub
 
-    Public Function LoadMode(defaultMode As Integer) As Integer
+    Public Shared Function LoadMode(defaultMode As Integer) As Integer
         Dim state = LoadState()
         Return If(state.Mode < 0, defaultMode, state.Mode)
     End Function
 
-    Public Function LoadSettingsCollapsed() As Boolean
+    Public Shared Function LoadSettingsCollapsed() As Boolean
         Return LoadState().SettingsCollapsed
     End Function
 
-    Public Sub SaveSettingsCollapsed(collapsed As Boolean)
+    Public Shared Sub SaveSettingsCollapsed(collapsed As Boolean)
         Dim state = LoadState()
         state.SettingsCollapsed = collapsed
         WriteState(state)
     End Sub
 
-    Public Sub SaveTextSize(width As Integer, height As Integer)
+    Public Shared Sub SaveTextSize(width As Integer, height As Integer)
         Dim state = LoadState()
         state.TextWidth = width
         state.TextHeight = height
         WriteState(state)
     End Sub
 
-End Module
+End Class
 End Namespace

@@ -1,12 +1,12 @@
 Namespace CW1
 ''' <summary>Desktop shortcut that starts OpenShack straight into CW Link; kept current like the Remote one.</summary>
-Public Module ClassCwLinkShortcutManager
+Public NotInheritable Class ClassCwLinkShortcutManager
 
     Private Const ShortcutName As String = "OpenShack CW Link.lnk"
 
-    Public Sub RefreshExistingShortcuts()
+    Public Shared Sub RefreshExistingShortcuts()
         ClassRemoteShortcutManager.RefreshShortcut(ShortcutName, "--cwlink")
     End Sub
 
-End Module
+End Class
 End Namespace

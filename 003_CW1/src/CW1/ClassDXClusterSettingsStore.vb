@@ -5,15 +5,15 @@ Namespace CW1
 ''' DX Cluster window settings in %LOCALAPPDATA%\OpenShack\dxcluster.json. A missing or unreadable
 ''' file gives the defaults.
 ''' </summary>
-Public Module ClassDXClusterSettingsStore
+Public NotInheritable Class ClassDXClusterSettingsStore
 
-    Private ReadOnly Property FilePath As String
+    Private Shared ReadOnly Property FilePath As String
         Get
             Return IO.Path.Combine(ClassAppDataPaths.GetRoot(), "dxcluster.json")
         End Get
     End Property
 
-    Public Function LoadSettings() As DXClusterSettings
+    Public Shared Function LoadSettings() As DXClusterSettings
         Try
             If IO.File.Exists(FilePath) Then
                 Dim settings = JsonConvert.DeserializeObject(Of DXClusterSettings)(IO.File.ReadAllText(FilePath),
@@ -29,7 +29,7 @@ Public Module ClassDXClusterSettingsStore
         Return New DXClusterSettings()
     End Function
 
-    Public Sub SaveSettings(settings As DXClusterSettings)
+    Public Shared Sub SaveSettings(settings As DXClusterSettings)
         Try
             IO.Directory.CreateDirectory(ClassAppDataPaths.GetRoot())
             IO.File.WriteAllText(FilePath, JsonConvert.SerializeObject(settings, Formatting.Indented))
@@ -41,7 +41,7 @@ Public Module ClassDXClusterSettingsStore
     ''' The servers every user gets: the OpenShack spot feed, when the backend profile names one.
     ''' Fresh objects each call, so the window may change them.
     ''' </summary>
-    Public Function GetPredefinedServers() As List(Of DXClusterServer)
+    Public Shared Function GetPredefinedServers() As List(Of DXClusterServer)
         Dim servers As New List(Of DXClusterServer)()
         Dim feedUrl As String = ClassBackendProfileProvider.GetEffectiveProfile().SpotFeedUrl
         If Not String.IsNullOrWhiteSpace(feedUrl) Then
@@ -50,5 +50,5 @@ Public Module ClassDXClusterSettingsStore
         Return servers
     End Function
 
-End Module
+End Class
 End Namespace

@@ -8,100 +8,103 @@ Namespace CW1
 ''' %LOCALAPPDATA%\OpenShack\settings.json. The file is read once on first use; Save writes every
 ''' property back. A missing or unreadable file, or a value of the wrong type, leaves the default.
 ''' </summary>
-Public Module ClassGeneralSettingsStore
+Public NotInheritable Class ClassGeneralSettingsStore
 
     ' --- Box / hardware ---
-    Public Property DoNotUseRENREDEXBox As Boolean = False
+    Public Shared Property DoNotUseRENREDEXBox As Boolean = False
     ''' <summary>The Box's COM port number as text, e.g. "5" for COM5.</summary>
-    Public Property ComboBoxLocalKeyerComPort As String = ""
-    Public Property HardwareConnectThroughNetwork As Boolean = False
-    Public Property HardwareIPAddress As String = ""
-    Public Property CwWorldAppsCwPttOutEnabled As Boolean = False
-    Public Property CwWinkeyProxyEnabled As Boolean = False
-    Public Property CwWinkeyProxyComPort As String = ""
+    Public Shared Property ComboBoxLocalKeyerComPort As String = ""
+    Public Shared Property HardwareConnectThroughNetwork As Boolean = False
+    Public Shared Property HardwareIPAddress As String = ""
+    Public Shared Property CwWorldAppsCwPttOutEnabled As Boolean = False
+    Public Shared Property CwWinkeyProxyEnabled As Boolean = False
+    Public Shared Property CwWinkeyProxyComPort As String = ""
 
     ' --- Audio ---
-    Public Property PCAudioOutputDeviceId As String = ""
-    Public Property PCAudioOutputDeviceName As String = ""
-    Public Property PCAudioExplicitDefault As Boolean = False
-    Public Property MorseFrequency As UInteger = 700UI
-    Public Property MicrophoneConsentPrimed As Boolean = False
-    Public Property AudioDecoderMyCall As String = ""
+    Public Shared Property PCAudioOutputDeviceId As String = ""
+    Public Shared Property PCAudioOutputDeviceName As String = ""
+    Public Shared Property PCAudioExplicitDefault As Boolean = False
+    Public Shared Property MorseFrequency As UInteger = 700UI
+    Public Shared Property MicrophoneConsentPrimed As Boolean = False
+    Public Shared Property AudioDecoderMyCall As String = ""
 
     ' --- Chat ---
-    Public Property ChatApiUrl As String = ""
-    Public Property ChatApiKey As String = ""
-    Public Property ChatModel As String = ""
-    Public Property ChatInitialPrompt As String = ""
-    Public Property ChatCallsign As String = ""
-    Public Property ChatTotalChats As Integer = 0
-    Public Property FormChatFrequency As UInteger = 700UI
-    Public Property FormChatWPM As UInteger = 20UI
-    Public Property FormChatFarnsworthWPM As UInteger = 0UI
-    Public Property FormChatPlayMessagesAsCw As Boolean = False
+    Public Shared Property ChatApiUrl As String = ""
+    Public Shared Property ChatApiKey As String = ""
+    Public Shared Property ChatModel As String = ""
+    Public Shared Property ChatInitialPrompt As String = ""
+    Public Shared Property ChatCallsign As String = ""
+    Public Shared Property ChatTotalChats As Integer = 0
+    Public Shared Property FormChatFrequency As UInteger = 700UI
+    Public Shared Property FormChatWPM As UInteger = 20UI
+    Public Shared Property FormChatFarnsworthWPM As UInteger = 0UI
+    Public Shared Property FormChatPlayMessagesAsCw As Boolean = False
 
     ' --- Trainers ---
-    Public Property RecordingTimeSeconds As Integer = 60
-    Public Property TxIaruHstRules As Boolean = False
-    Public Property TxLiveResultsOnTop As Boolean = False
-    Public Property TxReferenceOnTop As Boolean = False
-    Public Property MetricsOnTop As Boolean = False
-    Public Property TxReplaySlowFactor As Integer = 1
-    Public Property RxGroupsCategory As String = ""
-    Public Property RxGroupsSpeed As Integer = 0
-    Public Property RxGroupsFarnsworthCpm As Integer = 0
-    Public Property RxGroupsUseBoxAudio As Boolean = False
-    Public Property WPMStartSpeed As UInteger = 0UI
-    Public Property RufzXPTXLastDuration As UInteger = 0UI
-    Public Property RufzXPTimeOut As UInteger = 0UI
-    Public Property RufzXPWaitTime As UInteger = 0UI
-    Public Property RufzXPcmbWPMplus As Integer = 0
-    Public Property RufzXPcmbWPMinus As Integer = 0
-    Public Property RufzXPcmbSuccessConsecutivePlus As Integer = 0
-    Public Property RufzXPcmbMissesConsecutiveMinus As Integer = 0
-    Public Property RufzXPcmbCallRepeats As Integer = 0
+    Public Shared Property RecordingTimeSeconds As Integer = 60
+    Public Shared Property TxIaruHstRules As Boolean = False
+    Public Shared Property TxLiveResultsOnTop As Boolean = False
+    Public Shared Property TxReferenceOnTop As Boolean = False
+    Public Shared Property MetricsOnTop As Boolean = False
+    Public Shared Property TxReplaySlowFactor As Integer = 1
+    Public Shared Property RxGroupsCategory As String = ""
+    Public Shared Property RxGroupsSpeed As Integer = 0
+    Public Shared Property RxGroupsFarnsworthCpm As Integer = 0
+    Public Shared Property RxGroupsUseBoxAudio As Boolean = False
+    Public Shared Property WPMStartSpeed As UInteger = 0UI
+    Public Shared Property RufzXPTXLastDuration As UInteger = 0UI
+    Public Shared Property RufzXPTimeOut As UInteger = 0UI
+    Public Shared Property RufzXPWaitTime As UInteger = 0UI
+    Public Shared Property RufzXPcmbWPMplus As Integer = 0
+    Public Shared Property RufzXPcmbWPMinus As Integer = 0
+    Public Shared Property RufzXPcmbSuccessConsecutivePlus As Integer = 0
+    Public Shared Property RufzXPcmbMissesConsecutiveMinus As Integer = 0
+    Public Shared Property RufzXPcmbCallRepeats As Integer = 0
 
     ' --- Competition mode ---
-    Public Property CompetitionModeEnabled As Boolean = False
-    Public Property CompetitionCallsign As String = ""
-    Public Property CompEnableTx As Boolean = True
-    Public Property CompEnableQualityRx As Boolean = True
-    Public Property CompEnableListening As Boolean = True
-    Public Property CompEnableRufzXP As Boolean = True
-    Public Property CompEnablePileUp As Boolean = True
-    Public Property CompEnableNewcomer As Boolean = True
-    Public Property CompMaxAttempts As Integer = 1
-    Public Property CompPileUpDurationMinutes As Integer = 5
-    Public Property CompPileUpSimultaneous As Integer = 3
-    Public Property CompPileUpRepetitions As Integer = 1
-    Public Property CompPileUpBaseWpm As Integer = 25
+    Public Shared Property CompetitionModeEnabled As Boolean = False
+    Public Shared Property CompetitionCallsign As String = ""
+    Public Shared Property CompEnableTx As Boolean = True
+    Public Shared Property CompEnableQualityRx As Boolean = True
+    Public Shared Property CompEnableListening As Boolean = True
+    Public Shared Property CompEnableRufzXP As Boolean = True
+    Public Shared Property CompEnablePileUp As Boolean = True
+    Public Shared Property CompEnableNewcomer As Boolean = True
+    Public Shared Property CompMaxAttempts As Integer = 1
+    Public Shared Property CompPileUpDurationMinutes As Integer = 5
+    Public Shared Property CompPileUpSimultaneous As Integer = 3
+    Public Shared Property CompPileUpRepetitions As Integer = 1
+    Public Shared Property CompPileUpBaseWpm As Integer = 25
+
+    ''' <summary>The home screen's welcome card was closed with "don't show again".</summary>
+    Public Shared Property WelcomeCardDismissed As Boolean = False
 
     ' --- Servers and data ---
     ''' <summary>Use the backend profile file in the app-data folder instead of the built-in one.</summary>
-    Public Property UseCustomServers As Boolean = False
-    Public Property RemoteRelayRegion As String = ""
-    Public Property RemoteVfoKnobEnabled As Boolean = True
-    Public Property ScpAutoUpdate As Boolean = False
-    Public Property ScpLastDownloadUtc As String = ""
+    Public Shared Property UseCustomServers As Boolean = False
+    Public Shared Property RemoteRelayRegion As String = ""
+    Public Shared Property RemoteVfoKnobEnabled As Boolean = True
+    Public Shared Property ScpAutoUpdate As Boolean = False
+    Public Shared Property ScpLastDownloadUtc As String = ""
 
     ''' <summary>While True, Save writes nothing, so tests leave the user's file alone.</summary>
     <JsonIgnore>
-    Public Property SuspendDiskWritesForTests As Boolean = False
+    Public Shared Property SuspendDiskWritesForTests As Boolean = False
 
-    Public ReadOnly Property FilePath As String
+    Public Shared ReadOnly Property FilePath As String
         Get
             Return IO.Path.Combine(ClassAppDataPaths.GetRoot(), "settings.json")
         End Get
     End Property
 
-    Private ReadOnly _sync As New Object()
+    Private Shared ReadOnly _sync As New Object()
 
-    Private Function StoredProperties() As IEnumerable(Of PropertyInfo)
+    Private Shared Function StoredProperties() As IEnumerable(Of PropertyInfo)
         Return GetType(ClassGeneralSettingsStore).GetProperties(BindingFlags.Public Or BindingFlags.Static).
             Where(Function(p) p.CanWrite AndAlso p.GetCustomAttribute(Of JsonIgnoreAttribute)() Is Nothing)
     End Function
 
-    Sub New()
+    Shared Sub New()
         Try
             If Not IO.File.Exists(FilePath) Then Return
             Dim data = JObject.Parse(IO.File.ReadAllText(FilePath))
@@ -119,7 +122,7 @@ Public Module ClassGeneralSettingsStore
     End Sub
 
     ''' <summary>Writes all settings; a failed write leaves the old file.</summary>
-    Public Sub Save()
+    Public Shared Sub Save()
         If SuspendDiskWritesForTests Then Return
         SyncLock _sync
             Try
@@ -138,5 +141,5 @@ Public Module ClassGeneralSettingsStore
         End SyncLock
     End Sub
 
-End Module
+End Class
 End Namespace

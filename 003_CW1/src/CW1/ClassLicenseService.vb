@@ -44,6 +44,8 @@ Public Class ClassLicenseService
     Public ReadOnly Property LastRefreshReachedServer As Boolean
     ''' <summary>True when the last refresh reported a licence activated by it (e.g. one bound to a newly found Box).</summary>
     Public ReadOnly Property WasJustActivated As Boolean
+    ''' <summary>True when the last refresh said this machine's licence seat went to another machine.</summary>
+    Public ReadOnly Property WasDisplaced As Boolean
 
     Public ReadOnly Property Licenses As IReadOnlyList(Of HeldLicense)
         Get
@@ -137,6 +139,7 @@ Public Class ClassLicenseService
         Dim answer = Await PostAsync("refresh", New JObject From {{"machine_id", MachineId}, {"device_mac", If(deviceMac, "")}})
         _LastRefreshReachedServer = answer IsNot Nothing
         _WasJustActivated = answer IsNot Nothing AndAlso CBool(If(answer("just_activated"), False))
+        _WasDisplaced = answer IsNot Nothing AndAlso CBool(If(answer("displaced"), False))
         ApplyLicenses(answer)
     End Function
 

@@ -3,9 +3,9 @@ Namespace CW1
 ''' Start-up rule for a program started from a network share: a UNC working directory is replaced
 ''' with the local app-data folder, since relative paths and child processes fail on it.
 ''' </summary>
-Public Module ClassNetworkPathPolicy
+Public NotInheritable Class ClassNetworkPathPolicy
 
-    Public Sub InitializeAtStartup()
+    Public Shared Sub InitializeAtStartup()
         Dim current As String = Environment.CurrentDirectory
         If current.StartsWith("\\", StringComparison.Ordinal) Then
             IO.Directory.CreateDirectory(ClassAppDataPaths.GetRoot())
@@ -13,5 +13,5 @@ Public Module ClassNetworkPathPolicy
         End If
     End Sub
 
-End Module
+End Class
 End Namespace

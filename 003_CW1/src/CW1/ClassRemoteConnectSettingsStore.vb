@@ -10,18 +10,18 @@ Namespace CW1
 ''' costs only that property; a file that is no settings object at all is kept aside as
 ''' remote-connect.json.&lt;stamp&gt;.corrupt and the defaults are used.
 ''' </summary>
-Public Module ClassRemoteConnectSettingsStore
+Public NotInheritable Class ClassRemoteConnectSettingsStore
 
     Private Const CorruptBackupsKept As Integer = 5
 
-    Public ReadOnly Property FilePath As String
+    Public Shared ReadOnly Property FilePath As String
         Get
             Return Path.Combine(ClassAppDataPaths.GetRoot(), "remote-connect.json")
         End Get
     End Property
 
     ''' <summary>The stored settings, or fresh defaults when there are none or they are refused.</summary>
-    Public Function Load() As ClassRemoteConnectSettings
+    Public Shared Function Load() As ClassRemoteConnectSettings
         Dim content As String = Nothing
         If Not File.Exists(FilePath) OrElse Not TryReadAllText(FilePath, 10, 100, content) Then
             Return New ClassRemoteConnectSettings()
@@ -37,7 +37,7 @@ Public Module ClassRemoteConnectSettingsStore
         Return New ClassRemoteConnectSettings()
     End Function
 
-    Public Sub Save(settings As ClassRemoteConnectSettings)
+    Public Shared Sub Save(settings As ClassRemoteConnectSettings)
         Directory.CreateDirectory(ClassAppDataPaths.GetRoot())
         Dim tmp = FilePath & ".tmp"
         File.WriteAllText(tmp, JsonConvert.SerializeObject(settings, Formatting.Indented))
@@ -50,7 +50,7 @@ Public Module ClassRemoteConnectSettingsStore
     ''' default and its path is added to skipped (when given); unknown keys are ignored. Text that
     ''' is not exactly one JSON object gives Nothing and a reason that repeats no value.
     ''' </summary>
-    Public Function ParseSettings(json As String, skipped As List(Of String), ByRef problem As String) As ClassRemoteConnectSettings
+    Public Shared Function ParseSettings(json As String, skipped As List(Of String), ByRef problem As String) As ClassRemoteConnectSettings
         problem = ""
         Dim root As JToken
         Try
@@ -78,7 +78,7 @@ Public Module ClassRemoteConnectSettingsStore
     End Function
 
     ''' <summary>Copies the stored values that the settings form has no control for into the form's copy.</summary>
-    Public Sub CopySettingsWithoutControls(stored As ClassRemoteConnectSettings, target As ClassRemoteConnectSettings)
+    Public Shared Sub CopySettingsWithoutControls(stored As ClassRemoteConnectSettings, target As ClassRemoteConnectSettings)
         If stored Is Nothing OrElse target Is Nothing OrElse stored.Waterfall Is Nothing OrElse target.Waterfall Is Nothing Then Return
         target.Waterfall.SpectrumPanelHeightPx = stored.Waterfall.SpectrumPanelHeightPx
         target.Waterfall.OperatorPreferredBandwidthHz = stored.Waterfall.OperatorPreferredBandwidthHz
@@ -90,7 +90,7 @@ Public Module ClassRemoteConnectSettingsStore
     End Sub
 
     ''' <summary>Reads the whole file, retrying while another program holds it locked.</summary>
-    Public Function TryReadAllText(fileName As String, attempts As Integer, delayMs As Integer, ByRef content As String) As Boolean
+    Public Shared Function TryReadAllText(fileName As String, attempts As Integer, delayMs As Integer, ByRef content As String) As Boolean
         For attempt As Integer = 1 To Math.Max(1, attempts)
             Try
                 Using stream As New FileStream(fileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete),
@@ -106,7 +106,7 @@ Public Module ClassRemoteConnectSettingsStore
     End Function
 
     ''' <summary>Keeps the newest (by name) corrupt backups in the folder and deletes the rest.</summary>
-    Public Sub PruneCorruptBackups(folder As String, keep As Integer)
+    Public Shared Sub PruneCorruptBackups(folder As String, keep As Integer)
         Dim backups = Directory.GetFiles(folder, "*.corrupt").
             OrderByDescending(Function(f) Path.GetFileName(f), StringComparer.Ordinal).
             Skip(Math.Max(0, keep))
@@ -118,5 +118,5 @@ Public Module ClassRemoteConnectSettingsStore
         Next
     End Sub
 
-End Module
+End Class
 End Namespace

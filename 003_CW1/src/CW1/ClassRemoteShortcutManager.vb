@@ -3,16 +3,16 @@ Namespace CW1
 ''' Desktop shortcut that starts OpenShack straight into Remote Station. After an update moves the
 ''' program, an existing shortcut is pointed at the running program again; none is created here.
 ''' </summary>
-Public Module ClassRemoteShortcutManager
+Public NotInheritable Class ClassRemoteShortcutManager
 
     Private Const ShortcutName As String = "OpenShack Remote Station.lnk"
 
-    Public Sub RefreshExistingShortcuts()
+    Public Shared Sub RefreshExistingShortcuts()
         RefreshShortcut(ShortcutName, "--remote")
     End Sub
 
     ''' <summary>Re-targets the desktop shortcut of that name, when it exists, through the Windows shell.</summary>
-    Friend Sub RefreshShortcut(fileName As String, arguments As String)
+    Friend Shared Sub RefreshShortcut(fileName As String, arguments As String)
         Dim path As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory), fileName)
         If Not IO.File.Exists(path) Then Return
         Dim shell As Object = CreateObject("WScript.Shell")
@@ -23,5 +23,5 @@ Public Module ClassRemoteShortcutManager
         link.Save()
     End Sub
 
-End Module
+End Class
 End Namespace

@@ -3,12 +3,12 @@ Namespace CW1
 ''' Copies the third-party notices that ship beside the program into the app-data folder, where
 ''' About opens them.
 ''' </summary>
-Public Module ClassThirdPartyNotices
+Public NotInheritable Class ClassThirdPartyNotices
 
     Private Const FileName As String = "THIRD-PARTY-NOTICES.txt"
 
     ''' <summary>Returns the deployed file's path; it exists only when the build ships the file.</summary>
-    Public Function EnsureDeployed() As String
+    Public Shared Function EnsureDeployed() As String
         Dim source As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, FileName)
         Dim target As String = IO.Path.Combine(ClassAppDataPaths.GetRoot(), FileName)
         If IO.File.Exists(source) AndAlso
@@ -19,5 +19,5 @@ Public Module ClassThirdPartyNotices
         Return target
     End Function
 
-End Module
+End Class
 End Namespace

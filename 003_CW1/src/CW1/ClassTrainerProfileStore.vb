@@ -2,17 +2,17 @@ Imports System.Text.Json
 
 Namespace CW1
 ''' <summary>Trainer profiles, one JSON file per profile id in %LOCALAPPDATA%\OpenShack\Trainer.</summary>
-Public Module ClassTrainerProfileStore
+Public NotInheritable Class ClassTrainerProfileStore
 
-    Private ReadOnly JsonOptions As New JsonSerializerOptions With {.WriteIndented = True}
+    Private Shared ReadOnly JsonOptions As New JsonSerializerOptions With {.WriteIndented = True}
 
-    Private Function GetProfilePath(profileId As String) As String
+    Private Shared Function GetProfilePath(profileId As String) As String
         Dim safeId As String = String.Concat(If(profileId, "default").Select(Function(c) If(IO.Path.GetInvalidFileNameChars().Contains(c), "_"c, c)))
         Return IO.Path.Combine(ClassAppDataPaths.GetRoot(), "Trainer", "profile-" & safeId & ".json")
     End Function
 
     ''' <summary>Writes the profile through a temporary file, so a failed write keeps the old one.</summary>
-    Public Sub Save(profile As ClassTrainerProfile)
+    Public Shared Sub Save(profile As ClassTrainerProfile)
         If profile Is Nothing Then Return
         Try
             Dim target = GetProfilePath(profile.Id)
@@ -24,5 +24,5 @@ Public Module ClassTrainerProfileStore
         End Try
     End Sub
 
-End Module
+End Class
 End Namespace

@@ -1,9 +1,9 @@
 Namespace CW1
 ''' <summary>Helpers for the update and download notices.</summary>
-Public Module ClassUpdateHistory
+Public NotInheritable Class ClassUpdateHistory
 
     ''' <summary>A byte count as B, KB, MB or GB with one decimal above bytes.</summary>
-    Public Function FormatByteSize(byteCount As Long) As String
+    Public Shared Function FormatByteSize(byteCount As Long) As String
         Dim units() As String = {"B", "KB", "MB", "GB"}
         Dim size As Double = byteCount
         Dim unit As Integer = 0
@@ -15,5 +15,5 @@ Public Module ClassUpdateHistory
         Return size.ToString("0.0", Globalization.CultureInfo.InvariantCulture) & " " & units(unit)
     End Function
 
-End Module
+End Class
 End Namespace

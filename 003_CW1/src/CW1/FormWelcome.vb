@@ -30,6 +30,8 @@ Namespace CW1
             NotFound
             SeveralPorts
             BoxSwitchedOff
+            FoundNotConfigured
+            FoundOnDifferentPort
         End Enum
 
         Private Const HomeScreenNote As String = "You find all of this again on the home screen."
@@ -59,6 +61,10 @@ Namespace CW1
                     Return "Several USB serial devices could be your Box. OpenShack does not try them on its own: choose the port of your Box in OpenShack Box Settings."
                 Case BoxFindOutcome.BoxSwitchedOff
                     Return "The Box is switched off in OpenShack Box Settings (Do not use OpenShack Box)."
+                Case BoxFindOutcome.FoundNotConfigured
+                    Return "A Box answered, but OpenShack is not set up to use it yet."
+                Case BoxFindOutcome.FoundOnDifferentPort
+                    Return "The Box answered on another port than the one saved in OpenShack Box Settings."
                 Case Else
                     Return ""
             End Select

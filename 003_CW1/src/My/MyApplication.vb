@@ -3,9 +3,8 @@ Imports CW1
 Namespace My
     Partial Class MyApplication
 
-        Private Sub MyApplication_ApplyApplicationDefaults(sender As Object, e As ApplicationServices.ApplyApplicationDefaultsEventArgs) Handles Me.ApplyApplicationDefaults
-            e.HighDpiMode = Global.System.Windows.Forms.HighDpiMode.DpiUnaware
-        End Sub
+        ' net48 has no ApplyApplicationDefaults event; a net48 program without a DPI manifest
+        ' entry is DPI-unaware already.
 
         Private Sub MyApplication_Startup(sender As Object, e As ApplicationServices.StartupEventArgs) Handles Me.Startup
             ' These two calls run outside any Try, so their exceptions escape Startup.
