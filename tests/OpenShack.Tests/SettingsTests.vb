@@ -55,4 +55,31 @@ Public Class SettingsTests
         End Try
     End Function
 
+    ''' <summary>
+    ''' A saved setting is there again after a restart (the store's type initializer runs anew); a
+    ''' value of the wrong type in the file costs only that setting.
+    ''' </summary>
+    <Fact>
+    Public Sub SavedSettingSurvivesRestart()
+        Dim path = ClassGeneralSettingsStore.FilePath
+        Dim saved As String = If(File.Exists(path), File.ReadAllText(path), Nothing)
+        Dim restart As Action = Sub() GetType(ClassGeneralSettingsStore).TypeInitializer.Invoke(Nothing, Nothing)
+        Try
+            ClassGeneralSettingsStore.RecordingTimeSeconds = 77
+            ClassGeneralSettingsStore.ChatCallsign = "N0CALL"
+            ClassGeneralSettingsStore.Save()
+            restart()
+            Assert.Equal(77, ClassGeneralSettingsStore.RecordingTimeSeconds)
+            Assert.Equal("N0CALL", ClassGeneralSettingsStore.ChatCallsign)
+
+            File.WriteAllText(path, "{""RecordingTimeSeconds"":""soon"",""ChatCallsign"":""N1CALL""}")
+            restart()
+            Assert.Equal(60, ClassGeneralSettingsStore.RecordingTimeSeconds)
+            Assert.Equal("N1CALL", ClassGeneralSettingsStore.ChatCallsign)
+        Finally
+            If saved Is Nothing Then File.Delete(path) Else File.WriteAllText(path, saved)
+            restart()
+        End Try
+    End Sub
+
 End Class

@@ -208,7 +208,12 @@ Partial Public Class FormMain
     Private _dismissedNewsIds As HashSet(Of String)
     Private _allNewsItems As List(Of Newtonsoft.Json.Linq.JObject)
 
-    Private Const NotifyServerUrl As String = "https://api.example"
+    ' The version/news server comes from the backend profile (a setting), not from a fixed address.
+    Private Shared ReadOnly Property NotifyServerUrl As String
+        Get
+            Return ClassBackendProfileProvider.GetEffectiveProfile().NotifyServerUrl.TrimEnd("/"c)
+        End Get
+    End Property
     Private Const NotifyAnonKey As String = "YOUR_SUPABASE_ANON_KEY"
 
     Private _whatsNewBtn As Button
