@@ -262,6 +262,12 @@ Partial Public Class FormMain
             _chromeBar.StatusText = If(hwOk, "BOX CONNECTED", If(ClassHardware.Instance.HasConfiguredTarget, "NO BOX", "HOME"))
             _chromeBar.StatusColor = If(hwOk, ClassRemoteControlV2Theme.LedGreenOn, ClassRemoteControlV2Theme.DigitActive)
         End If
+        If ClassLicenseService.Instance.LastRefreshReachedServer Then
+            RemoveStrip("licence-server")
+        Else
+            AddStrip("The licence server is unreachable: programs that need a licence stay locked until it answers.",
+                     Color.FromArgb(183, 28, 28), Color.FromArgb(255, 235, 238), "", Nothing, "licence-server", Nothing)
+        End If
         BuildHomeTiles()
     End Sub
 
@@ -586,9 +592,10 @@ Partial Public Class FormMain
         Dim textLabel As New Label With {.Text = text, .Dock = DockStyle.Fill, .ForeColor = accent, .TextAlign = ContentAlignment.MiddleLeft, .AutoEllipsis = True}
         strip.Controls.Add(textLabel)
         If Not String.IsNullOrEmpty(linkText) AndAlso linkClicked IsNot Nothing Then
-            Dim link As New LinkLabel With {.Text = linkText, .Dock = DockStyle.Right, .TextAlign = ContentAlignment.MiddleRight, .LinkColor = accent}
-            link.Width = TextRenderer.MeasureText(linkText, link.Font).Width + 12
-            AddHandler link.LinkClicked, linkClicked
+            Dim link As New Button With {.Text = linkText, .Dock = DockStyle.Right, .FlatStyle = FlatStyle.Flat, .ForeColor = accent}
+            link.Width = TextRenderer.MeasureText(linkText, link.Font).Width + 24
+            link.FlatAppearance.BorderSize = 0
+            AddHandler link.Click, Sub(s, e) linkClicked(s, New LinkLabelLinkClickedEventArgs(Nothing))
             strip.Controls.Add(link)
         End If
         strip.Controls.Add(closeBox)
