@@ -276,9 +276,13 @@ Partial Public Class FormMain
 #Region "Windows of the cards"
 
     ''' <summary>Shows the card's window, creating it when none is open, and lights its card until it closes.</summary>
-    Private Sub ShowForm(Of T As {Form, New})(ByRef field As T, cardTitle As String, Optional create As Func(Of T) = Nothing)
+    Private Sub ShowForm(Of T As {Form, New})(ByRef field As T, cardTitle As String)
+        ShowForm(field, cardTitle, Function() New T())
+    End Sub
+
+    Private Sub ShowForm(Of T As Form)(ByRef field As T, cardTitle As String, create As Func(Of T))
         If field Is Nothing OrElse field.IsDisposed Then
-            field = If(create Is Nothing, New T(), create())
+            field = create()
             Dim reset As New CardHighlightReset With {.CardId = "/" & cardTitle, .Owner = Me}
             AddHandler field.FormClosed, AddressOf reset.OnFormClosed
         End If
