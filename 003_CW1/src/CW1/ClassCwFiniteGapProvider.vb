@@ -28,7 +28,7 @@ Friend NotInheritable Class ClassCwFiniteGapProvider
         _replaceGaps = replaceGaps
         ' Milliseconds become frames: 150 ms gives 6615 frames. The clamp caps it at 1000 ms,
         ' which is 44100 frames.
-        _preFrames = CInt(Math.Clamp(preNoiseMs, 0, 1000) * 44.1)
+        _preFrames = CInt(Clamp(preNoiseMs, 0, 1000) * 44.1)
         ' Negative positions are the noise pre-roll before the source's first frame.
         _position = -_preFrames
     End Sub
@@ -46,7 +46,7 @@ Friend NotInheritable Class ClassCwFiniteGapProvider
         ' finished source ends the stream once the pre-roll is spent.
         [Array].Clear(buffer, offset, preframes * channels)
         Dim complete = _source.Read(buffer, offset + preframes * channels, (frames - preframes) * channels) \ channels
-        Dim volume As Single = ClassCwGapMixer.Peak * Math.Clamp(_getVolume(), 0, 1)
+        Dim volume As Single = ClassCwGapMixer.Peak * Clamp(_getVolume(), 0, 1)
         For i = 0 To preframes + complete - 1
             ' The index only moves forward, so the marks must be ordered by frame.
             While _markIndex < _marks.Count AndAlso _marks(_markIndex).EndFrame <= _position
@@ -59,7 +59,7 @@ Friend NotInheritable Class ClassCwFiniteGapProvider
             ' The first frame after a mark has position = EndFrame, so it gives 1.
             If _markIndex > 0 Then remaining = Math.Min(remaining, _position - _marks(_markIndex - 1).EndFrame + 1)
             remaining = Math.Min(remaining, _position + _preFrames + 1)
-            Dim quiet = Math.Clamp(remaining / 88.0F, 0, 1)
+            Dim quiet = Clamp(remaining / 88.0F, 0, 1)
             Dim noise As Single = CSng((_random.NextDouble * 2 - 1) * volume * quiet)
             ' Noise replaces samples only outside marks. Source gaps are kept unless replaceGaps
             ' is set, while pre-roll is always filled.

@@ -112,7 +112,7 @@ Friend NotInheritable Class ClassCwGapMixer
             ' detected.
             Dim wasSilent As Boolean = _sessions.Count = 0 OrElse _sessions.Values.Max = 0
             ' A NaN or infinite volume counts as silent. Any other value is clamped to 0..1.
-            _sessions(owner) = If(Single.IsFinite(volume), Math.Clamp(volume, 0, 1), 0)
+            _sessions(owner) = If(IsFinite(volume), Clamp(volume, 0, 1), 0)
             If wasSilent AndAlso _sessions.Values.Max > 0 Then
                 ' 6615 frames is 150 ms at 44.1 kHz, counted on the generated timeline.
                 Interlocked.Exchange(_preparationEndFrame, Interlocked.Read(_generatedFrames) + 6615)
@@ -231,7 +231,7 @@ Friend NotInheritable Class ClassCwGapMixer
             ' Mark edges ramp over 88 frames. Near a signal the noise stays silent for 88 frames
             ' and then ramps. For example, 130 frames from a signal and far from marks gives (130
             ' - 88) / 88 ≈ 0.48.
-            Dim quiet = Math.Clamp(Math.Min(Math.Min(_sinceMark, nextMark(i)),
+            Dim quiet = Clamp(Math.Min(Math.Min(_sinceMark, nextMark(i)),
                                             Math.Min(_sinceSignal, nextSignal(i)) - RampFrames) / CSng(RampFrames), 0, 1)
             ' A voice's level can raise the noise above the loudest session volume.
             Dim noise = _noise(_noisePosition) * Math.Max(volume, levels(i) * Peak) * quiet

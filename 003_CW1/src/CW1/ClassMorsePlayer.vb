@@ -18,11 +18,8 @@ Public Class ClassMorsePlayer
     ''' <summary>Rise and fall of each mark, so the tone starts and stops without a click.</summary>
     Private Const RampMs As Double = 5.0
     Private Const DefaultPreparationMs As Integer = 150
-    ''' <summary>Level of the preparation noise: the gap noise of the CW mixer at volume 1 (ClassCwGapMixer.Peak).</summary>
-    Private Shared ReadOnly PreparationLevel As Single = CSng(10 ^ -4.2)
 
     Private ReadOnly _sync As New Object()
-    Private ReadOnly _noise As New Random(73491)
     Private _output As IWavePlayer
     Private _source As ScheduleProvider
 
@@ -35,12 +32,12 @@ Public Class ClassMorsePlayer
     ''' <summary>Makes the output for each playback; Nothing takes the PC audio output.</summary>
     Public Property PlaybackFactory As Func(Of IWavePlayer)
 
-    ''' <summary>Position on the played timeline (preparation left out), Nothing when idle.</summary>
+    ''' <summary>Position in the played CW (preparation left out), Nothing when idle.</summary>
     Public ReadOnly Property PlaybackTime As TimeSpan?
         Get
             Dim source = _source
             If source Is Nothing Then Return Nothing
-            Return TimeSpan.FromSeconds(Math.Max(0, source.Position - source.PreparationFrames) / CDbl(SampleRate))
+            Return TimeSpan.FromSeconds(source.Position / CDbl(SampleRate))
         End Get
     End Property
 
@@ -71,17 +68,14 @@ Public Class ClassMorsePlayer
 
     ''' <summary>Plays a prepared 16-bit WAV whose marks are given in samples.</summary>
     Friend Async Function PlayTimingPreviewAsync(wav As Byte(), marks As List(Of CwToneSpan)) As Task
-        Dim samples As New List(Of Single)
+        Dim pcm As Byte()
         Using reader As New WaveFileReader(New IO.MemoryStream(wav))
-            Dim provider = reader.ToSampleProvider().ToMono()
-            Dim block(4095) As Single
-            Dim read = provider.Read(block, 0, block.Length)
-            While read > 0
-                samples.AddRange(block.Take(read))
-                read = provider.Read(block, 0, block.Length)
-            End While
+            pcm = New Byte(CInt(reader.Length) - 1) {}
+            reader.Read(pcm, 0, pcm.Length)
         End Using
-        Await PlayAsync(WithPreparation(samples.ToArray(), marks, BluetoothPreview, BluetoothPreparationMs))
+        Dim samples(pcm.Length \ 2 - 1) As Short
+        System.Buffer.BlockCopy(pcm, 0, samples, 0, samples.Length * 2)
+        Await PlayAsync(samples, marks, BluetoothPreview, BluetoothPreparationMs)
     End Function
 
     Public Sub StopPlayback()
@@ -146,7 +140,7 @@ Public Class ClassMorsePlayer
     End Function
 
     Private Function PlayMarksAsync(marks As List(Of CwToneSpan), totalFrames As Long, prepare As Boolean, preparationMs As Integer) As Task
-        Dim samples(CInt(totalFrames) - 1) As Single
+        Dim samples(CInt(totalFrames) - 1) As Short
         Dim omega = 2 * Math.PI * Frequency / SampleRate
         Dim rampFrames = CInt(SampleRate * RampMs / 1000)
         For Each mark In marks
@@ -155,33 +149,16 @@ Public Class ClassMorsePlayer
             For k = 0 To length - 1
                 Dim edge = Math.Min(k, length - 1 - k)
                 Dim envelope = If(edge < ramp, 0.5 - 0.5 * Math.Cos(Math.PI * edge / ramp), 1.0)
-                samples(CInt(mark.FirstFrame) + k) = CSng(Volume * envelope * Math.Sin(omega * k))
+                samples(CInt(mark.FirstFrame) + k) = CShort(32767 * Clamp(Volume, 0, 1) * envelope * Math.Sin(omega * k))
             Next
         Next
-        Return PlayAsync(WithPreparation(samples, marks, prepare, preparationMs))
+        Return PlayAsync(samples, marks, prepare, preparationMs)
     End Function
 
-    ''' <summary>Puts the preparation in front and fills it and the gaps with noise at the gap mixer's level.</summary>
-    Private Function WithPreparation(samples As Single(), marks As List(Of CwToneSpan), prepare As Boolean, preparationMs As Integer) As (Single(), Integer)
-        If Not prepare Then Return (samples, 0)
-        Dim preparation = CInt(Frames(preparationMs))
-        Dim result(preparation + samples.Length - 1) As Single
-        Array.Copy(samples, 0, result, preparation, samples.Length)
-        Dim isMark(result.Length - 1) As Boolean
-        For Each mark In marks
-            For i = preparation + mark.FirstFrame To Math.Min(result.Length, preparation + mark.EndFrame) - 1
-                isMark(CInt(i)) = True
-            Next
-        Next
-        Dim level = PreparationLevel * Math.Min(1.0F, Volume)
-        For i = 0 To result.Length - 1
-            If Not isMark(i) Then result(i) = CSng((_noise.NextDouble() * 2 - 1) * level)
-        Next
-        Return (result, preparation)
-    End Function
-
-    Private Async Function PlayAsync(prepared As (Samples As Single(), Preparation As Integer)) As Task
-        Dim source As New ScheduleProvider(prepared.Samples, prepared.Preparation)
+    ''' <summary>Plays the samples; a preparation puts faint noise before them and into their gaps (ClassCwFiniteGapProvider).</summary>
+    Private Async Function PlayAsync(samples As Short(), marks As List(Of CwToneSpan), prepare As Boolean, preparationMs As Integer) As Task
+        Dim source As New ScheduleProvider(samples)
+        Dim provider = If(prepare, New ClassCwFiniteGapProvider(source, marks, Function() Volume, preparationMs, True), source.ToSampleProvider())
         Dim stopped As New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
         Dim output As IWavePlayer = If(PlaybackFactory IsNot Nothing, PlaybackFactory.Invoke(), CreateDeviceOutput())
         Dim previous As IWavePlayer
@@ -195,7 +172,7 @@ Public Class ClassMorsePlayer
                                                If e.Exception IsNot Nothing Then stopped.TrySetException(e.Exception) Else stopped.TrySetResult(True)
                                            End Sub
         Try
-            output.Init(New SampleToWaveProvider(source))
+            output.Init(New SampleToWaveProvider(provider))
             output.Play()
             Await stopped.Task
         Finally
@@ -216,16 +193,14 @@ Public Class ClassMorsePlayer
         Return New WaveOutEvent With {.DesiredLatency = 100}
     End Function
 
-    ''' <summary>Mono float samples, with the count of frames read so far.</summary>
+    ''' <summary>Mono 16-bit samples, with the count of frames read so far.</summary>
     Private NotInheritable Class ScheduleProvider
-        Implements ISampleProvider
-        Private ReadOnly _samples As Single()
+        Implements IWaveProvider
+        Private ReadOnly _samples As Short()
         Private _position As Long
-        Friend ReadOnly PreparationFrames As Integer
 
-        Friend Sub New(samples As Single(), preparationFrames As Integer)
+        Friend Sub New(samples As Short())
             _samples = samples
-            Me.PreparationFrames = preparationFrames
         End Sub
 
         Friend ReadOnly Property Position As Long
@@ -234,17 +209,14 @@ Public Class ClassMorsePlayer
             End Get
         End Property
 
-        Public ReadOnly Property WaveFormat As WaveFormat = WaveFormat.CreateIeeeFloatWaveFormat(SampleRate, 1) Implements ISampleProvider.WaveFormat
+        Public ReadOnly Property WaveFormat As New WaveFormat(SampleRate, 16, 1) Implements IWaveProvider.WaveFormat
 
-        Public Function Read(buffer() As Single, offset As Integer, count As Integer) As Integer Implements ISampleProvider.Read
+        Public Function Read(buffer() As Byte, offset As Integer, count As Integer) As Integer Implements IWaveProvider.Read
             Dim position = CInt(Interlocked.Read(_position))
-            Dim n = Math.Max(0, Math.Min(count, _samples.Length - position))
-            ' Element by element: the buffer may be the byte array of a WaveBuffer, which Array.Copy refuses.
-            For i = 0 To n - 1
-                buffer(offset + i) = _samples(position + i)
-            Next
+            Dim n = Math.Max(0, Math.Min(count \ 2, _samples.Length - position))
+            System.Buffer.BlockCopy(_samples, position * 2, buffer, offset, n * 2)
             Interlocked.Add(_position, n)
-            Return n
+            Return n * 2
         End Function
     End Class
 End Class

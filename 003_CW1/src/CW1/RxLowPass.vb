@@ -26,7 +26,7 @@ Friend NotInheritable Class RxLowPass
 
             ' analog prototype poles, scaled to the prewarped stopband edge
             Dim eps = 1.0 / Math.Sqrt((10.0 ^ (StopbandDb / 10.0)) - 1.0)
-            Dim v = Math.Asinh(1.0 / eps) / 8.0
+            Dim v = Asinh(1.0 / eps) / 8.0
             Dim k = 2.0 * rate
             ' Capping the edge at 0.45 of the rate keeps the tangent finite below Nyquist.
             Dim edgeHz = Math.Min(StopbandEdgeHz(bandwidth), 0.45 * rate)
@@ -79,7 +79,7 @@ Friend NotInheritable Class RxLowPass
     ''' This is the edge-to-cutoff ratio for a 60 dB stopband with 6 dB loss at the cutoff, about
     ''' 1.41 for order 8.
     ''' </summary>
-    Public Shared ReadOnly EdgeRatio As Double = Math.Cosh(Math.Acosh(Math.Sqrt((10 ^ (StopbandDb / 10.0) - 1.0) / (10 ^ 0.6 - 1.0))) / Order)
+    Public Shared ReadOnly EdgeRatio As Double = Math.Cosh(Acosh(Math.Sqrt((10 ^ (StopbandDb / 10.0) - 1.0) / (10 ^ 0.6 - 1.0))) / Order)
 
     ' stopband edge = half the bandwidth * EdgeRatio
     Public Shared Function StopbandEdgeHz(bandwidthHz As Integer) As Double
@@ -131,6 +131,15 @@ Friend NotInheritable Class RxLowPass
         Loop Until w > 3
 
         Return x
+    End Function
+
+    ' Math.Asinh and Math.Acosh are not in net48.
+    Private Shared Function Asinh(x As Double) As Double
+        Return Math.Log(x + Math.Sqrt(x * x + 1.0))
+    End Function
+
+    Private Shared Function Acosh(x As Double) As Double
+        Return Math.Log(x + Math.Sqrt(x * x - 1.0))
     End Function
 End Class
 End Namespace
