@@ -81,6 +81,15 @@ Friend NotInheritable Class RxLowPass
     ''' </summary>
     Public Shared ReadOnly EdgeRatio As Double = Math.Cosh(Acosh(Math.Sqrt((10 ^ (StopbandDb / 10.0) - 1.0) / (10 ^ 0.6 - 1.0))) / Order)
 
+    ' Math.Asinh and Math.Acosh (net48 has neither).
+    Private Shared Function Asinh(x As Double) As Double
+        Return Math.Log(x + Math.Sqrt(x * x + 1.0))
+    End Function
+
+    Private Shared Function Acosh(x As Double) As Double
+        Return Math.Log(x + Math.Sqrt(x * x - 1.0))
+    End Function
+
     ' stopband edge = half the bandwidth * EdgeRatio
     Public Shared Function StopbandEdgeHz(bandwidthHz As Integer) As Double
         ' A 500 Hz bandwidth puts the edge near 354 Hz.
@@ -131,15 +140,6 @@ Friend NotInheritable Class RxLowPass
         Loop Until w > 3
 
         Return x
-    End Function
-
-    ' Math.Asinh and Math.Acosh are not in net48.
-    Private Shared Function Asinh(x As Double) As Double
-        Return Math.Log(x + Math.Sqrt(x * x + 1.0))
-    End Function
-
-    Private Shared Function Acosh(x As Double) As Double
-        Return Math.Log(x + Math.Sqrt(x * x - 1.0))
     End Function
 End Class
 End Namespace
