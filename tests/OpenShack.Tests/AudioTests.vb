@@ -79,6 +79,16 @@ Public Class AudioTests
     End Sub
 
     <Fact>
+    Public Sub BluetoothCwSelfTest()
+        SelfTestReport.AssertPassed(TestBluetoothCw.RunTestsAsync().GetAwaiter().GetResult())
+    End Sub
+
+    <Fact>
+    Public Sub PileUpCompletionSelfTest()
+        SelfTestReport.AssertPassed(TestPileUpCompletion.RunTests())
+    End Sub
+
+    <Fact>
     Public Sub MorsePlayerKeysWordAtDotLengthOfSpeed()
         ' PARIS at 20 WPM: dot 60 ms, dash 180 ms, 60 ms inside a letter, 180 ms between letters.
         Dim runs = ToneRuns(Play("PARIS", 20, -1))
