@@ -3,7 +3,7 @@ Public Structure PlayedElement
     Public StartUs As Long
     Public EndUs As Long
     Public IsDah As Boolean
-    Public Kind As ElementKind
+    Public Kind As ClassTrainerKeyingAnalysis.ElementKind
 
     Public ReadOnly Property DurationUs As Long
         Get
