@@ -1,9 +1,10 @@
 Namespace CW1
-''' <summary>ClassTiming.PauseType as the audio decoder reads it; Audio marks a pause not yet classified.</summary>
+''' <summary>ClassTiming.PauseType as the audio decoders read it: Audio a pause not yet classified, then
+''' the gap after a character (2) and after a word (3), and a new line.</summary>
 Public Enum PauseType
     Audio = 0
-    InterCharacter = 1
     CharacterPause = 2
+    InterCharacter = 2
     WordPause = 3
     InterWord = 3
     Newline = 4
