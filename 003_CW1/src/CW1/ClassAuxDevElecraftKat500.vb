@@ -103,7 +103,12 @@ Public Class ClassAuxDevElecraftKat500
             Case "TUNE"
                 WriteToPort("T;")
             Case Else
-                RaiseDebugMessage($"KAT500: command '{c}' not supported.")
+                Dim band As Integer = If(c.StartsWith("BAND_", StringComparison.Ordinal), Array.IndexOf(ClassAuxDevElecraftKpa500.BandLabels, c.Substring(5) & "M"), -1)
+                If band >= 0 Then
+                    WriteToPort($"BN{band:00};")
+                Else
+                    RaiseDebugMessage($"KAT500: command '{c}' not supported.")
+                End If
         End Select
         Return Task.CompletedTask
     End Function

@@ -157,7 +157,13 @@ Public Class ClassAuxDevElecraftKpa1500
             Case "BYP_ON" : WriteToPort("^BYP1;")
             Case "BYP_OFF" : WriteToPort("^BYP0;")
             Case "TUNE" : WriteToPort("^FT;")
-            Case Else : RaiseDebugMessage($"KPA1500: command '{c}' not supported.")
+            Case Else
+                Dim band As Integer = If(c.StartsWith("BAND_", StringComparison.Ordinal), Array.IndexOf(ClassAuxDevElecraftKpa500.BandLabels, c.Substring(5) & "M"), -1)
+                If band >= 0 Then
+                    WriteToPort($"^BN{band:00};")
+                Else
+                    RaiseDebugMessage($"KPA1500: command '{c}' not supported.")
+                End If
         End Select
         Return Task.CompletedTask
     End Function

@@ -132,7 +132,13 @@ Public Class ClassAuxDevElecraftKpa500
             Case "STANDBY" : WriteToPort("^OS0;")
             Case "POWER_ON" : WriteToPort("^ON1;")
             Case "POWER_OFF" : WriteToPort("^ON0;")
-            Case Else : RaiseDebugMessage($"KPA500: command '{c}' not supported.")
+            Case Else
+                Dim band As Integer = If(c.StartsWith("BAND_", StringComparison.Ordinal), Array.IndexOf(ClassAuxDevElecraftKpa500.BandLabels, c.Substring(5) & "M"), -1)
+                If band >= 0 Then
+                    WriteToPort($"^BN{band:00};")
+                Else
+                    RaiseDebugMessage($"KPA500: command '{c}' not supported.")
+                End If
         End Select
         Return Task.CompletedTask
     End Function
