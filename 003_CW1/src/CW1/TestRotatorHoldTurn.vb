@@ -1033,7 +1033,7 @@ Module TestRotatorHoldTurn
 
             ' The end stop texts for both senses and the other status texts
             ' fit in the status label.
-            For Each text In {FormRemoteConnectRotator.EndStopText("CW"),
+            For Each text As String In {FormRemoteConnectRotator.EndStopText("CW"),
                               FormRemoteConnectRotator.EndStopText("CCW"),
                               "The station stopped the turn.",
                               "Enter a bearing from 0 to 360."}
