@@ -162,7 +162,9 @@ Partial Public Class FormRemoteConnectAuxDevice
                 lblOmPowerAnt.Text = ant : lblOmPowerVoltCurrent.Text = vi
                 SetLatched(btnOmPowerOperate, Not m.Standby AndAlso m.Fault <> "OFF") : SetLatched(btnOmPowerStandby, m.Standby AndAlso m.Fault <> "OFF")
             Case tabAcom.Name
-                SetBars(barAcomPwr, barAcomSwr, m) : barAcomPwr.RedFromWatts = Acom2000ARedFromWatts
+                SetBars(barAcomPwr, barAcomSwr, m)
+                ' Only the 2000A's bar has a red zone.
+                barAcomPwr.RedFromWatts = If(Upper(m.DeviceName).Contains("2000A"), Acom2000ARedFromWatts, 0)
                 lblAcomBand.Text = band : lblAcomTemp.Text = temp : lblAcomFault.Text = m.Fault : lblAcomStatus.Text = status
                 lblAcomFreq.Text = freq : lblAcomAnt.Text = ant : lblAcomVoltCurrent.Text = vi
                 SetLatched(btnAcomOperate, Not m.Standby AndAlso m.Fault <> "OFF") : SetLatched(btnAcomStandby, m.Standby AndAlso m.Fault <> "OFF")
