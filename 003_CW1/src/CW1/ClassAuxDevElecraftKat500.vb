@@ -70,6 +70,8 @@ Public Class ClassAuxDevElecraftKat500
         ElseIf power <> "PS1" Then
             RaiseDebugMessage($"KAT500: power {If(power, "unknown (no answer)")} - switching on.")
             WriteToPort("PS1;")
+            ' Reads the power state back, so the tuner has taken PS1 before the start returns.
+            Exchange("PS;", "PS", ReplyWaitMs)
         End If
         Publish(False)
         Return Task.CompletedTask
