@@ -30,6 +30,13 @@ Namespace CW1
             End Get
         End Property
 
+        ''' <summary>How the arena's stations behave in this style: conversational or contest.</summary>
+        Public ReadOnly Property StationPolicy As ClassArenaStationPolicy
+            Get
+                Return ClassArenaStationPolicy.ForStyle(Me)
+            End Get
+        End Property
+
         ''' <summary>A style wrapping a contest definition.</summary>
         Public Shared Function FromContest(def As ClassContestDefinition) As QsoStyleDefinition
             ' The contest's first field takes the name column and its second the QTH column, using

@@ -184,6 +184,50 @@ Public Class QsoPersona
     Public Property AbortsUnderQrm As Boolean = False
 
 
+    ''' <summary>The operator's name under its short name.</summary>
+    Public Property Name As String
+        Get
+            Return OpName
+        End Get
+        Set(value As String)
+            OpName = value
+        End Set
+    End Property
+
+    ''' <summary>True when the persona has a name to send.</summary>
+    Public ReadOnly Property HasName As Boolean
+        Get
+            Return Not String.IsNullOrEmpty(OpName)
+        End Get
+    End Property
+
+    ''' <summary>The persona's town, Nothing when it has none.</summary>
+    Public ReadOnly Property City As String
+        Get
+            Return If(String.IsNullOrEmpty(Qth), Nothing, Qth)
+        End Get
+    End Property
+
+    ''' <summary>The language the operator keys in: "DE" for a German speaker, else "EN".</summary>
+    Public ReadOnly Property Language As String
+        Get
+            Return If(SpeaksGerman, "DE", "EN")
+        End Get
+    End Property
+
+    Private Shared ReadOnly SerialRandom As New Random()
+
+    ''' <summary>A copy with a serial of its own, drawn from 1 to 499.</summary>
+    Public ReadOnly Property WithRandomSerial As QsoPersona
+        Get
+            Dim serial As Integer
+            SyncLock SerialRandom
+                serial = SerialRandom.Next(1, 500)
+            End SyncLock
+            Return WithSerial(serial)
+        End Get
+    End Property
+
     ''' <summary>A member-wise copy of this persona.</summary>
     Public Function Copy() As QsoPersona
         ' This is the same shallow copy as WithSerial, with no field changed. Any later edit to

@@ -6,7 +6,7 @@ Partial Module TestDxArenaRegression
 
     Private Async Function TestArenaHeldReplyAsync() As Task
         Dim contest As ClassContestDefinition = ClassContestDefinition.BuiltIns().Single(Function(c) c.Id = "cqww")
-        Dim fx As QsoDialogueVocabulary = QsoStyleDefinition.FromContest(contest)
+        Dim fx As QsoStyleDefinition = QsoStyleDefinition.FromContest(contest)
         Dim qsos As New List(Of String)
         Dim lines As New List(Of String)
         Using cts As New CancellationTokenSource()

@@ -49,7 +49,7 @@ Partial Module TestDxArenaRegression
                   router.PartnerMessages.Last.Contains("599") AndAlso Not router.PartnerMessages.Last.Contains("BRISTOL"))
 
             ' #081: copied fields pass manual QSO grading like typed ones
-            Dim copied As QsoLogRecord = Nothing
+            Dim copied As QsoLogEntry = Nothing
             ' Attached before LogManually so the record is captured. If the event never fires,
             ' copied stays Nothing and the check throws rather than fails.
             AddHandler engine.QsoLogged, Sub(r) copied = r
@@ -145,7 +145,7 @@ Partial Module TestDxArenaRegression
             ' The handler is attached after this TU over, so logged can only come from the manual
             ' log below.
             Dim logged_ = Await pool.HandleUserOverAsync(QsoUserActionKind.Tu, "", False, False, Nothing, False, False, Nothing, False)
-            Dim logged As QsoLogRecord = Nothing
+            Dim logged As QsoLogEntry = Nothing
             AddHandler engine.QsoLogged, Sub(r) logged = r
             engine.LogManually(entry)
             Check("Marathon: the report-only QSO logs right with empty name and number and earns nothing",
