@@ -6,6 +6,16 @@ Partial Public Class FormAudioGenerator
 
     Public Sub New()
         InitializeComponent()
+        If Not ClassDesignerHelper.IsInDesignerHost() Then
+            Dim chromeBar As New ClassRemoteControlV2ChromeBar With {
+                .Location = New Point(0, 0),
+                .Size = New Size(ClientSize.Width, 40),
+                .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right,
+                .BrandText = "CW AUDIO GENERATOR"
+            }
+            Controls.Add(chromeBar)
+            chromeBar.BringToFront()
+        End If
     End Sub
 
     Private Async Sub BtnPlay_Click(sender As Object, e As EventArgs) Handles BtnPlay.Click

@@ -22,6 +22,16 @@ Partial Public Class FormPileUpMorsePlayerTest
 
     Public Sub New()
         InitializeComponent()
+        If Not ClassDesignerHelper.IsInDesignerHost() Then
+            Dim chromeBar As New ClassRemoteControlV2ChromeBar With {
+                .Location = New Point(0, 0),
+                .Size = New Size(ClientSize.Width, 40),
+                .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right,
+                .BrandText = "PILEUP SOUND CONFIG"
+            }
+            Controls.Add(chromeBar)
+            chromeBar.BringToFront()
+        End If
         For Each setting In Settings
             Dim prop = GetType(ClassPileUpParameter).GetProperty(setting.Name)
             Dim box As New NumericUpDown With {.Minimum = setting.Min, .Maximum = setting.Max, .DecimalPlaces = setting.Places,
