@@ -1,7 +1,7 @@
 /*
  * Stand-in for Windows' winmm.dll (the sound card) under Mono on Linux.
  * Build: gcc -shared -fPIC -O2 -o libwinmm.so winmm.c -lpthread -ldl
- * The exe's .config maps winmm.dll here (<dllmap dll="winmm.dll" target="libwinmm.so"/>).
+ * Mono loads libwinmm.so for winmm.dll when it lies beside OpenShack.exe (or on LD_LIBRARY_PATH).
  *
  * Wave-out: one device (WAVE_MAPPER or 0). Queued buffers are consumed in real time by a clock
  * thread at 44100 frames/s; finished buffers get WHDR_DONE and the caller is told through its
