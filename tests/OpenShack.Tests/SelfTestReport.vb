@@ -1,5 +1,8 @@
 Imports System.Text.RegularExpressions
 
+' Many self-tests time keying and audio in real time: they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>Checks the report string that a first-commit self-test module returns.</summary>
 Friend Module SelfTestReport
 
