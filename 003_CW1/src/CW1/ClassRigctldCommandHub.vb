@@ -71,7 +71,6 @@ Public Class ClassRigctldCommandHub
     Private _ptt As Boolean
     Private ReadOnly _graceUntil As New Dictionary(Of String, DateTime)
 
-    Private _caps As ClassDumpCapsInfo
     Private _targetable As String
     Private _maxRitHz As Integer
     Private _maxXitHz As Integer
@@ -143,7 +142,6 @@ Public Class ClassRigctldCommandHub
             _splitState = 0
             _ptt = False
             _graceUntil.Clear()
-            _caps = Nothing
             _targetable = Nothing
             _maxRitHz = 0 : _maxXitHz = 0
             _vendor = Nothing
@@ -185,7 +183,7 @@ Public Class ClassRigctldCommandHub
 
     Private Sub Enqueue(consumer As String, line As String)
         SyncLock _sync
-            _queue.Add(New HubCommand With {.Consumer = consumer, .Text = line, .Wire = AdaptForWire(line)})
+            _queue.Add(New HubCommand With {.Consumer = consumer, .Text = line})
         End SyncLock
     End Sub
 
@@ -230,7 +228,7 @@ Public Class ClassRigctldCommandHub
             ArmGrace("FA", "FB", "MA", "MB")
         End SyncLock
         SyncLock _sync
-            _queue.Add(New HubCommand With {.Consumer = consumer, .Text = "G XCHG", .Wire = AdaptForWire("G XCHG")})
+            _queue.Add(New HubCommand With {.Consumer = consumer, .Text = "G XCHG"})
         End SyncLock
         RaiseEvent FrequencyChanged()
         Pump()
@@ -244,6 +242,8 @@ Public Class ClassRigctldCommandHub
             If _inFlight IsNot Nothing OrElse Not _transportReady OrElse _backend Is Nothing OrElse _queue.Count = 0 Then Return
             command = _queue(0)
             _queue.RemoveAt(0)
+            ' The VFO argument is added only now, once chk_vfo has told whether rigctld wants it.
+            If command.Wire Is Nothing Then command.Wire = AdaptForWire(command.Text)
             _inFlight = command
             _inFlightSeq += 1
             seq = _inFlightSeq
@@ -405,7 +405,6 @@ Public Class ClassRigctldCommandHub
         Next
         Dim vendor = CreateVendorExtensions().Where(Function(e) e.Matches(info)).OrderByDescending(Function(e) e.Priority).FirstOrDefault()
         SyncLock _sync
-            _caps = info
             _targetable = targetable
             _maxRitHz = maxRit
             _maxXitHz = maxXit
@@ -427,11 +426,6 @@ Public Class ClassRigctldCommandHub
 
     Public Function GetVendorExtension() As IRigVendorExtension
         Return _vendor
-    End Function
-
-    ''' <summary>The rig of the last caps dump, Nothing before one.</summary>
-    Public Function GetDumpCaps() As ClassDumpCapsInfo
-        Return _caps
     End Function
 
     Public Sub LogVendorExtensionEvent(extensionKey As String, eventTag As String, detail As String)
