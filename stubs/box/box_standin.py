@@ -1,0 +1,130 @@
+#!/usr/bin/env python3
+"""Stand-in for the OpenShack Box on a serial pseudo-terminal.
+
+A plain stand-in for the device this machine lacks: it reads the Box's command lines
+(CR LF or LF ended) and answers them in the Box's line dialect from a small state:
+FW:SHOW, MAC:SHOW, BOARD:SHOW, KEYER:SHOW, SIDETONE:SHOW, TX:SHOW, BATTERY:SHOW,
+B2B:SHOW, WIFI:SHOW, SHOW:ALL (every line above, the B2B state last), the setters
+KEYER:WPM:n, SIDETONE:FREQ:n, SIDETONE:GAIN:n, AUDIO:HP:n, AUDIO:SPK:n, the switches
+(KEYOUT, PTT, AUTOSAVE, MODE, STOP:ALL), PING:<t> and SEND text. The boot wake
+"+++RENREDEX+++" is taken silently; anything else gets "<ERR unsupported command>".
+Every command received is printed on its own line to stdout.
+
+Run: socat -d -d pty,raw,echo=0,link=/tmp/box-host pty,raw,echo=0,link=/tmp/box-dev &
+     python3 box_standin.py /tmp/box-dev
+and set the Box's port (OpenShack Box Settings, or ComboBoxLocalKeyerComPort in the
+general settings) to /tmp/box-host.
+"""
+import os
+import sys
+import termios
+import tty
+
+WAKE = "+++RENREDEX+++"
+
+
+class Box:
+    def __init__(self):
+        self.wpm = 25
+        self.tone = 620
+        self.gain = 30
+        self.phones = 100
+        self.speaker = 80
+        self.keyout = True
+        self.ptt = True
+        self.autosave = True
+
+    def keyer_dump(self):
+        return ("<KEYER SPK=%d HP=%d PADDLE=3 ORIENT=L WPM=%d FARN=OFF SWPT=65/45 WGT=50 RATIO=300 "
+                "COMP=0ms WDOG=30s UPRIO=LAST ASPAC=OFF PMEM=ON TONE=%dHz 1STEXT=0ms keyout=%s "
+                "output=ACTIVE-LOW DIRTY=0 AUTOSAVE=%s>"
+                % (self.speaker, self.phones, self.wpm, self.tone,
+                   "ON" if self.keyout else "OFF", "ON" if self.autosave else "OFF"))
+
+    def show(self, what):
+        return {
+            "FW": '<FW name="OpenShack Box" version=1.63 build=2026-03-01>',
+            "MAC": "<MAC 24:6F:28:0A:0B:0C>",
+            "BOARD": ('<BOARD id=A1S name="ESP32-A1S" features=BLE,A2DP,SHAPES '
+                      'outputs=SELECTABLE mixmode=SELECTABLE tone=300-1500>'),
+            "KEYER": self.keyer_dump(),
+            "SIDETONE": ("<SIDETONE enabled=ON freq=%dHz gain=%d%% mix_hp=400%% mix_spk=300%% "
+                         "ramp=4ms host_mute=OFF shape=SINE>" % (self.tone, self.gain)),
+            "TX": "<TX state=idle JB=300ms dep=- diluted=0ms slip=0ms>",
+            "BATTERY": "<ERR UNKNOWN>",
+            "WIFI": "<WIFI enabled=0 status=OFF ssid=>",
+            "B2B": "<B2B on=0 role=off state=off>",
+        }.get(what)
+
+    def answer(self, line):
+        """The reply lines to one command line."""
+        upper = line.upper()
+        if upper == "SHOW:ALL":
+            return [self.show(k) for k in ("FW", "BOARD", "MAC", "KEYER", "SIDETONE", "WIFI", "B2B")]
+        if upper.endswith(":SHOW") and self.show(upper[:-5]) is not None:
+            return [self.show(upper[:-5])]
+        head, _, arg = line.rpartition(":")
+        number = int(arg) if arg.isdigit() else None
+        head = head.upper()
+        if head == "KEYER:WPM" and number is not None:
+            self.wpm = max(5, min(99, number))
+            return ["<KEYER wpm updated>", self.keyer_dump(), "<KEYER WPM=%d PADDLE=3 ORIENT=L>" % self.wpm]
+        if head == "SIDETONE:FREQ" and number is not None:
+            if 300 <= number <= 1500:
+                self.tone = number
+                return ["<SIDETONE freq=%dHz>" % number]
+            return ["<SIDETONE freq invalid: range 300..1500>"]
+        if head == "SIDETONE:GAIN" and number is not None:
+            if 5 <= number <= 200:
+                self.gain = number
+                return ["<SIDETONE gain=%d%%>" % number]
+            return ["<ERR SIDETONE:GAIN range 5-200>"]
+        if head == "AUDIO:HP" and number is not None:
+            self.phones = number
+            return ["<AUDIO hp_vol=%d>" % number]
+        if head == "AUDIO:SPK" and number is not None:
+            self.speaker = number
+            return ["<AUDIO spk_vol=%d>" % number]
+        if upper in ("KEYOUT:ON", "KEYOUT:OFF"):
+            self.keyout = upper.endswith(":ON")
+            return ["<KEYOUT %s>" % ("enabled" if self.keyout else "disabled")]
+        if upper in ("PTT:ON", "PTT:OFF"):
+            self.ptt = upper.endswith(":ON")
+            return ["<PTT enabled=%s>" % ("ON" if self.ptt else "OFF")]
+        if upper in ("AUTOSAVE:ON", "AUTOSAVE:OFF"):
+            self.autosave = upper.endswith(":ON")
+            return ["<AUTOSAVE %s>" % ("ON" if self.autosave else "OFF")]
+        if upper.startswith("MODE:"):
+            return ["<MODE %s>" % upper[5:]]
+        if upper == "STOP:ALL":
+            return ["<STOP:ALL ok>"]
+        if upper.startswith("PING:"):
+            return ["PONG:" + line[5:]]
+        if upper.startswith("SEND"):
+            return []
+        return ["<ERR unsupported command>"]
+
+
+def serve(path):
+    fd = os.open(path, os.O_RDWR | os.O_NOCTTY)
+    tty.setraw(fd, termios.TCSANOW)
+    box = Box()
+    pending = ""
+    while True:
+        chunk = os.read(fd, 256)
+        if not chunk:
+            break
+        pending += chunk.decode("ascii", "replace")
+        while "\n" in pending:
+            line, pending = pending.split("\n", 1)
+            line = line.replace(WAKE, "").strip()
+            if not line:
+                continue
+            print(line, flush=True)
+            for reply in box.answer(line):
+                os.write(fd, (reply + "\r\n").encode("ascii"))
+        pending = pending.replace(WAKE, "")
+
+
+if __name__ == "__main__":
+    serve(sys.argv[1] if len(sys.argv) > 1 else "/tmp/box-dev")
