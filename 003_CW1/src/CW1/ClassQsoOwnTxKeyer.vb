@@ -12,6 +12,19 @@ Public Class ClassQsoOwnTxKeyer
         BufferedSpeed
     End Enum
 
+    ''' <summary>Own-TX keyers now keying on the Box (a QSO Trainer or DX Arena session).</summary>
+    Private Shared _boxSessions As Integer
+
+    ''' <summary>
+    ''' True while a QSO Trainer or DX Arena session keys on the Box; the Box settings then send
+    ''' their values without saving them on the Box.
+    ''' </summary>
+    Public Shared ReadOnly Property AnyBoxSessionActive As Boolean
+        Get
+            Return Threading.Volatile.Read(_boxSessions) > 0
+        End Get
+    End Property
+
     ''' <summary>One WinKeyer symbol of a text.</summary>
     Public NotInheritable Class WkToken
         Public Property Kind As WkTokenKind

@@ -355,7 +355,7 @@ Partial Public Class FormHardwareSettings
         ProcessData(data)
     End Sub
 
-    Private Sub SerialPort_DataReceived(sender As Object, e As IO.Ports.SerialDataReceivedEventArgs)
+    Private Sub SerialPort_DataReceived(sender As Object, e As IO.Ports.SerialDataReceivedEventArgs) Handles _serialPort.DataReceived
         If _disconnecting Then Return
         If _serialPort Is Nothing OrElse Not _serialPort.IsOpen Then Return
 
