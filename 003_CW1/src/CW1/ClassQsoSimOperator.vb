@@ -355,6 +355,19 @@ Public Class ClassQsoSimOperator
         Return r
     End Function
 
+    ''' <summary>The station's answer to a query after its final: the asked element, else its last over.</summary>
+    Public Function CourtesyReply(action As QsoUserActionKind, queryElement As String) As String
+        Dim asked = QueryElements(queryElement)
+        If asked.Count > 0 Then Return Respond(TargetedRepeat(asked))
+        Select Case action
+            Case QsoUserActionKind.Agn, QsoUserActionKind.QuestionMark, QsoUserActionKind.NrQuery, QsoUserActionKind.HowCopy
+                Return If(_lastText.Length > 0, _lastText, "")
+            Case QsoUserActionKind.CallQuery
+                Return Persona.Callsign
+        End Select
+        Return ""
+    End Function
+
     ''' <summary>The reply was held and never aired: the station is back where it was.</summary>
     Public Sub ReplyNotAired(previousState As QsoOperatorState)
         RestoreSnapshot(_snapshot)
