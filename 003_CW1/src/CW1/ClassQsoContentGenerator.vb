@@ -30,7 +30,7 @@ Public Class ClassQsoContentGenerator
         New LocalePool With {.Prefixes = {"OE"}, .Country = "AUSTRIA", .CqZone = 15, .ItuZone = 28, .German = True,
             .Names = {"FRANZ", "JOSEF", "GERHARD", "KARL", "HELMUT"},
             .Cities = {"WIEN", "GRAZ", "LINZ", "SALZBURG", "INNSBRUCK"}},
-        New LocalePool With {.Prefixes = {"HB9"}, .Country = "SWITZERLAND", .CqZone = 14, .ItuZone = 28, .German = True,
+        New LocalePool With {.Prefixes = {"HB9"}, .Country = "SWITZERLAND", .CqZone = 14, .ItuZone = 28,
             .Names = {"URS", "BEAT", "RETO", "MARKUS", "DANIEL"},
             .Cities = {"ZUERICH", "BERN", "BASEL", "LUZERN", "CHUR"}},
         New LocalePool With {.Prefixes = {"G", "M", "G4", "G3"}, .Country = "ENGLAND", .CqZone = 14, .ItuZone = 27,
@@ -62,7 +62,7 @@ Public Class ClassQsoContentGenerator
             .Names = {"JOSE", "PACO", "JUAN", "LUIS", "CARLOS"},
             .Cities = {"MADRID", "SEVILLA", "VALENCIA", "BILBAO", "MURCIA"}}}
 
-    Private Shared ReadOnly GermanEntities As String() = {"DL", "OE", "HB", "HB9", "HB0"}
+    Private Shared ReadOnly GermanEntities As String() = {"DL", "OE"}
     Private Shared ReadOnly Rigs As String() = {"IC7300", "K3", "FT991", "TS590", "K4", "FTDX10", "IC7610", "KX3"}
     Private Shared ReadOnly Ants As String() = {"DIPOLE", "VERTICAL", "YAGI", "LOOP", "WINDOM", "GP", "LW"}
     Private Shared ReadOnly Pwrs As String() = {"100W", "50W", "5W", "500W", "10W", "100W"}
@@ -232,8 +232,11 @@ Public Class ClassQsoContentGenerator
         p.OpName = Pick(pool.Names)
         p.Qth = Pick(pool.Cities)
         p.State = If(pool.States IsNot Nothing, Pick(pool.States), "")
-        p.SpeaksGerman = pool.German
-        If pool.German Then ApplyGermanHabits(p)
+        p.SpeaksGerman = False
+        p.ThanksWord = Pick({"TNX", "TKS", "TU", "VY TNX"})
+        p.ForWord = Pick({"FER", "FR", "4"})
+        ' German is spoken only between German-speaking stations.
+        If pool.German AndAlso UserSpeaksGerman Then ApplyGermanHabits(p)
         p.Rig = Pick(Rigs)
         p.Ant = Pick(Ants)
         p.Pwr = Pick(Pwrs)
@@ -432,8 +435,8 @@ Public Class ClassQsoContentGenerator
         Select Case If(contest?.Id, "")
             Case "focm" : Return $"CQ FOC {c}" & If(r < 0.15, $" {c}", "")
             Case "focbw"
-                If r < 0.5 Then Return $"CQ BW {c}" & If(rnd.NextDouble() < 0.25, $" {c}", "")
-                Return $"CQ FOC {c}" & If(rnd.NextDouble() < 0.25, $" {c}", "") & " BW"
+                If r < 0.5 Then Return $"CQ BW {c}" & If(rnd.NextDouble() < 0.15, $" {c}", "")
+                Return $"CQ FOC {c}" & If(rnd.NextDouble() < 0.15, $" {c}", "") & " BW"
             Case "cwt"
                 If r < 0.6 Then Return $"CQ CWT {c} TEST"
                 If r < 0.85 Then Return $"CQ CWT {c}"
@@ -471,8 +474,7 @@ Public Class ClassQsoContentGenerator
         Dim members = foc AndAlso p IsNot Nothing AndAlso p.ClubMember AndAlso partnerMember
         Dim r = rnd.NextDouble()
         If members AndAlso r < 0.25 Then Return "TU 161"
-        If r < 0.85 Then Return "TU"
-        Return "R"
+        Return "TU"
     End Function
 
     ''' <summary>A contest exchange over. A runner (isRunner) sends the caller's call and its
@@ -491,7 +493,6 @@ Public Class ClassQsoContentGenerator
             rnd = New Random(_rnd.Next())
         End SyncLock
         Dim word = OpeningWord(contest, p, rnd, partnerMember)
-        If word = "R" Then word = "TU"
         If isRunner AndAlso rnd.NextDouble() < 0.4 Then Return $"{word} {p.Callsign}"
         Return word
     End Function
@@ -588,12 +589,14 @@ Public Class ClassQsoContentGenerator
         Return If(h < 11, "GM", If(h < 17, "GA", "GE"))
     End Function
 
-    ''' <summary>The thanks for the report or the call: usually TU, sometimes TNX RPRT.</summary>
+    ''' <summary>The acknowledgement with the report: usually TU, now and then the persona's
+    ''' thanks word, seldom a thanks for the report; then the speaker's report.</summary>
     Public Function SentThanks(styleId As String, speaker As QsoPersona) As String
         Dim r = Roll()
-        If r < 0.6 Then Return "TU"
-        If r < 0.85 Then Return If(speaker IsNot Nothing, speaker.ThanksWord, "TNX")
-        Return If(speaker IsNot Nothing AndAlso speaker.SpeaksGerman, "DK FR RPRT", "TNX RPRT")
+        Dim thanks = If(r < 0.65, "TU", If(r < 0.9, If(speaker IsNot Nothing AndAlso speaker.ThanksWord <> "TU", speaker.ThanksWord, "TNX"),
+                        If(speaker IsNot Nothing AndAlso speaker.SpeaksGerman, "DK FR RPRT", "TNX FER RPRT")))
+        If speaker Is Nothing Then Return thanks
+        Return Clean($"{thanks} UR RST {Twice(speaker, Rst(speaker))}")
     End Function
 
     ''' <summary>The opening exchange of an English persona: thanks, report, name and QTH.</summary>
@@ -676,7 +679,7 @@ Public Class ClassQsoContentGenerator
             body = If(Speaks(p), If(isReply, DeReplyExch(p), DeFirstExch(p)), If(isReply, ReplyExch(p), FirstExch(p)))
             If Not String.IsNullOrEmpty(otherName) Then body = body.Replace(" OM ", $" {otherName} ")
         Else
-            body = Clean($"{If(isReply, "R ", "")}{SentThanks(styleId, p)} UR {Twice(p, If(String.IsNullOrEmpty(sentRst), Rst(p), sentRst))}")
+            body = Clean($"{If(isReply, "R ", "")}{If(String.IsNullOrEmpty(sentRst), SentThanks(styleId, p), $"TU UR RST {Twice(p, sentRst)}")}")
             If styleId = "sota" AndAlso p.Reference.Length > 0 AndAlso Not isReply Then body &= " REF " & p.KeyedReference
         End If
         If Not withCalls Then Return Clean(body & " K")
