@@ -118,8 +118,8 @@ Public Class ClassQsoAudioRouter
         SyncLock _sync
             If _keyer Is Nothing Then
                 _keyer = New ClassQsoOwnTxKeyer() With {
-                    .Sink = Sink, .Wpm = OwnWpm, .ToneHz = OwnToneHz,
-                    .TurnaroundMsOverride = TurnaroundMsOverride, .BoxSendCommand = BoxSendCommand}
+                    .Sink = Sink, .Wpm = OwnWpm, .ToneHz = OwnToneHz, .BoxSendCommand = BoxSendCommand}
+                If TurnaroundMsOverride.HasValue Then _keyer.TurnaroundMsOverride = TurnaroundMsOverride.Value
                 created = True
             End If
             k = _keyer

@@ -43,7 +43,7 @@ Partial Public Class FormQsoTrainer
     ''' ReadOnly fields can be assigned only in a constructor or initializer, so these references
     ''' stay fixed for the life of the form.
     ''' </summary>
-    Private ReadOnly _engine As ClassQsoTrainerEngine
+    Private ReadOnly _engine As ClassContestArenaEngine
     Private ReadOnly _styles As List(Of QsoStyleDefinition)
     Private ReadOnly _levels As List(Of QsoLevelPreset)
     Private ReadOnly _toolTip As ToolTip
@@ -70,6 +70,12 @@ Partial Public Class FormQsoTrainer
     Private _lastAutoStartAttemptUtc As DateTime
     Private _straightKeyEnabled As Boolean
     Private _liveTxStartIndex As Integer
+
+    ''' <summary>The entry field the keyboard send returns the focus to.</summary>
+    Private Sub EntryField_Enter(sender As Object, e As EventArgs) Handles TxtCall.Enter, TxtRstS.Enter, TxtRstR.Enter,
+                                                                          TxtName.Enter, TxtQth.Enter, TxtComment.Enter
+        _keyboardReturnField = DirectCast(sender, TextBox)
+    End Sub
 
     ''' <summary>
     ''' The debugger steps over this method rather than stopping inside it.
