@@ -253,6 +253,15 @@ Public Class ClassQsoSimOperator
                 End If
         End Select
 
+        Dim delivered = action = QsoUserActionKind.HisCallAndExchange OrElse action = QsoUserActionKind.ExchangeOnly OrElse
+                        (action = QsoUserActionKind.Tu AndAlso Not String.IsNullOrWhiteSpace(heardUserRst))
+        Dim missing = If(missingElement, "").Trim().ToUpperInvariant()
+        ' A whole report counts as heard, even where the call that came with it was off.
+        If delivered AndAlso missing.Length = 0 Then
+            _HasHeardUserReport = True
+            _HasHeardUserExchange = True
+        End If
+
         ' The operator's call for the station must be its own.
         If Not stationRuns AndAlso (action = QsoUserActionKind.HisCallOnly OrElse action = QsoUserActionKind.HisCallAndExchange) Then
             Dim sent = If(sentCallText, "").Trim().ToUpperInvariant()
@@ -269,10 +278,6 @@ Public Class ClassQsoSimOperator
             End If
         End If
 
-        Dim delivered = action = QsoUserActionKind.HisCallAndExchange OrElse action = QsoUserActionKind.ExchangeOnly OrElse
-                        (action = QsoUserActionKind.Tu AndAlso Not String.IsNullOrWhiteSpace(heardUserRst))
-        Dim missing = If(missingElement, "").Trim().ToUpperInvariant()
-
         If (delivered OrElse action = QsoUserActionKind.HisCallOnly) AndAlso missing.Length > 0 Then
             r.ResponseText = Respond(FillRequest(missing))
             r.IsFillRequest = True
@@ -283,8 +288,6 @@ Public Class ClassQsoSimOperator
         End If
 
         If delivered Then
-            _HasHeardUserReport = True
-            _HasHeardUserExchange = True
             _LastFillElement = ""
             _targetedFill = ""
         End If
