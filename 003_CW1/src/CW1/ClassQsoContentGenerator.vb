@@ -530,11 +530,44 @@ Public Class ClassQsoContentGenerator
         Dim e = If(element, "").Trim().ToUpperInvariant()
         Dim r = Roll()
         If contest Then
+            Select Case e
+                Case "AGN" : Return If(r < 0.5, "AGN", "AGN?")
+                Case "NAME" : Return If(r < 0.6, "NAME?", "NAME AGN")
+                Case "LOC" : Return If(r < 0.4, "LOC?", If(r < 0.7, "QTH?", If(r < 0.85, "LOC AGN", "WWL?")))
+            End Select
             If arrlPower AndAlso e = "NR" AndAlso r < 0.35 Then Return "PWR?"
             If r < 0.7 Then Return e & "?"
             Return If(r < 0.85, "AGN", "AGN?")
         End If
+        If e = "AGN" Then Return If(german, "BTE AGN", "PSE AGN")
         Return If(german, $"BTE {e} {e}", $"PSE {e} AGN")
+    End Function
+
+    ''' <summary>One part of the persona's contest exchange as keyed: NAME, the locator (LOC, QTH,
+    ''' WWL), the report (RST) or the number (NR: member number, zone or serial); Nothing for a part
+    ''' the contest does not have.</summary>
+    Public Shared Function ContestExchangePart(p As QsoPersona, contest As ClassContestDefinition, element As String) As String
+        If p Is Nothing OrElse contest Is Nothing Then Return Nothing
+        Select Case element
+            Case "RST" : Return If(contest.UsesRst, ContestRst(p), Nothing)
+            Case "NAME"
+                Dim named = contest.Kind = ContestExchangeKind.CwtNameNumber OrElse contest.Kind = ContestExchangeKind.FocNameNumber OrElse
+                            contest.Kind = ContestExchangeKind.CwOpenSerialName
+                Return If(named AndAlso p.OpName.Length > 0, p.OpName, Nothing)
+            Case "LOC", "QTH", "WWL"
+                Return If(contest.Kind = ContestExchangeKind.VhfLocator AndAlso p.Locator.Length > 0, p.Locator, Nothing)
+            Case "NR", "ZONE"
+                Select Case contest.Kind
+                    Case ContestExchangeKind.CwtNameNumber
+                        Return If(p.CwtNonMemberText.Length > 0, p.CwtNonMemberText, p.MemberNumber.ToString(CultureInfo.InvariantCulture))
+                    Case ContestExchangeKind.FocNameNumber : Return p.MemberNumber.ToString(CultureInfo.InvariantCulture)
+                    Case ContestExchangeKind.CqZone : Return ZoneText(p, p.CqZone)
+                    Case ContestExchangeKind.ItuZone : Return If(p.IaruHqText.Length > 0, p.IaruHqText, ZoneText(p, p.ItuZone))
+                    Case ContestExchangeKind.SignalReport : Return ContestRst(p)
+                    Case Else : Return ContestExchangeText(p, contest, False).Split(" "c)(0)
+                End Select
+        End Select
+        Return Nothing
     End Function
 
     ''' <summary>A caller's tail-end call: its call once or twice.</summary>

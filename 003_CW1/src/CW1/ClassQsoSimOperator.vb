@@ -20,6 +20,7 @@ Public Class ClassQsoSimOperator
     Private _stateBeforeGone As QsoOperatorState = QsoOperatorState.Idle
     Private _infoSent As Boolean
     Private _snapshot As Snapshot
+    Private ReadOnly _userSendsNumber As Boolean
 
     ''' <summary>The flags an over changes, kept so a reply that never aired can be taken back.</summary>
     Private Structure Snapshot
@@ -38,7 +39,7 @@ Public Class ClassQsoSimOperator
     Public ReadOnly Property StyleId As String
     Public ReadOnly Property UserCall As String
     Public ReadOnly Property Contest As ClassContestDefinition
-    ''' <summary>The station the session is about (its partner), not a bystander.</summary>
+    ''' <summary>The station the session is about, not a bystander.</summary>
     Public Property Primary As Boolean
     ''' <summary>The station listens on the split the operator works.</summary>
     Public Property SplitInterest As Boolean
@@ -59,13 +60,13 @@ Public Class ClassQsoSimOperator
     Public ReadOnly Property LastFillElement As String = ""
 
     Public Sub New(generator As ClassQsoContentGenerator, persona As QsoPersona, styleId As String, userCall As String,
-                   initialState As QsoOperatorState, contest As ClassContestDefinition, primary As Boolean)
+                   initialState As QsoOperatorState, contest As ClassContestDefinition, userSendsNumber As Boolean)
         _gen = If(generator, ClassQsoContentGenerator.Instance)
         Me.Persona = persona
         Me.StyleId = If(styleId, "")
         Me.UserCall = If(userCall, "").Trim().ToUpperInvariant()
         Me.Contest = contest
-        Me.Primary = primary
+        _userSendsNumber = userSendsNumber
         State = initialState
         If initialState = QsoOperatorState.SentExchange Then
             _HasSentExchange = True
@@ -177,13 +178,20 @@ Public Class ClassQsoSimOperator
             Persona.Wpm = QrsWpm(Persona.Wpm)
         End If
 
-        ' A query for one element (NR?, NAME?, QTH AGN ...) is answered with that element.
+        ' A query for one element (NR?, NAME?, QTH AGN ...) is answered with that element; a
+        ' contest station ignores a query for anything its exchange does not have.
         Dim asked = QueryElements(queryElement)
         If asked.Count > 0 AndAlso (HasSentExchange OrElse State = QsoOperatorState.WaitingFillResend) Then
-            r.ResponseText = Respond(TargetedRepeat(asked))
-            _targetedFill = r.ResponseText
+            Dim part = TargetedRepeat(asked)
+            If IsContest Then
+                r.ResponseText = part
+            Else
+                r.ResponseText = Respond(part)
+                _targetedFill = r.ResponseText
+            End If
             Return r
         End If
+        If IsContest AndAlso asked.Count = 0 AndAlso Not String.IsNullOrWhiteSpace(queryElement) Then Return r
 
         Select Case action
             Case QsoUserActionKind.Agn, QsoUserActionKind.QuestionMark, QsoUserActionKind.NrQuery,
@@ -191,7 +199,7 @@ Public Class ClassQsoSimOperator
                 r.ResponseText = Respond(RepeatText())
                 Return r
             Case QsoUserActionKind.CallQuery
-                r.ResponseText = Respond(If(IsContest, Persona.Callsign, $"DE {Persona.Callsign} {Persona.Callsign}"))
+                r.ResponseText = If(IsContest, Persona.Callsign, $"DE {Persona.Callsign} {Persona.Callsign}")
                 Return r
             Case QsoUserActionKind.Qrl, QsoUserActionKind.Qsy, QsoUserActionKind.Other
                 Return r
@@ -256,6 +264,8 @@ Public Class ClassQsoSimOperator
         Dim delivered = action = QsoUserActionKind.HisCallAndExchange OrElse action = QsoUserActionKind.ExchangeOnly OrElse
                         (action = QsoUserActionKind.Tu AndAlso Not String.IsNullOrWhiteSpace(heardUserRst))
         Dim missing = If(missingElement, "").Trim().ToUpperInvariant()
+        ' Not every over is copied: a missed one brings a fill for one element.
+        If delivered AndAlso missing.Length = 0 AndAlso _rnd.NextDouble() >= Persona.CopyProbability Then missing = PickFillElement()
         ' A whole report counts as heard, even where the call that came with it was off.
         If delivered AndAlso missing.Length = 0 Then
             _HasHeardUserReport = True
@@ -449,16 +459,41 @@ Public Class ClassQsoSimOperator
     End Function
 
     Private Shared Function QueryElements(queryElement As String) As List(Of String)
-        Dim known = {"RST", "NAME", "QTH", "REF", "NR", "ZONE", "LOC", "DOK", "PWR"}
+        Dim known = {"RST", "NAME", "QTH", "REF", "NR", "ZONE", "LOC", "WWL", "DOK", "PWR"}
         Return If(queryElement, "").ToUpperInvariant().
             Split({" "c, ","c, "+"c, "/"c, ";"c, "|"c}, StringSplitOptions.RemoveEmptyEntries).
             Where(Function(w) known.Contains(w)).Distinct().ToList()
     End Function
 
-    ''' <summary>The asked elements, each twice, with one final BK.</summary>
+    ''' <summary>The element a station that missed the operator's over asks for: in a contest the
+    ''' number (or AGN where the operator sends none) or the contest's second part, else the report
+    ''' or, in the styles with them, the name or QTH.</summary>
+    Private Function PickFillElement() As String
+        Dim choices As New List(Of String)
+        If IsContest Then
+            choices.Add(If(_userSendsNumber, "NR", "AGN"))
+            Select Case Contest.Kind
+                Case ContestExchangeKind.CwtNameNumber, ContestExchangeKind.FocNameNumber, ContestExchangeKind.CwOpenSerialName
+                    choices.Add("NAME")
+                Case ContestExchangeKind.VhfLocator
+                    choices.Add("LOC")
+            End Select
+        Else
+            choices.Add("RST")
+            If IsNameStyle Then choices.AddRange({"NAME", "QTH"})
+        End If
+        Return choices(_rnd.Next(choices.Count))
+    End Function
+
+    ''' <summary>The asked elements, each twice, with one final BK; in a contest the asked part of
+    ''' the exchange, twice.</summary>
     Private Function TargetedRepeat(elements As List(Of String)) As String
         If IsContest Then
-            Return _gen.BuildContestRepeat(Persona, Contest, _gen.UserClubMember)
+            Dim found = elements.Select(Function(e) ClassQsoContentGenerator.ContestExchangePart(Persona, Contest, e)).
+                Where(Function(x) Not String.IsNullOrEmpty(x)).Distinct().ToList()
+            If found.Count = 0 Then Return _gen.BuildContestRepeat(Persona, Contest, _gen.UserClubMember)
+            Dim text = String.Join(" ", found)
+            Return $"{text} {text}"
         End If
         Dim parts As New List(Of String)
         For Each e In elements
