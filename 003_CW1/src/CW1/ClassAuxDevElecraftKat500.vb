@@ -70,6 +70,8 @@ Public Class ClassAuxDevElecraftKat500
         ElseIf power <> "PS1" Then
             RaiseDebugMessage($"KAT500: power {If(power, "unknown (no answer)")} - switching on.")
             WriteToPort("PS1;")
+            ' Reads the power state back, so the tuner has taken PS1 before the start returns.
+            Exchange("PS;", "PS", ReplyWaitMs)
         End If
         Publish(False)
         Return Task.CompletedTask
@@ -103,7 +105,12 @@ Public Class ClassAuxDevElecraftKat500
             Case "TUNE"
                 WriteToPort("T;")
             Case Else
-                RaiseDebugMessage($"KAT500: command '{c}' not supported.")
+                Dim band As Integer = If(c.StartsWith("BAND_", StringComparison.Ordinal), Array.IndexOf(ClassAuxDevElecraftKpa500.BandLabels, c.Substring(5) & "M"), -1)
+                If band >= 0 Then
+                    WriteToPort($"BN{band:00};")
+                Else
+                    RaiseDebugMessage($"KAT500: command '{c}' not supported.")
+                End If
         End Select
         Return Task.CompletedTask
     End Function
