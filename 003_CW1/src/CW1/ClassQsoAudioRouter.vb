@@ -136,6 +136,7 @@ Public Class ClassQsoAudioRouter
         If generation <> Volatile.Read(_abortGeneration) Then Return Nothing
         k.Wpm = OwnWpm
         k.ToneHz = OwnToneHz
+        k.BoxSendCommand = BoxSendCommand
         Return k
     End Function
 
