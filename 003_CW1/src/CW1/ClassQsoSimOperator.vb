@@ -20,7 +20,7 @@ Public Class ClassQsoSimOperator
     Private _stateBeforeGone As QsoOperatorState = QsoOperatorState.Idle
     Private _infoSent As Boolean
     Private _snapshot As Snapshot
-    Private ReadOnly _userSendsNumber As Boolean
+    Private ReadOnly _isCaller As Boolean
 
     ''' <summary>The flags an over changes, kept so a reply that never aired can be taken back.</summary>
     Private Structure Snapshot
@@ -60,13 +60,13 @@ Public Class ClassQsoSimOperator
     Public ReadOnly Property LastFillElement As String = ""
 
     Public Sub New(generator As ClassQsoContentGenerator, persona As QsoPersona, styleId As String, userCall As String,
-                   initialState As QsoOperatorState, contest As ClassContestDefinition, userSendsNumber As Boolean)
+                   initialState As QsoOperatorState, contest As ClassContestDefinition, isCaller As Boolean)
         _gen = If(generator, ClassQsoContentGenerator.Instance)
         Me.Persona = persona
         Me.StyleId = If(styleId, "")
         Me.UserCall = If(userCall, "").Trim().ToUpperInvariant()
         Me.Contest = contest
-        _userSendsNumber = userSendsNumber
+        _isCaller = isCaller
         State = initialState
         If initialState = QsoOperatorState.SentExchange Then
             _HasSentExchange = True
@@ -466,12 +466,12 @@ Public Class ClassQsoSimOperator
     End Function
 
     ''' <summary>The element a station that missed the operator's over asks for: in a contest the
-    ''' number (or AGN where the operator sends none) or the contest's second part, else the report
+    ''' number (AGN for a station that is no caller) or the contest's second part, else the report
     ''' or, in the styles with them, the name or QTH.</summary>
     Private Function PickFillElement() As String
         Dim choices As New List(Of String)
         If IsContest Then
-            choices.Add(If(_userSendsNumber, "NR", "AGN"))
+            choices.Add(If(_isCaller, "NR", "AGN"))
             Select Case Contest.Kind
                 Case ContestExchangeKind.CwtNameNumber, ContestExchangeKind.FocNameNumber, ContestExchangeKind.CwOpenSerialName
                     choices.Add("NAME")
