@@ -13,37 +13,98 @@ Public Class ClassQsoAudioRouter
     Public Event TransmissionStateChanged()
 
     Private ReadOnly _sync As New Object()
-    Private _keyer As ClassQsoOwnTxKeyer
+    Private ReadOnly _ownKeyer As New ClassQsoOwnTxKeyer()
+    Private _ownKeyerStarted As Task
     Private _ownQueue As Task = Task.CompletedTask
     Private _ownTransmissions As Integer
+    Private _ownBusy As Boolean
     Private _abortGeneration As Integer
     Private _sidetoneKeyed As Boolean
     Private _externalKeyDown As Boolean
     Private _lastAbortKeyedWords As String = ""
     Private _partnerPlayer As ClassMorsePlayer
     Private _partnerAborted As Boolean
+    Private _sink As QsoAudioSink = QsoAudioSink.Pc
+    Private _boxSendCommand As Func(Of String, Task)
+    Private _ownToneHz As Double = 600.0
+    Private _ownWpm As Integer = 20
+    Private _turnaroundMsOverride As Integer?
+
+    Public Sub New()
+        _ownKeyer.Sink = _sink
+        _ownKeyer.ToneHz = _ownToneHz
+        _ownKeyer.Wpm = _ownWpm
+        AddHandler _ownKeyer.DiagnosticMessage, AddressOf OnKeyerDiagnostic
+    End Sub
 
     ''' <summary>Where the own transmission sounds.</summary>
-    Public Property Sink As QsoAudioSink = QsoAudioSink.Pc
+    Public Property Sink As QsoAudioSink
+        Get
+            Return _sink
+        End Get
+        Set(value As QsoAudioSink)
+            _sink = value
+            _ownKeyer.Sink = value
+        End Set
+    End Property
+
     ''' <summary>Writes one command to the Box (Box sink only).</summary>
     Public Property BoxSendCommand As Func(Of String, Task)
+        Get
+            Return _boxSendCommand
+        End Get
+        Set(value As Func(Of String, Task))
+            _boxSendCommand = value
+            _ownKeyer.BoxSendCommand = value
+        End Set
+    End Property
+
     ''' <summary>Asks the Box keyer for its state before the first message of a session.</summary>
     Public Property BoxKeyerShowQuery As Func(Of Task(Of String))
     ''' <summary>The Box's sidetone pitch; 0 when unknown, then the partner keeps its own pitch.</summary>
     Public Property BoxSidetoneHz As Integer
-    Public Property OwnToneHz As Double = 600.0
-    Public Property OwnWpm As Integer = 20
+
+    ''' <summary>The own tone; a change reaches the running sidetone.</summary>
+    Public Property OwnToneHz As Double
+        Get
+            Return _ownToneHz
+        End Get
+        Set(value As Double)
+            _ownToneHz = value
+            _ownKeyer.ToneHz = value
+        End Set
+    End Property
+
+    Public Property OwnWpm As Integer
+        Get
+            Return _ownWpm
+        End Get
+        Set(value As Integer)
+            _ownWpm = value
+            _ownKeyer.Wpm = value
+        End Set
+    End Property
+
     ''' <summary>True when the simulation waits for the operator's over to end before it answers.</summary>
     Public Property PoliteHalfDuplex As Boolean = True
     ''' <summary>True when the router models the receiver (the partner's level); the arena models its own band.</summary>
     Public Property ReceiverModelEnabled As Boolean = True
+
     ''' <summary>The keyer's turnaround before a message, Nothing for its own default.</summary>
     Public Property TurnaroundMsOverride As Integer?
+        Get
+            Return _turnaroundMsOverride
+        End Get
+        Set(value As Integer?)
+            _turnaroundMsOverride = value
+            If value.HasValue Then _ownKeyer.TurnaroundMsOverride = value.Value
+        End Set
+    End Property
 
     ''' <summary>True while an own message is keyed or waits in the queue.</summary>
     Public ReadOnly Property IsOwnTransmitting As Boolean
         Get
-            Return Volatile.Read(_ownTransmissions) > 0
+            Return Volatile.Read(_ownBusy)
         End Get
     End Property
 
@@ -57,8 +118,7 @@ Public Class ClassQsoAudioRouter
     ''' <summary>True while the Box keys an own message, or did so within the last 250 ms.</summary>
     Public Overridable ReadOnly Property OwnBoxKeyingRecently As Boolean
         Get
-            Dim k = _keyer
-            Return Sink = QsoAudioSink.Box AndAlso k IsNot Nothing AndAlso k.BoxKeyingWithin(250)
+            Return Sink = QsoAudioSink.Box AndAlso _ownKeyer.BoxKeyingWithin(250)
         End Get
     End Property
 
@@ -95,49 +155,38 @@ Public Class ClassQsoAudioRouter
     End Sub
 
     ''' <summary>Starts the own keyer for the session (on the Box: rig outputs gated off).</summary>
-    Public Async Function StartOwnTxKeyerAsync() As Task
-        Await EnsureKeyerAsync(Volatile.Read(_abortGeneration))
+    Public Function StartOwnTxKeyerAsync() As Task
+        Return EnsureKeyerAsync(Volatile.Read(_abortGeneration))
     End Function
 
     ''' <summary>Stops the own keyer and releases its session.</summary>
     Public Async Function StopOwnTxKeyerAsync() As Task
-        Dim k As ClassQsoOwnTxKeyer
         SyncLock _sync
-            k = _keyer
-            _keyer = Nothing
+            If _ownKeyerStarted Is Nothing Then Return
+            _ownKeyerStarted = Nothing
         End SyncLock
-        If k Is Nothing Then Return
-        RemoveHandler k.DiagnosticMessage, AddressOf OnKeyerDiagnostic
-        k.Abort()
-        Await k.StopAsync()
+        _ownKeyer.Abort()
+        Await _ownKeyer.StopAsync()
     End Function
 
-    Private Async Function EnsureKeyerAsync(generation As Integer) As Task(Of ClassQsoOwnTxKeyer)
-        Dim k As ClassQsoOwnTxKeyer
-        Dim created As Boolean = False
+    ''' <summary>The own keyer, started once per session (with the Box's state asked); False when an
+    ''' abort came during the startup: the message that waited for it does not go out.</summary>
+    Private Async Function EnsureKeyerAsync(generation As Integer) As Task(Of Boolean)
+        Dim starting As Task
         SyncLock _sync
-            If _keyer Is Nothing Then
-                _keyer = New ClassQsoOwnTxKeyer() With {
-                    .Sink = Sink, .Wpm = OwnWpm, .ToneHz = OwnToneHz, .BoxSendCommand = BoxSendCommand}
-                If TurnaroundMsOverride.HasValue Then _keyer.TurnaroundMsOverride = TurnaroundMsOverride.Value
-                created = True
-            End If
-            k = _keyer
+            If _ownKeyerStarted Is Nothing Then _ownKeyerStarted = StartKeyerAsync()
+            starting = _ownKeyerStarted
         End SyncLock
-        If created Then
-            AddHandler k.DiagnosticMessage, AddressOf OnKeyerDiagnostic
-            Await k.StartAsync()
-            If Sink = QsoAudioSink.Box AndAlso BoxKeyerShowQuery IsNot Nothing Then
-                Dim shown = Await BoxKeyerShowQuery.Invoke()
-                If Not String.IsNullOrEmpty(shown) Then RaiseEvent DiagnosticMessage("BOX KEYER: " & shown)
-            End If
+        Await starting
+        Return generation = Volatile.Read(_abortGeneration)
+    End Function
+
+    Private Async Function StartKeyerAsync() As Task
+        Await _ownKeyer.StartAsync()
+        If Sink = QsoAudioSink.Box AndAlso BoxKeyerShowQuery IsNot Nothing Then
+            Dim shown = Await BoxKeyerShowQuery.Invoke()
+            If Not String.IsNullOrEmpty(shown) Then RaiseEvent DiagnosticMessage("BOX KEYER: " & shown)
         End If
-        ' An abort during the startup awaits is kept: the message that waited for it does not go out.
-        If generation <> Volatile.Read(_abortGeneration) Then Return Nothing
-        k.Wpm = OwnWpm
-        k.ToneHz = OwnToneHz
-        k.BoxSendCommand = BoxSendCommand
-        Return k
     End Function
 
     Private Sub OnKeyerDiagnostic(message As Object)
@@ -150,10 +199,9 @@ Public Class ClassQsoAudioRouter
         Dim generation = Volatile.Read(_abortGeneration)
         BeginOwn()
         Try
-            Dim k = Await EnsureKeyerAsync(generation)
-            If k Is Nothing OrElse generation <> Volatile.Read(_abortGeneration) Then Return False
-            Dim whole = Await k.PlayMessageAsync(If(text, ""), If(callToken, ""), turnaroundGate)
-            If Not whole Then _lastAbortKeyedWords = If(k.LastAbortKeyedWords, "")
+            If Not Await EnsureKeyerAsync(generation) Then Return False
+            Dim whole = Await _ownKeyer.PlayMessageAsync(If(text, ""), If(callToken, ""), turnaroundGate)
+            If Not whole Then _lastAbortKeyedWords = If(_ownKeyer.LastAbortKeyedWords, "")
             Return whole AndAlso generation = Volatile.Read(_abortGeneration)
         Finally
             EndOwn()
@@ -165,7 +213,7 @@ Public Class ClassQsoAudioRouter
         Dim generation = Volatile.Read(_abortGeneration)
         Dim result As Task(Of Boolean)
         SyncLock _sync
-            Interlocked.Increment(_ownTransmissions)
+            CountOwn(1)
             Dim previous = _ownQueue
             result = QueuedAsync(previous, text, turnaroundGate, callToken, generation)
             _ownQueue = result
@@ -184,13 +232,17 @@ Public Class ClassQsoAudioRouter
             If generation <> Volatile.Read(_abortGeneration) Then Return False
             Return Await PlayOwnAsync(text, turnaroundGate, callToken)
         Finally
-            Interlocked.Decrement(_ownTransmissions)
+            CountOwn(-1)
             RaiseEvent TransmissionStateChanged()
         End Try
     End Function
 
+    Private Sub CountOwn(delta As Integer)
+        Volatile.Write(_ownBusy, Interlocked.Add(_ownTransmissions, delta) > 0)
+    End Sub
+
     Private Sub BeginOwn()
-        Interlocked.Increment(_ownTransmissions)
+        CountOwn(1)
         SyncLock _sync
             _sidetoneKeyed = True
         End SyncLock
@@ -198,7 +250,7 @@ Public Class ClassQsoAudioRouter
     End Sub
 
     Private Sub EndOwn()
-        Interlocked.Decrement(_ownTransmissions)
+        CountOwn(-1)
         RaiseEvent TransmissionStateChanged()
     End Sub
 
@@ -234,8 +286,8 @@ Public Class ClassQsoAudioRouter
     ''' <summary>Ends the own message that is keyed, drops those queued, and cuts the partner.</summary>
     Public Sub AbortAll()
         Interlocked.Increment(_abortGeneration)
-        Dim k = _keyer
-        If k IsNot Nothing Then k.Abort()
+        _ownKeyer.Abort()
+        Volatile.Write(_ownBusy, False)
         FlushExternalOwnSound()
         AbortPartner()
         RaiseEvent TransmissionStateChanged()
