@@ -176,6 +176,18 @@ Public Class ClassRemoteControlV2RigButton
         Return AscW(ch) >= &H2190 AndAlso AscW(ch) <= &H21FF
     End Function
 
+    Protected ReadOnly Property IsHovered As Boolean
+        Get
+            Return _hover
+        End Get
+    End Property
+
+    Protected ReadOnly Property IsPressed As Boolean
+        Get
+            Return _pressed
+        End Get
+    End Property
+
     Protected Overrides Sub OnMouseEnter(e As EventArgs)
         MyBase.OnMouseEnter(e)
         _hover = True
