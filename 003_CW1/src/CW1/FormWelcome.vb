@@ -30,6 +30,8 @@ Namespace CW1
             NotFound
             SeveralPorts
             BoxSwitchedOff
+            FoundOnDifferentPort
+            FoundNotConfigured
         End Enum
 
         Private Const HomeScreenNote As String = "You find all of this again on the home screen."
