@@ -36,6 +36,28 @@ Public Class ClassRemoteControlV2CheckBox
         End Set
     End Property
 
+    ''' <summary>
+    ''' A three-state click steps OFF, ON, third state, OFF, as on Windows; Mono's CheckBox would
+    ''' step OFF, third state, ON. The Click event still follows the change.
+    ''' </summary>
+    Protected Overrides Sub OnClick(e As EventArgs)
+        If Not (ThreeState AndAlso AutoCheck) Then
+            MyBase.OnClick(e)
+            Return
+        End If
+        Select Case CheckState
+            Case CheckState.Unchecked : CheckState = CheckState.Checked
+            Case CheckState.Checked : CheckState = CheckState.Indeterminate
+            Case Else : CheckState = CheckState.Unchecked
+        End Select
+        AutoCheck = False
+        Try
+            MyBase.OnClick(e)
+        Finally
+            AutoCheck = True
+        End Try
+    End Sub
+
     Public Overrides Function GetPreferredSize(proposedSize As Size) As Size
         Return PreferredIndicatorSize(Me)
     End Function
