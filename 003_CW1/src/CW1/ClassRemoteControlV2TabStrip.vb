@@ -10,6 +10,7 @@ Public Class ClassRemoteControlV2TabStrip
 
     Private Const TabPadding As Integer = 28
     Private _hoverIndex As Integer = -1
+    Private _clip As Rectangle
 
     Public Sub New()
         SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.UserPaint Or
@@ -31,12 +32,14 @@ Public Class ClassRemoteControlV2TabStrip
                 RemoveHandler _base.SelectedIndexChanged, AddressOf OnBaseChanged
                 RemoveHandler _base.ControlAdded, AddressOf OnBaseChanged
                 RemoveHandler _base.ControlRemoved, AddressOf OnBaseChanged
+                RemoveHandler _base.Layout, AddressOf OnBaseLayout
             End If
             _base = value
             If _base IsNot Nothing Then
                 AddHandler _base.SelectedIndexChanged, AddressOf OnBaseChanged
                 AddHandler _base.ControlAdded, AddressOf OnBaseChanged
                 AddHandler _base.ControlRemoved, AddressOf OnBaseChanged
+                AddHandler _base.Layout, AddressOf OnBaseLayout
             End If
             Invalidate()
         End Set
@@ -44,6 +47,17 @@ Public Class ClassRemoteControlV2TabStrip
 
     Private Sub OnBaseChanged(sender As Object, e As EventArgs)
         Invalidate()
+    End Sub
+
+    ''' <summary>
+    ''' The tab control shows only its page area: its own frame and collapsed headers would draw a
+    ''' light border round the dark pages.
+    ''' </summary>
+    Private Sub OnBaseLayout(sender As Object, e As LayoutEventArgs)
+        Dim pages = _base.DisplayRectangle
+        If pages.Width <= 0 OrElse pages.Height <= 0 OrElse pages = _clip Then Return
+        _clip = pages
+        _base.Region = New Region(pages)
     End Sub
 
     ''' <summary>The header rectangles, one per page, left to right.</summary>
