@@ -46,7 +46,7 @@ Public Class KitTests
     Public Sub SliderMovesByKeyWithinBoundsAndItsReadoutFollows()
         Using slider As New ClassRemoteControlV2Slider() With {.Maximum = 10, .Value = 3, .ValueText = "3 min"}
             Dim reported As New List(Of Integer)
-            AddHandler slider.ValueChanged, Sub(v) reported.Add(v)
+            AddHandler slider.ValueChanged, Sub(s, e) reported.Add(slider.Value)
             CallProtected(slider, "OnKeyDown", New KeyEventArgs(Keys.Right))
             Assert.Equal(4, slider.Value)
             Assert.Equal("4 min", slider.ValueText)

@@ -9,7 +9,7 @@ Namespace CW1
 Public Class ClassRemoteControlV2Slider
     Inherits Control
 
-    Public Event ValueChanged(newValue As Integer)
+    Public Event ValueChanged As EventHandler
 
     Private Const ThumbSize As Integer = 14
     Private Const LabelRow As Integer = 20
@@ -106,7 +106,7 @@ Public Class ClassRemoteControlV2Slider
         _value = clamped
         If _valueText.Contains(oldText) Then _valueText = _valueText.Replace(oldText, _value.ToString())
         Invalidate()
-        RaiseEvent ValueChanged(_value)
+        RaiseEvent ValueChanged(Me, EventArgs.Empty)
     End Sub
 
     Private Function TrackRect() As Rectangle

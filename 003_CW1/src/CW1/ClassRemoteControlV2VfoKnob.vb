@@ -4,13 +4,13 @@ Namespace CW1
 ''' <summary>
 ''' The VFO tuning knob: a round knob with finger dimples and an index mark that turns with it.
 ''' Dragging round the centre turns it, one step per 15 degrees; the wheel gives one step per
-''' click, ten with Shift. Each turn is reported through <see cref="Turned"/>.
+''' click, ten with Shift. Each turn is reported through <see cref="TuneDelta"/>.
 ''' </summary>
 Public Class ClassRemoteControlV2VfoKnob
     Inherits Control
 
     ''' <summary>Steps turned: positive clockwise (up in frequency).</summary>
-    Public Event Turned(steps As Integer)
+    Public Event TuneDelta(delta As Integer)
 
     Private Const DegreesPerStep As Double = 15.0
 
@@ -34,7 +34,7 @@ Public Class ClassRemoteControlV2VfoKnob
         If steps = 0 OrElse Not Enabled Then Return
         _angle = (_angle + steps * DegreesPerStep) Mod 360.0
         Invalidate()
-        RaiseEvent Turned(steps)
+        RaiseEvent TuneDelta(steps)
     End Sub
 
     ''' <summary>Clockwise screen angle of <paramref name="p"/> round the centre, in degrees.</summary>
