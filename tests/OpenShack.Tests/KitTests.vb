@@ -138,4 +138,23 @@ Public Class KitTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ChromeBarClosesItsWindowAndRaisesItsAction()
+        Using form As New ClassRemoteControlV2FormBase() With {.ClientSize = New Size(400, 200)}
+            Dim bar As New ClassRemoteControlV2ChromeBar() With {.Size = New Size(400, 40), .ShowActionButton = True}
+            form.Controls.Add(bar)
+            Dim actions = 0
+            AddHandler bar.ActionButtonClicked, Sub() actions += 1
+            Dim closed = False
+            AddHandler form.FormClosed, Sub(s, e) closed = True
+            form.Show()
+            ' From the right: close, minimise, then the action, 44 px each.
+            CallProtected(bar, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 400 - 44 * 2 - 20, 20, 0))
+            Assert.Equal(1, actions)
+            Assert.False(closed)
+            CallProtected(bar, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 400 - 20, 20, 0))
+            Assert.True(closed)
+        End Using
+    End Sub
+
 End Class
