@@ -268,9 +268,12 @@ Public Class ClassRemoteControlV2RigButton
                 subFont = New Font("Segoe UI", 7.0F, FontStyle.Regular, GraphicsUnit.Point)
                 subHeight = CInt(Math.Ceiling(subFont.GetHeight(g)))
             End If
-            Dim top As Integer = (Height - captionHeight - subHeight) \ 2 + offset
-            g.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAliasGridFit
+            ' Centres the capitals rather than the line box, whose leading and descent sit below
+            ' them (a caption of arrows only centres the arrows); measured once per font.
             Dim runs = SplitArrowRuns(Text)
+            Dim capsCentre As Single = InkMiddle(If(runs.Count = 1 AndAlso runs(0).Item2, Text, "H"), captionFont)
+            Dim top As Integer = (Height - captionHeight - subHeight) \ 2 + CInt(captionHeight / 2.0F - capsCentre) + offset
+            g.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAliasGridFit
             If _arrowFontSize > 0 AndAlso runs.Any(Function(r) r.Item2) AndAlso runs.Count > 1 Then
                 DrawArrowCaption(g, runs, captionFont, face, textColour, top, offset)
             Else
@@ -356,6 +359,23 @@ Public Class ClassRemoteControlV2RigButton
             If right < 0 Then Return Rectangle.Empty
             Return Rectangle.FromLTRB(left, top, right + 1, bottom + 1)
         End Using
+    End Function
+
+    Private Shared ReadOnly InkMiddleCache As New Dictionary(Of String, Single)
+
+    ''' <summary>How far below the draw origin the middle of <paramref name="sample"/>'s ink falls in <paramref name="font"/>.</summary>
+    Private Shared Function InkMiddle(sample As String, font As Font) As Single
+        Dim key = sample & "|" & font.Name & "|" & font.SizeInPoints & "|" & CInt(font.Style)
+        Dim middle As Single
+        SyncLock InkMiddleCache
+            If InkMiddleCache.TryGetValue(key, middle) Then Return middle
+        End SyncLock
+        Dim ink = InkBounds(sample, font, Color.Black, Color.White)
+        middle = If(ink.Height > 0, (ink.Top + ink.Bottom) / 2.0F, font.Size / 2.0F)
+        SyncLock InkMiddleCache
+            InkMiddleCache(key) = middle
+        End SyncLock
+        Return middle
     End Function
 
     Friend Shared Function BlendColour(a As Color, b As Color, amount As Double) As Color
