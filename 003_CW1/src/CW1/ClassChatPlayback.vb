@@ -55,5 +55,10 @@ Public Class ClassChatPlayback
              (farnsworth <> 0 AndAlso (farnsworth < 5 OrElse farnsworth >= wpm))) Then Return Nothing
         Return New ClassChatPlayback(wpm, farnsworth)
     End Function
+
+    ''' <summary>The snapshot {wpm, farnsworth_wpm} that TryRead reads back.</summary>
+    Public Function ToJson() As JObject
+        Return New JObject(New JProperty("wpm", Wpm), New JProperty("farnsworth_wpm", FarnsworthWpm))
+    End Function
 End Class
 End Namespace

@@ -74,7 +74,7 @@ Public NotInheritable Class ClassChatRoomAccess
                     ' parses a half-written file.
                     Dim tmp = StorePath() & ".tmp"
                     IO.File.WriteAllText(tmp, obj.ToString(Newtonsoft.Json.Formatting.None), New UTF8Encoding(False))
-                    IO.File.Move(tmp, StorePath(), True)
+                    MoveFile(tmp, StorePath(), True)
                 ElseIf Not _memory.ContainsKey(key) AndAlso obj(key) IsNot Nothing Then
                     Dim clear = ProtectedData.Unprotect(Convert.FromBase64String(CStr(obj(key))), Nothing,
                       DataProtectionScope.CurrentUser)
@@ -136,7 +136,7 @@ Public NotInheritable Class ClassChatRoomAccess
         If action = "create" AndAlso cap.Length = 0 Then
             ' 32 random bytes become 64 lowercase hex characters. The capability is stored before
             ' sending, so a retried create reuses it.
-            cap = Convert.ToHexString(RandomNumberGenerator.GetBytes(32)).ToLowerInvariant()
+            cap = ToHexString(RandomBytes(32)).ToLowerInvariant()
             Capability(room, callsign, cap)
         End If
 

@@ -1618,7 +1618,7 @@ Friend NotInheritable Class ClassChatRoomCase
         ' unpaired surrogate it yields Rune.ReplacementChar (U+FFFD). That value is not in the
         ' table, so it passes through as U+FFFD, and names that differ only in which lone
         ' surrogate they carry give the same key.
-        For Each current In If(value, "").EnumerateRunes()
+        For Each current In EnumerateRunes(If(value, ""))
             ' The initializer resets mapped on every pass, because a VB local declared inside a
             ' loop without one keeps its value from the previous iteration. TryGetValue sets it on
             ' both paths anyway, so this only matters if the lookup is replaced by something that
@@ -1626,7 +1626,7 @@ Friend NotInheritable Class ClassChatRoomCase
             Dim mapped As String = Nothing
             ' Rune.Value is the scalar value as an Integer, matching the table's key type. A
             ' lookup by Char here would miss every entry above 65535.
-            If Mappings.TryGetValue(current.Value, mapped) Then
+            If Mappings.TryGetValue(current, mapped) Then
                 ' mapped is one to three UTF-16 units, or a surrogate pair for keys above 65535,
                 ' and it is appended whole.
                 sb.Append(mapped)
@@ -1635,11 +1635,26 @@ Friend NotInheritable Class ClassChatRoomCase
                 ' through intact, including those above 65535. Appending current.Value instead
                 ' would append the number as decimal digits, since StringBuilder.Append(Integer)
                 ' formats it as text.
-                sb.Append(current.ToString())
+                sb.Append(Char.ConvertFromUtf32(current))
             End If
         Next
         ' Empty input leaves the builder empty, so the result is "" and never Nothing.
         Return sb.ToString()
+    End Function
+
+    ''' <summary>The scalar values of value, as String.EnumerateRunes gives them on newer
+    ''' frameworks: a surrogate pair is one value, an unpaired surrogate gives U+FFFD.</summary>
+    Private Shared Iterator Function EnumerateRunes(value As String) As IEnumerable(Of Integer)
+        Dim i = 0
+        While i < value.Length
+            If Char.IsSurrogatePair(value, i) Then
+                Yield Char.ConvertToUtf32(value, i)
+                i += 2
+            Else
+                Yield If(Char.IsSurrogate(value(i)), &HFFFD, AscW(value(i)))
+                i += 1
+            End If
+        End While
     End Function
 End Class
 End Namespace

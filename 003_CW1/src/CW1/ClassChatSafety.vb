@@ -202,7 +202,7 @@ Public Class ClassChatSafety
             Directory.CreateDirectory(Path.GetDirectoryName(_path))
             Dim tmp = _path & ".tmp"
             File.WriteAllText(tmp, JsonConvert.SerializeObject(_state, Formatting.Indented), New UTF8Encoding(False))
-            File.Move(tmp, _path, True)
+            MoveFile(tmp, _path, True)
             Return True
         Catch ex As Exception
             Return False

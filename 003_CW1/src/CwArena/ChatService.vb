@@ -20,7 +20,7 @@ Partial Public Class ChatService
         StopRoomAccessPolling()
 
         Dim currentRoom As String = _currentRoom
-        Dim accessResult As JObject
+        Dim accessResult As JObject = If(ClassChatRoomNames.SameRoom(_pendingAccessRoom, channelName), _pendingAccess, Nothing)
         Dim normalized = ClassChatRoomNames.DisplayName(channelName)
         ' Reuses the spelling of an occupied lobby room that SameRoom matches, so both clients end
         ' up on the same wire name; with no match the display name is used.
@@ -131,7 +131,7 @@ Partial Public Class ChatService
         StartRoomAccessPolling()
     End Function
 
-    Private Async Function SendAdminListenOnlyAsync(enabled As Boolean) As Task
+    Public Async Function SendAdminListenOnlyAsync(enabled As Boolean) As Task
         ' Persist first so message history visibility is immediate for this client
         If Await SaveManagedSettingAsync("listen_only", enabled) Then Return
 
@@ -162,7 +162,7 @@ Partial Public Class ChatService
         End Try
     End Function
 
-    Private Async Function SendQSYAsync(targetUser As String) As Task
+    Public Async Function SendQSYAsync(targetUser As String) As Task
         If _channel Is Nothing Then Return
 
         ' already sent by send button for text based
