@@ -20,10 +20,10 @@ Public Class RoomDirectory
     Private Class Room
         Public Id As Integer
         Public Name As String
-        ' capability -> callsign of an admin
-        Public ReadOnly Owners As New Dictionary(Of String, String)
-        Public AdminKey As String = NewSecret(8)
-        Public StudentKey As String = NewSecret(8)
+        ' capability -> role ("admin" or "student") and the callsign it was issued to
+        Public ReadOnly Members As New Dictionary(Of String, (Role As String, Callsign As String))
+        Public AdminKey As String = NewKey()
+        Public StudentKey As String = NewKey()
         Public RequireKey As Boolean
         Public Settings As New JObject(New JProperty("listen_only", False), New JProperty("play_cw", False), New JProperty("hide_text", False))
         Public Revision As Integer = 1
@@ -41,6 +41,16 @@ Public Class RoomDirectory
             rng.GetBytes(data)
         End Using
         Return BitConverter.ToString(data).Replace("-", "").ToLowerInvariant()
+    End Function
+
+    ''' <summary>A five-character room key, as the key entry takes it.</summary>
+    Private Shared Function NewKey() As String
+        Const Alphabet = "ABCDEFGHJKLMNPQRSTUVWXYZ23456789"
+        Dim data(4) As Byte
+        Using rng = RandomNumberGenerator.Create()
+            rng.GetBytes(data)
+        End Using
+        Return New String(data.Select(Function(b) Alphabet(b Mod Alphabet.Length)).ToArray())
     End Function
 
     ''' <summary>issue_chat_token: a bearer token for the callsign, valid one hour.</summary>
@@ -71,17 +81,24 @@ Public Class RoomDirectory
                 _nextId += 1
                 room = New Room With {.Id = _nextId, .Name = name}
                 If String.IsNullOrEmpty(capability) Then capability = NewSecret(32)
-                room.Owners(capability) = callsign
+                room.Members(capability) = ("admin", callsign)
                 _rooms(name) = room
                 Return State(room, callsign, capability, "admin")
             End If
             If room Is Nothing Then Return New JObject(New JProperty("managed", False))
-            Dim isAdmin = Not String.IsNullOrEmpty(capability) AndAlso room.Owners.ContainsKey(capability)
+            Dim member As (Role As String, Callsign As String) = Nothing
+            Dim isMember = Not String.IsNullOrEmpty(capability) AndAlso room.Members.TryGetValue(capability, member)
+            Dim isAdmin = isMember AndAlso member.Role = "admin"
             Select Case action
                 Case "join"
                     If isAdmin Then Return State(room, callsign, capability, "admin")
                     If key IsNot Nothing AndAlso key = room.AdminKey Then Return Claim(room, callsign, capability)
-                    If key IsNot Nothing AndAlso key = room.StudentKey Then Return State(room, callsign, Nothing, "student")
+                    If key IsNot Nothing AndAlso key = room.StudentKey Then
+                        If String.IsNullOrEmpty(capability) OrElse isMember Then capability = If(isMember, capability, NewSecret(32))
+                        room.Members(capability) = ("student", callsign)
+                        Return State(room, callsign, capability, "student")
+                    End If
+                    If isMember Then Return State(room, callsign, capability, member.Role)
                     If room.RequireKey Then Throw New FunctionError(403, "key_required", "This room needs a key.")
                     Return State(room, callsign, Nothing, "member")
                 Case "claim"
@@ -99,7 +116,7 @@ Public Class RoomDirectory
                     If changes IsNot Nothing Then room.Settings.Merge(changes)
                     room.Revision += 1
                 Case "rotate"
-                    If CStr(request("which")) = "admin" Then room.AdminKey = NewSecret(8) Else room.StudentKey = NewSecret(8)
+                    If CStr(request("which")) = "admin" Then room.AdminKey = NewKey() Else room.StudentKey = NewKey()
                     room.Revision += 1
                 Case "delete"
                     _rooms.Remove(name)
@@ -113,7 +130,7 @@ Public Class RoomDirectory
 
     Private Function Claim(room As Room, callsign As String, capability As String) As JObject
         If String.IsNullOrEmpty(capability) Then capability = NewSecret(32)
-        room.Owners(capability) = callsign
+        room.Members(capability) = ("admin", callsign)
         room.Revision += 1
         Return State(room, callsign, capability, "admin")
     End Function
@@ -128,12 +145,12 @@ Public Class RoomDirectory
             New JProperty("token", NewSecret(16)),
             New JProperty("expires_at", DateTimeOffset.UtcNow.AddMinutes(15).ToUnixTimeMilliseconds()),
             New JProperty("settings", room.Settings.DeepClone()),
-            New JProperty("admins", New JArray(room.Owners.Values.Distinct().ToArray())))
+            New JProperty("admins", New JArray(room.Members.Values.Where(Function(m) m.Role = "admin").Select(Function(m) m.Callsign).Distinct().ToArray())))
         If role = "admin" Then
             result("admin_key") = room.AdminKey
             result("student_key") = room.StudentKey
-            result("capability") = capability
         End If
+        If capability IsNot Nothing Then result("capability") = capability
         Return result
     End Function
 

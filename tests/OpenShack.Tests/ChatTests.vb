@@ -47,4 +47,9 @@ Public Class ChatTests
         SelfTestReport.AssertPassed(TestChatPresence.RunTests())
     End Sub
 
+    <Fact>
+    Public Sub ChatRoomAccessSelfTest()
+        SelfTestReport.AssertPassed(TestChatRoomAccess.RunTests())
+    End Sub
+
 End Class

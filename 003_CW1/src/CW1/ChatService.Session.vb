@@ -397,6 +397,16 @@ Partial Public Class ChatService
         End If
     End Function
 
+    ''' <summary>The join frame of a private room carries the room token as its access_token; any
+    ''' other frame stays as it is.</summary>
+    Friend Shared Function EncodeRoomJoin(frameJson As String, token As String) As String
+        Dim frame = JObject.Parse(frameJson)
+        Dim isPrivate = frame("payload")?("config")?("private")
+        If CStr(frame("event")) <> "phx_join" OrElse isPrivate Is Nothing OrElse Not CBool(isPrivate) Then Return frameJson
+        frame("payload")("access_token") = token
+        Return frame.ToString(Newtonsoft.Json.Formatting.None)
+    End Function
+
     ' ═══════════════════════════════════════════════════════════════════════════
     '  HELPERS
     ' ═══════════════════════════════════════════════════════════════════════════
