@@ -52,4 +52,9 @@ Public Class ChatTests
         SelfTestReport.AssertPassed(TestChatRoomAccess.RunTests())
     End Sub
 
+    <Fact>
+    Public Sub ChatShareSelfTest()
+        SelfTestReport.AssertPassed(TestChatShare.RunTests())
+    End Sub
+
 End Class

@@ -7,27 +7,14 @@ Partial Public Class FormChat
     Private _chatService As ChatService
     Private _currentCallsign As String
     Private _currentFrequency As String
-    Private _isPrivate As Boolean
-    Private _channelAdminCallsign As String
-    Private _isAdmin As Boolean
-    Private _adminListenOnlyActive As Boolean
-    Private _adminPlayMessagesAsCwActive As Boolean
-    Private _adminNoMessageOutputActive As Boolean
-    Private ReadOnly _bluetoothKeepAlive As ClassBluetoothCwKeepAlive
     Private _bluetoothListening As Boolean
     Private _bluetoothStoppedByUser As Boolean
-    Private _useBoxAudio As Boolean
     Private _updatingPlayback As Boolean
     Private _playbackChangePending As Boolean
     Private _classroomPlaybackApplied As Boolean
     Private _localPlayback As ClassChatPlayback
     Private _managedRoomActive As Boolean
 
-    Friend WithEvents CBNoMessageOutput As ClassRemoteControlV2CheckBox
-    Friend WithEvents ComboBoxWPM As ComboBox
-    Friend WithEvents ComboBoxFarnsworth As ComboBox
-    Friend WithEvents BtnRoomSettings As ClassRemoteControlV2RigButton
-    Friend WithEvents CBUseBoxAudio As ClassRemoteControlV2CheckBox
 
     Private Function GetDisplayText(user As String, text As String) As String
         If String.IsNullOrWhiteSpace(text) Then
