@@ -113,7 +113,7 @@ Friend NotInheritable Class ClassRemoteUdpIceDiscovery
         ' The request is sent from the RTP socket of the channel. On a dual-mode socket an IPv4 server address
         ' is mapped to IPv6 before sending, so that it matches the address family of the socket.
         Dim bindingRequest As New STUNMessage(STUNMessageTypesEnum.BindingRequest)
-        bindingRequest.Header.TransactionId = RandomNumberGenerator.GetBytes(12)
+        bindingRequest.Header.TransactionId = RandomBytes(12)
         Dim buffer As Byte() = bindingRequest.ToByteBuffer(Nothing, True)
         ' Continuations run asynchronously so the awaiting code does not run inline inside the
         ' channel's event handler.

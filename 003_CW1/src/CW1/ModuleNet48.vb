@@ -104,6 +104,15 @@ Public Module ModuleNet48
     End Function
 
     <Extension>
+    Public Async Function WaitAsync(Of T)(task As Task(Of T), timeout As TimeSpan, ct As CancellationToken) As Task(Of T)
+        If Await Task.WhenAny(task, Task.Delay(timeout, ct)).ConfigureAwait(False) IsNot task Then
+            ct.ThrowIfCancellationRequested()
+            Throw New TimeoutException()
+        End If
+        Return Await task.ConfigureAwait(False)
+    End Function
+
+    <Extension>
     Public Function Split(text As String, separator As Char, options As StringSplitOptions) As String()
         Return text.Split(New Char() {separator}, options)
     End Function

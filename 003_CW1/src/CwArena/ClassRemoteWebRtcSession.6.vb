@@ -145,7 +145,7 @@ Partial Public Class ClassRemoteWebRtcSession
         ' A newer peer connection replaced this one, so this generation's watchdog does nothing.
         If _peerConnection IsNot pc Then Return
         If _isOneToOneEstablished Then Return
-        If pc.iceConnectionState = RTCIceConnectionState.@new Then
+        If pc.iceConnectionState = RTCIceConnectionState.[new] Then
             RaiseEvent SessionStateChanged("ICE stuck in 'new' for 15s — triggering renegotiation.")
             RaiseEvent SessionStateChanged(DescribeStuckIceState(pc))
             RequestRenegotiationAsync("ice-stuck-new")
