@@ -13,4 +13,14 @@ Public Class TrainerSelfTests
         SelfTestReport.AssertPassed(TestBalloonAnswerEntry.RunTests())
     End Sub
 
+    <Fact>
+    Public Sub TrainerAdvancement()
+        SelfTestReport.AssertPassed(TestTrainerAdvancement.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub MorseTrainerProgressSummary()
+        SelfTestReport.AssertPassed(TestMorseTrainerProgressSummary.RunTests())
+    End Sub
+
 End Class

@@ -20,6 +20,8 @@ Namespace CW1
         ''' <summary>Where a character's accuracy sits -- each band maps to one colour in the card.</summary>
         Public Enum AccuracyBand
             Unseen
+            ''' <summary>The same band as Unseen: no answer to read.</summary>
+            None = Unseen
             Weak
             Fair
             Good
