@@ -529,8 +529,8 @@ Public Class ClassTrainerKeyingAnalysis
         If columns Is Nothing OrElse keyed Is Nothing Then Return
         For i As Integer = 0 To columns.Count - 1
             Dim column = columns(i)
-            ' Only OK columns whose AnswerIndex falls inside keyed are marked.
-            If column.State <> ClassTrainerCopyDiff.DiffState.OK OrElse column.AnswerIndex < 0 OrElse column.AnswerIndex >= keyed.Count OrElse Not keyed(column.AnswerIndex).IsUneven Then Continue For
+            ' Only correct columns whose AnswerIndex falls inside keyed are marked.
+            If column.State <> ClassTrainerCopyDiff.CopyDiffState.Correct OrElse column.AnswerIndex < 0 OrElse column.AnswerIndex >= keyed.Count OrElse Not keyed(column.AnswerIndex).IsUneven Then Continue For
             ' Assigning back to columns(i) keeps the change in the list even if the column is a
             ' value type.
             column.Uneven = True : columns(i) = column

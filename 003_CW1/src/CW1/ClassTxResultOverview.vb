@@ -279,7 +279,7 @@ Public NotInheritable Class ClassTxResultOverview
         ' Writing to a temporary file and then replacing the record means an interrupted write
         ' leaves the previous JSON intact.
         File.WriteAllText(temp, JsonConvert.SerializeObject(entries, Formatting.Indented), Encoding.UTF8)
-        File.Move(temp, dataFile, True)
+        MoveFile(temp, dataFile, True)
         ' The views are written only after the JSON is saved, so they never show data the record
         ' lacks.
         WriteViews(folder, entries)
