@@ -23,4 +23,9 @@ Public Class TrainerSelfTests
         SelfTestReport.AssertPassed(TestMorseTrainerProgressSummary.RunTests())
     End Sub
 
+    <Fact>
+    Public Sub BeginnerDistribution()
+        SelfTestReport.AssertPassed(TestBeginnerDistribution.RunTests())
+    End Sub
+
 End Class

@@ -23,7 +23,7 @@ Public NotInheritable Class ClassTrainerKeyingReviewModel
         ' dash divided by 3; a 360000 µs dash gives 120000 µs.
         Dim dotUs = If(anchor Is Nothing, 0.0, anchor.DurationUs / If(anchor.Kind = ClassTrainerKeyingAnalysis.ElementKind.Dash, 3.0, 1.0))
         ' If any mark has a non-positive duration, the original character is returned unchanged.
-        If dotUs <= 0 OrElse Not Double.IsFinite(dotUs) OrElse marks.Any(Function(el) el.DurationUs <= 0) Then Return c
+        If dotUs <= 0 OrElse Not IsFinite(dotUs) OrElse marks.Any(Function(el) el.DurationUs <= 0) Then Return c
         Dim lastElement = c.Yours.Last()
         Dim dotFinish = c.Yours.FirstOrDefault(Function(el) el.Dots > 0 AndAlso el.DurationUs > 0)
         Dim pauseAfterDots = 0.0
