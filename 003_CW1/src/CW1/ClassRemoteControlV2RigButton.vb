@@ -271,7 +271,8 @@ Public Class ClassRemoteControlV2RigButton
             ' Centres the capitals rather than the line box, whose leading and descent sit below
             ' them (a caption of arrows only centres the arrows); measured once per font.
             Dim runs = SplitArrowRuns(Text)
-            Dim capsCentre As Single = InkMiddle(If(runs.Count = 1 AndAlso runs(0).Item2, Text, "H"), captionFont)
+            Dim caps = InkBounds(If(runs.Count = 1 AndAlso runs(0).Item2, Text, "H"), captionFont, Color.Black, Color.White)
+            Dim capsCentre As Single = If(caps.Height > 0, (caps.Top + caps.Bottom) / 2.0F, captionHeight / 2.0F)
             Dim top As Integer = (Height - captionHeight - subHeight) \ 2 + CInt(captionHeight / 2.0F - capsCentre) + offset
             g.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAliasGridFit
             If _arrowFontSize > 0 AndAlso runs.Any(Function(r) r.Item2) AndAlso runs.Count > 1 Then
@@ -335,9 +336,25 @@ Public Class ClassRemoteControlV2RigButton
 
     ''' <summary>
     ''' The ink box of <paramref name="text"/> drawn at (0,0): pixels brighter than the midpoint
-    ''' between face and text colour, the same rule a reader of the rendered button uses.
+    ''' between face and text colour, the same rule a reader of the rendered button uses. Measured
+    ''' once per text, font and colours.
     ''' </summary>
     Private Shared Function InkBounds(text As String, font As Font, face As Color, textColour As Color) As Rectangle
+        Dim key = String.Join("|", text, font.Name, font.SizeInPoints, CInt(font.Style), face.ToArgb(), textColour.ToArgb())
+        Dim cached As Rectangle
+        SyncLock InkCache
+            If InkCache.TryGetValue(key, cached) Then Return cached
+        End SyncLock
+        cached = MeasureInk(text, font, face, textColour)
+        SyncLock InkCache
+            InkCache(key) = cached
+        End SyncLock
+        Return cached
+    End Function
+
+    Private Shared ReadOnly InkCache As New Dictionary(Of String, Rectangle)
+
+    Private Shared Function MeasureInk(text As String, font As Font, face As Color, textColour As Color) As Rectangle
         Using bmp As New Bitmap(CInt(font.Size * 4 * Math.Max(1, text.Length)) + 8, CInt(font.Size * 3) + 8)
             Using g = Graphics.FromImage(bmp)
                 g.Clear(face)
@@ -359,23 +376,6 @@ Public Class ClassRemoteControlV2RigButton
             If right < 0 Then Return Rectangle.Empty
             Return Rectangle.FromLTRB(left, top, right + 1, bottom + 1)
         End Using
-    End Function
-
-    Private Shared ReadOnly InkMiddleCache As New Dictionary(Of String, Single)
-
-    ''' <summary>How far below the draw origin the middle of <paramref name="sample"/>'s ink falls in <paramref name="font"/>.</summary>
-    Private Shared Function InkMiddle(sample As String, font As Font) As Single
-        Dim key = sample & "|" & font.Name & "|" & font.SizeInPoints & "|" & CInt(font.Style)
-        Dim middle As Single
-        SyncLock InkMiddleCache
-            If InkMiddleCache.TryGetValue(key, middle) Then Return middle
-        End SyncLock
-        Dim ink = InkBounds(sample, font, Color.Black, Color.White)
-        middle = If(ink.Height > 0, (ink.Top + ink.Bottom) / 2.0F, font.Size / 2.0F)
-        SyncLock InkMiddleCache
-            InkMiddleCache(key) = middle
-        End SyncLock
-        Return middle
     End Function
 
     Friend Shared Function BlendColour(a As Color, b As Color, amount As Double) As Color
