@@ -157,4 +157,22 @@ Public Class KitTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SplashEscapeSkipsTheLongStepOnce()
+        Dim skips = 0
+        FormSplash.SetMessage("Finishing startup", "Updating the callsign database")
+        FormSplash.SetSkipAction("Esc: skip the callsign list update", Sub() skips += 1)
+        FormSplash.ShowSplash(False)
+        Try
+            Dim splash = DirectCast(GetType(FormSplash).GetField("_instance", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing), FormSplash)
+            Assert.Contains(splash.Controls.OfType(Of Label)(), Function(l) l.Text = "Updating the callsign database")
+            CallProtected(splash, "OnKeyDown", New KeyEventArgs(Keys.Escape))
+            CallProtected(splash, "OnKeyDown", New KeyEventArgs(Keys.Escape))
+            Assert.Equal(1, skips)
+            Assert.DoesNotContain(splash.Controls.OfType(Of Label)(), Function(l) l.Text.StartsWith("Esc"))
+        Finally
+            FormSplash.CloseSplash()
+        End Try
+    End Sub
+
 End Class
