@@ -13,4 +13,19 @@ Public Class TrainerSelfTests
         SelfTestReport.AssertPassed(TestBalloonAnswerEntry.RunTests())
     End Sub
 
+    <Fact>
+    Public Sub TrainerAdvancement()
+        SelfTestReport.AssertPassed(TestTrainerAdvancement.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub MorseTrainerProgressSummary()
+        SelfTestReport.AssertPassed(TestMorseTrainerProgressSummary.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub BeginnerDistribution()
+        SelfTestReport.AssertPassed(TestBeginnerDistribution.RunTests())
+    End Sub
+
 End Class
