@@ -17,6 +17,16 @@ Public Class KeyerTests
     End Sub
 
     <Fact>
+    Public Sub BoxBatteryStatus()
+        SelfTestReport.AssertPassed(TestBoxBatteryStatus.RunTests())
+    End Sub
+
+    <Fact>
+    Public Async Function BluetoothCw() As Task
+        SelfTestReport.AssertPassed(Await TestBluetoothCw.RunTestsAsync())
+    End Function
+
+    <Fact>
     Public Sub ChatBoxAudio()
         SelfTestReport.AssertPassed(TestChatBoxAudio.RunTests())
     End Sub

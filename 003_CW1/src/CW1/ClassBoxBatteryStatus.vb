@@ -104,10 +104,10 @@ Public NotInheritable Class ClassBoxBatteryStatus
     ' Main-window battery tooltip.
     Public Function ToolTipText() As String
         Dim b As New StringBuilder()
-        b.AppendLine("Battery: " & Text)
-        If Detail <> "" Then b.AppendLine(Detail)
+        b.Append("Battery: " & Text & vbCrLf)
+        If Detail <> "" Then b.Append(Detail & vbCrLf)
         Dim power As String = PowerText()
-        If power <> "" Then b.AppendLine("Power: " & power)
+        If power <> "" Then b.Append("Power: " & power & vbCrLf)
         Return b.ToString().TrimEnd()
     End Function
 

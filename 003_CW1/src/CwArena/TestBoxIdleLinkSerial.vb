@@ -58,8 +58,8 @@ Module TestBoxIdleLinkSerial
                     Function(count As Integer) As List(Of String)
                         ' Gives up after 3 s and returns what is there, possibly fewer than count
                         ' lines, so the callers still check the count.
-                        Dim deadline As Long = Environment.TickCount64 + 3000
-                        While Environment.TickCount64 < deadline
+                        Dim deadline As Long = TickCount64 + 3000
+                        While TickCount64 < deadline
                             SyncLock inbox
                                 If inbox.Count >= count Then Return inbox.ToList
                             End SyncLock
