@@ -1,4 +1,5 @@
 Imports System.Net
+Imports System.Net.Sockets
 Imports System.Threading
 Imports CW1
 
@@ -45,6 +46,70 @@ Public Class KeyerTests
             PRINERIO.Program.Main(New String() {"CW", "CQ TEST"})
             Assert.True(arrived.Wait(5000), "no command arrived")
             Assert.Equal("CW CQ TEST", received)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The Box link over TCP: a search on the configured address finds the Box, and its MAC and
+    ''' firmware date come from its answers. The listener plays the Box on this machine.
+    ''' </summary>
+    <Fact>
+    Public Sub BoxSearchOverTcpReadsIdentity()
+        Dim box As New TcpListener(IPAddress.Loopback, ClassHardware.NETWORK_PORT)
+        box.Start()
+        Dim saved = (ClassGeneralSettingsStore.DoNotUseRENREDEXBox, ClassGeneralSettingsStore.HardwareConnectThroughNetwork,
+                     ClassGeneralSettingsStore.HardwareIPAddress, ClassGeneralSettingsStore.SuspendDiskWritesForTests)
+        Try
+            ClassGeneralSettingsStore.SuspendDiskWritesForTests = True
+            ClassGeneralSettingsStore.DoNotUseRENREDEXBox = False
+            ClassGeneralSettingsStore.HardwareConnectThroughNetwork = True
+            ClassGeneralSettingsStore.HardwareIPAddress = "127.0.0.1"
+            Dim answering = Task.Run(Sub()
+                                         Using client = box.AcceptTcpClient(), stream = client.GetStream()
+                                             Dim reader As New IO.StreamReader(stream)
+                                             Dim writer As New IO.StreamWriter(stream) With {.AutoFlush = True, .NewLine = vbCrLf}
+                                             Do
+                                                 Dim line = reader.ReadLine()
+                                                 If line Is Nothing Then Exit Do
+                                                 If line = "FW:SHOW" Then writer.WriteLine("<FW name=""OpenShack Box"" version=1.63 build=2026-03-01>")
+                                                 If line = "MAC:SHOW" Then writer.WriteLine("<MAC 24:6F:28:0A:0B:0C>")
+                                             Loop
+                                         End Using
+                                     End Sub)
+            Assert.True(ClassHardware.Instance.HasConfiguredTarget)
+            Assert.Equal(ClassHardware.BoxSearchResult.Found, ClassHardware.Instance.FindBoxOnUserRequest())
+            Assert.Equal("24:6F:28:0A:0B:0C", ClassHardware.Instance.ConnectedDeviceMAC)
+            Assert.Equal(New Date(2026, 3, 1), ClassHardware.Instance.FirmwareBuildDate.Value)
+            answering.Wait(2000)
+        Finally
+            box.Stop()
+            ClassGeneralSettingsStore.DoNotUseRENREDEXBox = saved.Item1
+            ClassGeneralSettingsStore.HardwareConnectThroughNetwork = saved.Item2
+            ClassGeneralSettingsStore.HardwareIPAddress = saved.Item3
+            ClassGeneralSettingsStore.SuspendDiskWritesForTests = saved.Item4
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A logger's WinKeyer session as the proxy serves it: host open gets the version, the
+    ''' speed command sets the keyer, text goes to the send buffer and a status request is answered.
+    ''' </summary>
+    <Fact>
+    Public Sub WinkeyHostProtocolFromLogger()
+        Dim buffer As New ClassWinkeySendBuffer()
+        Dim keyer As New ClassSoftwareCwKeyer(buffer)
+        Dim upstream As New List(Of Byte)()
+        Using parser As New ClassWinkeyHostParser(buffer, keyer, Sub(b As Byte) upstream.Add(b), Nothing, Nothing)
+            parser.Feed(New Byte() {0, 2, 2, 32}, 4)
+            Assert.Equal(CByte(23), upstream(0))
+            Assert.Equal(32, keyer.HostWpm)
+            parser.Feed(Text.Encoding.ASCII.GetBytes("cq"), 2)
+            Assert.True(buffer.HasPending)
+            upstream.Clear()
+            parser.Feed(New Byte() {&H15}, 1)
+            Assert.Equal(CByte(&HC4), upstream.Last())
+            parser.Feed(New Byte() {&HA}, 1)
+            Assert.False(buffer.HasPending)
         End Using
     End Sub
 
