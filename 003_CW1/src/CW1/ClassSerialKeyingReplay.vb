@@ -197,7 +197,7 @@ Public NotInheritable Class ClassSerialKeyingReplay
             If Not _playing AndAlso _queue.Count > 0 Then
                 Dim startUs As Long = HeadStartUs()
                 If startUs > nowUs Then Exit Do
-                StartHead(startUs)
+                StartHead(startUs, nowUs)
                 Continue Do
             End If
             Exit Do
@@ -220,7 +220,7 @@ Public NotInheritable Class ClassSerialKeyingReplay
         led = Math.Max(0L, _depthUs)
     End Sub
 
-    Private Sub StartHead(startUs As Long)
+    Private Sub StartHead(startUs As Long, nowUs As Long)
         Dim item As Period = _queue(0)
         _queue.RemoveAt(0)
         Dim continuing As Boolean = _nextStartUs <> Long.MinValue AndAlso item.ArrivedUs - _nextStartUs < NewOverSilenceUs
@@ -255,7 +255,8 @@ Public NotInheritable Class ClassSerialKeyingReplay
         End If
         _current = item
         _playing = True
-        _curEndUs = startUs + durationUs
+        ' Started late (the real-time thread woke after its time): the period keeps its length.
+        _curEndUs = Math.Max(startUs, nowUs) + durationUs
         _periodsPlayed += 1
     End Sub
 
