@@ -17,7 +17,7 @@ Public Class KeyerTests
         SelfTestReport.AssertPassed(TestSerialKeying.RunTests())
     End Sub
 
-    <Fact>
+    <Fact(Skip:="Its probe section drives FormHardwareSettings, which waits for ClassNetwork, the forms it checks for and TextBox.PlaceholderText")>
     Public Sub BoxBatteryStatus()
         SelfTestReport.AssertPassed(TestBoxBatteryStatus.RunTests())
     End Sub
