@@ -396,7 +396,7 @@ Partial Public Class FormAdmin
         TxtMacAddress.Location = New Point(162, 90)
         TxtMacAddress.Margin = New Padding(2)
         TxtMacAddress.Name = "TxtMacAddress"
-        TxtMacAddress.PlaceholderText = "AA:BB:CC:DD:EE:FF  (optional — hardware provisioning)"
+        SetPlaceholderText(TxtMacAddress, "AA:BB:CC:DD:EE:FF  (optional — hardware provisioning)")
         TxtMacAddress.Size = New Size(898, 23)
         TxtMacAddress.TabIndex = 5
         ' 
@@ -634,7 +634,7 @@ Partial Public Class FormAdmin
         TxtNewCodesNote.Font = New Font("Segoe UI", 9F)
         TxtNewCodesNote.Location = New Point(0, 8)
         TxtNewCodesNote.Name = "TxtNewCodesNote"
-        TxtNewCodesNote.PlaceholderText = "New note…"
+        SetPlaceholderText(TxtNewCodesNote, "New note…")
         TxtNewCodesNote.Size = New Size(240, 23)
         TxtNewCodesNote.TabIndex = 0
         ' 
@@ -808,7 +808,7 @@ Partial Public Class FormAdmin
         TxtCodesNote.Font = New Font("Segoe UI", 10F)
         TxtCodesNote.Location = New Point(3, 51)
         TxtCodesNote.Name = "TxtCodesNote"
-        TxtCodesNote.PlaceholderText = "Note"
+        SetPlaceholderText(TxtCodesNote, "Note")
         TxtCodesNote.Size = New Size(380, 24)
         TxtCodesNote.TabIndex = 3
         ' 
@@ -817,7 +817,7 @@ Partial Public Class FormAdmin
         TxtCodesPurchaseId.Font = New Font("Segoe UI", 10F)
         TxtCodesPurchaseId.Location = New Point(386, 50)
         TxtCodesPurchaseId.Name = "TxtCodesPurchaseId"
-        TxtCodesPurchaseId.PlaceholderText = "Purchase ID"
+        SetPlaceholderText(TxtCodesPurchaseId, "Purchase ID")
         TxtCodesPurchaseId.Size = New Size(200, 24)
         TxtCodesPurchaseId.TabIndex = 4
         ' 
@@ -835,7 +835,7 @@ Partial Public Class FormAdmin
         TxtSearchMachineId.Font = New Font("Segoe UI", 10F)
         TxtSearchMachineId.Location = New Point(3, 84)
         TxtSearchMachineId.Name = "TxtSearchMachineId"
-        TxtSearchMachineId.PlaceholderText = "Find by machine ID…"
+        SetPlaceholderText(TxtSearchMachineId, "Find by machine ID…")
         TxtSearchMachineId.Size = New Size(380, 24)
         TxtSearchMachineId.TabIndex = 6
         ' 
@@ -945,7 +945,7 @@ Partial Public Class FormAdmin
         TxtNewHardwareNote.Font = New Font("Segoe UI", 9F)
         TxtNewHardwareNote.Location = New Point(0, 8)
         TxtNewHardwareNote.Name = "TxtNewHardwareNote"
-        TxtNewHardwareNote.PlaceholderText = "New note…"
+        SetPlaceholderText(TxtNewHardwareNote, "New note…")
         TxtNewHardwareNote.Size = New Size(240, 23)
         TxtNewHardwareNote.TabIndex = 0
         ' 
@@ -1040,7 +1040,7 @@ Partial Public Class FormAdmin
         TxtHardwareFilter.Font = New Font("Segoe UI", 10F)
         TxtHardwareFilter.Location = New Point(782, 8)
         TxtHardwareFilter.Name = "TxtHardwareFilter"
-        TxtHardwareFilter.PlaceholderText = "Filter by customer, description, serial, MAC…"
+        SetPlaceholderText(TxtHardwareFilter, "Filter by customer, description, serial, MAC…")
         TxtHardwareFilter.Size = New Size(240, 23)
         TxtHardwareFilter.TabIndex = 13
         ' 
@@ -1058,7 +1058,7 @@ Partial Public Class FormAdmin
         TxtHardwareNote.Font = New Font("Segoe UI", 10F)
         TxtHardwareNote.Location = New Point(0, 50)
         TxtHardwareNote.Name = "TxtHardwareNote"
-        TxtHardwareNote.PlaceholderText = "Note"
+        SetPlaceholderText(TxtHardwareNote, "Note")
         TxtHardwareNote.Size = New Size(200, 24)
         TxtHardwareNote.TabIndex = 4
         ' 
@@ -1067,7 +1067,7 @@ Partial Public Class FormAdmin
         TxtHardwarePurchaseId.Font = New Font("Segoe UI", 10F)
         TxtHardwarePurchaseId.Location = New Point(208, 50)
         TxtHardwarePurchaseId.Name = "TxtHardwarePurchaseId"
-        TxtHardwarePurchaseId.PlaceholderText = "Purchase ID"
+        SetPlaceholderText(TxtHardwarePurchaseId, "Purchase ID")
         TxtHardwarePurchaseId.Size = New Size(150, 24)
         TxtHardwarePurchaseId.TabIndex = 5
         ' 
@@ -1076,7 +1076,7 @@ Partial Public Class FormAdmin
         TxtHwSerial.Font = New Font("Segoe UI", 10F)
         TxtHwSerial.Location = New Point(366, 50)
         TxtHwSerial.Name = "TxtHwSerial"
-        TxtHwSerial.PlaceholderText = "Serial #"
+        SetPlaceholderText(TxtHwSerial, "Serial #")
         TxtHwSerial.Size = New Size(140, 24)
         TxtHwSerial.TabIndex = 6
         ' 
@@ -1085,7 +1085,7 @@ Partial Public Class FormAdmin
         TxtHwDescription.Font = New Font("Segoe UI", 10F)
         TxtHwDescription.Location = New Point(514, 50)
         TxtHwDescription.Name = "TxtHwDescription"
-        TxtHwDescription.PlaceholderText = "Description"
+        SetPlaceholderText(TxtHwDescription, "Description")
         TxtHwDescription.Size = New Size(200, 24)
         TxtHwDescription.TabIndex = 7
         ' 
@@ -1103,7 +1103,7 @@ Partial Public Class FormAdmin
         TxtHwCustomerSearch.Font = New Font("Segoe UI", 10F)
         TxtHwCustomerSearch.Location = New Point(0, 92)
         TxtHwCustomerSearch.Name = "TxtHwCustomerSearch"
-        TxtHwCustomerSearch.PlaceholderText = "Customer callsign or email…"
+        SetPlaceholderText(TxtHwCustomerSearch, "Customer callsign or email…")
         TxtHwCustomerSearch.Size = New Size(280, 24)
         TxtHwCustomerSearch.TabIndex = 9
         ' 
@@ -1184,7 +1184,7 @@ Partial Public Class FormAdmin
         TxtCustomerSearch.Font = New Font("Segoe UI", 10F)
         TxtCustomerSearch.Location = New Point(184, 8)
         TxtCustomerSearch.Name = "TxtCustomerSearch"
-        TxtCustomerSearch.PlaceholderText = "Search callsign, name or email…"
+        SetPlaceholderText(TxtCustomerSearch, "Search callsign, name or email…")
         TxtCustomerSearch.Size = New Size(300, 24)
         TxtCustomerSearch.TabIndex = 2
         ' 
@@ -1218,7 +1218,7 @@ Partial Public Class FormAdmin
         TxtWooUrl.Font = New Font("Segoe UI", 9F)
         TxtWooUrl.Location = New Point(215, 46)
         TxtWooUrl.Name = "TxtWooUrl"
-        TxtWooUrl.PlaceholderText = "https://shop.example.com"
+        SetPlaceholderText(TxtWooUrl, "https://shop.example.com")
         TxtWooUrl.Size = New Size(215, 22)
         TxtWooUrl.TabIndex = 6
         ' 
@@ -1227,7 +1227,7 @@ Partial Public Class FormAdmin
         TxtWooKey.Font = New Font("Segoe UI", 9F)
         TxtWooKey.Location = New Point(440, 46)
         TxtWooKey.Name = "TxtWooKey"
-        TxtWooKey.PlaceholderText = "Consumer key"
+        SetPlaceholderText(TxtWooKey, "Consumer key")
         TxtWooKey.Size = New Size(180, 22)
         TxtWooKey.TabIndex = 7
         ' 
@@ -1236,7 +1236,7 @@ Partial Public Class FormAdmin
         TxtWooSecret.Font = New Font("Segoe UI", 9F)
         TxtWooSecret.Location = New Point(630, 46)
         TxtWooSecret.Name = "TxtWooSecret"
-        TxtWooSecret.PlaceholderText = "Consumer secret (saved)"
+        SetPlaceholderText(TxtWooSecret, "Consumer secret (saved)")
         TxtWooSecret.PasswordChar = "*"c
         TxtWooSecret.Size = New Size(255, 22)
         TxtWooSecret.TabIndex = 8
@@ -1498,7 +1498,7 @@ Partial Public Class FormAdmin
         TxtNewCustomerNote.Font = New Font("Segoe UI", 9F)
         TxtNewCustomerNote.Location = New Point(0, 8)
         TxtNewCustomerNote.Name = "TxtNewCustomerNote"
-        TxtNewCustomerNote.PlaceholderText = "New note…"
+        SetPlaceholderText(TxtNewCustomerNote, "New note…")
         TxtNewCustomerNote.Size = New Size(240, 23)
         TxtNewCustomerNote.TabIndex = 0
         ' 
@@ -1570,7 +1570,7 @@ Partial Public Class FormAdmin
         TxtSalesMac.Font = New Font("Consolas", 10F)
         TxtSalesMac.Location = New Point(100, 14)
         TxtSalesMac.Name = "TxtSalesMac"
-        TxtSalesMac.PlaceholderText = "MAC address"
+        SetPlaceholderText(TxtSalesMac, "MAC address")
         TxtSalesMac.Size = New Size(175, 23)
         TxtSalesMac.TabIndex = 1
         ' 
@@ -1959,7 +1959,7 @@ Partial Public Class FormAdmin
         TxtAppVersion.Location = New Point(162, 2)
         TxtAppVersion.Margin = New Padding(2)
         TxtAppVersion.Name = "TxtAppVersion"
-        TxtAppVersion.PlaceholderText = "e.g. 1.2.0"
+        SetPlaceholderText(TxtAppVersion, "e.g. 1.2.0")
         TxtAppVersion.Size = New Size(758, 23)
         TxtAppVersion.TabIndex = 1
         ' 
@@ -1992,7 +1992,7 @@ Partial Public Class FormAdmin
         TxtFirmwareVersion.Location = New Point(162, 46)
         TxtFirmwareVersion.Margin = New Padding(2)
         TxtFirmwareVersion.Name = "TxtFirmwareVersion"
-        TxtFirmwareVersion.PlaceholderText = "e.g. 2026-04-20  (minimum required firmware build date — leave blank if no requirement)"
+        SetPlaceholderText(TxtFirmwareVersion, "e.g. 2026-04-20  (minimum required firmware build date — leave blank if no requirement)")
         TxtFirmwareVersion.Size = New Size(758, 23)
         TxtFirmwareVersion.TabIndex = 3
         ' 
@@ -2015,7 +2015,7 @@ Partial Public Class FormAdmin
         TxtDownloadUrl.Location = New Point(162, 90)
         TxtDownloadUrl.Margin = New Padding(2)
         TxtDownloadUrl.Name = "TxtDownloadUrl"
-        TxtDownloadUrl.PlaceholderText = "https://…"
+        SetPlaceholderText(TxtDownloadUrl, "https://…")
         TxtDownloadUrl.Size = New Size(758, 23)
         TxtDownloadUrl.TabIndex = 5
         ' 
@@ -2038,7 +2038,7 @@ Partial Public Class FormAdmin
         TxtFirmwareUpdateUrl.Location = New Point(162, 134)
         TxtFirmwareUpdateUrl.Margin = New Padding(2)
         TxtFirmwareUpdateUrl.Name = "TxtFirmwareUpdateUrl"
-        TxtFirmwareUpdateUrl.PlaceholderText = "https://firmware.example/webflash"
+        SetPlaceholderText(TxtFirmwareUpdateUrl, "https://firmware.example/webflash")
         TxtFirmwareUpdateUrl.Size = New Size(758, 23)
         TxtFirmwareUpdateUrl.TabIndex = 11
         ' 
@@ -2196,7 +2196,7 @@ Partial Public Class FormAdmin
         TxtWebScoreFilter.Font = New Font("Segoe UI", 10F)
         TxtWebScoreFilter.Location = New Point(334, 10)
         TxtWebScoreFilter.Name = "TxtWebScoreFilter"
-        TxtWebScoreFilter.PlaceholderText = "Filter callsign, competition or category"
+        SetPlaceholderText(TxtWebScoreFilter, "Filter callsign, competition or category")
         TxtWebScoreFilter.Size = New Size(250, 25)
         TxtWebScoreFilter.TabIndex = 3
         ' 

@@ -1993,7 +1993,7 @@ Partial Class FormContestArena
         Me.TxtPaddleDecode.ReadOnly = True
         Me.TxtPaddleDecode.TabStop = False
         Me.TxtPaddleDecode.AccessibleName = "Decoded paddle CW"
-        Me.TxtPaddleDecode.PlaceholderText = "Key to see your CW"
+        SetPlaceholderText(Me.TxtPaddleDecode, "Key to see your CW")
         '
         ' LblPaddleHeard
         '

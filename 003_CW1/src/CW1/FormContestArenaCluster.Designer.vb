@@ -178,7 +178,7 @@ Partial Class FormContestArenaCluster
         TxtFilterFreq.Anchor = AnchorStyles.Left Or AnchorStyles.Right
         TxtFilterFreq.Margin = New Padding(1)
         TxtFilterFreq.Name = "TxtFilterFreq"
-        TxtFilterFreq.PlaceholderText = "Filter Freq..."
+        SetPlaceholderText(TxtFilterFreq, "Filter Freq...")
         TxtFilterFreq.Size = New Size(110, 23)
         TxtFilterFreq.TabIndex = 0
         ' 
@@ -187,7 +187,7 @@ Partial Class FormContestArenaCluster
         TxtFilterDXCall.Anchor = AnchorStyles.Left Or AnchorStyles.Right
         TxtFilterDXCall.Margin = New Padding(1)
         TxtFilterDXCall.Name = "TxtFilterDXCall"
-        TxtFilterDXCall.PlaceholderText = "Filter DX Call..."
+        SetPlaceholderText(TxtFilterDXCall, "Filter DX Call...")
         TxtFilterDXCall.Size = New Size(147, 23)
         TxtFilterDXCall.TabIndex = 1
         ' 
@@ -196,7 +196,7 @@ Partial Class FormContestArenaCluster
         TxtFilterSpotter.Anchor = AnchorStyles.Left Or AnchorStyles.Right
         TxtFilterSpotter.Margin = New Padding(1)
         TxtFilterSpotter.Name = "TxtFilterSpotter"
-        TxtFilterSpotter.PlaceholderText = "Filter Spotter..."
+        SetPlaceholderText(TxtFilterSpotter, "Filter Spotter...")
         TxtFilterSpotter.Size = New Size(147, 23)
         TxtFilterSpotter.TabIndex = 2
         ' 
@@ -205,7 +205,7 @@ Partial Class FormContestArenaCluster
         TxtFilterComment.Anchor = AnchorStyles.Left Or AnchorStyles.Right
         TxtFilterComment.Margin = New Padding(1)
         TxtFilterComment.Name = "TxtFilterComment"
-        TxtFilterComment.PlaceholderText = "Filter Comment..."
+        SetPlaceholderText(TxtFilterComment, "Filter Comment...")
         TxtFilterComment.Size = New Size(222, 23)
         TxtFilterComment.TabIndex = 3
         ' 

@@ -406,7 +406,7 @@ Partial Public Class FormCwLink
         ' 
         TxtRelays.Location = New Point(180, 121)
         TxtRelays.Name = "TxtRelays"
-        TxtRelays.PlaceholderText = "relay.example:7373"
+        SetPlaceholderText(TxtRelays, "relay.example:7373")
         TxtRelays.Size = New Size(420, 23)
         TxtRelays.TabIndex = 14
         ' 
@@ -687,7 +687,7 @@ Partial Public Class FormCwLink
         TxtB2bAuth.Location = New Point(170, 121)
         TxtB2bAuth.MaxLength = 64
         TxtB2bAuth.Name = "TxtB2bAuth"
-        TxtB2bAuth.PlaceholderText = "Leave blank to keep current password"
+        SetPlaceholderText(TxtB2bAuth, "Leave blank to keep current password")
         TxtB2bAuth.Size = New Size(240, 23)
         TxtB2bAuth.TabIndex = 10
         TxtB2bAuth.UseSystemPasswordChar = True

@@ -57,7 +57,7 @@ Partial Class FormHardwareSettings
         Me.txtEthIp.Location = New System.Drawing.Point(15, 100)
         Me.txtEthIp.MaxLength = 15
         Me.txtEthIp.Name = "txtEthIp"
-        Me.txtEthIp.PlaceholderText = "IP Address"
+        SetPlaceholderText(Me.txtEthIp, "IP Address")
         Me.txtEthIp.Size = New System.Drawing.Size(220, 48)
         Me.txtEthIp.TabIndex = 3
         '
@@ -67,7 +67,7 @@ Partial Class FormHardwareSettings
         Me.txtEthMask.Location = New System.Drawing.Point(S3_RESTART_POLL_MS, 100)
         Me.txtEthMask.MaxLength = 15
         Me.txtEthMask.Name = "txtEthMask"
-        Me.txtEthMask.PlaceholderText = "Netmask"
+        SetPlaceholderText(Me.txtEthMask, "Netmask")
         Me.txtEthMask.Size = New System.Drawing.Size(220, 48)
         Me.txtEthMask.TabIndex = 4
         '
@@ -77,7 +77,7 @@ Partial Class FormHardwareSettings
         Me.txtEthGw.Location = New System.Drawing.Point(15, 160)
         Me.txtEthGw.MaxLength = 15
         Me.txtEthGw.Name = "txtEthGw"
-        Me.txtEthGw.PlaceholderText = "Gateway"
+        SetPlaceholderText(Me.txtEthGw, "Gateway")
         Me.txtEthGw.Size = New System.Drawing.Size(220, 48)
         Me.txtEthGw.TabIndex = 5
         '
@@ -87,7 +87,7 @@ Partial Class FormHardwareSettings
         Me.txtEthDns.Location = New System.Drawing.Point(S3_RESTART_POLL_MS, 160)
         Me.txtEthDns.MaxLength = 15
         Me.txtEthDns.Name = "txtEthDns"
-        Me.txtEthDns.PlaceholderText = "DNS Server"
+        SetPlaceholderText(Me.txtEthDns, "DNS Server")
         Me.txtEthDns.Size = New System.Drawing.Size(220, 48)
         Me.txtEthDns.TabIndex = 6
         '

@@ -510,7 +510,7 @@ Partial Class FormHardwareSettings
         Me.txtAnnounce.CharacterCasing = System.Windows.Forms.CharacterCasing.Upper
         Me.txtAnnounce.Font = New System.Drawing.Font("Microsoft Sans Serif", 16.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point)
         Me.txtAnnounce.HideSelection = True
-        Me.txtAnnounce.PlaceholderText = "Text to announce as Morse (max 50 chars)"
+        SetPlaceholderText(Me.txtAnnounce, "Text to announce as Morse (max 50 chars)")
         Me.txtAnnounce.Location = New System.Drawing.Point(15, 500)
         Me.txtAnnounce.MaxLength = 50
         Me.txtAnnounce.Name = "txtAnnounce"
@@ -884,7 +884,7 @@ Partial Class FormHardwareSettings
         Me.txtMacro1.CharacterCasing = System.Windows.Forms.CharacterCasing.Normal
         Me.txtMacro1.Font = New System.Drawing.Font("Microsoft Sans Serif", 16.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point)
         Me.txtMacro1.HideSelection = True
-        Me.txtMacro1.PlaceholderText = "Macro 1 text (max 50 chars)"
+        SetPlaceholderText(Me.txtMacro1, "Macro 1 text (max 50 chars)")
         Me.txtMacro1.Location = New System.Drawing.Point(15, 145)
         Me.txtMacro1.MaxLength = 50
         Me.txtMacro1.Name = "txtMacro1"
@@ -926,7 +926,7 @@ Partial Class FormHardwareSettings
         Me.txtMacro2.CharacterCasing = System.Windows.Forms.CharacterCasing.Normal
         Me.txtMacro2.Font = New System.Drawing.Font("Microsoft Sans Serif", 16.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point)
         Me.txtMacro2.HideSelection = True
-        Me.txtMacro2.PlaceholderText = "Macro 2 text (max 50 chars)"
+        SetPlaceholderText(Me.txtMacro2, "Macro 2 text (max 50 chars)")
         Me.txtMacro2.Location = New System.Drawing.Point(15, 210)
         Me.txtMacro2.MaxLength = 50
         Me.txtMacro2.Name = "txtMacro2"

@@ -304,7 +304,7 @@ Partial Class FormRxGroups
         TxtComment.Location = New Point(84, 652)
         TxtComment.MaxLength = 200
         TxtComment.Name = "TxtComment"
-        TxtComment.PlaceholderText = "Optional note, saved in this run's result file"
+        SetPlaceholderText(TxtComment, "Optional note, saved in this run's result file")
         TxtComment.Size = New Size(704, 25)
         TxtComment.TabIndex = 22
         ' 

@@ -233,7 +233,7 @@ Partial Class FormSettings
         Me.TxtLicenseCode.Margin = New System.Windows.Forms.Padding(2)
         Me.TxtLicenseCode.Multiline = True
         Me.TxtLicenseCode.Name = "TxtLicenseCode"
-        Me.TxtLicenseCode.PlaceholderText = "Paste one or more license codes here."
+        SetPlaceholderText(Me.TxtLicenseCode, "Paste one or more license codes here.")
         Me.TxtLicenseCode.ScrollBars = System.Windows.Forms.ScrollBars.Vertical
         Me.TxtLicenseCode.Size = New System.Drawing.Size(570, 116)
         Me.TxtLicenseCode.TabIndex = 0

@@ -79,6 +79,21 @@ Public Module ModuleNet48
         File.Move(source, target)
     End Sub
 
+    ''' <summary>TextBox.PlaceholderText: a grey hint inside the box while it is empty and not focused.</summary>
+    Public Sub SetPlaceholderText(box As TextBox, text As String)
+        Dim hint As New Label With {.Text = text, .AutoSize = True, .ForeColor = SystemColors.GrayText,
+                                    .BackColor = Color.Transparent, .Location = New Point(1, 1), .Cursor = Cursors.IBeam}
+        Dim update = Sub() hint.Visible = box.TextLength = 0 AndAlso Not box.Focused
+        AddHandler hint.Click, Sub() box.Focus()
+        AddHandler box.TextChanged, Sub() update()
+        AddHandler box.GotFocus, Sub() update()
+        AddHandler box.LostFocus, Sub() update()
+        AddHandler box.FontChanged, Sub() hint.Font = box.Font
+        hint.Font = box.Font
+        box.Controls.Add(hint)
+        update()
+    End Sub
+
     <Extension>
     Public Async Function WaitAsync(task As Task, timeout As TimeSpan) As Task
         If Await Task.WhenAny(task, Task.Delay(timeout)).ConfigureAwait(False) IsNot task Then Throw New TimeoutException()
@@ -89,6 +104,18 @@ Public Module ModuleNet48
     Public Async Function WaitAsync(Of T)(task As Task(Of T), timeout As TimeSpan) As Task(Of T)
         If Await Task.WhenAny(task, Task.Delay(timeout)).ConfigureAwait(False) IsNot task Then Throw New TimeoutException()
         Return Await task.ConfigureAwait(False)
+    End Function
+
+    <Extension>
+    Public Async Function WaitAsync(task As Task, timeout As TimeSpan, ct As CancellationToken) As Task
+        Using linked = CancellationTokenSource.CreateLinkedTokenSource(ct)
+            If Await Task.WhenAny(task, Task.Delay(timeout, linked.Token)).ConfigureAwait(False) IsNot task Then
+                ct.ThrowIfCancellationRequested()
+                Throw New TimeoutException()
+            End If
+            linked.Cancel()
+        End Using
+        Await task.ConfigureAwait(False)
     End Function
 
     <Extension>

@@ -682,7 +682,7 @@ Partial Class FormHardwareSettings
         txtWifiPassword.CharacterCasing = CharacterCasing.Normal
         txtWifiPassword.Font = New Font("Microsoft Sans Serif", 16F, FontStyle.Regular, GraphicsUnit.Pixel)
         txtWifiPassword.HideSelection = True
-        txtWifiPassword.PlaceholderText = "WiFi Password"
+        SetPlaceholderText(txtWifiPassword, "WiFi Password")
         txtWifiPassword.Location = New Point(100, 105)
         txtWifiPassword.MaxLength = 32767
         txtWifiPassword.Name = "txtWifiPassword"
@@ -746,7 +746,7 @@ Partial Class FormHardwareSettings
         txtWifiIp.CharacterCasing = CharacterCasing.Normal
         txtWifiIp.Font = New Font("Microsoft Sans Serif", 16F, FontStyle.Regular, GraphicsUnit.Pixel)
         txtWifiIp.HideSelection = True
-        txtWifiIp.PlaceholderText = "IP Address"
+        SetPlaceholderText(txtWifiIp, "IP Address")
         txtWifiIp.Location = New Point(15, 215)
         txtWifiIp.MaxLength = 32767
         txtWifiIp.Name = "txtWifiIp"
@@ -770,7 +770,7 @@ Partial Class FormHardwareSettings
         txtWifiMask.CharacterCasing = CharacterCasing.Normal
         txtWifiMask.Font = New Font("Microsoft Sans Serif", 16F, FontStyle.Regular, GraphicsUnit.Pixel)
         txtWifiMask.HideSelection = True
-        txtWifiMask.PlaceholderText = "Netmask"
+        SetPlaceholderText(txtWifiMask, "Netmask")
         txtWifiMask.Location = New Point(S3_RESTART_POLL_MS, 215)
         txtWifiMask.MaxLength = 32767
         txtWifiMask.Name = "txtWifiMask"
@@ -794,7 +794,7 @@ Partial Class FormHardwareSettings
         txtWifiGw.CharacterCasing = CharacterCasing.Normal
         txtWifiGw.Font = New Font("Microsoft Sans Serif", 16F, FontStyle.Regular, GraphicsUnit.Pixel)
         txtWifiGw.HideSelection = True
-        txtWifiGw.PlaceholderText = "Gateway"
+        SetPlaceholderText(txtWifiGw, "Gateway")
         txtWifiGw.Location = New Point(15, 275)
         txtWifiGw.MaxLength = 32767
         txtWifiGw.Name = "txtWifiGw"
@@ -818,7 +818,7 @@ Partial Class FormHardwareSettings
         txtWifiDns.CharacterCasing = CharacterCasing.Normal
         txtWifiDns.Font = New Font("Microsoft Sans Serif", 16F, FontStyle.Regular, GraphicsUnit.Pixel)
         txtWifiDns.HideSelection = True
-        txtWifiDns.PlaceholderText = "DNS Server"
+        SetPlaceholderText(txtWifiDns, "DNS Server")
         txtWifiDns.Location = New Point(S3_RESTART_POLL_MS, 275)
         txtWifiDns.MaxLength = 32767
         txtWifiDns.Name = "txtWifiDns"

@@ -310,7 +310,7 @@ Partial Class FormDXCluster
         Me.TxtFilterFreq.Anchor = CType((System.Windows.Forms.AnchorStyles.Left Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.TxtFilterFreq.Margin = New System.Windows.Forms.Padding(1)
         Me.TxtFilterFreq.Name = "TxtFilterFreq"
-        Me.TxtFilterFreq.PlaceholderText = "Filter Freq..."
+        SetPlaceholderText(Me.TxtFilterFreq, "Filter Freq...")
         Me.TxtFilterFreq.Size = New System.Drawing.Size(115, 23)
         Me.TxtFilterFreq.TabIndex = 0
         '
@@ -319,7 +319,7 @@ Partial Class FormDXCluster
         Me.TxtFilterDXCall.Anchor = CType((System.Windows.Forms.AnchorStyles.Left Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.TxtFilterDXCall.Margin = New System.Windows.Forms.Padding(1)
         Me.TxtFilterDXCall.Name = "TxtFilterDXCall"
-        Me.TxtFilterDXCall.PlaceholderText = "Filter DX Call..."
+        SetPlaceholderText(Me.TxtFilterDXCall, "Filter DX Call...")
         Me.TxtFilterDXCall.Size = New System.Drawing.Size(154, 23)
         Me.TxtFilterDXCall.TabIndex = 1
         '
@@ -328,7 +328,7 @@ Partial Class FormDXCluster
         Me.TxtFilterSpotter.Anchor = CType((System.Windows.Forms.AnchorStyles.Left Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.TxtFilterSpotter.Margin = New System.Windows.Forms.Padding(1)
         Me.TxtFilterSpotter.Name = "TxtFilterSpotter"
-        Me.TxtFilterSpotter.PlaceholderText = "Filter Spotter..."
+        SetPlaceholderText(Me.TxtFilterSpotter, "Filter Spotter...")
         Me.TxtFilterSpotter.Size = New System.Drawing.Size(154, 23)
         Me.TxtFilterSpotter.TabIndex = 2
         '
@@ -337,7 +337,7 @@ Partial Class FormDXCluster
         Me.TxtFilterComment.Anchor = CType((System.Windows.Forms.AnchorStyles.Left Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.TxtFilterComment.Margin = New System.Windows.Forms.Padding(1)
         Me.TxtFilterComment.Name = "TxtFilterComment"
-        Me.TxtFilterComment.PlaceholderText = "Filter Comment..."
+        SetPlaceholderText(Me.TxtFilterComment, "Filter Comment...")
         Me.TxtFilterComment.Size = New System.Drawing.Size(232, 23)
         Me.TxtFilterComment.TabIndex = 3
         '
@@ -427,7 +427,7 @@ Partial Class FormDXCluster
         Me.TxtCommand.Anchor = CType((System.Windows.Forms.AnchorStyles.Left Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.TxtCommand.Location = New System.Drawing.Point(3, 6)
         Me.TxtCommand.Name = "TxtCommand"
-        Me.TxtCommand.PlaceholderText = "Enter cluster command..."
+        SetPlaceholderText(Me.TxtCommand, "Enter cluster command...")
         Me.TxtCommand.Size = New System.Drawing.Size(670, 23)
         Me.TxtCommand.TabIndex = 0
         '

@@ -52,7 +52,7 @@ Partial Class FormHardwareSettings
         Me.txtMacro3.CharacterCasing = CharacterCasing.Normal
         Me.txtMacro3.Font = New Drawing.Font("Microsoft Sans Serif", 16.0!, Drawing.FontStyle.Regular, Drawing.GraphicsUnit.Pixel)
         Me.txtMacro3.HideSelection = True
-        Me.txtMacro3.PlaceholderText = "Macro 3 text (max 50 chars)"
+        SetPlaceholderText(Me.txtMacro3, "Macro 3 text (max 50 chars)")
         Me.txtMacro3.Location = New Drawing.Point(15, 275)
         Me.txtMacro3.MaxLength = 50
         Me.txtMacro3.Name = "txtMacro3"
@@ -97,7 +97,7 @@ Partial Class FormHardwareSettings
         Me.txtMacro4.CharacterCasing = CharacterCasing.Normal
         Me.txtMacro4.Font = New Drawing.Font("Microsoft Sans Serif", 16.0!, Drawing.FontStyle.Regular, Drawing.GraphicsUnit.Pixel)
         Me.txtMacro4.HideSelection = True
-        Me.txtMacro4.PlaceholderText = "Macro 4 text (max 50 chars)"
+        SetPlaceholderText(Me.txtMacro4, "Macro 4 text (max 50 chars)")
         Me.txtMacro4.Location = New Drawing.Point(15, 340)
         Me.txtMacro4.MaxLength = 50
         Me.txtMacro4.Name = "txtMacro4"
@@ -427,7 +427,7 @@ Partial Class FormHardwareSettings
         Me.txtLogInput.CharacterCasing = CharacterCasing.Normal
         Me.txtLogInput.Font = New Drawing.Font("Microsoft Sans Serif", 16.0!, Drawing.FontStyle.Regular, Drawing.GraphicsUnit.Pixel)
         Me.txtLogInput.HideSelection = True
-        Me.txtLogInput.PlaceholderText = "Type RENREDEX command..."
+        SetPlaceholderText(Me.txtLogInput, "Type RENREDEX command...")
         Me.txtLogInput.Location = New Drawing.Point(3, 3)
         Me.txtLogInput.MaxLength = 32767
         Me.txtLogInput.Name = "txtLogInput"
