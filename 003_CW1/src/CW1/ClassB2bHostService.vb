@@ -150,6 +150,9 @@ Public NotInheritable Class ClassB2bHostService
             Dim text = _decoder.Add(timingType, us)
             If text <> "" Then RaiseEvent TextReceived(text)
         ElseIf line = "PTT:ON" OrElse line = "PTT:OFF" Then
+            ' A PTT change ends the over: its last word is read now.
+            Dim rest = _decoder.Flush()
+            If rest <> "" Then RaiseEvent TextReceived(rest)
             PttOn = (line = "PTT:ON")
             RaiseEvent PttChanged(PttOn)
         ElseIf line.StartsWith("PING:", StringComparison.Ordinal) Then
@@ -164,30 +167,37 @@ Public NotInheritable Class ClassB2bHostService
     End Sub
 
     ''' <summary>
-    ''' Reads the arriving timings back as text for the log: the shortest timing so far is one
-    ''' unit; a mark over two units is a dash; a pause of two units ends a character, of five a word.
+    ''' Reads the arriving timings back as text for the log a word at a time: the shortest timing
+    ''' so far is one unit; a mark over two units is a dash; a pause of two units ends a character,
+    ''' of five a word. A word is read when it ends, so that its unit is known by then.
     ''' </summary>
     Private NotInheritable Class ElementReader
+        Private ReadOnly _timings As New List(Of (TimingType As Integer, Us As Long))
         Private _unitUs As Long = Long.MaxValue
-        Private ReadOnly _marks As New List(Of Long)
 
+        ''' <summary>Takes one timing; returns the word it ends, with its space, or "".</summary>
         Friend Function Add(timingType As Integer, us As Long) As String
             If us <= 0 Then Return ""
             _unitUs = Math.Min(_unitUs, us)
-            If timingType = 0 Then
-                _marks.Add(us)
-                Return ""
-            End If
-            If us < 2 * _unitUs Then Return ""
-            Return Flush() & If(us >= 5 * _unitUs, " ", "")
+            _timings.Add((timingType, us))
+            If timingType = 0 OrElse us < 5 * _unitUs Then Return ""
+            Return Flush() & " "
         End Function
 
-        ''' <summary>The character of the marks so far, read with the unit known now.</summary>
+        ''' <summary>The characters of the timings so far, read with the unit known now.</summary>
         Friend Function Flush() As String
-            If _marks.Count = 0 Then Return ""
-            Dim sign = ClassCwMorseCode.CharForPattern(String.Concat(_marks.Select(Function(us) If(us > 2 * _unitUs, "-", "."))))
-            _marks.Clear()
-            Return If(sign, "*")
+            Dim text As New Text.StringBuilder(), pattern As New Text.StringBuilder()
+            For Each timing In _timings
+                If timing.TimingType = 0 Then
+                    pattern.Append(If(timing.Us > 2 * _unitUs, "-"c, "."c))
+                ElseIf timing.Us >= 2 * _unitUs AndAlso pattern.Length > 0 Then
+                    text.Append(If(ClassCwMorseCode.CharForPattern(pattern.ToString()), "*"))
+                    pattern.Clear()
+                End If
+            Next
+            If pattern.Length > 0 Then text.Append(If(ClassCwMorseCode.CharForPattern(pattern.ToString()), "*"))
+            _timings.Clear()
+            Return text.ToString()
         End Function
     End Class
 

@@ -120,7 +120,7 @@ Partial Public Class FormCwLink
                 ' A local state line, one not already tagged as PEER, that arrives before
                 ' _peerShowUntilTick is re-tagged and sent to the peer instead of logged. _b2b is
                 ' tried before _client, and with neither set the line goes nowhere.
-                If trimmed.IndexOf("state=", StringComparison.OrdinalIgnoreCase) >= 0 AndAlso trimmed.IndexOf("<B2B:PEER", StringComparison.OrdinalIgnoreCase) < 0 AndAlso Environment.TickCount64 < Owner._peerShowUntilTick Then
+                If trimmed.IndexOf("state=", StringComparison.OrdinalIgnoreCase) >= 0 AndAlso trimmed.IndexOf("<B2B:PEER", StringComparison.OrdinalIgnoreCase) < 0 AndAlso TickCount64 < Owner._peerShowUntilTick Then
                     Dim peerLine As String = RetagBoxLineAsPeer(trimmed)
                     If Owner._b2b IsNot Nothing Then
                         Owner._b2b.SendControlLineAsync(peerLine)
