@@ -6,7 +6,9 @@ A plain stand-in for the device this machine lacks: it reads the Box's command l
 FW:SHOW, MAC:SHOW, BOARD:SHOW, KEYER:SHOW, SIDETONE:SHOW, TX:SHOW, BATTERY:SHOW,
 B2B:SHOW, WIFI:SHOW, SHOW:ALL (every line above, the B2B state last), the setters
 KEYER:WPM:n, SIDETONE:FREQ:n, SIDETONE:GAIN:n, AUDIO:HP:n, AUDIO:SPK:n, the switches
-(KEYOUT, PTT, AUTOSAVE, MODE, STOP:ALL), PING:<t> and SEND text. The boot wake
+(KEYOUT, PTT, AUTOSAVE, MODE, STOP:ALL), PING:<t>, the B2B setters (B2B:ON, B2B:OFF,
+B2B:ROLE:r, B2B:TARGET:h, B2B:PORT:n, ...) and SEND text, which the Box reports as its
+keying: one "TX:<seq> <0 mark|1 pause> <microseconds>" line an element. The boot wake
 "+++RENREDEX+++" is taken silently; anything else gets "<ERR unsupported command>".
 Every command received is printed on its own line to stdout.
 
@@ -33,6 +35,42 @@ class Box:
         self.keyout = True
         self.ptt = True
         self.autosave = True
+        self.tx_seq = 0
+        self.b2b = {"on": "0", "role": "off"}
+
+    b2b = None
+
+    def b2b_line(self):
+        fields = " ".join("%s=%s" % kv for kv in self.b2b.items())
+        return "<B2B %s state=%s>" % (fields, "linking" if self.b2b["on"] == "1" else "off")
+
+    def keying(self, line):
+        """The TX lines of a SEND command: SEND[NT][WPM[FREQ[FARNS]]]:<wpm>:...:text."""
+        head, _, rest = line.partition(":")
+        head = head.upper()
+        wpm = self.wpm
+        if "WPM" in head:
+            number, _, rest = rest.partition(":")
+            wpm = int(number) if number.isdigit() else self.wpm
+            for _ in range(head.count("FREQ") + head.count("FARNS")):
+                rest = rest.partition(":")[2]
+        unit = 1200000 // max(5, wpm)
+        timings = []
+        for i, char in enumerate(rest.upper()):
+            code = MORSE.get(char)
+            if code is None:
+                continue
+            for j, element in enumerate(code):
+                timings.append((0, unit * (3 if element == "-" else 1)))
+                if j < len(code) - 1:
+                    timings.append((1, unit))
+            word_ends = i + 1 < len(rest) and rest[i + 1] == " "
+            timings.append((1, unit * (7 if word_ends else 3)))
+        lines = []
+        for kind, us in timings:
+            self.tx_seq += 1
+            lines.append("TX:%d %d %d" % (self.tx_seq, kind, us))
+        return lines
 
     def keyer_dump(self):
         return ("<KEYER SPK=%d HP=%d PADDLE=3 ORIENT=L WPM=%d FARN=OFF SWPT=65/45 WGT=50 RATIO=300 "
@@ -53,7 +91,7 @@ class Box:
             "TX": "<TX state=idle JB=300ms dep=- diluted=0ms slip=0ms>",
             "BATTERY": "<ERR UNKNOWN>",
             "WIFI": "<WIFI enabled=0 status=OFF ssid=>",
-            "B2B": "<B2B on=0 role=off state=off>",
+            "B2B": self.b2b_line(),
         }.get(what)
 
     def answer(self, line):
@@ -101,8 +139,23 @@ class Box:
         if upper.startswith("PING:"):
             return ["PONG:" + line[5:]]
         if upper.startswith("SEND"):
+            return self.keying(line)
+        if upper.startswith("TX:"):
             return []
+        if upper in ("B2B:ON", "B2B:OFF"):
+            self.b2b["on"] = "1" if upper.endswith(":ON") else "0"
+            return [self.b2b_line()]
+        if upper.startswith("B2B:") and upper.count(":") >= 2:
+            _, key, value = line.split(":", 2)
+            self.b2b[key.lower()] = value.lower() if key.upper() == "ROLE" else value
+            return [self.b2b_line()]
         return ["<ERR unsupported command>"]
+
+
+MORSE = dict(zip("ABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789/?=.,", (
+    ".- -... -.-. -.. . ..-. --. .... .. .--- -.- .-.. -- -. --- .--. --.- .-. ... - ..- ...- .-- "
+    "-..- -.-- --.. ----- .---- ..--- ...-- ....- ..... -.... --... ---.. ----. -..-. ..--.. -...- "
+    ".-.-.- --..--").split()))
 
 
 def serve(path):
