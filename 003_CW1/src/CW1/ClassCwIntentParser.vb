@@ -9,12 +9,12 @@ Namespace CW1
 ''' </summary>
 Public Module ClassCwIntentParser
 
-    Private ReadOnly QueryWords As String() = {"RST", "NAME", "QTH", "REF", "NR", "ZONE", "LOC", "DOK", "PWR"}
+    Private ReadOnly QueryWords As String() = {"RST", "NAME", "QTH", "REF", "NR", "ZONE", "LOC", "WWL", "DOK", "PWR"}
     Private ReadOnly TuWords As String() = {"TU", "TNX", "TKS", "73", "QSL", "EE"}
     Private ReadOnly Keywords As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
         "CQ", "TEST", "DE", "K", "KN", "BK", "R", "RR", "TU", "TNX", "TKS", "73", "QSL", "AGN", "RPT", "PSE",
         "QRL", "QSY", "QRS", "QRQ", "HW", "B4", "UR", "RST", "NAME", "QTH", "OP", "NR", "LOC", "ZONE", "REF",
-        "DOK", "PWR", "CALL", "ES", "IS", "HR", "CFM", "?", "EE", "SRI", "QRZ"}
+        "DOK", "PWR", "WWL", "CALL", "CL", "ES", "IS", "HR", "CFM", "?", "EE", "SRI", "QRZ"}
 
     ''' <summary>The over as the operator meant it.</summary>
     Public Function Parse(tokens As List(Of CwToken), context As CwVocabularyContext) As CwParsedTransmission
@@ -59,7 +59,7 @@ Public Module ClassCwIntentParser
                     agn = True
                 Case w = "?"
                     bareQuestion = True
-                Case bare = "CALL" AndAlso asks
+                Case (bare = "CALL" OrElse bare = "CL") AndAlso asks
                     callQuery = True
                 Case QueryWords.Contains(bare) AndAlso (asks OrElse words.Contains("AGN") OrElse words.Contains("AGN?"))
                     If Not queried.Contains(bare) Then queried.Add(bare)
@@ -85,7 +85,8 @@ Public Module ClassCwIntentParser
                                     result.NameValue.Length > 0 OrElse result.QthValue.Length > 0
         result.TuBeforeCq = tuAt >= 0 AndAlso cqAt > tuAt
         result.QueryElement = String.Join(" ", queried)
-        result.Action = ActionOf(result, cqAt >= 0, tuAt >= 0, agn, howCopy, b4, qrl, qsy, bareQuestion, callQuery, queried.Count > 0)
+        result.Action = ActionOf(result, cqAt >= 0, tuAt >= 0, agn OrElse (queried.Count > 0 AndAlso Not queried.SequenceEqual({"NR"})),
+                                 howCopy, b4, qrl, qsy, bareQuestion, callQuery, queried.Count > 0)
         Annotate(result)
         Return result
     End Function
@@ -124,11 +125,11 @@ Public Module ClassCwIntentParser
         If cq Then Return QsoUserActionKind.Cq
         If qrl Then Return QsoUserActionKind.Qrl
         If qsy Then Return QsoUserActionKind.Qsy
-        If queried Then Return QsoUserActionKind.NrQuery
         If callQuery Then Return QsoUserActionKind.CallQuery
         If howCopy Then Return QsoUserActionKind.HowCopy
         If b4 Then Return QsoUserActionKind.B4
         If agn Then Return QsoUserActionKind.Agn
+        If queried Then Return QsoUserActionKind.NrQuery
         If p.PartnerCallText.Length > 0 Then
             If p.HasExchangeContent Then Return QsoUserActionKind.HisCallAndExchange
             If tu Then Return QsoUserActionKind.Tu
