@@ -1,7 +1,42 @@
 Imports CW1
+Imports System.Windows.Forms
+Imports NAudio.Wave
 
 ''' <summary>The CW trainers and games, each through one scored round of its own engine.</summary>
 Public Class TrainerTests
+
+    ''' <summary>Stands in for the sound device: counts the samples that carry tone.</summary>
+    Private NotInheritable Class ToneCounter
+        Implements IWavePlayer
+        Friend ToneSamples As Integer
+        Private _source As IWaveProvider
+        Public Event PlaybackStopped As EventHandler(Of StoppedEventArgs) Implements IWavePlayer.PlaybackStopped
+        Public Property Volume As Single = 1 Implements IWavePlayer.Volume
+        Public ReadOnly Property PlaybackState As PlaybackState Implements IWavePlayer.PlaybackState
+        Public ReadOnly Property OutputWaveFormat As WaveFormat Implements IWavePlayer.OutputWaveFormat
+            Get
+                Return _source.WaveFormat
+            End Get
+        End Property
+        Public Sub Init(provider As IWaveProvider) Implements IWavePlayer.Init
+            _source = provider
+        End Sub
+        Public Sub Play() Implements IWavePlayer.Play
+            Dim samples = _source.ToSampleProvider(), block(4095) As Single
+            Dim read = samples.Read(block, 0, block.Length)
+            While read > 0
+                ToneSamples += block.Take(read).Count(Function(s) Math.Abs(s) > 0.01)
+                read = samples.Read(block, 0, block.Length)
+            End While
+            RaiseEvent PlaybackStopped(Me, New StoppedEventArgs())
+        End Sub
+        Public Sub [Stop]() Implements IWavePlayer.Stop
+        End Sub
+        Public Sub Pause() Implements IWavePlayer.Pause
+        End Sub
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+    End Class
 
     ''' <summary>Keys one character on the paddle at 20 WpM (60 ms a dot).</summary>
     Private Shared Sub Key(engine As ClassTrainerEngine, c As Char)
@@ -42,6 +77,31 @@ Public Class TrainerTests
         Assert.Equal(2, session.ItemsCompleted)
         Assert.Equal(1, session.CorrectItems)
         Assert.Equal(1, profile.Confusions.Values.Single().Count)
+    End Sub
+
+    ''' <summary>Clicks a card of The Alphabet and returns the samples of tone it played.</summary>
+    Private Shared Function ClickCard(form As FormMorseAlphabet, c As Char) As Integer
+        Dim output As New ToneCounter()
+        form.Player.PlaybackFactory = Function() output
+        Dim card = form.PnlCards.Controls.OfType(Of Button)().Single(Function(b) CChar(b.Tag) = c)
+        card.PerformClick()
+        Dim waited = Stopwatch.StartNew()
+        While output.ToneSamples = 0 AndAlso waited.ElapsedMilliseconds < 5000
+            Application.DoEvents()
+            Threading.Thread.Sleep(10)
+        End While
+        Return output.ToneSamples
+    End Function
+
+    <Fact>
+    Public Sub AlphabetPlaysTheClickedLetter()
+        Using form As New FormMorseAlphabet()
+            form.Show()
+            ' A (.-) keys four dots of tone, E (.) one.
+            Dim a = ClickCard(form, "A"c)
+            Dim e = ClickCard(form, "E"c)
+            Assert.InRange(a / CDbl(e), 3.6, 4.4)
+        End Using
     End Sub
 
 End Class
