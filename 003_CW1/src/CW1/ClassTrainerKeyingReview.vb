@@ -106,7 +106,7 @@ Public Class ClassTrainerKeyingReview
         If _groups.Count = 0 Then Return
         ' Stepping clamps at both ends rather than wrapping, and nothing is redrawn if the index
         ' is unchanged.
-        Dim newIndex = Math.Clamp(_groupIndex + stepBy, 0, _groups.Count - 1)
+        Dim newIndex = Clamp(_groupIndex + stepBy, 0, _groups.Count - 1)
         If newIndex <> _groupIndex Then
             _groupIndex = newIndex
             ' The new group may have fewer characters, so the character index restarts at 0.
@@ -170,7 +170,7 @@ Public Class ClassTrainerKeyingReview
     Private _characterIndex As Integer
     Private Sub MoveCharacter(stepBy As Integer)
         If _groups.Count = 0 OrElse _groups(_groupIndex).Characters.Count = 0 Then Return
-        _characterIndex = Math.Clamp(_characterIndex + stepBy, 0, _groups(_groupIndex).Characters.Count - 1)
+        _characterIndex = Clamp(_characterIndex + stepBy, 0, _groups(_groupIndex).Characters.Count - 1)
         ShowCharacter()
     End Sub
 

@@ -23,68 +23,6 @@ Partial Public Class FormMorseTrainer
     'Required by the Windows Form Designer
     Private components As System.ComponentModel.IContainer
 
-    ''' <summary>
-    ''' WithEvents lets Handles clauses bind to these fields. Assigning a new instance moves the
-    ''' handlers from the old control to the new one.
-    ''' </summary>
-    Friend WithEvents SplitMain As SplitContainer
-    Friend WithEvents BoxKeyerPanel As ClassBoxKeyerPanel
-    Friend WithEvents TlpLeft As TableLayoutPanel
-    Friend WithEvents LblLessonTitle As Label
-    Friend WithEvents LblLessonChars As Label
-    Friend WithEvents PnlNewChar As Panel
-    Friend WithEvents LblProgressTitle As Label
-    Friend WithEvents PnlProgress As ClassCharacterProgressPanel
-    Friend WithEvents LblConnectionTitle As Label
-    Friend WithEvents LblConnectionStatus As Label
-    Friend WithEvents BtnConnect As ClassRemoteControlV2RigButton
-    Friend WithEvents PnlRight As Panel
-    Friend WithEvents FlpTopButtons As FlowLayoutPanel
-    Friend WithEvents BtnStartStop As ClassRemoteControlV2RigButton
-    Friend WithEvents BtnSettings As ClassRemoteControlV2RigButton
-    Friend WithEvents BtnLessons As ClassRemoteControlV2RigButton
-    Friend WithEvents BtnAlphabet As ClassRemoteControlV2RigButton
-    Friend WithEvents BtnGame As ClassRemoteControlV2RigButton
-    Friend WithEvents BtnGameSummit As ClassRemoteControlV2RigButton
-    Friend WithEvents NumCharWpm As ClassRemoteControlV2Stepper
-    Friend WithEvents NumEffWpm As ClassRemoteControlV2Stepper
-    Friend WithEvents NumGroupLength As ClassRemoteControlV2Stepper
-    Friend WithEvents LblLandingInfo As Label
-    Friend WithEvents PnlProgressSummary As ClassMorseTrainerProgressCard
-    Friend WithEvents FlpAudioControls As FlowLayoutPanel
-    Friend WithEvents BtnRepeat As ClassRemoteControlV2RigButton
-    Friend WithEvents BtnSkip As ClassRemoteControlV2RigButton
-    Friend WithEvents LblPrompt As Label
-    Friend WithEvents LblInputInstruction As Label
-    Friend WithEvents TxtInput As TextBox
-    Friend WithEvents LblKeyingStatus As Label
-    Friend WithEvents LblFeedback As ClassMorsePatternLabel
-    Friend WithEvents PnlCopyDiff As ClassTrainerCopyDiffPanel
-    Friend WithEvents PnlHistoryRail As ClassTrainerDiffHistoryPanel
-    Friend WithEvents PnlKeyingStrip As ClassTrainerKeyingStrip
-    Friend WithEvents GrpKeyingTiming As GroupBox
-    Friend WithEvents LblKeyDashes As Label
-    Friend WithEvents PbKeyDashes As ProgressBar
-    Friend WithEvents LblKeyInside As Label
-    Friend WithEvents PbKeyInside As ProgressBar
-    Friend WithEvents LblKeySpeed As Label
-    Friend WithEvents LblKeyUneven As Label
-    Friend WithEvents LblSessionStats As Label
-    Friend WithEvents PnlSessionComplete As ClassRemoteControlV2CardPanel
-    Friend WithEvents TlpSessionComplete As TableLayoutPanel
-    Friend WithEvents LblSessionCompleteTitle As Label
-    Friend WithEvents LblSessionCompleteSummary As ClassMorsePatternLabel
-    Friend WithEvents PnlSessionReport As ClassTrainerSessionReportPanel
-    Friend WithEvents FlpSessionButtons As FlowLayoutPanel
-    Friend WithEvents BtnSessionContinue As ClassRemoteControlV2RigButton
-    Friend WithEvents BtnNextLesson As ClassRemoteControlV2RigButton
-    Friend WithEvents BtnDrill As ClassRemoteControlV2RigButton
-    Friend WithEvents BtnSessionEnd As ClassRemoteControlV2RigButton
-    ''' <summary>
-    ''' A Windows Forms timer raises Tick on the UI thread, so its handler can update controls
-    ''' without marshalling.
-    ''' </summary>
-    Friend WithEvents TimerKeyingTimeout As System.Windows.Forms.Timer
     Friend WithEvents SwReadMode As ClassRemoteControlV2CheckBox
 
     ''' <summary>
