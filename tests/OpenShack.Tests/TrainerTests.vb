@@ -79,6 +79,46 @@ Public Class TrainerTests
         Assert.Equal(1, profile.Confusions.Values.Single().Count)
     End Sub
 
+    ''' <summary>Types one key into the Morse Trainer's answer box as the keyboard would.</summary>
+    Private Shared Sub TypeKey(form As FormMorseTrainer, c As Char)
+        Dim handler = GetType(FormMorseTrainer).GetMethod("TxtInput_KeyPress", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+        Dim e As New KeyPressEventArgs(c)
+        handler.Invoke(form, New Object() {form.TxtInput, e})
+        If Not e.Handled Then form.TxtInput.AppendText(c.ToString())
+        Application.DoEvents()
+    End Sub
+
+    <Fact>
+    Public Sub MorseTrainerScoresATypedCopy()
+        Using form As New FormMorseTrainer()
+            form.Show()
+            Dim engine = DirectCast(GetType(FormMorseTrainer).GetField("_engine", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(form), ClassTrainerEngine)
+            engine.Profile.Settings.AudioSource = "PC"
+            engine.Profile.Settings.FeedbackDelayMs = 60000
+            engine.MorsePlayer.PlaybackFactory = Function() New ToneCounter()
+            engine.Profile.Settings.NumberOfCharacters = 2
+            form.BtnStartStop.PerformClick()
+            Assert.True(engine.IsRunning)
+
+            Dim sent = engine.CurrentPrompt.Text
+            Assert.Equal(2, sent.Length)
+            For Each c In sent.ToLowerInvariant()
+                TypeKey(form, c)
+            Next
+            Assert.Contains("correct", form.LblFeedback.Text)
+
+            engine.NextItem()
+            sent = engine.CurrentPrompt.Text
+            TypeKey(form, sent(0))
+            TypeKey(form, If(sent(1) = "K"c, "M"c, "K"c))
+            Assert.Contains("1 of 2 wrong", form.LblFeedback.Text)
+            Assert.Contains("Correct: 1", form.LblSessionStats.Text)
+            Assert.Contains("Accuracy: 75%", form.LblSessionStats.Text)
+            form.BtnStartStop.PerformClick()
+            Assert.False(engine.IsRunning)
+        End Using
+    End Sub
+
     ''' <summary>Clicks a card of The Alphabet and returns the samples of tone it played.</summary>
     Private Shared Function ClickCard(form As FormMorseAlphabet, c As Char) As Integer
         Dim output As New ToneCounter()

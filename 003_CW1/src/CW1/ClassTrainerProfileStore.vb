@@ -11,6 +11,19 @@ Public NotInheritable Class ClassTrainerProfileStore
         Return IO.Path.Combine(ClassAppDataPaths.GetRoot(), "Trainer", "profile-" & safeId & ".json")
     End Function
 
+    ''' <summary>The saved profile, or a new one when there is none or it cannot be read.</summary>
+    Public Shared Function Load(profileId As String) As ClassTrainerProfile
+        Try
+            Dim path = GetProfilePath(profileId)
+            If IO.File.Exists(path) Then
+                Dim profile = JsonSerializer.Deserialize(Of ClassTrainerProfile)(IO.File.ReadAllText(path), JsonOptions)
+                If profile IsNot Nothing Then Return profile
+            End If
+        Catch
+        End Try
+        Return New ClassTrainerProfile With {.Id = If(profileId, "default")}
+    End Function
+
     ''' <summary>Writes the profile through a temporary file, so a failed write keeps the old one.</summary>
     Public Shared Sub Save(profile As ClassTrainerProfile)
         If profile Is Nothing Then Return
