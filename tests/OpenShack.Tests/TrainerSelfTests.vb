@@ -28,4 +28,9 @@ Public Class TrainerSelfTests
         SelfTestReport.AssertPassed(TestBeginnerDistribution.RunTests())
     End Sub
 
+    <Fact>
+    Public Sub LeaderboardRecentRuns()
+        SelfTestReport.AssertPassed(TestLeaderboardRecentRuns.RunTests())
+    End Sub
+
 End Class
