@@ -119,6 +119,41 @@ Public Class TrainerTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AdvancedTrainerScoresATypedGroup()
+        Dim flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+        Using form As New FormAdvancedTrainer()
+            form.Show()
+            Dim engine = DirectCast(GetType(FormAdvancedTrainer).GetField("_engine", flags).GetValue(form), ClassTrainerEngine)
+            engine.Profile.Settings.AudioSource = "PC"
+            engine.Profile.Settings.FeedbackDelayMs = 60000
+            engine.MorsePlayer.PlaybackFactory = Function() New ToneCounter()
+            form.CmbPromptSource.SelectedItem = "Groups"
+            Dim keyPress = GetType(FormAdvancedTrainer).GetMethod("TxtInput_KeyPress", flags)
+            Dim type = Sub(text As String)
+                           For Each c In text
+                               keyPress.Invoke(form, New Object() {form.TxtInput, New KeyPressEventArgs(c)})
+                           Next
+                           Application.DoEvents()
+                       End Sub
+            form.BtnStartStop.PerformClick()
+            Assert.True(engine.IsRunning)
+
+            Dim sent = engine.CurrentPrompt.Text
+            Assert.Equal(form.NumGroupLength.Value, sent.Length)
+            type(sent.ToLowerInvariant())
+            Assert.Contains("correct", form.LblFeedback.Text)
+
+            form.BtnSkip.PerformClick()
+            sent = engine.CurrentPrompt.Text
+            type(If(sent(0) = "E"c, "T", "E") & sent.Substring(1))
+            Assert.Contains("1 of " & sent.Length & " wrong", form.LblFeedback.Text)
+            Assert.Equal(2, engine.ItemsInSession)
+            form.BtnStartStop.PerformClick()
+            Assert.False(engine.IsRunning)
+        End Using
+    End Sub
+
     ''' <summary>Clicks a card of The Alphabet and returns the samples of tone it played.</summary>
     Private Shared Function ClickCard(form As FormMorseAlphabet, c As Char) As Integer
         Dim output As New ToneCounter()

@@ -150,14 +150,27 @@ Public Class ClassTrainerEngine
         FinishSession()
     End Sub
 
-    ''' <summary>The next prompt, or the end of the session once its items are answered.</summary>
-    Public Sub NextItem()
+    ''' <summary>The next prompt, or the end of the session once its items are answered. The
+    ''' Advanced Trainer hands in the prompt it built (words, callsigns, drill groups).</summary>
+    Public Sub NextItem(Optional promptText As String = Nothing)
         If Not _isRunning Then Return
         If _itemsInSession >= Math.Max(1, _profile.Settings.ItemsPerSession) Then
             FinishSession()
         Else
-            NewPrompt()
+            NewPrompt(promptText)
         End If
+    End Sub
+
+    ''' <summary>Shows the answer to the current prompt: it counts as an item, unscored.</summary>
+    Public Sub RevealAnswer()
+        If Not _isRunning OrElse _prompt Is Nothing OrElse _promptAnswered Then Return
+        _promptAnswered = True
+        Dim evaluation As New TrainerEvaluation With {
+            .ExpectedText = _prompt.Text, .WasRevealed = True,
+            .DiffColumns = ClassTrainerCopyDiff.Compute(_prompt.Text, _prompt.Text)}
+        _itemsInSession += 1
+        _aggregate.Add(evaluation)
+        RaiseEvent EvaluationComplete(Me, evaluation)
     End Sub
 
     Public Sub MarkPromptStartNow()
@@ -251,9 +264,11 @@ Public Class ClassTrainerEngine
         End Try
     End Sub
 
-    Private Sub NewPrompt()
+    Private Sub NewPrompt(Optional promptText As String = Nothing)
         Dim text As String
-        If _textWords IsNot Nothing AndAlso _textWords.Count > 0 Then
+        If Not String.IsNullOrWhiteSpace(promptText) Then
+            text = promptText.Trim().ToUpperInvariant()
+        ElseIf _textWords IsNot Nothing AndAlso _textWords.Count > 0 Then
             text = _textWords(_random.Next(_textWords.Count))
         Else
             Dim chars As New Text.StringBuilder()
