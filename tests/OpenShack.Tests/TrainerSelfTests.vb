@@ -33,4 +33,9 @@ Public Class TrainerSelfTests
         SelfTestReport.AssertPassed(TestLeaderboardRecentRuns.RunTests())
     End Sub
 
+    <Fact>
+    Public Sub RxGroups()
+        SelfTestReport.AssertPassed(TestRxGroups.RunTests())
+    End Sub
+
 End Class

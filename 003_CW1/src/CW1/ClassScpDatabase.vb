@@ -19,6 +19,11 @@ Public NotInheritable Class ClassScpDatabase
     Private Sub New()
     End Sub
 
+    ' net48 has no NativeLibrary: the preload goes through the Windows loader.
+    <Runtime.InteropServices.DllImport("kernel32", CharSet:=Runtime.InteropServices.CharSet.Unicode)>
+    Private Shared Function LoadLibraryW(path As String) As IntPtr
+    End Function
+
     Private Shared Sub EnsureNativeSqlite()
         ' Only the first call attempts the preload, even with concurrent callers; a failed preload
         ' is not retried.
@@ -35,7 +40,7 @@ Public NotInheritable Class ClassScpDatabase
             If IO.File.Exists(NativePath) Then
                 ' a successful load keeps the library resident for the rest of
                 ' the process; the handle can safely be discarded
-                Runtime.InteropServices.NativeLibrary.TryLoad(NativePath, Handle)
+                Handle = LoadLibraryW(NativePath)
             End If
         Catch ex As Exception
 
