@@ -154,6 +154,21 @@ Public Class TrainerTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub QualityRxScoresTheCopy()
+        Using form As New FormQualitaetshoeren(True)
+            Dim sent = form.CurrentText()
+            Assert.NotEqual("", sent)
+            form.TxtCopy.Text = sent
+            form.BtnEvaluate_Click(form.BtnEvaluate, EventArgs.Empty)
+            Assert.StartsWith("Errors: 0 of", form.LblResult.Text)
+            ' The first two characters not copied.
+            form.TxtCopy.Text = sent.Substring(2)
+            form.BtnEvaluate_Click(form.BtnEvaluate, EventArgs.Empty)
+            Assert.StartsWith("Errors: 2 of", form.LblResult.Text)
+        End Using
+    End Sub
+
     ''' <summary>Clicks a card of The Alphabet and returns the samples of tone it played.</summary>
     Private Shared Function ClickCard(form As FormMorseAlphabet, c As Char) As Integer
         Dim output As New ToneCounter()
