@@ -169,6 +169,24 @@ Public Class TrainerTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub PaddleAnalyzerMeasuresTheKeying()
+        Using form As New FormPaddleAnalyzer()
+            ' K (-.-) and M (--) at 20 WpM: 60 ms dots, 180 ms dashes, 60 ms gaps inside, 180 ms between.
+            For Each character In {"-.-", "--"}
+                For i = 0 To character.Length - 1
+                    If i > 0 Then form.AddEdge(1, 60000)
+                    form.AddEdge(0, If(character(i) = "."c, 60000, 180000))
+                Next
+                If character = "-.-" Then form.AddEdge(1, 180000)
+            Next
+            form.FlushCharacter()
+            Assert.Contains("ratio 1 : 3.00", form.LblAnalysis.Text)
+            Assert.Contains("20 WpM", form.LblAnalysis.Text)
+            Assert.Contains("Read:   KM", form.LblAnalysis.Text)
+        End Using
+    End Sub
+
     ''' <summary>Clicks a card of The Alphabet and returns the samples of tone it played.</summary>
     Private Shared Function ClickCard(form As FormMorseAlphabet, c As Char) As Integer
         Dim output As New ToneCounter()
