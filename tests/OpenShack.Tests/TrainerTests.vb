@@ -187,6 +187,32 @@ Public Class TrainerTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub KeyboardSimulatorKeysTypedWords()
+        Using form As New FormKeyboardSimulator()
+            form.Show()
+            Dim outputs As New List(Of ToneCounter)
+            Dim player = DirectCast(GetType(FormKeyboardSimulator).GetField("_player", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(form), ClassMorsePlayer)
+            player.PlaybackFactory = Function()
+                                         outputs.Add(New ToneCounter())
+                                         Return outputs.Last()
+                                     End Function
+            form.TxtType.Text = "CQ E"
+            Dim keyPress = GetType(FormKeyboardSimulator).GetMethod("TxtType_KeyPress", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+            keyPress.Invoke(form, New Object() {form.TxtType, New KeyPressEventArgs(ChrW(Keys.Enter))})
+            form.TxtType.Text = "CQ"
+            keyPress.Invoke(form, New Object() {form.TxtType, New KeyPressEventArgs(" "c)})
+            Dim waited = Stopwatch.StartNew()
+            While (outputs.Count < 2 OrElse outputs.Last().ToneSamples = 0) AndAlso waited.ElapsedMilliseconds < 5000
+                Application.DoEvents()
+                Threading.Thread.Sleep(10)
+            End While
+            ' E is one dot of tone; CQ (-.-. --.-) eighteen.
+            Assert.Equal("E CQ", form.LblSent.Text)
+            Assert.InRange(outputs(1).ToneSamples / CDbl(outputs(0).ToneSamples), 17.0, 19.0)
+        End Using
+    End Sub
+
     ''' <summary>Clicks a card of The Alphabet and returns the samples of tone it played.</summary>
     Private Shared Function ClickCard(form As FormMorseAlphabet, c As Char) As Integer
         Dim output As New ToneCounter()
