@@ -91,7 +91,7 @@ Public NotInheritable Class ClassTimingReplay
             plan.SourceIndexes.Add(i)
             plan.Starts.Add(cursor)
             ' One microsecond is 10 ticks.
-            cursor += TimeSpan.FromTicks(slowed.TimingMicroSeconds * TimeSpan.TicksPerMicrosecond)
+            cursor += TimeSpan.FromTicks(slowed.TimingMicroSeconds * (TimeSpan.TicksPerMillisecond \ 1000))
         Next
 
         plan.Duration = cursor
