@@ -213,6 +213,26 @@ Public Class TrainerTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub TxAttemptIsScoredSavedAndImported()
+        Using form As New FormTX()
+            form.Show()
+            form.BtnStart.PerformClick()
+            Dim reference = form.TxtReference.Text
+            Dim keyed = reference.Substring(0, 5) & " " & If(reference(6) = "E"c, "T", "E") & reference.Substring(7, 4)
+            form.OnDecodedTextReceived(keyed, keyed.Substring(keyed.Length - 1))
+            form.BtnStart.PerformClick()
+            Assert.Contains("1 errors", form.LblScore.Text)
+            Dim flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+            Dim saved = CStr(GetType(FormTX).GetField("_savedResultFile", flags).GetValue(form))
+            Dim score = form.LblScore.Text
+            form.ImportAttempt(saved)
+            Assert.Equal(score, form.LblScore.Text)
+            Assert.Equal(keyed, form.TxtDecoded.Text)
+            IO.File.Delete(saved)
+        End Using
+    End Sub
+
     ''' <summary>Clicks a card of The Alphabet and returns the samples of tone it played.</summary>
     Private Shared Function ClickCard(form As FormMorseAlphabet, c As Char) As Integer
         Dim output As New ToneCounter()
