@@ -46,7 +46,7 @@ Public Class FormTX
         AddHandler CmbCategory.SelectedIndexChanged, Sub() If TimeHasPassed Then TxtReference.Text = FormGenerierung.ReadText(CStr(CmbCategory.SelectedItem))
         AddHandler BtnStart.Click, Sub() If TimeHasPassed Then StartAttempt() Else FinishAttempt()
         AddHandler BtnImport.Click, AddressOf BtnImport_Click
-        AddHandler BtnResultAnalysis.Click, Sub() MessageBox.Show(Me, If(_shownAssessment?.Comparison?.AlignmentDetails, ""), "Result analysis")
+        AddHandler BtnResultAnalysis.Click, Sub() Call New FormAlignment().ShowResult(_shownAssessment?.Comparison, LastDecodedText, _attemptReferenceText)
         AddHandler ChkShowLiveResults.CheckedChanged, Sub() ShowLiveResults()
         AddHandler TxtRunComment.Leave, AddressOf TxtRunComment_Leave
         RefreshTxRules()
