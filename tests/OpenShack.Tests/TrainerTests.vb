@@ -233,6 +233,20 @@ Public Class TrainerTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub StraightKeyReadsAnUnevenHand()
+        ' D L 1 on a straight key: dots 50-75 ms, dashes 170-230 ms, the gap between L and 1 short (110 ms).
+        Dim timings As New List(Of ClassTiming)
+        Dim add = Sub(kind As TimingType, ms As Integer) timings.Add(New ClassTiming With {.TimingType = kind, .TimingMicroSeconds = ms * 1000L})
+        For Each element In {(200, 60), (55, 70), (75, 180), (60, 60), (230, 50), (65, 80), (50, 110), (70, 60), (190, 70), (210, 65), (170, 55), (220, 0)}
+            add(TimingType.Signal, element.Item1)
+            If element.Item2 > 0 Then add(TimingType.Pause, element.Item2)
+        Next
+        Dim decoder As New ClassStraightKeyDecoder()
+        Assert.NotEqual("DL1", decoder.Decode(timings, "DL1", False).DecodedText)
+        Assert.Equal("DL1", decoder.Decode(timings, "DL1", True).DecodedText)
+    End Sub
+
     ''' <summary>Clicks a card of The Alphabet and returns the samples of tone it played.</summary>
     Private Shared Function ClickCard(form As FormMorseAlphabet, c As Char) As Integer
         Dim output As New ToneCounter()
