@@ -57,7 +57,7 @@ Friend Module TestMorseGameTiming
 
     Private Sub AssertNear(output As StringBuilder, ByRef passed As Integer, ByRef failed As Integer, name As String, expected As Double, actual As Double)
         ' The 1e-9 tolerance is absolute, not relative to the expected value.
-        If Double.IsFinite(actual) AndAlso Math.Abs(expected - actual) < 0.000000001 Then
+        If IsFinite(actual) AndAlso Math.Abs(expected - actual) < 0.000000001 Then
             passed += 1
             output.AppendLine("PASS: " & name)
         Else
