@@ -231,6 +231,29 @@ Partial Public Class FormAdvancedTrainer
         ApplyTextModeUI()
     End Sub
 
+    ''' <summary>The trainer's settings (audio, tone, session length, feedback, keying) in a grid;
+    ''' saved when the dialog closes.</summary>
+    Private Sub BtnSettings_Click(sender As Object, e As EventArgs) Handles BtnSettings.Click
+        If _engine.Profile Is Nothing OrElse _engine.IsRunning Then Return
+        Using dialog As New Form With {.Text = "Trainer settings", .ClientSize = New Size(420, 520), .StartPosition = FormStartPosition.CenterParent}
+            dialog.Controls.Add(New PropertyGrid With {.Dock = DockStyle.Fill, .SelectedObject = _engine.Profile.Settings})
+            dialog.ShowDialog(Me)
+        End Using
+        _engine.RefreshAudioSource()
+        ClassTrainerProfileStore.Save(_engine.Profile)
+        SyncWpmControlsFromProfile()
+    End Sub
+
+    ''' <summary>The sessions of the profile, newest first.</summary>
+    Private Sub BtnSessions_Click(sender As Object, e As EventArgs) Handles BtnSessions.Click
+        If _engine.Profile Is Nothing Then Return
+        Using dialog As New Form With {.Text = "Sessions", .ClientSize = New Size(760, 420), .StartPosition = FormStartPosition.CenterParent}
+            dialog.Controls.Add(New DataGridView With {.Dock = DockStyle.Fill, .ReadOnly = True, .AllowUserToAddRows = False,
+                .DataSource = _engine.Profile.SessionHistory.AsEnumerable().Reverse().ToList()})
+            dialog.ShowDialog(Me)
+        End Using
+    End Sub
+
     Private Sub BtnAlphabet_Click(sender As Object, e As EventArgs) Handles BtnAlphabet.Click
         If _alphabetForm Is Nothing OrElse _alphabetForm.IsDisposed Then _alphabetForm = New FormMorseAlphabet()
         _alphabetForm.Show()
