@@ -27,7 +27,11 @@ Public NotInheritable Class ClassB2bHostService
     Private _cts As CancellationTokenSource
     Private _writer As IO.StreamWriter
     Private ReadOnly _writeLock As New SemaphoreSlim(1, 1)
-    Private _decoder As New ElementReader()
+    Private ReadOnly _decoder As New ElementReader()
+    Private _idleTimer As Timer
+
+    ''' <summary>After this long without keying the last word of an over is read.</summary>
+    Public Const OverIdleMs As Integer = 1000
 
     Public Sub New(port As Integer, authKey As String, stationType As String)
         _port = port
@@ -117,7 +121,9 @@ Public NotInheritable Class ClassB2bHostService
                 Return
             End If
             _writer = writer
-            _decoder = New ElementReader()
+            SyncLock _decoder
+                _decoder.Flush()
+            End SyncLock
             Await WriteLineAsync(String.Format("<B2B:HELLO ok station={0}>", _stationType)).ConfigureAwait(False)
             RaiseEvent ClientChanged(True, peer)
             Try
@@ -134,8 +140,7 @@ Public NotInheritable Class ClassB2bHostService
                 PttOn = False
                 RaiseEvent PttChanged(False)
             End If
-            Dim rest = _decoder.Flush()
-            If rest <> "" Then RaiseEvent TextReceived(rest)
+            FlushText(Nothing)
             RaiseEvent ClientChanged(False, peer)
         End Using
     End Function
@@ -147,12 +152,16 @@ Public NotInheritable Class ClassB2bHostService
             If parts.Length < 3 OrElse Not Integer.TryParse(parts(1), timingType) OrElse Not Long.TryParse(parts(2), us) Then Return
             If timingType = 0 Then EdgesReceived += 1
             RaiseEvent TimingReceived(timingType, us)
-            Dim text = _decoder.Add(timingType, us)
+            Dim text As String
+            SyncLock _decoder
+                text = _decoder.Add(timingType, us)
+            End SyncLock
             If text <> "" Then RaiseEvent TextReceived(text)
+            If _idleTimer Is Nothing Then _idleTimer = New Timer(AddressOf FlushText)
+            _idleTimer.Change(OverIdleMs, Timeout.Infinite)
         ElseIf line = "PTT:ON" OrElse line = "PTT:OFF" Then
             ' A PTT change ends the over: its last word is read now.
-            Dim rest = _decoder.Flush()
-            If rest <> "" Then RaiseEvent TextReceived(rest)
+            FlushText(Nothing)
             PttOn = (line = "PTT:ON")
             RaiseEvent PttChanged(PttOn)
         ElseIf line.StartsWith("PING:", StringComparison.Ordinal) Then
@@ -162,8 +171,17 @@ Public NotInheritable Class ClassB2bHostService
         End If
     End Sub
 
+    Private Sub FlushText(state As Object)
+        Dim rest As String
+        SyncLock _decoder
+            rest = _decoder.Flush()
+        End SyncLock
+        If rest <> "" Then RaiseEvent TextReceived(rest)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         [Stop]()
+        _idleTimer?.Dispose()
     End Sub
 
     ''' <summary>

@@ -11,7 +11,6 @@ Namespace CW1
 Partial Public Class FormCwLink
 
     Private _hostSidetone As ClassPcSidetoneOutput
-    Private ReadOnly _receivedText As New System.Text.StringBuilder()
 
     Public Sub New()
         Me.New(False)
@@ -395,7 +394,6 @@ Partial Public Class FormCwLink
             RemoveHandler _BoxService.LineReceived, AddressOf BoxService_LineReceived
             _boxOpenedByUs = False
         End If
-        FlushReceivedText()
         BtnStart.Text = "Start"
         LblRunState.Text = "Stopped"
         _chromeBar.StatusText = "STOPPED"
@@ -404,7 +402,6 @@ Partial Public Class FormCwLink
     Private Sub Host_ClientChanged(connected As Boolean, peer As String)
         AppendLog(If(connected, "Operator linked from " & peer & ".", "Operator " & peer & " left."))
         OnUi(Sub() LblClientState.Text = If(connected, "Other end: " & peer, "Other end: —"))
-        If Not connected Then FlushReceivedText()
     End Sub
 
     ''' <summary>The operator's keying: to the radio of the scenario and to the local sidetone.</summary>
@@ -422,24 +419,10 @@ Partial Public Class FormCwLink
         If _k4 IsNot Nothing Then
             Dim unused = _k4.SendTextAsync(text)
         End If
-        SyncLock _receivedText
-            _receivedText.Append(text)
-            If Not text.EndsWith(" ") Then Return
-        End SyncLock
-        FlushReceivedText()
-    End Sub
-
-    Private Sub FlushReceivedText()
-        Dim line As String
-        SyncLock _receivedText
-            line = _receivedText.ToString().Trim()
-            _receivedText.Clear()
-        End SyncLock
-        If line <> "" Then AppendLog("Received CW: " & line)
+        If text.Trim() <> "" Then AppendLog("Received CW: " & text.Trim())
     End Sub
 
     Private Sub Host_PttChanged(isOn As Boolean)
-        FlushReceivedText()
         AppendLog(If(isOn, "PTT on (from the operator).", "PTT off (from the operator)."))
         If _flex IsNot Nothing Then
             Dim unused = _flex.SetPttAsync(isOn)

@@ -212,6 +212,11 @@ Partial Public Class FormKeyer
         NumSidetoneGain.Value = Math.Min(NumSidetoneGain.Maximum, NumSidetoneGain.Value + 5)
     End Sub
 
+    Private Async Sub NumWpm_ValueChanged(sender As Object, e As EventArgs) Handles NumWpm.ValueChanged
+        If _suppressValueEvents OrElse Not _isUiInitialized Then Exit Sub
+        If BoxService.IsConnected Then Await BoxService.SendCommandAsync("KEYER:WPM:" & CInt(NumWpm.Value))
+    End Sub
+
     Private Async Sub NumSidetoneGain_ValueChanged(sender As Object, e As EventArgs) Handles NumSidetoneGain.ValueChanged
         If _sidetoneMorsePlayer IsNot Nothing Then _sidetoneMorsePlayer.Volume = CSng(NumSidetoneGain.Value / 100D)
         If _suppressValueEvents OrElse Not _isUiInitialized Then Exit Sub
@@ -343,6 +348,15 @@ Partial Public Class FormKeyer
         CmbVoiceTarget.Items.AddRange(_voiceRenderDevices.ToArray())
         CmbVoiceSource.SelectedIndex = If(_voiceCaptureDevices.Count > 0, 0, -1)
         CmbVoiceTarget.SelectedIndex = If(_voiceRenderDevices.Count > 0, 0, -1)
+    End Sub
+
+    ''' <summary>A recording or playback running on the device left behind stops.</summary>
+    Private Sub CmbVoiceSource_SelectedIndexChanged(sender As Object, e As EventArgs) Handles CmbVoiceSource.SelectedIndexChanged
+        If _voiceRecordingSlot > 0 Then StopVoiceRecording()
+    End Sub
+
+    Private Sub CmbVoiceTarget_SelectedIndexChanged(sender As Object, e As EventArgs) Handles CmbVoiceTarget.SelectedIndexChanged
+        StopVoicePlayback()
     End Sub
 
     Private Sub SliderVoiceMonitor_ValueChanged(sender As Object, e As EventArgs) Handles SliderVoiceMonitor.ValueChanged
