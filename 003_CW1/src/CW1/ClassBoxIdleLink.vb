@@ -75,6 +75,8 @@ Public NotInheritable Class ClassBoxIdleLink
                 _portName = serialPortName
                 _rx.Clear()
             End SyncLock
+            ' Mono's SerialPort never raises DataReceived: there the port is polled instead.
+            If Type.GetType("Mono.Runtime") IsNot Nothing Then Task.Run(Sub() PollPort(idlePort))
             Return True
         Catch ex As Exception
             LastError = ex.Message
@@ -193,6 +195,15 @@ Public NotInheritable Class ClassBoxIdleLink
         End Try
 
         Feed(chunk)
+    End Sub
+
+    Private Sub PollPort(ByVal idlePort As SerialPort)
+        Try
+            While ReferenceEquals(_port, idlePort) AndAlso idlePort.IsOpen
+                If idlePort.BytesToRead > 0 Then Port_DataReceived(idlePort, Nothing) Else System.Threading.Thread.Sleep(5)
+            End While
+        Catch ex As Exception When TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is IO.IOException
+        End Try
     End Sub
 
     Private Sub Virtual_DataReceived(ByVal data() As Byte)
