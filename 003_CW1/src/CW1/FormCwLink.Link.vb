@@ -323,12 +323,7 @@ Partial Public Class FormCwLink
         Else
             AppendLog("No OpenShack Box found: the CW plays on the local sidetone only.")
         End If
-        If _settings.Win2Box.SidetoneEnabled Then
-            _hostSidetone = New ClassPcSidetoneOutput("Sidetone") With {.Volume = _settings.Win2Box.SidetoneVolumePercent / 100.0F,
-                .OutputDeviceId = _settings.Win2Box.OutputDeviceId, .OutputDeviceName = _settings.Win2Box.OutputDeviceName}
-            AddHandler _hostSidetone.StatusChanged, AddressOf AppendLog
-            _hostSidetone.Start()
-        End If
+        If _settings.Win2Box.SidetoneEnabled Then StartSidetone()
         _b2b = New ClassB2bHostService(CInt(block.ListenPort), CStr(block.AuthKey), stationType)
         AddHandler _b2b.Log, AddressOf AppendLog
         AddHandler _b2b.ClientChanged, AddressOf Host_ClientChanged
@@ -338,6 +333,21 @@ Partial Public Class FormCwLink
         AddHandler _b2b.ControlLineReceived, AddressOf Peer_ControlLineReceived
         Return _b2b.Start()
     End Function
+
+    Private Sub StartSidetone()
+        _hostSidetone = New ClassPcSidetoneOutput("Sidetone") With {.Volume = _settings.Win2Box.SidetoneVolumePercent / 100.0F,
+            .OutputDeviceId = _settings.Win2Box.OutputDeviceId, .OutputDeviceName = _settings.Win2Box.OutputDeviceName}
+        AddHandler _hostSidetone.StatusChanged, AddressOf AppendLog
+        _hostSidetone.Start()
+    End Sub
+
+    ''' <summary>The emulator's keying: to the station as it starts, and to the local sidetone.</summary>
+    Private Sub Emulator_Segment(keyDown As Boolean, durationMs As Double)
+        _hostSidetone?.EnqueueSegment(keyDown, durationMs)
+        If _client IsNot Nothing Then
+            Dim unused = _client.SendTimingAsync(If(keyDown, 0, 1), CLng(durationMs * 1000))
+        End If
+    End Sub
 
     Private Async Function StartClientAsync(s As ScenarioInfo) As Task(Of String)
         Dim link = _settings.ClientLink
@@ -349,7 +359,14 @@ Partial Public Class FormCwLink
         AddHandler _client.Disconnected, Sub() OnUi(AddressOf StopLink)
         Dim err = Await _client.ConnectAsync()
         If err <> "" Then Return err
-        If s.Engine = LinkEngine.ClientBox Then
+        If s.Engine = LinkEngine.ClientEmulator Then
+            _emulator = New ClassRenredexBoxEmulatorService()
+            AddHandler _emulator.StatusChanged, AddressOf AppendLog
+            AddHandler _emulator.Segment, AddressOf Emulator_Segment
+            If _settings.Win2Box.SidetoneEnabled Then StartSidetone()
+            Dim emulatorErr = _emulator.Start(_settings.Win2Box.ComPort)
+            If emulatorErr <> "" Then Return emulatorErr
+        ElseIf s.Engine = LinkEngine.ClientBox Then
             If Await _BoxService.EnsureConnectedAsync() Then
                 _boxOpenedByUs = True
                 AddHandler _BoxService.LineReceived, AddressOf BoxService_LineReceived
@@ -389,6 +406,10 @@ Partial Public Class FormCwLink
         _client?.Dispose() : _client = Nothing
         _flex?.Dispose() : _flex = Nothing
         _k4?.Dispose() : _k4 = Nothing
+        If _emulator IsNot Nothing Then
+            Dim unused = _emulator.StopAsync()
+            _emulator = Nothing
+        End If
         _hostSidetone?.Stop() : _hostSidetone = Nothing
         If _boxOpenedByUs Then
             RemoveHandler _BoxService.LineReceived, AddressOf BoxService_LineReceived
