@@ -22,9 +22,9 @@ Public Class FormRemoteConnectRotator
     Private _chromeBar As ClassRemoteControlV2ChromeBar
     Private ReadOnly _compass As New ClassRotatorCompassControl()
     Private ReadOnly _movingLed As New ClassRemoteControlV2Led()
-    Private ReadOnly _turnCcwButton As New ClassRemoteControlV2RigButton() With {.Caption = "↺"}
+    Private ReadOnly _turnCcwButton As New ClassRemoteControlV2RigButton() With {.Caption = "↺", .CaptionFontSize = 18.0F}
     Private ReadOnly _bearingDisplay As New ClassRemoteControlV2SegmentDisplay() With {.DisplayText = "---"}
-    Private ReadOnly _turnCwButton As New ClassRemoteControlV2RigButton() With {.Caption = "↻"}
+    Private ReadOnly _turnCwButton As New ClassRemoteControlV2RigButton() With {.Caption = "↻", .CaptionFontSize = 18.0F}
     Private ReadOnly _gotoCaption As New Label() With {.Text = "GO TO", .AutoSize = False}
     Private ReadOnly _statusLabel As New Label() With {.AutoSize = False, .TextAlign = ContentAlignment.TopRight}
     Private ReadOnly _targetInput As New TextBox()
