@@ -1,7 +1,3 @@
-' Waits outside the test project until ClassLeaderboardSummaryLink (the kit's leaderboard link,
-' which FormMorseGame.Designer.vb creates) is in the build; then FormMorseGame.Designer.vb,
-' FormMorseGame.vb and TestMorseGameTiming.vb leave NotYetBuilt.props and this file moves to
-' tests/OpenShack.Tests/.
 Imports System.Windows.Forms
 Imports CW1
 

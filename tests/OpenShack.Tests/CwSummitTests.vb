@@ -1,7 +1,3 @@
-' Waits outside the test project until ClassLeaderboardSummaryLink (the kit's leaderboard link,
-' which FormCwSummit.Designer.vb creates) is in the build; then FormCwSummit.Designer.vb,
-' FormCwSummit.vb and FormCwSummit.Game.vb leave NotYetBuilt.props and this file moves to
-' tests/OpenShack.Tests/.
 Imports System.Windows.Forms
 Imports CW1
 
