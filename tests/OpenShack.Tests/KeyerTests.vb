@@ -17,7 +17,7 @@ Public Class KeyerTests
         SelfTestReport.AssertPassed(TestSerialKeying.RunTests())
     End Sub
 
-    <Fact(Skip:="Its probe section drives FormHardwareSettings, which waits for ClassNetwork, the forms it checks for and TextBox.PlaceholderText")>
+    <Fact(Skip:="Its header section drives FormHardwareSettings, which waits for ClassNetwork and the forms it checks for (FormMorseChat, FormRufzXPTX, FormChat, FormChatSelection, FormRemoteConnect)")>
     Public Sub BoxBatteryStatus()
         SelfTestReport.AssertPassed(TestBoxBatteryStatus.RunTests())
     End Sub

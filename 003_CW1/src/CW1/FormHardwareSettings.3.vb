@@ -85,6 +85,7 @@ Partial Public Class FormHardwareSettings
         End If
 
         PopulateFixedComboItems()
+        DetachBoardTabs()
 
         ' Default the audio route combo to its first entry without firing UI events.
         If cmbAudioRoute.SelectedIndex < 0 Then
@@ -326,6 +327,8 @@ Partial Public Class FormHardwareSettings
                 }
                 ' The DTR and RTS lines are set false on the port before it is opened.
                 ModuleSerialOpenNoReset.OpenWithoutReset(_serialPort)
+                ' Mono's SerialPort raises no DataReceived: there the port is polled instead.
+                If Type.GetType("Mono.Runtime") IsNot Nothing Then PollSerialPort(_serialPort)
 
                 ' In COM mode the link counts as connected as soon as the port opens; no reply
                 ' from the box is awaited first.

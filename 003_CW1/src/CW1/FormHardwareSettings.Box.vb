@@ -278,8 +278,15 @@ Partial Public Class FormHardwareSettings
         _boardToneMaxHz = If(tone.Success, CInt(tone.Groups(2).Value), SIDETONE_MAX_HZ_BOX)
         nudSidetoneFreq.Minimum = _boardToneMinHz
         nudSidetoneFreq.Maximum = _boardToneMaxHz
-        lblBoardType.Text = If(_boardName <> "", $"{_boardId} ({_boardName})", _boardId)
+        lblBoardType.Text = "Device: " & If(_boardName <> "", _boardName, _boardId)
+        ' The name box is as wide as its text, so the battery field can follow it.
+        lblBoardType.Width = TextRenderer.MeasureText(lblBoardType.Text, lblBoardType.Font).Width + 2
         UpdateS3StatusTexts()
+        UpdateBatteryLabel()
+        If _boardTabsDetached AndAlso IsS3Board Then
+            tabMain.TabPages.Insert(tabMain.TabPages.IndexOf(tabLog), tabS3Board)
+            _boardTabsDetached = False
+        End If
     End Sub
 
     Private Sub ParseMapLine(line As String)
@@ -352,7 +359,49 @@ Partial Public Class FormHardwareSettings
     Private Sub ParseBatteryLine(line As String)
         _batteryStatus = ClassBoxBatteryStatus.Parse(line)
         ClassBoxBatteryStatus.Report(_batteryStatus, "Box settings")
-        lblBatteryStatus.Text = _batteryStatus.HeaderText()
+        UpdateBatteryLabel()
+    End Sub
+
+    ''' <summary>
+    ''' The battery field of the header: shown while a Box that reported a known battery state is
+    ''' connected, after the device name and clear of the firmware and MAC fields, in the colour of
+    ''' the state, with the full report as its tooltip.
+    ''' </summary>
+    Private Sub UpdateBatteryLabel()
+        Dim status As ClassBoxBatteryStatus = _batteryStatus
+        Dim show As Boolean = _isConnected AndAlso status IsNot Nothing AndAlso status.IsKnown
+        lblBatteryStatus.Visible = show
+        If Not show Then
+            ttBluetooth.SetToolTip(lblBatteryStatus, "")
+            Return
+        End If
+        lblBatteryStatus.Text = status.HeaderText()
+        lblBatteryStatus.ForeColor = If(status.Warn, ClassRemoteControlV2Theme.StatusAmberText,
+                                        If(status.IsCharged, ClassRemoteControlV2Theme.StatusGreenText, ClassRemoteControlV2Theme.TextPrimary))
+        ttBluetooth.SetToolTip(lblBatteryStatus, status.ToolTipText())
+        lblBatteryStatus.Left = lblBoardType.Right + 4
+        lblBatteryStatus.Width = Math.Min(lblFirmwareVersion.Left, lblMacAddress.Left) - 4 - lblBatteryStatus.Left
+    End Sub
+
+    ''' <summary>The S3 board's own tab stays out of the tab strip until an S3 board is detected.</summary>
+    Private Sub DetachBoardTabs()
+        If _boardTabsDetached Then Return
+        tabMain.TabPages.Remove(tabS3Board)
+        _boardTabsDetached = True
+    End Sub
+
+    ''' <summary>Forgets the board of the last connection, so the next one is detected afresh.</summary>
+    Private Sub ResetBoardDetection()
+        Threading.Interlocked.Increment(_boardCheckGeneration)
+        _boardSource = BoardDetectionSource.None
+        _boardId = ""
+        _boardName = ""
+        _boardOutputs = ""
+        _boardMixMode = ""
+        _boardFeatures.Clear()
+        _batteryStatus = Nothing
+        lblBoardType.Text = ""
+        DetachBoardTabs()
     End Sub
 
     Private Sub ParseEthLine(line As String)

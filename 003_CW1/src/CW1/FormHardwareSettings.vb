@@ -346,6 +346,8 @@ Partial Public Class FormHardwareSettings
                 UpdateConnectionUi()
                 lblFirmwareVersion.Text = ""
                 lblMacAddress.Text = ""
+                ResetBoardDetection()
+                UpdateBatteryLabel()
                 AppendLog("Disconnected")
             End If
         End Try
@@ -366,6 +368,15 @@ Partial Public Class FormHardwareSettings
             If _disconnecting Then Return
             ProcessData(data)
         Catch
+        End Try
+    End Sub
+
+    Private Async Sub PollSerialPort(port As IO.Ports.SerialPort)
+        Try
+            While ReferenceEquals(_serialPort, port) AndAlso port.IsOpen
+                If port.BytesToRead > 0 Then SerialPort_DataReceived(port, Nothing) Else Await Task.Delay(10)
+            End While
+        Catch ex As Exception When TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is IO.IOException
         End Try
     End Sub
 
