@@ -289,6 +289,10 @@ Partial Public Class FormCwLink
                     err = Await StartClientAsync(s)
                 Case LinkEngine.LocalFlex
                     err = Await ConnectFlexAsync(_settings.FlexKeyer.FlexHost, _settings.FlexKeyer.FlexPort)
+                    If err = "" AndAlso Await _BoxService.EnsureConnectedAsync() Then
+                        _boxOpenedByUs = True
+                        AddHandler _BoxService.LineReceived, AddressOf BoxService_LineReceived
+                    End If
                 Case LinkEngine.LocalK4
                     err = Await ConnectK4Async(_settings.K4Keyer.K4Host, _settings.K4Keyer.K4Port)
             End Select
@@ -464,18 +468,24 @@ Partial Public Class FormCwLink
         OnUi(AddressOf appender.AppendLine)
     End Sub
 
-    ''' <summary>The local Box's lines: its keying goes to the station, the rest to the router.</summary>
+    ''' <summary>
+    ''' The local Box's lines: its keying goes to the station (or, linked to no station, to the
+    ''' local FlexRadio), the rest to the router.
+    ''' </summary>
     Private Sub BoxService_LineReceived(line As String)
         Dim trimmed = line.Trim()
-        If _client IsNot Nothing AndAlso trimmed.StartsWith("TX:", StringComparison.Ordinal) Then
+        If trimmed.StartsWith("TX:", StringComparison.Ordinal) Then
             Dim parts = trimmed.Substring(3).Split(" "c)
             Dim timingType As Integer, us As Long
             If parts.Length >= 3 AndAlso Integer.TryParse(parts(1), timingType) AndAlso Long.TryParse(parts(2), us) Then
-                Dim unused = _client.SendTimingAsync(timingType, us)
+                If _client IsNot Nothing Then
+                    Dim unused = _client.SendTimingAsync(timingType, us)
+                ElseIf _flex IsNot Nothing AndAlso _b2b Is Nothing Then
+                    _flex.QueueTiming(timingType, us)
+                End If
             End If
             Return
         End If
-        If trimmed.StartsWith("TX:", StringComparison.Ordinal) Then Return
         Dim router As New BoxLineRouter With {.Line = line, .Owner = Me}
         OnUi(AddressOf router.RouteLine)
     End Sub
