@@ -57,4 +57,33 @@ Public Class ChatTests
         SelfTestReport.AssertPassed(TestChatShare.RunTests())
     End Sub
 
+    ''' <summary>AI Chat sends the message to the chat-completions stand-in and takes its reply; an
+    ''' empty message is not sent, and past the demo key's limit nothing is sent either.</summary>
+    <Fact>
+    Public Sub AiChatRepliesWithinTheDemoLimit()
+        Dim server As New OpenShackBackend.BackendServer(0)
+        server.Start()
+        Dim saved = (ClassGeneralSettingsStore.ChatApiUrl, ClassGeneralSettingsStore.ChatApiKey, ClassGeneralSettingsStore.ChatTotalChats, ClassGeneralSettingsStore.SuspendDiskWritesForTests)
+        ClassGeneralSettingsStore.SuspendDiskWritesForTests = True
+        ClassGeneralSettingsStore.ChatApiUrl = $"http://127.0.0.1:{server.Port}/v1/chat/completions"
+        ClassGeneralSettingsStore.ChatApiKey = ""
+        ClassGeneralSettingsStore.ChatTotalChats = 100
+        Try
+            ' The form's awaits run off the window's thread, which has no message loop here.
+            Using form As New FormMorseChat()
+                Dim send = Function(text As String) Task.Run(Function() form.SendAsync(text)).Result
+                Assert.Null(send("  "))
+                Assert.Equal("R R GM OM ?", send("gm om"))
+                Assert.Equal(101, ClassGeneralSettingsStore.ChatTotalChats)
+                Assert.Equal("Error: Demo chats expired - get your own key!", send("gm om"))
+            End Using
+        Finally
+            ClassGeneralSettingsStore.ChatApiUrl = saved.Item1
+            ClassGeneralSettingsStore.ChatApiKey = saved.Item2
+            ClassGeneralSettingsStore.ChatTotalChats = saved.Item3
+            ClassGeneralSettingsStore.SuspendDiskWritesForTests = saved.Item4
+            server.Stop()
+        End Try
+    End Sub
+
 End Class
