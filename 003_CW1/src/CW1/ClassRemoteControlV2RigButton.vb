@@ -176,6 +176,18 @@ Public Class ClassRemoteControlV2RigButton
         Return AscW(ch) >= &H2190 AndAlso AscW(ch) <= &H21FF
     End Function
 
+    Protected ReadOnly Property IsHovered As Boolean
+        Get
+            Return _hover
+        End Get
+    End Property
+
+    Protected ReadOnly Property IsPressed As Boolean
+        Get
+            Return _pressed
+        End Get
+    End Property
+
     Protected Overrides Sub OnMouseEnter(e As EventArgs)
         MyBase.OnMouseEnter(e)
         _hover = True
@@ -256,9 +268,13 @@ Public Class ClassRemoteControlV2RigButton
                 subFont = New Font("Segoe UI", 7.0F, FontStyle.Regular, GraphicsUnit.Point)
                 subHeight = CInt(Math.Ceiling(subFont.GetHeight(g)))
             End If
-            Dim top As Integer = (Height - captionHeight - subHeight) \ 2 + offset
-            g.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAliasGridFit
+            ' Centres the capitals rather than the line box, whose leading and descent sit below
+            ' them (a caption of arrows only centres the arrows); measured once per font.
             Dim runs = SplitArrowRuns(Text)
+            Dim caps = InkBounds(If(runs.Count = 1 AndAlso runs(0).Item2, Text, "H"), captionFont, Color.Black, Color.White)
+            Dim capsCentre As Single = If(caps.Height > 0, (caps.Top + caps.Bottom) / 2.0F, captionHeight / 2.0F)
+            Dim top As Integer = (Height - captionHeight - subHeight) \ 2 + CInt(captionHeight / 2.0F - capsCentre) + offset
+            g.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAliasGridFit
             If _arrowFontSize > 0 AndAlso runs.Any(Function(r) r.Item2) AndAlso runs.Count > 1 Then
                 DrawArrowCaption(g, runs, captionFont, face, textColour, top, offset)
             Else
@@ -320,9 +336,25 @@ Public Class ClassRemoteControlV2RigButton
 
     ''' <summary>
     ''' The ink box of <paramref name="text"/> drawn at (0,0): pixels brighter than the midpoint
-    ''' between face and text colour, the same rule a reader of the rendered button uses.
+    ''' between face and text colour, the same rule a reader of the rendered button uses. Measured
+    ''' once per text, font and colours.
     ''' </summary>
     Private Shared Function InkBounds(text As String, font As Font, face As Color, textColour As Color) As Rectangle
+        Dim key = String.Join("|", text, font.Name, font.SizeInPoints, CInt(font.Style), face.ToArgb(), textColour.ToArgb())
+        Dim cached As Rectangle
+        SyncLock InkCache
+            If InkCache.TryGetValue(key, cached) Then Return cached
+        End SyncLock
+        cached = MeasureInk(text, font, face, textColour)
+        SyncLock InkCache
+            InkCache(key) = cached
+        End SyncLock
+        Return cached
+    End Function
+
+    Private Shared ReadOnly InkCache As New Dictionary(Of String, Rectangle)
+
+    Private Shared Function MeasureInk(text As String, font As Font, face As Color, textColour As Color) As Rectangle
         Using bmp As New Bitmap(CInt(font.Size * 4 * Math.Max(1, text.Length)) + 8, CInt(font.Size * 3) + 8)
             Using g = Graphics.FromImage(bmp)
                 g.Clear(face)
