@@ -78,6 +78,16 @@ Public NotInheritable Class ChatPresenceRoster
         End SyncLock
     End Function
 
+    ''' <summary>The named public room the operator's latest session has confirmed; "" for none.</summary>
+    Public Function ConfirmedRoom(user As String) As String
+        SyncLock _sync
+            Dim meta = _sessions.LastOrDefault(Function(m) CStr(m("user")) = user)
+            If meta Is Nothing OrElse CStr(meta("room_state")) <> "room" Then Return ""
+            Dim room = ClassChatRoomNames.Normalize(CStr(meta("room")))
+            Return If(room.StartsWith("PQ-", StringComparison.OrdinalIgnoreCase), "", room)
+        End SyncLock
+    End Function
+
     ''' <summary>The owner each occupied room's sessions name, by room.</summary>
     Public Function RoomAdmins() As Dictionary(Of String, String)
         Dim result As New Dictionary(Of String, String)(ClassChatRoomNames.Comparer)

@@ -211,6 +211,19 @@ Partial Public Class ChatService
         Return admins
     End Function
 
+    ''' <summary>The public rooms occupied now, this session's own room among them.</summary>
+    Friend Function GetLobbyOccupiedRooms() As List(Of String)
+        Dim rooms = _lobbyRoster.OccupiedRooms()
+        Dim own = LobbyPresenceMetadata()
+        If own.RoomState = "room" AndAlso Not rooms.Contains(own.Room, ClassChatRoomNames.Comparer) Then rooms.Add(own.Room)
+        Return rooms
+    End Function
+
+    ''' <summary>The public room the operator is confirmed in; "" for none.</summary>
+    Friend Function GetLobbyConfirmedRoom(user As String) As String
+        Return _lobbyRoster.ConfirmedRoom(user)
+    End Function
+
     Private Sub HandlePresenceState(state As JObject)
         _roomRoster.ApplyState(state)
         RaiseEvent OnPresenceChange(_roomRoster.Users())

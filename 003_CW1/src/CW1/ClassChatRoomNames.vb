@@ -34,10 +34,13 @@ Public NotInheritable Class ClassChatRoomNames
 
     Public Shared ReadOnly Property Comparer As IEqualityComparer(Of String) = New RoomComparer()
 
-    ''' <summary>The shared preset rooms, the first being where a removed selection falls back.</summary>
+    ''' <summary>The shared preset rooms, as the lobby lists them.</summary>
     Public Shared ReadOnly Property Samples As IReadOnlyList(Of RoomOption) = New List(Of RoomOption) From {
-        New RoomOption("Meeting Point"), New RoomOption("Beginner"), New RoomOption("Slow Channel (QRS)"),
-        New RoomOption("Fast Channel (QRQ)"), New RoomOption("Ragchew")}
+        New RoomOption("Beginner"), New RoomOption("Fast Channel (QRQ)"), New RoomOption("Meeting Point"),
+        New RoomOption("Ragchew"), New RoomOption("Slow Channel (QRS)")}
+
+    ''' <summary>The preset room a lobby selects when nothing else is.</summary>
+    Public Const DefaultRoom As String = "Meeting Point"
 
     ''' <summary>The plain room name: no "room:" prefix, no outer blanks.</summary>
     Public Shared Function Normalize(room As String) As String
