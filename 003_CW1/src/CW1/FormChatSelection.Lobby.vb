@@ -52,16 +52,8 @@ Partial Public Class FormChatSelection
         AddHandler _chatService.OnLobbyMessageReceived, AddressOf Chat_OnLobbyMessageReceived
         AddHandler _chatService.OnLobbyPrivateQsoReceived, AddressOf Chat_OnLobbyPrivateQsoReceived
         AddHandler _chatService.OnLobbyStatusReceived, AddressOf Chat_OnLobbyStatusReceived
-        _chatService.RoomKeyPrompt = Function(room, callsign) Task.FromResult(PromptRoomKey(room, callsign))
+        _chatService.RoomKeyPrompt = Function(room As String, callsign As String) FormChatRoomAccess.PromptAsync(Me, _chatService, room, callsign)
     End Sub
-
-    ''' <summary>Asks for a protected room's key; the successful access, or Nothing when cancelled.</summary>
-    Private Function PromptRoomKey(room As String, callsign As String) As JObject
-        If InvokeRequired Then Return CType(Invoke(New Func(Of JObject)(Function() PromptRoomKey(room, callsign))), JObject)
-        Using dialog As New FormChatRoomAccess(_chatService, room, callsign, Nothing, True)
-            Return If(ClassChatSafetyUi.ShowModal(dialog, Me) = DialogResult.OK, dialog.Result, Nothing)
-        End Using
-    End Function
 
     Private Function BeginSessionOperation() As Boolean
         If _sessionOperation IsNot Nothing OrElse _disconnectRequested Then Return False
