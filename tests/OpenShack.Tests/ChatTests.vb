@@ -4,7 +4,8 @@ Imports CW1
 ''' <summary>Morse Chat jobs, through the backend stand-in of stubs/backend.</summary>
 Public Class ChatTests
 
-    ''' <summary>Two chat sessions join one room; a message sent in one arrives in the other.</summary>
+    ''' <summary>Two chat sessions see each other in the lobby and join one room; a message sent in
+    ''' one arrives in the other, and an empty one is not sent.</summary>
     <Fact>
     Public Async Function MessageReachesTheOtherOperatorInTheRoom() As Task
         Dim server As New OpenShackBackend.BackendServer(0)
@@ -23,11 +24,21 @@ Public Class ChatTests
             AddHandler receiver.OnMessageReceived, Sub(user, text, time) If text = "CQ CQ DE AA1AA" Then received.TrySetResult(user & ": " & text)
             AddHandler receiver.OnPresenceChange, Sub(users) If users.Contains("AA1AA") Then seen.TrySetResult(True)
 
-            Await receiver.ConnectAsync()
-            Await receiver.JoinRoomAsync("Meeting Point", "BB2BB")
-            Await sender.ConnectAsync()
-            Await sender.JoinRoomAsync("meeting point", "AA1AA")
+            ' As the lobby window and the chat window do: log in to the lobby, then join the room.
+            For Each session In {(receiver, "BB2BB", "Meeting Point"), (sender, "AA1AA", "meeting point")}
+                Await session.Item1.ConnectLobbyAsync(Nothing)
+                Await session.Item1.UpdateLobbyUserAsync(session.Item2)
+                Await session.Item1.ConnectAsync()
+                Await session.Item1.JoinRoomAsync(session.Item3, session.Item2)
+            Next
             Assert.True(Await Task.WhenAny(seen.Task, Task.Delay(10000)) Is seen.Task, "the receiver never saw the sender in the room")
+            ' In the lobby the sender shows in the room under the spelling the room already had.
+            Dim location As String = Nothing
+            For i = 1 To 100
+                If receiver.GetLobbyLocationsSnapshot().TryGetValue("AA1AA", location) AndAlso location = "Meeting Point" Then Exit For
+                Await Task.Delay(50)
+            Next
+            Assert.Equal("Meeting Point", location)
 
             Assert.False(Await sender.TrySendMessageAsync("   "), "an empty message was sent")
             Assert.True(Await sender.TrySendMessageAsync("CQ CQ DE AA1AA"), "the server did not confirm the message")
