@@ -1615,7 +1615,7 @@ Friend NotInheritable Class ClassChatRoomCase
         ' calling EnumerateRunes on Nothing, at the cost that Nothing and "" are no longer told
         ' apart. EnumerateRunes walks scalar values, so a surrogate pair is looked up as one
         ' value, such as 66560, rather than as two halves that would each miss the table. For an
-        ' unpaired surrogate it yields Rune.ReplacementChar (U+FFFD). That value is not in the
+        ' unpaired surrogate it yields the replacement character (U+FFFD). That value is not in the
         ' table, so it passes through as U+FFFD, and names that differ only in which lone
         ' surrogate they carry give the same key.
         For Each current In EnumerateRunes(If(value, ""))
@@ -1624,16 +1624,16 @@ Friend NotInheritable Class ClassChatRoomCase
             ' both paths anyway, so this only matters if the lookup is replaced by something that
             ' can leave it unset.
             Dim mapped As String = Nothing
-            ' Rune.Value is the scalar value as an Integer, matching the table's key type. A
+            ' current is the scalar value as an Integer, matching the table's key type. A
             ' lookup by Char here would miss every entry above 65535.
             If Mappings.TryGetValue(current, mapped) Then
                 ' mapped is one to three UTF-16 units, or a surrogate pair for keys above 65535,
                 ' and it is appended whole.
                 sb.Append(mapped)
             Else
-                ' Rune.ToString gives one unit or a surrogate pair, so unmapped characters pass
-                ' through intact, including those above 65535. Appending current.Value instead
-                ' would append the number as decimal digits, since StringBuilder.Append(Integer)
+                ' ConvertFromUtf32 gives one unit or a surrogate pair, so unmapped characters pass
+                ' through intact, including those above 65535. Appending current itself would
+                ' append the number as decimal digits, since StringBuilder.Append(Integer)
                 ' formats it as text.
                 sb.Append(Char.ConvertFromUtf32(current))
             End If
