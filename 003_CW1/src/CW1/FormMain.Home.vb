@@ -597,7 +597,7 @@ Partial Public Class FormMain
         strip.Controls.Add(textLabel)
         If Not String.IsNullOrEmpty(linkText) AndAlso linkClicked IsNot Nothing Then
             Dim link As New Button With {.Text = linkText, .Dock = DockStyle.Right, .FlatStyle = FlatStyle.Flat, .ForeColor = accent}
-            link.Width = TextRenderer.MeasureText(linkText, link.Font).Width + 24
+            link.Width = TextRenderer.MeasureText(linkText, Font).Width + 24
             link.FlatAppearance.BorderSize = 0
             AddHandler link.Click, Sub(s, e) linkClicked(s, New LinkLabelLinkClickedEventArgs(Nothing))
             strip.Controls.Add(link)
