@@ -6,6 +6,11 @@ Imports CW1
 Public Class RemoteStationTests
 
     <Fact>
+    Public Sub TestRemoteAudioLossStatsPasses()
+        SelfTestReport.AssertPassed(TestRemoteAudioLossStats.RunTests())
+    End Sub
+
+    <Fact>
     Public Async Function HostAndOperatorConnectAndExchangeCatBytes() As Task
         Dim host As New ClassRemoteWebRtcSession(True, "DL1HOST", "")
         Dim op As New ClassRemoteWebRtcSession(False, "DL2OP", "")

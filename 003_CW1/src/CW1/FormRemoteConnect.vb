@@ -1,0 +1,387 @@
+Imports System.Globalization
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.Text.RegularExpressions
+
+Namespace CW1
+''' <summary>
+''' Remote Station: operates an own or demo station over the Internet. As Host it publishes the
+''' station on its channel and hands the operator the rig (rigctld through the rig-proxy data
+''' channel) and the audio; as Client it connects to such a station.
+''' </summary>
+Partial Public Class FormRemoteConnect
+    Inherits ClassRemoteControlV2FormBase
+
+    ''' <summary>How the serial keying card reads: what the host's serial CW/PTT keying is doing.</summary>
+    Public Enum HostSerialKeyingLevel
+        Off
+        Running
+        Note
+        Fault
+    End Enum
+
+    Private Const RigConsumer As String = "remote-connect"
+    Private Const DefaultRigctldPort As Integer = 4532
+
+    Private Shared _activeInstance As FormRemoteConnect
+
+    Friend WithEvents tabMain As ClassRemoteControlV2TabHost
+    Friend WithEvents tabOperation As TabPage
+    Friend WithEvents tabDebug As TabPage
+    Friend WithEvents cmbInstanceRole As ComboBox
+    Friend WithEvents lblInstanceRole As Label
+    Friend WithEvents txtStationId As TextBox
+    Friend WithEvents txtSecret As TextBox
+    Friend WithEvents btnConnect As ClassRemoteControlV2RigButton
+    Friend WithEvents lblOpConnectSection As Label
+    Friend WithEvents lblOpRemoteNote As Label
+    Private ReadOnly txtLog As New TextBox()
+    Private WithEvents _rigPollTimer As New Timer() With {.Interval = 1000}
+
+    Private _session As ClassRemoteWebRtcSession
+    Private ReadOnly _rigHub As New ClassRigctldCommandHub()
+    Private _rigBackend As ClassRigctldBackend
+    Private _hostRigLink As TcpClient
+    Private _simulatorProfile As SimulatorHostProfile
+    Private _settingsLoaded As Boolean
+
+    ''' <summary>The open Remote Station window, or Nothing.</summary>
+    Public Shared ReadOnly Property ActiveInstance As FormRemoteConnect
+        Get
+            Dim f = _activeInstance
+            Return If(f Is Nothing OrElse f.IsDisposed, Nothing, f)
+        End Get
+    End Property
+
+    ''' <summary>Set when the Host Simulator opened this window; STOP then hides it again.</summary>
+    Public Shared Property OpenedForHostSimulator As Boolean
+
+    ''' <summary>Set while the shortcut autostart has already switched the station on.</summary>
+    Public Shared Property AutoOnHandledByAutostart As Boolean
+
+    Public Sub New()
+        Text = "Remote Station"
+        ClientSize = New Size(560, 420)
+        tabMain = New ClassRemoteControlV2TabHost() With {.Dock = DockStyle.Fill}
+        tabOperation = New TabPage("Operation")
+        tabDebug = New TabPage("Debug")
+        tabMain.TabPages.AddRange({tabOperation, tabDebug})
+        lblInstanceRole = New Label() With {.Text = "Role", .Location = New Point(16, 20), .AutoSize = True}
+        cmbInstanceRole = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Location = New Point(130, 16), .Width = 160}
+        cmbInstanceRole.Items.AddRange({"Client", "Host"})
+        cmbInstanceRole.SelectedIndex = 0
+        txtStationId = New TextBox() With {.Location = New Point(130, 50), .Width = 240}
+        txtSecret = New TextBox() With {.Location = New Point(130, 84), .Width = 240, .UseSystemPasswordChar = True}
+        btnConnect = New ClassRemoteControlV2RigButton() With {.Text = "Connect", .Location = New Point(130, 120), .Size = New Size(140, 36)}
+        lblOpConnectSection = New Label() With {.Text = "Not connected.", .Location = New Point(16, 170), .Size = New Size(520, 40)}
+        lblOpRemoteNote = New Label() With {.Text = "", .Location = New Point(16, 214), .Size = New Size(520, 40)}
+        tabOperation.Controls.AddRange({lblInstanceRole, cmbInstanceRole,
+            New Label() With {.Text = "Station ID", .Location = New Point(16, 54), .AutoSize = True}, txtStationId,
+            New Label() With {.Text = "Secret", .Location = New Point(16, 88), .AutoSize = True}, txtSecret,
+            btnConnect, lblOpConnectSection, lblOpRemoteNote})
+        txtLog.Multiline = True
+        txtLog.ReadOnly = True
+        txtLog.ScrollBars = ScrollBars.Vertical
+        txtLog.Dock = DockStyle.Fill
+        tabDebug.Controls.Add(txtLog)
+        Controls.Add(tabMain)
+        _rigHub.RegisterConsumer(RigConsumer, Sub(reply, name) BeginInvokeSafe(AddressOf ShowRigFrequency))
+        _rigHub.Log = AddressOf AppendLog
+        _activeInstance = Me
+        _settingsLoaded = True
+    End Sub
+
+    Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)
+        If _activeInstance Is Me Then _activeInstance = Nothing
+        _rigPollTimer.Stop()
+        DisconnectCore()
+        MyBase.OnFormClosed(e)
+    End Sub
+
+    ''' <summary>Opens the window (off to the side when the simulator asks) if none is open.</summary>
+    Public Shared Sub EnsureInstanceAvailable()
+        If ActiveInstance IsNot Nothing Then Return
+        Dim f As New FormRemoteConnect()
+        f.Show()
+    End Sub
+
+    Public ReadOnly Property IsSettingsLoadComplete As Boolean
+        Get
+            Return _settingsLoaded
+        End Get
+    End Property
+
+    Public ReadOnly Property IsSignalingUp As Boolean
+        Get
+            Return _session IsNot Nothing AndAlso _session.IsSignalingConnected
+        End Get
+    End Property
+
+    Private ReadOnly Property IsHostRole As Boolean
+        Get
+            Return String.Equals(CStr(cmbInstanceRole.SelectedItem), "Host", StringComparison.Ordinal)
+        End Get
+    End Property
+
+#Region "Connect"
+
+    Private Async Sub btnConnect_Click(sender As Object, e As EventArgs) Handles btnConnect.Click
+        If _session IsNot Nothing Then
+            DisconnectCore()
+            Return
+        End If
+        Await ConnectCoreAsync()
+    End Sub
+
+    ''' <summary>The shortcut autostart: connects with what the window holds.</summary>
+    Public Async Function BeginAutoConnectAsync() As Task
+        If _session Is Nothing AndAlso txtStationId.Text.Trim().Length > 0 Then Await ConnectCoreAsync()
+    End Function
+
+    Private Async Function ConnectCoreAsync() As Task
+        Dim stationId = ClassRemoteAudioChannelHelper.SanitizeStationId(txtStationId.Text)
+        If stationId.Length = 0 OrElse txtSecret.Text.Length < 8 Then
+            SetStatus("Enter the station ID and its secret (8 characters or more).")
+            Return
+        End If
+        Dim host = IsHostRole
+        Dim session As New ClassRemoteWebRtcSession(host, ClassGeneralSettingsStore.ChatCallsign, If(_simulatorProfile?.OperatorNote, ""))
+        AddHandler session.SessionStateChanged, AddressOf AppendLog
+        AddHandler session.SignalingStatusChanged, Sub(isUp, text) SetStatus(text)
+        AddHandler session.PeerConnectionStatusChanged, Sub(state) SetStatus("Connection: " & state)
+        AddHandler session.PeerIdentityReceived, Sub(cs, nt) BeginInvokeSafe(Sub() lblOpRemoteNote.Text = (cs & " " & nt).Trim())
+        AddHandler session.RigProxyDataReceived, AddressOf Session_RigProxyDataReceived
+        AddHandler session.ClientSessionAccepted, Sub(peer) _rigHub.NotifyTransportReady()
+        AddHandler session.PeerLeft, Sub(peer) SetStatus("The other side left.")
+        _session = session
+        If Not host Then
+            _rigHub.Reset()
+            _rigHub.AttachBackend(New ClassRigctldBackend("remote rig", AddressOf session.SendRigProxyData))
+        End If
+        SetStatus("Connecting…")
+        btnConnect.Text = "Disconnect"
+        Dim ok = Await session.ConnectAsync(new ClassRemoteAudioChannelHelper().BuildPresenceChannelName(stationId, txtSecret.Text))
+        If Not ok Then
+            SetStatus("Could not reach the signaling backend.")
+            DisconnectCore()
+            Return
+        End If
+        SetStatus(If(host, "Station published — waiting for an operator.", "Connected to the signaling backend — waiting for the station."))
+        If host Then Await ConnectHostRigAsync()
+        _rigPollTimer.Start()
+    End Function
+
+    Private Sub DisconnectCore()
+        Dim session = _session
+        _session = Nothing
+        _rigPollTimer.Stop()
+        Try
+            _hostRigLink?.Close()
+        Catch
+        End Try
+        _hostRigLink = Nothing
+        _rigBackend?.Close()
+        _rigBackend = Nothing
+        If session IsNot Nothing Then
+            RemoveHandler session.SessionStateChanged, AddressOf AppendLog
+            session.DisconnectAsync()
+        End If
+        If Not IsDisposed Then
+            btnConnect.Text = "Connect"
+            SetStatus("Not connected.")
+        End If
+    End Sub
+
+#End Region
+
+#Region "Rig"
+
+    ''' <summary>Host: one link to the station's rigctld for the operator's rig proxy, one for the own hub.</summary>
+    Private Async Function ConnectHostRigAsync() As Task
+        Dim port = If(_simulatorProfile IsNot Nothing AndAlso _simulatorProfile.CivRigctldPort > 0, _simulatorProfile.CivRigctldPort, DefaultRigctldPort)
+        Try
+            _rigBackend = Await ClassRigctldBackend.ConnectAsync(_rigHub, "127.0.0.1", port)
+            Dim link As New TcpClient() With {.NoDelay = True}
+            Await link.ConnectAsync("127.0.0.1", port)
+            _hostRigLink = link
+            Dim stream = link.GetStream()
+            Dim pump = Task.Run(Async Function()
+                                    Dim buffer(4095) As Byte
+                                    Try
+                                        Do
+                                            Dim n = Await stream.ReadAsync(buffer, 0, buffer.Length).ConfigureAwait(False)
+                                            If n <= 0 Then Exit Do
+                                            _session?.SendRigProxyData(buffer.Take(n).ToArray())
+                                        Loop
+                                    Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is ObjectDisposedException
+                                    End Try
+                                End Function)
+            AppendLog($"rigctld at 127.0.0.1:{port} connected.")
+        Catch ex As Exception
+            AppendLog($"rigctld at 127.0.0.1:{port} not reachable: {ex.Message}")
+        End Try
+    End Function
+
+    Private Sub Session_RigProxyDataReceived(data As Byte())
+        If IsHostRole Then
+            Try
+                _hostRigLink?.GetStream().Write(data, 0, data.Length)
+            Catch ex As Exception
+                AppendLog("rigctld write failed: " & ex.Message)
+            End Try
+        Else
+            _rigHub.HandleInboundData(data)
+        End If
+    End Sub
+
+    Private Sub RigPollTimer_Tick(sender As Object, e As EventArgs) Handles _rigPollTimer.Tick
+        If _session Is Nothing OrElse (Not IsHostRole AndAlso Not _session.IsOneToOneEstablished) Then Return
+        _rigHub.SendCommand(RigConsumer, Encoding.ASCII.GetBytes("f" & vbLf))
+    End Sub
+
+    Private Sub ShowRigFrequency()
+        Dim hz = _rigHub.GetCachedVfoAFrequency()
+        If hz > 0 Then lblOpConnectSection.Text = $"Rig: {hz / 1000.0:F1} kHz"
+    End Sub
+
+    ''' <summary>QSY of the open station's rig (DX cluster spot); False when no rig is reachable.</summary>
+    Public Shared Function TryQSY(frequencyHz As Long) As Boolean
+        Dim f = ActiveInstance
+        If f Is Nothing OrElse f._session Is Nothing OrElse frequencyHz <= 0 Then Return False
+        If Not f.IsHostRole AndAlso Not f._session.IsOneToOneEstablished Then Return False
+        f._rigHub.SendCommand(RigConsumer, Encoding.ASCII.GetBytes("F " & frequencyHz.ToString(CultureInfo.InvariantCulture) & vbLf))
+        Return True
+    End Function
+
+    ''' <summary>The VFO A frequency of the open station's rig, 0 when none is known.</summary>
+    Public Shared Function GetCurrentVfoHz() As Long
+        Dim f = ActiveInstance
+        Return If(f Is Nothing OrElse f._session Is Nothing, 0L, f._rigHub.GetCachedVfoAFrequency())
+    End Function
+
+    ''' <summary>Asks the local Box keyer for its settings; False when no Box is linked to this window.</summary>
+    Public Shared Function TryRequestLocalKeyerSettings() As Boolean
+        Return False
+    End Function
+
+    ''' <summary>True when the rigctld command line holds the --vfo option as a whole token.</summary>
+    Public Shared Function RigctldCommandLineHasVfo(commandLine As String) As Boolean
+        Return Tokens(commandLine).Contains("--vfo")
+    End Function
+
+    ''' <summary>The Hamlib model of "-m N" or "--model=N", 0 when there is none.</summary>
+    Public Shared Function RigctldModelIdFromCommandLine(commandLine As String) As Integer
+        Dim value = OptionValue(Tokens(commandLine), "-m", "--model")
+        Dim id As Integer
+        Return If(Integer.TryParse(value, id) AndAlso id > 0, id, 0)
+    End Function
+
+    ''' <summary>The host:port of "-r" or "--rig-file=" when the rig is on the network, else "".</summary>
+    Public Shared Function NetworkRigPathFromCommandLine(commandLine As String) As String
+        Dim path = OptionValue(Tokens(commandLine), "-r", "--rig-file")
+        Dim m = Regex.Match(If(path, ""), "^(?<host>[^:\s]+):(?<port>\d{1,5})$")
+        If Not m.Success OrElse CInt(m.Groups("port").Value) > 65535 Then Return ""
+        Return path
+    End Function
+
+    ''' <summary>The local rigctld port: -t / --port on the command line, else the given port, else 4532.</summary>
+    Public Shared Function ResolveLocalRigctldPort(commandLine As String, fallbackPort As String) As Integer
+        Dim port As Integer
+        Dim fromLine = OptionValue(Tokens(commandLine), "-t", "--port")
+        If Integer.TryParse(fromLine, port) AndAlso port > 0 AndAlso port <= 65535 Then Return port
+        If Integer.TryParse(If(fallbackPort, "").Trim(), port) AndAlso port > 0 AndAlso port <= 65535 Then Return port
+        Return DefaultRigctldPort
+    End Function
+
+    ''' <summary>rigctld's PTT value: 0 releases, 1 keys, 3 keys with the data audio input.</summary>
+    Public Shared Function GetHostRigctldPttValue(keyed As Boolean, dataInput As Boolean) As String
+        Return If(Not keyed, "0", If(dataInput, "3", "1"))
+    End Function
+
+    Private Shared Function Tokens(commandLine As String) As String()
+        Return If(commandLine, "").Split({" "c, ChrW(9)}, StringSplitOptions.RemoveEmptyEntries)
+    End Function
+
+    ''' <summary>The value of a short option ("-t 4532", "-t4532") or a long one ("--port=4532", "--port 4532").</summary>
+    Private Shared Function OptionValue(tokens As String(), shortName As String, longName As String) As String
+        For i = 0 To tokens.Length - 1
+            Dim t = tokens(i)
+            If t = shortName OrElse t = longName Then Return If(i + 1 < tokens.Length, tokens(i + 1), "")
+            If t.StartsWith(longName & "=") Then Return t.Substring(longName.Length + 1)
+            If t.StartsWith(shortName) AndAlso Not t.StartsWith("--") AndAlso t.Length > shortName.Length Then Return t.Substring(shortName.Length)
+        Next
+        Return ""
+    End Function
+
+#End Region
+
+
+
+#Region "Audio loss card"
+
+    Public Shared Function AudioLossCardTitle(previousSession As Boolean) As String
+        Return "Audio packet loss" & If(previousSession, " (previous session)", "")
+    End Function
+
+    ''' <summary>
+    ''' The rows of the audio loss card: last minute, last 3 minutes, minimum, maximum, then the
+    ''' RX and TX totals. Nothing means no connection.
+    ''' </summary>
+    Public Shared Function FormatAudioLossCard(snapshot As ClassRemoteAudioLossStats.Snapshot?, culture As CultureInfo) As (String, String, String, String, String, String)
+        If Not snapshot.HasValue Then Return ("No connection", "n/a", "n/a", "n/a", "n/a", "n/a")
+        Dim c = If(culture, CultureInfo.CurrentCulture)
+        Dim s = snapshot.Value
+        Dim pct As Func(Of Double, String, String) = Function(v, fmt) v.ToString(fmt, c)
+        Dim windowRow As Func(Of Long, Long, Double, Long, Long, Double, String) =
+            Function(received, lost, lostPct, sent, reportedExpected, reportedPct)
+                If received + lost = 0 AndAlso sent = 0 Then Return "Measuring"
+                Dim rx = If(received + lost > 0, $"RX {pct(lostPct, "F1")} % lost", "RX: nothing received")
+                Dim tx = If(sent = 0, "TX: nothing sent", If(reportedExpected > 0, $"TX {pct(reportedPct, "F1")} % lost", "TX: no reports"))
+                Return rx & ", " & tx
+            End Function
+        Dim extremeRow As Func(Of Double, Double, String) =
+            Function(rxPct, txPct)
+                If rxPct < 0 AndAlso txPct < 0 Then Return "Measuring"
+                Return If(rxPct >= 0, $"RX {pct(rxPct, "F1")} % lost", "RX: n/a") & ", " &
+                       If(txPct >= 0, $"TX {pct(txPct, "F1")} % lost", "TX: n/a")
+            End Function
+        Dim rxTotal = If(s.Received + s.Lost = 0, "No audio received yet",
+            $"{s.Received.ToString("N0", c)} packets, {s.Lost.ToString("N0", c)} lost ({pct(s.LostPercent, "F2")} %), longest gap {s.LongestGap.ToString("N0", c)} {If(s.LongestGap = 1, "packet", "packets")}")
+        Dim txTotal = If(s.Sent = 0, "No audio sent yet",
+            If(s.ReportedExpected = 0, $"{s.Sent.ToString("N0", c)} packets, no reports from the other side yet",
+               $"{s.Sent.ToString("N0", c)} packets, {s.ReportedLost.ToString("N0", c)} lost ({pct(s.ReportedLostPercent, "F2")} %)"))
+        Return (windowRow(s.ShortReceived, s.ShortLost, s.ShortLostPercent, s.ShortSent, s.ShortReportedExpected, s.ShortReportedLostPercent),
+                windowRow(s.RecentReceived, s.RecentLost, s.RecentLostPercent, s.RecentSent, s.RecentReportedExpected, s.RecentReportedLostPercent),
+                extremeRow(s.MinLostPercent, s.MinReportedLostPercent),
+                extremeRow(s.MaxLostPercent, s.MaxReportedLostPercent),
+                rxTotal, txTotal)
+    End Function
+
+#End Region
+
+    Private Sub SetStatus(text As String)
+        BeginInvokeSafe(Sub() lblOpConnectSection.Text = text)
+        AppendLog(text)
+    End Sub
+
+    Private Sub AppendLog(text As String)
+        BeginInvokeSafe(Sub()
+                            If txtLog.TextLength > 200000 Then txtLog.Clear()
+                            txtLog.AppendText(DateTime.Now.ToString("HH:mm:ss ") & text & Environment.NewLine)
+                        End Sub)
+    End Sub
+
+    Private Sub BeginInvokeSafe(action As Action)
+        If IsDisposed Then Return
+        If Not IsHandleCreated OrElse Not InvokeRequired Then
+            If Not InvokeRequired Then action()
+            Return
+        End If
+        Try
+            BeginInvoke(action)
+        Catch ex As InvalidOperationException
+        End Try
+    End Sub
+
+End Class
+End Namespace
