@@ -11,6 +11,25 @@ Public Class RemoteStationTests
     End Sub
 
     <Fact>
+    Public Sub TestPresenceMonitorRefreshPasses()
+        SelfTestReport.AssertPassed(TestPresenceMonitorRefresh.RunTests())
+    End Sub
+
+    ''' <summary>The live roster refresh, with the signaling backend's broadcast kept in this process.</summary>
+    <Fact>
+    Public Sub TestPresenceMonitorRefreshLivePasses()
+        ClassRemoteSignalingClient.Backend = Function(name, json)
+                                                 ClassRemoteSignalingClient.Deliver(name, json)
+                                                 Return Task.CompletedTask
+                                             End Function
+        Try
+            SelfTestReport.AssertPassed(TestPresenceMonitorRefresh.RunLiveTest())
+        Finally
+            ClassRemoteSignalingClient.Backend = Nothing
+        End Try
+    End Sub
+
+    <Fact>
     Public Async Function HostAndOperatorConnectAndExchangeCatBytes() As Task
         Dim host As New ClassRemoteWebRtcSession(True, "DL1HOST", "")
         Dim op As New ClassRemoteWebRtcSession(False, "DL2OP", "")

@@ -23,9 +23,29 @@ Public Class ClassRemoteSignalingClient
     Public Event AnswerReceived(message As ClassRemoteSignalingMessage)
     Public Event IceCandidateReceived(message As ClassRemoteSignalingMessage)
     Public Event LogRequestReceived(message As ClassRemoteSignalingMessage)
+    Public Event PresenceReceived(message As ClassRemoteSignalingMessage)
 
     ''' <summary>Posts one JSON message on a channel (channel name, JSON); Nothing while no backend is reachable.</summary>
     Public Property Publisher As Func(Of String, String, Task)
+
+    ''' <summary>
+    ''' The signaling backend's broadcast, for every client without its own Publisher. The backend
+    ''' hands what arrives on a channel to <see cref="Deliver"/>.
+    ''' </summary>
+    Public Shared Property Backend As Func(Of String, String, Task)
+
+    Private Shared ReadOnly _connected As New List(Of ClassRemoteSignalingClient)()
+
+    ''' <summary>A message the backend received on a channel, for every client connected to it.</summary>
+    Public Shared Sub Deliver(channelName As String, json As String)
+        Dim targets As List(Of ClassRemoteSignalingClient)
+        SyncLock _connected
+            targets = _connected.Where(Function(c) String.Equals(c._channelName, channelName, StringComparison.Ordinal)).ToList()
+        End SyncLock
+        For Each c In targets
+            c.Receive(json)
+        Next
+    End Sub
 
     Private _channelName As String = ""
     Private _guestChannelName As String = ""
@@ -42,7 +62,10 @@ Public Class ClassRemoteSignalingClient
         _channelName = If(channelName, "")
         _localPeerId = If(localPeerId, "")
         _guestChannelName = If(guestChannelName, "")
-        If Publisher Is Nothing OrElse _channelName.Length = 0 Then Return Task.FromResult(False)
+        If If(Publisher, Backend) Is Nothing OrElse _channelName.Length = 0 Then Return Task.FromResult(False)
+        SyncLock _connected
+            If Not _connected.Contains(Me) Then _connected.Add(Me)
+        End SyncLock
         If _inbound Is Nothing Then
             _inbound = Channel.CreateUnbounded(Of ClassRemoteSignalingMessage)(New UnboundedChannelOptions With {.SingleReader = True})
             Dim reader = _inbound.Reader
@@ -66,6 +89,9 @@ Public Class ClassRemoteSignalingClient
         Finally
             _inbound?.Writer.TryComplete()
             _inbound = Nothing
+            SyncLock _connected
+                _connected.Remove(Me)
+            End SyncLock
         End Try
     End Function
 
@@ -77,7 +103,7 @@ Public Class ClassRemoteSignalingClient
     ''' <summary>Presence: joins the channel and posts this end's presence record on it.</summary>
     Public Async Function StartAsync(channelName As String, presenceJson As String) As Task
         If Not IsConnected AndAlso Not Await ConnectAsync(channelName, _localPeerId, "").ConfigureAwait(False) Then Return
-        Await PostAsync(New ClassRemoteSignalingMessage With {.Kind = "presence", .BeaconPayload = presenceJson}).ConfigureAwait(False)
+        Await SendPresenceAsync(presenceJson).ConfigureAwait(False)
     End Function
 
     Public Function StopAsync() As Task
@@ -128,8 +154,13 @@ Public Class ClassRemoteSignalingClient
         Return PostAsync(New ClassRemoteSignalingMessage With {.Kind = "logreq", .SessionToken = sessionToken, .Seq = seq})
     End Function
 
+    ''' <summary>Posts this end's presence record on the channel.</summary>
+    Public Function SendPresenceAsync(presenceJson As String) As Task
+        Return PostAsync(New ClassRemoteSignalingMessage With {.Kind = "presence", .BeaconPayload = presenceJson})
+    End Function
+
     Private Function PostAsync(message As ClassRemoteSignalingMessage) As Task
-        Dim publish = Publisher
+        Dim publish = If(Publisher, Backend)
         If publish Is Nothing OrElse _inbound Is Nothing Then Return Task.CompletedTask
         message.Sender = _localPeerId
         message.Ts = DateTime.UtcNow.ToString("o")
@@ -167,6 +198,7 @@ Public Class ClassRemoteSignalingClient
                     Case "answer" : RaiseEvent AnswerReceived(message)
                     Case "ice" : RaiseEvent IceCandidateReceived(message)
                     Case "logreq" : RaiseEvent LogRequestReceived(message)
+                    Case "presence" : RaiseEvent PresenceReceived(message)
                 End Select
             End While
         End While

@@ -317,6 +317,18 @@ Partial Public Class FormRemoteConnect
 
 
 
+    ''' <summary>
+    ''' The signature of a presence watch set: the targets in any order and the Operator-ID
+    ''' without case; "" for no targets. A running monitor is refreshed when it changes.
+    ''' </summary>
+    Public Shared Function BuildPresenceMonitorSignature(targets As List(Of ClassRemotePresenceWatchTarget), operatorId As String) As String
+        If targets Is Nothing OrElse targets.Count = 0 Then Return ""
+        Dim parts = targets.Where(Function(t) t IsNot Nothing).
+            Select(Function(t) t.RowId & "|" & t.ChannelName & "|" & If(t.TrackOwnPresence, "1", "0")).
+            OrderBy(Function(p) p, StringComparer.Ordinal)
+        Return String.Join(";", parts) & ";op=" & If(operatorId, "").Trim().ToUpperInvariant()
+    End Function
+
 #Region "Audio loss card"
 
     Public Shared Function AudioLossCardTitle(previousSession As Boolean) As String
