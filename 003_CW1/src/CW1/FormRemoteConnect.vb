@@ -144,6 +144,10 @@ Partial Public Class FormRemoteConnect
             SetStatus("Enter the station ID and its secret (8 characters or more).")
             Return
         End If
+        If Not ClassRemoteSignalingBackend.Attach() Then
+            SetStatus("No signaling backend: set the backend profile's server (Settings, custom servers).")
+            Return
+        End If
         Dim host = IsHostRole
         Dim session As New ClassRemoteWebRtcSession(host, ClassGeneralSettingsStore.ChatCallsign, If(_simulatorProfile?.OperatorNote, ""))
         AddHandler session.SessionStateChanged, AddressOf AppendLog
