@@ -303,7 +303,7 @@ Partial Public Class FormRemoteConnectWelcome
         Try
             ' A failing finder is treated like an empty result, so the page offers a retry instead
             ' of the error.
-            id = If(Await Me.DemoStationFinder(), "")
+            id = If(Await Me.DemoStationFinder.Invoke(), "")
         Catch ex As Exception
             id = ""
         End Try
