@@ -11,6 +11,11 @@ Public Class RemoteStationTests
     End Sub
 
     <Fact>
+    Public Sub TestWavelogGatewayPasses()
+        SelfTestReport.AssertPassed(TestWavelogGateway.RunTests())
+    End Sub
+
+    <Fact>
     Public Sub TestPresenceMonitorRefreshPasses()
         SelfTestReport.AssertPassed(TestPresenceMonitorRefresh.RunTests())
     End Sub
