@@ -2,7 +2,7 @@ Imports System.Text
 Imports System.Threading
 Imports CW1
 
-''' <summary>Remote station: a host and an operator session connected over the SIPSorcery stand-in.</summary>
+''' <summary>Remote station: sessions, presence and the Wavelog gateway, over the backend and SIPSorcery stand-ins.</summary>
 Public Class RemoteStationTests
 
     <Fact>
@@ -34,27 +34,26 @@ Public Class RemoteStationTests
         End Try
     End Sub
 
+    ''' <summary>A host and an operator meet over the backend stand-in and the SIPSorcery stand-in; CAT bytes reach the operator.</summary>
     <Fact>
     Public Async Function HostAndOperatorConnectAndExchangeCatBytes() As Task
+        Dim server As New OpenShackBackend.BackendServer(0)
+        server.Start()
+        Dim url = $"http://127.0.0.1:{server.Port}"
+        Dim hostBackend As New ClassRemoteSignalingBackend(url, "anon")
+        Dim opBackend As New ClassRemoteSignalingBackend(url, "anon")
         Dim host As New ClassRemoteWebRtcSession(True, "DL1HOST", "")
         Dim op As New ClassRemoteWebRtcSession(False, "DL2OP", "")
-        ' The signaling backend's broadcast, in order: what one end posts, the other receives.
-        host.Signaling.Publisher = Function(name, json)
-                                      op.Signaling.Receive(json)
-                                      Return Task.CompletedTask
-                                  End Function
-        op.Signaling.Publisher = Function(name, json)
-                                    host.Signaling.Receive(json)
-                                    Return Task.CompletedTask
-                                End Function
+        hostBackend.Connect(host.Signaling)
+        opBackend.Connect(op.Signaling)
         Dim received As New TaskCompletionSource(Of String)()
         Dim log As New StringBuilder()
-        AddHandler op.CatDataReceived, Sub(data) received.TrySetResult(Encoding.ASCII.GetString(data))
         Dim note As Action(Of String) = Sub(t)
                                             SyncLock log
                                                 log.AppendLine(t)
                                             End SyncLock
                                         End Sub
+        AddHandler op.CatDataReceived, Sub(data) received.TrySetResult(Encoding.ASCII.GetString(data))
         AddHandler host.SessionStateChanged, Sub(t) note("host: " & t)
         AddHandler op.SessionStateChanged, Sub(t) note("op: " & t)
         Dim stationChannel = "test-" & Guid.NewGuid().ToString("N")
@@ -72,6 +71,9 @@ Public Class RemoteStationTests
         Finally
             op.DisconnectAsync().Wait(3000)
             host.DisconnectAsync().Wait(3000)
+            opBackend.Dispose()
+            hostBackend.Dispose()
+            server.Stop()
         End Try
     End Function
 

@@ -39,6 +39,7 @@ Partial Public Class FormRemoteConnect
     Private WithEvents _rigPollTimer As New Timer() With {.Interval = 1000}
 
     Private _session As ClassRemoteWebRtcSession
+    Private _backend As ClassRemoteSignalingBackend
     Private ReadOnly _rigHub As New ClassRigctldCommandHub()
     Private _rigBackend As ClassRigctldBackend
     Private _hostRigLink As TcpClient
@@ -144,7 +145,8 @@ Partial Public Class FormRemoteConnect
             SetStatus("Enter the station ID and its secret (8 characters or more).")
             Return
         End If
-        If Not ClassRemoteSignalingBackend.Attach() Then
+        Dim backend = ClassRemoteSignalingBackend.FromProfile()
+        If backend Is Nothing Then
             SetStatus("No signaling backend: set the backend profile's server (Settings, custom servers).")
             Return
         End If
@@ -157,6 +159,8 @@ Partial Public Class FormRemoteConnect
         AddHandler session.RigProxyDataReceived, AddressOf Session_RigProxyDataReceived
         AddHandler session.ClientSessionAccepted, Sub(peer) _rigHub.NotifyTransportReady()
         AddHandler session.PeerLeft, Sub(peer) SetStatus("The other side left.")
+        backend.Connect(session.Signaling)
+        _backend = backend
         _session = session
         If Not host Then
             _rigHub.Reset()
@@ -186,9 +190,11 @@ Partial Public Class FormRemoteConnect
         _hostRigLink = Nothing
         _rigBackend?.Close()
         _rigBackend = Nothing
+        Dim backend = _backend
+        _backend = Nothing
         If session IsNot Nothing Then
             RemoveHandler session.SessionStateChanged, AddressOf AppendLog
-            session.DisconnectAsync()
+            session.DisconnectAsync().ContinueWith(Sub(t) backend?.Dispose())
         End If
         If Not IsDisposed Then
             btnConnect.Text = "Connect"
