@@ -16,6 +16,11 @@ Public Class RemoteStationTests
     End Sub
 
     <Fact>
+    Public Sub TestRemoteControlV2PreampReadbackPasses()
+        SelfTestReport.AssertPassed(TestRemoteControlV2PreampReadback.RunTests())
+    End Sub
+
+    <Fact>
     Public Sub TestPresenceMonitorRefreshPasses()
         SelfTestReport.AssertPassed(TestPresenceMonitorRefresh.RunTests())
     End Sub

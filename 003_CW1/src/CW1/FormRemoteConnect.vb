@@ -21,6 +21,7 @@ Partial Public Class FormRemoteConnect
     End Enum
 
     Private Const RigConsumer As String = "remote-connect"
+    Private Const PanelConsumer As String = "rig-panel"
     Private Const DefaultRigctldPort As Integer = 4532
 
     Private Shared _activeInstance As FormRemoteConnect
@@ -39,6 +40,7 @@ Partial Public Class FormRemoteConnect
     Private WithEvents _rigPollTimer As New Timer() With {.Interval = 1000}
 
     Private _session As ClassRemoteWebRtcSession
+    Private _panel As FormRemoteControlV2
     Private _backend As ClassRemoteSignalingBackend
     Private ReadOnly _rigHub As New ClassRigctldCommandHub()
     Private _rigBackend As ClassRigctldBackend
@@ -87,6 +89,7 @@ Partial Public Class FormRemoteConnect
         tabDebug.Controls.Add(txtLog)
         Controls.Add(tabMain)
         _rigHub.RegisterConsumer(RigConsumer, Sub(reply, name) BeginInvokeSafe(AddressOf ShowRigFrequency))
+        _rigHub.RegisterConsumer(PanelConsumer, Sub(reply, name) _panel?.HandleRigDataReceived(reply))
         _rigHub.Log = AddressOf AppendLog
         _activeInstance = Me
         _settingsLoaded = True
@@ -154,7 +157,11 @@ Partial Public Class FormRemoteConnect
         Dim session As New ClassRemoteWebRtcSession(host, ClassGeneralSettingsStore.ChatCallsign, If(_simulatorProfile?.OperatorNote, ""))
         AddHandler session.SessionStateChanged, AddressOf AppendLog
         AddHandler session.SignalingStatusChanged, Sub(isUp, text) SetStatus(text)
-        AddHandler session.PeerConnectionStatusChanged, Sub(state) SetStatus("Connection: " & state)
+        AddHandler session.PeerConnectionStatusChanged,
+            Sub(state)
+                SetStatus("Connection: " & state)
+                If Not host AndAlso state = "connected" Then BeginInvokeSafe(AddressOf ShowRigPanel)
+            End Sub
         AddHandler session.PeerIdentityReceived, Sub(cs, nt) BeginInvokeSafe(Sub() lblOpRemoteNote.Text = (cs & " " & nt).Trim())
         AddHandler session.RigProxyDataReceived, AddressOf Session_RigProxyDataReceived
         AddHandler session.ClientSessionAccepted, Sub(peer) _rigHub.NotifyTransportReady()
@@ -190,6 +197,8 @@ Partial Public Class FormRemoteConnect
         _hostRigLink = Nothing
         _rigBackend?.Close()
         _rigBackend = Nothing
+        If _panel IsNot Nothing AndAlso Not _panel.IsDisposed Then BeginInvokeSafe(AddressOf _panel.Close)
+        _panel = Nothing
         Dim backend = _backend
         _backend = Nothing
         If session IsNot Nothing Then
@@ -231,6 +240,15 @@ Partial Public Class FormRemoteConnect
             AppendLog($"rigctld at 127.0.0.1:{port} not reachable: {ex.Message}")
         End Try
     End Function
+
+    ''' <summary>The operator's rig panel, on the session's rig hub.</summary>
+    Private Sub ShowRigPanel()
+        If _panel Is Nothing OrElse _panel.IsDisposed Then
+            _panel = New FormRemoteControlV2(Sub(bytes) _rigHub.SendCommand(PanelConsumer, bytes))
+            _panel.SetCommandHub(_rigHub)
+        End If
+        If Not _panel.Visible Then _panel.Show(Me)
+    End Sub
 
     Private Sub Session_RigProxyDataReceived(data As Byte())
         If IsHostRole Then
