@@ -1,5 +1,8 @@
+Imports System.IO
+Imports System.Reflection
 Imports System.Text
 Imports System.Threading
+Imports System.Windows.Forms
 Imports CW1
 
 ''' <summary>Remote station: sessions, presence and the Wavelog gateway, over the backend and SIPSorcery stand-ins.</summary>
@@ -79,6 +82,86 @@ Public Class RemoteStationTests
             opBackend.Dispose()
             hostBackend.Dispose()
             server.Stop()
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Two Remote Station windows, host and operator, meet over the backend stand-in; the host's
+    ''' rig is Hamlib's dummy rig behind rigctld. The operator reads its frequency and tunes it.
+    ''' </summary>
+    <Fact>
+    Public Sub OperatorReadsAndTunesTheHostRig()
+        Dim result = "not run"
+        Dim ui As New Thread(Sub()
+                                 Dim driver As New Form()
+                                 AddHandler driver.Shown, Async Sub(s, e)
+                                                              Try
+                                                                  result = Await RunRemoteStationAsync()
+                                                              Catch ex As Exception
+                                                                  result = ex.ToString()
+                                                              End Try
+                                                              driver.Close()
+                                                          End Sub
+                                 Application.Run(driver)
+                             End Sub)
+        ui.SetApartmentState(ApartmentState.STA)
+        ui.Start()
+        Assert.True(ui.Join(120000), "Remote Station did not finish")
+        Assert.True(result = "OK", result)
+    End Sub
+
+    Private Async Function RunRemoteStationAsync() As Task(Of String)
+        Dim server As New OpenShackBackend.BackendServer(0)
+        server.Start()
+        Dim profilePath = ClassBackendProfileProvider.GetUserOverrideProfilePath()
+        Dim savedProfile = If(File.Exists(profilePath), File.ReadAllText(profilePath), Nothing)
+        Dim savedCustom = ClassGeneralSettingsStore.UseCustomServers
+        Directory.CreateDirectory(Path.GetDirectoryName(profilePath))
+        File.WriteAllText(profilePath, "{""SupabaseUrl"":""http://127.0.0.1:" & server.Port & """,""SupabaseAnonKey"":""anon""}")
+        ClassGeneralSettingsStore.UseCustomServers = True
+        ClassBackendProfileProvider.InvalidateCache()
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+        Dim rig = Process.Start(New ProcessStartInfo("rigctld", "-m 1 -T 127.0.0.1 -t " & port) With {.UseShellExecute = False})
+        Dim host As New FormRemoteConnect()
+        Dim client As New FormRemoteConnect()
+        Try
+            Await Task.Delay(700)
+            ' The host's rigctld port, as the host simulator's profile gives it.
+            GetType(FormRemoteConnect).GetField("_simulatorProfile", BindingFlags.NonPublic Or BindingFlags.Instance).
+                SetValue(host, New SimulatorHostProfile With {.CivRigctldPort = port})
+            host.Show()
+            host.cmbInstanceRole.SelectedItem = "Host"
+            host.txtStationId.Text = "TEST1" : host.txtSecret.Text = "secret123"
+            host.btnConnect.PerformClick()
+            Await Task.Delay(1500)
+            client.Show()
+            client.txtStationId.Text = "TEST1" : client.txtSecret.Text = "secret123"
+            client.btnConnect.PerformClick()
+            Dim hz As Long = 0
+            For i = 1 To 150
+                Await Task.Delay(100)
+                hz = FormRemoteConnect.GetCurrentVfoHz()
+                If hz > 0 Then Exit For
+            Next
+            If hz <= 0 Then Return "The operator never read the rig's frequency."
+            If Not FormRemoteConnect.TryQSY(7025000) Then Return "QSY refused."
+            Await Task.Delay(3000)
+            Dim tuned = FormRemoteConnect.GetCurrentVfoHz()
+            Return If(tuned = 7025000, "OK", $"After the QSY the rig reads {tuned} Hz.")
+        Finally
+            client.Close()
+            host.Close()
+            Try
+                rig.Kill()
+            Catch
+            End Try
+            server.Stop()
+            ClassGeneralSettingsStore.UseCustomServers = savedCustom
+            If savedProfile Is Nothing Then File.Delete(profilePath) Else File.WriteAllText(profilePath, savedProfile)
+            ClassBackendProfileProvider.InvalidateCache()
         End Try
     End Function
 
