@@ -24,6 +24,11 @@ Public Class RemoteStationTests
     End Sub
 
     <Fact>
+    Public Sub TestRemoteConnectSettingsLoadPasses()
+        SelfTestReport.AssertPassed(TestRemoteConnectSettingsLoad.RunTests())
+    End Sub
+
+    <Fact>
     Public Sub TestPresenceMonitorRefreshPasses()
         SelfTestReport.AssertPassed(TestPresenceMonitorRefresh.RunTests())
     End Sub

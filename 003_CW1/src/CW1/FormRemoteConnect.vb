@@ -326,6 +326,19 @@ Partial Public Class FormRemoteConnect
         Return If(Not keyed, "0", If(dataInput, "3", "1"))
     End Function
 
+    ''' <summary>
+    ''' The additional CAT port's transport as the form shows it: COM or TCP only with its port or
+    ''' address filled in, else (none).
+    ''' </summary>
+    Public Shared Function EffectiveHostCatTransport(settings As ClassRemoteConnectSettings) As String
+        Dim assigned = Function(v As String) Not String.IsNullOrWhiteSpace(v) AndAlso v.Trim() <> "(none)"
+        Select Case If(settings?.HostCatTransport, "")
+            Case "COM" : Return If(assigned(settings.HostRadioCOMPort), "COM", "(none)")
+            Case "TCP" : Return If(assigned(settings.HostRadioTCPIP), "TCP", "(none)")
+            Case Else : Return "(none)"
+        End Select
+    End Function
+
     Private Shared Function Tokens(commandLine As String) As String()
         Return If(commandLine, "").Split({" "c, ChrW(9)}, StringSplitOptions.RemoveEmptyEntries)
     End Function
