@@ -121,6 +121,8 @@ Public Class RemoteStationTests
         Dim profilePath = ClassBackendProfileProvider.GetUserOverrideProfilePath()
         Dim savedProfile = If(File.Exists(profilePath), File.ReadAllText(profilePath), Nothing)
         Dim savedCustom = ClassGeneralSettingsStore.UseCustomServers
+        Dim stationsPath = ClassRemoteConnectSettingsStore.FilePath
+        Dim savedStations = If(File.Exists(stationsPath), File.ReadAllText(stationsPath), Nothing)
         Directory.CreateDirectory(Path.GetDirectoryName(profilePath))
         File.WriteAllText(profilePath, "{""SupabaseUrl"":""http://127.0.0.1:" & server.Port & """,""SupabaseAnonKey"":""anon""}")
         ClassGeneralSettingsStore.UseCustomServers = True
@@ -166,6 +168,7 @@ Public Class RemoteStationTests
             server.Stop()
             ClassGeneralSettingsStore.UseCustomServers = savedCustom
             If savedProfile Is Nothing Then File.Delete(profilePath) Else File.WriteAllText(profilePath, savedProfile)
+            If savedStations Is Nothing Then File.Delete(stationsPath) Else File.WriteAllText(stationsPath, savedStations)
             ClassBackendProfileProvider.InvalidateCache()
         End Try
     End Function

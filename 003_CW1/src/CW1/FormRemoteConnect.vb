@@ -47,6 +47,7 @@ Partial Public Class FormRemoteConnect
     Private _hostRigLink As TcpClient
     Private _simulatorProfile As SimulatorHostProfile
     Private _settingsLoaded As Boolean
+    Private _settings As ClassRemoteConnectSettings
 
     ''' <summary>The open Remote Station window, or Nothing.</summary>
     Public Shared ReadOnly Property ActiveInstance As FormRemoteConnect
@@ -92,7 +93,37 @@ Partial Public Class FormRemoteConnect
         _rigHub.RegisterConsumer(PanelConsumer, Sub(reply, name) _panel?.HandleRigDataReceived(reply))
         _rigHub.Log = AddressOf AppendLog
         _activeInstance = Me
+        LoadSettings()
+    End Sub
+
+    ''' <summary>The role and the active station of the saved Remote Station settings.</summary>
+    Private Sub LoadSettings()
+        _settings = If(ClassRemoteConnectSettingsStore.Load(), New ClassRemoteConnectSettings())
+        If String.Equals(_settings.HostOrClient, "Host", StringComparison.OrdinalIgnoreCase) Then cmbInstanceRole.SelectedItem = "Host"
+        Dim station = _settings.Hosts.FirstOrDefault(Function(h) h.Id = _settings.ActiveHostId)
+        If station IsNot Nothing Then
+            txtStationId.Text = station.StationId
+            txtSecret.Text = station.Secret
+        End If
         _settingsLoaded = True
+    End Sub
+
+    ''' <summary>Keeps the role and the station connected to as the active one (not while the simulator drives the window).</summary>
+    Private Sub SaveSettings(stationId As String)
+        If _simulatorProfile IsNot Nothing Then Return
+        _settings.HostOrClient = If(IsHostRole, "Host", "Client")
+        Dim station = _settings.Hosts.FirstOrDefault(Function(h) String.Equals(h.StationId, stationId, StringComparison.OrdinalIgnoreCase))
+        If station Is Nothing Then
+            station = New ClassRemoteHostEntry With {.StationId = stationId, .Name = stationId}
+            _settings.Hosts.Add(station)
+        End If
+        station.Secret = txtSecret.Text
+        _settings.ActiveHostId = station.Id
+        Try
+            ClassRemoteConnectSettingsStore.Save(_settings)
+        Catch ex As Exception
+            AppendLog("Settings not saved: " & ex.Message)
+        End Try
     End Sub
 
     Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)
@@ -154,7 +185,8 @@ Partial Public Class FormRemoteConnect
             Return
         End If
         Dim host = IsHostRole
-        Dim session As New ClassRemoteWebRtcSession(host, ClassGeneralSettingsStore.ChatCallsign, If(_simulatorProfile?.OperatorNote, ""))
+        SaveSettings(stationId)
+        Dim session As New ClassRemoteWebRtcSession(host, _settings.OperatorCallsign, If(_simulatorProfile?.OperatorNote, _settings.OperatorNote))
         AddHandler session.SessionStateChanged, AddressOf AppendLog
         AddHandler session.SignalingStatusChanged, Sub(isUp, text) SetStatus(text)
         AddHandler session.PeerConnectionStatusChanged,
@@ -217,7 +249,8 @@ Partial Public Class FormRemoteConnect
 
     ''' <summary>Host: one link to the station's rigctld for the operator's rig proxy, one for the own hub.</summary>
     Private Async Function ConnectHostRigAsync() As Task
-        Dim port = If(_simulatorProfile IsNot Nothing AndAlso _simulatorProfile.CivRigctldPort > 0, _simulatorProfile.CivRigctldPort, DefaultRigctldPort)
+        Dim port = If(_simulatorProfile IsNot Nothing AndAlso _simulatorProfile.CivRigctldPort > 0, _simulatorProfile.CivRigctldPort,
+                      ResolveLocalRigctldPort(_settings.RigctldCommandLine, ""))
         Try
             _rigBackend = Await ClassRigctldBackend.ConnectAsync(_rigHub, "127.0.0.1", port)
             Dim link As New TcpClient() With {.NoDelay = True}
