@@ -23,6 +23,9 @@ Partial Public Class FormRemoteConnect
     Private Const RigConsumer As String = "remote-connect"
     Private Const PanelConsumer As String = "rig-panel"
     Private Const DefaultRigctldPort As Integer = 4532
+    ''' <summary>WaveLogGate's ports, where Wavelog's radio page looks: HTTP for QSY, WebSocket for the rig state.</summary>
+    Private Const WavelogHttpPort As Integer = 54321
+    Private Const WavelogWebSocketPort As Integer = 54322
 
     Private Shared _activeInstance As FormRemoteConnect
 
@@ -41,6 +44,8 @@ Partial Public Class FormRemoteConnect
 
     Private _session As ClassRemoteWebRtcSession
     Private _panel As FormRemoteControlV2
+    Private _wavelogTap As ClassHostRigFrequencyTap
+    Private _wavelogGateway As ClassRemoteConnectWavelogGateway
     Private _backend As ClassRemoteSignalingBackend
     Private ReadOnly _rigHub As New ClassRigctldCommandHub()
     Private _rigBackend As ClassRigctldBackend
@@ -197,7 +202,11 @@ Partial Public Class FormRemoteConnect
         AddHandler session.PeerIdentityReceived, Sub(cs, nt) BeginInvokeSafe(Sub() lblOpRemoteNote.Text = (cs & " " & nt).Trim())
         AddHandler session.RigProxyDataReceived, AddressOf Session_RigProxyDataReceived
         AddHandler session.ClientSessionAccepted, Sub(peer) _rigHub.NotifyTransportReady()
-        AddHandler session.PeerLeft, Sub(peer) SetStatus("The other side left.")
+        AddHandler session.PeerJoined, Sub(peer) If host Then _wavelogTap?.SetPeerConnected(True)
+        AddHandler session.PeerLeft, Sub(peer)
+                                         SetStatus("The other side left.")
+                                         _wavelogTap?.SetPeerConnected(False)
+                                     End Sub
         backend.Connect(session.Signaling)
         _backend = backend
         _session = session
@@ -229,6 +238,10 @@ Partial Public Class FormRemoteConnect
         _hostRigLink = Nothing
         _rigBackend?.Close()
         _rigBackend = Nothing
+        _wavelogGateway?.Stop()
+        _wavelogGateway = Nothing
+        _wavelogTap?.Stop()
+        _wavelogTap = Nothing
         If _panel IsNot Nothing AndAlso Not _panel.IsDisposed Then BeginInvokeSafe(AddressOf _panel.Close)
         _panel = Nothing
         Dim backend = _backend
@@ -263,12 +276,15 @@ Partial Public Class FormRemoteConnect
                                         Do
                                             Dim n = Await stream.ReadAsync(buffer, 0, buffer.Length).ConfigureAwait(False)
                                             If n <= 0 Then Exit Do
-                                            _session?.SendRigProxyData(buffer.Take(n).ToArray())
+                                            Dim outbound = buffer.Take(n).ToArray()
+                                            _wavelogTap?.ObserveOutboundBytes(outbound)
+                                            _session?.SendRigProxyData(outbound)
                                         Loop
                                     Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is ObjectDisposedException
                                     End Try
                                 End Function)
             AppendLog($"rigctld at 127.0.0.1:{port} connected.")
+            If _settings.HostWaveLogSyncONOFF Then StartWavelogGateway(port)
         Catch ex As Exception
             AppendLog($"rigctld at 127.0.0.1:{port} not reachable: {ex.Message}")
         End Try
@@ -281,6 +297,31 @@ Partial Public Class FormRemoteConnect
             _panel.SetCommandHub(_rigHub)
         End If
         If Not _panel.Visible Then _panel.Show(Me)
+    End Sub
+
+    ''' <summary>Host: Wavelog's radio page follows the station's rig, and a click on a spot tunes it.</summary>
+    Private Sub StartWavelogGateway(rigctldPort As Integer)
+        Dim tap As New ClassHostRigFrequencyTap()
+        tap.Configure("127.0.0.1", rigctldPort)
+        tap.TrackMode = True
+        tap.Start()
+        Dim gateway As New ClassRemoteConnectWavelogGateway()
+        gateway.SetStateProvider(Function(forBroadcast)
+                                     Dim state As New WavelogRigState()
+                                     If Not tap.IsRigAnswering Then Return state
+                                     state.FreqHz = tap.GetCurrentFrequencyHz()
+                                     state.Mode = ClassRemoteConnectWavelogGateway.NormalizeModeForWavelog(tap.GetCurrentMode())
+                                     Return state
+                                 End Function)
+        gateway.SetQsyHandler(Function(hz, mode) tap.RequestQsyAsync(hz, mode, Threading.CancellationToken.None))
+        If Not gateway.Start(WavelogHttpPort, WavelogWebSocketPort) Then
+            AppendLog("Wavelog gateway: " & gateway.LastStartError)
+            tap.Stop()
+            Return
+        End If
+        _wavelogTap = tap
+        _wavelogGateway = gateway
+        AppendLog($"Wavelog gateway on ports {WavelogHttpPort}/{WavelogWebSocketPort}.")
     End Sub
 
     Private Sub Session_RigProxyDataReceived(data As Byte())
