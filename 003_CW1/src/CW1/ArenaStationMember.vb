@@ -149,5 +149,12 @@ Friend NotInheritable Class ArenaStationMember
             Return New ArenaMemberPlace(State, BandMeters, FrequencyHz)
         End Get
     End Property
+
+    ''' <summary>Whether the member can call as one who knows the call: any call but its own.</summary>
+    Friend Function KnowsCall(callsign As String) As Boolean
+        Dim c = If(callsign, "").Trim().ToUpperInvariant()
+        Return c.Length > 0 AndAlso c <> Me.Callsign
+    End Function
+
 End Class
 End Namespace

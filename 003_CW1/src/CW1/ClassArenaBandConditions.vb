@@ -355,5 +355,12 @@ Public NotInheritable Class ClassArenaBandConditions
         Return busy.First(Function(kv) kv.Value >= peak * 0.9).Key
     End Function
 
+
+    ''' <summary>The weight of a station heard levelDb over the noise: 0 at the floor, near 1 once
+    ''' it is well heard.</summary>
+    Public Shared Function HeardAt(levelDb As Double) As Double
+        Return 1.0 - Math.Exp(-Math.Max(0.0, levelDb) / 6.0)
+    End Function
+
 End Class
 End Namespace

@@ -238,5 +238,20 @@ Public NotInheritable Class ClassArenaDxSpots
         End SyncLock
     End Sub
 
+
+    ''' <summary>A station heard keying on the band: the cluster spots it at its frequency (once per
+    ''' call and frequency).</summary>
+    Public Sub NoteHeard(callsign As String, hz As Long, keyed As Boolean)
+        If Not keyed OrElse hz <= 0 OrElse String.IsNullOrWhiteSpace(callsign) Then Return
+        SyncLock _lock
+            For Each spot In _bandSpots
+                If spot.Hz = hz AndAlso String.Equals(spot.Callsign, callsign, StringComparison.Ordinal) Then Return
+            Next
+            _bandSpots = _bandSpots.Where(Function(sp) Not String.Equals(sp.Callsign, callsign, StringComparison.Ordinal)).
+                Concat({New ArenaDxSpot(callsign, hz, DateTime.UtcNow, "", 0, 0, 0, False)}).ToArray()
+            Compose()
+        End SyncLock
+    End Sub
+
 End Class
 End Namespace

@@ -130,5 +130,11 @@ Namespace CW1
             Dim g As Double = (rnd.NextDouble() + rnd.NextDouble() + rnd.NextDouble()) / 1.5 - 1.0
             Return mean + Math.Max(-1.0, Math.Min(1.0, g)) * limit
         End Function
+
+        ''' <summary>How far off the caller a tail-ender calls: 50 to 300 Hz either side.</summary>
+        Public Function ReliefDialOffsetHz(rnd As Random) As Long
+            Return (50 + rnd.Next(251)) * If(rnd.Next(2) = 0, -1, 1)
+        End Function
+
     End Class
 End Namespace

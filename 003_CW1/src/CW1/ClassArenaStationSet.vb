@@ -571,5 +571,12 @@ Friend NotInheritable Class ClassArenaStationSet
 
 #End Region
 
+
+    ''' <summary>A band station left the band: the member it held is free again at its frequency.</summary>
+    Friend Sub OnStationLeft(station As ClassArenaBandStation)
+        If station Is Nothing OrElse station.SetLease Is Nothing Then Return
+        Release(station.SetLease, Nothing, station.FrequencyHz)
+    End Sub
+
 End Class
 End Namespace

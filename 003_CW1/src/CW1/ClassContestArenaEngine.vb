@@ -154,9 +154,9 @@ Partial Public Class ClassContestArenaEngine
                      Dim Relief = StationPolicy.ReliefDialOffsetHz(_rnd)
                      ' The tail-ender sits at the current caller's TX frequency plus a random
                      ' relief offset.
-                     Dim St = New ClassArenaBandStation(RandomPersona(_toneGen.NextRaw()), Nothing, _pool.Current.TxHz + Relief) _
+                     Dim St = New ClassArenaBandStation(CreateQsoPersona(False), Nothing, _pool.Current.FrequencyHz + Relief) _
                                   With {.LeaveAfterCqs = StationPolicy.LeaveAfterCqs}
-                     Log("··", St.Persona.Callsign & " IS CALLING IN THE TAIL END TOO")
+                     LogLine("··", St.Persona.Callsign & " IS CALLING IN THE TAIL END TOO")
                      Await _qsoBand.PlayStation(St, DxText($"CQ CQ TEST {St.Persona.Callsign} {St.Persona.Callsign} TEST"))
                  End Function, ct)
     End Sub
@@ -348,7 +348,7 @@ Partial Public Class ClassContestArenaEngine
             .StationLeft = Sub(st) SpStationLeft(st, caller)
         }
         Dim Ct = Cts.Token
-        Task.Run(Function() Station.Run(BC, Ct), Ct)
+        Task.Run(Function() Station.RunLifeAsync(BC, Ct), Ct)
     End Sub
 
     Private Sub StopSpStation()

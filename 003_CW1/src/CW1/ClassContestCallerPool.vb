@@ -37,7 +37,7 @@ Partial Friend Class ClassContestCallerPool
                 caller.QsbPercent, caller.FlutterPercent,
                 caller.Persona.DotDashRatio, caller.Persona.KeyClickPercent,
                 caller.Persona.ChirpShiftHz, caller.Persona.HumPercent,
-                caller.Persona.KeyEnvelopeMs, caller.FrequencyHz)
+                caller.Persona.KeyEnvelopeMs, caller.FrequencyHz, Nothing)
         End If
         ' The base synthesis' playback tail is taken off the sounding end.
         caller.SoundingEndedUtc = DateTime.UtcNow _

@@ -10,7 +10,7 @@ Namespace CW1
 Public Class ClassQsoAudioRouter
 
     Public Event DiagnosticMessage(message As String)
-    Public Event TransmissionStateChanged()
+    Public Event TransmissionStateChanged(isOwn As Boolean, active As Boolean)
 
     Private ReadOnly _sync As New Object()
     Private ReadOnly _ownKeyer As New ClassQsoOwnTxKeyer()
@@ -233,7 +233,7 @@ Public Class ClassQsoAudioRouter
             Return Await PlayOwnAsync(text, turnaroundGate, callToken)
         Finally
             CountOwn(-1)
-            RaiseEvent TransmissionStateChanged()
+            RaiseEvent TransmissionStateChanged(True, IsOwnTransmitting)
         End Try
     End Function
 
@@ -246,12 +246,12 @@ Public Class ClassQsoAudioRouter
         SyncLock _sync
             _sidetoneKeyed = True
         End SyncLock
-        RaiseEvent TransmissionStateChanged()
+        RaiseEvent TransmissionStateChanged(True, IsOwnTransmitting)
     End Sub
 
     Private Sub EndOwn()
         CountOwn(-1)
-        RaiseEvent TransmissionStateChanged()
+        RaiseEvent TransmissionStateChanged(True, IsOwnTransmitting)
     End Sub
 
     ''' <summary>Plays the partner's text at its speed and pitch; on the Box as its announcement,
@@ -290,7 +290,7 @@ Public Class ClassQsoAudioRouter
         Volatile.Write(_ownBusy, False)
         FlushExternalOwnSound()
         AbortPartner()
-        RaiseEvent TransmissionStateChanged()
+        RaiseEvent TransmissionStateChanged(True, IsOwnTransmitting)
     End Sub
 
 End Class

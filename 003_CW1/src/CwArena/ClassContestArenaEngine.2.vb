@@ -279,7 +279,7 @@ Partial Public Class ClassContestArenaEngine
                          Dim m = p?.SetMember
                          ' Personas outside the set weigh 0. A negative level is raised to 0
                          ' before HeardAt.
-                         Return If(m Is Nothing, 0, ClassArenaBandConditions.HeardAt(Math.Max(0, c.LevelAtUser(seg, m.Callsign))))
+                         Return If(m Is Nothing, 0, ClassArenaBandConditions.HeardAt(Math.Max(0, If(c.LevelAtUser(seg, m.Callsign), 0.0))))
                      End Function
         End If
         ' The tries count takes CourtesyWindowSeconds, 40. The lease is held for

@@ -1,0 +1,499 @@
+Imports System.Threading
+Imports NAudio.Wave
+
+Namespace CW1
+''' <summary>
+''' The sound of the DX Arena band: every station's over as a voice through the one receiver
+''' (VFO, RIT, filter), the band's bed noise with QRN and a QRM carrier, the receiver's AGC, the
+''' S-meter, and the band-change crossfade. The mix plays on the sound card, or is read headless.
+''' </summary>
+Public Class ClassContestBandAudio
+    Implements IDisposable
+
+    Public Event VoiceEnteredPassband(voice As Object)
+    Public Event Diagnostic(message As String)
+    Public Event SoundingCountChanged(count As Integer)
+
+    Private Const SampleRate As Integer = 44100
+    ''' <summary>How far off the receiver a voice is still rendered at all.</summary>
+    Private Const RenderableHz As Integer = 3000
+
+    Private Shared ReadOnly MorseCode As Dictionary(Of Char, String) =
+        "ABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789/?=.,+-".ToDictionary(Function(c) c, Function(c) ClassCwMorseCode.PatternForChar(c.ToString()))
+
+    Private ReadOnly _lock As New Object()
+    Private ReadOnly _receiver As New ClassContestReceiver()
+    Private ReadOnly _bandAgc As New BandAgcController With {.Enabled = True}
+    Private ReadOnly _sounding As New Dictionary(Of Object, StationVoice)()
+    Private ReadOnly _tails As New Dictionary(Of Object, Double)()
+    Private ReadOnly _fades As New Dictionary(Of Object, PileUpFadeMemory)()
+    Private ReadOnly _rnd As New Random()
+    Private _bandOut As ClassArenaBandOutput
+    Private _pulled As Boolean
+    Private _noise As BandNoiseProvider
+    Private _noiseStage As ISampleProvider
+    Private _masterVolume As Single = 1.0F
+    Private _receiverMuted As Boolean
+    Private _runEnding As Boolean
+    Private _qrmOn As Boolean
+    Private _qrmLevel As Single = 1.0F
+    Private _qrmHz As Long
+    Private _bedGain As Single = 1.0F
+    Private _qrnScale As Single = 0.4F
+    Private _disposed As Boolean
+
+    Public Sub New()
+        _receiver.VfoHz = ClassArenaBandPlan.Band20.RunStartHz
+    End Sub
+
+#Region "Receiver"
+
+    Public Property VfoHz As Long
+        Get
+            Return _receiver.VfoHz
+        End Get
+        Set(value As Long)
+            _receiver.JumpVfo(value)
+        End Set
+    End Property
+
+    Public Property RitHz As Integer
+        Get
+            Return _receiver.RitHz
+        End Get
+        Set(value As Integer)
+            _receiver.RitHz = value
+        End Set
+    End Property
+
+    Public Property RxBandwidthHz As Integer
+        Get
+            Return _receiver.BandwidthHz
+        End Get
+        Set(value As Integer)
+            _receiver.BandwidthHz = value
+        End Set
+    End Property
+
+    ''' <summary>Retunes the receiver: tuning glides, a jump snaps.</summary>
+    Public Sub SetVfo(hz As Long, tuning As Boolean)
+        If tuning Then _receiver.VfoHz = hz Else _receiver.JumpVfo(hz)
+        For Each v In Snapshot()
+            If IsAudible(v.StationHz) AndAlso Not v.InPassband Then
+                v.InPassband = True
+                RaiseEvent VoiceEnteredPassband(v.Key)
+            ElseIf Not IsAudible(v.StationHz) Then
+                v.InPassband = False
+            End If
+        Next
+    End Sub
+
+    ''' <summary>True when a station on hz is heard in the receiver's passband.</summary>
+    Public Function IsAudible(hz As Long) As Boolean
+        If hz <= 0 Then Return True
+        Return IsAudibleOffset(CInt(Math.Max(Integer.MinValue, Math.Min(Integer.MaxValue, hz - VfoHz))), RitHz, RxBandwidthHz, _receiver.CenterHz)
+    End Function
+
+    ''' <summary>A signal offsetHz off the VFO is heard when, after RIT, it lies inside the filter's
+    ''' stopband edge and above zero beat.</summary>
+    Public Shared Function IsAudibleOffset(offsetHz As Integer, ritHz As Integer, bandwidthHz As Integer, pitchHz As Double) As Boolean
+        Dim off = offsetHz + ritHz
+        Return Math.Abs(off) <= ClassContestReceiver.StopbandEdgeHz(bandwidthHz) AndAlso pitchHz + off > 0
+    End Function
+
+    ''' <summary>A signal this far off is still rendered (it may leak through the skirts).</summary>
+    Public Shared Function IsRenderableOffset(offsetHz As Integer, ritHz As Integer, bandwidthHz As Integer) As Boolean
+        Return Math.Abs(offsetHz + ritHz) <= RenderableHz
+    End Function
+
+    ''' <summary>Waits until a voice on hz sounds in the receiver; the ms of its over still to come, or
+    ''' -1 when none came within timeoutMs (or less than 300 ms of it was left).</summary>
+    Public Async Function WaitForReceiverAsync(hz As Long, timeoutMs As Integer) As Task(Of Integer)
+        Dim watch = Stopwatch.StartNew()
+        Do
+            For Each v In Snapshot()
+                If Math.Abs(v.StationHz - hz) <= ClassContestReceiver.StopbandEdgeHz(RxBandwidthHz) Then
+                    Dim left = v.RemainingMs
+                    If left >= 300 Then Return left
+                End If
+            Next
+            If watch.ElapsedMilliseconds >= timeoutMs Then Return -1
+            Await Task.Delay(20)
+        Loop
+    End Function
+
+#End Region
+
+#Region "Output"
+
+    Private Function Output() As ClassArenaBandOutput
+        SyncLock _lock
+            If _bandOut Is Nothing Then
+                _bandOut = New ClassArenaBandOutput()
+                AddHandler _bandOut.Diagnostic, Sub(m) RaiseEvent Diagnostic(m)
+            End If
+            Return _bandOut
+        End SyncLock
+    End Function
+
+    ''' <summary>The band's mix for a reader that pulls it itself (no sound card).</summary>
+    Public ReadOnly Property HeadlessOutput As ISampleProvider
+        Get
+            _pulled = True
+            Return Output().Output
+        End Get
+    End Property
+
+    ''' <summary>Opens the sound card for the run's mix.</summary>
+    Public Sub OpenDevice()
+        SyncLock _lock
+            If _bandOut IsNot Nothing AndAlso _pulled Then Return
+            _bandOut?.Dispose()
+            _bandOut = New ClassArenaBandOutput(Nothing)
+            AddHandler _bandOut.Diagnostic, Sub(m) RaiseEvent Diagnostic(m)
+            _pulled = _bandOut.OpenProblem Is Nothing
+            If Not _pulled Then RaiseEvent Diagnostic("AUDIO OUTPUT DID NOT OPEN: " & _bandOut.OpenProblem)
+        End SyncLock
+    End Sub
+
+    Public Function MixLevelDiagnostics() As String
+        Return Output().MixLevelDiagnostics()
+    End Function
+
+    Public Function TakeOutputTimingReport() As String
+        Return Output().TakeTimingReport()
+    End Function
+
+    Public Sub SetVoicesMuted(muted As Boolean)
+        Output().VoicesMuted = muted
+    End Sub
+
+    ''' <summary>The own transmission mutes the receiver.</summary>
+    Public Sub SetReceiverMuted(muted As Boolean)
+        _receiverMuted = muted
+    End Sub
+
+    Public Sub SetMasterVolume(volume As Single)
+        _masterVolume = Math.Max(0F, Math.Min(1.0F, volume))
+    End Sub
+
+#End Region
+
+#Region "Noise, QRN, QRM"
+
+    ''' <summary>Starts the run's bed noise (and the QRM carrier when qrm is on); the AGC starts at idle.</summary>
+    Public Sub StartNoise(heavy As Boolean, volume As Single, qrm As Boolean, noiseOn As Boolean,
+                          qsb As Boolean, flutter As Boolean, agc As Boolean)
+        _runEnding = False
+        _bandAgc.Enabled = agc
+        _bandAgc.Reset()
+        _masterVolume = Math.Max(0F, Math.Min(1.0F, volume))
+        _qrmOn = qrm
+        _qrmLevel = 1.0F
+        _qrmHz = If(qrm, VfoHz + _rnd.Next(-1500, 1500), 0L)
+        StopNoise()
+        If Not noiseOn Then Return
+        Dim noise As New BandNoiseProvider(Me, If(heavy, 0.12F, 0.06F))
+        Dim stage = _receiver.CreateStage(noise)
+        SyncLock _lock
+            _noise = noise
+            _noiseStage = stage
+        End SyncLock
+        Output().Mixer.AddMixerInput(stage)
+    End Sub
+
+    Public Sub StopNoise()
+        Dim stage As ISampleProvider
+        SyncLock _lock
+            stage = _noiseStage
+            _noiseStage = Nothing
+            _noise = Nothing
+        End SyncLock
+        If stage IsNot Nothing Then Output().Mixer.RemoveMixerInput(stage)
+    End Sub
+
+    ''' <summary>The band's noise: bed gain in dB steps, the QRN share and the QRM level.</summary>
+    Public Sub SetBandNoise(bedGain As Single, qrnScale As Single, qrmLevel As Single)
+        _bedGain = Math.Max(0F, bedGain)
+        _qrnScale = Math.Max(0F, qrnScale)
+        _qrmLevel = Math.Max(0F, Math.Min(1.0F, qrmLevel))
+    End Sub
+
+    Public Function QrmLevel() As Single
+        Return If(_qrmOn, _qrmLevel, 0F)
+    End Function
+
+    ''' <summary>The QRM carrier's frequency and amplitude (0, 0 when there is none).</summary>
+    Public Function QrmCarrier() As (Long, Double)
+        If Not _qrmOn OrElse _qrmHz <= 0 Then Return (0L, 0.0)
+        Return (_qrmHz, 0.05 * _qrmLevel)
+    End Function
+
+    ''' <summary>The S-meter reading of a noise bed of the given sigma.</summary>
+    Public Shared Function NoiseMeterAmplitude(sigma As Double) As Double
+        Return sigma * Math.Sqrt(2.0)
+    End Function
+
+    Private NotInheritable Class BandNoiseProvider
+        Implements ISampleProvider
+
+        Private ReadOnly _owner As ClassContestBandAudio
+        Private ReadOnly _sigma As Single
+        Private ReadOnly _rnd As New Random()
+        Private _gain As Single = 1.0F
+        Private _crackle As Double
+
+        Public Sub New(owner As ClassContestBandAudio, sigma As Single)
+            _owner = owner
+            _sigma = sigma
+        End Sub
+
+        Public ReadOnly Property WaveFormat As WaveFormat = WaveFormat.CreateIeeeFloatWaveFormat(SampleRate, 1) Implements ISampleProvider.WaveFormat
+
+        Public Function Read(buffer() As Single, offset As Integer, count As Integer) As Integer Implements ISampleProvider.Read
+            Dim o = _owner
+            Dim level = _sigma * o._bedGain * o._masterVolume * If(o._receiverMuted, 0.1F, 1.0F)
+            For i = 0 To count - 1
+                o._bandAgc.AdvanceNoiseGain(_gain)
+                ' Gaussian bed noise (Box-Muller), with QRN crackles now and then.
+                Dim u1 = 1.0 - _rnd.NextDouble(), u2 = _rnd.NextDouble()
+                Dim g = Math.Sqrt(-2.0 * Math.Log(u1)) * Math.Cos(2 * Math.PI * u2)
+                If _rnd.NextDouble() < 0.0002 * o._qrnScale Then _crackle = 3.0 * o._qrnScale
+                _crackle *= 0.995
+                buffer(offset + i) = CSng((g + _crackle * (_rnd.NextDouble() * 2 - 1)) * level * _gain)
+            Next
+            Return count
+        End Function
+    End Class
+
+#End Region
+
+#Region "Station voices"
+
+    Private NotInheritable Class StationVoice
+        Implements ISampleProvider
+
+        Friend Key As Object
+        Friend StationHz As Long
+        Friend Amplitude As Single
+        Friend InPassband As Boolean
+        Friend Stage As ISampleProvider
+        Friend ReadOnly Ended As New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
+        Friend Cut As Boolean
+        Private ReadOnly _generator As ClassPileUpMorsePlayer.VoiceGenerator
+        Private ReadOnly _owner As ClassContestBandAudio
+        Private ReadOnly _totalMs As Double
+        Private _buffer As Short() = New Short(0) {}
+        Private _frames As Long
+        Private ReadOnly _marks As List(Of (Long, Long))
+
+        Public Sub New(owner As ClassContestBandAudio, generator As ClassPileUpMorsePlayer.VoiceGenerator, marks As List(Of (Long, Long)), totalMs As Double)
+            _owner = owner
+            _generator = generator
+            _marks = marks
+            _totalMs = totalMs
+        End Sub
+
+        Public ReadOnly Property WaveFormat As WaveFormat = WaveFormat.CreateIeeeFloatWaveFormat(SampleRate, 1) Implements ISampleProvider.WaveFormat
+
+        Friend ReadOnly Property RemainingMs As Integer
+            Get
+                Return CInt(Math.Max(0, _totalMs - _frames * 1000.0 / SampleRate))
+            End Get
+        End Property
+
+        Friend ReadOnly Property IsKeyed As Boolean
+            Get
+                Dim f = Interlocked.Read(_frames)
+                For Each m In _marks
+                    If f >= m.Item1 AndAlso f < m.Item2 Then Return True
+                Next
+                Return False
+            End Get
+        End Property
+
+        Public Function Read(buffer() As Single, offset As Integer, count As Integer) As Integer Implements ISampleProvider.Read
+            If Cut Then Return 0
+            If _buffer.Length < count Then _buffer = New Short(count - 1) {}
+            Dim n = _generator.Fill(_buffer, 0, count)
+            Dim gain = If(_owner._receiverMuted, 0.05F, 1.0F) * _owner._masterVolume / 32767.0F
+            For i = 0 To n - 1
+                buffer(offset + i) = _buffer(i) * gain
+            Next
+            Interlocked.Add(_frames, n)
+            If n = 0 Then Ended.TrySetResult(True)
+            Return n
+        End Function
+    End Class
+
+    Private Function Snapshot() As List(Of StationVoice)
+        SyncLock _lock
+            Return _sounding.Values.ToList()
+        End SyncLock
+    End Function
+
+    ''' <summary>Plays one over of a station (key: the station, the caller or a one-shot object) on
+    ''' stationHz through the receiver; True when it played through, False when it was cut.</summary>
+    Public Async Function PlayStationAsync(key As Object, text As String, wpm As Integer, pitchOffsetHz As Integer,
+                                           amplitude As Double, fistVariationPercent As Double, qsbPercent As Double,
+                                           flutterPercent As Double, dotDashRatio As Double, keyClickPercent As Double,
+                                           chirpShiftHz As Double, humPercent As Double, keyEnvelopeMs As Double,
+                                           stationHz As Long, onJoin As Action(Of Integer)) As Task(Of Boolean)
+        If key Is Nothing OrElse String.IsNullOrWhiteSpace(text) OrElse _disposed Then Return False
+        ReleaseVoice(key)
+        Dim offsetHz = If(stationHz > 0, CInt(Math.Max(-100000, Math.Min(100000, stationHz - VfoHz))), pitchOffsetHz)
+        Dim pitch = _receiver.CenterHz + offsetHz
+        Dim fade As PileUpFadeMemory = Nothing
+        SyncLock _lock
+            If Not _fades.TryGetValue(key, fade) Then
+                fade = New PileUpFadeMemory()
+                _fades(key) = fade
+            End If
+        End SyncLock
+        Dim p As New ClassPileUpParameter With {
+            .Wpm = Math.Max(5, wpm), .Frequency = Math.Max(50, pitch), .Amplitude = amplitude,
+            .VariationPercent = fistVariationPercent, .Qsb2Percent = qsbPercent, .Flutter2Percent = flutterPercent,
+            .DotDashRatio = If(dotDashRatio > 0, dotDashRatio, 3.0), .KeyClickPercent = keyClickPercent,
+            .ChirpShiftHz = chirpShiftHz, .HumPercent = humPercent, .FadeMemory = fade, .RxFilterBandwidthHz = 0}
+        Dim generator As New ClassPileUpMorsePlayer.VoiceGenerator(text, p, New Random(_rnd.Next()), MorseCode, CancellationToken.None, True)
+        Dim marks = generator.Marks.Select(Function(m) (m.FirstFrame, m.EndFrame)).ToList()
+        Dim totalMs = If(marks.Count = 0, 0.0, marks(marks.Count - 1).Item2 * 1000.0 / SampleRate) + generator.TailMs
+        Dim voice As New StationVoice(Me, generator, marks, totalMs) With {
+            .Key = key, .StationHz = stationHz, .Amplitude = CSng(amplitude)}
+        voice.Stage = If(IsRenderableOffset(offsetHz, RitHz, RxBandwidthHz),
+                         _receiver.CreateStage(voice, VfoHz, 0, p.Frequency), Nothing)
+        Dim count As Integer
+        SyncLock _lock
+            _sounding(key) = voice
+            _tails(key) = generator.TailMs
+            count = _sounding.Count
+        End SyncLock
+        _bandAgc.SetSounding(key, If(IsAudible(stationHz), CSng(amplitude), 0F))
+        RaiseEvent SoundingCountChanged(count)
+        If voice.Stage IsNot Nothing AndAlso _pulled Then Output().AddVoice(voice.Stage)
+        onJoin?.Invoke(0)
+        If IsAudible(stationHz) Then
+            voice.InPassband = True
+            RaiseEvent VoiceEnteredPassband(key)
+        End If
+        ' Nobody pulls the mix (no sound card): the over still takes its time.
+        If voice.Stage Is Nothing OrElse Not _pulled Then
+            Dim unused = Task.Delay(CInt(totalMs)).ContinueWith(Sub(t) voice.Ended.TrySetResult(True))
+        End If
+        Await voice.Ended.Task
+        generator.SaveFadeTo(fade)
+        Dim whole = Not voice.Cut
+        Finish(voice)
+        Return whole
+    End Function
+
+    Private Sub Finish(voice As StationVoice)
+        Dim count As Integer
+        Dim removed As Boolean
+        SyncLock _lock
+            Dim current As StationVoice = Nothing
+            If _sounding.TryGetValue(voice.Key, current) AndAlso current Is voice Then
+                _sounding.Remove(voice.Key)
+                removed = True
+            End If
+            count = _sounding.Count
+        End SyncLock
+        If voice.Stage IsNot Nothing AndAlso _bandOut IsNot Nothing Then _bandOut.RemoveVoice(voice.Stage)
+        If removed Then
+            _bandAgc.ClearSounding(voice.Key)
+            RaiseEvent SoundingCountChanged(count)
+        End If
+    End Sub
+
+    ''' <summary>Cuts the voice of key, if it sounds.</summary>
+    Public Sub ReleaseVoice(key As Object)
+        If key Is Nothing Then Return
+        Dim voice As StationVoice = Nothing
+        SyncLock _lock
+            If Not _sounding.TryGetValue(key, voice) Then Return
+        End SyncLock
+        voice.Cut = True
+        voice.Ended.TrySetResult(False)
+        Finish(voice)
+    End Sub
+
+    ''' <summary>Cuts every station voice (the run ends); the AGC keeps its gain through the fade.</summary>
+    Public Sub StopAllStations()
+        _runEnding = True
+        For Each v In Snapshot()
+            v.Cut = True
+            v.Ended.TrySetResult(False)
+            SyncLock _lock
+                _sounding.Remove(v.Key)
+            End SyncLock
+            If v.Stage IsNot Nothing AndAlso _bandOut IsNot Nothing Then _bandOut.RemoveVoice(v.Stage)
+        Next
+        RaiseEvent SoundingCountChanged(0)
+    End Sub
+
+    Public Function IsRunEnding() As Boolean
+        Return _runEnding
+    End Function
+
+    ''' <summary>How long the last over of key ran past its last element, in ms.</summary>
+    Public Function LastOverTailMs(key As Object) As Double
+        SyncLock _lock
+            Dim ms As Double
+            Return If(key IsNot Nothing AndAlso _tails.TryGetValue(key, ms), ms, 0.0)
+        End SyncLock
+    End Function
+
+    ''' <summary>Every voice that sounds: its key, frequency and amplitude.</summary>
+    Public Function SoundingVoices() As List(Of (Object, Long, Single))
+        Return Snapshot().Select(Function(v) (v.Key, v.StationHz, v.Amplitude)).ToList()
+    End Function
+
+    ''' <summary>Whether the voice of key is keyed now; False when it does not sound here.</summary>
+    Public Function TryVoiceKeyed(key As Object, ByRef keyed As Boolean) As Boolean
+        Dim voice As StationVoice = Nothing
+        SyncLock _lock
+            If key Is Nothing OrElse Not _sounding.TryGetValue(key, voice) Then Return False
+        End SyncLock
+        If Not _pulled Then Return False
+        keyed = voice.IsKeyed
+        Return True
+    End Function
+
+    ''' <summary>The S-meter: the loudest keyed voice in the passband, else the noise.</summary>
+    Public Function TakeMeterAmplitude() As Single
+        Dim peak As Single = 0
+        For Each v In Snapshot()
+            If IsAudible(v.StationHz) AndAlso (Not _pulled OrElse v.IsKeyed) Then peak = Math.Max(peak, v.Amplitude)
+        Next
+        If _noise IsNot Nothing Then peak = Math.Max(peak, CSng(NoiseMeterAmplitude(0.06 * _bedGain)))
+        Return peak
+    End Function
+
+    ''' <summary>A band change: the output fades out, the old voices stop at silence, the new band's
+    ''' noise is set and the receiver released (onReleased); then it fades in.</summary>
+    Public Sub BeginBandChange(bedGainDb As Single?, qrnScale As Single?, onReleased As Action, qrmLevel As Single?)
+        Dim atSilence As Action =
+            Sub()
+                For Each v In Snapshot()
+                    ReleaseVoice(v.Key)
+                Next
+                If bedGainDb.HasValue Then _bedGain = bedGainDb.Value
+                If qrnScale.HasValue Then _qrnScale = qrnScale.Value
+                If qrmLevel.HasValue Then _qrmLevel = qrmLevel.Value
+                If _qrmOn Then _qrmHz = VfoHz + _rnd.Next(-1500, 1500)
+                onReleased?.Invoke()
+            End Sub
+        If _pulled Then Output().Crossfade(100, 200, atSilence) Else atSilence()
+    End Sub
+
+#End Region
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If _disposed Then Return
+        _disposed = True
+        StopAllStations()
+        StopNoise()
+        _bandOut?.Dispose()
+    End Sub
+End Class
+End Namespace

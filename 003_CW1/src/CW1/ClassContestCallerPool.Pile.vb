@@ -1,0 +1,227 @@
+Imports System.Threading
+
+Namespace CW1
+''' <summary>The pile-up of the caller pool: the callers that answer a CQ and call again, the
+''' watches on the active caller, and the frequency opening after a QSO.</summary>
+Partial Friend Class ClassContestCallerPool
+
+    ' Bumped by every new over of the user: older scheduled calls and watches stand down.
+    Private _callGeneration As Integer
+    Private _lastListeningNote As String = ""
+
+    ''' <summary>The user called CQ (fresh: a new CQ, not a repeat): up to MaxVoices callers answer
+    ''' (one in single-call mode), each at his own pitch and delay; how many answered.</summary>
+    Friend Function OnUserCq(fresh As Boolean) As Integer
+        Dim created As New List(Of ClassContestCaller)
+        SyncLock _lock
+            Dim waiting = _callers.Where(Function(c) c.State = ContestCallerState.Waiting).ToList()
+            Dim want = If(_cfg.SingleCalls, 1, Math.Max(1, Math.Min(_cfg.MaxVoices, 1 + _rnd.Next(Math.Max(1, _cfg.Activity + 1)))))
+            If _cfg.SingleCalls AndAlso waiting.Count > 0 Then want = 0
+            For i = waiting.Count + 1 To want
+                Dim persona = _createPersona?.Invoke()
+                If persona Is Nothing Then Exit For
+                Dim op As New ClassQsoSimOperator(ClassQsoContentGenerator.Instance, persona, _cfg.StyleId, _cfg.UserCall,
+                                                  QsoOperatorState.AnsweredCq, Nothing, True)
+                Dim caller As New ClassContestCaller(persona, op) With {
+                    .PitchOffsetHz = _rnd.Next(-350, 351), .Amplitude = 0.3 + 0.6 * _rnd.NextDouble(),
+                    .QsbPercent = If(_cfg.QsbEnabled, persona.QsbPercent, 0), .FlutterPercent = If(_cfg.FlutterEnabled, persona.FlutterPercent, 0)}
+                caller.FrequencyHz = BandHzFor(caller.PitchOffsetHz)
+                _callers.Add(caller)
+                created.Add(caller)
+            Next
+            created.AddRange(waiting)
+        End SyncLock
+        If created.Count = 0 Then Return 0
+        ScheduleCalls(created, 300)
+        Return created.Count
+    End Function
+
+    ''' <summary>Each caller calls once after delayMs plus his own pause, unless a newer over came.</summary>
+    Private Sub ScheduleCalls(callers As IEnumerable(Of ClassContestCaller), delayMs As Integer)
+        Dim generation = Interlocked.Increment(_callGeneration)
+        For Each c In callers.ToList()
+            Dim caller = c
+            Dim pause = Pace(delayMs + _rnd.Next(700))
+            Task.Run(Async Function()
+                         Await Task.Delay(pause, _ct)
+                         If generation <> Volatile.Read(_callGeneration) OrElse caller.State <> ContestCallerState.Waiting Then Return
+                         Await PlayCallerAsync(caller, CallText(caller))
+                     End Function, _ct)
+        Next
+    End Sub
+
+    ''' <summary>What a waiting caller sends: his call, once or twice.</summary>
+    Private Function CallText(caller As ClassContestCaller) As String
+        Dim c = caller.Persona.Callsign
+        Return If(caller.Persona.RepeatCount > 1 AndAlso _rnd.Next(3) = 0, c & " " & c, c)
+    End Function
+
+    ''' <summary>The waiting callers call again after delayMs.</summary>
+    Private Sub RescheduleWaitingCalls(delayMs As Integer)
+        Dim waiting As List(Of ClassContestCaller)
+        SyncLock _lock
+            waiting = _callers.Where(Function(c) c.State = ContestCallerState.Waiting).ToList()
+        End SyncLock
+        ScheduleCalls(waiting, delayMs)
+    End Sub
+
+    ''' <summary>Impatient callers (lids) call over the user's QSO now and then.</summary>
+    Private Sub ScheduleImpatientOverCalls()
+        If Not _cfg.LidsEnabled Then Return
+        Dim lids As List(Of ClassContestCaller)
+        SyncLock _lock
+            lids = _callers.Where(Function(c) c.State = ContestCallerState.Waiting AndAlso c.LidImpatient).ToList()
+        End SyncLock
+        ScheduleCalls(lids, 200)
+    End Sub
+
+    ''' <summary>A call that fits several callers in part: they call again.</summary>
+    Private Sub HandlePartialCall(sentCall As String, heardCallers As HashSet(Of ClassContestCaller))
+        Dim fitting As List(Of ClassContestCaller)
+        SyncLock _lock
+            fitting = _callers.Where(Function(c) c.State = ContestCallerState.Waiting AndAlso Not heardCallers.Contains(c) AndAlso
+                                                 ClassQsoSimOperator.CallMatchPenaltyWithFragments(sentCall, c.Persona.Callsign) <= 3).ToList()
+        End SyncLock
+        If fitting.Count = 0 Then
+            RescheduleWaitingCalls(300)
+        Else
+            ScheduleCalls(fitting, 200)
+        End If
+    End Sub
+
+    ''' <summary>A doubled over: the active band station repeats what it sent.</summary>
+    Private Sub ArmDoubleRepeat(caller As ClassContestCaller)
+        Dim text = caller.OverText
+        If String.IsNullOrWhiteSpace(text) Then Return
+        Dim seq = caller.InteractionSeq
+        Task.Run(Async Function()
+                     Await Task.Delay(Pace(400 + _rnd.Next(400)), _ct)
+                     If caller.InteractionSeq = seq AndAlso caller.State = ContestCallerState.Active Then Await PlayCallerAsync(caller, text)
+                 End Function, _ct)
+    End Sub
+
+    ''' <summary>The active caller waits for the user; after a silence he asks again.</summary>
+    Private Sub ArmActiveNudge(caller As ClassContestCaller)
+        If caller Is Nothing Then Return
+        Dim seq = caller.InteractionSeq
+        Dim generation = Volatile.Read(_callGeneration)
+        Task.Run(Async Function()
+                     Await Task.Delay(NextNudgeDelayMs(caller), _ct)
+                     If caller.InteractionSeq <> seq OrElse generation <> Volatile.Read(_callGeneration) OrElse
+                        caller.State <> ContestCallerState.Active OrElse _userTransmitting Then Return
+                     caller.QuietNudges += 1
+                     Await PlayCallerAsync(caller, SilenceNudgeText(caller))
+                 End Function, _ct)
+    End Sub
+
+    ''' <summary>After the caller's over: a caller that gets no answer gives up in time (allowTimeout).</summary>
+    Private Sub ArmReplyTimeout(caller As ClassContestCaller, allowTimeout As Boolean)
+        If caller Is Nothing OrElse Not allowTimeout Then Return
+        caller.ReplyTimerSeq += 1
+        Dim seq = caller.ReplyTimerSeq
+        Dim interaction = caller.InteractionSeq
+        Task.Run(Async Function()
+                     Await Task.Delay(Pace(_cfg.Policy.GiveUpDelayMs(_rnd)), _ct)
+                     If caller.ReplyTimerSeq <> seq OrElse caller.InteractionSeq <> interaction OrElse _userTransmitting Then Return
+                     If caller.State = ContestCallerState.Active Then
+                         _logLine("··", $"{caller.Persona.Callsign} GAVE UP — NO ANSWER")
+                         RemoveCaller(caller)
+                         _abandoned.Invoke()
+                         OpenFrequencyAfter(caller, 500, False)
+                     End If
+                 End Function, _ct)
+    End Sub
+
+    ''' <summary>A QSO ended (completed or not): after delayMs the waiting callers call again.</summary>
+    Private Sub OpenFrequencyAfter(caller As ClassContestCaller, delayMs As Integer, completed As Boolean)
+        OnQsoOpeningAfter(delayMs, completed)
+    End Sub
+
+    ''' <summary>The frequency opens: the callers that wait call after delayMs.</summary>
+    Private Sub OnQsoOpeningAfter(delayMs As Integer, completed As Boolean)
+        RescheduleWaitingCalls(delayMs)
+    End Sub
+
+    ''' <summary>A reply held while the user transmitted goes out when the user stops.</summary>
+    Private Sub ReplayHeldReplyAfterTx()
+        Dim held As ClassContestCaller
+        SyncLock _lock
+            held = _callers.FirstOrDefault(Function(c) c.State = ContestCallerState.Active AndAlso Not String.IsNullOrEmpty(c.HeldReply))
+        End SyncLock
+        If held Is Nothing Then Return
+        Task.Run(Async Function()
+                     While _userTransmitting AndAlso Not _ct.IsCancellationRequested
+                         Await Task.Delay(50, _ct)
+                     End While
+                     Await SendHeldReplyAsync(held)
+                 End Function, _ct)
+    End Sub
+
+    ''' <summary>The split's clusters drift away from a frequency just worked.</summary>
+    Private Sub DriftSplitClusters(workedHz As Long)
+        Dim clusters = _splitClustersHz
+        If clusters Is Nothing OrElse workedHz <= 0 Then Return
+        SyncLock _lock
+            For i = 0 To clusters.Count - 1
+                If Math.Abs(clusters(i) - workedHz) < 300 Then clusters(i) += If(clusters(i) >= workedHz, 150, -150)
+            Next
+        End SyncLock
+    End Sub
+
+    ''' <summary>Now and then a "cop" on the frequency tells the lids off.</summary>
+    Private Sub MaybeCopSnap()
+        If Not _cfg.LidsEnabled OrElse _rnd.NextDouble() > 0.2 Then Return
+        _logLine("··", "A COP ON FREQUENCY: UP UP")
+    End Sub
+
+    ''' <summary>The element the caller still misses from the user's exchange ("" when complete).</summary>
+    Private Shared Function MissingElementFor(cfg As ContestPoolConfig, sentNumeric As Boolean, sentReport As Boolean,
+                                              action As QsoUserActionKind, clubOk As Boolean) As String
+        If action <> QsoUserActionKind.HisCallAndExchange AndAlso action <> QsoUserActionKind.ExchangeOnly Then Return ""
+        If cfg.RequireReport AndAlso Not sentReport Then Return "RST"
+        If cfg.UserSendsNumber AndAlso Not sentNumeric Then Return "NR"
+        If Not clubOk Then Return "NR"
+        Return ""
+    End Function
+
+    ''' <summary>A caller asks whether his call was meant: "DL1ABC?".</summary>
+    Private Shared Function BuildCallConfirmQuery(callsign As String) As String
+        Return callsign & "?"
+    End Function
+
+    ''' <summary>The user's transmitter went on or off.</summary>
+    Friend Sub OnUserTxStateChanged(transmitting As Boolean)
+        SyncLock _lock
+            If transmitting Then
+                _userTxStartUtc = DateTime.UtcNow
+                _userHasTransmitted = True
+                Interlocked.Increment(_callGeneration)
+                For Each c In _callers
+                    If c.Sounding Then _missedUserOver.Add(c)
+                Next
+            Else
+                _userTxEndUtc = DateTime.UtcNow
+            End If
+            _userTransmitting = transmitting
+        End SyncLock
+    End Sub
+
+    ''' <summary>The user's final TU went out: the active caller's QSO is done.</summary>
+    Friend Sub OnUserFinalAckSent(cqFollows As Boolean)
+        Dim active = ActiveCaller
+        If active Is Nothing Then Return
+        active.InteractionSeq += 1
+    End Sub
+
+    ''' <summary>An over that announces who the user listens for ("UP", "ONLY", a prefix).</summary>
+    Friend Sub NoteListeningAnnouncement(overText As String)
+        _lastListeningNote = If(overText, "").Trim().ToUpperInvariant()
+    End Sub
+
+    ''' <summary>The partner's over, played as the caller's voice; True when it played through.</summary>
+    Friend Function PlayPartnerAsync(caller As ClassContestCaller, text As String) As Task(Of Boolean)
+        Return PlayCallerAsync(caller, text)
+    End Function
+
+End Class
+End Namespace
