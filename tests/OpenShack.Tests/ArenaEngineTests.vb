@@ -21,4 +21,78 @@ Public Class ArenaEngineTests
         Assert.False(ClassArrlDxService.IsWveCall("KH6XYZ"))
     End Sub
 
+    ''' <summary>An own transmission that takes its time on the air without a sound card.</summary>
+    Private NotInheritable Class SilentRouter
+        Inherits ClassQsoAudioRouter
+        Public ReadOnly Sent As New List(Of String)
+        Public Overrides Async Function PlayOwnAsync(text As String, Optional turnaroundGate As Func(Of Boolean) = Nothing,
+                                                     Optional callToken As String = "") As Task(Of Boolean)
+            SyncLock Sent
+                Sent.Add(text)
+            End SyncLock
+            Await Task.Delay(50)
+            Return True
+        End Function
+    End Class
+
+    ''' <summary>A CQ WW run: the CQ brings a caller; a wrong call gets his call again; his call and
+    ''' the exchange go out, he answers with his zone, and TU logs the QSO, graded and scored.</summary>
+    <Fact>
+    Public Async Function CqToLoggedScoredQso() As Task
+        Dim contest = ClassContestDefinition.Builtin("cqww")
+        Dim engine As New ClassContestArenaEngine(New SilentRouter())
+        Dim heard As New List(Of String)
+        AddHandler engine.ConversationAppend, Sub(kind, text)
+                                                  SyncLock heard
+                                                      heard.Add(kind.ToString() & ": " & text)
+                                                  End SyncLock
+                                              End Sub
+        engine.StartSession(New ContestArenaSessionConfig With {
+            .Contest = contest, .Style = QsoStyleDefinition.FromContest(contest), .MyCall = "DL1AAA", .Wpm = 45,
+            .Mode = ContestArenaMode.SingleCalls, .HeadlessAudio = True, .NoiseEnabled = False, .DurationMinutes = 0})
+        Try
+            Dim keys = ClassCwMessageMacros.GetDefaultKeySet(QsoStyleDefinition.FromContest(contest), True)
+            Await engine.SendFunctionKeyAsync(0, keys, New QsoEntryFieldsSnapshot())
+            Dim callsign = Await WaitFor(Function() StationCall(heard))
+            Assert.True(callsign IsNot Nothing, String.Join(vbLf, heard))
+            ' A wrong last letter: the caller keys his call again.
+            Dim wrong = callsign.Substring(0, callsign.Length - 1) & If(callsign.EndsWith("Q"), "X", "Q")
+            Dim before = heard.Count
+            Await engine.SendHisCallAndExchAsync(keys, New QsoEntryFieldsSnapshot With {.Callsign = wrong})
+            Dim again = Await WaitFor(Function() heard.Skip(before).FirstOrDefault(Function(h) h.StartsWith("Note: " & callsign & ": ") AndAlso h.Contains(callsign.Substring(1)) AndAlso Not h.Contains("5NN")))
+            Assert.True(again IsNot Nothing, String.Join(vbLf, heard))
+            Assert.Equal(0, engine.QsoCount)
+            Await engine.SendHisCallAndExchAsync(keys, New QsoEntryFieldsSnapshot With {.Callsign = callsign})
+            Dim exchange = Await WaitFor(Function() heard.Where(Function(h) h.StartsWith("Note: " & callsign & ": ") AndAlso h.Contains("5NN")).LastOrDefault())
+            Assert.True(exchange IsNot Nothing, String.Join(vbLf, heard))
+            Dim zone = exchange.Split(" "c).Last()
+            Await engine.SendTuAndLogAsync(keys, New QsoEntryFieldsSnapshot With {.Callsign = callsign, .RstRcvd = "599", .OpName = zone})
+            Assert.Equal(1, engine.QsoCount)
+            Assert.True(engine.Score > 0, String.Join(vbLf, heard))
+        Finally
+            engine.StopSession()
+        End Try
+    End Function
+
+    ''' <summary>The call of the first station heard in the conversation.</summary>
+    Private Shared Function StationCall(heard As List(Of String)) As String
+        SyncLock heard
+            For Each line In heard
+                Dim m = Text.RegularExpressions.Regex.Match(line, "^Note: ([A-Z0-9/]+): \1")
+                If m.Success Then Return m.Groups(1).Value
+            Next
+        End SyncLock
+        Return Nothing
+    End Function
+
+    Private Shared Async Function WaitFor(Of T As Class)(probe As Func(Of T), Optional ms As Integer = 15000) As Task(Of T)
+        Dim watch = Stopwatch.StartNew()
+        Do
+            Dim v = probe()
+            If v IsNot Nothing Then Return v
+            If watch.ElapsedMilliseconds > ms Then Return Nothing
+            Await Task.Delay(50)
+        Loop
+    End Function
+
 End Class

@@ -341,10 +341,12 @@ Partial Public Class ClassContestArenaEngine
             .MyLoc = cfg.MyLocator, .MyState = cfg.MyState, .MyPower = cfg.MyPower, .MyOblast = cfg.MyOblast, .MyDok = cfg.MyDok}
     End Function
 
-    ''' <summary>A corrected call in the entry field replaces the one the macro sent.</summary>
-    Private Shared Function ApplyCorrectedCall(text As String, correctedCall As String) As String
+    ''' <summary>A call corrected in the entry field after it went out is sent again with the TU.</summary>
+    Private Function ApplyCorrectedCall(text As String, correctedCall As String) As String
         Dim c = If(correctedCall, "").Trim().ToUpperInvariant()
-        If c.Length = 0 OrElse String.IsNullOrEmpty(text) OrElse text.Contains(c) Then Return text
+        Dim sent = If(_lastSentHisCall, "")
+        If c.Length = 0 OrElse String.IsNullOrEmpty(text) OrElse text.Contains(c) OrElse
+           sent.Length = 0 OrElse c = sent Then Return text
         Return c & " " & text
     End Function
 

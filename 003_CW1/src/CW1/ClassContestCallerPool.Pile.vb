@@ -21,7 +21,7 @@ Partial Friend Class ClassContestCallerPool
                 Dim persona = _createPersona?.Invoke()
                 If persona Is Nothing Then Exit For
                 Dim op As New ClassQsoSimOperator(ClassQsoContentGenerator.Instance, persona, _cfg.StyleId, _cfg.UserCall,
-                                                  QsoOperatorState.AnsweredCq, Nothing, True)
+                                                  QsoOperatorState.AnsweredCq, _cfg.Contest, True)
                 Dim caller As New ClassContestCaller(persona, op) With {
                     .PitchOffsetHz = _rnd.Next(-350, 351), .Amplitude = 0.3 + 0.6 * _rnd.NextDouble(),
                     .QsbPercent = If(_cfg.QsbEnabled, persona.QsbPercent, 0), .FlutterPercent = If(_cfg.FlutterEnabled, persona.FlutterPercent, 0)}
@@ -36,25 +36,19 @@ Partial Friend Class ClassContestCallerPool
         Return created.Count
     End Function
 
-    ''' <summary>Each caller calls once after delayMs plus his own pause, unless a newer over came.</summary>
+    ''' <summary>Each caller answers once after delayMs plus his own pause (parked while another
+    ''' caller is active), unless a newer over of the user came first.</summary>
     Private Sub ScheduleCalls(callers As IEnumerable(Of ClassContestCaller), delayMs As Integer)
-        Dim generation = Interlocked.Increment(_callGeneration)
+        Dim generation = Volatile.Read(_callGeneration)
         For Each c In callers.ToList()
             Dim caller = c
-            Dim pause = Pace(delayMs + _rnd.Next(700))
+            Dim pause = delayMs + _rnd.Next(700)
             Task.Run(Async Function()
-                         Await Task.Delay(pause, _ct)
-                         If generation <> Volatile.Read(_callGeneration) OrElse caller.State <> ContestCallerState.Waiting Then Return
-                         Await PlayCallerAsync(caller, CallText(caller))
+                         If generation <> Volatile.Read(_callGeneration) Then Return
+                         Await ParkOrAnswerAsync(pause, caller, False, True)
                      End Function, _ct)
         Next
     End Sub
-
-    ''' <summary>What a waiting caller sends: his call, once or twice.</summary>
-    Private Function CallText(caller As ClassContestCaller) As String
-        Dim c = caller.Persona.Callsign
-        Return If(caller.Persona.RepeatCount > 1 AndAlso _rnd.Next(3) = 0, c & " " & c, c)
-    End Function
 
     ''' <summary>The waiting callers call again after delayMs.</summary>
     Private Sub RescheduleWaitingCalls(delayMs As Integer)
@@ -114,20 +108,32 @@ Partial Friend Class ClassContestCallerPool
                  End Function, _ct)
     End Sub
 
-    ''' <summary>After the caller's over: a caller that gets no answer gives up in time (allowTimeout).</summary>
+    ''' <summary>After the caller's over: with no answer in time, an active caller gives up the QSO
+    ''' and a waiting one loses patience, calls again or leaves (allowTimeout).</summary>
     Private Sub ArmReplyTimeout(caller As ClassContestCaller, allowTimeout As Boolean)
-        If caller Is Nothing OrElse Not allowTimeout Then Return
+        Dim giveUpMs = _cfg.Policy.GiveUpDelayMs(_rnd)
+        ' A contest station (no give-up delay) waits for the run as long as it takes.
+        If caller Is Nothing OrElse Not allowTimeout OrElse giveUpMs <= 0 Then Return
         caller.ReplyTimerSeq += 1
         Dim seq = caller.ReplyTimerSeq
         Dim interaction = caller.InteractionSeq
+        Dim generation = Volatile.Read(_callGeneration)
         Task.Run(Async Function()
-                     Await Task.Delay(Pace(_cfg.Policy.GiveUpDelayMs(_rnd)), _ct)
+                     Await Task.Delay(Pace(giveUpMs), _ct)
                      If caller.ReplyTimerSeq <> seq OrElse caller.InteractionSeq <> interaction OrElse _userTransmitting Then Return
                      If caller.State = ContestCallerState.Active Then
                          _logLine("··", $"{caller.Persona.Callsign} GAVE UP — NO ANSWER")
                          RemoveCaller(caller)
                          _abandoned.Invoke()
                          OpenFrequencyAfter(caller, 500, False)
+                     ElseIf caller.State = ContestCallerState.Waiting AndAlso generation = Volatile.Read(_callGeneration) Then
+                         caller.Patience -= 1
+                         If caller.Patience <= 0 Then
+                             _logLine("··", $"{caller.Persona.Callsign} LEFT — NOT WORKED")
+                             RemoveCaller(caller)
+                         Else
+                             ScheduleCalls({caller}, 0)
+                         End If
                      End If
                  End Function, _ct)
     End Sub

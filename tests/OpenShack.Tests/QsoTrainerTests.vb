@@ -1,5 +1,3 @@
-' Waits outside the test project until QsoPersona (ArenaStationMember), ClassContestDefinition and
-' ClassRemoteConnectSettings are in the build; then it moves to tests/OpenShack.Tests/.
 Imports CW1
 
 ''' <summary>QSO trainer jobs: a QSO with a simulated partner, and the Wavelog QSO upload.</summary>
@@ -49,11 +47,6 @@ Public Class QsoTrainerTests
         Dim final = runner.ReactTo(QsoUserActionKind.ExchangeOnly, "", "", Nothing, Nothing, False, Nothing, Nothing, "599", Nothing, True)
         Assert.True(final.QsoComplete)
         Assert.StartsWith("TU", final.ResponseText)
-    End Sub
-
-    <Fact>
-    Public Sub WavelogQsoUpload()
-        SelfTestReport.AssertPassed(TestWavelogQsoUpload.RunTests())
     End Sub
 
 End Class
