@@ -58,12 +58,18 @@ Public Class ArenaEngineTests
             ' A wrong last letter: the caller keys his call again.
             Dim wrong = callsign.Substring(0, callsign.Length - 1) & If(callsign.EndsWith("Q"), "X", "Q")
             Dim before = heard.Count
-            Await engine.SendHisCallAndExchAsync(keys, New QsoEntryFieldsSnapshot With {.Callsign = wrong})
-            Dim again = Await WaitFor(Function() heard.Skip(before).FirstOrDefault(Function(h) h.StartsWith("Note: " & callsign & ": ") AndAlso h.Contains(callsign.Substring(1)) AndAlso Not h.Contains("5NN")))
+            Await engine.SendFreeTextAsync(wrong)
+            Dim again = Await WaitFor(Function() After(heard, before).FirstOrDefault(Function(h) h.StartsWith("Note: " & callsign & ": ") AndAlso h.Contains(callsign.Substring(1))))
             Assert.True(again IsNot Nothing, String.Join(vbLf, heard))
+            ' His call with the report but no zone: he asks for the number.
+            before = heard.Count
+            Await engine.SendFreeTextAsync(callsign & " 5NN")
+            Dim asked = Await WaitFor(Function() After(heard, before).FirstOrDefault(Function(h) h.StartsWith("Note: " & callsign & ": ")))
+            Assert.True(asked IsNot Nothing AndAlso Not asked.Contains("TU"), String.Join(vbLf, heard))
             Assert.Equal(0, engine.QsoCount)
+            before = heard.Count
             Await engine.SendHisCallAndExchAsync(keys, New QsoEntryFieldsSnapshot With {.Callsign = callsign})
-            Dim exchange = Await WaitFor(Function() heard.Where(Function(h) h.StartsWith("Note: " & callsign & ": ") AndAlso h.Contains("5NN")).LastOrDefault())
+            Dim exchange = Await WaitFor(Function() After(heard, before).FirstOrDefault(Function(h) h.StartsWith("Note: " & callsign & ": ") AndAlso h.Contains("NN ")))
             Assert.True(exchange IsNot Nothing, String.Join(vbLf, heard))
             Dim zone = exchange.Split(" "c).Last()
             Await engine.SendTuAndLogAsync(keys, New QsoEntryFieldsSnapshot With {.Callsign = callsign, .RstRcvd = "599", .OpName = zone})
@@ -72,6 +78,59 @@ Public Class ArenaEngineTests
         Finally
             engine.StopSession()
         End Try
+    End Function
+
+    ''' <summary>A standard QSO typed through the engine: the CQ brings the pile-up's partners, the
+    ''' one called gets the report, name and QTH and sends his, and TU brings his 73; the QSO logs.</summary>
+    <Fact>
+    Public Async Function TypedQsoWithTheSimulatedPartner() As Task
+        Dim style = QsoStyleDefinition.BuiltInStyles().First(Function(s) s.Id = "standard")
+        Dim engine As New ClassContestArenaEngine(New SilentRouter())
+        Dim heard As New List(Of String)
+        AddHandler engine.ConversationAppend, Sub(kind, text)
+                                                  SyncLock heard
+                                                      heard.Add(kind.ToString() & ": " & text)
+                                                  End SyncLock
+                                              End Sub
+        engine.StartSession(New ContestArenaSessionConfig With {
+            .Style = style, .MyCall = "DL1AAA", .MyName = "OTTO", .MyQth = "ULM", .Wpm = 45,
+            .Mode = ContestArenaMode.SingleCalls, .HeadlessAudio = True, .NoiseEnabled = False, .DurationMinutes = 0})
+        Try
+            Await engine.SendFreeTextAsync("CQ CQ DE DL1AAA DL1AAA K")
+            Dim callsign = Await WaitFor(Function() QsoCaller(heard))
+            Assert.True(callsign IsNot Nothing, String.Join(vbLf, heard))
+            Dim before = heard.Count
+            Await engine.SendFreeTextAsync(callsign & " DE DL1AAA UR RST 599 NAME OTTO QTH ULM K")
+            Dim exchange = Await WaitFor(Function() After(heard, before).FirstOrDefault(Function(h) h.Contains("DE " & callsign) AndAlso h.Contains("NAME")))
+            Assert.True(exchange IsNot Nothing, String.Join(vbLf, heard))
+            Dim name = Text.RegularExpressions.Regex.Match(exchange, "NAME ([A-Z]+)").Groups(1).Value
+            Dim qth = Text.RegularExpressions.Regex.Match(exchange, "QTH ([A-Z]+)").Groups(1).Value
+            before = heard.Count
+            Await engine.SendFreeTextAsync("R TU " & name & " 73 DE DL1AAA")
+            Dim final = Await WaitFor(Function() After(heard, before).FirstOrDefault(Function(h) h.Contains(callsign) AndAlso h.Contains("73")))
+            Assert.True(final IsNot Nothing, String.Join(vbLf, heard))
+            engine.LogManually(New QsoEntryFieldsSnapshot With {.Callsign = callsign, .RstRcvd = "599", .OpName = name, .Qth = qth})
+            Assert.Equal(1, engine.QsoCount)
+        Finally
+            engine.StopSession()
+        End Try
+    End Function
+
+    ''' <summary>The call of the first station that answered the CQ.</summary>
+    Private Shared Function QsoCaller(heard As List(Of String)) As String
+        SyncLock heard
+            For Each line In heard
+                Dim m = Text.RegularExpressions.Regex.Match(line, "^Note: DL1AAA DE ([A-Z0-9/]+) ")
+                If m.Success Then Return m.Groups(1).Value
+            Next
+        End SyncLock
+        Return Nothing
+    End Function
+
+    Private Shared Function After(heard As List(Of String), count As Integer) As List(Of String)
+        SyncLock heard
+            Return heard.Skip(count).ToList()
+        End SyncLock
     End Function
 
     ''' <summary>The call of the first station heard in the conversation.</summary>

@@ -428,14 +428,22 @@ Partial Public Class ClassContestArenaEngine
         If decoder Is Nothing Then Return
     End Sub
 
-    ''' <summary>A decoded own over: the same path as a keyed message, its action read from the text.</summary>
+    ''' <summary>A decoded or typed own over: in a QSO style the dialogue reads it as one over, in a
+    ''' contest the pool reacts to the action read from the text.</summary>
     Private Async Function ProcessDecodedOverAsync(tokens As List(Of CwToken), rawText As String, hadErrorSign As Boolean,
                                                    kind As QsoConversationKind, fromPaddle As Boolean) As Task
         If Not IsRunning OrElse _cfg Is Nothing Then Return
+        _lastOwnTxUtc = DateTime.UtcNow
+        If IsQsoStyleSession Then
+            Dim parsedQso = ClassCwIntentParser.Parse(tokens, BuildQsoVocabularyContext())
+            DispatchQsoBatch(New List(Of PendingOwnTx) From {
+                New PendingOwnTx With {.Text = rawText, .Action = parsedQso.Action, .SentCall = If(parsedQso.PartnerCallText, ""),
+                                       .Fields = New QsoEntryFieldsSnapshot With {.Callsign = If(parsedQso.PartnerCallText, "")}}},
+                             _sessionCts.Token)
+            Return
+        End If
         Dim parsed = ClassCwIntentParser.Parse(tokens, BuildVocabularyContext())
         Dim sentCall = If(parsed.PartnerCallText, "")
-        _lastOwnTxUtc = DateTime.UtcNow
-        LogLine("TX", rawText)
         Await ReactToUserActionAsync(parsed.Action, sentCall, _sessionCts.Token, parsed.NumericExchangeValue.Length > 0,
                                      False, Nothing, "", fromPaddle, rawText, parsed.Rst.Length > 0)
     End Function
