@@ -55,6 +55,8 @@ Partial Public Class ClassContestArenaEngine
         _router.Sink = cfg.AudioSource
         _router.ReceiverModelEnabled = False
         ResetOwnTxState()
+        ResetQsoSessionState()
+        ApplyQsoSessionAudio(cfg)
         _paddle = New ClassOperatorKeyTrace()
         If Not cfg.HeadlessAudio Then _bandAudio.OpenDevice()
         _bandAudio.SetMasterVolume(cfg.Volume)
@@ -69,7 +71,18 @@ Partial Public Class ClassContestArenaEngine
             AddHandler _band.StationRemoved, AddressOf Band_StationLeft
             _bandAudio.VfoHz = _vfo.RxHz
             _rigDialBandMeters = segment.Meters
+            ' With all bands on, the conditions follow the sun from the user's place.
+            If cfg.BandsEnabled Then
+                Dim home = ClassArenaBandConditions.UserPoint(cfg.MyCall, cfg.MyLocator, cfg.MyLocatorTyped)
+                _conditions = New ClassArenaBandConditions(home.Lat, home.Lon,
+                    New ClassArenaClock(cfg.TimeOverrideHour, cfg.TimeOverrideMonth),
+                    ClassArenaSolarService.Current(cfg.SunSetting), cfg.Contest IsNot Nothing)
+            Else
+                _conditions = Nothing
+            End If
+            StartStationSet(cfg, _band)
         Else
+            _conditions = Nothing
             _vfo = Nothing
             _band = Nothing
         End If
@@ -89,6 +102,7 @@ Partial Public Class ClassContestArenaEngine
             StartBandLives(cfg)
             Task.Run(Function() FollowSunAsync(cfg, ct), ct)
         End If
+        StartQsoPartners(cfg)
         Post(Sub() RaiseEvent SessionStateChanged())
     End Sub
 
@@ -178,6 +192,8 @@ Partial Public Class ClassContestArenaEngine
             .Activity = Function() cfg.Activity,
             .Log = AddressOf LogLine,
             .PlayStation = Function(st, text) PlayBandStationAsync(st, text),
+            .PlayGhost = Function(st, ghost, text) PlayBandGhostAsync(st, ghost, text),
+            .LeavingFrequency = Function(st) StationLeavingFrequency(st),
             .OverTailMs = Function(st) _bandAudio.LastOverTailMs(st),
             .UserTransmitting = Function() OwnTransmitterHeld,
             .UserInEarshot = Function(st) _vfo Is Nothing OrElse Math.Abs(st.FrequencyHz - _vfo.TxHz) <= 3000,
@@ -200,8 +216,11 @@ Partial Public Class ClassContestArenaEngine
     Private Function CreateBandStationFor(cfg As ContestArenaSessionConfig, lease As ArenaSetLease) As ClassArenaBandStation
         Dim persona = If(lease?.Member?.Persona, CreateCallerPersona())
         Dim hz = If(lease IsNot Nothing AndAlso lease.Member IsNot Nothing AndAlso lease.Member.FrequencyHz > 0, lease.Member.FrequencyHz, FreeSpotOn(_band.Segment))
-        Dim st As New ClassArenaBandStation(persona, Nothing, hz) With {
-            .Amplitude = MemberBaseAmplitude(persona, cfg), .LeaveAfterCqs = StationPolicy.LeaveAfterCqs}
+        Dim newOp As Func(Of ClassQsoSimOperator) =
+            Function() New ClassQsoSimOperator(ClassQsoContentGenerator.Instance, persona, cfg.Style.Id, cfg.MyCall,
+                                               QsoOperatorState.Cqing, cfg.Contest, False)
+        Dim st As New ClassArenaBandStation(persona, newOp(), hz) With {
+            .OpFactory = newOp, .Amplitude = MemberBaseAmplitude(persona, cfg), .LeaveAfterCqs = StationPolicy.LeaveAfterCqs}
         Dim fading = FadingRolls(persona)
         If cfg.QsbEnabled Then st.QsbPercent = 100 * fading.Item2 * If(cfg.QsbHeavy, 0.8, 0.4)
         If cfg.FlutterEnabled Then st.FlutterPercent = 100 * fading.Item1 * If(cfg.FlutterHeavy, 0.6, 0.25)
