@@ -21,6 +21,23 @@ Public Class ArenaEngineTests
         Assert.False(ClassArrlDxService.IsWveCall("KH6XYZ"))
     End Sub
 
+    ''' <summary>The arena's realism checks (copy by strength, pile size, CQ habits, UP, fading,
+    ''' hum, AGC, limiter, dial).</summary>
+    <Fact>
+    Public Sub DxArenaRealism()
+        SelfTestReport.AssertPassed(CheckReport(AddressOf TestDxArenaRealism.RunRealismChecks))
+    End Sub
+
+    ''' <summary>Runs checks that report one by one, as 'N passed, M failed' with the failed ones listed.</summary>
+    Private Shared Function CheckReport(run As Action(Of Action(Of String, Boolean))) As String
+        Dim passed = 0
+        Dim failed As New List(Of String)
+        run(Sub(name, ok)
+                If ok Then passed += 1 Else failed.Add("FAIL " & name)
+            End Sub)
+        Return $"{passed} passed, {failed.Count} failed" & vbLf & String.Join(vbLf, failed)
+    End Function
+
     ''' <summary>An own transmission that takes its time on the air without a sound card.</summary>
     Private NotInheritable Class SilentRouter
         Inherits ClassQsoAudioRouter

@@ -142,7 +142,6 @@ Public Class ClassArenaBand
             Else
                 hz = lo + CLng(_rnd.NextDouble() * (hi - lo))
             End If
-            hz = hz \ 50 * 50
             If hz >= lo AndAlso hz <= hi AndAlso IsFree(hz, clearanceHz) AndAlso Not IsKeptClear(hz) Then Return hz
         Next
         Return Nothing
@@ -162,7 +161,6 @@ Public Class ClassArenaBand
             Next
             Dim gap = edges(best + 1) - edges(best)
             Dim hz = edges(best) + gap \ 2 + CLng((_rnd.NextDouble() - 0.5) * gap * 0.3)
-            hz = hz \ 50 * 50
             If Not IsKeptClear(hz) Then Return hz
         End If
         Dim spot = FindFreeSpot(MinSpacingHz, 0L)

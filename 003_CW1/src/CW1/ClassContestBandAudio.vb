@@ -240,7 +240,7 @@ Public Class ClassContestBandAudio
         Private ReadOnly _owner As ClassContestBandAudio
         Private ReadOnly _sigma As Single
         Private ReadOnly _rnd As New Random()
-        Private _gain As Single = 1.0F
+        Private _gain As Single = -1.0F
         Private _crackle As Double
 
         Public Sub New(owner As ClassContestBandAudio, sigma As Single)
@@ -252,7 +252,8 @@ Public Class ClassContestBandAudio
 
         Public Function Read(buffer() As Single, offset As Integer, count As Integer) As Integer Implements ISampleProvider.Read
             Dim o = _owner
-            Dim level = _sigma * o._bedGain * o._masterVolume * If(o._receiverMuted, 0.1F, 1.0F)
+            Dim level = _sigma * o._bedGain * o._masterVolume * If(o._receiverMuted, 0.1F, 1.0F) / o._bandAgc.Gmax
+            If _gain < 0 Then _gain = o._bandAgc.Gmax
             For i = 0 To count - 1
                 o._bandAgc.AdvanceNoiseGain(_gain)
                 ' Gaussian bed noise (Box-Muller), with QRN crackles now and then.

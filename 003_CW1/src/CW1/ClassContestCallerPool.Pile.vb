@@ -7,7 +7,6 @@ Partial Friend Class ClassContestCallerPool
 
     ' Bumped by every new over of the user: older scheduled calls and watches stand down.
     Private _callGeneration As Integer
-    Private _lastListeningNote As String = ""
 
     ''' <summary>The user called CQ (fresh: a new CQ, not a repeat): up to MaxVoices callers answer
     ''' (one in single-call mode), each at his own pitch and delay; how many answered.</summary>
@@ -219,10 +218,25 @@ Partial Friend Class ClassContestCallerPool
         active.InteractionSeq += 1
     End Sub
 
-    ''' <summary>An over that announces who the user listens for ("UP", "ONLY", a prefix).</summary>
-    Friend Sub NoteListeningAnnouncement(overText As String)
-        _lastListeningNote = If(overText, "").Trim().ToUpperInvariant()
-    End Sub
+    ''' <summary>An over that tells the split pile-up where the user listens ("UP 3"): on the DX
+    ''' side about six in ten waiting callers move there (±600 Hz); True when the pile moved. A bare
+    ''' UP, or any over outside the DX side, moves nobody.</summary>
+    Friend Function NoteListeningAnnouncement(overText As String) As Boolean
+        Dim words = If(overText, "").Trim().ToUpperInvariant().Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+        Dim vfo = _cfg.Vfo
+        If Not _cfg.DxSideSplit OrElse vfo Is Nothing Then Return False
+        Dim i = Array.IndexOf(words, "UP")
+        Dim kHz As Integer
+        If i < 0 OrElse i + 1 >= words.Length OrElse Not Integer.TryParse(words(i + 1), kHz) OrElse kHz < 1 OrElse kHz > 20 Then Return False
+        Dim target = vfo.TxHz + kHz * 1000L
+        SyncLock _lock
+            For Each c In _callers.Where(Function(x) x.State = ContestCallerState.Waiting)
+                If _rnd.NextDouble() < 0.6 Then c.FrequencyHz = target + _rnd.Next(-600, 601)
+            Next
+        End SyncLock
+        _logLine("··", $"THE PILE-UP HEARD UP {kHz} — CALLERS MOVE TO {ClassArenaVfo.Format(target)}")
+        Return True
+    End Function
 
     ''' <summary>The partner's over, played as the caller's voice; True when it played through.</summary>
     Friend Function PlayPartnerAsync(caller As ClassContestCaller, text As String) As Task(Of Boolean)

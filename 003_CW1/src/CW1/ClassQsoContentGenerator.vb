@@ -461,10 +461,11 @@ Public Class ClassQsoContentGenerator
         Return If(Roll() < 0.5, $"TEST {p.Callsign}", $"{p.Callsign} TEST")
     End Function
 
-    ''' <summary>The long CQ after several unanswered ones: the call three times.</summary>
+    ''' <summary>The long CQ after several unanswered ones: CQ doubled and the call twice.</summary>
     Public Function BuildContestCqLong(p As QsoPersona, contestId As String) As String
-        Dim cq = BuildContestCq(p, contestId)
-        Return $"{cq} {p.Callsign} {p.Callsign}"
+        Dim head = String.Join(" ", BuildContestCq(p, contestId).Split({" "c}, StringSplitOptions.RemoveEmptyEntries).
+                                    Where(Function(w) w <> p.Callsign))
+        Return $"CQ {head} {p.Callsign} {p.Callsign}"
     End Function
 
     ''' <summary>The opening word of a contest reply: usually TU, between FOC members now and then

@@ -103,9 +103,15 @@ Public Class ClassQsoSimOperator
 
 #Region "Texts"
 
+    Private _contestCq As String
+
     ''' <summary>The station's CQ.</summary>
     Public Function CqText() As String
-        If IsContest Then Return _gen.BuildContestCq(Persona, Contest.Id)
+        ' A contest station keeps the one CQ it chose for its whole run.
+        If IsContest Then
+            If _contestCq Is Nothing Then _contestCq = _gen.BuildContestCq(Persona, Contest.Id)
+            Return _contestCq
+        End If
         Dim c = Persona.Callsign
         If StyleId = "sota" Then Return $"CQ SOTA DE {c} {c} K"
         Return $"CQ CQ DE {c} {c} K"
