@@ -28,4 +28,14 @@ Public Class TrainerSelfTests
         SelfTestReport.AssertPassed(TestBeginnerDistribution.RunTests())
     End Sub
 
+    <Fact>
+    Public Sub LeaderboardRecentRuns()
+        SelfTestReport.AssertPassed(TestLeaderboardRecentRuns.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub RxGroups()
+        SelfTestReport.AssertPassed(TestRxGroups.RunTests())
+    End Sub
+
 End Class
