@@ -483,7 +483,7 @@ Public NotInheritable Class ClassMasterScpList
             End If
             ' The existing downloaded copy is replaced only after the temp file parsed as valid. A
             ' rejected or partial download therefore never overwrites it.
-            File.Move(temp, databasePath, overwrite:=True)
+            MoveFile(temp, databasePath, True)
         Catch ex As Exception
             Try
                 If File.Exists(temp) Then File.Delete(temp)

@@ -19,6 +19,8 @@ Public NotInheritable Class ClassScpDatabase
     Private Sub New()
     End Sub
 
+    Private Declare Unicode Function LoadLibrary Lib "kernel32" Alias "LoadLibraryW" (path As String) As IntPtr
+
     Private Shared Sub EnsureNativeSqlite()
         ' Only the first call attempts the preload, even with concurrent callers; a failed preload
         ' is not retried.
@@ -35,7 +37,7 @@ Public NotInheritable Class ClassScpDatabase
             If IO.File.Exists(NativePath) Then
                 ' a successful load keeps the library resident for the rest of
                 ' the process; the handle can safely be discarded
-                Runtime.InteropServices.NativeLibrary.TryLoad(NativePath, Handle)
+                Handle = LoadLibrary(NativePath)
             End If
         Catch ex As Exception
 

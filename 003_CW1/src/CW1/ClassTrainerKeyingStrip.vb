@@ -333,7 +333,7 @@ Public Class ClassTrainerKeyingStrip
             Dim el = yours(i), expected = c.Ideal(i)
             ' Each mark must be within 10% of its ideal dot count. The extra digit lets an exact
             ' 10% pass despite rounding, so 3.3 against 3 is accepted and 3.31 is not.
-            If el.Kind <> expected.Kind OrElse el.DurationUs <= 0.0 OrElse Not Double.IsFinite(el.Dots) OrElse Math.Abs(el.Dots / expected.Dots - 1.0) > 0.100000001 Then Return False
+            If el.Kind <> expected.Kind OrElse el.DurationUs <= 0.0 OrElse Not IsFinite(el.Dots) OrElse Math.Abs(el.Dots / expected.Dots - 1.0) > 0.100000001 Then Return False
         Next
         Return True
     End Function
@@ -348,7 +348,7 @@ Public Class ClassTrainerKeyingStrip
         ' Durations are in microseconds. Example: 180000 µs over 3 dots reads 180 ms, and 1 dot =
         ' 60 ms.
         Dim measured = $"{el.Kind} {ClassTrainerKeyingAnalysis.FormatDots(el.Dots)} dots (should be {el.IdealDots}). {ClassTrainerKeyingAnalysis.FormatDots(el.DurationUs / 1000.0)} ms; 1 dot = {ClassTrainerKeyingAnalysis.FormatDots(el.DurationUs / el.Dots / 1000.0)} ms."
-        Return If(el.Fault <> ClassTrainerKeyingAnalysis.ElementFault.None, $"{measured} {el.ToolTip}", measured)
+        Return If(el.Fault <> ClassTrainerKeyingAnalysis.KeyingFault.None, $"{measured} {el.ToolTip}", measured)
     End Function
 
     Private Sub PaintRow(g As Graphics, elements As List(Of ClassTrainerKeyingAnalysis.TimedElement), x0 As Integer, y As Integer, unit As Single, isIdeal As Boolean, labels As List(Of (x As Single, text As String, fault As Boolean, tip As String)), Optional goodTiming As Boolean = False)
@@ -358,7 +358,7 @@ Public Class ClassTrainerKeyingStrip
             ' scale was computed for.
             Dim w = CSng(If(el.Kind = ClassTrainerKeyingAnalysis.ElementKind.Pause,
                 Math.Min(el.Dots, MaxDrawnPauseDots), el.Dots)) * unit
-            Dim faulty = el.Fault <> ClassTrainerKeyingAnalysis.ElementFault.None
+            Dim faulty = el.Fault <> ClassTrainerKeyingAnalysis.KeyingFault.None
 
             If el.Kind = ClassTrainerKeyingAnalysis.ElementKind.Pause Then
                 ' A pause draws as the gap it is, never ink: the student's
