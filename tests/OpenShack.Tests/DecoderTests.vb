@@ -36,6 +36,11 @@ Public Class DecoderTests
         Assert.Empty(decoder.DecodePauseCharacters(timings, lock, Function(elements) "?"))
     End Sub
 
+    <Fact>
+    Public Sub RemoteTxStreamPretraining()
+        SelfTestReport.AssertPassed(TestRemoteTxStreamPretraining.RunTests())
+    End Sub
+
     ''' <summary>The full SCP.DB that the module also checks is served by no registry here.</summary>
     <SkippableFact>
     Public Sub MasterScpList()
