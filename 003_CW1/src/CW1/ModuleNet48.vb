@@ -113,6 +113,12 @@ Public Module ModuleNet48
     End Function
 
     <Extension>
+    Public Async Function WaitAsync(task As Task, timeout As TimeSpan, ct As CancellationToken) As Task
+        Await task.ContinueWith(Function(t) CObj(Nothing), TaskContinuationOptions.ExecuteSynchronously).WaitAsync(timeout, ct).ConfigureAwait(False)
+        Await task.ConfigureAwait(False)
+    End Function
+
+    <Extension>
     Public Function Split(text As String, separator As Char, options As StringSplitOptions) As String()
         Return text.Split(New Char() {separator}, options)
     End Function

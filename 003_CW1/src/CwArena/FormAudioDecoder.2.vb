@@ -8,29 +8,17 @@ Imports System.Collections.Concurrent
 Namespace CW1
 Partial Public Class FormAudioDecoder : Inherits ClassRemoteControlV2FormBase
 
-    Private _filterMinWpm As Integer
-    Private _filterMaxWpm As Integer
     Private Const PHANTOM_MAX_SPEED_RATIO As Double = 0.9
-    Private _lastDetectorUtc As DateTime
-    Private _signalIsOn As Boolean
-    Private ReadOnly _diagLog As ClassAudioDecoderLog
-    Private ReadOnly LocalTimingLock As Object
-    Private LocalTimingList As List(Of ClassTiming)
-    Private _lastStateChangeTime As DateTime
     Private _ignoreFirstPause As Boolean
     Private timingAnalyzer As MorseTimingAnalyzer
     Private decoder As MorseDecoder
-    Private LastDotLength As Long
-    Private LastDashLength  As Long
     Private lastPauseInfo As String
     Private lastSignalInfo As String
-    Private Const LONE_MARK_MIN_DOT_RATIO As Double = 0.7
     Private _lastTrailingThresholds As List(Of Double)
     Private Const BIAS_LEARN_MIN_GAP_RATIO As Double = 0.55
 
     ' Signal bias (self-biasing receiver)
     Private _intraGapUs As Double       ' smoothed median gap within a character (learned)
-    Private _detectorBiasUs As Double   ' unit bias learned from the keying
     Private _charGapBiasUs As Double    ' character-gap bias learned from the keying
     Private Const LEARNED_BORDER_TAIL_MARGIN_US As Double = 30000            ' Margin added above the longest in-letter pause or dot
 

@@ -39,16 +39,13 @@ Partial Class FormDecoding
         ' 
         SerialPortLocal.BaudRate = RENREDEX_BAUD_RATE
         SerialPortLocal.DataBits = 8
-        SerialPortLocal.DiscardNull = False
         SerialPortLocal.DtrEnable = False
         SerialPortLocal.Handshake = IO.Ports.Handshake.None
         SerialPortLocal.NewLine = vbLf
         SerialPortLocal.Parity = IO.Ports.Parity.None
-        SerialPortLocal.ParityReplace = 63
         SerialPortLocal.PortName = "COM9"
         SerialPortLocal.ReadBufferSize = 8000
         SerialPortLocal.ReadTimeout = 5000
-        SerialPortLocal.ReceivedBytesThreshold = 1
         SerialPortLocal.RtsEnable = False
         SerialPortLocal.StopBits = IO.Ports.StopBits.One
         SerialPortLocal.WriteBufferSize = 2048
