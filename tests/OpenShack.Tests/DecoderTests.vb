@@ -37,6 +37,11 @@ Public Class DecoderTests
     End Sub
 
     <Fact>
+    Public Sub AudioDecoderWaterfall()
+        SelfTestReport.AssertPassed(TestAudioDecoderWaterfall.RunTests())
+    End Sub
+
+    <Fact>
     Public Sub RemoteTxStreamPretraining()
         SelfTestReport.AssertPassed(TestRemoteTxStreamPretraining.RunTests())
     End Sub

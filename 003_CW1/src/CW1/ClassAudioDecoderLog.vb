@@ -13,6 +13,7 @@ Public NotInheritable Class ClassAudioDecoderLog
     Private ReadOnly _sync As New Object()
     Private ReadOnly _pending As New StringBuilder()
     Private _path As String
+    Private _open As Boolean
     Private _startUtc As DateTime
 
     ''' <summary>The unit bias the decoder reads from the keying, written with each signal change.</summary>
@@ -24,7 +25,7 @@ Public NotInheritable Class ClassAudioDecoderLog
         Return Path.Combine(ClassAppDataPaths.GetRoot(), "Logs", "AudioDecoder")
     End Function
 
-    ''' <summary>The file of the running session, or "" outside one.</summary>
+    ''' <summary>The file of the running or last session, or "" before the first.</summary>
     Public ReadOnly Property CurrentLogFilePath As String
         Get
             SyncLock _sync
@@ -38,6 +39,7 @@ Public NotInheritable Class ClassAudioDecoderLog
         SyncLock _sync
             _startUtc = DateTime.UtcNow
             _path = Path.Combine(GetLogDirectory(), $"decoder_{_startUtc:yyyyMMdd_HHmmss}.log")
+            _open = True
         End SyncLock
         Write($"SESSION source={source} rate={sampleRate} freq={frequencyHz:F0}Hz bw={bandwidthHz:F0}Hz")
     End Sub
@@ -45,13 +47,13 @@ Public NotInheritable Class ClassAudioDecoderLog
     Public Sub EndSession()
         Dim closed As String
         SyncLock _sync
-            If _path Is Nothing Then Return
+            If Not _open Then Return
             _pending.AppendLine($"{Stamp()} END")
             closed = _path
         End SyncLock
         Flush()
         SyncLock _sync
-            _path = Nothing
+            _open = False
         End SyncLock
         ClassDebugRecordingRetention.RecordingWritten(GetLogDirectory(), LogPattern, {closed})
     End Sub
@@ -59,7 +61,7 @@ Public NotInheritable Class ClassAudioDecoderLog
     ''' <summary>Appends the buffered lines to the session file.</summary>
     Public Sub Flush()
         SyncLock _sync
-            If _path Is Nothing OrElse _pending.Length = 0 Then Return
+            If Not _open OrElse _pending.Length = 0 Then Return
             Try
                 Directory.CreateDirectory(Path.GetDirectoryName(_path))
                 File.AppendAllText(_path, _pending.ToString())
@@ -130,7 +132,7 @@ Public NotInheritable Class ClassAudioDecoderLog
 
     Private Sub Write(line As String)
         SyncLock _sync
-            If _path Is Nothing Then Return
+            If Not _open Then Return
             _pending.Append(Stamp()).Append(" "c).AppendLine(line)
         End SyncLock
     End Sub

@@ -139,7 +139,7 @@ Module TestAudioDecoderNoiseLead
             Dim res = decoder.DecodePauseCharacters(timings, t.GetField("LocalTimingLock", Flags).GetValue(form), dSeq)
             ' Item3 is read from leadPause, the first entry in the list, after the drop and the
             ' decode.
-            Return (String.Concat(res), timings.Count(Function(x) x.TimingType = 0), leadPause.TimingMicroSeconds)
+            Return (String.Concat(res), Enumerable.Count(timings, Function(x) x.TimingType = 0), leadPause.TimingMicroSeconds)
         End Using
     End Function
 

@@ -129,6 +129,33 @@ Public Class ClassAudioDecoderWaterfall
         End SyncLock
     End Sub
 
+    ''' <summary>Draws the rows newest first from the top of the rectangle, one row per pixel row
+    ''' and one cell per column of the picture, scaled to the rectangle.</summary>
+    Public Sub Render(g As Graphics, bounds As Rectangle)
+        If bounds.Width <= 0 OrElse bounds.Height <= 0 Then Return
+        Dim height As Integer = Math.Min(bounds.Height, MaxRows)
+        SyncLock _lock
+            If _bitmap Is Nothing OrElse _bitmap.Height <> height Then
+                _bitmap?.Dispose()
+                _bitmap = New Bitmap(CellCount, height, Imaging.PixelFormat.Format32bppArgb)
+                _pixels = New Integer(CellCount * height - 1) {}
+            End If
+            For y As Integer = 0 To height - 1
+                Dim row As Single() = If(y < _rowCount, _rows((_newest - y + MaxRows) Mod MaxRows), Nothing)
+                For x As Integer = 0 To CellCount - 1
+                    Dim level As Double = If(row Is Nothing, 0.0, (row(x) - DbLow) / (DbHigh - DbLow))
+                    _pixels(y * CellCount + x) = Palette(CInt(Math.Max(0.0, Math.Min(1.0, level)) * 255))
+                Next
+            Next
+            Dim data = _bitmap.LockBits(New Rectangle(0, 0, CellCount, height), Imaging.ImageLockMode.WriteOnly, Imaging.PixelFormat.Format32bppArgb)
+            Runtime.InteropServices.Marshal.Copy(_pixels, 0, data.Scan0, _pixels.Length)
+            _bitmap.UnlockBits(data)
+            g.InterpolationMode = Drawing2D.InterpolationMode.NearestNeighbor
+            g.PixelOffsetMode = Drawing2D.PixelOffsetMode.Half
+            g.DrawImage(_bitmap, bounds)
+        End SyncLock
+    End Sub
+
     Public Sub Clear()
         SyncLock _lock
             Array.Clear(_rows, 0, _rows.Length)
