@@ -7,7 +7,7 @@ Imports System.Threading
 Namespace CW1
 ' The TX Decoder at run time: the Box session on its serial port, the keying lines it reports
 ' (TX:seq type µs, type 0 a mark and 1 the pause after it) in LocalTimingList, the decode tick,
-' the timed-run bookkeeping, the Box's replies and the Winkey proxy status.
+' the timed-run bookkeeping and the Box's replies.
 Partial Public Class FormDecoding
 
     Public Event TextDecoded As TextDecodedEventHandler
@@ -15,9 +15,7 @@ Partial Public Class FormDecoding
     Public Event BoxDiagnosticReceived As BoxDiagnosticReceivedEventHandler
     Public Event BoxConnectionStatusChanged As BoxConnectionStatusChangedEventHandler
     Public Event KeyerWpmReported As KeyerWpmReportedEventHandler
-    Public Event WinkeyLoggerBytes As WinkeyLoggerBytesEventHandler
 
-    Private Shared _activeStandaloneInstance As FormDecoding
     Private Shared ReadOnly TxLinePattern As New Regex("^TX:\s*(\d+)\s+(\d+)\s+(\d+)")
     Private Shared ReadOnly WpmPattern As New Regex("\bWPM[= ](\d+)", RegexOptions.IgnoreCase)
     Private Shared ReadOnly PaddlePattern As New Regex("\bPADDLE=(\d+)", RegexOptions.IgnoreCase)
@@ -41,7 +39,6 @@ Partial Public Class FormDecoding
     Private _timelineForm As FormTimeline
     Private _metricsForm As FormMetrics
 
-    Private _winkeyProxy As ClassWinkeyProxyService
     Private _lastKnownKeyerShowLine As String
     Private _boxSessionClosed As Boolean
     Private _boxTimingFailure As Exception
@@ -70,14 +67,6 @@ Partial Public Class FormDecoding
         InitializeComponent()
     End Sub
 
-    ''' <summary>The open TX Decoder window of its own (not one a trainer or the arena hides), or Nothing.</summary>
-    Public Shared ReadOnly Property ActiveStandaloneInstance As FormDecoding
-        Get
-            Dim form = _activeStandaloneInstance
-            Return If(form IsNot Nothing AndAlso Not form.IsDisposed, form, Nothing)
-        End Get
-    End Property
-
     ''' <summary>True while the Box's serial port is open.</summary>
     Public Overridable ReadOnly Property IsHardwareConnected As Boolean
         Get
@@ -96,7 +85,6 @@ Partial Public Class FormDecoding
 
     Private Sub FormDecoding_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         If ClassDesignerHelper.IsInDesignerHost() Then Return
-        If ShowStandaloneControls AndAlso Not PassiveMode Then _activeStandaloneInstance = Me
         If Not String.IsNullOrEmpty(PassiveModeLabel) Then Text = PassiveModeLabel
         ApplyConfirmedKeyerTiming()
         If Not PassiveMode Then ConnectBox()
@@ -108,10 +96,8 @@ Partial Public Class FormDecoding
             Hide()
             Return
         End If
-        If ReferenceEquals(_activeStandaloneInstance, Me) Then _activeStandaloneInstance = Nothing
         _boxSessionClosed = True
         _boxSessionCancellation.Cancel()
-        Dim unused = StopWinkeyProxyAsync()
         Try
             If SerialPortLocal.IsOpen Then SerialPortLocal.Close()
         Catch ex As IO.IOException
@@ -526,37 +512,6 @@ Partial Public Class FormDecoding
         MessageBox.Show(Me, String.Join(Environment.NewLine, result.Statistics.Where(Function(s) s.SampleCount > 0).Select(
             Function(s) $"{s.Name}: {s.MeanMicroseconds / 1000:F1} ms ± {s.MeanAbsoluteDeviationMicroseconds / 1000:F1} ms ({s.SampleCount})")),
             "Keying analysis")
-    End Sub
-
-    Private Async Sub BtnWinkey_Click(sender As Object, e As EventArgs) Handles BtnWinkey.Click
-        If _winkeyProxy IsNot Nothing AndAlso _winkeyProxy.IsRunning Then
-            Await StopWinkeyProxyAsync()
-        Else
-            Await ApplyWinkeyProxySettingsAsync(True, ClassGeneralSettingsStore.CwWinkeyProxyComPort)
-        End If
-    End Sub
-
-    Private Sub WinkeyProxy_StateChanged(state As ClassWinkeyProxyService.WinkeyProxyState)
-        UpdateWinkeyStatusUi(state)
-    End Sub
-
-    Private Sub WinkeyProxy_StatusChanged(message As String)
-        ShowStatus(message)
-    End Sub
-
-    Private Sub WinkeyProxy_LoggerBytes(bytes As Byte())
-        RaiseEvent WinkeyLoggerBytes(bytes)
-    End Sub
-
-    Private Sub UpdateWinkeyStatusUi(state As ClassWinkeyProxyService.WinkeyProxyState)
-        If IsDisposed Then Return
-        If InvokeRequired Then
-            BeginInvoke(New Action(Of ClassWinkeyProxyService.WinkeyProxyState)(AddressOf UpdateWinkeyStatusUi), state)
-            Return
-        End If
-        LedWinkey.IsOn = state = ClassWinkeyProxyService.WinkeyProxyState.Listening
-        LabelWinkeyStatus.Text = If(state = ClassWinkeyProxyService.WinkeyProxyState.Listening, "Winkey on",
-                                    If(state = ClassWinkeyProxyService.WinkeyProxyState.Faulted, "Winkey fault", "Winkey off"))
     End Sub
 
     Private Sub ShowStatus(message As String)
