@@ -1900,7 +1900,7 @@ Module TestAudioDecoderTranscript
             ' The own-call set holds only RENREDEX; a test needing another own call replaces
             ' OwnCalls after construction.
             Transcript.OwnCalls = New HashSet(Of String)(StringComparer.Ordinal) From {"RENREDEX"}
-            Transcript.CurrentWpm = Function(isSent As Boolean) If(isSent, SentWpm, ReceivedWpm)
+            Transcript.CurrentWpm = Function(isSent As Boolean) If(isSent, Me.SentWpm, Me.ReceivedWpm)
         End Sub
 
         Public ReadOnly Property Text As String
