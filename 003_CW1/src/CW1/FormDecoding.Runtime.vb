@@ -36,6 +36,7 @@ Partial Public Class FormDecoding
     Private _lastLineUtc As DateTime
     Private _decodedCount As Integer
     Private _sentTextWpm As Integer
+    Private _lateWordSpace As Boolean
     Private _timelineForm As FormTimeline
     Private _metricsForm As FormMetrics
 
@@ -230,11 +231,17 @@ Partial Public Class FormDecoding
             Dim stamp As TimeSpan = If(_competitionRunning, _localStopwatch.Elapsed, TimeSpan.Zero)
             Dim last = If(LocalTimingList.Count > 0, LocalTimingList(LocalTimingList.Count - 1), Nothing)
             If kind = TimingType.Pause AndAlso last IsNot Nothing AndAlso last.IsVirtual Then
-                ' The silence decode closed this character already: the real pause takes its place.
+                ' The silence decode closed this character already: the real pause takes its place,
+                ' and a word gap that the silence did not reach yet is written on the next tick.
                 last.TimingMicroSeconds = microseconds
                 last.SequenceNumber = sequence
                 last.TimeStamp = stamp
                 last.IsVirtual = False
+                If last.PauseType = PauseType.InterCharacter AndAlso LastDotLength > 0 AndAlso microseconds >= LastDotLength * 5 Then
+                    last.PauseType = PauseType.InterWord
+                    last.DecodedSign &= " "
+                    _lateWordSpace = True
+                End If
                 Return
             End If
             LocalTimingList.Add(New ClassTiming With {.SequenceNumber = sequence, .TimingType = kind,
@@ -300,6 +307,8 @@ Partial Public Class FormDecoding
         Dim signs As New List(Of String)
         Dim means As List(Of Double) = Nothing
         SyncLock LocalTimingLock
+            If _lateWordSpace Then signs.Add(" ")
+            _lateWordSpace = False
             If LastDotLength <= 0 Then LearnDotDash()
             If LastDotLength > 0 Then
                 means = New List(Of Double) From {LastDotLength, LastDotLength * 1.5, LastDotLength * 5.0}
