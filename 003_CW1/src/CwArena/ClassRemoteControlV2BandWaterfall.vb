@@ -598,6 +598,31 @@ Partial Public Class ClassRemoteControlV2BandWaterfall
         End If
     End Sub
 
+    ''' <summary>Brings the strip bitmap up to date: a full repaint after a size, view or
+    ''' segment change, else the rows pushed since the last paint scroll in at the top.</summary>
+    Private Sub RenderStrip(ByVal w As Integer, ByVal h As Integer)
+        SyncLock _lock
+            If _bitmap Is Nothing OrElse _bitmap.Width <> w OrElse _bitmap.Height <> h Then
+                _bitmap?.Dispose()
+                _bitmap = New Bitmap(w, h, Imaging.PixelFormat.Format32bppArgb)
+                _pixels = New Integer(w * h - 1) {}
+                _needsFullRender = True
+            End If
+            If Not _needsFullRender AndAlso Not _stripDirty Then Return
+            Dim fresh As Integer = If(_needsFullRender, h, Math.Min(h, _pendingTopRows))
+            If fresh < h Then Array.Copy(_pixels, 0, _pixels, fresh * w, (h - fresh) * w)
+            For y As Integer = 0 To fresh - 1
+                PaintLine(y, w)
+            Next
+            Dim data = _bitmap.LockBits(New Rectangle(0, 0, w, h), Imaging.ImageLockMode.WriteOnly, Imaging.PixelFormat.Format32bppArgb)
+            Runtime.InteropServices.Marshal.Copy(_pixels, 0, data.Scan0, _pixels.Length)
+            _bitmap.UnlockBits(data)
+            _needsFullRender = False
+            _stripDirty = False
+            _pendingTopRows = 0
+        End SyncLock
+    End Sub
+
     ''' <summary>The range of cells [c0, c1] that pixel column x covers.</summary>
     Private Sub CellsOfColumn(ByVal x As Integer, ByVal firstCell As Integer, ByVal lastCell As Integer,
                               ByVal cellsPerPixel As Double, ByRef c0 As Integer, ByRef c1 As Integer)
