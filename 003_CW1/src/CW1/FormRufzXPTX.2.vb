@@ -312,7 +312,7 @@ Partial Public Class FormRufzXPTX
         _useBoxAudio = False
         ' The keep-alive is started only when the switch happens mid-game. It is not started
         ' before a game or after it has finished.
-        If CurrentState <> GameState.Start AndAlso CurrentState <> GameState.Finished Then
+        If CurrentState <> GameState.Setup AndAlso CurrentState <> GameState.Finished Then
             _bluetoothKeepAlive.Start(1.0F)
         End If
         If chkUseBoxAudio IsNot Nothing AndAlso chkUseBoxAudio.Checked Then
