@@ -38,4 +38,9 @@ Public Class TrainerSelfTests
         SelfTestReport.AssertPassed(TestRxGroups.RunTests())
     End Sub
 
+    <Fact>
+    Public Sub MorseTrainerGroups()
+        SelfTestReport.AssertPassed(TestMorseTrainerGroups.RunTests())
+    End Sub
+
 End Class

@@ -8,7 +8,19 @@ Module TestMorseTrainerGroups
     ' Keystrokes reach the answer box as window messages, the same way the
     ' keyboard delivers them.
     <DllImport("user32.dll", EntryPoint:="SendMessageW", CharSet:=CharSet.Unicode)>
+    Private Function SendMessageWNative(hWnd As IntPtr, msg As Integer, wParam As IntPtr, lParam As IntPtr) As IntPtr
+    End Function
+
+    ' Where user32 lacks the entry point (Mono), the message goes to the control's own window
+    ' procedure, as the system would deliver it.
     Private Function SendMessageW(hWnd As IntPtr, msg As Integer, wParam As IntPtr, lParam As IntPtr) As IntPtr
+        Try
+            Return SendMessageWNative(hWnd, msg, wParam, lParam)
+        Catch ex As Exception When TypeOf ex Is EntryPointNotFoundException OrElse TypeOf ex Is DllNotFoundException
+            Dim args As Object() = {Message.Create(hWnd, msg, wParam, lParam)}
+            GetType(Control).GetMethod("WndProc", Flags).Invoke(Control.FromHandle(hWnd), args)
+            Return DirectCast(args(0), Message).Result
+        End Try
     End Function
 
     Private Const WM_KEYDOWN As Integer = &H100
