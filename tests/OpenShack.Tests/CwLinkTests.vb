@@ -61,4 +61,25 @@ Public Class CwLinkTests
         End Using
     End Function
 
+    ''' <summary>The FlexRadio path: text and a keyed element reach the radio's port as commands.</summary>
+    <Fact>
+    Public Async Function FlexKeyerSendsCwCommands() As Task
+        Dim radio As New TcpListener(IPAddress.Loopback, 0)
+        radio.Start()
+        Dim port = DirectCast(radio.LocalEndpoint, IPEndPoint).Port
+        Using flex As New ClassFlexKeyerService("127.0.0.1", port)
+            Dim accepting = radio.AcceptTcpClientAsync()
+            Assert.Equal("", Await flex.ConnectAsync())
+            Using client = Await accepting
+                Await flex.SendTextAsync("CQ")
+                flex.QueueTiming(0, 50000)
+                Dim reader As New IO.StreamReader(client.GetStream())
+                Assert.Equal("C1|cwx send ""CQ""", Await reader.ReadLineAsync())
+                Assert.Equal("C2|cw key 1", Await reader.ReadLineAsync())
+                Assert.Equal("C3|cw key 0", Await reader.ReadLineAsync())
+            End Using
+        End Using
+        radio.Stop()
+    End Function
+
 End Class
