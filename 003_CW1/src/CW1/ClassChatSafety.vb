@@ -345,6 +345,11 @@ Class ClassChatSafetyUi
         End With
     End Sub
 
+    ''' <summary>The sender of a symbol row's key: the callsign, before any "|" suffix.</summary>
+    Public Shared Function SenderFromLogKey(logKey As String) As String
+        Return If(logKey, "").Split("|"c)(0)
+    End Function
+
     Public Shared Sub RemoveBlockedRows(grid As DataGridView, callsignColumn As Integer)
         ' Runs backwards so RemoveAt does not shift rows not yet checked.
         For index As Integer = grid.Rows.Count - 1 To 0 Step -1

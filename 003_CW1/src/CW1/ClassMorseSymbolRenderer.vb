@@ -39,7 +39,7 @@ Public Class ClassMorseSymbolRenderer
 
     Private ReadOnly _showDecoded As Boolean
     Private ReadOnly _owner As Control
-    Private ReadOnly _rows As New Dictionary(Of String, Text.StringBuilder)(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly _rows As New Dictionary(Of String, List(Of ClassTiming))(StringComparer.OrdinalIgnoreCase)
 
     Public Sub New(showDecoded As Boolean, owner As Control)
         _showDecoded = showDecoded
@@ -51,6 +51,68 @@ Public Class ClassMorseSymbolRenderer
         SyncLock _rows
             _rows.Remove(sender)
         End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' Adds a sender's keyed edges to their row and raises the row's marks (● dot, ▬ dash, a
+    ''' space between characters, three between words) and, when decoding shows, its text. Each
+    ''' row keeps its own speed: the sender's dit hint where the edges carry one, else the
+    ''' shortest mark or pause inside a character.
+    ''' </summary>
+    Public Sub AddTimings(sender As String, timings As IEnumerable(Of ClassTiming))
+        Dim row As List(Of ClassTiming) = Nothing
+        Dim edges As List(Of ClassTiming)
+        SyncLock _rows
+            If Not _rows.TryGetValue(sender, row) Then
+                row = New List(Of ClassTiming)
+                _rows(sender) = row
+            End If
+            row.AddRange(timings.Where(Function(t) t IsNot Nothing))
+            edges = row.ToList()
+        End SyncLock
+        Dim hinted = edges.LastOrDefault(Function(t) t.DitMicroseconds > 0)
+        Dim unit As Double
+        If hinted IsNot Nothing Then
+            unit = hinted.DitMicroseconds
+        Else
+            Dim marks = edges.Where(Function(t) t.TimingType = 0 AndAlso t.TimingMicroSeconds > 0).Select(Function(t) CDbl(t.TimingMicroSeconds)).ToList()
+            If marks.Count = 0 Then Return
+            Dim shortest = marks.Min()
+            ' A pause shorter than twice the shortest mark lies inside a character: one unit.
+            Dim gaps = edges.Where(Function(t) t.TimingType = 1 AndAlso t.TimingMicroSeconds > 0 AndAlso t.TimingMicroSeconds < 2 * shortest).Select(Function(t) CDbl(t.TimingMicroSeconds))
+            unit = If(gaps.Any(), Math.Min(shortest, gaps.Min()), shortest)
+            If marks.Max() < 2 * unit AndAlso Not gaps.Any() Then unit = shortest
+        End If
+        Dim glyphs As New Text.StringBuilder, decoded As New Text.StringBuilder, pattern As New Text.StringBuilder
+        Dim endCharacter = Sub()
+                               If pattern.Length = 0 Then Return
+                               decoded.Append(ClassCwMorseCode.CharForPattern(pattern.ToString()))
+                               pattern.Clear()
+                           End Sub
+        For Each edge In edges
+            If edge.TimingType = 0 Then
+                Dim isDash = edge.TimingMicroSeconds >= 2 * unit
+                glyphs.Append(If(isDash, "▬", "●"))
+                pattern.Append(If(isDash, "-"c, "."c))
+            ElseIf edge.TimingMicroSeconds >= 5 * unit Then
+                endCharacter()
+                If glyphs.Length > 0 AndAlso Not glyphs.ToString().EndsWith(" ") Then glyphs.Append("   ")
+                If decoded.Length > 0 AndAlso Not decoded.ToString().EndsWith(" ") Then decoded.Append(" ")
+            ElseIf edge.TimingMicroSeconds >= 2 * unit Then
+                endCharacter()
+                If glyphs.Length > 0 AndAlso Not glyphs.ToString().EndsWith(" ") Then glyphs.Append(" ")
+            End If
+        Next
+        endCharacter()
+        Dim raise = Sub()
+                        RaiseEvent RowUpdated(sender, glyphs.ToString().TrimEnd())
+                        RaiseEvent RowDecodedUpdated(sender, decoded.ToString())
+                    End Sub
+        If _owner IsNot Nothing AndAlso _owner.IsHandleCreated AndAlso _owner.InvokeRequired Then
+            _owner.BeginInvoke(raise)
+        Else
+            raise()
+        End If
     End Sub
 
     Public Sub StopAll()

@@ -97,7 +97,7 @@ Partial Public Class FormChat
         SyncLock _morseQueueLock
             ' A Queue cannot remove items from the middle, so the kept items are collected and
             ' enqueued again in their original order.
-            Dim kept = _morseQueue.Where(Function(item) Not safety.IsBlocked(item.Username)).ToList()
+            Dim kept = _morseQueue.Where(Function(item) Not safety.IsBlocked(item.User)).ToList()
             _morseQueue.Clear()
             For Each item In kept
                 _morseQueue.Enqueue(item)
