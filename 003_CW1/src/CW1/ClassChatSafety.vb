@@ -15,7 +15,7 @@ Public Class ClassChatSafety
     Public Const RulesVersion As String = "2026-10-03"
 
     ''' <summary>Public MorseChat support address named in the rules.</summary>
-    Public Const SupportAddress As String = "support@chatsafety.example"
+    Public Const SupportAddress As String = "support@bratenia.example"
 
     Friend Shared Property Current As New ClassChatSafety(
         Path.Combine(ClassAppDataPaths.GetRoot(), "MorseChatSafety.json"))

@@ -192,7 +192,8 @@ Partial Public Class FormChat
     End Sub
 
     Private Sub ApplyAdminStatus()
-        If _chatService IsNot Nothing AndAlso _isAdmin Then _chatService.RememberRoomAdmin(_currentFrequency, _currentCallsign)
+        ' The room's owner is published in the lobby under the name the room retained.
+        If _chatService IsNot Nothing AndAlso _channelAdminCallsign <> "" Then _chatService.RememberRoomAdmin(_currentFrequency, _channelAdminCallsign)
         RenderParticipants()
     End Sub
 
@@ -223,6 +224,7 @@ Partial Public Class FormChat
         TextBoxMessage.Enabled = Not listener
         ButtonSend.Enabled = Not listener AndAlso Not _messageSendPending
         CBPlayMessagesAsCW.Enabled = Not listener
+        ApplyClassroomPlayback(enabled)
         UpdateAdminNoMessageOutputAccess()
     End Sub
 
