@@ -97,4 +97,144 @@ Public Class ChatTests
         End Try
     End Sub
 
+
+    ''' <summary>The chat window and the self-tests that build one come into the build with
+    ''' FormDecoding and FormMain; until then their tests skip.</summary>
+    Private Shared Function AppType(name As String) As Type
+        Dim found = GetType(ChatService).Assembly.GetType("CW1." & name)
+        Skip.If(found Is Nothing, name & " is not in the build yet (it waits for FormDecoding and FormMain)")
+        Return found
+    End Function
+
+    Private Shared Sub RunSelfTest(name As String)
+        SelfTestReport.AssertPassed(CStr(AppType(name).GetMethod("RunTests").Invoke(Nothing, Nothing)))
+    End Sub
+
+    <SkippableFact>
+    Public Sub ChatSafetySelfTest()
+        RunSelfTest("TestChatSafety")
+    End Sub
+
+    <SkippableFact>
+    Public Sub ChatClassroomSelfTest()
+        RunSelfTest("TestChatClassroom")
+    End Sub
+
+    <SkippableFact>
+    Public Sub ChatReceiveSpeedSelfTest()
+        RunSelfTest("TestChatReceiveSpeed")
+    End Sub
+
+    <SkippableFact>
+    Public Sub ChatRoomDirectorySelfTest()
+        RunSelfTest("TestChatRoomDirectory")
+    End Sub
+
+    <SkippableFact>
+    Public Sub ChatLobbyMenuSelfTest()
+        RunSelfTest("TestChatLobbyMenu")
+    End Sub
+
+    <SkippableFact>
+    Public Sub ChatBoxQueueSelfTest()
+        RunSelfTest("TestChatBoxQueue")
+    End Sub
+
+    ''' <summary>Two operators through the backend stand-in: a message typed by one shows in the
+    ''' other's chat window and plays there as CW.</summary>
+    <SkippableFact>
+    Public Sub TypedMessageShowsAndPlaysInTheOtherChatWindow()
+        Dim windowType = AppType("FormChat")
+        Dim server As New OpenShackBackend.BackendServer(0)
+        server.Start()
+        Dim savedSafety = ClassChatSafety.Current
+        Dim savedWrites = ClassGeneralSettingsStore.SuspendDiskWritesForTests
+        Dim folder = Path.Combine(Path.GetTempPath(), "chat-window-test-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        ClassChatSafety.Current = New ClassChatSafety(Path.Combine(folder, "safety.json"))
+        ClassChatSafety.Current.AcceptRules()
+        ClassGeneralSettingsStore.SuspendDiskWritesForTests = True
+        Dim url = $"http://127.0.0.1:{server.Port}"
+        Dim sender As New ChatService(url, "anon", "room:lobby")
+        Dim receiver As New ChatService(url, "anon", "room:lobby")
+        ' The window's awaits come back on this thread, which runs no message loop of its own.
+        Dim run = Sub(work As Task)
+                      Dim deadline = Date.UtcNow.AddSeconds(10)
+                      While Not work.IsCompleted AndAlso Date.UtcNow < deadline
+                          Windows.Forms.Application.DoEvents()
+                          Threading.Thread.Sleep(10)
+                      End While
+                      work.GetAwaiter().GetResult()
+                  End Sub
+        Try
+            Using window = DirectCast(Activator.CreateInstance(windowType, "BB2BB", "Meeting Point", receiver), Windows.Forms.Form)
+                Dim flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public
+                Dim member = Function(name As String) windowType.GetProperty(name, flags).GetValue(window)
+                Dim played As New CountingOutput()
+                DirectCast(windowType.GetField("_morsePlayer", flags).GetValue(window), ClassMorsePlayer).PlaybackFactory = Function() played
+                run(sender.ConnectLobbyAsync(Nothing))
+                run(sender.UpdateLobbyUserAsync("AA1AA"))
+                run(sender.ConnectAsync())
+                run(sender.JoinRoomAsync("Meeting Point", "AA1AA"))
+                run(receiver.ConnectLobbyAsync(Nothing))
+                run(receiver.UpdateLobbyUserAsync("BB2BB"))
+                window.Show()
+                DirectCast(member("CBPlayMessagesAsCW"), Windows.Forms.CheckBox).Checked = True
+                run(DirectCast(windowType.GetMethod("JoinFromSelectionAsync").Invoke(window, {"BB2BB", "Meeting Point", "", False, False}), Task))
+
+                run(sender.TrySendMessageAsync("CQ DE AA1AA"))
+                run(Task.Run(Sub()
+                                 Dim deadline = Date.UtcNow.AddSeconds(8)
+                                 While played.Samples = 0 AndAlso Date.UtcNow < deadline
+                                     Threading.Thread.Sleep(20)
+                                 End While
+                             End Sub))
+                Dim rows = DirectCast(member("DataGridViewChat"), Windows.Forms.DataGridView).Rows.Cast(Of Windows.Forms.DataGridViewRow)()
+                Assert.True(rows.Any(Function(row) CStr(row.Cells(1).Value) = "AA1AA" AndAlso CStr(row.Cells(2).Value) = "CQ DE AA1AA"),
+                            "the message does not show in the other operator's window")
+                Assert.True(played.Samples > 0, "the message did not play as CW")
+                run(DirectCast(windowType.GetMethod("CloseChatAsync", flags).Invoke(window, Nothing), Task))
+            End Using
+        Finally
+            sender.LeaveAsync().Wait(5000)
+            ClassChatSafety.Current = savedSafety
+            ClassGeneralSettingsStore.SuspendDiskWritesForTests = savedWrites
+            server.Stop()
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    ''' <summary>A sound card that counts the samples it is given.</summary>
+    Private NotInheritable Class CountingOutput
+        Implements NAudio.Wave.IWavePlayer
+        Private _source As NAudio.Wave.IWaveProvider
+        Public Samples As Long
+        Public Event PlaybackStopped As EventHandler(Of NAudio.Wave.StoppedEventArgs) Implements NAudio.Wave.IWavePlayer.PlaybackStopped
+        Public Property Volume As Single Implements NAudio.Wave.IWavePlayer.Volume
+        Public ReadOnly Property PlaybackState As NAudio.Wave.PlaybackState Implements NAudio.Wave.IWavePlayer.PlaybackState
+        Public ReadOnly Property OutputWaveFormat As NAudio.Wave.WaveFormat Implements NAudio.Wave.IWavePlayer.OutputWaveFormat
+            Get
+                Return _source.WaveFormat
+            End Get
+        End Property
+        Public Sub Init(provider As NAudio.Wave.IWaveProvider) Implements NAudio.Wave.IWavePlayer.Init
+            _source = provider
+        End Sub
+        Public Sub Play() Implements NAudio.Wave.IWavePlayer.Play
+            Dim buffer(8191) As Byte
+            Dim count = _source.Read(buffer, 0, buffer.Length)
+            While count > 0
+                Samples += count \ 2
+                count = _source.Read(buffer, 0, buffer.Length)
+            End While
+            RaiseEvent PlaybackStopped(Me, New NAudio.Wave.StoppedEventArgs())
+        End Sub
+        Public Sub Pause() Implements NAudio.Wave.IWavePlayer.Pause
+        End Sub
+        Public Sub [Stop]() Implements NAudio.Wave.IWavePlayer.Stop
+        End Sub
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+    End Class
+
 End Class

@@ -410,7 +410,7 @@ Partial Public Class FormChatSelection
         If ButtonJoin.Enabled Then ButtonJoin.PerformClick()
     End Sub
 
-    Private Sub ComboBoxFrequency_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ComboBoxFrequency.SelectedIndexChanged
+    Private Sub ComboBoxFrequency_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ComboBoxFrequency.SelectedIndexChanged, ComboBoxFrequency.TextChanged
         Dim frequency As String = "", description As String = ""
         ParseFrequencySelection(ComboBoxFrequency.Text, frequency, description)
         SelectedFrequency = frequency
