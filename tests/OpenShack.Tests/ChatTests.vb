@@ -53,6 +53,43 @@ Public Class ChatTests
         End Try
     End Function
 
+    ''' <summary>The keyed edges one operator sends reach the other in the room with their
+    ''' sequence numbers, types and lengths.</summary>
+    <Fact>
+    Public Async Function KeyedTimingsReachTheOtherOperatorInTheRoom() As Task
+        Dim server As New OpenShackBackend.BackendServer(0)
+        server.Start()
+        Dim savedSafety = ClassChatSafety.Current
+        Dim folder = Path.Combine(Path.GetTempPath(), "chat-keying-test-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        ClassChatSafety.Current = New ClassChatSafety(Path.Combine(folder, "safety.json"))
+        ClassChatSafety.Current.AcceptRules()
+        Dim url = $"http://127.0.0.1:{server.Port}"
+        Dim sender As New ChatService(url, "anon", "room:lobby")
+        Dim receiver As New ChatService(url, "anon", "room:lobby")
+        Try
+            Dim received As New TaskCompletionSource(Of List(Of ClassTiming))(TaskCreationOptions.RunContinuationsAsynchronously)
+            AddHandler receiver.OnTimingReceived, Sub(user, timings, seqStart) If user = "AA1AA" AndAlso seqStart = 7 Then received.TrySetResult(timings)
+            For Each session In {(receiver, "BB2BB"), (sender, "AA1AA")}
+                Await session.Item1.ConnectAsync()
+                Await session.Item1.JoinRoomAsync("Meeting Point", session.Item2)
+            Next
+            Dim keyed As New List(Of ClassTiming) From {
+                New ClassTiming With {.SequenceNumber = 7, .TimingType = 0, .TimingMicroSeconds = 180000},
+                New ClassTiming With {.SequenceNumber = 8, .TimingType = 1, .TimingMicroSeconds = 60000}}
+            Await sender.SendTimingsAsync(keyed)
+            Assert.True(Await Task.WhenAny(received.Task, Task.Delay(10000)) Is received.Task, "the keying did not arrive")
+            Assert.Equal({(7L, 0, 180000L), (8L, 1, 60000L)},
+                         received.Task.Result.Select(Function(t) (t.SequenceNumber, t.TimingType, t.TimingMicroSeconds)).ToArray())
+        Finally
+            sender.LeaveAsync().Wait(5000)
+            receiver.LeaveAsync().Wait(5000)
+            ClassChatSafety.Current = savedSafety
+            Directory.Delete(folder, True)
+            server.Stop()
+        End Try
+    End Function
+
     <Fact>
     Public Sub ChatPresenceSelfTest()
         SelfTestReport.AssertPassed(TestChatPresence.RunTests())

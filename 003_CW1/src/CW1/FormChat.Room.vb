@@ -41,15 +41,23 @@ Partial Public Class FormChat
     Private _safetyMenuRow As DataGridViewRow
     Private ReadOnly _symbolReceiveHeld As New Dictionary(Of String, SortedList(Of Long, ClassTiming))(StringComparer.OrdinalIgnoreCase)
 
-    ''' <summary>Hands the room's received keying to the window until it is stopped.</summary>
+    ''' <summary>Sends the operator's keyed edges to the room and hands the room's received
+    ''' keying to the window, until it is stopped.</summary>
     Private NotInheritable Class TimingTransport
         Private ReadOnly _chat As ChatService
         Private ReadOnly _handler As ChatService.OnTimingReceivedEventHandler
+        Private ReadOnly _stop As CancellationToken
 
-        Public Sub New(chat As ChatService, handler As ChatService.OnTimingReceivedEventHandler)
+        Public Sub New(chat As ChatService, handler As ChatService.OnTimingReceivedEventHandler, stopToken As CancellationToken)
             _chat = chat
             _handler = handler
+            _stop = stopToken
             AddHandler _chat.OnTimingReceived, _handler
+        End Sub
+
+        Public Sub Send(timings As List(Of ClassTiming))
+            If _stop.IsCancellationRequested Then Return
+            Dim unused = _chat.SendTimingsAsync(timings)
         End Sub
 
         Public Sub StopTransport()
@@ -69,7 +77,8 @@ Partial Public Class FormChat
         _symbolRenderer = New ClassMorseSymbolRenderer(True, Me)
         AddHandler _symbolRenderer.RowUpdated, AddressOf SymbolRenderer_RowUpdated
         AddHandler _symbolRenderer.RowDecodedUpdated, AddressOf SymbolRenderer_RowDecodedUpdated
-        _timingTransport = New TimingTransport(_chatService, AddressOf TimingTransport_TimingsReceived)
+        _timingSendCts = New CancellationTokenSource()
+        _timingTransport = New TimingTransport(_chatService, AddressOf TimingTransport_TimingsReceived, _timingSendCts.Token)
         _boxReceiveTimer.Start()
     End Sub
 
@@ -547,14 +556,16 @@ Partial Public Class FormChat
         HideDecodedHover()
     End Sub
 
-    ''' <summary>The Box's keying lines (TX:seq type µs) are the local operator's keying: they
-    ''' hold received Box audio and draw the own symbol row.</summary>
+    ''' <summary>The Box's keying lines (TX:seq type µs) are the local operator's keying: they go
+    ''' to the room, numbered in the window's own sequence, hold received Box audio and draw the
+    ''' own symbol row.</summary>
     Private Sub Decoder_BoxDiagnosticReceived(line As String)
         Dim match = System.Text.RegularExpressions.Regex.Match(If(line, ""), "^TX:\s*(\d+)\s+(\d+)\s+(\d+)")
         If Not match.Success Then Return
         _boxInputUntil = Date.UtcNow.AddSeconds(2)
-        Dim timing As New ClassTiming With {.SequenceNumber = CLng(match.Groups(1).Value), .TimingType = CInt(match.Groups(2).Value),
-            .TimingMicroSeconds = CLng(match.Groups(3).Value)}
+        Dim timing As New ClassTiming With {.SequenceNumber = Interlocked.Increment(_outgoingSequenceNumber) - 1,
+            .TimingType = CInt(match.Groups(2).Value), .TimingMicroSeconds = CLng(match.Groups(3).Value)}
+        If Not IsClosingChat Then _timingTransport?.Send(New List(Of ClassTiming) From {timing})
         If IsDisposed OrElse Not IsHandleCreated Then Return
         BeginInvoke(New Action(Sub() RenderLocalTimingSymbols(New List(Of ClassTiming) From {timing})))
     End Sub
