@@ -179,8 +179,8 @@ Public Class ClassArenaBand
     End Sub
 
     ''' <summary>Keys one over of a station: it transmits for the over's Morse duration.</summary>
-    Public Async Function PlayStation(station As ClassArenaBandStation, text As String) As Task
-        If station Is Nothing OrElse String.IsNullOrWhiteSpace(text) Then Return
+    Public Async Function PlayStation(station As ClassArenaBandStation, text As String) As Task(Of Boolean)
+        If station Is Nothing OrElse String.IsNullOrWhiteSpace(text) Then Return False
         station.KeySpans = MorseKeySpans(text, station.Persona.Wpm)
         station.OverStartedUtc = DateTime.UtcNow
         station.IsTransmitting = True
@@ -192,6 +192,7 @@ Public Class ClassArenaBand
             station.LastOverEndedUtc = DateTime.UtcNow
             RaiseTransmitting(station, text, False)
         End Try
+        Return True
     End Function
 
 #Region "Morse timing"

@@ -343,7 +343,7 @@ Partial Public Class ClassContestArenaEngine
         Dim BC As New ArenaBandContext() With {
             .Band = _qsoBand, .StyleId = _cfg.Style.Id, .Rnd = _rnd,
             .Log = AddressOf LogLine, .UserTransmitting = Function() QsoUserBusy,
-            .PlayStation = Function(st, body) _qsoBand.PlayStation(st, Me.DxText(body)),
+            .PlayStation = Function(st, body) PlaySpCqAsync(caller, Me.DxText(body)),
             .MayCq = Function(st) SpMayCq(caller),
             .StationLeft = Sub(st) SpStationLeft(st, caller)
         }
