@@ -38,6 +38,28 @@ Public Class ArenaEngineTests
         Return $"{passed} passed, {failed.Count} failed" & vbLf & String.Join(vbLf, failed)
     End Function
 
+    ''' <summary>VHF locator contests: the robot's participants table gives call, WWL, the
+    ''' cross-checked QSOs and the QSO list's id (a checklog without a list is left out), and the
+    ''' callers come from the biggest log near the user's locator, never from a small one.</summary>
+    <Fact>
+    Public Sub VhfPoolFromTheBiggestLogNearby()
+        Dim logs = ClassVhfLocatorService.ParseRobotParticipants(
+            "<table><tr><th>Call</th><th>WWL</th><th>Claimed QSOs</th><th>Cross checked QSOs</th><th>QSOs</th></tr>" &
+            "<tr><td>DR7Q</td><td>jn48eq</td><td>1251</td><td>1217</td><td><a href=""x?master_v_qsos_part_id=83796&y"">QSOs</a></td></tr>" &
+            "<tr><td>DL0XX</td><td>JO40AA</td><td>10</td><td></td><td></td></tr></table>")
+        Assert.Equal(1, logs.Count)
+        Assert.Equal("JN48EQ", logs(0).Locator)
+        Assert.Equal(1217, logs(0).Qsos)
+        Assert.Equal(83796, logs(0).PartId)
+        Dim pool As New List(Of ClassVhfLocatorService.RobotLog) From {
+            New ClassVhfLocatorService.RobotLog With {.Callsign = "DR7Q", .Locator = "JN48EQ", .Qsos = 1217},
+            New ClassVhfLocatorService.RobotLog With {.Callsign = "G9Q", .Locator = "JO01JA", .Qsos = 536},
+            New ClassVhfLocatorService.RobotLog With {.Callsign = "DL1SMALL", .Locator = "JN48WM", .Qsos = 150}}
+        Assert.Equal("DR7Q", ClassVhfLocatorService.ChooseLog(pool, "JN48WM").Callsign)
+        Assert.Equal("G9Q", ClassVhfLocatorService.ChooseLog(pool, "IO91WM").Callsign)
+        Assert.Null(ClassVhfLocatorService.ChooseLog(pool.Where(Function(l) l.Qsos < 200), "JN48WM"))
+    End Sub
+
     ''' <summary>An own transmission that takes its time on the air without a sound card.</summary>
     Private NotInheritable Class SilentRouter
         Inherits ClassQsoAudioRouter

@@ -149,10 +149,19 @@ Partial Public Class ClassContestArenaEngine
         Dim cfg = _cfg
         If cfg Is Nothing Then Return Nothing
         Dim level = If(cfg.Level, QsoLevelPreset.BuiltInLevels()(0))
-        Dim callsign As String = Nothing
-        Return ClassQsoContentGenerator.Instance.CreatePersona(cfg.Wpm, cfg.ToneHz, level, 0.5,
-            cfg.QsbEnabled, cfg.FlutterEnabled, _conditions IsNot Nothing, True, callsign, False,
+        ' A VHF locator contest draws its callers from the published pool, within 1000 km.
+        Dim vhf As ClassVhfLocatorService.VhfStation = Nothing
+        If cfg.Contest IsNot Nothing AndAlso cfg.Contest.Kind = ContestExchangeKind.VhfLocator Then
+            Dim inRange = ClassVhfLocatorService.Stations().Where(
+                Function(st) ClassMaidenhead.DistanceKm(cfg.MyLocator, st.Locator) >= 0 AndAlso
+                             ClassMaidenhead.DistanceKm(cfg.MyLocator, st.Locator) <= 1000.0).ToList()
+            If inRange.Count > 0 Then vhf = inRange(_rnd.Next(inRange.Count))
+        End If
+        Dim persona = ClassQsoContentGenerator.Instance.CreatePersona(cfg.Wpm, cfg.ToneHz, level, 0.5,
+            cfg.QsbEnabled, cfg.FlutterEnabled, _conditions IsNot Nothing, True, vhf?.Callsign, False,
             cfg.QsbEnabled AndAlso cfg.QsbHeavy, cfg.FlutterEnabled AndAlso cfg.FlutterHeavy, cfg.NoiseEnabled AndAlso cfg.NoiseHeavy)
+        If vhf IsNot Nothing Then persona.Locator = vhf.Locator
+        Return persona
     End Function
 
     ''' <summary>Decides once, at the given share, whether a factory's personas come from the UK.</summary>
