@@ -74,8 +74,9 @@ Public Class ArenaEngineTests
         End Function
     End Class
 
-    ''' <summary>A CQ WW run: the CQ brings a caller; a wrong call gets his call again; his call and
-    ''' the exchange go out, he answers with his zone, and TU logs the QSO, graded and scored.</summary>
+    ''' <summary>A CQ WW run: the CQ brings a caller; a wrong call gets his call again, a missing zone
+    ''' his NR?; his call and the exchange go out, he answers with his zone, TU logs the QSO, graded
+    ''' and scored; the logger's edit grades it again and its removal takes it off the score.</summary>
     <Fact>
     Public Async Function CqToLoggedScoredQso() As Task
         Dim contest = ClassContestDefinition.Builtin("cqww")
@@ -114,6 +115,14 @@ Public Class ArenaEngineTests
             Await engine.SendTuAndLogAsync(keys, New QsoEntryFieldsSnapshot With {.Callsign = callsign, .RstRcvd = "599", .OpName = zone})
             Assert.Equal(1, engine.QsoCount)
             Assert.True(engine.Score > 0, String.Join(vbLf, heard))
+            ' The logger edits the call to a busted one: the QSO is graded again; a row that is
+            ' not in the log is refused; removed, the QSO leaves the score.
+            Dim edited = engine.EditLoggedQso(0, New QsoEntryFieldsSnapshot With {.Callsign = wrong, .RstRcvd = "599", .OpName = zone})
+            Assert.False(edited.CallOk)
+            Assert.Equal(0, engine.CleanQsoCount)
+            Assert.Null(engine.EditLoggedQso(1, New QsoEntryFieldsSnapshot With {.Callsign = callsign}))
+            Assert.True(engine.RemoveLoggedQso(edited))
+            Assert.Equal(0, engine.QsoCount)
         Finally
             engine.StopSession()
         End Try

@@ -340,6 +340,30 @@ Public Class ClassContestScorer
         Return r
     End Function
 
+
+    ''' <summary>Takes a logged QSO out of the count; False when it was not counted.</summary>
+    Friend Function RemoveQso(entry As QsoLogEntry) As Boolean
+        SyncLock _lock
+            If Not _qsos.Remove(entry) Then Return False
+            RebuildWorkedLocked()
+        End SyncLock
+        Return True
+    End Function
+
+    ''' <summary>The dupe keys again after a counted QSO's call or band was edited.</summary>
+    Friend Sub Recount()
+        SyncLock _lock
+            RebuildWorkedLocked()
+        End SyncLock
+    End Sub
+
+    Private Sub RebuildWorkedLocked()
+        _worked.Clear()
+        For Each q In _qsos
+            _worked.Add(DupeKey(q.Callsign, q.BandMeters))
+        Next
+    End Sub
+
 End Class
 
 End Namespace
