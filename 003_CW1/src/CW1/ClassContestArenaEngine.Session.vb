@@ -9,6 +9,7 @@ Partial Public Class ClassContestArenaEngine
     Private _paddle As ClassOperatorKeyTrace
     ' When the logger last keyed through the Box (the paddle's echo is ignored then).
     Private _loggerKeyedUtc As DateTime = DateTime.MinValue
+    Private _externalKeying As Boolean
     ' The auto-log call the paddle overs build up (call, last action).
     Private _autoCall As String = ""
     Private _autoCallAction As String = ""
@@ -443,10 +444,33 @@ Partial Public Class ClassContestArenaEngine
         _autoCallAction = If(action, "")
     End Sub
 
-    ''' <summary>The logger keyed through the Box within the last second.</summary>
+    ''' <summary>While a logger keys through the Box, the Box's paddle echo of its text is not
+    ''' taken as an own over.</summary>
+    Public Property IgnorePaddleDuringExternalKeying As Boolean
+
+    ''' <summary>A logger keys (or stops keying): the own transmitter is held as for a keyed over.</summary>
+    Public Sub SetExternalKeying(active As Boolean)
+        _externalKeying = active
+        _loggerKeyedUtc = DateTime.UtcNow
+        _userKeyingActive = active
+        OwnTxSourceChanged()
+    End Sub
+
+    ''' <summary>A segment of the logger's keying, played as the own sidetone.</summary>
+    Public Sub PlayExternalKeySegment(keyDown As Boolean, durationMs As Double)
+        _router.PlayExternalOwnSegment(keyDown, durationMs)
+    End Sub
+
+    ''' <summary>The logger's keying ended: its sidetone stops.</summary>
+    Public Sub FlushExternalKeySound()
+        _router.FlushExternalOwnSound()
+    End Sub
+
+    ''' <summary>The logger keys now, or did so within the last second (its echo is ignored then).</summary>
     Private ReadOnly Property LoggerKeyedRecently As Boolean
         Get
-            Return (DateTime.UtcNow - _loggerKeyedUtc).TotalMilliseconds < 1000
+            Return IgnorePaddleDuringExternalKeying AndAlso
+                   (_externalKeying OrElse (DateTime.UtcNow - _loggerKeyedUtc).TotalMilliseconds < 1000)
         End Get
     End Property
 
