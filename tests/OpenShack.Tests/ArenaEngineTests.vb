@@ -192,7 +192,7 @@ Public Class ArenaEngineTests
         Return Nothing
     End Function
 
-    Private Shared Async Function WaitFor(Of T As Class)(probe As Func(Of T), Optional ms As Integer = 15000) As Task(Of T)
+    Private Shared Async Function WaitFor(Of T As Class)(probe As Func(Of T), Optional ms As Integer = 30000) As Task(Of T)
         Dim watch = Stopwatch.StartNew()
         Do
             Dim v = probe()

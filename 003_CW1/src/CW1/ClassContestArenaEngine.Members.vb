@@ -345,6 +345,8 @@ Partial Public Class ClassContestArenaEngine
         Try
             _pool?.StopAll()
             StopSpStation()
+            _bandAudio.StopAllStations()
+            _bandAudio.StopNoise()
         Catch ex As Exception
             LogDiagnostic("Stop failed: " & ex.Message)
         End Try
