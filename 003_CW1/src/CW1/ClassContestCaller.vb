@@ -5,11 +5,32 @@ Namespace CW1
 ''' the pile, its signal, and what has passed between it and the user in the current QSO.
 ''' </summary>
 Public Class ClassContestCaller
+    Implements IArenaSetHolder
 
     Public Sub New(persona As QsoPersona, op As ClassQsoSimOperator)
         Me.Persona = persona
         Me.Op = op
+        SetLease = ArenaSetLease.ClaimPending(persona, Me)
     End Sub
+
+    ''' <summary>The station set member this caller holds while it calls (Nothing outside a set).</summary>
+    Friend ReadOnly SetLease As ArenaSetLease
+
+    Private ReadOnly Property HeldSetLease As ArenaSetLease Implements IArenaSetHolder.SetLease
+        Get
+            Return SetLease
+        End Get
+    End Property
+
+    ''' <summary>A pile caller keeps its member until it is gone, whatever pile ends.</summary>
+    Friend Sub EndPile() Implements IArenaSetHolder.EndPile
+    End Sub
+
+    Friend ReadOnly Property HoldsSetMember As Boolean Implements IArenaSetHolder.HoldsSetMember
+        Get
+            Return State <> ContestCallerState.Gone
+        End Get
+    End Property
 
     Public ReadOnly Property Persona As QsoPersona
     Public ReadOnly Property Op As ClassQsoSimOperator
