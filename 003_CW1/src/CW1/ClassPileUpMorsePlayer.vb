@@ -280,9 +280,10 @@ Public Class ClassPileUpMorsePlayer
                 ' The chirp pulls the tone off by ChirpShiftHz at key-down and lets it settle.
                 Dim frequency = p.Frequency + If(envelope > 0, p.ChirpShiftHz * Math.Max(0, 1 - sinceKeyDown / _chirpFrames), 0)
                 _phase = (_phase + 2 * Math.PI * frequency / SampleRate) Mod (2 * Math.PI)
-                Dim humWave = Math.Sin(2 * Math.PI * p.HumMainsHz * t)
-                Dim tone = Math.Sin(_phase) * envelope * If(p.HumAsModulation, 1 - hum * (0.5 - 0.5 * humWave), 1.0)
-                Dim x = p.Amplitude * (tone + If(p.HumAsModulation, 0, hum * humWave * envelope))
+                ' A rectified supply hums at twice the mains frequency (100 Hz on 50 Hz mains).
+                Dim humWave = Math.Sin(2 * Math.PI * 2 * p.HumMainsHz * t)
+                Dim tone = Math.Sin(_phase) * envelope * If(p.HumAsModulation, 1 - 2 * hum * (1 - humWave), 1.0)
+                Dim x = p.Amplitude * (tone + If(p.HumAsModulation, 0, hum * humWave))
                 If p.FadingPercent > 0 Then x *= 1 - p.FadingPercent / 100.0 * (0.5 - 0.5 * Math.Cos(2 * Math.PI * fadingRate * t + _fadingPhase))
                 x *= FadeGain
                 If noise > 0 Then x += p.Amplitude * noise * (_rnd.NextDouble() * 2 - 1)
