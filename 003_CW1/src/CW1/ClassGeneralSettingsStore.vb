@@ -99,6 +99,20 @@ Public NotInheritable Class ClassGeneralSettingsStore
 
     Private Shared ReadOnly _sync As New Object()
 
+    ''' <summary>Settings kept under a name of their own, such as the TX texts ("Text" and
+    ''' "TrainingText" with the category); stored in the file under "Values".</summary>
+    Private Shared _values As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+
+    ''' <summary>The value kept under key, or Nothing.</summary>
+    Friend Shared Function GetValue(key As String) As Object
+        Dim value As Object = Nothing
+        Return If(_values.TryGetValue(key, value), value, Nothing)
+    End Function
+
+    Friend Shared Sub SetValue(key As String, value As Object)
+        _values(key) = value
+    End Sub
+
     Private Shared Function StoredProperties() As IEnumerable(Of PropertyInfo)
         Return GetType(ClassGeneralSettingsStore).GetProperties(BindingFlags.Public Or BindingFlags.Static).
             Where(Function(p) p.CanWrite AndAlso p.GetCustomAttribute(Of JsonIgnoreAttribute)() Is Nothing)
@@ -108,6 +122,12 @@ Public NotInheritable Class ClassGeneralSettingsStore
         Try
             If Not IO.File.Exists(FilePath) Then Return
             Dim data = JObject.Parse(IO.File.ReadAllText(FilePath))
+            Dim values = TryCast(data("Values"), JObject)
+            If values IsNot Nothing Then
+                For Each entry In values.Properties()
+                    _values(entry.Name) = entry.Value.ToObject(Of Object)()
+                Next
+            End If
             For Each p In StoredProperties()
                 Dim token = data(p.Name)
                 If token Is Nothing OrElse token.Type = JTokenType.Null Then Continue For
@@ -131,6 +151,7 @@ Public NotInheritable Class ClassGeneralSettingsStore
                     Dim value = p.GetValue(Nothing)
                     data(p.Name) = If(value Is Nothing, JValue.CreateNull(), JToken.FromObject(value))
                 Next
+                data("Values") = JObject.FromObject(_values)
                 IO.Directory.CreateDirectory(ClassAppDataPaths.GetRoot())
                 Dim tmp = FilePath & ".tmp"
                 IO.File.WriteAllText(tmp, data.ToString(Formatting.Indented))

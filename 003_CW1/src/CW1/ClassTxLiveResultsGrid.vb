@@ -103,7 +103,7 @@ Public Class ClassTxLiveResultsGrid
     Private Function Scale1(value As Single) As Integer
         ' CInt rounds to nearest with ties to even. At 144 DPI, Scale1(12) = 18; at 120 DPI,
         ' Scale1(5) = 6.
-        Return CInt(value * DeviceDpi / 96.0F)
+        Return CInt(value * DeviceDpiOf(Me) / 96.0F)
     End Function
 
     Private Function ReferenceFont() As Font
@@ -155,13 +155,13 @@ Public Class ClassTxLiveResultsGrid
     Private Sub EnsureLayout()
         ' Layouts are cached per client width and DPI. Setting _layouts to Nothing is the only
         ' other way to force a rebuild, so Results and DPI changes clear it.
-        If _layouts IsNot Nothing AndAlso _layoutWidth = ClientSize.Width AndAlso _layoutDpi = DeviceDpi Then Return
+        If _layouts IsNot Nothing AndAlso _layoutWidth = ClientSize.Width AndAlso _layoutDpi = DeviceDpiOf(Me) Then Return
         _layouts = New List(Of SentLayout)
         _groupEnds.Clear()
         _rowTops.Clear()
         _rowHeights.Clear()
         _layoutWidth = ClientSize.Width
-        _layoutDpi = DeviceDpi
+        _layoutDpi = DeviceDpiOf(Me)
         If _results Is Nothing Then Return
 
         Dim m = Metrics()

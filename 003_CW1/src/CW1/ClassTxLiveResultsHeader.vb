@@ -98,7 +98,7 @@ Public Class ClassTxLiveResultsHeader
     ''' Scales a 96-DPI design size to the current DPI. For example, 12 becomes 18 at 144 DPI.
     ''' </summary>
     Private Function Scale1(value As Single) As Integer
-        Return CInt(Math.Round(value * DeviceDpi / 96.0F))
+        Return CInt(Math.Round(value * DeviceDpiOf(Me) / 96.0F))
     End Function
 
     ''' <summary>

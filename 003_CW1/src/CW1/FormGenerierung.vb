@@ -9,6 +9,7 @@ Public Class FormGenerierung
 
     Friend Shared ReadOnly Categories As String() = {"Letters", "Figures", "Mixed"}
     Private Const GroupsPerText As Integer = 50
+    Private Const TrainingGroups As Integer = 10
 
     Friend ReadOnly CmbCategory As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Location = New Point(16, 56), .Width = 160}
     Friend ReadOnly BtnGenerate As New Button With {.Text = "Generate new", .Location = New Point(190, 54), .Width = 120}
@@ -34,32 +35,29 @@ Public Class FormGenerierung
         CmbCategory.SelectedIndex = 0
     End Sub
 
-    Friend Shared Function TextPath(category As String) As String
-        Return IO.Path.Combine(ClassAppDataPaths.GetRoot(), "Texts", "TX", category & ".txt")
-    End Function
-
     ''' <summary>The TX reference text of a category ("" when there is none).</summary>
     Friend Shared Function ReadText(category As String) As String
-        Dim path = TextPath(If(category, ""))
-        Return If(IO.File.Exists(path), IO.File.ReadAllText(path).Trim(), "")
+        Return If(CStr(ClassGeneralSettingsStore.GetValue("Text" & category)), "").Trim()
+    End Function
+
+    ''' <summary>The category's shorter warm-up text, keyed before a timed attempt.</summary>
+    Friend Shared Function ReadTrainingText(category As String) As String
+        Return If(CStr(ClassGeneralSettingsStore.GetValue("TrainingText" & category)), "").Trim()
     End Function
 
     Private Shared Sub Generate(category As String)
         If String.IsNullOrEmpty(category) Then Return
-        Dim path = TextPath(category)
-        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(path))
-        IO.File.WriteAllText(path, ClassTexts.GenerateGroups(ClassTxScoring.HstCharacterSet(category), GroupsPerText, New Random()))
+        Dim random As New Random()
+        ClassGeneralSettingsStore.SetValue("Text" & category, ClassTexts.GenerateGroups(ClassTxScoring.HstCharacterSet(category), GroupsPerText, random))
+        ClassGeneralSettingsStore.SetValue("TrainingText" & category, ClassTexts.GenerateGroups(ClassTxScoring.HstCharacterSet(category), TrainingGroups, random))
+        ClassGeneralSettingsStore.Save()
     End Sub
 
     ''' <summary>Generates the texts of the categories that have none yet.</summary>
     Public Sub LoadTextsFromSettingsAndGenerateIfNecessary()
-        Try
-            For Each category In Categories
-                If Not IO.File.Exists(TextPath(category)) Then Generate(category)
-            Next
-        Catch ex As IO.IOException
-        Catch ex As UnauthorizedAccessException
-        End Try
+        For Each category In Categories
+            If ReadText(category) = "" OrElse ReadTrainingText(category) = "" Then Generate(category)
+        Next
     End Sub
 
 End Class

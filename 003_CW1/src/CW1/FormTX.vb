@@ -13,6 +13,8 @@ Public Class FormTX
     Friend ReadOnly BtnImport As New Button With {.Text = "Import…", .Location = New Point(256, 50), .Width = 90}
     Friend ReadOnly BtnResultAnalysis As New Button With {.Text = "Analysis", .Location = New Point(356, 50), .Width = 90, .Enabled = False}
     Friend ReadOnly ChkShowLiveResults As New CheckBox With {.Text = "Show Live Results", .Location = New Point(460, 54), .AutoSize = True}
+    Friend ReadOnly BtnStop As New Button With {.Text = "Stop && Clear", .Location = New Point(400, 80), .Width = 110}
+    Friend ReadOnly BtnReference As New Button With {.Text = "Reference…", .Location = New Point(520, 80), .Width = 116}
     Friend ReadOnly LblRules As New Label With {.Location = New Point(16, 84), .AutoSize = True}
     Friend ReadOnly LblTime As New Label With {.Location = New Point(300, 84), .AutoSize = True}
     Friend ReadOnly TxtReference As New TextBox With {.Multiline = True, .ReadOnly = True, .Location = New Point(16, 108), .Size = New Size(620, 90), .Font = New Font(FontFamily.GenericMonospace, 12.0F)}
@@ -28,7 +30,37 @@ Public Class FormTX
     Private _attemptStartUtc As Date
     Private _durationSeconds As Integer = 60
     Private _shownAssessment As TxAssessment
-    Private TimeHasPassed As Boolean = True
+    ''' <summary>The attempt's time is over: its result is shown (or an attempt was imported) and
+    ''' keying is not taken until Stop &amp; Clear.</summary>
+    Private TimeHasPassed As Boolean
+    ''' <summary>The warm-up text is shown, no timed attempt.</summary>
+    Private JustShowTrainingText As Boolean = True
+    Private _competitionMode As Boolean
+    Private _finishedAttempt As TxFinishedAttempt
+    Friend referenceForm As FormReference
+
+    ''' <summary>The finished or imported attempt, kept so it can be assessed again under other rules.</summary>
+    Private Class TxFinishedAttempt
+        Public Reference As String = ""
+        Public Decoded As String = ""
+        Public Category As String = ""
+        Public DurationSeconds As Integer
+        Public Timings As New List(Of ClassTiming)
+        Public CharTimes As List(Of TimeSpan?)
+        Public Imported As Boolean
+    End Class
+
+    ''' <summary>The decoder window's part (FormTX.Decoder.vb): empties it for a new attempt.</summary>
+    Partial Private Sub ClearDecoder()
+    End Sub
+
+    ''' <summary>The decoder window's part: the timings keyed in the attempt.</summary>
+    Partial Private Sub CollectDecoderTimings(ByRef timings As List(Of ClassTiming))
+    End Sub
+
+    ''' <summary>The decoder window's part: shows an imported attempt in it.</summary>
+    Partial Private Sub ShowAttemptInDecoder(timings As List(Of ClassTiming), decoded As String)
+    End Sub
     Private LastDecodedText As String = ""
 
     Public Sub New()
@@ -39,12 +71,15 @@ Public Class FormTX
             label.ForeColor = ClassRemoteControlV2Theme.TextPrimary
         Next
         ChkShowLiveResults.ForeColor = ClassRemoteControlV2Theme.TextPrimary
-        Controls.AddRange(New Control() {CmbCategory, BtnStart, BtnImport, BtnResultAnalysis, ChkShowLiveResults, LblRules, LblTime,
+        _competitionMode = ClassGeneralSettingsStore.CompetitionModeEnabled
+        Controls.AddRange(New Control() {CmbCategory, BtnStart, BtnImport, BtnResultAnalysis, ChkShowLiveResults, BtnStop, BtnReference, LblRules, LblTime,
                                          TxtReference, TxtDecoded, LblScore, TxtRunComment, TxtHstQualityDetails})
         CmbCategory.Items.AddRange(FormGenerierung.Categories)
         CmbCategory.SelectedIndex = 0
-        AddHandler CmbCategory.SelectedIndexChanged, Sub() If TimeHasPassed Then TxtReference.Text = FormGenerierung.ReadText(CStr(CmbCategory.SelectedItem))
-        AddHandler BtnStart.Click, Sub() If TimeHasPassed Then StartAttempt() Else FinishAttempt()
+        AddHandler CmbCategory.SelectedIndexChanged, Sub() If Not _clock.Enabled AndAlso Not TimeHasPassed Then ShowTrainingText()
+        AddHandler BtnStart.Click, Sub() If _clock.Enabled Then FinishAttempt() Else StartAttempt()
+        AddHandler BtnStop.Click, AddressOf ButtonStop_Click
+        AddHandler BtnReference.Click, AddressOf BtnReference_Click
         AddHandler BtnImport.Click, AddressOf BtnImport_Click
         AddHandler BtnResultAnalysis.Click, Sub() Call New FormAlignment().ShowResult(_shownAssessment?.Comparison, LastDecodedText, _attemptReferenceText)
         AddHandler ChkShowLiveResults.CheckedChanged, Sub() ShowLiveResults()
@@ -59,7 +94,7 @@ Public Class FormTX
         ' Creating the generator writes the texts that are missing.
         Using generator As New FormGenerierung()
         End Using
-        TxtReference.Text = FormGenerierung.ReadText(CStr(CmbCategory.SelectedItem))
+        ShowTrainingText()
     End Sub
 
     Private Shared Function ResultsFolder() As String
@@ -70,11 +105,52 @@ Public Class FormTX
     Public Sub RefreshTxRules()
         _ruleset = If(ClassGeneralSettingsStore.TxIaruHstRules, TxRuleset.IaruHst, TxRuleset.GermanDtm)
         LblRules.Text = ClassTxScoring.Caption(_ruleset)
+        If TimeHasPassed Then ReassessFinishedAttempt()
+    End Sub
+
+    Private Sub ShowReference(text As String)
+        _attemptReferenceText = text
+        TxtReference.Text = text
+        If referenceForm IsNot Nothing AndAlso Not referenceForm.IsDisposed Then referenceForm.ReferenceText = text
+    End Sub
+
+    ''' <summary>The category's warm-up text, keyed and shown live without a timed attempt.</summary>
+    Private Sub ShowTrainingText()
+        JustShowTrainingText = True
+        ShowReference(FormGenerierung.ReadTrainingText(CStr(CmbCategory.SelectedItem)))
+        LastDecodedText = ""
+        TxtDecoded.Clear()
+        RefreshLiveResults()
+    End Sub
+
+    ''' <summary>Stop &amp; Clear: a timed attempt is stopped and scored; else the result or the
+    ''' warm-up is cleared and the warm-up text comes back, nothing scored.</summary>
+    Private Sub ButtonStop_Click(sender As Object, e As EventArgs)
+        If _clock.Enabled Then
+            FinishAttempt()
+            Return
+        End If
+        TimeHasPassed = False
+        _finishedAttempt = Nothing
+        _shownAssessment = Nothing
+        LblScore.Text = ""
+        BtnResultAnalysis.Enabled = False
+        ClearDecoder()
+        ShowTrainingText()
+    End Sub
+
+    Private Sub BtnReference_Click(sender As Object, e As EventArgs)
+        If referenceForm Is Nothing OrElse referenceForm.IsDisposed Then referenceForm = New FormReference()
+        referenceForm.ReferenceText = _attemptReferenceText
+        referenceForm.Show()
+        referenceForm.BringToFront()
     End Sub
 
     Private Sub StartAttempt()
-        _attemptReferenceText = FormGenerierung.ReadText(CStr(CmbCategory.SelectedItem))
-        TxtReference.Text = _attemptReferenceText
+        ShowReference(FormGenerierung.ReadText(CStr(CmbCategory.SelectedItem)))
+        JustShowTrainingText = False
+        _finishedAttempt = Nothing
+        ClearDecoder()
         _durationSeconds = ClassTxScoring.DurationSeconds(_ruleset, ClassGeneralSettingsStore.RecordingTimeSeconds)
         LastDecodedText = ""
         TxtDecoded.Clear()
@@ -85,7 +161,7 @@ Public Class FormTX
         _attemptStartUtc = Date.UtcNow
         BtnStart.Text = "Stop"
         _clock.Start()
-        UpdateLiveResults(False)
+        RefreshLiveResults()
     End Sub
 
     Private Sub Clock_Tick(sender As Object, e As EventArgs) Handles _clock.Tick
@@ -100,13 +176,23 @@ Public Class FormTX
         If TimeHasPassed Then Return
         LastDecodedText = If(decodedText, "")
         TxtDecoded.Text = LastDecodedText
-        UpdateLiveResults(False)
+        RefreshLiveResults()
+    End Sub
+
+    ''' <summary>Shows the attempt in Live Results: in competition mode only once the run is over.</summary>
+    Private Sub RefreshLiveResults()
+        If _liveResults Is Nothing OrElse _liveResults.IsDisposed Then Return
+        If _competitionMode AndAlso Not JustShowTrainingText AndAlso Not TimeHasPassed Then
+            _liveResults.ShowWaiting("Competition: the result is shown when the run is over.")
+        Else
+            UpdateLiveResults(TimeHasPassed AndAlso _shownAssessment IsNot Nothing)
+        End If
     End Sub
 
     Private Sub UpdateLiveResults(isFinal As Boolean)
         If _liveResults Is Nothing OrElse _liveResults.IsDisposed OrElse _attemptReferenceText.Length = 0 Then Return
         Dim assessment = If(isFinal, _shownAssessment, ClassTxScoring.Assess(_attemptReferenceText, LastDecodedText, _ruleset, _durationSeconds))
-        _liveResults.ShowResults(TxLiveResults.Build(_attemptReferenceText, LastDecodedText, assessment, Nothing, isFinal))
+        _liveResults.ShowResults(TxLiveResults.Build(_attemptReferenceText, LastDecodedText, assessment, If(isFinal, _finishedAttempt?.CharTimes, Nothing), isFinal))
     End Sub
 
     Private Sub ShowLiveResults()
@@ -116,11 +202,14 @@ Public Class FormTX
         End If
         If _liveResults Is Nothing OrElse _liveResults.IsDisposed Then
             _liveResults = New FormTxLiveResults()
-            AddHandler _liveResults.FormClosed, Sub() ChkShowLiveResults.Checked = False
+            AddHandler _liveResults.FormClosed, Sub()
+                                                    _liveResults = Nothing
+                                                    ChkShowLiveResults.Checked = False
+                                                End Sub
         End If
         _liveResults.Show()
         If _attemptReferenceText.Length = 0 Then _attemptReferenceText = TxtReference.Text
-        UpdateLiveResults(TimeHasPassed AndAlso _shownAssessment IsNot Nothing)
+        RefreshLiveResults()
     End Sub
 
     ''' <summary>Ends the attempt: assessed by its rules, shown and saved as a result file.</summary>
@@ -129,16 +218,20 @@ Public Class FormTX
         If TimeHasPassed Then Return
         TimeHasPassed = True
         BtnStart.Text = "Start"
-        ShowAssessment(ClassTxScoring.Assess(_attemptReferenceText, LastDecodedText, _ruleset, _durationSeconds))
+        Dim timings As New List(Of ClassTiming)
+        CollectDecoderTimings(timings)
+        _finishedAttempt = New TxFinishedAttempt With {.Reference = _attemptReferenceText, .Decoded = LastDecodedText,
+            .Category = CStr(CmbCategory.SelectedItem), .DurationSeconds = _durationSeconds, .Timings = timings}
+        ShowAssessment(ClassTxScoring.Assess(_attemptReferenceText, LastDecodedText, _ruleset, _durationSeconds, timings))
         Try
             IO.Directory.CreateDirectory(ResultsFolder())
             Dim path = IO.Path.Combine(ResultsFolder(), $"TX {Date.Now:yyyy-MM-dd HHmmss}.txt")
             IO.File.WriteAllText(path, ClassResultExporter.BuildTxResultText(Date.Now, "", "1", CStr(CmbCategory.SelectedItem),
                 _attemptReferenceText, LastDecodedText, _shownAssessment.Comparison, _shownAssessment.DtmScore, _durationSeconds,
-                New List(Of ClassTiming), False, _shownAssessment, TxtRunComment.Text, TxtHstQualityDetails.Text, Nothing))
+                timings, False, _shownAssessment, TxtRunComment.Text, TxtHstQualityDetails.Text, Nothing))
             _savedResultFile = path
             ClassTxResultOverview.Record(ResultsFolder(), ClassTxResultOverview.CreateEntry(Date.Now, "", "1", CStr(CmbCategory.SelectedItem),
-                _shownAssessment.Comparison, _shownAssessment.DtmScore, _durationSeconds, New List(Of ClassTiming), False,
+                _shownAssessment.Comparison, _shownAssessment.DtmScore, _durationSeconds, timings, False,
                 _shownAssessment, TxtRunComment.Text, path))
         Catch ex As IO.IOException
         Catch ex As UnauthorizedAccessException
@@ -154,7 +247,16 @@ Public Class FormTX
             $"Score {assessment.DtmScore:0} · {assessment.Comparison.Errors} errors")
         TxtHstQualityDetails.Text = ClassTxScoring.MeasurementDetails(assessment, CStr(CmbCategory.SelectedItem))
         BtnResultAnalysis.Enabled = True
-        UpdateLiveResults(True)
+        RefreshLiveResults()
+    End Sub
+
+    ''' <summary>Assesses the finished or imported attempt again under the rules now set; an
+    ''' imported attempt's file stays as it was saved.</summary>
+    Private Sub ReassessFinishedAttempt()
+        Dim attempt = _finishedAttempt
+        If attempt Is Nothing Then Return
+        ShowAssessment(ClassTxScoring.Assess(attempt.Reference, attempt.Decoded, _ruleset, attempt.DurationSeconds, attempt.Timings))
+        If attempt.Imported Then LblScore.Text &= " · imported, file unchanged"
     End Sub
 
     ''' <summary>Shows a saved attempt again as finished, assessed under the rules it was saved in.</summary>
@@ -163,8 +265,11 @@ Public Class FormTX
         _clock.Stop()
         TimeHasPassed = True
         BtnStart.Text = "Start"
-        _attemptReferenceText = attempt.Reference
-        TxtReference.Text = attempt.Reference
+        JustShowTrainingText = False
+        ShowReference(attempt.Reference)
+        _finishedAttempt = New TxFinishedAttempt With {.Reference = attempt.Reference, .Decoded = attempt.Decoded, .Category = attempt.Category,
+            .DurationSeconds = attempt.DurationSeconds, .Timings = attempt.Timings, .CharTimes = attempt.CharTimes, .Imported = True}
+        ShowAttemptInDecoder(attempt.Timings, attempt.Decoded)
         LastDecodedText = attempt.Decoded
         TxtDecoded.Text = attempt.Decoded
         TxtRunComment.Text = attempt.Comment

@@ -118,11 +118,12 @@ Partial Public Class FormTxLiveResults
 
 #Region "DPI awareness"
 
-    ''' <summary>Re-fits the sizes to the fonts after a DPI change.</summary>
-    Protected Overrides Sub OnDpiChanged(e As DpiChangedEventArgs)
+    ''' <summary>Re-fits the sizes to the fonts after a DPI change (WM_DPICHANGED; Mono's forms
+    ''' have no OnDpiChanged).</summary>
+    Protected Overrides Sub WndProc(ByRef m As Message)
         ' The base runs first so the fonts are already rescaled when sizes are fitted to them.
-        MyBase.OnDpiChanged(e)
-        FitToFonts()
+        MyBase.WndProc(m)
+        If m.Msg = &H2E0 Then FitToFonts()
     End Sub
 
 #End Region
@@ -234,7 +235,7 @@ Partial Public Class FormTxLiveResults
         If line Is Nothing Then Return
         ' Fixed offsets are in 96-DPI pixels. Example: the 76 px text column becomes 114 px at 144
         ' DPI.
-        Dim dpiFactor As Single = DeviceDpi / 96.0F
+        Dim dpiFactor As Single = DeviceDpiOf(Me) / 96.0F
         Using monoFont As New Font("Consolas", 9.0F),
               sourceFont As New Font(LstEvents.Font, FontStyle.Strikeout)
             Dim textHeight As Integer = TextRenderer.MeasureText(e.Graphics, "Ag", LstEvents.Font).Height
@@ -259,7 +260,7 @@ Partial Public Class FormTxLiveResults
     Private Sub PnlLegend_Paint(sender As Object, e As PaintEventArgs) Handles PnlLegend.Paint
         Dim g As Graphics = e.Graphics
         g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
-        Dim dpiFactor As Single = DeviceDpi / 96.0F
+        Dim dpiFactor As Single = DeviceDpiOf(Me) / 96.0F
         Dim well As Rectangle = New Rectangle(CInt(12 * dpiFactor), CInt(4 * dpiFactor),
             PnlLegend.Width - CInt(24 * dpiFactor), PnlLegend.Height - CInt(10 * dpiFactor))
         ClassTxLiveResultsPalette.DrawWell(g, well, CInt(6 * dpiFactor), Nothing)

@@ -195,6 +195,25 @@ Public Module ModuleNet48
         table.Add(key, value)
     End Sub
 
+    Private _deviceDpiMissing As Boolean
+
+    ''' <summary>Control.DeviceDpi, which Mono's forms lack; they draw at 96 DPI.</summary>
+    Public Function DeviceDpiOf(control As Control) As Integer
+        If Not _deviceDpiMissing Then
+            Try
+                Return ReadDeviceDpi(control)
+            Catch ex As MissingMethodException
+                _deviceDpiMissing = True
+            End Try
+        End If
+        Return 96
+    End Function
+
+    <MethodImpl(MethodImplOptions.NoInlining)>
+    Private Function ReadDeviceDpi(control As Control) As Integer
+        Return control.DeviceDpi
+    End Function
+
 End Module
 
 End Namespace

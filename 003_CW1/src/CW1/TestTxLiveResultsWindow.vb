@@ -412,7 +412,7 @@ Namespace CW1
                           ' TicksPerMicrosecond is 10, so 20000 µs adds 200000 ticks, 20 ms;
                           ' TimeStamp holds the elapsed time at the end of the element, not its
                           ' start.
-                          elapsed += TimeSpan.FromTicks(element.TimingMicroSeconds * TimeSpan.TicksPerMicrosecond)
+                          elapsed += TimeSpan.FromTicks(element.TimingMicroSeconds * (TimeSpan.TicksPerMillisecond \ 1000))
                           element.TimeStamp = elapsed
                           element.Checked = True
                           timings.Add(element)
