@@ -183,7 +183,7 @@ Public Class ClassRxGroupsSheet
     Private ReadOnly Property DpiScale As Single
         Get
             ' The scale never drops below 1, so the layout never shrinks under its 96-DPI size.
-            Return Math.Max(1.0F, DeviceDpi / 96.0F)
+            Return Math.Max(1.0F, DeviceDpiOf(Me) / 96.0F)
         End Get
     End Property
 
@@ -194,12 +194,12 @@ Public Class ClassRxGroupsSheet
     Private Sub EnsureFonts()
         ' The fonts are sized in pixels and scaled by hand, so they must be rebuilt whenever the
         ' DPI changes.
-        If _cellFont Is Nothing OrElse _fontDpi <> DeviceDpi Then
+        If _cellFont Is Nothing OrElse _fontDpi <> DeviceDpiOf(Me) Then
             _cellFont?.Dispose()
             _smallFont?.Dispose()
             _cellFont = New Font("Consolas", 19 * DpiScale, FontStyle.Regular, GraphicsUnit.Pixel)
             _smallFont = New Font("Consolas", 11 * DpiScale, FontStyle.Regular, GraphicsUnit.Pixel)
-            _fontDpi = DeviceDpi
+            _fontDpi = DeviceDpiOf(Me)
         End If
     End Sub
 
