@@ -262,6 +262,11 @@ Partial Public Class FormRufzXPTX
 #Region "Controls"
 
     Private Sub ButtonStart_Click(sender As Object, e As EventArgs) Handles ButtonStart.Click
+        BeginRun()
+    End Sub
+
+    ''' <summary>Starts a run from the Start button, Enter (Classic) or a keyed 'VVV=' (TX!).</summary>
+    Private Sub BeginRun()
         If IsRunning Then Exit Sub
         _startButtonText = ButtonStart.Text
         SaveRunSettings()
@@ -287,7 +292,7 @@ Partial Public Class FormRufzXPTX
         If Not _useKeyboardInput OrElse e.KeyCode <> Keys.Enter Then Exit Sub
         e.SuppressKeyPress = True
         If Not IsRunning Then
-            ButtonStart.PerformClick()
+            BeginRun()
         ElseIf CurrentState = GameState.WaitingForInput Then
             CheckAnswer(TextBoxDecoded.Text)
         End If
@@ -340,7 +345,7 @@ Partial Public Class FormRufzXPTX
         If Not IsRunning Then
             If keyed.EndsWith("VVV=") Then
                 _decodingForm.ClearData(False)
-                ButtonStart.PerformClick()
+                BeginRun()
             End If
             Exit Sub
         End If
