@@ -2,7 +2,7 @@
 # Stand-in licence server (the real one can't be had): listens on 127.0.0.1:${PORT:-8477} and
 # answers every POST /activate, /deactivate and /refresh with a refusal and no licence, the way
 # the real server answers an unknown code or machine. It never grants a licence.
-# Point the app at it with LicenseServerUrl in %LOCALAPPDATA%/OpenShack/backend-profile.json and
+# Point the app at it with LicenseServerUrl in %LOCALAPPDATA%/OpenShack/backend-override.json and
 # "UseCustomServers": true in settings.json. Needs Debian's socat.
 # usage: stubs/license-server/server.sh [port]
 set -euo pipefail

@@ -31,7 +31,16 @@ Public Class SettingsTests
             File.WriteAllText(profilePath, "{""LicenseServerUrl"":""http://127.0.0.1:" & port & "/""}")
             ClassGeneralSettingsStore.UseCustomServers = True
             ClassBackendProfileProvider.InvalidateCache()
-            Threading.Thread.Sleep(500)
+            ' The stand-in takes a moment to listen; wait until it accepts (at most 5 s).
+            For attempt = 1 To 50
+                Try
+                    Using probe As New TcpClient("127.0.0.1", port)
+                    End Using
+                    Exit For
+                Catch ex As SocketException
+                    Threading.Thread.Sleep(100)
+                End Try
+            Next
             Dim lic = ClassLicenseService.Instance
 
             Dim result = Await lic.ActivateAsync("CW-ABCD-EFGH-IJKL")
@@ -56,28 +65,37 @@ Public Class SettingsTests
     End Function
 
     ''' <summary>
-    ''' A saved setting is there again after a restart (the store's type initializer runs anew); a
-    ''' value of the wrong type in the file costs only that setting.
+    ''' A value changed in the Settings window and applied is there again after a restart (the
+    ''' store's type initializer runs anew); a value of the wrong type in the file costs only that
+    ''' setting.
     ''' </summary>
     <Fact>
-    Public Sub SavedSettingSurvivesRestart()
+    Public Sub SettingsWindowValueSurvivesRestart()
         Dim path = ClassGeneralSettingsStore.FilePath
+        Dim themePath = IO.Path.Combine(ClassAppDataPaths.GetRoot(), "RemoteControlV2Theme.json")
         Dim saved As String = If(File.Exists(path), File.ReadAllText(path), Nothing)
+        Dim savedTheme As String = If(File.Exists(themePath), File.ReadAllText(themePath), Nothing)
         Dim restart As Action = Sub() GetType(ClassGeneralSettingsStore).TypeInitializer.Invoke(Nothing, Nothing)
         Try
-            ClassGeneralSettingsStore.RecordingTimeSeconds = 77
-            ClassGeneralSettingsStore.ChatCallsign = "N0CALL"
-            ClassGeneralSettingsStore.Save()
+            File.WriteAllText(path, "{""TxIaruHstRules"":false}")
             restart()
-            Assert.Equal(77, ClassGeneralSettingsStore.RecordingTimeSeconds)
-            Assert.Equal("N0CALL", ClassGeneralSettingsStore.ChatCallsign)
+            Using settings As New FormSettings()
+                settings.Show()
+                settings.radTxIaruHstRules.Checked = True
+                settings.TxtApiModel.Text = "test-model"
+                settings.BtnApply.PerformClick()
+            End Using
+            restart()
+            Assert.True(ClassGeneralSettingsStore.TxIaruHstRules)
+            Assert.Equal("test-model", ClassGeneralSettingsStore.ChatModel)
 
-            File.WriteAllText(path, "{""RecordingTimeSeconds"":""soon"",""ChatCallsign"":""N1CALL""}")
+            File.WriteAllText(path, "{""RecordingTimeSeconds"":""soon"",""ChatModel"":""other""}")
             restart()
             Assert.Equal(60, ClassGeneralSettingsStore.RecordingTimeSeconds)
-            Assert.Equal("N1CALL", ClassGeneralSettingsStore.ChatCallsign)
+            Assert.Equal("other", ClassGeneralSettingsStore.ChatModel)
         Finally
             If saved Is Nothing Then File.Delete(path) Else File.WriteAllText(path, saved)
+            If savedTheme Is Nothing Then File.Delete(themePath) Else File.WriteAllText(themePath, savedTheme)
             restart()
         End Try
     End Sub

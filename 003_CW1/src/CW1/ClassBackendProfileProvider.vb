@@ -5,7 +5,7 @@ Namespace CW1
 ''' Where the app's online services live. The built-in profile names no server, so every online
 ''' feature reports its server as unreachable; with the Custom servers setting on
 ''' (ClassGeneralSettingsStore.UseCustomServers), the profile is read from
-''' %LOCALAPPDATA%\OpenShack\backend-profile.json, whose keys are the property names of
+''' %LOCALAPPDATA%\OpenShack\backend-override.json, whose keys are the property names of
 ''' ClassBackendProfile. The result is cached until InvalidateCache.
 ''' </summary>
 Public Class ClassBackendProfileProvider
@@ -31,7 +31,7 @@ Public Class ClassBackendProfileProvider
     Private Shared _cached As ClassBackendProfile
 
     Public Shared Function GetUserOverrideProfilePath() As String
-        Return IO.Path.Combine(ClassAppDataPaths.GetRoot(), "backend-profile.json")
+        Return IO.Path.Combine(ClassAppDataPaths.GetRoot(), "backend-override.json")
     End Function
 
     Public Shared Sub InvalidateCache()
