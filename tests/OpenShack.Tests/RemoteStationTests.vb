@@ -107,7 +107,11 @@ Public Class RemoteStationTests
                                                               End Try
                                                               driver.Close()
                                                           End Sub
-                                 Application.Run(driver)
+                                 Try
+                                     Application.Run(driver)
+                                 Catch ex As Exception
+                                     result = ex.ToString()
+                                 End Try
                              End Sub)
         ui.SetApartmentState(ApartmentState.STA)
         ui.Start()
