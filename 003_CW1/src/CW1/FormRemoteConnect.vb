@@ -39,6 +39,7 @@ Partial Public Class FormRemoteConnect
     Friend WithEvents btnConnect As ClassRemoteControlV2RigButton
     Friend WithEvents lblOpConnectSection As Label
     Friend WithEvents lblOpRemoteNote As Label
+    Private ReadOnly lblAudioLoss As New Label() With {.Location = New Point(16, 258), .Size = New Size(520, 40)}
     Private ReadOnly txtLog As New TextBox()
     Private WithEvents _rigPollTimer As New Timer() With {.Interval = 1000}
 
@@ -87,7 +88,7 @@ Partial Public Class FormRemoteConnect
         tabOperation.Controls.AddRange({lblInstanceRole, cmbInstanceRole,
             New Label() With {.Text = "Station ID", .Location = New Point(16, 54), .AutoSize = True}, txtStationId,
             New Label() With {.Text = "Secret", .Location = New Point(16, 88), .AutoSize = True}, txtSecret,
-            btnConnect, lblOpConnectSection, lblOpRemoteNote})
+            btnConnect, lblOpConnectSection, lblOpRemoteNote, lblAudioLoss})
         txtLog.Multiline = True
         txtLog.ReadOnly = True
         txtLog.ScrollBars = ScrollBars.Vertical
@@ -337,6 +338,9 @@ Partial Public Class FormRemoteConnect
     End Sub
 
     Private Sub RigPollTimer_Tick(sender As Object, e As EventArgs) Handles _rigPollTimer.Tick
+        Dim stats = _session?.AudioLossStats
+        lblAudioLoss.Text = AudioLossCardTitle(False) & ": " &
+            FormatAudioLossCard(If(stats Is Nothing, CType(Nothing, ClassRemoteAudioLossStats.Snapshot?), stats.GetSnapshot()), Nothing).Item1
         If _session Is Nothing OrElse (Not IsHostRole AndAlso Not _session.IsOneToOneEstablished) Then Return
         _rigHub.SendCommand(RigConsumer, Encoding.ASCII.GetBytes("f" & vbLf))
     End Sub
