@@ -47,9 +47,9 @@ Public Class RemoteStationTests
         End Try
     End Sub
 
-    ''' <summary>A host and an operator meet over the backend stand-in and the SIPSorcery stand-in; CAT bytes reach the operator.</summary>
+    ''' <summary>A host and an operator meet over the backend stand-in and the SIPSorcery stand-in; CAT bytes and audio packets reach the operator.</summary>
     <Fact>
-    Public Async Function HostAndOperatorConnectAndExchangeCatBytes() As Task
+    Public Async Function HostAndOperatorExchangeCatBytesAndAudio() As Task
         Dim server As New OpenShackBackend.BackendServer(0)
         server.Start()
         Dim url = $"http://127.0.0.1:{server.Port}"
@@ -81,6 +81,21 @@ Public Class RemoteStationTests
             Assert.True(done Is received.Task, "No CAT bytes arrived." & vbLf & log.ToString())
             Assert.Equal("FA00007025000;", received.Task.Result)
             Assert.True(op.IsOneToOneEstablished)
+            ' 20 ms frames of a 600 Hz tone go out as Opus in RTP; the operator decodes and counts them.
+            Dim heard = 0
+            AddHandler op.InboundAudioReceived, Sub(pcm, count, rate, channels) Interlocked.Increment(heard)
+            Dim frame(1919) As Byte
+            For i = 0 To 959
+                Dim v = CShort(8000 * Math.Sin(2 * Math.PI * 600 * i / 48000))
+                frame(2 * i) = CByte(v And &HFF) : frame(2 * i + 1) = CByte((v >> 8) And &HFF)
+            Next
+            For i = 1 To 25
+                host.SendAudioFrame(frame, 48000, 1)
+                Await Task.Delay(20)
+            Next
+            Await Task.Delay(500)
+            Assert.True(op.AudioLossStats.GetSnapshot().Received >= 20, "audio packets counted: " & op.AudioLossStats.GetSnapshot().Received)
+            Assert.True(heard >= 20, "audio frames decoded: " & heard)
         Finally
             op.DisconnectAsync().Wait(3000)
             host.DisconnectAsync().Wait(3000)
