@@ -24,6 +24,7 @@ Public Class ClassRemoteSignalingClient
     Public Event IceCandidateReceived(message As ClassRemoteSignalingMessage)
     Public Event LogRequestReceived(message As ClassRemoteSignalingMessage)
     Public Event PresenceReceived(message As ClassRemoteSignalingMessage)
+    Public Event AuxDevReceived(message As ClassRemoteSignalingMessage)
 
     ''' <summary>Posts one JSON message on a channel (channel name, JSON); Nothing while no backend is reachable.</summary>
     Public Property Publisher As Func(Of String, String, Task)
@@ -98,6 +99,10 @@ Public Class ClassRemoteSignalingClient
     ''' <summary>The host also listens on its guest channel; posting needs nothing more here.</summary>
     Public Function EnsureGuestChannelAsync() As Task
         Return Task.CompletedTask
+    End Function
+
+    Public Function SendAuxDevAsync(payload As String, sessionToken As String, seq As Integer) As Task
+        Return PostAsync(New ClassRemoteSignalingMessage With {.Kind = "auxdev", .AuxDevPayload = payload, .SessionToken = sessionToken, .Seq = seq})
     End Function
 
     ''' <summary>Presence: joins the channel and posts this end's presence record on it.</summary>
@@ -199,6 +204,7 @@ Public Class ClassRemoteSignalingClient
                     Case "ice" : RaiseEvent IceCandidateReceived(message)
                     Case "logreq" : RaiseEvent LogRequestReceived(message)
                     Case "presence" : RaiseEvent PresenceReceived(message)
+                    Case "auxdev" : RaiseEvent AuxDevReceived(message)
                 End Select
             End While
         End While

@@ -30,6 +30,7 @@ Partial Public Class ClassRemoteWebRtcSession
     Public Event HostNoResponseDetected As HostNoResponseDetectedEventHandler
     Public Event DiagnosticLogged As DiagnosticLoggedEventHandler
     Public Event IceServersPrepared As IceServersPreparedEventHandler
+    Public Event AuxDevMessageReceived As AuxDevMessageReceivedEventHandler
     Public Event OutboundAudioTapped As OutboundAudioTappedEventHandler
 
     Private Const RelayHoldOffMs As Integer = 1500
@@ -169,6 +170,7 @@ Partial Public Class ClassRemoteWebRtcSession
         AddHandler _signaling.OfferReceived, AddressOf Signaling_OfferReceived
         AddHandler _signaling.AnswerReceived, AddressOf Signaling_AnswerReceived
         AddHandler _signaling.IceCandidateReceived, AddressOf Signaling_IceCandidateReceived
+        AddHandler _signaling.AuxDevReceived, Sub(m) If IsMessageInSession(m, "AuxDev") Then RaiseEvent AuxDevMessageReceived(m)
         AddHandler _signaling.LogRequestReceived, Sub(m) If IsMessageInSession(m, "LogRequest") Then RaiseEvent PartnerLogsRequested()
     End Sub
 
@@ -213,7 +215,7 @@ Partial Public Class ClassRemoteWebRtcSession
     ''' <summary>Relay candidates are dropped, so only a direct path can connect.</summary>
     Public Property ForceP2p As Boolean
 
-    Private ReadOnly Property IsGuestSession As Boolean
+    Public ReadOnly Property IsGuestSession As Boolean
         Get
             Return String.Equals(_activeLane, "guest", StringComparison.Ordinal)
         End Get
@@ -318,9 +320,11 @@ Partial Public Class ClassRemoteWebRtcSession
         held?.Dispose()
     End Sub
 
+    Private Shared _cryptoPreflightDone As Integer
+
+    ''' <summary>The first session of the process warms the random source that STUN transaction ids draw on.</summary>
     Private Sub StartCryptoPreflightOnce()
-        ' The stand-in transport has no DTLS handshake to warm up; the session token generator is.
-        Interlocked.CompareExchange(_logBundleSlotBusy, 0, 0)
+        If Interlocked.Exchange(_cryptoPreflightDone, 1) = 0 Then Task.Run(Sub() RandomBytes(16))
     End Sub
 
     Private Function IsPeerTransportDemonstrablyAlive() As Boolean
@@ -543,7 +547,12 @@ Partial Public Class ClassRemoteWebRtcSession
 
     Private Sub UpdateRouteStatusFromIceState(state As RTCIceConnectionState)
         If state = RTCIceConnectionState.connected Then
-            _isCurrentRouteRelay = _localRelayCandidateSeen AndAlso _remoteRelayCandidateSeen AndAlso Not ForceP2p AndAlso False
+            ' The route goes through a relay when one side offered nothing but relay candidates.
+            SyncLock _trickledCandidatesLock
+                _isCurrentRouteRelay = Not ForceP2p AndAlso
+                    ((_trickledLocalCandidates.Count > 0 AndAlso _trickledLocalCandidates.All(AddressOf ContainsRelayCandidate)) OrElse
+                     (_trickledRemoteCandidates.Count > 0 AndAlso _trickledRemoteCandidates.All(AddressOf ContainsRelayCandidate)))
+            End SyncLock
             RaiseEvent RouteStatusChanged(If(_isCurrentRouteRelay, "relay", "P2P direct"))
         ElseIf state = RTCIceConnectionState.failed OrElse state = RTCIceConnectionState.disconnected Then
             RaiseEvent RouteStatusChanged("no route")
@@ -762,10 +771,10 @@ Partial Public Class ClassRemoteWebRtcSession
         If _rigProxyDataChannel IsNot Nothing AndAlso _rigProxyDataChannel.readyState = RTCDataChannelState.open Then FlushPendingRigPayloadsAsync()
     End Sub
 
-    ''' <summary>Aux-device payloads go on the CAT channel, marked so the far end can tell them from CAT bytes.</summary>
+    ''' <summary>Aux-device commands and states ("AMP_2:CMD:ON") go to the session's peer over signaling.</summary>
     Public Function SendAuxDevAsync(payload As String) As Task Implements IAuxDevCommandSink.SendAuxDevAsync
-        TrySend(_dl2ccDataChannel, Encoding.UTF8.GetBytes("aux:" & payload))
-        Return Task.CompletedTask
+        If String.IsNullOrWhiteSpace(_sessionToken) Then Return Task.CompletedTask
+        Return _signaling.SendAuxDevAsync(payload, _sessionToken, NextSeq())
     End Function
 
 #End Region

@@ -46,6 +46,8 @@ Partial Public Class FormRemoteConnect
     Private _session As ClassRemoteWebRtcSession
     Private _panel As FormRemoteControlV2
     Private _wavelogTap As ClassHostRigFrequencyTap
+    Private _auxHub As ClassRemoteAuxDeviceHub
+    Private ReadOnly _auxWindows As New Dictionary(Of String, Form)(StringComparer.OrdinalIgnoreCase)
     Private _wavelogGateway As ClassRemoteConnectWavelogGateway
     Private _backend As ClassRemoteSignalingBackend
     Private ReadOnly _rigHub As New ClassRigctldCommandHub()
@@ -224,7 +226,12 @@ Partial Public Class FormRemoteConnect
             Return
         End If
         SetStatus(If(host, "Station published — waiting for an operator.", "Connected to the signaling backend — waiting for the station."))
-        If host Then Await ConnectHostRigAsync()
+        If host Then
+            Await ConnectHostRigAsync()
+            Await StartAuxHubAsync(session)
+        Else
+            AddHandler session.AuxDevMessageReceived, Sub(m) BeginInvokeSafe(Sub() RouteAuxPayload(m.AuxDevPayload))
+        End If
         _rigPollTimer.Start()
     End Function
 
@@ -241,6 +248,12 @@ Partial Public Class FormRemoteConnect
         _rigBackend = Nothing
         _wavelogGateway?.Stop()
         _wavelogGateway = Nothing
+        _auxHub?.Stop(False)
+        _auxHub = Nothing
+        For Each window In _auxWindows.Values.Where(Function(w) Not w.IsDisposed).ToList()
+            BeginInvokeSafe(AddressOf window.Close)
+        Next
+        _auxWindows.Clear()
         _wavelogTap?.Stop()
         _wavelogTap = Nothing
         If _panel IsNot Nothing AndAlso Not _panel.IsDisposed Then BeginInvokeSafe(AddressOf _panel.Close)
@@ -254,6 +267,53 @@ Partial Public Class FormRemoteConnect
         If Not IsDisposed Then
             btnConnect.Text = "Connect"
             SetStatus("Not connected.")
+        End If
+    End Sub
+
+#End Region
+
+#Region "Aux devices"
+
+    ''' <summary>Host: the station's aux devices announce to the operator and take the operator's commands.</summary>
+    Private Async Function StartAuxHubAsync(session As ClassRemoteWebRtcSession) As Task
+        Dim hub As New ClassRemoteAuxDeviceHub()
+        AddHandler hub.PayloadReadyToSend, Sub(payload) session.SendAuxDevAsync(payload)
+        AddHandler session.AuxDevMessageReceived,
+            Sub(message)
+                If session.IsGuestSession AndAlso Not ClassRemoteGuestAccessFilter.IsAuxTrackingCommandAllowed(message.AuxDevPayload) Then Return
+                hub.SendCommandAsync(message.AuxDevPayload)
+            End Sub
+        _auxHub = hub
+        Try
+            Await hub.StartAsync(_settings.ToAuxDeviceSettings())
+        Catch ex As Exception
+            AppendLog("Aux devices did not start: " & ex.Message)
+        End Try
+    End Function
+
+    ''' <summary>Operator: a device's status opens its window (rotator, shutdown, switch) and updates it.</summary>
+    Private Sub RouteAuxPayload(payload As String)
+        Dim modelId = If(payload, "").Split(":"c)(0)
+        Dim sep = modelId.LastIndexOf("_"c)
+        Dim slot As Integer
+        If sep <= 0 OrElse Not Integer.TryParse(modelId.Substring(sep + 1), slot) OrElse _session Is Nothing Then Return
+        Dim window As Form = Nothing
+        If Not _auxWindows.TryGetValue(modelId, window) OrElse window.IsDisposed Then
+            Select Case modelId.Substring(0, sep)
+                Case "ROTATOR" : window = New FormRemoteConnectRotator(slot, _session)
+                Case "SHUTDOWN" : window = New FormRemoteConnectShutdown(slot, _session)
+                Case "SWITCH" : window = New FormRemoteConnectUrlSwitcher(slot, _session)
+                Case Else : Return
+            End Select
+            _auxWindows(modelId) = window
+            window.Show(Me)
+        End If
+        If TypeOf window Is FormRemoteConnectRotator Then
+            DirectCast(window, FormRemoteConnectRotator).UpdateFromPayload(payload)
+        ElseIf TypeOf window Is FormRemoteConnectShutdown Then
+            DirectCast(window, FormRemoteConnectShutdown).UpdateFromPayload(payload)
+        Else
+            DirectCast(window, FormRemoteConnectUrlSwitcher).UpdateFromPayload(payload)
         End If
     End Sub
 
