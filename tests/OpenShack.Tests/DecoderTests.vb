@@ -36,6 +36,70 @@ Public Class DecoderTests
         Assert.Empty(decoder.DecodePauseCharacters(timings, lock, Function(elements) "?"))
     End Sub
 
+    ''' <summary>A 20 WPM 600 Hz WAV of "CQ DE DL1ABC" replayed at live pace through the Audio
+    ''' Decoder (the detector, the speed model and the transcript) reads as that text.</summary>
+    <Fact>
+    Public Sub AudioDecoderReplaysAGeneratedCwWav()
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "OpenShackDecoderTest-" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(folder)
+        Try
+            Dim wav = IO.Path.Combine(folder, "cq.wav")
+            WriteCwWav(wav, "CQ DE DL1ABC", 20, 600)
+            Dim report = TestAudioDecoderReplay.ReplayCapture({wav, "0", "0", "False", "600", "150", "AUTO", "10", "38", IO.Path.Combine(folder, "out")})
+            Assert.Contains(" 20wpm CQ DE DL1ABC"" ->", report)
+        Finally
+            IO.Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    ' A mono 16-bit 48 kHz WAV of the text keyed at wpm, half a second of silence either side.
+    Private Shared Sub WriteCwWav(path As String, text As String, wpm As Integer, toneHz As Double)
+        Const rate As Integer = 48000
+        Dim unit As Integer = rate * 12 \ (10 * wpm)
+        Dim samples As New List(Of Short)
+        Dim add = Sub(units As Integer, tone As Boolean)
+                      For i = 0 To units * unit - 1
+                          samples.Add(If(tone, CShort(16384 * Math.Sin(2 * Math.PI * toneHz * samples.Count / rate)), 0S))
+                      Next
+                  End Sub
+        add(8, False)
+        For Each word In text.Split(" "c)
+            If samples.Count > 8 * unit Then add(7, False)
+            For c = 0 To word.Length - 1
+                If c > 0 Then add(3, False)
+                Dim pattern = ClassCwMorseCode.PatternForChar(word(c).ToString())
+                For e = 0 To pattern.Length - 1
+                    If e > 0 Then add(1, False)
+                    add(If(pattern(e) = "-"c, 3, 1), True)
+                Next
+            Next
+        Next
+        add(8, False)
+        Using w As New IO.BinaryWriter(IO.File.Create(path))
+            w.Write(System.Text.Encoding.ASCII.GetBytes("RIFF")) : w.Write(36 + samples.Count * 2) : w.Write(System.Text.Encoding.ASCII.GetBytes("WAVEfmt "))
+            w.Write(16) : w.Write(1S) : w.Write(1S) : w.Write(rate) : w.Write(rate * 2) : w.Write(2S) : w.Write(16S)
+            w.Write(System.Text.Encoding.ASCII.GetBytes("data")) : w.Write(samples.Count * 2)
+            For Each v In samples
+                w.Write(v)
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AudioDecoderClock()
+        SelfTestReport.AssertPassed(TestAudioDecoderClock.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub AudioDecoderNoiseLead()
+        SelfTestReport.AssertPassed(TestAudioDecoderNoiseLead.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub AudioDecoderStaleModel()
+        SelfTestReport.AssertPassed(TestAudioDecoderStaleModel.RunTests())
+    End Sub
+
     <Fact>
     Public Sub AudioDecoderWaterfall()
         SelfTestReport.AssertPassed(TestAudioDecoderWaterfall.RunTests())
