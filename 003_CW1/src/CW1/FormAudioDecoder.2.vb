@@ -338,14 +338,18 @@ Partial Public Class FormAudioDecoder
             If offMed >= offGuard Then
                 Continue For   ' The tail is noisy itself.
             End If
+            ' The quiet-gap exception also needs the lead 13 dB under the tail's lower median, so
+            ' one loud outlier in the tail cannot make a faded real mark look like noise.
+            Dim tailLow As Double = levels.Skip(k).OrderBy(Function(l) l).ElementAt((n - k - 1) \ 2)
             Dim weak = True
             For j = 0 To k - 1
-                Dim strongTail = afterWordGap AndAlso levels.Skip(k).Count(Function(l) l >= levels(j)) > (n - k) \ 2
+                Dim strongTail = afterWordGap AndAlso levels.Skip(k).Count(Function(l) l >= levels(j)) > (n - k) \ 2 AndAlso
+                                 10 * Math.Log10(tailLow / levels(j)) >= 13
                 ' AndAlso binds tighter than OrElse, so the last clause reads (off-band within the
                 ' guard AndAlso Not strongTail). A lead mark is noise only when it is below half
                 ' the tail median, its off-band exceeds 20 times the tail's, and either its
                 ' off-band exceeds the guard or, after a word gap, more than half the tail is at
-                ' least as loud. Example: tail levels 100, 110, 120 give median 110 and guard 1.1;
+                ' least as loud and the mark lies 13 dB under the tail's lower median. Example: tail levels 100, 110, 120 give median 110 and guard 1.1;
                 ' with a tail off-band median of 0.5, a lead mark at level 40 with off-band 12 is
                 ' noise.
                 If levels(j) >= 0.5 * levelMed OrElse offBands(j) <= 20 * offMed OrElse offBands(j) <= offGuard AndAlso Not strongTail Then
