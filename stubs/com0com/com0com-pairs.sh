@@ -5,7 +5,7 @@
 # \Device\com0com1<n> and \Device\com0com2<n> under HKLM\HARDWARE\DEVICEMAP\SERIALCOMM in the
 # Mono registry that MONO_REGISTRY_PATH names, where ClassCom0comPairs reads them.
 # Usage: com0com-pairs.sh <working folder> <registry folder> <a>:<b> [<a>:<b> ...]
-# Run the program (and a logger such as rigctl) with LD_PRELOAD=<built libptymodem.so>, which
+# Run the program (and a logger such as rigctl) with LD_PRELOAD=<stubs/ptymodem/ built>, which
 # gives the pseudo-terminals the null-modem's DTR/RTS lines. Stop: kill the printed socat ids.
 set -e
 dir=$1; registry=$2; shift 2

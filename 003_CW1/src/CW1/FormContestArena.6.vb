@@ -139,8 +139,8 @@ Partial Public Class FormContestArena
         Dim defaults = ClassArenaLoggerLink.InstallerPorts()
         ' A blank setting means the installer default; a cluster port of zero or below falls back
         ' to 7373.
-        Dim catPort = If(String.IsNullOrWhiteSpace(_settings.LoggerCatPort), defaults.CatLogger, _settings.LoggerCatPort)
-        Dim winkeyPort = If(String.IsNullOrWhiteSpace(_settings.LoggerWinkeyPort), defaults.WinKey, _settings.LoggerWinkeyPort)
+        Dim catPort = If(String.IsNullOrWhiteSpace(_settings.LoggerCatPort), defaults.CatRenredex, _settings.LoggerCatPort)
+        Dim winkeyPort = If(String.IsNullOrWhiteSpace(_settings.LoggerWinkeyPort), defaults.WinkeyRenredex, _settings.LoggerWinkeyPort)
         Dim clusterPort = If(_settings.LoggerClusterPort > 0, _settings.LoggerClusterPort, 7373)
         Dim decodingForm As FormDecoding = Nothing
         If IsBoxHardwareConfigured() AndAlso Await EnsureDecodingFormReadyAsync() Then
@@ -152,7 +152,7 @@ Partial Public Class FormContestArena
         ' leaves the saved ports unchanged.
         Do While problems.Count > 0
             Using f As New FormArenaLoggerLink(catPort, winkeyPort, clusterPort,
-                                               defaults.CatLogger, defaults.WinKey,
+                                               defaults.CatRenredex, defaults.WinkeyRenredex,
                                                ClassCom0comPairs.Load(), problems, _loggerLink.StatusText())
                 If f.ShowDialog(Me) <> DialogResult.OK Then Return False
                 catPort = f.CatPort : winkeyPort = f.WinkeyPort : clusterPort = f.ClusterPort
@@ -162,8 +162,8 @@ Partial Public Class FormContestArena
 
         ' Ports equal to the installer defaults are saved as empty, so they keep following the
         ' defaults.
-        _settings.LoggerCatPort = If(String.Equals(catPort, defaults.CatLogger, StringComparison.OrdinalIgnoreCase), "", catPort)
-        _settings.LoggerWinkeyPort = If(String.Equals(winkeyPort, defaults.WinKey, StringComparison.OrdinalIgnoreCase), "", winkeyPort)
+        _settings.LoggerCatPort = If(String.Equals(catPort, defaults.CatRenredex, StringComparison.OrdinalIgnoreCase), "", catPort)
+        _settings.LoggerWinkeyPort = If(String.Equals(winkeyPort, defaults.WinkeyRenredex, StringComparison.OrdinalIgnoreCase), "", winkeyPort)
         _settings.LoggerClusterPort = clusterPort
         SaveSettingsFromUi()
         _preLoggerAutoLog = ChkAutoLog.Checked
