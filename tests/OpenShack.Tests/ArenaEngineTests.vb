@@ -21,4 +21,154 @@ Public Class ArenaEngineTests
         Assert.False(ClassArrlDxService.IsWveCall("KH6XYZ"))
     End Sub
 
+    ''' <summary>The arena's realism checks (copy by strength, pile size, CQ habits, UP, fading,
+    ''' hum, AGC, limiter, dial).</summary>
+    <Fact>
+    Public Sub DxArenaRealism()
+        SelfTestReport.AssertPassed(CheckReport(AddressOf TestDxArenaRealism.RunRealismChecks))
+    End Sub
+
+    ''' <summary>Runs checks that report one by one, as 'N passed, M failed' with the failed ones listed.</summary>
+    Private Shared Function CheckReport(run As Action(Of Action(Of String, Boolean))) As String
+        Dim passed = 0
+        Dim failed As New List(Of String)
+        run(Sub(name, ok)
+                If ok Then passed += 1 Else failed.Add("FAIL " & name)
+            End Sub)
+        Return $"{passed} passed, {failed.Count} failed" & vbLf & String.Join(vbLf, failed)
+    End Function
+
+    ''' <summary>An own transmission that takes its time on the air without a sound card.</summary>
+    Private NotInheritable Class SilentRouter
+        Inherits ClassQsoAudioRouter
+        Public ReadOnly Sent As New List(Of String)
+        Public Overrides Async Function PlayOwnAsync(text As String, Optional turnaroundGate As Func(Of Boolean) = Nothing,
+                                                     Optional callToken As String = "") As Task(Of Boolean)
+            SyncLock Sent
+                Sent.Add(text)
+            End SyncLock
+            Await Task.Delay(50)
+            Return True
+        End Function
+    End Class
+
+    ''' <summary>A CQ WW run: the CQ brings a caller; a wrong call gets his call again; his call and
+    ''' the exchange go out, he answers with his zone, and TU logs the QSO, graded and scored.</summary>
+    <Fact>
+    Public Async Function CqToLoggedScoredQso() As Task
+        Dim contest = ClassContestDefinition.Builtin("cqww")
+        Dim engine As New ClassContestArenaEngine(New SilentRouter())
+        Dim heard As New List(Of String)
+        AddHandler engine.ConversationAppend, Sub(kind, text)
+                                                  SyncLock heard
+                                                      heard.Add(kind.ToString() & ": " & text)
+                                                  End SyncLock
+                                              End Sub
+        engine.StartSession(New ContestArenaSessionConfig With {
+            .Contest = contest, .Style = QsoStyleDefinition.FromContest(contest), .MyCall = "DL1AAA", .Wpm = 45,
+            .Mode = ContestArenaMode.SingleCalls, .HeadlessAudio = True, .NoiseEnabled = False, .DurationMinutes = 0})
+        Try
+            Dim keys = ClassCwMessageMacros.GetDefaultKeySet(QsoStyleDefinition.FromContest(contest), True)
+            Await engine.SendFunctionKeyAsync(0, keys, New QsoEntryFieldsSnapshot())
+            Dim callsign = Await WaitFor(Function() StationCall(heard))
+            Assert.True(callsign IsNot Nothing, String.Join(vbLf, heard))
+            ' A wrong last letter: the caller keys his call again.
+            Dim wrong = callsign.Substring(0, callsign.Length - 1) & If(callsign.EndsWith("Q"), "X", "Q")
+            Dim before = heard.Count
+            Await engine.SendFreeTextAsync(wrong)
+            Dim again = Await WaitFor(Function() After(heard, before).FirstOrDefault(Function(h) h.StartsWith("Note: " & callsign & ": ") AndAlso h.Contains(callsign.Substring(1))))
+            Assert.True(again IsNot Nothing, String.Join(vbLf, heard))
+            ' His call with the report but no zone: he asks for the number.
+            before = heard.Count
+            Await engine.SendFreeTextAsync(callsign & " 5NN")
+            Dim asked = Await WaitFor(Function() After(heard, before).FirstOrDefault(Function(h) h.StartsWith("Note: " & callsign & ": ")))
+            Assert.True(asked IsNot Nothing AndAlso Not asked.Contains("TU"), String.Join(vbLf, heard))
+            Assert.Equal(0, engine.QsoCount)
+            before = heard.Count
+            Await engine.SendHisCallAndExchAsync(keys, New QsoEntryFieldsSnapshot With {.Callsign = callsign})
+            Dim exchange = Await WaitFor(Function() After(heard, before).FirstOrDefault(Function(h) h.StartsWith("Note: " & callsign & ": ") AndAlso h.Contains("NN ")))
+            Assert.True(exchange IsNot Nothing, String.Join(vbLf, heard))
+            Dim zone = exchange.Split(" "c).Last()
+            Await engine.SendTuAndLogAsync(keys, New QsoEntryFieldsSnapshot With {.Callsign = callsign, .RstRcvd = "599", .OpName = zone})
+            Assert.Equal(1, engine.QsoCount)
+            Assert.True(engine.Score > 0, String.Join(vbLf, heard))
+        Finally
+            engine.StopSession()
+        End Try
+    End Function
+
+    ''' <summary>A standard QSO typed through the engine: the CQ brings the pile-up's partners, the
+    ''' one called gets the report, name and QTH and sends his, and TU brings his 73; the QSO logs.</summary>
+    <Fact>
+    Public Async Function TypedQsoWithTheSimulatedPartner() As Task
+        Dim style = QsoStyleDefinition.BuiltInStyles().First(Function(s) s.Id = "standard")
+        Dim engine As New ClassContestArenaEngine(New SilentRouter())
+        Dim heard As New List(Of String)
+        AddHandler engine.ConversationAppend, Sub(kind, text)
+                                                  SyncLock heard
+                                                      heard.Add(kind.ToString() & ": " & text)
+                                                  End SyncLock
+                                              End Sub
+        engine.StartSession(New ContestArenaSessionConfig With {
+            .Style = style, .MyCall = "DL1AAA", .MyName = "OTTO", .MyQth = "ULM", .Wpm = 45,
+            .Mode = ContestArenaMode.SingleCalls, .HeadlessAudio = True, .NoiseEnabled = False, .DurationMinutes = 0})
+        Try
+            Await engine.SendFreeTextAsync("CQ CQ DE DL1AAA DL1AAA K")
+            Dim callsign = Await WaitFor(Function() QsoCaller(heard))
+            Assert.True(callsign IsNot Nothing, String.Join(vbLf, heard))
+            Dim before = heard.Count
+            Await engine.SendFreeTextAsync(callsign & " DE DL1AAA UR RST 599 NAME OTTO QTH ULM K")
+            Dim exchange = Await WaitFor(Function() After(heard, before).FirstOrDefault(Function(h) h.Contains("DE " & callsign) AndAlso h.Contains("NAME")))
+            Assert.True(exchange IsNot Nothing, String.Join(vbLf, heard))
+            Dim name = Text.RegularExpressions.Regex.Match(exchange, "NAME ([A-Z]+)").Groups(1).Value
+            Dim qth = Text.RegularExpressions.Regex.Match(exchange, "QTH ([A-Z]+)").Groups(1).Value
+            before = heard.Count
+            Await engine.SendFreeTextAsync("R TU " & name & " 73 DE DL1AAA")
+            Dim final = Await WaitFor(Function() After(heard, before).FirstOrDefault(Function(h) h.Contains(callsign) AndAlso h.Contains("73")))
+            Assert.True(final IsNot Nothing, String.Join(vbLf, heard))
+            engine.LogManually(New QsoEntryFieldsSnapshot With {.Callsign = callsign, .RstRcvd = "599", .OpName = name, .Qth = qth})
+            Assert.Equal(1, engine.QsoCount)
+        Finally
+            engine.StopSession()
+        End Try
+    End Function
+
+    ''' <summary>The call of the first station that answered the CQ.</summary>
+    Private Shared Function QsoCaller(heard As List(Of String)) As String
+        SyncLock heard
+            For Each line In heard
+                Dim m = Text.RegularExpressions.Regex.Match(line, "^Note: DL1AAA DE ([A-Z0-9/]+) ")
+                If m.Success Then Return m.Groups(1).Value
+            Next
+        End SyncLock
+        Return Nothing
+    End Function
+
+    Private Shared Function After(heard As List(Of String), count As Integer) As List(Of String)
+        SyncLock heard
+            Return heard.Skip(count).ToList()
+        End SyncLock
+    End Function
+
+    ''' <summary>The call of the first station heard in the conversation.</summary>
+    Private Shared Function StationCall(heard As List(Of String)) As String
+        SyncLock heard
+            For Each line In heard
+                Dim m = Text.RegularExpressions.Regex.Match(line, "^Note: ([A-Z0-9/]+): \1")
+                If m.Success Then Return m.Groups(1).Value
+            Next
+        End SyncLock
+        Return Nothing
+    End Function
+
+    Private Shared Async Function WaitFor(Of T As Class)(probe As Func(Of T), Optional ms As Integer = 15000) As Task(Of T)
+        Dim watch = Stopwatch.StartNew()
+        Do
+            Dim v = probe()
+            If v IsNot Nothing Then Return v
+            If watch.ElapsedMilliseconds > ms Then Return Nothing
+            Await Task.Delay(50)
+        Loop
+    End Function
+
 End Class

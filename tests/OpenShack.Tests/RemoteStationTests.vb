@@ -1,31 +1,72 @@
+Imports System.IO
+Imports System.Reflection
 Imports System.Text
 Imports System.Threading
+Imports System.Windows.Forms
 Imports CW1
 
-''' <summary>Remote station: a host and an operator session connected over the SIPSorcery stand-in.</summary>
+''' <summary>Remote station: sessions, presence and the Wavelog gateway, over the backend and SIPSorcery stand-ins.</summary>
 Public Class RemoteStationTests
 
     <Fact>
+    Public Sub TestRemoteAudioLossStatsPasses()
+        SelfTestReport.AssertPassed(TestRemoteAudioLossStats.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub TestWavelogGatewayPasses()
+        SelfTestReport.AssertPassed(TestWavelogGateway.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub TestRemoteControlV2PreampReadbackPasses()
+        SelfTestReport.AssertPassed(TestRemoteControlV2PreampReadback.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub TestRemoteConnectSettingsLoadPasses()
+        SelfTestReport.AssertPassed(TestRemoteConnectSettingsLoad.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub TestPresenceMonitorRefreshPasses()
+        SelfTestReport.AssertPassed(TestPresenceMonitorRefresh.RunTests())
+    End Sub
+
+    ''' <summary>The live roster refresh, with the signaling backend's broadcast kept in this process.</summary>
+    <Fact>
+    Public Sub TestPresenceMonitorRefreshLivePasses()
+        ClassRemoteSignalingClient.Backend = Function(name, json)
+                                                 ClassRemoteSignalingClient.Deliver(name, json)
+                                                 Return Task.CompletedTask
+                                             End Function
+        Try
+            SelfTestReport.AssertPassed(TestPresenceMonitorRefresh.RunLiveTest())
+        Finally
+            ClassRemoteSignalingClient.Backend = Nothing
+        End Try
+    End Sub
+
+    ''' <summary>A host and an operator meet over the backend stand-in and the SIPSorcery stand-in; CAT bytes reach the operator.</summary>
+    <Fact>
     Public Async Function HostAndOperatorConnectAndExchangeCatBytes() As Task
+        Dim server As New OpenShackBackend.BackendServer(0)
+        server.Start()
+        Dim url = $"http://127.0.0.1:{server.Port}"
+        Dim hostBackend As New ClassRemoteSignalingBackend(url, "anon")
+        Dim opBackend As New ClassRemoteSignalingBackend(url, "anon")
         Dim host As New ClassRemoteWebRtcSession(True, "DL1HOST", "")
         Dim op As New ClassRemoteWebRtcSession(False, "DL2OP", "")
-        ' The signaling backend's broadcast, in order: what one end posts, the other receives.
-        host.Signaling.Publisher = Function(name, json)
-                                      op.Signaling.Receive(json)
-                                      Return Task.CompletedTask
-                                  End Function
-        op.Signaling.Publisher = Function(name, json)
-                                    host.Signaling.Receive(json)
-                                    Return Task.CompletedTask
-                                End Function
+        hostBackend.Connect(host.Signaling)
+        opBackend.Connect(op.Signaling)
         Dim received As New TaskCompletionSource(Of String)()
         Dim log As New StringBuilder()
-        AddHandler op.CatDataReceived, Sub(data) received.TrySetResult(Encoding.ASCII.GetString(data))
         Dim note As Action(Of String) = Sub(t)
                                             SyncLock log
                                                 log.AppendLine(t)
                                             End SyncLock
                                         End Sub
+        AddHandler op.CatDataReceived, Sub(data) received.TrySetResult(Encoding.ASCII.GetString(data))
         AddHandler host.SessionStateChanged, Sub(t) note("host: " & t)
         AddHandler op.SessionStateChanged, Sub(t) note("op: " & t)
         Dim stationChannel = "test-" & Guid.NewGuid().ToString("N")
@@ -43,6 +84,92 @@ Public Class RemoteStationTests
         Finally
             op.DisconnectAsync().Wait(3000)
             host.DisconnectAsync().Wait(3000)
+            opBackend.Dispose()
+            hostBackend.Dispose()
+            server.Stop()
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Two Remote Station windows, host and operator, meet over the backend stand-in; the host's
+    ''' rig is Hamlib's dummy rig behind rigctld. The operator reads its frequency and tunes it.
+    ''' </summary>
+    <Fact>
+    Public Sub OperatorReadsAndTunesTheHostRig()
+        Dim result = "not run"
+        Dim ui As New Thread(Sub()
+                                 Dim driver As New Form()
+                                 AddHandler driver.Shown, Async Sub(s, e)
+                                                              Try
+                                                                  result = Await RunRemoteStationAsync()
+                                                              Catch ex As Exception
+                                                                  result = ex.ToString()
+                                                              End Try
+                                                              driver.Close()
+                                                          End Sub
+                                 Application.Run(driver)
+                             End Sub)
+        ui.SetApartmentState(ApartmentState.STA)
+        ui.Start()
+        Assert.True(ui.Join(120000), "Remote Station did not finish")
+        Assert.True(result = "OK", result)
+    End Sub
+
+    Private Async Function RunRemoteStationAsync() As Task(Of String)
+        Dim server As New OpenShackBackend.BackendServer(0)
+        server.Start()
+        Dim profilePath = ClassBackendProfileProvider.GetUserOverrideProfilePath()
+        Dim savedProfile = If(File.Exists(profilePath), File.ReadAllText(profilePath), Nothing)
+        Dim savedCustom = ClassGeneralSettingsStore.UseCustomServers
+        Dim stationsPath = ClassRemoteConnectSettingsStore.FilePath
+        Dim savedStations = If(File.Exists(stationsPath), File.ReadAllText(stationsPath), Nothing)
+        Directory.CreateDirectory(Path.GetDirectoryName(profilePath))
+        File.WriteAllText(profilePath, "{""SupabaseUrl"":""http://127.0.0.1:" & server.Port & """,""SupabaseAnonKey"":""anon""}")
+        ClassGeneralSettingsStore.UseCustomServers = True
+        ClassBackendProfileProvider.InvalidateCache()
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+        Dim rig = Process.Start(New ProcessStartInfo("rigctld", "-m 1 -T 127.0.0.1 -t " & port) With {.UseShellExecute = False})
+        Dim host As New FormRemoteConnect()
+        Dim client As New FormRemoteConnect()
+        Try
+            Await Task.Delay(700)
+            ' The host's rigctld port, as the host simulator's profile gives it.
+            GetType(FormRemoteConnect).GetField("_simulatorProfile", BindingFlags.NonPublic Or BindingFlags.Instance).
+                SetValue(host, New SimulatorHostProfile With {.CivRigctldPort = port})
+            host.Show()
+            host.cmbInstanceRole.SelectedItem = "Host"
+            host.txtStationId.Text = "TEST1" : host.txtSecret.Text = "secret123"
+            host.btnConnect.PerformClick()
+            Await Task.Delay(1500)
+            client.Show()
+            client.txtStationId.Text = "TEST1" : client.txtSecret.Text = "secret123"
+            client.btnConnect.PerformClick()
+            Dim hz As Long = 0
+            For i = 1 To 150
+                Await Task.Delay(100)
+                hz = FormRemoteConnect.GetCurrentVfoHz()
+                If hz > 0 Then Exit For
+            Next
+            If hz <= 0 Then Return "The operator never read the rig's frequency."
+            If Not FormRemoteConnect.TryQSY(7025000) Then Return "QSY refused."
+            Await Task.Delay(3000)
+            Dim tuned = FormRemoteConnect.GetCurrentVfoHz()
+            Return If(tuned = 7025000, "OK", $"After the QSY the rig reads {tuned} Hz.")
+        Finally
+            client.Close()
+            host.Close()
+            Try
+                rig.Kill()
+            Catch
+            End Try
+            server.Stop()
+            ClassGeneralSettingsStore.UseCustomServers = savedCustom
+            If savedProfile Is Nothing Then File.Delete(profilePath) Else File.WriteAllText(profilePath, savedProfile)
+            If savedStations Is Nothing Then File.Delete(stationsPath) Else File.WriteAllText(stationsPath, savedStations)
+            ClassBackendProfileProvider.InvalidateCache()
         End Try
     End Function
 
