@@ -16,7 +16,6 @@ Partial Class FormContestArena
     Private Const KeyboardBackWindowMs As Integer = 600
     Private Const CqRepeatMinSeconds As Double = 0.1
     Private Const CqRepeatMaxSeconds As Double = 30
-    Private Const TxMeterLevel As Double = 0.833
 
     Private ReadOnly _engine As New ClassContestArenaEngine()
     Private ReadOnly _toolTip As New ToolTip()

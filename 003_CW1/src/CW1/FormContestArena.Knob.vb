@@ -8,20 +8,6 @@ Partial Class FormContestArena
     Private _knobRitMemoryHz As Integer
     Private _knobRitOn As Boolean
 
-    ''' <summary>STEP clicks of a knob chord: the top knob one, the lower five, the pressed top
-    ''' knob ten; the button (slot 0) tunes nothing.</summary>
-    Friend Shared Function VfoKnobClicks(slot As Integer) As Integer
-        Select Case slot
-            Case 1 : Return -1
-            Case 2 : Return 1
-            Case 3 : Return -10
-            Case 4 : Return 10
-            Case 5 : Return -5
-            Case 6 : Return 5
-            Case Else : Return 0
-        End Select
-    End Function
-
     Friend Function RitIsOn() As Boolean
         Return _knobRitOn OrElse _engine.RitHz <> 0
     End Function

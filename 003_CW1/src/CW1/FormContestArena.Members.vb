@@ -151,41 +151,6 @@ Partial Class FormContestArena
         Return CDec(Math.Round(Math.Min(PitchMaxHz, Math.Max(PitchMinHz, toneHz)) / 10) * 10)
     End Function
 
-    ''' <summary>The own QTH a QSO style sends: a blank QTH goes out as MY QTH, a reference style
-    ''' sends its reference (blank stays blank), a style without QTH sends none.</summary>
-    Friend Shared Function QsoOwnQth(style As QsoStyleDefinition, typed As String) As String
-        Dim qth = If(typed, "").Trim().ToUpperInvariant()
-        If style Is Nothing OrElse Not style.ShowQth Then Return ""
-        If style.QthIsReference Then Return qth
-        Return If(qth.Length = 0, "MY QTH", qth)
-    End Function
-
-    ''' <summary>A call whose prefix is complete: a letter-digit start followed by a digit, or a
-    ''' letter start with a digit after it, and at least one character after the digit.</summary>
-    Friend Shared Function HasCompletePrefix(callsign As String) As Boolean
-        Dim c = If(callsign, "").Trim().ToUpperInvariant()
-        If c.Length < 3 OrElse Not Char.IsLetterOrDigit(c(0)) Then Return False
-        ' The area digit: the last digit of the prefix, after at least one letter.
-        Dim sawLetter = False
-        For i = 0 To c.Length - 2
-            If Char.IsLetter(c(i)) Then
-                sawLetter = True
-            ElseIf Char.IsDigit(c(i)) AndAlso (sawLetter OrElse i >= 1) AndAlso i >= 1 AndAlso
-                   Char.IsLetter(c(i + 1)) AndAlso (sawLetter OrElse Char.IsLetter(c(i - 1))) Then
-                Return True
-            End If
-        Next
-        Return False
-    End Function
-
-    ''' <summary>The S-meter needle: key down reads the TX level, key up inside the own over
-    ''' reads nothing, receive reads the detector (S9 at the TX level).</summary>
-    Friend Shared Function MeterReading(amplitude As Double, keyDown As Boolean, inOwnOver As Boolean) As Double
-        If keyDown Then Return TxMeterLevel
-        If inOwnOver Then Return 0
-        Return Math.Min(1.0, Math.Max(0.0, ClassQsoContentGenerator.MeterSUnits(amplitude) / 9.0 * TxMeterLevel))
-    End Function
-
 #End Region
 
 #Region "Conversation and status"
