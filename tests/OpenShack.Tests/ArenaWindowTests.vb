@@ -33,4 +33,22 @@ Public Class ArenaWindowTests
             End Using
         End Using
     End Sub
+
+    ''' <summary>The window's rules: a prefix is complete once a digit follows a letter; a knob
+    ''' chord tunes one, five or ten STEPs (the button none); the meter reads S9 key down, nothing
+    ''' in the own over's gaps, the detector otherwise; a blank QTH goes out as MY QTH.</summary>
+    <Fact>
+    Public Sub WindowRules()
+        Assert.True({"K1LT", "LT1", "4X4AB", "3DA0RS", "1A0KM"}.All(AddressOf FormContestArena.HasCompletePrefix))
+        Assert.False({"LT", "1LT", "K", ""}.Any(AddressOf FormContestArena.HasCompletePrefix))
+        Assert.Equal({0, -1, 1, -10, 10, -5, 5}, Enumerable.Range(0, 7).Select(AddressOf FormContestArena.VfoKnobClicks).ToArray())
+        Dim s5 = ClassQsoContentGenerator.AmplitudeForSUnits(5.0)
+        Assert.Equal(0.833, FormContestArena.MeterReading(s5, True, True))
+        Assert.Equal(0.0, FormContestArena.MeterReading(s5, False, True))
+        Assert.InRange(FormContestArena.MeterReading(s5, False, False), 0.4528, 0.4728)
+        Dim styles = QsoStyleDefinition.BuiltInStyles()
+        Assert.Equal("MY QTH", FormContestArena.QsoOwnQth(styles.Single(Function(st) st.Id = "standard"), "  "))
+        Assert.Equal("DM/BW-001", FormContestArena.QsoOwnQth(styles.Single(Function(st) st.Id = "sota"), "dm/bw-001"))
+        Assert.Equal("", FormContestArena.QsoOwnQth(styles.Single(Function(st) st.Id = "rst"), ""))
+    End Sub
 End Class
