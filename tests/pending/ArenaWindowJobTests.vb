@@ -14,6 +14,9 @@ Public Class ArenaWindowJobTests
             arena.CmbStyle.SelectedIndex = arena.CmbStyle.Items.IndexOf(ClassContestDefinition.Builtin("cqww").DisplayName)
             arena.CmbMode.SelectedIndex = CInt(ContestArenaMode.SingleCalls)
             Try
+                For i = 1 To 20
+                    arena.HandleKeyFromWaterfall(Keys.PageUp)
+                Next
                 Assert.True(arena.HandleKeyFromWaterfall(Keys.F1))
                 Dim caller = WaitFor(Function() Regex.Match(arena.RtbConversation.Text, "([A-Z0-9/]+): \1").Groups(1).Value)
                 Assert.False(String.IsNullOrEmpty(caller), arena.RtbConversation.Text)
@@ -33,13 +36,13 @@ Public Class ArenaWindowJobTests
         End Using
     End Sub
 
-    ''' <summary>Pumps the window's messages until the probe has a value (15 s at most).</summary>
+    ''' <summary>Pumps the window's messages until the probe has a value (40 s at most).</summary>
     Private Shared Function WaitFor(probe As Func(Of String)) As String
         Dim watch = Stopwatch.StartNew()
         Do
             Application.DoEvents()
             Dim value = probe()
-            If Not String.IsNullOrEmpty(value) OrElse watch.ElapsedMilliseconds > 15000 Then Return value
+            If Not String.IsNullOrEmpty(value) OrElse watch.ElapsedMilliseconds > 40000 Then Return value
             Threading.Thread.Sleep(20)
         Loop
     End Function

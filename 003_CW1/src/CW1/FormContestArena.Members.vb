@@ -28,6 +28,10 @@ Partial Class FormContestArena
     Public Sub New()
         InitializeComponent()
         If ClassDesignerHelper.IsInDesignerHost() Then Return
+        ' The styles are there before the settings load: the QSO styles, then the arena's contests.
+        _styles = QsoStyleDefinition.BuiltInStyles()
+        _styles.AddRange(ClassContestDefinition.ArenaBuiltIns().Select(AddressOf QsoStyleDefinition.FromContest))
+        CmbStyle.Items.AddRange(_styles.Select(Function(st) CObj(st.DisplayName)).ToArray())
         _toolTip.ShowAlways = True
         InitializeToolTips()
         AddHandler Load, AddressOf FormContestArena_Load
@@ -89,7 +93,7 @@ Partial Class FormContestArena
 
     Private Function SelectedTxDelayMs() As Integer
         Dim ms As Integer
-        Return If(Integer.TryParse(New String(CStr(CmbTxDelay.SelectedItem).TakeWhile(AddressOf Char.IsDigit).ToArray()), ms), ms, 0)
+        Return If(Integer.TryParse(New String(If(CStr(CmbTxDelay.SelectedItem), "").TakeWhile(AddressOf Char.IsDigit).ToArray()), ms), ms, 0)
     End Function
 
     ''' <summary>A band switch in its third state is HEAVY.</summary>
@@ -224,14 +228,6 @@ Partial Class FormContestArena
 #Region "Setup"
 
     Private Sub PopulateCombos()
-        _styles = QsoStyleDefinition.BuiltInStyles()
-        For Each contest In ClassContestDefinition.ArenaBuiltIns()
-            _styles.Add(QsoStyleDefinition.FromContest(contest))
-        Next
-        CmbStyle.Items.Clear()
-        For Each style In _styles
-            CmbStyle.Items.Add(style.DisplayName)
-        Next
         Dim styleIndex = _styles.FindIndex(Function(s) String.Equals(s.Id, _settings.StyleId, StringComparison.OrdinalIgnoreCase))
         CmbStyle.SelectedIndex = If(styleIndex >= 0, styleIndex, 0)
         CmbMode.Items.Clear()
