@@ -9,6 +9,7 @@ Partial Public Class ClassContestArenaEngine
     Private _paddle As ClassOperatorKeyTrace
     ' When the logger last keyed through the Box (the paddle's echo is ignored then).
     Private _loggerKeyedUtc As DateTime = DateTime.MinValue
+    Private _externalKeying As Boolean
     ' The auto-log call the paddle overs build up (call, last action).
     Private _autoCall As String = ""
     Private _autoCallAction As String = ""
@@ -149,10 +150,19 @@ Partial Public Class ClassContestArenaEngine
         Dim cfg = _cfg
         If cfg Is Nothing Then Return Nothing
         Dim level = If(cfg.Level, QsoLevelPreset.BuiltInLevels()(0))
-        Dim callsign As String = Nothing
-        Return ClassQsoContentGenerator.Instance.CreatePersona(cfg.Wpm, cfg.ToneHz, level, 0.5,
-            cfg.QsbEnabled, cfg.FlutterEnabled, _conditions IsNot Nothing, True, callsign, False,
+        ' A VHF locator contest draws its callers from the published pool, within 1000 km.
+        Dim vhf As ClassVhfLocatorService.VhfStation = Nothing
+        If cfg.Contest IsNot Nothing AndAlso cfg.Contest.Kind = ContestExchangeKind.VhfLocator Then
+            Dim inRange = ClassVhfLocatorService.Stations().Where(
+                Function(st) ClassMaidenhead.DistanceKm(cfg.MyLocator, st.Locator) >= 0 AndAlso
+                             ClassMaidenhead.DistanceKm(cfg.MyLocator, st.Locator) <= 1000.0).ToList()
+            If inRange.Count > 0 Then vhf = inRange(_rnd.Next(inRange.Count))
+        End If
+        Dim persona = ClassQsoContentGenerator.Instance.CreatePersona(cfg.Wpm, cfg.ToneHz, level, 0.5,
+            cfg.QsbEnabled, cfg.FlutterEnabled, _conditions IsNot Nothing, True, vhf?.Callsign, False,
             cfg.QsbEnabled AndAlso cfg.QsbHeavy, cfg.FlutterEnabled AndAlso cfg.FlutterHeavy, cfg.NoiseEnabled AndAlso cfg.NoiseHeavy)
+        If vhf IsNot Nothing Then persona.Locator = vhf.Locator
+        Return persona
     End Function
 
     ''' <summary>Decides once, at the given share, whether a factory's personas come from the UK.</summary>
@@ -434,10 +444,33 @@ Partial Public Class ClassContestArenaEngine
         _autoCallAction = If(action, "")
     End Sub
 
-    ''' <summary>The logger keyed through the Box within the last second.</summary>
+    ''' <summary>While a logger keys through the Box, the Box's paddle echo of its text is not
+    ''' taken as an own over.</summary>
+    Public Property IgnorePaddleDuringExternalKeying As Boolean
+
+    ''' <summary>A logger keys (or stops keying): the own transmitter is held as for a keyed over.</summary>
+    Public Sub SetExternalKeying(active As Boolean)
+        _externalKeying = active
+        _loggerKeyedUtc = DateTime.UtcNow
+        _userKeyingActive = active
+        OwnTxSourceChanged()
+    End Sub
+
+    ''' <summary>A segment of the logger's keying, played as the own sidetone.</summary>
+    Public Sub PlayExternalKeySegment(keyDown As Boolean, durationMs As Double)
+        _router.PlayExternalOwnSegment(keyDown, durationMs)
+    End Sub
+
+    ''' <summary>The logger's keying ended: its sidetone stops.</summary>
+    Public Sub FlushExternalKeySound()
+        _router.FlushExternalOwnSound()
+    End Sub
+
+    ''' <summary>The logger keys now, or did so within the last second (its echo is ignored then).</summary>
     Private ReadOnly Property LoggerKeyedRecently As Boolean
         Get
-            Return (DateTime.UtcNow - _loggerKeyedUtc).TotalMilliseconds < 1000
+            Return IgnorePaddleDuringExternalKeying AndAlso
+                   (_externalKeying OrElse (DateTime.UtcNow - _loggerKeyedUtc).TotalMilliseconds < 1000)
         End Get
     End Property
 
