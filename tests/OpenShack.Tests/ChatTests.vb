@@ -135,53 +135,40 @@ Public Class ChatTests
     End Sub
 
 
-    ''' <summary>The chat window and the self-tests that build one come into the build with
-    ''' FormDecoding and FormMain; until then their tests skip.</summary>
-    Private Shared Function AppType(name As String) As Type
-        Dim found = GetType(ChatService).Assembly.GetType("CW1." & name)
-        Skip.If(found Is Nothing, name & " is not in the build yet (it waits for FormDecoding and FormMain)")
-        Return found
-    End Function
-
-    Private Shared Sub RunSelfTest(name As String)
-        SelfTestReport.AssertPassed(CStr(AppType(name).GetMethod("RunTests").Invoke(Nothing, Nothing)))
-    End Sub
-
-    <SkippableFact>
+    <Fact>
     Public Sub ChatSafetySelfTest()
-        RunSelfTest("TestChatSafety")
+        SelfTestReport.AssertPassed(TestChatSafety.RunTests())
     End Sub
 
-    <SkippableFact>
+    <Fact>
     Public Sub ChatClassroomSelfTest()
-        RunSelfTest("TestChatClassroom")
+        SelfTestReport.AssertPassed(TestChatClassroom.RunTests())
     End Sub
 
-    <SkippableFact>
+    <Fact>
     Public Sub ChatReceiveSpeedSelfTest()
-        RunSelfTest("TestChatReceiveSpeed")
+        SelfTestReport.AssertPassed(TestChatReceiveSpeed.RunTests())
     End Sub
 
-    <SkippableFact>
+    <Fact>
     Public Sub ChatRoomDirectorySelfTest()
-        RunSelfTest("TestChatRoomDirectory")
+        SelfTestReport.AssertPassed(TestChatRoomDirectory.RunTests())
     End Sub
 
-    <SkippableFact>
+    <Fact>
     Public Sub ChatLobbyMenuSelfTest()
-        RunSelfTest("TestChatLobbyMenu")
+        SelfTestReport.AssertPassed(TestChatLobbyMenu.RunTests())
     End Sub
 
-    <SkippableFact>
+    <Fact>
     Public Sub ChatBoxQueueSelfTest()
-        RunSelfTest("TestChatBoxQueue")
+        SelfTestReport.AssertPassed(TestChatBoxQueue.RunTests())
     End Sub
 
     ''' <summary>Two operators through the backend stand-in: a message typed by one shows in the
     ''' other's chat window and plays there as CW.</summary>
-    <SkippableFact>
+    <Fact>
     Public Sub TypedMessageShowsAndPlaysInTheOtherChatWindow()
-        Dim windowType = AppType("FormChat")
         Dim server As New OpenShackBackend.BackendServer(0)
         server.Start()
         Dim savedSafety = ClassChatSafety.Current
@@ -204,11 +191,9 @@ Public Class ChatTests
                       work.GetAwaiter().GetResult()
                   End Sub
         Try
-            Using window = DirectCast(Activator.CreateInstance(windowType, "BB2BB", "Meeting Point", receiver), Windows.Forms.Form)
-                Dim flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public
-                Dim member = Function(name As String) windowType.GetProperty(name, flags).GetValue(window)
+            Using window As New FormChat("BB2BB", "Meeting Point", receiver)
                 Dim played As New CountingOutput()
-                DirectCast(windowType.GetField("_morsePlayer", flags).GetValue(window), ClassMorsePlayer).PlaybackFactory = Function() played
+                DirectCast(GetType(FormChat).GetField("_morsePlayer", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(window), ClassMorsePlayer).PlaybackFactory = Function() played
                 run(sender.ConnectLobbyAsync(Nothing))
                 run(sender.UpdateLobbyUserAsync("AA1AA"))
                 run(sender.ConnectAsync())
@@ -216,8 +201,8 @@ Public Class ChatTests
                 run(receiver.ConnectLobbyAsync(Nothing))
                 run(receiver.UpdateLobbyUserAsync("BB2BB"))
                 window.Show()
-                DirectCast(member("CBPlayMessagesAsCW"), Windows.Forms.CheckBox).Checked = True
-                run(DirectCast(windowType.GetMethod("JoinFromSelectionAsync").Invoke(window, {"BB2BB", "Meeting Point", "", False, False}), Task))
+                window.CBPlayMessagesAsCW.Checked = True
+                run(window.JoinFromSelectionAsync("BB2BB", "Meeting Point"))
 
                 run(sender.TrySendMessageAsync("CQ DE AA1AA"))
                 run(Task.Run(Sub()
@@ -226,11 +211,11 @@ Public Class ChatTests
                                      Threading.Thread.Sleep(20)
                                  End While
                              End Sub))
-                Dim rows = DirectCast(member("DataGridViewChat"), Windows.Forms.DataGridView).Rows.Cast(Of Windows.Forms.DataGridViewRow)()
+                Dim rows = window.DataGridViewChat.Rows.Cast(Of Windows.Forms.DataGridViewRow)()
                 Assert.True(rows.Any(Function(row) CStr(row.Cells(1).Value) = "AA1AA" AndAlso CStr(row.Cells(2).Value) = "CQ DE AA1AA"),
                             "the message does not show in the other operator's window")
                 Assert.True(played.Samples > 0, "the message did not play as CW")
-                run(DirectCast(windowType.GetMethod("CloseChatAsync", flags).Invoke(window, Nothing), Task))
+                run(window.CloseChatAsync())
             End Using
         Finally
             sender.LeaveAsync().Wait(5000)
