@@ -86,4 +86,14 @@ Public Class AuxDeviceTests
         Return condition()
     End Function
 
+    <Fact>
+    Public Sub AuxLinkFault()
+        SelfTestReport.AssertPassed(TestAuxLinkFault.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub DenkoviRelay()
+        SelfTestReport.AssertPassed(TestDenkoviRelay.RunTests())
+    End Sub
+
 End Class

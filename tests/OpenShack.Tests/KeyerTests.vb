@@ -159,4 +159,19 @@ Public Class KeyerTests
         Assert.Equal("DL2CC", buffer.SentText)
     End Sub
 
+    <Fact>
+    Public Sub BoxAudioEnhancements()
+        SelfTestReport.AssertPassed(TestBoxAudioEnhancements.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub ChatBoxQueue()
+        SelfTestReport.AssertPassed(TestChatBoxQueue.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub SimBoxOperatorEdges()
+        SelfTestReport.AssertPassed(TestSimBoxOperatorEdges.RunTests())
+    End Sub
+
 End Class
