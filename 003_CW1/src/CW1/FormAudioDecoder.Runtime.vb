@@ -66,6 +66,7 @@ Partial Public Class FormAudioDecoder
         StyleControlsRecursive(Me)
         AddHandler Load, AddressOf FormAudioDecoder_Load
         AddHandler FormClosing, AddressOf FormAudioDecoder_FormClosing
+        AddHandler FormClosing, Sub() StopCapture()
         AddHandler FormClosed, AddressOf FormAudioDecoder_FormClosed
         AddHandler ResizeEnd, AddressOf FormAudioDecoder_ResizeEnd
         AddHandler btnSettings.Click, AddressOf btnSettings_Click
