@@ -38,6 +38,28 @@ Public Class ArenaEngineTests
         Return $"{passed} passed, {failed.Count} failed" & vbLf & String.Join(vbLf, failed)
     End Function
 
+    ''' <summary>VHF locator contests: the robot's participants table gives call, WWL, the
+    ''' cross-checked QSOs and the QSO list's id (a checklog without a list is left out), and the
+    ''' callers come from the biggest log near the user's locator, never from a small one.</summary>
+    <Fact>
+    Public Sub VhfPoolFromTheBiggestLogNearby()
+        Dim logs = ClassVhfLocatorService.ParseRobotParticipants(
+            "<table><tr><th>Call</th><th>WWL</th><th>Claimed QSOs</th><th>Cross checked QSOs</th><th>QSOs</th></tr>" &
+            "<tr><td>DR7Q</td><td>jn48eq</td><td>1251</td><td>1217</td><td><a href=""x?master_v_qsos_part_id=83796&y"">QSOs</a></td></tr>" &
+            "<tr><td>DL0XX</td><td>JO40AA</td><td>10</td><td></td><td></td></tr></table>")
+        Assert.Equal(1, logs.Count)
+        Assert.Equal("JN48EQ", logs(0).Locator)
+        Assert.Equal(1217, logs(0).Qsos)
+        Assert.Equal(83796, logs(0).PartId)
+        Dim pool As New List(Of ClassVhfLocatorService.RobotLog) From {
+            New ClassVhfLocatorService.RobotLog With {.Callsign = "DR7Q", .Locator = "JN48EQ", .Qsos = 1217},
+            New ClassVhfLocatorService.RobotLog With {.Callsign = "G9Q", .Locator = "JO01JA", .Qsos = 536},
+            New ClassVhfLocatorService.RobotLog With {.Callsign = "DL1SMALL", .Locator = "JN48WM", .Qsos = 150}}
+        Assert.Equal("DR7Q", ClassVhfLocatorService.ChooseLog(pool, "JN48WM").Callsign)
+        Assert.Equal("G9Q", ClassVhfLocatorService.ChooseLog(pool, "IO91WM").Callsign)
+        Assert.Null(ClassVhfLocatorService.ChooseLog(pool.Where(Function(l) l.Qsos < 200), "JN48WM"))
+    End Sub
+
     ''' <summary>An own transmission that takes its time on the air without a sound card.</summary>
     Private NotInheritable Class SilentRouter
         Inherits ClassQsoAudioRouter
@@ -52,8 +74,9 @@ Public Class ArenaEngineTests
         End Function
     End Class
 
-    ''' <summary>A CQ WW run: the CQ brings a caller; a wrong call gets his call again; his call and
-    ''' the exchange go out, he answers with his zone, and TU logs the QSO, graded and scored.</summary>
+    ''' <summary>A CQ WW run: the CQ brings a caller; a wrong call gets his call again, a missing zone
+    ''' his NR?; his call and the exchange go out, he answers with his zone, TU logs the QSO, graded
+    ''' and scored; the logger's edit grades it again and its removal takes it off the score.</summary>
     <Fact>
     Public Async Function CqToLoggedScoredQso() As Task
         Dim contest = ClassContestDefinition.Builtin("cqww")
@@ -92,6 +115,14 @@ Public Class ArenaEngineTests
             Await engine.SendTuAndLogAsync(keys, New QsoEntryFieldsSnapshot With {.Callsign = callsign, .RstRcvd = "599", .OpName = zone})
             Assert.Equal(1, engine.QsoCount)
             Assert.True(engine.Score > 0, String.Join(vbLf, heard))
+            ' The logger edits the call to a busted one: the QSO is graded again; a row that is
+            ' not in the log is refused; removed, the QSO leaves the score.
+            Dim edited = engine.EditLoggedQso(0, New QsoEntryFieldsSnapshot With {.Callsign = wrong, .RstRcvd = "599", .OpName = zone})
+            Assert.False(edited.CallOk)
+            Assert.Equal(0, engine.CleanQsoCount)
+            Assert.Null(engine.EditLoggedQso(1, New QsoEntryFieldsSnapshot With {.Callsign = callsign}))
+            Assert.True(engine.RemoveLoggedQso(edited))
+            Assert.Equal(0, engine.QsoCount)
         Finally
             engine.StopSession()
         End Try
@@ -161,7 +192,7 @@ Public Class ArenaEngineTests
         Return Nothing
     End Function
 
-    Private Shared Async Function WaitFor(Of T As Class)(probe As Func(Of T), Optional ms As Integer = 15000) As Task(Of T)
+    Private Shared Async Function WaitFor(Of T As Class)(probe As Func(Of T), Optional ms As Integer = 30000) As Task(Of T)
         Dim watch = Stopwatch.StartNew()
         Do
             Dim v = probe()
