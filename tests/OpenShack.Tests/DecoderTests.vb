@@ -52,6 +52,21 @@ Public Class DecoderTests
         End Try
     End Sub
 
+    ''' <summary>With AFC on, a station keying 50 Hz above the tuned 600 Hz is followed and read.</summary>
+    <Fact>
+    Public Sub AudioDecoderAfcFollowsAStationBesideTheTunedFrequency()
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "OpenShackDecoderTest-" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(folder)
+        Try
+            Dim wav = IO.Path.Combine(folder, "cq650.wav")
+            WriteCwWav(wav, "CQ DE DL1ABC", 20, 650)
+            Dim report = TestAudioDecoderReplay.ReplayCapture({wav, "0", "0", "True", "600", "150", "AUTO", "10", "38", IO.Path.Combine(folder, "out")})
+            Assert.Contains(" 20wpm CQ DE DL1ABC"" ->", report)
+        Finally
+            IO.Directory.Delete(folder, True)
+        End Try
+    End Sub
+
     ' A mono 16-bit 48 kHz WAV of the text keyed at wpm, half a second of silence either side.
     Private Shared Sub WriteCwWav(path As String, text As String, wpm As Integer, toneHz As Double)
         Const rate As Integer = 48000

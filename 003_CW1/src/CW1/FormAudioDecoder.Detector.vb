@@ -484,10 +484,46 @@ Partial Public Class FormAudioDecoder
                 mags(i) = Math.Sqrt(bins(i).X * bins(i).X + bins(i).Y * bins(i).Y)
             Next
             _waterfall.PushRow(mags, sampleRate)
+            If _afcEnabled Then FollowSignal(mags, sampleRate)
             If picSpectrum IsNot Nothing AndAlso picSpectrum.IsHandleCreated AndAlso Not picSpectrum.IsDisposed Then
                 picSpectrum.BeginInvoke(New Action(AddressOf RenderSpectrum))
             End If
         Next
+    End Sub
+
+    ''' <summary>AFC: eases toward the peak within ±100 Hz of the tuned frequency, and jumps to a
+    ''' new station within ±250 Hz of home once the followed one has gone quiet, unless the
+    ''' newcomer is 20 dB weaker than the followed level.</summary>
+    Private Sub FollowSignal(mags As Double(), sampleRate As Integer)
+        Dim binHz As Double = sampleRate / (2.0 * mags.Length)
+        Dim power = mags.Select(Function(m) m * m).ToArray()
+        Dim floor As Double = AfcNoiseFloor(power, _cachedFrequency, binHz)
+        Dim trackedBin As Double = _cachedFrequency / binHz
+        Dim trackedPower As Double = power(Math.Min(power.Length - 1, CInt(trackedBin)))
+        If trackedPower > 5 * floor Then _afcHomeMag = If(_afcHomeMag <= 0, trackedPower, _afcHomeMag + 0.2 * (trackedPower - _afcHomeMag))
+        Dim jump As Integer = PeakBin(power, binHz, _afcHomeHz - 250, _afcHomeHz + 250)
+        Dim ease As Integer = PeakBin(power, binHz, _cachedFrequency - 100, _cachedFrequency + 100)
+        Dim target As Double
+        If power(jump) > 5 * floor AndAlso IsAfcNewSignal(jump, power(jump), trackedPower, trackedBin) AndAlso
+                Not AfcCandidateIsWeak(power(jump), _afcHomeMag) Then
+            target = jump * binHz
+            _afcHomeMag = power(jump)
+        ElseIf power(ease) > 5 * floor Then
+            target = _cachedFrequency + 0.3 * (ease * binHz - _cachedFrequency)
+        Else
+            Return
+        End If
+        If Math.Abs(target - _cachedFrequency) < 1 Then Return
+        Dim stationChange As Boolean = IsStationChangeRetune(_cachedFrequency, target, _cachedBandwidth)
+        _cachedFrequency = target
+        If cmbFrequency Is Nothing OrElse Not cmbFrequency.IsHandleCreated Then Return
+        cmbFrequency.BeginInvoke(New Action(Sub()
+                                                 SetFrequencyGui(CInt(target))
+                                                 If stationChange Then
+                                                     _retuneDebounceTimer.Stop()
+                                                     _retuneDebounceTimer.Start()
+                                                 End If
+                                             End Sub))
     End Sub
 
     Private Sub RenderSpectrum()
