@@ -121,6 +121,11 @@ Public Class DecoderTests
     End Sub
 
     <Fact>
+    Public Sub DecoderTrailingSilence()
+        SelfTestReport.AssertPassed(TestDecoderTrailingSilence.RunTests())
+    End Sub
+
+    <Fact>
     Public Sub RemoteTxStreamPretraining()
         SelfTestReport.AssertPassed(TestRemoteTxStreamPretraining.RunTests())
     End Sub
