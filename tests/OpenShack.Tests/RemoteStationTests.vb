@@ -111,30 +111,6 @@ Public Class RemoteStationTests
     ''' </summary>
     <Fact>
     Public Sub OperatorReadsAndTunesTheHostRig()
-        Dim result = "not run"
-        Dim ui As New Thread(Sub()
-                                 Dim driver As New Form()
-                                 AddHandler driver.Shown, Async Sub(s, e)
-                                                              Try
-                                                                  result = Await RunRemoteStationAsync()
-                                                              Catch ex As Exception
-                                                                  result = ex.ToString()
-                                                              End Try
-                                                              driver.Close()
-                                                          End Sub
-                                 Try
-                                     Application.Run(driver)
-                                 Catch ex As Exception
-                                     result = ex.ToString()
-                                 End Try
-                             End Sub)
-        ui.SetApartmentState(ApartmentState.STA)
-        ui.Start()
-        Assert.True(ui.Join(120000), "Remote Station did not finish")
-        Assert.True(result = "OK", result)
-    End Sub
-
-    Private Async Function RunRemoteStationAsync() As Task(Of String)
         Dim server As New OpenShackBackend.BackendServer(0)
         server.Start()
         Dim profilePath = ClassBackendProfileProvider.GetUserOverrideProfilePath()
@@ -154,7 +130,7 @@ Public Class RemoteStationTests
         Dim host As New FormRemoteConnect()
         Dim client As New FormRemoteConnect()
         Try
-            Await Task.Delay(700)
+            Pump(Function() False, 700)
             ' The host's rigctld port, as the host simulator's profile gives it.
             GetType(FormRemoteConnect).GetField("_simulatorProfile", BindingFlags.NonPublic Or BindingFlags.Instance).
                 SetValue(host, New SimulatorHostProfile With {.CivRigctldPort = port})
@@ -162,24 +138,18 @@ Public Class RemoteStationTests
             host.cmbInstanceRole.SelectedItem = "Host"
             host.txtStationId.Text = "TEST1" : host.txtSecret.Text = "secret123"
             host.btnConnect.PerformClick()
-            Await Task.Delay(1500)
+            Pump(Function() False, 1500)
             client.Show()
             client.txtStationId.Text = "TEST1" : client.txtSecret.Text = "secret123"
             client.btnConnect.PerformClick()
-            Dim hz As Long = 0
-            For i = 1 To 150
-                Await Task.Delay(100)
-                hz = FormRemoteConnect.GetCurrentVfoHz()
-                If hz > 0 Then Exit For
-            Next
-            If hz <= 0 Then Return "The operator never read the rig's frequency."
-            If Not FormRemoteConnect.TryQSY(7025000) Then Return "QSY refused."
-            Await Task.Delay(3000)
-            Dim tuned = FormRemoteConnect.GetCurrentVfoHz()
-            Return If(tuned = 7025000, "OK", $"After the QSY the rig reads {tuned} Hz.")
+            Assert.True(Pump(Function() FormRemoteConnect.GetCurrentVfoHz() > 0, 15000), "The operator never read the rig's frequency.")
+            Assert.True(FormRemoteConnect.TryQSY(7025000), "QSY refused.")
+            Assert.True(Pump(Function() FormRemoteConnect.GetCurrentVfoHz() = 7025000, 5000),
+                        $"After the QSY the rig reads {FormRemoteConnect.GetCurrentVfoHz()} Hz.")
         Finally
             client.Close()
             host.Close()
+            Pump(Function() False, 300)
             Try
                 rig.Kill()
             Catch
@@ -190,6 +160,17 @@ Public Class RemoteStationTests
             If savedStations Is Nothing Then File.Delete(stationsPath) Else File.WriteAllText(stationsPath, savedStations)
             ClassBackendProfileProvider.InvalidateCache()
         End Try
+    End Sub
+
+    ''' <summary>Runs the window messages until the condition holds or the time is up; True when it held.</summary>
+    Private Shared Function Pump(condition As Func(Of Boolean), timeoutMs As Integer) As Boolean
+        Dim clock = Stopwatch.StartNew()
+        While clock.ElapsedMilliseconds < timeoutMs
+            Application.DoEvents()
+            If condition() Then Return True
+            Thread.Sleep(10)
+        End While
+        Return condition()
     End Function
 
 End Class
