@@ -142,7 +142,9 @@ Public Class RemoteStationTests
             client.Show()
             client.txtStationId.Text = "TEST1" : client.txtSecret.Text = "secret123"
             client.btnConnect.PerformClick()
-            Assert.True(Pump(Function() FormRemoteConnect.GetCurrentVfoHz() > 0, 15000), "The operator never read the rig's frequency.")
+            Dim logOf = Function(f As FormRemoteConnect) CType(GetType(FormRemoteConnect).GetField("txtLog", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), TextBox).Text
+            Assert.True(Pump(Function() FormRemoteConnect.GetCurrentVfoHz() > 0, 15000),
+                        "The operator never read the rig's frequency." & vbLf & "Operator:" & vbLf & logOf(client) & vbLf & "Host:" & vbLf & logOf(host))
             Assert.True(FormRemoteConnect.TryQSY(7025000), "QSY refused.")
             Assert.True(Pump(Function() FormRemoteConnect.GetCurrentVfoHz() = 7025000, 5000),
                         $"After the QSY the rig reads {FormRemoteConnect.GetCurrentVfoHz()} Hz.")

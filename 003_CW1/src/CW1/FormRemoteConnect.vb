@@ -325,30 +325,36 @@ Partial Public Class FormRemoteConnect
     Private Async Function ConnectHostRigAsync() As Task
         Dim port = If(_simulatorProfile IsNot Nothing AndAlso _simulatorProfile.CivRigctldPort > 0, _simulatorProfile.CivRigctldPort,
                       ResolveLocalRigctldPort(_settings.RigctldCommandLine, ""))
-        Try
-            _rigBackend = Await ClassRigctldBackend.ConnectAsync(_rigHub, "127.0.0.1", port)
-            Dim link As New TcpClient() With {.NoDelay = True}
-            Await link.ConnectAsync("127.0.0.1", port)
-            _hostRigLink = link
-            Dim stream = link.GetStream()
-            Dim pump = Task.Run(Async Function()
-                                    Dim buffer(4095) As Byte
-                                    Try
-                                        Do
-                                            Dim n = Await stream.ReadAsync(buffer, 0, buffer.Length).ConfigureAwait(False)
-                                            If n <= 0 Then Exit Do
-                                            Dim outbound = buffer.Take(n).ToArray()
-                                            _wavelogTap?.ObserveOutboundBytes(outbound)
-                                            _session?.SendRigProxyData(outbound)
-                                        Loop
-                                    Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is ObjectDisposedException
-                                    End Try
-                                End Function)
-            AppendLog($"rigctld at 127.0.0.1:{port} connected.")
-            If _settings.HostWaveLogSyncONOFF Then StartWavelogGateway(port)
-        Catch ex As Exception
-            AppendLog($"rigctld at 127.0.0.1:{port} not reachable: {ex.Message}")
-        End Try
+        ' rigctld may still be starting (auto launch, simulator): it gets ten tries a second apart.
+        For attempt = 1 To 10
+            If _session Is Nothing Then Return
+            Try
+                Dim link As New TcpClient() With {.NoDelay = True}
+                Await link.ConnectAsync("127.0.0.1", port)
+                _rigBackend = Await ClassRigctldBackend.ConnectAsync(_rigHub, "127.0.0.1", port)
+                _hostRigLink = link
+                Dim stream = link.GetStream()
+                Dim pump = Task.Run(Async Function()
+                                        Dim buffer(4095) As Byte
+                                        Try
+                                            Do
+                                                Dim n = Await stream.ReadAsync(buffer, 0, buffer.Length).ConfigureAwait(False)
+                                                If n <= 0 Then Exit Do
+                                                Dim outbound = buffer.Take(n).ToArray()
+                                                _wavelogTap?.ObserveOutboundBytes(outbound)
+                                                _session?.SendRigProxyData(outbound)
+                                            Loop
+                                        Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is ObjectDisposedException
+                                        End Try
+                                    End Function)
+                AppendLog($"rigctld at 127.0.0.1:{port} connected.")
+                If _settings.HostWaveLogSyncONOFF Then StartWavelogGateway(port)
+                Return
+            Catch ex As Exception
+                If attempt = 10 Then AppendLog($"rigctld at 127.0.0.1:{port} not reachable: {ex.Message}")
+            End Try
+            Await Task.Delay(1000)
+        Next
     End Function
 
     ''' <summary>The operator's rig panel, on the session's rig hub.</summary>
