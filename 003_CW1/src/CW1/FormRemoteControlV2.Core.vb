@@ -77,6 +77,7 @@ Partial Public Class FormRemoteControlV2
         flow.Controls.AddRange({_btnAttOff, _btnAtt1, _btnAtt2, _btnAtt3})
         flow.SetFlowBreak(_btnAtt3, True)
         flow.Controls.AddRange({_btnAnt1, _btnAnt2, _btnRxAnt, _btnDigiSel, _sliderDigiSelShift, _btnIpPlus, _btnTransverter, _cboModInput})
+        AddTuneAndNoiseBlankerControls(flow)
         Controls.Add(flow)
         _cboModInput.Items.AddRange({"MIC", "ACC", "USB", "LAN"})
         For Each b In {_btnPreampOff, _btnPreamp1, _btnPreamp2}
@@ -246,6 +247,8 @@ Partial Public Class FormRemoteControlV2
                 If Long.TryParse(value, number) Then _vfoAHz = number : _vfoAReadout.DisplayText = FormatHz(number)
             Case "get_split_freq"
                 If Long.TryParse(value, number) Then _vfoBHz = number : _vfoBReadout.DisplayText = FormatHz(number)
+            Case "get_ptt"
+                If Long.TryParse(value, number) Then _pttOn = number <> 0 : ObserveNativeTuneTx()
             Case "get_mode"
                 If line.StartsWith("Mode:") OrElse Not line.Contains(":") Then
                     If Not Long.TryParse(value, number) Then _currentMode = value : _lblMode.Text = value
