@@ -142,7 +142,6 @@ Public Class ClassArenaBand
             Else
                 hz = lo + CLng(_rnd.NextDouble() * (hi - lo))
             End If
-            hz = hz \ 50 * 50
             If hz >= lo AndAlso hz <= hi AndAlso IsFree(hz, clearanceHz) AndAlso Not IsKeptClear(hz) Then Return hz
         Next
         Return Nothing
@@ -162,7 +161,6 @@ Public Class ClassArenaBand
             Next
             Dim gap = edges(best + 1) - edges(best)
             Dim hz = edges(best) + gap \ 2 + CLng((_rnd.NextDouble() - 0.5) * gap * 0.3)
-            hz = hz \ 50 * 50
             If Not IsKeptClear(hz) Then Return hz
         End If
         Dim spot = FindFreeSpot(MinSpacingHz, 0L)
@@ -181,8 +179,8 @@ Public Class ClassArenaBand
     End Sub
 
     ''' <summary>Keys one over of a station: it transmits for the over's Morse duration.</summary>
-    Public Async Function PlayStation(station As ClassArenaBandStation, text As String) As Task
-        If station Is Nothing OrElse String.IsNullOrWhiteSpace(text) Then Return
+    Public Async Function PlayStation(station As ClassArenaBandStation, text As String) As Task(Of Boolean)
+        If station Is Nothing OrElse String.IsNullOrWhiteSpace(text) Then Return False
         station.KeySpans = MorseKeySpans(text, station.Persona.Wpm)
         station.OverStartedUtc = DateTime.UtcNow
         station.IsTransmitting = True
@@ -194,6 +192,7 @@ Public Class ClassArenaBand
             station.LastOverEndedUtc = DateTime.UtcNow
             RaiseTransmitting(station, text, False)
         End Try
+        Return True
     End Function
 
 #Region "Morse timing"

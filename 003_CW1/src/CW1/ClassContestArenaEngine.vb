@@ -154,9 +154,9 @@ Partial Public Class ClassContestArenaEngine
                      Dim Relief = StationPolicy.ReliefDialOffsetHz(_rnd)
                      ' The tail-ender sits at the current caller's TX frequency plus a random
                      ' relief offset.
-                     Dim St = New ClassArenaBandStation(RandomPersona(_toneGen.NextRaw()), Nothing, _pool.Current.TxHz + Relief) _
+                     Dim St = New ClassArenaBandStation(CreateQsoPersona(False), Nothing, _pool.Current.FrequencyHz + Relief) _
                                   With {.LeaveAfterCqs = StationPolicy.LeaveAfterCqs}
-                     Log("··", St.Persona.Callsign & " IS CALLING IN THE TAIL END TOO")
+                     LogLine("··", St.Persona.Callsign & " IS CALLING IN THE TAIL END TOO")
                      Await _qsoBand.PlayStation(St, DxText($"CQ CQ TEST {St.Persona.Callsign} {St.Persona.Callsign} TEST"))
                  End Function, ct)
     End Sub
@@ -343,12 +343,12 @@ Partial Public Class ClassContestArenaEngine
         Dim BC As New ArenaBandContext() With {
             .Band = _qsoBand, .StyleId = _cfg.Style.Id, .Rnd = _rnd,
             .Log = AddressOf LogLine, .UserTransmitting = Function() QsoUserBusy,
-            .PlayStation = Function(st, body) _qsoBand.PlayStation(st, Me.DxText(body)),
+            .PlayStation = Function(st, body) PlaySpCqAsync(caller, Me.DxText(body)),
             .MayCq = Function(st) SpMayCq(caller),
             .StationLeft = Sub(st) SpStationLeft(st, caller)
         }
         Dim Ct = Cts.Token
-        Task.Run(Function() Station.Run(BC, Ct), Ct)
+        Task.Run(Function() Station.RunLifeAsync(BC, Ct), Ct)
     End Sub
 
     Private Sub StopSpStation()

@@ -1,0 +1,141 @@
+Imports CW1
+
+''' <summary>The Audio Decoder and the TX Decoder: turning keyed timings into text.</summary>
+Public Class DecoderTests
+
+    ''' <summary>A 20 WPM buffer of "CQ DE DL1ABC" (marks and the pauses after them, as the capture
+    ''' writes them) decodes to that text once the decoder has read the marks and the pauses.</summary>
+    <Fact>
+    Public Sub DecodesAGeneratedCwBuffer()
+        Const dotUs As Long = 60000
+        Dim timings As New List(Of ClassTiming)
+        For Each word In "CQ DE DL1ABC".Split(" "c)
+            For Each ch In word
+                Dim pattern = ClassCwMorseCode.PatternForChar(ch.ToString())
+                For i = 0 To pattern.Length - 1
+                    timings.Add(New ClassTiming With {.TimingType = TimingType.Signal, .TimingMicroSeconds = If(pattern(i) = "-"c, 3, 1) * dotUs})
+                    timings.Add(New ClassTiming With {.TimingType = TimingType.Pause, .TimingMicroSeconds = If(i < pattern.Length - 1, 1, 3) * dotUs})
+                Next
+            Next
+            timings(timings.Count - 1).TimingMicroSeconds = 7 * dotUs
+        Next
+        Dim lock As New Object
+        Dim decoder As New MorseDecoder(New MorseTimingAnalyzer())
+        decoder.AssignDotDash(timings, lock, 0, 0)
+        decoder.AssignPauseTypes(timings, lock, New List(Of Double) From {dotUs, dotUs * 1.5, dotUs * 5}, dotUs, 3 * dotUs)
+        Dim table As New MorseTable()
+        Dim text = String.Concat(decoder.DecodePauseCharacters(timings, lock,
+            Function(elements)
+                For Each element In elements
+                    If element = EnumMorseElement.Dit Then table.RecordDit() Else table.RecordDah()
+                Next
+                Return table.RetrieveSymbol()
+            End Function))
+        Assert.Equal("CQ DE DL1ABC ", text)
+        ' Decoded characters are not decoded again.
+        Assert.Empty(decoder.DecodePauseCharacters(timings, lock, Function(elements) "?"))
+    End Sub
+
+    ''' <summary>A 20 WPM 600 Hz WAV of "CQ DE DL1ABC" replayed at live pace through the Audio
+    ''' Decoder (the detector, the speed model and the transcript) reads as that text.</summary>
+    <Fact>
+    Public Sub AudioDecoderReplaysAGeneratedCwWav()
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "OpenShackDecoderTest-" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(folder)
+        Try
+            Dim wav = IO.Path.Combine(folder, "cq.wav")
+            WriteCwWav(wav, "CQ DE DL1ABC", 20, 600)
+            Dim report = TestAudioDecoderReplay.ReplayCapture({wav, "0", "0", "False", "600", "150", "AUTO", "10", "38", IO.Path.Combine(folder, "out")})
+            Assert.Contains(" 20wpm CQ DE DL1ABC"" ->", report)
+        Finally
+            IO.Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    ''' <summary>With AFC on, a station keying 50 Hz above the tuned 600 Hz is followed and read.</summary>
+    <Fact>
+    Public Sub AudioDecoderAfcFollowsAStationBesideTheTunedFrequency()
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "OpenShackDecoderTest-" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(folder)
+        Try
+            Dim wav = IO.Path.Combine(folder, "cq650.wav")
+            WriteCwWav(wav, "CQ DE DL1ABC", 20, 650)
+            Dim report = TestAudioDecoderReplay.ReplayCapture({wav, "0", "0", "True", "600", "150", "AUTO", "10", "38", IO.Path.Combine(folder, "out")})
+            Assert.Contains(" 20wpm CQ DE DL1ABC"" ->", report)
+        Finally
+            IO.Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    ' A mono 16-bit 48 kHz WAV of the text keyed at wpm, half a second of silence either side.
+    Private Shared Sub WriteCwWav(path As String, text As String, wpm As Integer, toneHz As Double)
+        Const rate As Integer = 48000
+        Dim unit As Integer = rate * 12 \ (10 * wpm)
+        Dim samples As New List(Of Short)
+        Dim add = Sub(units As Integer, tone As Boolean)
+                      For i = 0 To units * unit - 1
+                          samples.Add(If(tone, CShort(16384 * Math.Sin(2 * Math.PI * toneHz * samples.Count / rate)), 0S))
+                      Next
+                  End Sub
+        add(8, False)
+        For Each word In text.Split(" "c)
+            If samples.Count > 8 * unit Then add(7, False)
+            For c = 0 To word.Length - 1
+                If c > 0 Then add(3, False)
+                Dim pattern = ClassCwMorseCode.PatternForChar(word(c).ToString())
+                For e = 0 To pattern.Length - 1
+                    If e > 0 Then add(1, False)
+                    add(If(pattern(e) = "-"c, 3, 1), True)
+                Next
+            Next
+        Next
+        add(8, False)
+        Using w As New IO.BinaryWriter(IO.File.Create(path))
+            w.Write(System.Text.Encoding.ASCII.GetBytes("RIFF")) : w.Write(36 + samples.Count * 2) : w.Write(System.Text.Encoding.ASCII.GetBytes("WAVEfmt "))
+            w.Write(16) : w.Write(1S) : w.Write(1S) : w.Write(rate) : w.Write(rate * 2) : w.Write(2S) : w.Write(16S)
+            w.Write(System.Text.Encoding.ASCII.GetBytes("data")) : w.Write(samples.Count * 2)
+            For Each v In samples
+                w.Write(v)
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AudioDecoderClock()
+        SelfTestReport.AssertPassed(TestAudioDecoderClock.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub AudioDecoderNoiseLead()
+        SelfTestReport.AssertPassed(TestAudioDecoderNoiseLead.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub AudioDecoderStaleModel()
+        SelfTestReport.AssertPassed(TestAudioDecoderStaleModel.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub AudioDecoderWaterfall()
+        SelfTestReport.AssertPassed(TestAudioDecoderWaterfall.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub DecoderTrailingSilence()
+        SelfTestReport.AssertPassed(TestDecoderTrailingSilence.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub RemoteTxStreamPretraining()
+        SelfTestReport.AssertPassed(TestRemoteTxStreamPretraining.RunTests())
+    End Sub
+
+    ''' <summary>The full SCP.DB that the module also checks is served by no registry here.</summary>
+    <SkippableFact>
+    Public Sub MasterScpList()
+        Skip.IfNot(IO.File.Exists(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(ClassMasterScpList).Assembly.Location), "Resources", "SCP.DB")),
+                   "Resources/SCP.DB (the full Super Check Partial database) is not shipped")
+        SelfTestReport.AssertPassed(TestMasterScpList.RunTests())
+    End Sub
+
+End Class
