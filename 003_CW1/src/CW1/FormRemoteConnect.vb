@@ -47,6 +47,8 @@ Partial Public Class FormRemoteConnect
     Private _panel As FormRemoteControlV2
     Private _wavelogTap As ClassHostRigFrequencyTap
     Private _auxHub As ClassRemoteAuxDeviceHub
+    Private _rxOut As NAudio.Wave.WaveOutEvent
+    Private _rxBuffer As NAudio.Wave.BufferedWaveProvider
     Private ReadOnly _auxWindows As New Dictionary(Of String, Form)(StringComparer.OrdinalIgnoreCase)
     Private _wavelogGateway As ClassRemoteConnectWavelogGateway
     Private _backend As ClassRemoteSignalingBackend
@@ -231,6 +233,7 @@ Partial Public Class FormRemoteConnect
             Await StartAuxHubAsync(session)
         Else
             AddHandler session.AuxDevMessageReceived, Sub(m) BeginInvokeSafe(Sub() RouteAuxPayload(m.AuxDevPayload))
+            AddHandler session.InboundAudioReceived, AddressOf PlayStationAudio
         End If
         _rigPollTimer.Start()
     End Function
@@ -250,6 +253,9 @@ Partial Public Class FormRemoteConnect
         _wavelogGateway = Nothing
         _auxHub?.Stop(False)
         _auxHub = Nothing
+        _rxOut?.Dispose()
+        _rxOut = Nothing
+        _rxBuffer = Nothing
         For Each window In _auxWindows.Values.Where(Function(w) Not w.IsDisposed).ToList()
             BeginInvokeSafe(AddressOf window.Close)
         Next
@@ -318,6 +324,25 @@ Partial Public Class FormRemoteConnect
     End Sub
 
 #End Region
+
+    ''' <summary>Operator: the station's receive audio on the default output device.</summary>
+    Private Sub PlayStationAudio(pcm16 As Byte(), validByteCount As Integer, sampleRate As Integer, channels As Integer)
+        If _rxBuffer Is Nothing Then
+            Try
+                Dim buffer As New NAudio.Wave.BufferedWaveProvider(New NAudio.Wave.WaveFormat(sampleRate, 16, channels)) With {
+                    .BufferDuration = TimeSpan.FromMilliseconds(500), .DiscardOnBufferOverflow = True}
+                Dim output As New NAudio.Wave.WaveOutEvent()
+                output.Init(buffer)
+                output.Play()
+                _rxOut = output
+                _rxBuffer = buffer
+            Catch ex As Exception
+                AppendLog("No audio output: " & ex.Message)
+                _rxBuffer = New NAudio.Wave.BufferedWaveProvider(New NAudio.Wave.WaveFormat(sampleRate, 16, channels)) With {.DiscardOnBufferOverflow = True}
+            End Try
+        End If
+        _rxBuffer.AddSamples(pcm16, 0, validByteCount)
+    End Sub
 
 #Region "Rig"
 
