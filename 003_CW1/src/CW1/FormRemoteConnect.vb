@@ -48,6 +48,8 @@ Partial Public Class FormRemoteConnect
     Private _wavelogTap As ClassHostRigFrequencyTap
     Private _auxHub As ClassRemoteAuxDeviceHub
     Private _rxOut As NAudio.Wave.WaveOutEvent
+    Private _stationIn As NAudio.Wave.WaveInEvent
+    Private ReadOnly _stationFrame As New List(Of Byte)()
     Private _rxBuffer As NAudio.Wave.BufferedWaveProvider
     Private ReadOnly _auxWindows As New Dictionary(Of String, Form)(StringComparer.OrdinalIgnoreCase)
     Private _wavelogGateway As ClassRemoteConnectWavelogGateway
@@ -203,6 +205,7 @@ Partial Public Class FormRemoteConnect
             Sub(state)
                 SetStatus("Connection: " & state)
                 If Not host AndAlso state = "connected" Then BeginInvokeSafe(AddressOf ShowRigPanel)
+                If host AndAlso _simulatorProfile Is Nothing AndAlso state = "connected" Then BeginInvokeSafe(AddressOf StartStationAudio)
             End Sub
         AddHandler session.PeerIdentityReceived, Sub(cs, nt) BeginInvokeSafe(Sub() lblOpRemoteNote.Text = (cs & " " & nt).Trim())
         AddHandler session.RigProxyDataReceived, AddressOf Session_RigProxyDataReceived
@@ -255,6 +258,8 @@ Partial Public Class FormRemoteConnect
         _auxHub = Nothing
         _rxOut?.Dispose()
         _rxOut = Nothing
+        _stationIn?.Dispose()
+        _stationIn = Nothing
         _rxBuffer = Nothing
         For Each window In _auxWindows.Values.Where(Function(w) Not w.IsDisposed).ToList()
             BeginInvokeSafe(AddressOf window.Close)
@@ -324,6 +329,28 @@ Partial Public Class FormRemoteConnect
     End Sub
 
 #End Region
+
+    ''' <summary>Host: the station's receive audio from the default input device, in 20 ms frames, to the operator.</summary>
+    Private Sub StartStationAudio()
+        If _stationIn IsNot Nothing OrElse _session Is Nothing Then Return
+        Try
+            Dim input As New NAudio.Wave.WaveInEvent() With {.WaveFormat = New NAudio.Wave.WaveFormat(48000, 16, 1), .BufferMilliseconds = 20}
+            AddHandler input.DataAvailable,
+                Sub(sender, e)
+                    SyncLock _stationFrame
+                        _stationFrame.AddRange(e.Buffer.Take(e.BytesRecorded))
+                        While _stationFrame.Count >= 1920
+                            _session?.SendAudioFrame(_stationFrame.GetRange(0, 1920).ToArray(), 48000, 1)
+                            _stationFrame.RemoveRange(0, 1920)
+                        End While
+                    End SyncLock
+                End Sub
+            input.StartRecording()
+            _stationIn = input
+        Catch ex As Exception
+            AppendLog("No audio input: " & ex.Message)
+        End Try
+    End Sub
 
     ''' <summary>Operator: the station's receive audio on the default output device.</summary>
     Private Sub PlayStationAudio(pcm16 As Byte(), validByteCount As Integer, sampleRate As Integer, channels As Integer)
