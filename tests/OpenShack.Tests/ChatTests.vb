@@ -53,6 +53,43 @@ Public Class ChatTests
         End Try
     End Function
 
+    ''' <summary>The keyed edges one operator sends reach the other in the room with their
+    ''' sequence numbers, types and lengths.</summary>
+    <Fact>
+    Public Async Function KeyedTimingsReachTheOtherOperatorInTheRoom() As Task
+        Dim server As New OpenShackBackend.BackendServer(0)
+        server.Start()
+        Dim savedSafety = ClassChatSafety.Current
+        Dim folder = Path.Combine(Path.GetTempPath(), "chat-keying-test-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        ClassChatSafety.Current = New ClassChatSafety(Path.Combine(folder, "safety.json"))
+        ClassChatSafety.Current.AcceptRules()
+        Dim url = $"http://127.0.0.1:{server.Port}"
+        Dim sender As New ChatService(url, "anon", "room:lobby")
+        Dim receiver As New ChatService(url, "anon", "room:lobby")
+        Try
+            Dim received As New TaskCompletionSource(Of List(Of ClassTiming))(TaskCreationOptions.RunContinuationsAsynchronously)
+            AddHandler receiver.OnTimingReceived, Sub(user, timings, seqStart) If user = "AA1AA" AndAlso seqStart = 7 Then received.TrySetResult(timings)
+            For Each session In {(receiver, "BB2BB"), (sender, "AA1AA")}
+                Await session.Item1.ConnectAsync()
+                Await session.Item1.JoinRoomAsync("Meeting Point", session.Item2)
+            Next
+            Dim keyed As New List(Of ClassTiming) From {
+                New ClassTiming With {.SequenceNumber = 7, .TimingType = 0, .TimingMicroSeconds = 180000},
+                New ClassTiming With {.SequenceNumber = 8, .TimingType = 1, .TimingMicroSeconds = 60000}}
+            Await sender.SendTimingsAsync(keyed)
+            Assert.True(Await Task.WhenAny(received.Task, Task.Delay(10000)) Is received.Task, "the keying did not arrive")
+            Assert.Equal({(7L, 0, 180000L), (8L, 1, 60000L)},
+                         received.Task.Result.Select(Function(t) (t.SequenceNumber, t.TimingType, t.TimingMicroSeconds)).ToArray())
+        Finally
+            sender.LeaveAsync().Wait(5000)
+            receiver.LeaveAsync().Wait(5000)
+            ClassChatSafety.Current = savedSafety
+            Directory.Delete(folder, True)
+            server.Stop()
+        End Try
+    End Function
+
     <Fact>
     Public Sub ChatPresenceSelfTest()
         SelfTestReport.AssertPassed(TestChatPresence.RunTests())
@@ -96,5 +133,130 @@ Public Class ChatTests
             server.Stop()
         End Try
     End Sub
+
+
+    <Fact>
+    Public Sub ChatSafetySelfTest()
+        SelfTestReport.AssertPassed(TestChatSafety.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub ChatClassroomSelfTest()
+        SelfTestReport.AssertPassed(TestChatClassroom.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub ChatReceiveSpeedSelfTest()
+        SelfTestReport.AssertPassed(TestChatReceiveSpeed.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub ChatRoomDirectorySelfTest()
+        SelfTestReport.AssertPassed(TestChatRoomDirectory.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub ChatLobbyMenuSelfTest()
+        SelfTestReport.AssertPassed(TestChatLobbyMenu.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub ChatBoxQueueSelfTest()
+        SelfTestReport.AssertPassed(TestChatBoxQueue.RunTests())
+    End Sub
+
+    ''' <summary>Two operators through the backend stand-in: a message typed by one shows in the
+    ''' other's chat window and plays there as CW.</summary>
+    <Fact>
+    Public Sub TypedMessageShowsAndPlaysInTheOtherChatWindow()
+        Dim server As New OpenShackBackend.BackendServer(0)
+        server.Start()
+        Dim savedSafety = ClassChatSafety.Current
+        Dim savedWrites = ClassGeneralSettingsStore.SuspendDiskWritesForTests
+        Dim folder = Path.Combine(Path.GetTempPath(), "chat-window-test-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        ClassChatSafety.Current = New ClassChatSafety(Path.Combine(folder, "safety.json"))
+        ClassChatSafety.Current.AcceptRules()
+        ClassGeneralSettingsStore.SuspendDiskWritesForTests = True
+        Dim url = $"http://127.0.0.1:{server.Port}"
+        Dim sender As New ChatService(url, "anon", "room:lobby")
+        Dim receiver As New ChatService(url, "anon", "room:lobby")
+        ' The window's awaits come back on this thread, which runs no message loop of its own.
+        Dim run = Sub(work As Task)
+                      Dim deadline = Date.UtcNow.AddSeconds(10)
+                      While Not work.IsCompleted AndAlso Date.UtcNow < deadline
+                          Windows.Forms.Application.DoEvents()
+                          Threading.Thread.Sleep(10)
+                      End While
+                      work.GetAwaiter().GetResult()
+                  End Sub
+        Try
+            Using window As New FormChat("BB2BB", "Meeting Point", receiver)
+                Dim played As New CountingOutput()
+                DirectCast(GetType(FormChat).GetField("_morsePlayer", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(window), ClassMorsePlayer).PlaybackFactory = Function() played
+                run(sender.ConnectLobbyAsync(Nothing))
+                run(sender.UpdateLobbyUserAsync("AA1AA"))
+                run(sender.ConnectAsync())
+                run(sender.JoinRoomAsync("Meeting Point", "AA1AA"))
+                run(receiver.ConnectLobbyAsync(Nothing))
+                run(receiver.UpdateLobbyUserAsync("BB2BB"))
+                window.Show()
+                window.CBPlayMessagesAsCW.Checked = True
+                run(window.JoinFromSelectionAsync("BB2BB", "Meeting Point"))
+
+                run(sender.TrySendMessageAsync("CQ DE AA1AA"))
+                run(Task.Run(Sub()
+                                 Dim deadline = Date.UtcNow.AddSeconds(8)
+                                 While played.Samples = 0 AndAlso Date.UtcNow < deadline
+                                     Threading.Thread.Sleep(20)
+                                 End While
+                             End Sub))
+                Dim rows = window.DataGridViewChat.Rows.Cast(Of Windows.Forms.DataGridViewRow)()
+                Assert.True(rows.Any(Function(row) CStr(row.Cells(1).Value) = "AA1AA" AndAlso CStr(row.Cells(2).Value) = "CQ DE AA1AA"),
+                            "the message does not show in the other operator's window")
+                Assert.True(played.Samples > 0, "the message did not play as CW")
+                run(window.CloseChatAsync())
+            End Using
+        Finally
+            sender.LeaveAsync().Wait(5000)
+            ClassChatSafety.Current = savedSafety
+            ClassGeneralSettingsStore.SuspendDiskWritesForTests = savedWrites
+            server.Stop()
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    ''' <summary>A sound card that counts the samples it is given.</summary>
+    Private NotInheritable Class CountingOutput
+        Implements NAudio.Wave.IWavePlayer
+        Private _source As NAudio.Wave.IWaveProvider
+        Public Samples As Long
+        Public Event PlaybackStopped As EventHandler(Of NAudio.Wave.StoppedEventArgs) Implements NAudio.Wave.IWavePlayer.PlaybackStopped
+        Public Property Volume As Single Implements NAudio.Wave.IWavePlayer.Volume
+        Public ReadOnly Property PlaybackState As NAudio.Wave.PlaybackState Implements NAudio.Wave.IWavePlayer.PlaybackState
+        Public ReadOnly Property OutputWaveFormat As NAudio.Wave.WaveFormat Implements NAudio.Wave.IWavePlayer.OutputWaveFormat
+            Get
+                Return _source.WaveFormat
+            End Get
+        End Property
+        Public Sub Init(provider As NAudio.Wave.IWaveProvider) Implements NAudio.Wave.IWavePlayer.Init
+            _source = provider
+        End Sub
+        Public Sub Play() Implements NAudio.Wave.IWavePlayer.Play
+            Dim buffer(8191) As Byte
+            Dim count = _source.Read(buffer, 0, buffer.Length)
+            While count > 0
+                Samples += count \ 2
+                count = _source.Read(buffer, 0, buffer.Length)
+            End While
+            RaiseEvent PlaybackStopped(Me, New NAudio.Wave.StoppedEventArgs())
+        End Sub
+        Public Sub Pause() Implements NAudio.Wave.IWavePlayer.Pause
+        End Sub
+        Public Sub [Stop]() Implements NAudio.Wave.IWavePlayer.Stop
+        End Sub
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+    End Class
 
 End Class
