@@ -308,6 +308,15 @@ Public NotInheritable Class ClassArenaLoggerLink
         End Try
     End Sub
 
+    Private Sub PollCatPort(port As SerialPort)
+        Try
+            While ReferenceEquals(_catPort, port) AndAlso port.IsOpen
+                If port.BytesToRead > 0 Then CatPort_DataReceived(port, Nothing) Else Threading.Thread.Sleep(5)
+            End While
+        Catch ex As Exception When TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is IO.IOException
+        End Try
+    End Sub
+
     Private Sub Winkey_KeyingChanged(active As Boolean)
         _post(Sub() _engine.SetExternalKeying(active))
     End Sub
@@ -400,6 +409,8 @@ Public NotInheritable Class ClassArenaLoggerLink
             port.Open()
             ' Kept only after Open succeeds, so a failed open leaves no port for Stop to close.
             _catPort = port
+            ' Mono's SerialPort never raises DataReceived: there the port is polled instead.
+            If Type.GetType("Mono.Runtime") IsNot Nothing Then Task.Run(Sub() PollCatPort(port))
         Catch ex As Exception
             problems.Add(BusyText(catPort, "TRX Emulator", ex))
         End Try
