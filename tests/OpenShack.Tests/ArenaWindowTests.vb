@@ -51,4 +51,33 @@ Public Class ArenaWindowTests
         Assert.Equal("DM/BW-001", FormContestArena.QsoOwnQth(styles.Single(Function(st) st.Id = "sota"), "dm/bw-001"))
         Assert.Equal("", FormContestArena.QsoOwnQth(styles.Single(Function(st) st.Id = "rst"), ""))
     End Sub
+
+    ''' <summary>The logger's contacts write the arena's log: a contact is logged once, a replace
+    ''' amends it, a delete takes it out, and a contact outside a run logs nothing.</summary>
+    <Fact>
+    Public Sub LoggerContactsWriteTheArenasLog()
+        Dim contest = ClassContestDefinition.Builtin("cqww")
+        Dim engine As New ClassContestArenaEngine()
+        Dim reconciler As New ClassArenaContactReconciler()
+        Dim contact = Function(kind As String, callsign As String, oldCall As String) New N1mmContact With {
+            .Kind = kind, .CallSign = callsign, .OldCall = oldCall, .Snt = "599", .Rcv = "599", .Zone = "15",
+            .Timestamp = "2026-12-14 22:00:00", .OldTimestamp = "2026-12-14 22:00:00"}
+        Assert.Equal(ClassArenaContactReconciler.ContactOutcome.NoRun, reconciler.Apply(contact("contactinfo", "OH2XYZ", ""), engine, "cqww").Outcome)
+        engine.StartSession(New ContestArenaSessionConfig With {
+            .Contest = contest, .Style = QsoStyleDefinition.FromContest(contest), .MyCall = "DL1AAA",
+            .Mode = ContestArenaMode.SingleCalls, .HeadlessAudio = True, .NoiseEnabled = False, .DurationMinutes = 0})
+        Try
+            Dim logged = reconciler.Apply(contact("contactinfo", "OH2XYZ", ""), engine, "cqww")
+            Assert.Equal(ClassArenaContactReconciler.ContactOutcome.Logged, logged.Outcome)
+            Assert.Equal(ClassArenaContactReconciler.ContactOutcome.Edited, reconciler.Apply(contact("contactinfo", "OH2XYZ", ""), engine, "cqww").Outcome)
+            Assert.Equal(1, engine.LoggedQsos.Count)
+            Dim replaced = reconciler.Apply(contact("contactreplace", "OH2XY", "OH2XYZ"), engine, "cqww")
+            Assert.Equal(ClassArenaContactReconciler.ContactOutcome.Edited, replaced.Outcome)
+            Assert.Equal("OH2XY", engine.LoggedQsos(0).Callsign)
+            Assert.Equal(ClassArenaContactReconciler.ContactOutcome.Removed, reconciler.Apply(contact("contactdelete", "OH2XY", ""), engine, "cqww").Outcome)
+            Assert.Equal(0, engine.LoggedQsos.Count)
+        Finally
+            engine.StopSession()
+        End Try
+    End Sub
 End Class

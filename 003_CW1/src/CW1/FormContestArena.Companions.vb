@@ -175,7 +175,7 @@ Partial Class FormContestArena
     Private Sub LoggerLink_ContactApplied(contact As N1mmContact, result As ClassArenaContactReconciler.ContactResult)
         PostToUi(Sub()
                      If contact Is Nothing Then Return
-                     AppendConversation(ClassTrainerConsoleTheme.NoteText, "· ", $"LOGGER: {contact.CallSign} — {result}")
+                     AppendConversation(ClassTrainerConsoleTheme.NoteText, "· ", $"LOGGER: {contact.CallSign} — {result.Outcome.ToString().ToUpperInvariant()}")
                      UpdateCheckPartial()
                      UpdateStatus()
                  End Sub)
