@@ -150,6 +150,20 @@ Friend NotInheritable Class ArenaStationMember
         End Get
     End Property
 
+    ''' <summary>Where this runner goes when it leaves its frequency, without a band
+    ''' choice of its own: 40 % S&amp;P on its band, 25 % S&amp;P and 25 % CQ (at a spot inside
+    ''' the band) on another contest band, 10 % QRT.</summary>
+    Friend Function DrawLeavePlace() As ArenaMemberPlace
+        Dim roll = SharedRandom.NextDouble()
+        If roll < 0.4 Then Return New ArenaMemberPlace(ArenaMemberState.Searching, BandMeters, 0L)
+        If roll >= 0.9 Then Return New ArenaMemberPlace(ArenaMemberState.Qrt, BandMeters, 0L)
+        Dim others = ClassArenaBandPlan.ContestMeters.Where(Function(m) m <> BandMeters).ToList()
+        Dim other = ClassArenaBandPlan.ByMeters(others(SharedRandom.Next(others.Count)))
+        If roll < 0.65 Then Return New ArenaMemberPlace(ArenaMemberState.Searching, other.Meters, 0L)
+        Return New ArenaMemberPlace(ArenaMemberState.Running, other.Meters,
+                                    other.StartHz + CLng(SharedRandom.NextDouble() * other.WidthHz))
+    End Function
+
     ''' <summary>Whether the member can call as one who knows the call: any call but its own.</summary>
     Friend Function KnowsCall(callsign As String) As Boolean
         Dim c = If(callsign, "").Trim().ToUpperInvariant()

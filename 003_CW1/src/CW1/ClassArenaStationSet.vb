@@ -251,6 +251,19 @@ Friend NotInheritable Class ClassArenaStationSet
         Return Nothing
     End Function
 
+    ''' <summary>A draw that only picks: one free member of the band in
+    ''' <paramref name="fromState"/> whose call the path filter <paramref name="admitted"/>
+    ''' accepts (held members excluded). Its lease comes back released, the member free
+    ''' where it is.</summary>
+    Friend Function Take(meters As Integer, role As ArenaSetRole, fromState As ArenaMemberState,
+                         admitted As Func(Of String, Boolean)) As ArenaSetLease
+        Dim lease = Take(meters, role, fromState,
+                         If(admitted Is Nothing, Nothing, Function(m As ArenaStationMember) admitted(m.Callsign)),
+                         Nothing, 12, 0)
+        If lease IsNot Nothing Then Release(lease, lease.Member.Place)
+        Return lease
+    End Function
+
     ''' <summary>Leases a member when it is unheld and still on <paramref name="meters"/> in
     ''' <paramref name="fromState"/>; a Part lease also puts the member into Running. Nothing
     ''' for a held member or one that moved meanwhile.</summary>
@@ -461,6 +474,13 @@ Friend NotInheritable Class ClassArenaStationSet
         End SyncLock
         RaiseMoved(moved)
         Return pool
+    End Function
+
+    ''' <summary>The members working QSOs now: on the air, running, with QSOs made.</summary>
+    Friend Function AllActiveQsos() As List(Of ArenaStationMember)
+        SyncLock _lock
+            Return _members.Where(Function(m) m.State = ArenaMemberState.Running AndAlso m.QsoCount > 0).ToList()
+        End SyncLock
     End Function
 
     ''' <summary>The members running on a band, held or not.</summary>

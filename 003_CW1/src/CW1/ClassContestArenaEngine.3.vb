@@ -250,7 +250,7 @@ Partial Public Class ClassContestArenaEngine
                               (action = QsoUserActionKind.HisCallAndExchange OrElse action = QsoUserActionKind.ExchangeOnly) AndAlso
                               (Not _cfg.UserSendsNumber OrElse overSentNumeric), sentCallText)
         Try
-            If fromPaddle Then AutoLogCaptureCall(action, sentCallText, signOffCall)
+            If fromPaddle AndAlso AutoLogEnabled Then AutoLogCaptureCall(action, sentCallText, signOffCall)
             If fromPaddle Then Interlocked.Increment(_paddleOversInDispatch)
             Dim onlyWord = _cfg.Contest IsNot Nothing AndAlso _cfg.Contest.IsFocContest AndAlso OverWords(overText).Contains("ONLY")
             pool.NoteListeningAnnouncement(overText)
@@ -258,7 +258,7 @@ Partial Public Class ClassContestArenaEngine
             handled = Await pool.HandleUserOverAsync(action, sentCallText, overSentNumeric, tuBeforeCq, queryElement,
                                                      carriesReport, carriesMyCall, speedRequest, onlyWord)
             If fromPaddle Then
-                AutoLogAfterDispatch(handled, action)
+                If AutoLogEnabled Then AutoLogAfterDispatch(handled, action)
             ElseIf action = QsoUserActionKind.Cq Then
                 ' A keyboard CQ clears the auto-call state once the pool has reacted.
                 SetAutoCall("", "CQ")

@@ -226,7 +226,7 @@ Partial Public Class ClassContestArenaEngine
     End Function
 
     ''' <summary>The band the next QSO is logged on: the session band with BANDS, else 0.</summary>
-    Private Function CurrentLogBandMeters() As Integer
+    Friend Function CurrentLogBandMeters() As Integer
         Dim cfg = _cfg
         Dim band = If(_band, _qsoBand)
         If cfg Is Nothing OrElse Not cfg.BandsEnabled OrElse band Is Nothing Then Return 0
@@ -641,6 +641,41 @@ Partial Public Class ClassContestArenaEngine
     ''' <summary>A call of the UK or a Crown Dependency (G/M/2 in all seven entities).</summary>
     Friend Shared Function IsUkCdCall(callsign As String) As Boolean
         Return _ukCdShape.IsMatch(If(callsign, "").Trim().ToUpperInvariant())
+    End Function
+
+#End Region
+
+#Region "Session draws and the run frequency"
+
+    ''' <summary>The running session's configuration; Nothing between sessions.</summary>
+    Friend ReadOnly Property ActiveSessionConfig As ContestArenaSessionConfig
+        Get
+            Return _cfg
+        End Get
+    End Property
+
+    ''' <summary>Paddle logging: a paddle over's call and its TU fill and log the QSO.</summary>
+    Public Property AutoLogEnabled As Boolean = True
+
+    ''' <summary>A persona as the session draws its callers (the set's caller source).</summary>
+    Friend Function DrawPersona() As QsoPersona
+        Return SetCallerFactory()()
+    End Function
+
+    ''' <summary>A new station for the set, as <see cref="DrawPersona"/>; Nothing without a session.</summary>
+    Friend Function TryNextPersona() As QsoPersona
+        If _cfg Is Nothing Then Return Nothing
+        Return DrawPersona()
+    End Function
+
+    ''' <summary>Alt+Q: from S&amp;P back to the marked run frequency, in Run again. False
+    ''' outside a run or without a marked run frequency.</summary>
+    Public Function ReturnToCqFrequency() As Boolean
+        Dim vfo = _vfo
+        If Not _IsRunning OrElse vfo Is Nothing OrElse vfo.CqMarkerHz = 0 Then Return False
+        VfoHz = vfo.CqMarkerHz
+        vfo.SetMode(ArenaOperatingMode.Run)
+        Return True
     End Function
 
 #End Region

@@ -101,6 +101,8 @@ Partial Public Class ClassContestArenaEngine
             _band.KeepClearHz = _vfo.TxHz
             PopulateBand(cfg)
             StartBandLives(cfg)
+            ' The other bands come on the air in the background.
+            Task.Run(Sub() PopulateOtherBands(cfg), ct)
             Task.Run(Function() FollowSunAsync(cfg, ct), ct)
         End If
         StartQsoPartners(cfg)
@@ -269,7 +271,7 @@ Partial Public Class ClassContestArenaEngine
     End Sub
 
     ''' <summary>The level and S-meter of a QSO partner on the band; Nothing without conditions.</summary>
-    Private Function CallerLevelOnBand(persona As QsoPersona, beginner As Boolean) As (Double, Double, String)?
+    Friend Function CallerLevelOnBand(persona As QsoPersona, beginner As Boolean) As (Double, Double, String)?
         Dim c = _conditions
         Dim band = _band
         If c Is Nothing OrElse band Is Nothing OrElse persona Is Nothing Then Return Nothing

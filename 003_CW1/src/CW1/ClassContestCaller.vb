@@ -7,7 +7,7 @@ Namespace CW1
 Public Class ClassContestCaller
     Implements IArenaSetHolder
 
-    Public Sub New(persona As QsoPersona, op As ClassQsoSimOperator)
+    Public Sub New(persona As QsoPersona, Optional op As ClassQsoSimOperator = Nothing)
         Me.Persona = persona
         Me.Op = op
         SetLease = ArenaSetLease.ClaimPending(persona, Me)

@@ -104,7 +104,7 @@ Namespace CW1
         End Function
 
         ''' <summary>How long an over takes to copy: its Morse length at the speed.</summary>
-        Private Shared Function ConfirmationMs(text As String, wpm As Integer) As Integer
+        Friend Shared Function ConfirmationMs(text As String, wpm As Integer) As Integer
             Return ClassArenaBand.MorseDurationMs(text, wpm)
         End Function
 

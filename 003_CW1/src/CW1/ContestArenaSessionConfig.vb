@@ -289,5 +289,10 @@ Public Class ContestArenaSessionConfig
         End Get
     End Property
 
+    ''' <summary>The station set's band of this session, as it draws its stations.</summary>
+    Public Function BandSetFor(meters As Integer) As ContestArenaBandSet
+        Return New ContestArenaBandSet(Me, meters)
+    End Function
+
 End Class
 End Namespace

@@ -204,7 +204,7 @@ Partial Module TestDxArenaStationSet
 
     ''' <summary>Waits until the DX station set has settled on the given bands, at most 20 seconds.
     ''' Returns the bands still without a QSO (empty when done).</summary>
-    Private Async Function WaitForOtherBandsAsync(s As ClassArenaStationSet, bands As Integer()) As Task(Of String)
+    Private Async Function WaitForOtherBandsAsync(s As ClassArenaStationSet, ParamArray bands As Integer()) As Task(Of String)
         ' Starting at -1 makes the first pass count as a change and starts the quiet-period timer.
         Dim lastCount = -1
         Dim lastChange = Stopwatch.StartNew()

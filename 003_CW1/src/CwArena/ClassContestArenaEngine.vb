@@ -626,7 +626,7 @@ Partial Public Class ClassContestArenaEngine
     End Sub
 
     Private Function CreateBandStation(cfg As ContestArenaSessionConfig) As ClassArenaBandStation
-        Return CreateBandStationFor(cfg, Nothing)
+        Return CreateBandStationFor(cfg, DrawRunnerLease(cfg, _band.Segment, SetCallerFactory(), Nothing, 12))
     End Function
 
 End Class

@@ -148,14 +148,14 @@ Partial Module TestDxArenaStationSet
             ' sqrt(4000·0.4·0.6) ≈ 31).
             Dim bandSet = Enumerable.Range(0, 4000).Select(
                 Function(i) setOn20.DrawLeavePlace()).ToList()
-            Dim bandSearch = bandSet.Count(Function(x) x.State = ArenaMemberState.Searching AndAlso
+            Dim bandSearch = Enumerable.Count(bandSet, Function(x) x.State = ArenaMemberState.Searching AndAlso
                                                x.BandMeters = 20)
-            Dim settleOn15 = bandSet.Count(Function(x) x.State = ArenaMemberState.Searching AndAlso
+            Dim settleOn15 = Enumerable.Count(bandSet, Function(x) x.State = ArenaMemberState.Searching AndAlso
                                                x.BandMeters <> 20)
-            Dim settleOnOther = bandSet.Count(Function(x) x.State = ArenaMemberState.Running AndAlso
+            Dim settleOnOther = Enumerable.Count(bandSet, Function(x) x.State = ArenaMemberState.Running AndAlso
                                                x.BandMeters <> 20 AndAlso
                                                ClassArenaBandPlan.ByMeters(x.BandMeters).Contains(x.FrequencyHz))
-            Dim qrt = bandSet.Count(Function(x) x.State = ArenaMemberState.Qrt)
+            Dim qrt = Enumerable.Count(bandSet, Function(x) x.State = ArenaMemberState.Qrt)
             check($"Q2 (no BANDS): of 4000 leaving runners {bandSearch} S&P on the band, " &
                   $"{settleOn15} S&P and {settleOnOther} CQ on the contest's other bands " &
                   $"(at a spot inside them), {qrt} QRT — 40/25/25/10 %",

@@ -35,7 +35,7 @@ Namespace CW1
                 Dim personaFactory As Func(Of QsoPersona) = Function() host.ActiveSessionConfig.BandSetFor(20).StationPersona()
                 ' Run on for two hours; the callers drawn in the last 40 minutes are counted.
                 Dim draws = 0, wiped = 0
-                For minute = 1 To 120
+                For minute As Integer = 1 To 120
                     host.StationSetTickOnce(cfg)
                     For member = 1 To 30
                         ' Thirty caller draws per tick. Only minutes 81 to 120 are counted, giving
@@ -102,11 +102,11 @@ Namespace CW1
                 ' The second argument is True only when the member is running on its own home
                 ' band.
                 Dim hqAtRunnerFull = host.HqRunnersFull(twentyRowHq.HomeBandMeters, twentyRowHq.State = ArenaMemberState.Running AndAlso twentyRowHq.BandMeters = twentyRowHq.HomeBandMeters)
-                Dim twentyRowStart = New ArenaMemberPlace()
-                Dim allStarts = Enumerable.Range(0, 2000).Select(Function(q) twentyRowStart).ToList()
+                Dim twentyRowStart = Function() host.NextPlaceAfterRun(twentyRowHq, twentyRowHq.HomeBandMeters)
+                Dim allStarts = Enumerable.Range(0, 2000).Select(Function(q) twentyRowStart()).ToList()
                 Dim nSp = allStarts.Where(Function(x) x.State = ArenaMemberState.Searching).Count()
                 Dim nCq = allStarts.Where(Function(x) x.State = ArenaMemberState.Running).Count()
-                Dim oddBandWont = Enumerable.Range(0, 2000).Count(Function(q) allStarts(q).State <> ArenaMemberState.Running)
+                Dim oddBandWont = Enumerable.Range(0, 2000).Count(Function(q) host.NextPlaceAfterRun(nonHqStation, nonHqStation.BandMeters).BandMeters <> nonHqStation.BandMeters)
                 check($"a band operator leaving its frequency stays on its band ({twentyRowHq.Key}, its map {If(hqAtRunnerFull, "full", "under its quarter")}: of 2000 {nSp} S&P there, {nCq} CQ at another spot there, {2000 - nSp - nCq} QRT — {If(hqAtRunnerFull, "90/0/10", "65/25/10")} %); an ordinary runner goes to another band {oddBandWont} times of 2000",
                       allStarts.All(Function(x) x.State <> ArenaMemberState.Late) AndAlso If(hqAtRunnerFull, nCq = 0 AndAlso nSp > 1700 AndAlso nSp < 1900, nSp > 1200 AndAlso nSp < 1400 AndAlso nCq > 400 AndAlso nCq < 600) AndAlso oddBandWont > 800 AndAlso oddBandWont < 1200)
             Finally
