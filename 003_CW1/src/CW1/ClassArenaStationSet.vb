@@ -149,14 +149,18 @@ Friend NotInheritable Class ClassArenaStationSet
         End SyncLock
     End Function
 
-    ''' <summary>The band's counters: non-QRT members, of which IARU HQ, running members, of
-    ''' which IARU HQ. All zero for a band with no counters yet.</summary>
+    ''' <summary>The band's counters: non-QRT members, of which IARU HQ, members on the air (running or
+    ''' held), of which IARU HQ. All zero for a band with no counters yet.</summary>
     Friend Function HqCountsOn(meters As Integer) As (Population As Integer, IaruHq As Integer, OnAir As Integer, IaruHqOnAir As Integer)
         SyncLock _lock
             Dim r As Integer() = Nothing
             ' A band gets its counter array only when a member is first counted there.
             If Not _countsOn.TryGetValue(meters, r) Then Return (0, 0, 0, 0)
-            Return (r(0), r(1), r(2), r(3))
+            ' A held member is on the air too, running or not.
+            Dim now = _now()
+            Dim held = _members.Where(Function(m) m.BandMeters = meters AndAlso m.State = ArenaMemberState.Searching AndAlso
+                                                  m.CurrentLease IsNot Nothing AndAlso m.CurrentLease.IsLive(now)).ToList()
+            Return (r(0), r(1), r(2) + held.Count, r(3) + held.Where(Function(m) m.IsIaruHq).Count())
         End SyncLock
     End Function
 
@@ -360,7 +364,9 @@ Friend NotInheritable Class ClassArenaStationSet
             Dim now = _now()
             ' compatible ran outside the lock, so the member may have been leased or moved since
             ' the first check. Both the lease and the transmitter limit are checked again here.
+            ' A running member keeps its run: it is not drawn into a role off it.
             If Not ResolveLease(adopt, now, moved) AndAlso
+                    Not (role.HasValue AndAlso adopt.State = ArenaMemberState.Running AndAlso place.State <> ArenaMemberState.Running) AndAlso
                     (adopt.State <> ArenaMemberState.Qrt OrElse
                       Not OverTransmitters(adopt.Callsign, adopt.Transmitters, place)) Then
                 Dim prev0 = adopt.Place
@@ -594,8 +600,14 @@ Friend NotInheritable Class ClassArenaStationSet
 
     ''' <summary>A band station left the band: the member it held is free again at its frequency.</summary>
     Friend Sub OnStationLeft(station As ClassArenaBandStation)
-        If station Is Nothing OrElse station.SetLease Is Nothing Then Return
-        Release(station.SetLease, Nothing, station.FrequencyHz)
+        Dim lease = station?.SetLease
+        If lease Is Nothing Then Return
+        ' A runner taken off the band (a band change) runs on there; one that left its frequency
+        ' has its next place on the lease.
+        Dim rest As ArenaMemberPlace? = Nothing
+        If lease.NextPlace Is Nothing AndAlso lease.Role = ArenaSetRole.Runner AndAlso station.FrequencyHz > 0 Then _
+            rest = New ArenaMemberPlace(ArenaMemberState.Running, lease.BandMeters, station.FrequencyHz)
+        Release(lease, rest, station.FrequencyHz)
     End Sub
 
 End Class

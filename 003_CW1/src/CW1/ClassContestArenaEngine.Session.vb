@@ -212,6 +212,11 @@ Partial Public Class ClassContestArenaEngine
             .UserListening = Function(st) _bandAudio.IsAudible(st.FrequencyHz),
             .CreatePersona = Function() CreateCallerPersona(),
             .StationLeft = AddressOf Band_StationLeft,
+            .GhostQsoMade = Sub(st, ghost)
+                                ' A ghost QSO counts on both sides, the runner's and the ghost's.
+                                CountSetQso(st.Persona)
+                                CountSetQso(ghost.Persona)
+                            End Sub,
             .CqPauseMs = Function() 1500 + _rnd.Next(2500)}
     End Function
 
@@ -232,7 +237,8 @@ Partial Public Class ClassContestArenaEngine
             Function() New ClassQsoSimOperator(ClassQsoContentGenerator.Instance, persona, cfg.Style.Id, cfg.MyCall,
                                                QsoOperatorState.Cqing, cfg.Contest, False)
         Dim st As New ClassArenaBandStation(persona, newOp(), hz) With {
-            .OpFactory = newOp, .Amplitude = MemberBaseAmplitude(persona, cfg), .LeaveAfterCqs = StationPolicy.LeaveAfterCqs}
+            .OpFactory = newOp, .Amplitude = MemberBaseAmplitude(persona, cfg), .StationDb = MemberStationDb(persona, cfg),
+            .LeaveAfterCqs = StationPolicy.LeaveAfterCqs}
         Dim fading = FadingRolls(persona)
         If cfg.QsbEnabled Then st.QsbPercent = 100 * fading.Item2 * If(cfg.QsbHeavy, 0.8, 0.4)
         If cfg.FlutterEnabled Then st.FlutterPercent = 100 * fading.Item1 * If(cfg.FlutterHeavy, 0.6, 0.25)

@@ -11,6 +11,8 @@ Public Class ClassContestCaller
         Me.Persona = persona
         Me.Op = op
         SetLease = ArenaSetLease.ClaimPending(persona, Me)
+        ' A set member sends its own running number; a station outside the set one from 1 to 250.
+        SerialSent = If(persona?.SetMember IsNot Nothing, persona.SerialGiven, SharedRandom.Next(1, 251))
     End Sub
 
     ''' <summary>The station set member this caller holds while it calls (Nothing outside a set).</summary>
