@@ -15,7 +15,7 @@ Public Class ClassChatSafety
     Public Const RulesVersion As String = "2026-10-03"
 
     ''' <summary>Public MorseChat support address named in the rules.</summary>
-    Public Const SupportAddress As String = "support@chatsafety.example"
+    Public Const SupportAddress As String = "support@bratenia.example"
 
     Friend Shared Property Current As New ClassChatSafety(
         Path.Combine(ClassAppDataPaths.GetRoot(), "MorseChatSafety.json"))
@@ -344,6 +344,11 @@ Class ClassChatSafetyUi
             End If
         End With
     End Sub
+
+    ''' <summary>The sender of a symbol row's key: the callsign, before any "|" suffix.</summary>
+    Public Shared Function SenderFromLogKey(logKey As String) As String
+        Return If(logKey, "").Split("|"c)(0)
+    End Function
 
     Public Shared Sub RemoveBlockedRows(grid As DataGridView, callsignColumn As Integer)
         ' Runs backwards so RemoveAt does not shift rows not yet checked.
