@@ -126,7 +126,8 @@ Partial Public Class ClassContestArenaEngine
 
     ''' <summary>Whether the call is already in the log on the current band.</summary>
     Private Function IsWorkedOnBand(callsign As String) As Boolean
-        Dim meters = If(_vfo IsNot Nothing, _vfo.Segment.Meters, 0)
+        ' The band the log books its QSOs on (0 without BANDS: any band).
+        Dim meters = CurrentLogBandMeters()
         SyncLock _sessionLog
             Return _sessionLog.Any(Function(e) String.Equals(e.Callsign, callsign, StringComparison.OrdinalIgnoreCase) AndAlso
                                                (meters = 0 OrElse e.BandMeters = meters))
@@ -211,6 +212,7 @@ Partial Public Class ClassContestArenaEngine
             .UserInEarshot = Function(st) _vfo Is Nothing OrElse Math.Abs(st.FrequencyHz - _vfo.TxHz) <= 3000,
             .UserListening = Function(st) _bandAudio.IsAudible(st.FrequencyHz),
             .CreatePersona = Function() CreateCallerPersona(),
+            .CreateGhost = Function(st) CreateSetGhost(st),
             .StationLeft = AddressOf Band_StationLeft,
             .GhostQsoMade = Sub(st, ghost)
                                 ' A ghost QSO counts on both sides, the runner's and the ghost's.
@@ -218,6 +220,17 @@ Partial Public Class ClassContestArenaEngine
                                 CountSetQso(ghost.Persona)
                             End Sub,
             .CqPauseMs = Function() 1500 + _rnd.Next(2500)}
+    End Function
+
+    ''' <summary>A caller in a band station's pile: a set member that knows the runner's call,
+    ''' held as a ghost until the pile ends; without a set, a station outside it.</summary>
+    Private Function CreateSetGhost(runner As ClassArenaBandStation) As ArenaBandGhost
+        Dim lease = DrawGhostLease(runner, SetCallerFactory(), Nothing, 12)
+        Dim ghost As New ArenaBandGhost With {
+            .Persona = If(lease?.Member?.Persona, CreateCallerPersona()), .SetLease = lease,
+            .Amplitude = ClassQsoContentGenerator.RollSignalStrengthArena(-26.0, False)}
+        lease?.Claim(ghost)
+        Return ghost
     End Function
 
     Private Async Function BandStationLifeAsync(station As ClassArenaBandStation, ctx As ArenaBandContext) As Task

@@ -199,7 +199,7 @@ Partial Public Class ClassContestArenaEngine
         End If
         If lease Is Nothing Then _
             lease = s.Take(seg.Meters, role, ArenaMemberState.Searching,
-                           Function(m) CallerFits(m, qranks, sideFits),
+                           Function(m) CallerFits(m, qranks, sideFits) AndAlso Not workedHere.Contains(m.Callsign),
                            accept, 12, SetReuseScale(cfg, seg), graceSeconds)
         If lease Is Nothing Then
             lease = JoinSetLease(factory, accept, tries,
