@@ -101,6 +101,8 @@ Partial Public Class ClassContestArenaEngine
             _band.KeepClearHz = _vfo.TxHz
             PopulateBand(cfg)
             StartBandLives(cfg)
+            ' The other bands come on the air in the background.
+            Task.Run(Sub() PopulateOtherBands(cfg), ct)
             Task.Run(Function() FollowSunAsync(cfg, ct), ct)
         End If
         StartQsoPartners(cfg)
@@ -124,7 +126,8 @@ Partial Public Class ClassContestArenaEngine
 
     ''' <summary>Whether the call is already in the log on the current band.</summary>
     Private Function IsWorkedOnBand(callsign As String) As Boolean
-        Dim meters = If(_vfo IsNot Nothing, _vfo.Segment.Meters, 0)
+        ' The band the log books its QSOs on (0 without BANDS: any band).
+        Dim meters = CurrentLogBandMeters()
         SyncLock _sessionLog
             Return _sessionLog.Any(Function(e) String.Equals(e.Callsign, callsign, StringComparison.OrdinalIgnoreCase) AndAlso
                                                (meters = 0 OrElse e.BandMeters = meters))
@@ -209,8 +212,25 @@ Partial Public Class ClassContestArenaEngine
             .UserInEarshot = Function(st) _vfo Is Nothing OrElse Math.Abs(st.FrequencyHz - _vfo.TxHz) <= 3000,
             .UserListening = Function(st) _bandAudio.IsAudible(st.FrequencyHz),
             .CreatePersona = Function() CreateCallerPersona(),
+            .CreateGhost = Function(st) CreateSetGhost(st),
             .StationLeft = AddressOf Band_StationLeft,
+            .GhostQsoMade = Sub(st, ghost)
+                                ' A ghost QSO counts on both sides, the runner's and the ghost's.
+                                CountSetQso(st.Persona)
+                                CountSetQso(ghost.Persona)
+                            End Sub,
             .CqPauseMs = Function() 1500 + _rnd.Next(2500)}
+    End Function
+
+    ''' <summary>A caller in a band station's pile: a set member that knows the runner's call,
+    ''' held as a ghost until the pile ends; without a set, a station outside it.</summary>
+    Private Function CreateSetGhost(runner As ClassArenaBandStation) As ArenaBandGhost
+        Dim lease = DrawGhostLease(runner, SetCallerFactory(), Nothing, 12)
+        Dim ghost As New ArenaBandGhost With {
+            .Persona = If(lease?.Member?.Persona, CreateCallerPersona()), .SetLease = lease,
+            .Amplitude = ClassQsoContentGenerator.RollSignalStrengthArena(-26.0, False)}
+        lease?.Claim(ghost)
+        Return ghost
     End Function
 
     Private Async Function BandStationLifeAsync(station As ClassArenaBandStation, ctx As ArenaBandContext) As Task
@@ -230,7 +250,8 @@ Partial Public Class ClassContestArenaEngine
             Function() New ClassQsoSimOperator(ClassQsoContentGenerator.Instance, persona, cfg.Style.Id, cfg.MyCall,
                                                QsoOperatorState.Cqing, cfg.Contest, False)
         Dim st As New ClassArenaBandStation(persona, newOp(), hz) With {
-            .OpFactory = newOp, .Amplitude = MemberBaseAmplitude(persona, cfg), .LeaveAfterCqs = StationPolicy.LeaveAfterCqs}
+            .OpFactory = newOp, .Amplitude = MemberBaseAmplitude(persona, cfg), .StationDb = MemberStationDb(persona, cfg),
+            .LeaveAfterCqs = StationPolicy.LeaveAfterCqs}
         Dim fading = FadingRolls(persona)
         If cfg.QsbEnabled Then st.QsbPercent = 100 * fading.Item2 * If(cfg.QsbHeavy, 0.8, 0.4)
         If cfg.FlutterEnabled Then st.FlutterPercent = 100 * fading.Item1 * If(cfg.FlutterHeavy, 0.6, 0.25)
@@ -269,7 +290,7 @@ Partial Public Class ClassContestArenaEngine
     End Sub
 
     ''' <summary>The level and S-meter of a QSO partner on the band; Nothing without conditions.</summary>
-    Private Function CallerLevelOnBand(persona As QsoPersona, beginner As Boolean) As (Double, Double, String)?
+    Friend Function CallerLevelOnBand(persona As QsoPersona, beginner As Boolean) As (Double, Double, String)?
         Dim c = _conditions
         Dim band = _band
         If c Is Nothing OrElse band Is Nothing OrElse persona Is Nothing Then Return Nothing

@@ -7,10 +7,12 @@ Namespace CW1
 Public Class ClassContestCaller
     Implements IArenaSetHolder
 
-    Public Sub New(persona As QsoPersona, op As ClassQsoSimOperator)
+    Public Sub New(persona As QsoPersona, Optional op As ClassQsoSimOperator = Nothing)
         Me.Persona = persona
         Me.Op = op
         SetLease = ArenaSetLease.ClaimPending(persona, Me)
+        ' A set member sends its own running number; a station outside the set one from 1 to 250.
+        SerialSent = If(persona?.SetMember IsNot Nothing, persona.SerialGiven, SharedRandom.Next(1, 251))
     End Sub
 
     ''' <summary>The station set member this caller holds while it calls (Nothing outside a set).</summary>
