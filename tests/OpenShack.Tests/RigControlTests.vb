@@ -26,6 +26,16 @@ Public Class RigControlTests
         SelfTestReport.AssertPassed(TestElecraftVendorExtension.RunTests())
     End Sub
 
+    <Fact>
+    Public Sub FlexVendorExtension()
+        SelfTestReport.AssertPassed(TestFlexVendorExtension.RunTests())
+    End Sub
+
+    <Fact>
+    Public Sub IcomWaterfallSources()
+        SelfTestReport.AssertPassed(TestIcomWaterfallSources.RunTests())
+    End Sub
+
     ''' <summary>Starts Hamlib's dummy rig on a free loopback port.</summary>
     Private Shared Function StartDummyRig(ByRef port As Integer, Optional vfoMode As Boolean = False) As Process
         Dim probe As New TcpListener(IPAddress.Loopback, 0)

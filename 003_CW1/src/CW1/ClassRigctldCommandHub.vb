@@ -171,7 +171,7 @@ Public Class ClassRigctldCommandHub
             Dim vendor = _vendor
             If vendor IsNot Nothing Then
                 Dim semantic = VendorClaimSemantic(line)
-                If vendor.ClaimsHubCommand(semantic) Then
+                If semantic IsNot Nothing AndAlso vendor.ClaimsHubCommand(semantic) Then
                     RunVendorCommand(vendor, consumer, line, semantic)
                     Continue For
                 End If
@@ -503,7 +503,7 @@ Public Class ClassRigctldCommandHub
     Public Function IsFrequencySetPending() As Boolean
         SyncLock _sync
             Return _queue.Concat({_inFlight}).Any(Function(c) c IsNot Nothing AndAlso Not c.Ascii AndAlso
-                                                      {"F", "I"}.Contains(VendorClaimSemantic(c.Text).Split(" "c)(0)))
+                                                      {"F", "I"}.Contains(HubSemantic(c.Text).Split(" "c)(0)))
         End SyncLock
     End Function
 
@@ -515,7 +515,7 @@ Public Class ClassRigctldCommandHub
 
     ''' <summary>A SET changes the cache at once; with grace, poll replies that left before it are dropped for a while.</summary>
     Private Sub ApplySetCommand(command As String, withGrace As Boolean)
-        Dim parts = VendorClaimSemantic(command).Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+        Dim parts = HubSemantic(command).Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
         If parts.Length < 2 Then Return
         Dim hz As Double
         Dim hasHz = Double.TryParse(parts(1), NumberStyles.Float, CultureInfo.InvariantCulture, hz)
@@ -551,7 +551,7 @@ Public Class ClassRigctldCommandHub
     ''' <summary>Caches the value of a poll reply, unless a SET of the same value is still in its grace.</summary>
     Private Sub CachePollReply(command As String, reply As String)
         If reply.Contains("RPRT -") Then Return
-        Dim verb = VendorClaimSemantic(command).Split(" "c)(0)
+        Dim verb = HubSemantic(command).Split(" "c)(0)
         Dim values = Encoding.ASCII.GetString(ConvertExtendedToNonExtended(Encoding.ASCII.GetBytes(reply))).Split({ChrW(10)}, StringSplitOptions.RemoveEmptyEntries)
         If values.Length = 0 Then Return
         Dim key = Choose(verb, "f", "FA", "i", "FB", "m", "MA", "x", "MB", "s", "S")
@@ -606,10 +606,10 @@ Public Class ClassRigctldCommandHub
     End Function
 
     ''' <summary>
-    ''' The command in the one-letter form a vendor extension reads: no "+", no VFO argument, and a
+    ''' The command in the one-letter form the cache reads: no "+", no VFO argument, and a
     ''' frequency or mode command for VFO B written as its split form (F Sub x → I x).
     ''' </summary>
-    Private Function VendorClaimSemantic(command As String) As String
+    Private Function HubSemantic(command As String) As String
         Dim parts = NormalizeCommandForHubSemantics(command).Split({" "c}, StringSplitOptions.RemoveEmptyEntries).ToList()
         If parts.Count = 0 Then Return ""
         If parts.Count > 1 AndAlso parts(0).Length = 1 AndAlso VfoVerbs.Contains(parts(0)) Then
@@ -619,8 +619,22 @@ Public Class ClassRigctldCommandHub
             ElseIf IsMainName(parts(1)) Then
                 parts.RemoveAt(1)
             End If
+            ' S VFOA 1 VFOB: the TX VFO is rigctld's business
+            If parts(0) = "S" AndAlso parts.Count = 3 AndAlso (IsSubName(parts(2)) OrElse IsMainName(parts(2))) Then parts.RemoveAt(2)
         End If
         Return String.Join(" ", parts)
+    End Function
+
+    ''' <summary>
+    ''' The command as a vendor extension is offered it: the hub's one-letter form, where VFO B
+    ''' comes only as a split frequency set (F Sub x → I x); any other VFO B command is Nothing
+    ''' and stays with rigctld.
+    ''' </summary>
+    Private Function VendorClaimSemantic(command As String) As String
+        Dim parts = NormalizeCommandForHubSemantics(command).Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+        If parts.Length > 1 AndAlso parts(0).Length = 1 AndAlso VfoVerbs.Contains(parts(0)) AndAlso IsSubName(parts(1)) AndAlso
+           Not (parts(0) = "F" AndAlso parts.Length > 2) Then Return Nothing
+        Return HubSemantic(command)
     End Function
 
     ''' <summary>The consumer's command as rigctld takes it: with --vfo, the VFO argument is added.</summary>

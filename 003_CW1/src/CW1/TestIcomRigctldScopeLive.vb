@@ -54,7 +54,7 @@ Module TestIcomRigctldScopeLive
         ' 10 01 FD. Spaces are removed after joining, so a tail must hold whole hex byte pairs or
         ' FromHexString throws.
         Dim BuildFrame As Func(Of String, Byte()) =
-            Function(tail As String) Convert.FromHexString(("FEFE" & civ.ToString("X2") & "E0" & tail & "FD").Replace(" ", ""))
+            Function(tail As String) FromHexString(("FEFE" & civ.ToString("X2") & "E0" & tail & "FD").Replace(" ", ""))
 
         ' Is there a rigctld with the Icom IC-705 on this port.
         Dim transceiver As ClassIcomWaterfallSource = New ClassIcomWaterfallSource(civ,

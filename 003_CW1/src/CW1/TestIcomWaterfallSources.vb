@@ -90,9 +90,9 @@ Module TestIcomWaterfallSources
         ' Each frame alone is allowed; two frames joined into one buffer must not pass.
         ok(Not ClassIcomWaterfallSource.AllowsCommand(sentFrames(0).Concat(sentFrames(1)).ToArray(), &H98, False),
            "Appended commands")
-        ok(Not ClassIcomWaterfallSource.AllowsCommand(Convert.FromHexString("FEFE98E01C0001FD"), &H98, True), "PTT denied")
+        ok(Not ClassIcomWaterfallSource.AllowsCommand(FromHexString("FEFE98E01C0001FD"), &H98, True), "PTT denied")
         ' The 05 set-frequency command carries FD bytes where BCD digits belong.
-        ok(Not ClassIcomWaterfallSource.AllowsCommand(Convert.FromHexString("FEFE98E005FDFDFDFDFDFD"), &H98, False),
+        ok(Not ClassIcomWaterfallSource.AllowsCommand(FromHexString("FEFE98E005FDFDFDFDFDFD"), &H98, False),
            "Malformed frequency payload denied")
 
         scopeAdapter.StopScope()
@@ -103,7 +103,7 @@ Module TestIcomWaterfallSources
         Dim reportedFrequencies As New List(Of Long)
         AddHandler scopeAdapter.VfoChanged, AddressOf reportedFrequencies.Add
         ' The frequency is BCD, least significant byte first: 00 50 02 14 00 reads as 14025000.
-        Dim frequencyAnswer = Convert.FromHexString("FEFEE098030050021400FD")
+        Dim frequencyAnswer = FromHexString("FEFEE098030050021400FD")
         scopeAdapter.HandleInboundBytes(frequencyAnswer)
         scopeAdapter.HandleInboundBytes(frequencyAnswer)
         ok(reportedFrequencies.Count = 1 AndAlso reportedFrequencies(0) = 14025000,
@@ -111,7 +111,7 @@ Module TestIcomWaterfallSources
         Dim sentBeforeRequest = sentFrames.Count
         scopeAdapter.RequestFrequencyReport()
         ok(sentFrames.Count = sentBeforeRequest + 1 AndAlso
-           sentFrames.Last().SequenceEqual(Convert.FromHexString("FEFE98E003FD")),
+           sentFrames.Last().SequenceEqual(FromHexString("FEFE98E003FD")),
            "Report on request: one frequency read goes out")
         scopeAdapter.HandleInboundBytes(frequencyAnswer)
         ok(reportedFrequencies.Count = 2 AndAlso reportedFrequencies(1) = 14025000,
@@ -126,35 +126,35 @@ Module TestIcomWaterfallSources
            "No single-frame w command reaches rigctld")
         ' The W count is the reply length rigctld waits for: the 8-byte echo plus the 6-byte FB
         ' frame gives 14.
-        ok(ClassIcomWaterfallSource.BuildRigCommand(Convert.FromHexString("FEFE98E0271001FD"), " currVFO") =
+        ok(ClassIcomWaterfallSource.BuildRigCommand(FromHexString("FEFE98E0271001FD"), " currVFO") =
            "+W \0xfe\0xfe\0x98\0xe0\0x27\0x10\0x01\0xfd 14",
            "Scope on: W with echo (8) + FB (6)")
-        ok(ClassIcomWaterfallSource.BuildRigCommand(Convert.FromHexString("FEFE98E0271600FD"), " currVFO") =
+        ok(ClassIcomWaterfallSource.BuildRigCommand(FromHexString("FEFE98E0271600FD"), " currVFO") =
            "+W \0xfe\0xfe\0x98\0xe0\0x27\0x16\0x00\0xfd 17",
            "Edge read: W with echo (8) + answer (9)")
-        ok(ClassIcomWaterfallSource.BuildRigCommand(Convert.FromHexString("FEFE98E027140001FD"), "") =
+        ok(ClassIcomWaterfallSource.BuildRigCommand(FromHexString("FEFE98E027140001FD"), "") =
            "+W \0xfe\0xfe\0x98\0xe0\0x27\0x14\0x00\0x01\0xfd 15",
            "Scope mode: W with echo (9) + FB (6)")
-        ok(ClassIcomWaterfallSource.BuildRigCommand(Convert.FromHexString("FEFE98E0271101FD"), " currVFO") =
+        ok(ClassIcomWaterfallSource.BuildRigCommand(FromHexString("FEFE98E0271101FD"), " currVFO") =
            "+\set_func currVFO SPECTRUM 1",
            "Scope data output goes through Hamlib's own command")
         ' 00 50 02 07 00 is 7025000 in the same BCD order.
-        ok(ClassIcomWaterfallSource.BuildRigCommand(Convert.FromHexString("FEFE98E003FD"), " currVFO") =
+        ok(ClassIcomWaterfallSource.BuildRigCommand(FromHexString("FEFE98E003FD"), " currVFO") =
            "+\get_freq currVFO" AndAlso
-           ClassIcomWaterfallSource.BuildRigCommand(Convert.FromHexString("FEFE98E0050050020700FD"), "") =
+           ClassIcomWaterfallSource.BuildRigCommand(FromHexString("FEFE98E0050050020700FD"), "") =
            "+\set_freq 7025000",
            "Frequency read and set go through Hamlib's own commands")
 
         ' The echo and the answer can come together in one reply. The radio's
         ' answer is the last one, and it must be taken from behind the echo.
-        Dim lastRigCommand = Convert.FromHexString("FEFE98E0271600FD")
+        Dim lastRigCommand = FromHexString("FEFE98E0271600FD")
         ' The reply length of 17 is the 8-byte echo followed by the 9-byte answer, all in one
         ' Reply line.
         Dim rawReply = "send_cmd_rx: currVFO:\0xfe\0xfe\0x98\0xe0\0x27\0x16\0x00\0xfd 17" & vbLf &
             "Reply: \0xFE\0xFE\0x98\0xE0\0x27\0x16\0x00\0xFD\0xFE\0xFE\0xE0\0x98\0x27\0x16\0x00\0x02\0xFD 17" & vbLf &
             "RPRT 0" & vbLf
         ok(ClassIcomWaterfallSource.RadioAnswerFromRawReply(rawReply, lastRigCommand).SequenceEqual(
-           Convert.FromHexString("FEFEE098271600 02FD".Replace(" ", ""))),
+           FromHexString("FEFEE098271600 02FD".Replace(" ", ""))),
             "Raw reply: the radio's answer is taken from behind the echo")
 
         ' When rigctld gets no echo, the message names the radio's echo setting.
@@ -192,7 +192,7 @@ Module TestIcomWaterfallSources
         Dim toTap As New List(Of Byte())
         Dim feedIntoTheSplitter =
             Sub(hex As String)
-                Dim chunk = Convert.FromHexString(hex.Replace(" ", ""))
+                Dim chunk = FromHexString(hex.Replace(" ", ""))
                 ' &H98 is the radio and &HE1 the tap's address. Frames to E1 go to the tap only.
                 ' The echo of an E1 command reaches neither side. A broadcast to 00 reaches both.
                 Dim split = splitter.Process(chunk, chunk.Length, &H98, &HE1)
@@ -208,13 +208,13 @@ Module TestIcomWaterfallSources
         feedIntoTheSplitter(rigGetFreqCommand & ownScopeFrame & rigGetFreqAnswer &
                             rigGetModeCommand & foreignTransceiveFrame & hostSetFreqCommand)
         ' The 27 00 scope frame to E0 does not reach rigctld. The 25 00 answer goes to both sides.
-        ok(Convert.ToHexString(toHost.ToArray()) = rigGetFreqCommand & rigGetFreqAnswer & hostSetFreqCommand,
+        ok(ToHexString(toHost.ToArray()) = rigGetFreqCommand & rigGetFreqAnswer & hostSetFreqCommand,
            "Shared port: rigctld gets its echo, its answer and the transceive frame, in order")
         ok(toTap.Count = 4 AndAlso
-           Convert.ToHexString(toTap(0)) = ownScopeFrame AndAlso
-           Convert.ToHexString(toTap(1)) = rigGetFreqAnswer AndAlso
-           Convert.ToHexString(toTap(2)) = foreignTransceiveFrame AndAlso
-           Convert.ToHexString(toTap(3)) = hostSetFreqCommand,
+           ToHexString(toTap(0)) = ownScopeFrame AndAlso
+           ToHexString(toTap(1)) = rigGetFreqAnswer AndAlso
+           ToHexString(toTap(2)) = foreignTransceiveFrame AndAlso
+           ToHexString(toTap(3)) = hostSetFreqCommand,
            "Shared port: the tap gets the scope frame, rigctld's frequency answer, its own answer and the transceive frame")
         toHost.Clear()
         toTap.Clear()
@@ -222,28 +222,28 @@ Module TestIcomWaterfallSources
         ' preamble.
         feedIntoTheSplitter("41 42 FE")
         feedIntoTheSplitter("FE E0 98 03 00 50")
-        ok(Convert.ToHexString(toHost.ToArray()) = "4142", "Shared port: bytes outside a frame pass at once, a frame in progress is held")
+        ok(ToHexString(toHost.ToArray()) = "4142", "Shared port: bytes outside a frame pass at once, a frame in progress is held")
         feedIntoTheSplitter("02 07 00 FD FE FE E0 98 27 00")
         feedIntoTheSplitter("00 02 15 11 22 FD 43")
-        ok(Convert.ToHexString(toHost.ToArray()) = "4142FEFEE098030050020700FD43" AndAlso
+        ok(ToHexString(toHost.ToArray()) = "4142FEFEE098030050020700FD43" AndAlso
            toTap.Count = 2 AndAlso
-           Convert.ToHexString(toTap(0)) = "FEFEE098030050020700FD" AndAlso
-           Convert.ToHexString(toTap(1)) = "FEFEE098270000021511 22FD".Replace(" ", ""),
+           ToHexString(toTap(0)) = "FEFEE098030050020700FD" AndAlso
+           ToHexString(toTap(1)) = "FEFEE098270000021511 22FD".Replace(" ", ""),
            "Shared port: split frames are put together again and routed, nothing is lost or reordered")
 
         ' Any number of FE bytes may lead a frame; routing reads the addresses after the last one.
-        ok(ClassCivStreamSplitter.Route(Convert.FromHexString("FEFEFEFEE098FBFD"), &H98, &HE1) =
+        ok(ClassCivStreamSplitter.Route(FromHexString("FEFEFEFEE098FBFD"), &H98, &HE1) =
            ClassCivStreamSplitter.FrameRoute.Host AndAlso
-           ClassCivStreamSplitter.Route(Convert.FromHexString("FEFEFEE198FBFD"), &H98, &HE1) =
+           ClassCivStreamSplitter.Route(FromHexString("FEFEFEE198FBFD"), &H98, &HE1) =
            ClassCivStreamSplitter.FrameRoute.Tap,
            "Shared port: a longer preamble does not hide the addresses")
         ' Only 27 00 scope data to E0 goes to the tap. Other 27 subcommands to E0 stay with
         ' rigctld.
-        ok(ClassCivStreamSplitter.Route(Convert.FromHexString("FEFEE098271400 01FD".Replace(" ", "")), &H98, &HE1) =
+        ok(ClassCivStreamSplitter.Route(FromHexString("FEFEE098271400 01FD".Replace(" ", "")), &H98, &HE1) =
            ClassCivStreamSplitter.FrameRoute.Host,
            "Shared port: rigctld's own scope settings (27 14 to E0) stay with rigctld")
         Dim rigGetFreq As Func(Of String, ClassCivStreamSplitter.FrameRoute) =
-               Function(hex As String) ClassCivStreamSplitter.Route(Convert.FromHexString(hex), &H98, &HE1)
+               Function(hex As String) ClassCivStreamSplitter.Route(FromHexString(hex), &H98, &HE1)
         ok(rigGetFreq("FEFEE098030050020700FD") = ClassCivStreamSplitter.FrameRoute.Both AndAlso
            rigGetFreq("FEFEE09825000050020700FD") = ClassCivStreamSplitter.FrameRoute.Both,
            "Shared port: the frequency answer to rigctld (03 and 25 00) goes to rigctld and to the tap")
@@ -255,16 +255,16 @@ Module TestIcomWaterfallSources
         ' A three-FE preamble with 25 00 comes out as a plain two-FE 03 answer with the same BCD
         ' digits.
         Dim tappedFrequencyFrame = ClassIcomWaterfallSource.SelectedVfoAnswerAsFrequencyFrame(
-                Convert.FromHexString("FEFEFEE09825000050020700FD"), &H98)
+                FromHexString("FEFEFEE09825000050020700FD"), &H98)
         ok(tappedFrequencyFrame IsNot Nothing AndAlso
-           Convert.ToHexString(tappedFrequencyFrame) = "FEFEE098030050020700FD",
+           ToHexString(tappedFrequencyFrame) = "FEFEE098030050020700FD",
            "Shared port: a 25 00 answer reaches the waterfall as the frequency answer 03")
         ok(ClassIcomWaterfallSource.SelectedVfoAnswerAsFrequencyFrame(
-               Convert.FromHexString("FEFEE09825010050020700FD"), &H98) Is Nothing AndAlso
+               FromHexString("FEFEE09825010050020700FD"), &H98) Is Nothing AndAlso
            ClassIcomWaterfallSource.SelectedVfoAnswerAsFrequencyFrame(
-               Convert.FromHexString("FEFEE098030050020700FD"), &H98) Is Nothing AndAlso
+               FromHexString("FEFEE098030050020700FD"), &H98) Is Nothing AndAlso
            ClassIcomWaterfallSource.SelectedVfoAnswerAsFrequencyFrame(
-               Convert.FromHexString("FEFEE0B225000050020700FD"), &H98) Is Nothing,
+               FromHexString("FEFEE0B225000050020700FD"), &H98) Is Nothing,
            "Shared port: only a 25 00 answer of this radio is rewritten")
 
         ' This clears the frame left partly built by the chunks above.
@@ -272,7 +272,7 @@ Module TestIcomWaterfallSources
         Dim bulkBytes = Enumerable.Repeat(CByte(&H55), 3000).ToArray()
         ' The preamble is followed by 3000 bytes with no FD. All 3002 bytes must reach the host
         ' rather than wait for an end.
-        Dim garbage = splitter.Process(Convert.FromHexString("FEFE").Concat(bulkBytes).ToArray(),
+        Dim garbage = splitter.Process(FromHexString("FEFE").Concat(bulkBytes).ToArray(),
                                        3002, &H98, &HE1)
         ok(garbage.ToHost.Length = 3002 AndAlso garbage.ToTap.Count = 0,
            "Shared port: a preamble that never ends is passed on, not held back")
@@ -284,7 +284,7 @@ Module TestIcomWaterfallSources
             Dim frequencyFrame As Byte() = Nothing
             AddHandler source.Sweep, Sub(s) sweep = s
             AddHandler source.Readback, Sub(b) frequencyFrame = b
-            Dim sweepFrame = Convert.FromHexString("FEFEE09827000001010100000007000000050700001723FD")
+            Dim sweepFrame = FromHexString("FEFEE09827000001010100000007000000050700001723FD")
             ' The first 7 bytes end inside the header, after 27 00 00. The sweep must be put
             ' together across the two calls.
             source.OnSerialBytes(sweepFrame.Take(7).ToArray())
@@ -293,7 +293,7 @@ Module TestIcomWaterfallSources
             ok(sweep IsNot Nothing AndAlso sweep.Mode = ScopeMode.Fixed AndAlso
                sweep.WaveformData.SequenceEqual(New Byte() {&H17, &H23}),
                "Fragmented native scope input")
-            Dim readbackAnswer = Convert.FromHexString("FEFEE098030050020700FD")
+            Dim readbackAnswer = FromHexString("FEFEE098030050020700FD")
             source.OnSerialBytes(readbackAnswer)
             ok(frequencyFrame IsNot Nothing AndAlso frequencyFrame.SequenceEqual(readbackAnswer), "Native VFO readback")
         End Using

@@ -310,15 +310,11 @@ Namespace CW1
                             hexdata.ValueKind <> JsonValueKind.String Then Continue For
                         Dim text = hexdata.GetString()
                         ' Two hex characters per byte are required, so 475 points need exactly 950
-                        ' characters. Non-hex characters make FromHexString report InvalidData,
-                        ' and the spectrum is skipped.
+                        ' characters. Non-hex characters skip the spectrum.
                         If text.Length <> 2 * datalength Then Continue For
 
-                        Dim data(CInt(datalength) - 1) As Byte
-                        Dim charsConsumed As Integer
-                        Dim bytesWritten As Integer
-                        If Convert.FromHexString(text, data, charsConsumed, bytesWritten) <>
-                            System.Buffers.OperationStatus.Done Then Continue For
+                        If Not text.All(AddressOf Uri.IsHexDigit) Then Continue For
+                        Dim data = FromHexString(text)
                         Dim modename As JsonElement
                         If Not spectrum.TryGetProperty("type", modename) OrElse
                             modename.ValueKind <> JsonValueKind.String Then Continue For
@@ -418,7 +414,7 @@ Namespace CW1
             Dim rigReply = Text.RegularExpressions.Regex.Match(
                 If(reply, ""), "(?im)^Reply:\s*((?:\\0x[0-9a-f]{2})+)")
             Dim received = If(rigReply.Success,
-                Convert.FromHexString(Text.RegularExpressions.Regex.Replace(rigReply.Groups(1).Value, "(?i)\\0x", "")),
+                FromHexString(Text.RegularExpressions.Regex.Replace(rigReply.Groups(1).Value, "(?i)\\0x", "")),
                 Array.Empty(Of Byte))
             ' With the radio's USB echo the reply starts with the sent bytes unchanged. Anything
             ' else is either no echo or a reply that cannot be matched to this command.
@@ -471,12 +467,12 @@ Namespace CW1
             Try
                 ' the sender of the datagrams is the host of the rigctld connection
                 Dim hostAddresses = Await System.Net.Dns.GetHostAddressesAsync(
-                    host, token).ConfigureAwait(False)
+                    host).WaitAsync(token).ConfigureAwait(False)
                 ' when rigctld runs on this machine, the datagrams come from one of its own
                 ' addresses
                 If hostAddresses.Any(AddressOf Net.IPAddress.IsLoopback) Then _
                     hostAddresses = hostAddresses.Concat(Await System.Net.Dns.GetHostAddressesAsync(
-                        System.Net.Dns.GetHostName(), token).ConfigureAwait(False)).ToArray()
+                        System.Net.Dns.GetHostName()).WaitAsync(token).ConfigureAwait(False)).ToArray()
                 Do While Not token.IsCancellationRequested
                     Dim datagram = Await _udp.ReceiveAsync(token).ConfigureAwait(False)
                     ' Datagrams from any other sender in the multicast group are ignored.

@@ -65,7 +65,7 @@ Friend Module TestIcomRigPortShareLive
 
         ' frames for the waterfall sweep source
         Dim toScope As Func(Of String, Byte()) =
-            Function(tail As String) Convert.FromHexString(
+            Function(tail As String) FromHexString(
                 ("FEFE" & civTap.ToString("X2") & "E0" & tail & "FD").Replace(" ", ""))
 
         Dim passThrough As New ClassRigPortPassThrough(
