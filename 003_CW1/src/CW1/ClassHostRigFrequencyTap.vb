@@ -23,6 +23,8 @@ Public Class ClassHostRigFrequencyTap
     Public Property TrackMode As Boolean
 
     Private Const PollIntervalMs As Integer = 500
+    ''' <summary>With TrackMode, the mode is asked every this many frequency polls.</summary>
+    Private Const ModePollRounds As Integer = 3
     Private Const ReplyTimeoutMs As Integer = 2000
     Private Const MinQsyHz As Long = 10000
     Private Const MaxQsyHz As Long = 10000000000L
@@ -69,6 +71,7 @@ Public Class ClassHostRigFrequencyTap
             _client = Nothing
             _connectedVersion = -1
         End SyncLock
+        SetAnswering(False)
     End Sub
 
     Public Function IsRigAnswering() As Boolean
@@ -154,6 +157,7 @@ Public Class ClassHostRigFrequencyTap
     End Function
 
     Private Async Function PollLoopAsync(ct As CancellationToken) As Task
+        Dim round = 0
         Do While Not ct.IsCancellationRequested
             If Not _peerConnected Then
                 Try
@@ -165,8 +169,9 @@ Public Class ClassHostRigFrequencyTap
                     End If
                     If _vfoArg IsNot Nothing Then
                         Dim answering = TakeReply(Await ExchangeAsync("+f" & _vfoArg, ct).ConfigureAwait(False))
-                        If answering AndAlso TrackMode Then answering = TakeReply(Await ExchangeAsync("+m" & _vfoArg, ct).ConfigureAwait(False))
-                        If Not _peerConnected Then SetAnswering(answering)
+                        If answering AndAlso TrackMode AndAlso round Mod ModePollRounds = 0 Then answering = TakeReply(Await ExchangeAsync("+m" & _vfoArg, ct).ConfigureAwait(False))
+                        If Not _peerConnected AndAlso Not ct.IsCancellationRequested Then SetAnswering(answering)
+                        round += 1
                     End If
                 Catch ex As Exception When Not ct.IsCancellationRequested
                     SetAnswering(False)
