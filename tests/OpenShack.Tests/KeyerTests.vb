@@ -170,6 +170,11 @@ Public Class KeyerTests
     End Sub
 
     <Fact>
+    Public Sub PaddleOverEnd()
+        SelfTestReport.AssertPassed(TestPaddleOverEnd.RunTests())
+    End Sub
+
+    <Fact>
     Public Sub SimBoxOperatorEdges()
         SelfTestReport.AssertPassed(TestSimBoxOperatorEdges.RunTests())
     End Sub
