@@ -39,6 +39,11 @@ Public Class TrainerSelfTests
     End Sub
 
     <Fact>
+    Public Sub TxLiveResultsWindow()
+        SelfTestReport.AssertPassed(TestTxLiveResultsWindow.RunTests())
+    End Sub
+
+    <Fact>
     Public Sub MorseTrainerGroups()
         SelfTestReport.AssertPassed(TestMorseTrainerGroups.RunTests())
     End Sub

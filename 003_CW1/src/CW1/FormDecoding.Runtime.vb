@@ -365,6 +365,20 @@ Partial Public Class FormDecoding
         TxtDecodedText.Text = text
     End Sub
 
+    ''' <summary>Loads a saved attempt: its timings (timeline and metrics) and its decoded text.</summary>
+    Public Sub ShowAttempt(timings As List(Of ClassTiming), decoded As String)
+        ClearData(True)
+        SyncLock LocalTimingLock
+            LocalTimingList.AddRange(timings.Select(Function(t) t.Clone()))
+        End SyncLock
+        ShowMessageInDecoder(decoded)
+        _decodedCount = decoded.Replace(" ", "").Length
+        LabelDecodedCount.Text = $"Decoded: {_decodedCount}"
+        LabelLocalCount.Text = $"Items: {timings.Count}"
+        If _timelineForm IsNot Nothing AndAlso Not _timelineForm.IsDisposed Then _timelineForm.TimelinePictureBox.Invalidate()
+        If _metricsForm IsNot Nothing AndAlso Not _metricsForm.IsDisposed Then _metricsForm.ShowTimings(GetLocalTimingSnapshot())
+    End Sub
+
     ''' <summary>Clears the timings and the text; resetTiming also forgets the speed learned from
     ''' the keying and goes back to the keyer's.</summary>
     Public Sub ClearData(resetTiming As Boolean)
@@ -493,6 +507,7 @@ Partial Public Class FormDecoding
     ''' <summary>The metrics window of the keying.</summary>
     Public Sub OpenFormMetrics()
         If _metricsForm Is Nothing OrElse _metricsForm.IsDisposed Then _metricsForm = New FormMetrics()
+        _metricsForm.ShowTimings(GetLocalTimingSnapshot())
         _metricsForm.Show()
         _metricsForm.BringToFront()
     End Sub

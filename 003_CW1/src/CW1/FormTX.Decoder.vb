@@ -30,8 +30,7 @@ Partial Public Class FormTX
 
     Private Sub ShowAttemptInDecoder(timings As List(Of ClassTiming), decoded As String)
         If _decodingForm Is Nothing OrElse _decodingForm.IsDisposed Then Return
-        _decodingForm.ClearData(True)
-        _decodingForm.ShowMessageInDecoder(decoded)
+        _decodingForm.ShowAttempt(timings, decoded)
     End Sub
 
 End Class

@@ -1,5 +1,3 @@
-' Waits outside the test project until FormDecoding (decoder area) is in the build and with it
-' FormRufzXPTX; then it moves to tests/OpenShack.Tests/.
 Imports System.Windows.Forms
 Imports CW1
 
