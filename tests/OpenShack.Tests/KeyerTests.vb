@@ -2,6 +2,7 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports System.Threading
 Imports CW1
+Imports NAudio.Wave
 
 ''' <summary>Keyer, Box link, WinKeyer and serial keying: the self-test modules and the jobs.</summary>
 <Collection("UDP 50444")>
@@ -32,20 +33,81 @@ Public Class KeyerTests
         SelfTestReport.AssertPassed(TestChatBoxAudio.RunTests())
     End Sub
 
-    ''' <summary>PRINERIO's command line reaches the Keyer's receiver on 50444 as one command.</summary>
+    ''' <summary>Stands in for the sound device: keeps the tone's on and off runs in ms.</summary>
+    Private NotInheritable Class ToneRecorder
+        Implements IWavePlayer
+        Friend ReadOnly Runs As New List(Of (Tone As Boolean, Ms As Integer))
+        Friend ReadOnly Played As New ManualResetEventSlim(False)
+        Private _source As IWaveProvider
+        Public Event PlaybackStopped As EventHandler(Of StoppedEventArgs) Implements IWavePlayer.PlaybackStopped
+        Public Property Volume As Single = 1 Implements IWavePlayer.Volume
+        Public ReadOnly Property PlaybackState As PlaybackState Implements IWavePlayer.PlaybackState
+        Public ReadOnly Property OutputWaveFormat As WaveFormat Implements IWavePlayer.OutputWaveFormat
+            Get
+                Return _source.WaveFormat
+            End Get
+        End Property
+        Public Sub Init(provider As IWaveProvider) Implements IWavePlayer.Init
+            _source = provider
+        End Sub
+        Public Sub Play() Implements IWavePlayer.Play
+            Dim samples = _source.ToSampleProvider()
+            Dim perMs = samples.WaveFormat.SampleRate * samples.WaveFormat.Channels \ 1000
+            Dim block(perMs - 1) As Single
+            While samples.Read(block, 0, perMs) = perMs
+                Dim tone = block.Any(Function(v) Math.Abs(v) > 0.02)
+                If Runs.Count > 0 AndAlso Runs.Last().Tone = tone Then
+                    Runs(Runs.Count - 1) = (tone, Runs.Last().Ms + 1)
+                Else
+                    Runs.Add((tone, 1))
+                End If
+            End While
+            Played.Set()
+            RaiseEvent PlaybackStopped(Me, New StoppedEventArgs())
+        End Sub
+        ''' <summary>The runs read as Morse at the dot length: "/" between words.</summary>
+        Friend Function Morse(dotMs As Double) As String
+            Dim text As New Text.StringBuilder()
+            For Each run In Runs.SkipWhile(Function(r) Not r.Tone)
+                If run.Tone Then
+                    text.Append(If(run.Ms < 2 * dotMs, "."c, "-"c))
+                ElseIf run.Ms > 5 * dotMs Then
+                    text.Append(" / ")
+                ElseIf run.Ms > 2 * dotMs Then
+                    text.Append(" ")
+                End If
+            Next
+            Return text.ToString().Trim(" "c, "/"c)
+        End Function
+        Public Sub [Stop]() Implements IWavePlayer.Stop
+        End Sub
+        Public Sub Pause() Implements IWavePlayer.Pause
+        End Sub
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' PRINERIO's command line reaches a Keyer window whose command receiver is on, and the
+    ''' Keyer carries it out: "CW CQ TEST" is keyed on the PC sidetone at the Keyer's speed.
+    ''' </summary>
     <Fact>
-    Public Sub CommandReceiverTakesPrinerioCommand()
-        Using listener As New ClassRemoteConnectCommandListener()
-            Dim received As String = Nothing
-            Dim arrived As New ManualResetEventSlim(False)
-            AddHandler listener.CommandReceived, Sub(command As String)
-                                                     received = command
-                                                     arrived.Set()
-                                                 End Sub
-            Assert.Equal("", listener.Start())
+    Public Sub KeyerCarriesOutPrinerioCommand()
+        ClassGeneralSettingsStore.SuspendDiskWritesForTests = True
+        Dim output As New ToneRecorder()
+        Using keyer As New FormKeyer()
+            keyer.Show()
+            Dim player = DirectCast(GetType(FormKeyer).GetField("_sidetoneMorsePlayer", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(keyer), ClassMorsePlayer)
+            player.PlaybackFactory = Function() output
+            keyer.SwCommandListener.Checked = True
             PRINERIO.Program.Main(New String() {"CW", "CQ TEST"})
-            Assert.True(arrived.Wait(5000), "no command arrived")
-            Assert.Equal("CW CQ TEST", received)
+            Dim waited = Stopwatch.StartNew()
+            While Not output.Played.IsSet AndAlso waited.ElapsedMilliseconds < 10000
+                Windows.Forms.Application.DoEvents()
+                Thread.Sleep(10)
+            End While
+            Assert.Equal("-.-. --.- / - . ... -", output.Morse(1200 / keyer.NumWpm.Value))
+            keyer.SwCommandListener.Checked = False
         End Using
     End Sub
 
