@@ -5,7 +5,7 @@ A plain stand-in for the device this machine lacks: it reads the Box's command l
 (CR LF or LF ended) and answers them in the Box's line dialect from a small state:
 FW:SHOW, MAC:SHOW, BOARD:SHOW, KEYER:SHOW, SIDETONE:SHOW, TX:SHOW, BATTERY:SHOW,
 B2B:SHOW, WIFI:SHOW, SHOW:ALL (every line above, the B2B state last), the setters
-KEYER:WPM:n, SIDETONE:FREQ:n, SIDETONE:GAIN:n, AUDIO:HP:n, AUDIO:SPK:n, the switches
+KEYER:WPM:n (also as KEYER_WPM:n), SIDETONE:FREQ:n, SIDETONE:GAIN:n, AUDIO:HP:n, AUDIO:SPK:n, the switches
 (KEYOUT, PTT, AUTOSAVE, MODE, STOP:ALL), PING:<t>, the B2B setters (B2B:ON, B2B:OFF,
 B2B:ROLE:r, B2B:TARGET:h, B2B:PORT:n, ...) and SEND text, which the Box reports as its
 keying: one "TX:<seq> <0 mark|1 pause> <microseconds>" line an element. The boot wake
@@ -104,7 +104,7 @@ class Box:
         head, _, arg = line.rpartition(":")
         number = int(arg) if arg.isdigit() else None
         head = head.upper()
-        if head == "KEYER:WPM" and number is not None:
+        if head in ("KEYER:WPM", "KEYER_WPM") and number is not None:
             self.wpm = max(5, min(99, number))
             return ["<KEYER wpm updated>", self.keyer_dump(), "<KEYER WPM=%d PADDLE=3 ORIENT=L>" % self.wpm]
         if head == "SIDETONE:FREQ" and number is not None:
