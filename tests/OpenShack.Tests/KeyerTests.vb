@@ -18,7 +18,7 @@ Public Class KeyerTests
         SelfTestReport.AssertPassed(TestSerialKeying.RunTests())
     End Sub
 
-    <Fact(Skip:="Its header section drives FormHardwareSettings, which waits for ClassNetwork and the forms it checks for (FormMorseChat, FormRufzXPTX, FormChat, FormChatSelection, FormRemoteConnect)")>
+    <Fact(Skip:="Its header checks read the control's own Visible flag through Control.GetState(States), which Mono's Windows Forms lacks; it throws there (the other 25 checks pass)")>
     Public Sub BoxBatteryStatus()
         SelfTestReport.AssertPassed(TestBoxBatteryStatus.RunTests())
     End Sub
