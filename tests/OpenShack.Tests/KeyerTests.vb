@@ -18,11 +18,6 @@ Public Class KeyerTests
         SelfTestReport.AssertPassed(TestSerialKeying.RunTests())
     End Sub
 
-    <Fact(Skip:="Its header checks read the control's own Visible flag through Control.GetState(States), which Mono's Windows Forms lacks; it throws there (the other 25 checks pass)")>
-    Public Sub BoxBatteryStatus()
-        SelfTestReport.AssertPassed(TestBoxBatteryStatus.RunTests())
-    End Sub
-
     <Fact>
     Public Async Function BluetoothCw() As Task
         SelfTestReport.AssertPassed(Await TestBluetoothCw.RunTestsAsync())
