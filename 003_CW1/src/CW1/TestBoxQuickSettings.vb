@@ -425,8 +425,8 @@ Friend Module TestBoxQuickSettings
                 Dim waitUntil = Function(condition As Func(Of Boolean)) As Boolean
                                     ' waitUntil gives up after 9000 ms and then checks once more.
                                     ' It returns the condition's state rather than throwing.
-                                    Dim deadline As Long = Environment.TickCount64 + 9000
-                                    While Environment.TickCount64 < deadline
+                                    Dim deadline As Long = TickCount64 + 9000
+                                    While TickCount64 < deadline
                                         Application.DoEvents()
                                         If condition.Invoke() Then Return True
                                         Threading.Thread.Sleep(5)
