@@ -167,8 +167,20 @@ Partial Class FormContestArena
 
     Private Sub EntryField_Enter(sender As Object, e As EventArgs) Handles TxtCall.Enter, TxtRstS.Enter, TxtRstR.Enter,
             TxtName.Enter, TxtQth.Enter, TxtComment.Enter
-        DirectCast(sender, TextBox).SelectAll()
+        PlaceEntryCaret(DirectCast(sender, TextBox))
         UpdateEsmGlow()
+    End Sub
+
+    ''' <summary>The caret in a field entered: behind the call, on the S of a report, the whole
+    ''' value elsewhere, so typing replaces it.</summary>
+    Private Sub PlaceEntryCaret(box As TextBox)
+        If box Is TxtCall Then
+            box.Select(box.TextLength, 0)
+        ElseIf (box Is TxtRstR OrElse box Is TxtRstS) AndAlso box.TextLength = 3 Then
+            box.Select(1, 1)
+        Else
+            box.SelectAll()
+        End If
     End Sub
 
     Private Sub EntryField_Leave(sender As Object, e As EventArgs) Handles TxtCall.Leave, TxtRstS.Leave, TxtRstR.Leave,
@@ -474,6 +486,7 @@ Partial Class FormContestArena
         If _settings Is Nothing OrElse SelectedStyle() Is Nothing Then Return
         _settings.StyleId = SelectedStyle().Id
         SwitchPileUpFamily(SelectedStyleIsQso())
+        If DgvLog.Columns.Count > 0 Then SetupLogGrid()
         UpdateEntryVisibility()
         ApplyVfoUi()
         UpdateConditionLocks()

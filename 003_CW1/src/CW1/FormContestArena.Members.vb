@@ -257,16 +257,7 @@ Partial Class FormContestArena
 
     ''' <summary>The log grid's columns and the console colours.</summary>
     Private Sub ApplyConsoleStyling()
-        If DgvLog.Columns.Count = 0 Then
-            For Each col In {("ColTime", "UTC"), ("ColFreq", "FREQ"), ("ColCall", "CALL"), ("ColRstS", "SENT"),
-                             ("ColRstR", "RCVD"), ("ColName", "NAME"), ("ColQth", "QTH"), ("ColComment", "NOTE")}
-                DgvLog.Columns.Add(col.Item1, col.Item2)
-            Next
-        End If
-        DgvLog.AllowUserToAddRows = False
-        DgvLog.RowHeadersVisible = False
-        DgvLog.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
-        DgvLog.BackgroundColor = ClassRemoteControlV2Theme.Surface
+        SetupLogGrid()
         RtbConversation.Font = ClassTrainerConsoleTheme.MonoFont(10.0F)
         RtbConversation.ReadOnly = True
         RtbSessionSummary.Font = ClassTrainerConsoleTheme.MonoFont(10.0F)
@@ -290,6 +281,7 @@ Partial Class FormContestArena
         AddHandler _engine.KeyedCallSuggested, AddressOf QsoEngine_KeyedCallSuggested
         AddHandler _engine.OperatingModeChanged, AddressOf Engine_OperatingModeChanged
         AddHandler _engine.AutoLogFieldsSuggested, AddressOf Engine_AutoLogFieldsSuggested
+        AddHandler _engine.OverUnderstood, Sub(kind, description, annotations) Engine_OverUnderstood(description, annotations)
     End Sub
 
     Private Sub SaveSettingsFromUi()
@@ -379,12 +371,69 @@ Partial Class FormContestArena
     Private Sub Engine_QsoLogged(entry As QsoLogEntry)
         PostToUi(Sub()
                      If entry Is Nothing Then Return
-                     DgvLog.Rows.Insert(0, entry.TimeUtc.ToString("HH:mm"), If(entry.BandMeters > 0, $"{entry.BandMeters} M", ""),
-                                        entry.Callsign, entry.RstSent, entry.RstRcvd, entry.OpName, entry.Qth, entry.Comment)
+                     AddLogRow(entry)
                      SegSerial.DisplayText = ActiveEngine.NextSerial.ToString("000")
                      WipeFields(False, True)
                      UpdateCheckPartial()
                  End Sub)
+    End Sub
+
+    ''' <summary>The log grid: its cells are edited in place, time and result stay locked; the
+    ''' sent serial shows in serial contests.</summary>
+    Private Sub SetupLogGrid()
+        If DgvLog.Columns.Count = 0 Then
+            For Each col In {("ColTime", "UTC"), ("ColFreq", "FREQ"), ("ColCall", "CALL"), ("ColRstS", "SENT"), ("ColSntNr", "NR"),
+                             ("ColRstR", "RCVD"), ("ColName", "NAME"), ("ColQth", "QTH"), ("ColComment", "NOTE"), ("ColResult", "CHECK")}
+                DgvLog.Columns.Add(col.Item1, col.Item2)
+            Next
+        End If
+        DgvLog.ReadOnly = False
+        DgvLog.AllowUserToAddRows = False
+        DgvLog.RowHeadersVisible = False
+        DgvLog.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill
+        DgvLog.BackgroundColor = ClassRemoteControlV2Theme.Surface
+        For Each locked In {"ColTime", "ColResult", "ColSntNr", "ColFreq"}
+            DgvLog.Columns(locked).ReadOnly = True
+        Next
+        Dim contest = SelectedContest()
+        DgvLog.Columns("ColSntNr").Visible = contest IsNot Nothing AndAlso contest.SentExchangeHasSerial(False, False)
+        DgvLog.Columns("ColFreq").Visible = VfoSelected()
+    End Sub
+
+    Private Sub AddLogRow(entry As QsoLogEntry)
+        If DgvLog.Columns.Count = 0 Then SetupLogGrid()
+        Dim row = DgvLog.Rows(DgvLog.Rows.Add())
+        row.Tag = entry
+        FormatLogRow(row, entry)
+        DgvLog.FirstDisplayedScrollingRowIndex = row.Index
+    End Sub
+
+    ''' <summary>A log row from its entry: a graded entry shows OK, or ERR with the busted
+    ''' fields, and a busted call in the error colour.</summary>
+    Private Sub FormatLogRow(row As DataGridViewRow, entry As QsoLogEntry)
+        row.Cells("ColTime").Value = entry.TimeUtc.ToString("HH:mm")
+        row.Cells("ColFreq").Value = If(entry.BandMeters > 0, $"{entry.BandMeters} M", "")
+        row.Cells("ColCall").Value = entry.Callsign
+        row.Cells("ColRstS").Value = entry.RstSent
+        row.Cells("ColSntNr").Value = If(entry.SerialSent > 0, entry.SerialSent.ToString("000"), "")
+        row.Cells("ColRstR").Value = entry.RstRcvd
+        row.Cells("ColName").Value = entry.OpName
+        row.Cells("ColQth").Value = entry.Qth
+        row.Cells("ColComment").Value = entry.Comment
+        Dim busted As New List(Of String)
+        If entry.HasTruth Then
+            If Not entry.CallOk Then busted.Add("CALL")
+            If Not entry.RstOk Then busted.Add("RST")
+            If Not entry.NameOk Then busted.Add("EXCH")
+            If Not entry.QthOk Then busted.Add("QTH")
+        End If
+        row.Cells("ColResult").Value = If(Not entry.HasTruth, "", If(busted.Count = 0, "OK", "ERR " & String.Join(" ", busted)))
+        row.Cells("ColCall").Style.ForeColor = If(entry.HasTruth AndAlso Not entry.CallOk, ClassTrainerConsoleTheme.ErrorText, Color.Empty)
+    End Sub
+
+    ''' <summary>How the engine read the operator's last over, beside the paddle line.</summary>
+    Private Sub Engine_OverUnderstood(description As String, annotations As String)
+        PostToUi(Sub() LblPaddleHeard.Text = If(String.IsNullOrEmpty(description), "", "→ " & description))
     End Sub
 
     Private Sub Engine_ScoreChanged(score As Integer, qsos As Integer, mults As Integer, ratePerHour As Integer)
