@@ -47,6 +47,10 @@ Partial Public Class FormRemoteConnect
     Private _panel As FormRemoteControlV2
     Private _wavelogTap As ClassHostRigFrequencyTap
     Private _auxHub As ClassRemoteAuxDeviceHub
+    Private _rxOut As NAudio.Wave.WaveOutEvent
+    Private _stationIn As NAudio.Wave.WaveInEvent
+    Private ReadOnly _stationFrame As New List(Of Byte)()
+    Private _rxBuffer As NAudio.Wave.BufferedWaveProvider
     Private ReadOnly _auxWindows As New Dictionary(Of String, Form)(StringComparer.OrdinalIgnoreCase)
     Private _wavelogGateway As ClassRemoteConnectWavelogGateway
     Private _backend As ClassRemoteSignalingBackend
@@ -201,6 +205,7 @@ Partial Public Class FormRemoteConnect
             Sub(state)
                 SetStatus("Connection: " & state)
                 If Not host AndAlso state = "connected" Then BeginInvokeSafe(AddressOf ShowRigPanel)
+                If host AndAlso _simulatorProfile Is Nothing AndAlso state = "connected" Then BeginInvokeSafe(AddressOf StartStationAudio)
             End Sub
         AddHandler session.PeerIdentityReceived, Sub(cs, nt) BeginInvokeSafe(Sub() lblOpRemoteNote.Text = (cs & " " & nt).Trim())
         AddHandler session.RigProxyDataReceived, AddressOf Session_RigProxyDataReceived
@@ -231,6 +236,7 @@ Partial Public Class FormRemoteConnect
             Await StartAuxHubAsync(session)
         Else
             AddHandler session.AuxDevMessageReceived, Sub(m) BeginInvokeSafe(Sub() RouteAuxPayload(m.AuxDevPayload))
+            AddHandler session.InboundAudioReceived, AddressOf PlayStationAudio
         End If
         _rigPollTimer.Start()
     End Function
@@ -250,6 +256,11 @@ Partial Public Class FormRemoteConnect
         _wavelogGateway = Nothing
         _auxHub?.Stop(False)
         _auxHub = Nothing
+        _rxOut?.Dispose()
+        _rxOut = Nothing
+        _stationIn?.Dispose()
+        _stationIn = Nothing
+        _rxBuffer = Nothing
         For Each window In _auxWindows.Values.Where(Function(w) Not w.IsDisposed).ToList()
             BeginInvokeSafe(AddressOf window.Close)
         Next
@@ -319,36 +330,83 @@ Partial Public Class FormRemoteConnect
 
 #End Region
 
+    ''' <summary>Host: the station's receive audio from the default input device, in 20 ms frames, to the operator.</summary>
+    Private Sub StartStationAudio()
+        If _stationIn IsNot Nothing OrElse _session Is Nothing Then Return
+        Try
+            Dim input As New NAudio.Wave.WaveInEvent() With {.WaveFormat = New NAudio.Wave.WaveFormat(48000, 16, 1), .BufferMilliseconds = 20}
+            AddHandler input.DataAvailable,
+                Sub(sender, e)
+                    SyncLock _stationFrame
+                        _stationFrame.AddRange(e.Buffer.Take(e.BytesRecorded))
+                        While _stationFrame.Count >= 1920
+                            _session?.SendAudioFrame(_stationFrame.GetRange(0, 1920).ToArray(), 48000, 1)
+                            _stationFrame.RemoveRange(0, 1920)
+                        End While
+                    End SyncLock
+                End Sub
+            input.StartRecording()
+            _stationIn = input
+        Catch ex As Exception
+            AppendLog("No audio input: " & ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>Operator: the station's receive audio on the default output device.</summary>
+    Private Sub PlayStationAudio(pcm16 As Byte(), validByteCount As Integer, sampleRate As Integer, channels As Integer)
+        If _rxBuffer Is Nothing Then
+            Try
+                Dim buffer As New NAudio.Wave.BufferedWaveProvider(New NAudio.Wave.WaveFormat(sampleRate, 16, channels)) With {
+                    .BufferDuration = TimeSpan.FromMilliseconds(500), .DiscardOnBufferOverflow = True}
+                Dim output As New NAudio.Wave.WaveOutEvent()
+                output.Init(buffer)
+                output.Play()
+                _rxOut = output
+                _rxBuffer = buffer
+            Catch ex As Exception
+                AppendLog("No audio output: " & ex.Message)
+                _rxBuffer = New NAudio.Wave.BufferedWaveProvider(New NAudio.Wave.WaveFormat(sampleRate, 16, channels)) With {.DiscardOnBufferOverflow = True}
+            End Try
+        End If
+        _rxBuffer.AddSamples(pcm16, 0, validByteCount)
+    End Sub
+
 #Region "Rig"
 
     ''' <summary>Host: one link to the station's rigctld for the operator's rig proxy, one for the own hub.</summary>
     Private Async Function ConnectHostRigAsync() As Task
         Dim port = If(_simulatorProfile IsNot Nothing AndAlso _simulatorProfile.CivRigctldPort > 0, _simulatorProfile.CivRigctldPort,
                       ResolveLocalRigctldPort(_settings.RigctldCommandLine, ""))
-        Try
-            _rigBackend = Await ClassRigctldBackend.ConnectAsync(_rigHub, "127.0.0.1", port)
-            Dim link As New TcpClient() With {.NoDelay = True}
-            Await link.ConnectAsync("127.0.0.1", port)
-            _hostRigLink = link
-            Dim stream = link.GetStream()
-            Dim pump = Task.Run(Async Function()
-                                    Dim buffer(4095) As Byte
-                                    Try
-                                        Do
-                                            Dim n = Await stream.ReadAsync(buffer, 0, buffer.Length).ConfigureAwait(False)
-                                            If n <= 0 Then Exit Do
-                                            Dim outbound = buffer.Take(n).ToArray()
-                                            _wavelogTap?.ObserveOutboundBytes(outbound)
-                                            _session?.SendRigProxyData(outbound)
-                                        Loop
-                                    Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is ObjectDisposedException
-                                    End Try
-                                End Function)
-            AppendLog($"rigctld at 127.0.0.1:{port} connected.")
-            If _settings.HostWaveLogSyncONOFF Then StartWavelogGateway(port)
-        Catch ex As Exception
-            AppendLog($"rigctld at 127.0.0.1:{port} not reachable: {ex.Message}")
-        End Try
+        ' rigctld may still be starting (auto launch, simulator): it gets ten tries a second apart.
+        For attempt = 1 To 10
+            If _session Is Nothing Then Return
+            Try
+                Dim link As New TcpClient() With {.NoDelay = True}
+                Await link.ConnectAsync("127.0.0.1", port)
+                _rigBackend = Await ClassRigctldBackend.ConnectAsync(_rigHub, "127.0.0.1", port)
+                _hostRigLink = link
+                Dim stream = link.GetStream()
+                Dim pump = Task.Run(Async Function()
+                                        Dim buffer(4095) As Byte
+                                        Try
+                                            Do
+                                                Dim n = Await stream.ReadAsync(buffer, 0, buffer.Length).ConfigureAwait(False)
+                                                If n <= 0 Then Exit Do
+                                                Dim outbound = buffer.Take(n).ToArray()
+                                                _wavelogTap?.ObserveOutboundBytes(outbound)
+                                                _session?.SendRigProxyData(outbound)
+                                            Loop
+                                        Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is ObjectDisposedException
+                                        End Try
+                                    End Function)
+                AppendLog($"rigctld at 127.0.0.1:{port} connected.")
+                If _settings.HostWaveLogSyncONOFF Then StartWavelogGateway(port)
+                Return
+            Catch ex As Exception
+                If attempt = 10 Then AppendLog($"rigctld at 127.0.0.1:{port} not reachable: {ex.Message}")
+            End Try
+            Await Task.Delay(1000)
+        Next
     End Function
 
     ''' <summary>The operator's rig panel, on the session's rig hub.</summary>
