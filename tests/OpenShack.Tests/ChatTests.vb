@@ -188,6 +188,7 @@ Public Class ChatTests
                           Windows.Forms.Application.DoEvents()
                           Threading.Thread.Sleep(10)
                       End While
+                      If Not work.IsCompleted Then Throw New TimeoutException("a chat step did not finish within 10 s")
                       work.GetAwaiter().GetResult()
                   End Sub
         Try

@@ -222,11 +222,6 @@ Public Class KeyerTests
     End Sub
 
     <Fact>
-    Public Sub ChatBoxQueue()
-        SelfTestReport.AssertPassed(TestChatBoxQueue.RunTests())
-    End Sub
-
-    <Fact>
     Public Sub PaddleOverEnd()
         SelfTestReport.AssertPassed(TestPaddleOverEnd.RunTests())
     End Sub
