@@ -144,8 +144,15 @@ Public Class ArenaEngineTests
             .Style = style, .MyCall = "DL1AAA", .MyName = "OTTO", .MyQth = "ULM", .Wpm = 45,
             .Mode = ContestArenaMode.SingleCalls, .HeadlessAudio = True, .NoiseEnabled = False, .DurationMinutes = 0})
         Try
-            Await engine.SendFreeTextAsync("CQ CQ DE DL1AAA DL1AAA K")
-            Dim callsign = Await WaitFor(Function() QsoCaller(heard))
+            ' A CQ may go unanswered ("NO ANSWER — CALL AGN"): then the operator calls again.
+            Dim callsign As String = Nothing
+            For attempt = 1 To 3
+                Dim cqAt = heard.Count
+                Await engine.SendFreeTextAsync("CQ CQ DE DL1AAA DL1AAA K")
+                Await WaitFor(Function() If(QsoCaller(heard), After(heard, cqAt).FirstOrDefault(Function(h) h.Contains("NO ANSWER"))))
+                callsign = QsoCaller(heard)
+                If callsign IsNot Nothing Then Exit For
+            Next
             Assert.True(callsign IsNot Nothing, String.Join(vbLf, heard))
             Dim before = heard.Count
             Await engine.SendFreeTextAsync(callsign & " DE DL1AAA UR RST 599 NAME OTTO QTH ULM K")

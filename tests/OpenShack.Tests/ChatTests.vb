@@ -181,7 +181,9 @@ Public Class ChatTests
         Dim url = $"http://127.0.0.1:{server.Port}"
         Dim sender As New ChatService(url, "anon", "room:lobby")
         Dim receiver As New ChatService(url, "anon", "room:lobby")
-        ' The window's awaits come back on this thread, which runs no message loop of its own.
+        ' The window's awaits come back on this thread, which runs no message loop of its own: they
+        ' are posted to its queue (a context of its own, whatever an earlier test left) and pumped below.
+        Threading.SynchronizationContext.SetSynchronizationContext(New Windows.Forms.WindowsFormsSynchronizationContext())
         Dim run = Sub(work As Task)
                       Dim deadline = Date.UtcNow.AddSeconds(10)
                       While Not work.IsCompleted AndAlso Date.UtcNow < deadline
