@@ -169,6 +169,10 @@ Public Class ChatTests
     ''' other's chat window and plays there as CW.</summary>
     <Fact>
     Public Sub TypedMessageShowsAndPlaysInTheOtherChatWindow()
+        SelfTestReport.OnOwnUiThread(AddressOf TypedMessageShowsAndPlaysInTheOtherChatWindowOnUiThread)
+    End Sub
+
+    Private Sub TypedMessageShowsAndPlaysInTheOtherChatWindowOnUiThread()
         Dim server As New OpenShackBackend.BackendServer(0)
         server.Start()
         Dim savedSafety = ClassChatSafety.Current
@@ -183,6 +187,7 @@ Public Class ChatTests
         Dim receiver As New ChatService(url, "anon", "room:lobby")
         ' The window's awaits come back on this thread, which runs no message loop of its own: they
         ' are posted to its queue (a context of its own, whatever an earlier test left) and pumped below.
+        Dim savedContext = Threading.SynchronizationContext.Current
         Threading.SynchronizationContext.SetSynchronizationContext(New Windows.Forms.WindowsFormsSynchronizationContext())
         Dim run = Sub(work As Task)
                       Dim deadline = Date.UtcNow.AddSeconds(10)
@@ -222,6 +227,7 @@ Public Class ChatTests
             End Using
         Finally
             sender.LeaveAsync().Wait(5000)
+            Threading.SynchronizationContext.SetSynchronizationContext(savedContext)
             ClassChatSafety.Current = savedSafety
             ClassGeneralSettingsStore.SuspendDiskWritesForTests = savedWrites
             server.Stop()

@@ -15,7 +15,14 @@ Partial Public Class TrainerTests
 
     <Fact>
     Public Sub CwSummitScoresTypedAnswers()
+        SelfTestReport.OnOwnUiThread(AddressOf CwSummitScoresTypedAnswersOnUiThread)
+    End Sub
+
+    Private Sub CwSummitScoresTypedAnswersOnUiThread()
         Dim flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+        ' The game's awaits come back through this thread's own queue, which WaitFor pumps.
+        Dim savedContext = Threading.SynchronizationContext.Current
+        Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
         Using form As New FormCwSummit()
             form.Show()
             GetType(FormCwSummit).GetField("_player", flags).SetValue(form, New ClassMorsePlayer With {.PlaybackFactory = Function() New ToneCounter()})
@@ -30,6 +37,7 @@ Partial Public Class TrainerTests
             Assert.False(form.Segments(1).Correct)
             form.BtnStartStop.PerformClick()
         End Using
+        Threading.SynchronizationContext.SetSynchronizationContext(savedContext)
     End Sub
 
 End Class

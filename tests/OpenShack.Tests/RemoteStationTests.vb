@@ -111,6 +111,10 @@ Public Class RemoteStationTests
     ''' </summary>
     <Fact>
     Public Sub OperatorReadsAndTunesTheHostRig()
+        SelfTestReport.OnOwnUiThread(AddressOf OperatorReadsAndTunesTheHostRigOnUiThread)
+    End Sub
+
+    Private Sub OperatorReadsAndTunesTheHostRigOnUiThread()
         Dim server As New OpenShackBackend.BackendServer(0)
         server.Start()
         Dim profilePath = ClassBackendProfileProvider.GetUserOverrideProfilePath()

@@ -6,6 +6,10 @@ Partial Public Class TrainerTests
 
     <Fact>
     Public Sub RufzXPScoresTypedCallsigns()
+        SelfTestReport.OnOwnUiThread(AddressOf RufzXPScoresTypedCallsignsOnUiThread)
+    End Sub
+
+    Private Sub RufzXPScoresTypedCallsignsOnUiThread()
         Dim flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
         ClassGeneralSettingsStore.SuspendDiskWritesForTests = True
         ' Without a callsign list the window says so in a message box; the test closes it.

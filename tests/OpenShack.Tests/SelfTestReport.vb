@@ -13,4 +13,40 @@ Friend Module SelfTestReport
         Assert.True(CInt(m.Groups(2).Value) = 0 AndAlso CInt(m.Groups(1).Value) > 0, report)
     End Sub
 
+    ''' <summary>Mono's Windows Forms serves one GUI thread: the first that touches it. This thread is
+    ''' started before any test runs (TestCollectionOrder), and the window tests that need its
+    ''' message loop run their bodies on it, one at a time.</summary>
+    Private ReadOnly _uiWork As New Collections.Concurrent.BlockingCollection(Of Action)()
+
+    Friend Sub StartUiThread()
+        Dim ui As New Threading.Thread(Sub()
+                                           Using probe As New Windows.Forms.Control()
+                                               probe.CreateControl()
+                                           End Using
+                                           Threading.SynchronizationContext.SetSynchronizationContext(New Windows.Forms.WindowsFormsSynchronizationContext())
+                                           For Each work In _uiWork.GetConsumingEnumerable()
+                                               work()
+                                           Next
+                                       End Sub) With {.IsBackground = True}
+        ui.SetApartmentState(Threading.ApartmentState.STA)
+        ui.Start()
+    End Sub
+
+    ''' <summary>Runs a window test's body on the GUI thread; fails after the timeout.</summary>
+    Friend Sub OnOwnUiThread(body As Action, Optional timeoutSeconds As Integer = 180)
+        Dim failure As Exception = Nothing
+        Dim done As New Threading.ManualResetEventSlim()
+        _uiWork.Add(Sub()
+                        Try
+                            body()
+                        Catch ex As Exception
+                            failure = ex
+                        Finally
+                            done.Set()
+                        End Try
+                    End Sub)
+        If Not done.Wait(timeoutSeconds * 1000) Then Throw New TimeoutException("the window test did not finish")
+        If failure IsNot Nothing Then Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(failure).Throw()
+    End Sub
+
 End Module

@@ -10,6 +10,10 @@ Public Class TestCollectionOrder
 
     Private Shared ReadOnly First As String() = {"ChatTests", "RemoteStationTests"}
 
+    Shared Sub New()
+        SelfTestReport.StartUiThread()
+    End Sub
+
     Public Function OrderTestCollections(testCollections As IEnumerable(Of ITestCollection)) As IEnumerable(Of ITestCollection) Implements ITestCollectionOrderer.OrderTestCollections
         Return testCollections.OrderBy(Function(c) Rank(c.DisplayName)).ThenBy(Function(c) c.DisplayName, StringComparer.Ordinal)
     End Function

@@ -67,7 +67,7 @@ Partial Public Class ClassContestArenaEngine
         End Try
     End Sub
 
-    Private Sub LogDiagnostic(text As String)
+    Friend Sub LogDiagnostic(text As String)
         LogLine("DBG", text)
         Debug.WriteLine("ContestArenaEngine: " & text)
     End Sub
@@ -148,7 +148,7 @@ Partial Public Class ClassContestArenaEngine
         End Get
     End Property
 
-    Private ReadOnly Property IsQsoStyleSession As Boolean
+    Friend ReadOnly Property IsQsoStyleSession As Boolean
         Get
             Return _cfg IsNot Nothing AndAlso _cfg.IsQsoStyle
         End Get
@@ -351,6 +351,10 @@ Partial Public Class ClassContestArenaEngine
             LogDiagnostic("Stop failed: " & ex.Message)
         End Try
         Dim lines = If(IsQsoStyleSession, BuildQsoSummaryLines(), BuildContestSummaryLines(completed))
+        LastRunEntry = If(IsQsoStyleSession, Nothing, New PersonalBestEntry With {
+            .Mode = "DX Arena", .Category = If(_cfg.Contest?.Id, ""), .Score = Score, .SecondaryValue = QsoCount,
+            .DurationSeconds = CInt((_lastSessionEndUtc - _sessionStartUtc).TotalSeconds), .OnlineGameKey = "dxarena",
+            .OnlineEligible = completed, .Timestamp = Date.Now})
         For Each line In lines
             LogLine("SUM", line)
         Next

@@ -388,7 +388,8 @@ Partial Public Class ClassContestArenaEngine
             .SentRst = If(String.IsNullOrWhiteSpace(fields?.RstSent), "599", fields.RstSent),
             .ExchangeTemplate = If(String.IsNullOrWhiteSpace(exchangeOverride), If(cfg.Contest?.SentExchangeTemplate, ""), exchangeOverride),
             .SerialNumber = SerialInPlay, .MyZone = cfg.MyZone, .MyItu = cfg.MyItu, .MyNumber = cfg.MyNumber,
-            .MyLoc = cfg.MyLocator, .MyState = cfg.MyState, .MyPower = cfg.MyPower, .MyOblast = cfg.MyOblast, .MyDok = cfg.MyDok}
+            .MyLoc = cfg.MyLocator, .MyState = cfg.MyState, .MyPower = cfg.MyPower, .MyOblast = cfg.MyOblast, .MyDok = cfg.MyDok,
+            .CutStyle = If(_cutStyle, New QsoCutNumberStyle())}
     End Function
 
     ''' <summary>A call corrected in the entry field after it went out is sent again with the TU.</summary>

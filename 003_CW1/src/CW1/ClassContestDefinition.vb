@@ -16,6 +16,13 @@ Namespace CW1
         Public Property Id As String = ""
         Public Property DisplayName As String = ""
         Public Property Kind As ContestExchangeKind = ContestExchangeKind.SignalReport
+
+        ''' <summary>The club roster whose members the contest's callers come from: CWops for the CWT; Nothing elsewhere.</summary>
+        Public ReadOnly Property ClubRoster As ClassClubRosterService
+            Get
+                Return If(Kind = ContestExchangeKind.CwtNameNumber, ClassClubRosterService.Cwops, Nothing)
+            End Get
+        End Property
         Public Property Field1Label As String = ""
         Public Property Field2Label As String = ""
         Public Property Field1Numeric As Boolean

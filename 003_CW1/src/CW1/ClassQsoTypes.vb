@@ -22,6 +22,13 @@ Namespace CW1
         ''' <summary>Sent-exchange template with {SENTRST} et al.</summary>
         Public Property ExchangeTemplate As String = ""
 
+        ''' <summary>What the window lists the style under: the contest's id for a contest style, else its own.</summary>
+        Public ReadOnly Property StyleKey As String
+            Get
+                Return If(Contest IsNot Nothing, Contest.Id, Id)
+            End Get
+        End Property
+
         Public ReadOnly Property IsContest As Boolean
             Get
                 ' A style is a contest exactly when Contest is set. The casual built-ins leave it

@@ -1,0 +1,90 @@
+Namespace CW1
+
+''' <summary>What DX Arena's window sets and reads on the running session: the band conditions as
+''' its switches change them, the own messages' spacing and cut numbers, and the finished run.</summary>
+Partial Public Class ClassContestArenaEngine
+
+    Private _cutStyle As QsoCutNumberStyle
+    Private _macroSpacingUnits As Double = 7
+
+    ''' <summary>The kind of session that runs (or ran last).</summary>
+    Public ReadOnly Property SessionMode As ContestArenaMode
+        Get
+            Return If(_cfg Is Nothing, ContestArenaMode.SingleCalls, _cfg.Mode)
+        End Get
+    End Property
+
+    ''' <summary>The last finished contest run, for the leaderboard; Nothing before one ends or after a QSO-style session.</summary>
+    Public Property LastRunEntry As PersonalBestEntry
+
+    ''' <summary>The own messages go out through the Box (not the PC sidetone).</summary>
+    Public ReadOnly Property OwnTxSinkIsBox As Boolean
+        Get
+            Return _router IsNot Nothing AndAlso _router.Sink = QsoAudioSink.Box
+        End Get
+    End Property
+
+    ''' <summary>The gap between words of the own messages, in dot units (7 is the standard gap).</summary>
+    Public Sub SetMacroSpacingUnits(units As Double)
+        _macroSpacingUnits = units
+    End Sub
+
+    ''' <summary>How the own messages cut the digits of numbers (T for 0, N for 9 ...).</summary>
+    Public Sub SetCutNumberStyle(style As QsoCutNumberStyle)
+        _cutStyle = style
+    End Sub
+
+    Public Sub SetQrn(enabled As Boolean, heavy As Boolean)
+        If _cfg Is Nothing Then Return
+        _cfg.QrnEnabled = enabled : _cfg.QrnHeavy = heavy
+    End Sub
+
+    Public Sub SetQrm(enabled As Boolean, heavy As Boolean)
+        If _cfg Is Nothing Then Return
+        _cfg.QrmEnabled = enabled : _cfg.QrmHeavy = heavy
+        RestartNoise()
+    End Sub
+
+    Public Sub SetQsb(enabled As Boolean, heavy As Boolean)
+        If _cfg Is Nothing Then Return
+        _cfg.QsbEnabled = enabled : _cfg.QsbHeavy = heavy
+        RestartNoise()
+    End Sub
+
+    Public Sub SetFlutter(enabled As Boolean, heavy As Boolean)
+        If _cfg Is Nothing Then Return
+        _cfg.FlutterEnabled = enabled : _cfg.FlutterHeavy = heavy
+        RestartNoise()
+    End Sub
+
+    Public Sub SetLids(enabled As Boolean, heavy As Boolean)
+        If _cfg Is Nothing Then Return
+        _cfg.LidsEnabled = enabled : _cfg.LidsHeavy = heavy
+    End Sub
+
+    Public Sub SetNoiseFloor(enabled As Boolean, heavy As Boolean)
+        If _cfg Is Nothing Then Return
+        _cfg.NoiseEnabled = enabled : _cfg.NoiseHeavy = heavy
+        RestartNoise()
+    End Sub
+
+    ''' <summary>How busy the band is (1 to 9): read live by the callers' pacing.</summary>
+    Public Sub SetActivity(activity As Integer)
+        If _cfg IsNot Nothing Then _cfg.Activity = activity
+    End Sub
+
+    ''' <summary>How many callers may call at once.</summary>
+    Public Sub SetMaxVoices(maxVoices As Integer)
+        If _cfg IsNot Nothing Then _cfg.MaxVoices = maxVoices
+    End Sub
+
+    ''' <summary>A running session takes the changed noise, QRM and fading at once.</summary>
+    Private Sub RestartNoise()
+        If Not IsRunning OrElse _cfg.HeadlessAudio Then Return
+        _bandAudio.StartNoise(_cfg.NoiseHeavy, _cfg.Volume, _cfg.QrmEnabled, _cfg.NoiseEnabled,
+                              _cfg.QsbEnabled, _cfg.FlutterEnabled, True)
+    End Sub
+
+End Class
+
+End Namespace
