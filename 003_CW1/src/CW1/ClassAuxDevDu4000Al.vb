@@ -96,15 +96,9 @@ Public Class ClassAuxDevDu4000Al
     End Function
 
     Private Sub Receive(chunk As String)
-        Dim lines As New List(Of String)
+        Dim lines As List(Of String)
         SyncLock _stateLock
-            _rx &= chunk
-            Dim cr As Integer = _rx.IndexOf(vbCr)
-            While cr >= 0
-                lines.Add(_rx.Substring(0, cr).Trim())
-                _rx = _rx.Substring(cr + 1)
-                cr = _rx.IndexOf(vbCr)
-            End While
+            lines = TakeFrames(_rx, chunk, ChrW(13))
         End SyncLock
         For Each line As String In lines
             If Not line.StartsWith("ST ", StringComparison.Ordinal) Then Continue For

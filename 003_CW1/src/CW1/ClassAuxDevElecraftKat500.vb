@@ -125,15 +125,10 @@ Public Class ClassAuxDevElecraftKat500
             Dim chunk As String = ReadExistingFromPort()
             Dim found As String = Nothing
             SyncLock _stateLock
-                _rx &= chunk
-                Dim semi As Integer = _rx.IndexOf(";"c)
-                While semi >= 0
-                    Dim token As String = _rx.Substring(0, semi).Trim()
-                    _rx = _rx.Substring(semi + 1)
+                For Each token As String In TakeFrames(_rx, chunk, ";"c)
                     HandleToken(token)
                     If found Is Nothing AndAlso token.StartsWith(expect, StringComparison.Ordinal) Then found = token
-                    semi = _rx.IndexOf(";"c)
-                End While
+                Next
             End SyncLock
             If found IsNot Nothing Then Return found
             Thread.Sleep(10)

@@ -77,17 +77,9 @@ Public Class ClassAuxDevElecraftKpa500
 
     ''' <summary>Adds the chunk to what was received and takes the complete tokens.</summary>
     Private Function TakeTokens(chunk As String) As List(Of String)
-        Dim tokens As New List(Of String)
         SyncLock _stateLock
-            _rx &= chunk
-            Dim semi As Integer = _rx.IndexOf(";"c)
-            While semi >= 0
-                tokens.Add(_rx.Substring(0, semi + 1))
-                _rx = _rx.Substring(semi + 1)
-                semi = _rx.IndexOf(";"c)
-            End While
+            Return TakeFrames(_rx, chunk, ";"c)
         End SyncLock
-        Return tokens
     End Function
 
     ''' <summary>Reads one answer token such as "^WS480 013;" into the model.</summary>

@@ -180,6 +180,20 @@ Public MustInherit Class ClassAuxDeviceAdapterBase
         End Try
     End Function
 
+    ''' <summary>Adds a received chunk to the buffer and takes the complete frames, each up to the
+    ''' terminator (dropped) and trimmed; an incomplete tail stays in the buffer. Callers hold their lock.</summary>
+    Protected Shared Function TakeFrames(ByRef buffer As String, chunk As String, terminator As Char) As List(Of String)
+        Dim frames As New List(Of String)
+        buffer &= chunk
+        Dim cut As Integer = buffer.IndexOf(terminator)
+        While cut >= 0
+            frames.Add(buffer.Substring(0, cut).Trim())
+            buffer = buffer.Substring(cut + 1)
+            cut = buffer.IndexOf(terminator)
+        End While
+        Return frames
+    End Function
+
     Protected Function ReadExistingFromPort() As String
         If Port Is Nothing OrElse Not Port.IsOpen Then Return ""
         ' Any failure here returns an empty string without raising an error.
