@@ -90,14 +90,15 @@ Namespace CW1
         End Function
 
         ''' <summary>The call with one character miscopied (a letter for a letter, a digit for a digit).</summary>
-        Private Shared Function MangleOneChar(callsign As String) As String
+        Private Shared Function MangleOneChar(callsign As String, Optional rnd As Random = Nothing) As String
             Dim c = If(callsign, "").ToUpperInvariant().ToCharArray()
             If c.Length = 0 Then Return ""
-            Dim i = _rnd.Next(c.Length)
+            rnd = If(rnd, _rnd)
+            Dim i = rnd.Next(c.Length)
             Dim pool = If(Char.IsDigit(c(i)), "0123456789", "ABCDEFGHIJKLMNOPQRSTUVWXYZ")
             Dim replacement As Char
             Do
-                replacement = pool(_rnd.Next(pool.Length))
+                replacement = pool(rnd.Next(pool.Length))
             Loop While replacement = c(i)
             c(i) = replacement
             Return New String(c)

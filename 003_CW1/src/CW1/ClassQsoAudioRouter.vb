@@ -109,7 +109,7 @@ Public Class ClassQsoAudioRouter
     End Property
 
     ''' <summary>The words the last aborted own message had keyed in full.</summary>
-    Public ReadOnly Property LastOwnAbortKeyedWords As String
+    Public Overridable ReadOnly Property LastOwnAbortKeyedWords As String
         Get
             Return _lastAbortKeyedWords
         End Get
@@ -284,7 +284,7 @@ Public Class ClassQsoAudioRouter
     End Sub
 
     ''' <summary>Ends the own message that is keyed, drops those queued, and cuts the partner.</summary>
-    Public Sub AbortAll()
+    Public Overridable Sub AbortAll()
         Interlocked.Increment(_abortGeneration)
         _ownKeyer.Abort()
         Volatile.Write(_ownBusy, False)

@@ -239,20 +239,6 @@ Partial Module TestDxArenaRegression
         End Try
     End Sub
 
-    Private Sub SetField(target As Object, name As String, value As Object)
-        target.[GetType]().GetField(name,
-            BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(target, value)
-    End Sub
-
-    ''' <summary>
-    ''' An unknown field name makes GetField return Nothing, and the call then fails with
-    ''' NullReferenceException rather than a clear message.
-    ''' </summary>
-    Private Function GetField(Of T)(target As Object, name As String) As T
-        Return CType(target.[GetType]().GetField(name,
-            BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(target), T)
-    End Function
-
     ''' <summary>
     ''' Whether the control itself is set to show, read through the
     ''' internal GetState call of System.Windows.Forms rather than the
@@ -269,14 +255,6 @@ Partial Module TestDxArenaRegression
             [Enum].ToObject(stateType, 2), CObj(2))
         Return CBool(getState.Invoke(control, New Object() {visibleFlag}))
     End Function
-
-    ''' <summary>
-    ''' GetMethod by name alone throws AmbiguousMatchException if the private method is overloaded.
-    ''' </summary>
-    Private Sub InvokePrivate(target As Object, name As String, ParamArray args As Object())
-        target.[GetType]().GetMethod(name,
-            BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(target, args)
-    End Sub
 
 End Module
 End Namespace

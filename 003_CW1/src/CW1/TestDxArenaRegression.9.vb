@@ -416,41 +416,5 @@ Partial Module TestDxArenaRegression
 
 #End Region
 
-    ''' <summary>
-    ''' These fields mimic a running session without starting one. EndFixture undoes them and
-    ''' cancels and disposes the token source created here, so the two are used as a pair.
-    ''' </summary>
-    Private Sub SeedEngine(engine As Object, cfg As Object)
-        SetField(engine, "_cfg", cfg)
-        SetField(engine, "_IsRunning", True)
-        SetField(engine, "_sessionCts", New CancellationTokenSource())
-        SetField(engine, "_sessionStartUtc", DateTime.UtcNow)
-    End Sub
-
-    Private Sub EndFixture(engine As Object)
-        SetField(engine, "_IsRunning", False)
-        Dim cts = GetField(Of CancellationTokenSource)(engine, "_sessionCts")
-        cts.Cancel()
-        cts.Dispose()
-    End Sub
-
-    Private Function Fields(Optional callText As String = "TORBERIA") As QsoEntryFieldsSnapshot
-        Return New QsoEntryFieldsSnapshot With {
-            .Callsign = callText,
-            .RstRcvd = "599"
-        }
-    End Function
-
-    Private Function Persona(Optional callText As String = "TORBERIA") As QsoPersona
-        Return New QsoPersona With {
-            .Callsign = callText,
-            .OpName = "OTTO",
-            .Qth = "BERLIN",
-            .Reference = "DL/AL-001",
-            .RstGiven = 599,
-            .CopyProbability = 1.0
-        }
-    End Function
-
 End Module
 End Namespace

@@ -220,7 +220,7 @@ Partial Module TestDxArenaRegression
         Dim WidestGap As Long = Enumerable.Range(1, Edges.Count - 1).Max(Function(k) Edges(k) - Edges(k - 1))
         ' One third of the 60 kHz segment.
         Dim Third As Long = 20000L
-        Dim PerThird As List(Of Integer) = Enumerable.Range(0, 3).Select(Function(k) Spread.Count(
+        Dim PerThird As List(Of Integer) = Enumerable.Range(0, 3).Select(Function(k) Enumerable.Count(Spread, 
             Function(f) f >= 14000000L + k * Third AndAlso f < 14000000L + (k + 1) * Third)).ToList()
         Check($"QSO styles and pile-ups: 12 stations spread over 14.000–14.060 — widest gap {WidestGap / 1000.0:0.0} kHz, per third {String.Join("/", PerThird)}",
               Sparse.Count = 12 AndAlso WidestGap <= 12000L AndAlso PerThird.All(Function(c) c >= 2))

@@ -1,15 +1,6 @@
 Namespace CW1
 Partial Module TestDxArenaRegression
 
-    ''' <summary>
-    ''' Number of passed checks; a failing check throws before counting.
-    ''' </summary>
-    Private _count As Integer
-    ''' <summary>
-    ''' Must be assigned before Check runs, since Check appends to it unconditionally.
-    ''' </summary>
-    Private _output As System.Text.StringBuilder
-
     ''' <summary>Goertzel-Energie bei einer Frequenz (fuer den Sidetone-Test).</summary>
     Private Function Goertzel(buf As Single(), hz As Double, rate As Integer) As Double
         ' Angular frequency per sample in radians. At exactly hz the recurrence resonates, so
@@ -28,14 +19,6 @@ Partial Module TestDxArenaRegression
         ' A². For example, N = 1000 and A = 1 give |X|² ≈ 500² = 250000, and 250000 / 250000 = 1.
         Return (s1 * s1 + s2 * s2 - coeff * s1 * s2) / (CDbl(buf.Length) * buf.Length / 4)
     End Function
-
-    Private Sub Check(name As String, condition As Boolean)
-        ' The first failure throws, so no later check in the run is executed.
-        If Not condition Then Throw New InvalidOperationException("DX Arena regression failed: " & name)
-        _count += 1
-        _output.AppendLine("[PASS] " & name)
-        Console.Error.WriteLine("[PASS] " & name)
-    End Sub
 
     Private Sub TestContestFillElements()
         Dim contests = ClassContestDefinition.BuiltIns()
