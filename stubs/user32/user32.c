@@ -9,6 +9,8 @@
  * process (stubs/n1mm-sender) reach the window. A sent message runs the window
  * procedure inside the owner's GetMessage, as on Windows; WM_COPYDATA carries its
  * bytes over to the owner's memory.
+ * As libkernel32.so beside OpenShack.exe it serves WritePrivateProfileStringW, with which
+ * OpenShack switches on N1MM+'s Contact Broadcast in N1MM Logger.ini.
  */
 #include <dirent.h>
 #include <errno.h>
@@ -18,6 +20,7 @@
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
+#include <strings.h>
 #include <sys/socket.h>
 #include <sys/stat.h>
 #include <sys/un.h>
@@ -266,3 +269,63 @@ intptr_t DefWindowProcW(void *hwnd, uint32_t msg, intptr_t w, intptr_t l) {
 }
 
 void PostQuitMessage(int code) { (void)code; quit = 1; }
+
+/* UTF-16 to UTF-8. */
+static void utf8(const uint16_t *w, char *out, size_t size) {
+    size_t n = 0;
+    for (; w && *w && n + 4 < size; w++) {
+        uint32_t c = *w;
+        if (c >= 0xD800 && c < 0xDC00 && w[1] >= 0xDC00 && w[1] < 0xE000) c = 0x10000 + ((c - 0xD800) << 10) + (*++w - 0xDC00);
+        if (c < 0x80) out[n++] = (char)c;
+        else if (c < 0x800) { out[n++] = (char)(0xC0 | c >> 6); out[n++] = (char)(0x80 | (c & 0x3F)); }
+        else if (c < 0x10000) { out[n++] = (char)(0xE0 | c >> 12); out[n++] = (char)(0x80 | (c >> 6 & 0x3F)); out[n++] = (char)(0x80 | (c & 0x3F)); }
+        else { out[n++] = (char)(0xF0 | c >> 18); out[n++] = (char)(0x80 | (c >> 12 & 0x3F)); out[n++] = (char)(0x80 | (c >> 6 & 0x3F)); out[n++] = (char)(0x80 | (c & 0x3F)); }
+    }
+    out[n] = 0;
+}
+
+/* kernel32: sets key=value in [section] of an ini file, in place of the key's first line there,
+ * else at the end of the section, else in a new section at the end of the file. */
+int WritePrivateProfileStringW(const uint16_t *section, const uint16_t *key, const uint16_t *value, const uint16_t *file) {
+    char sec[256], k[256], v[4096], path[4096];
+    if (!section || !key || !value || !file) { errno = EINVAL; return 0; }
+    utf8(section, sec, sizeof sec); utf8(key, k, sizeof k); utf8(value, v, sizeof v); utf8(file, path, sizeof path);
+    size_t klen = strlen(k), slen = strlen(sec), len = 0;
+    char *text = NULL;
+    FILE *f = fopen(path, "rb");
+    if (f) {
+        fseek(f, 0, SEEK_END); len = (size_t)ftell(f); rewind(f);
+        text = malloc(len + 1);
+        len = fread(text, 1, len, f); fclose(f);
+    } else text = malloc(1);
+    text[len] = 0;
+    char *out = malloc(len + strlen(v) + slen + klen + 16);
+    size_t n = 0;
+    int inside = 0, done = 0;
+    for (char *line = text; *line; ) {
+        char *end = strchr(line, '\n');
+        size_t ll = end ? (size_t)(end - line + 1) : strlen(line);
+        char *t = line;
+        while (*t == ' ' || *t == '\t') t++;
+        if (*t == '[') {
+            if (inside && !done) { n += sprintf(out + n, "%s=%s\r\n", k, v); done = 1; }
+            inside = !strncasecmp(t + 1, sec, slen) && t[1 + slen] == ']';
+        } else if (inside && !done && !strncasecmp(t, k, klen) && t[klen] == '=') {
+            n += sprintf(out + n, "%s=%s\r\n", k, v); done = 1;
+            line += ll;
+            continue;
+        }
+        memcpy(out + n, line, ll); n += ll;
+        line += ll;
+    }
+    if (!done) {
+        if (n && out[n - 1] != '\n') n += sprintf(out + n, "\r\n");
+        if (!inside) n += sprintf(out + n, "[%s]\r\n", sec);
+        n += sprintf(out + n, "%s=%s\r\n", k, v);
+    }
+    f = fopen(path, "wb");
+    int ok = f && fwrite(out, 1, n, f) == n;
+    if (f && fclose(f)) ok = 0;
+    free(text); free(out);
+    return ok;
+}

@@ -82,7 +82,7 @@ Partial Class FormN1mmBridgeSetup
         PnlCard.Controls.Add(BtnCancel)
         PnlCard.Location = New Point(14, 58)
         PnlCard.Name = "PnlCard"
-        PnlCard.Size = New Size(572, 600)
+        PnlCard.Size = New Size(672, 600)
         PnlCard.TabIndex = 0
         ' 
         ' LblKicker
@@ -228,14 +228,14 @@ Partial Class FormN1mmBridgeSetup
         AutoScaleDimensions = New SizeF(7F, 15F)
         AutoScaleMode = AutoScaleMode.Font
         BackColor = Color.FromArgb(CByte(28), CByte(31), CByte(38))
-        ClientSize = New Size(600, 672)
+        ClientSize = New Size(700, 672)
         Controls.Add(PnlCard)
         DoubleBuffered = True
         FormBorderStyle = FormBorderStyle.None
         MaximizeBox = False
-        MaximumSize = New Size(600, 672)
+        MaximumSize = New Size(700, 672)
         MinimizeBox = False
-        MinimumSize = New Size(600, 672)
+        MinimumSize = New Size(700, 672)
         Name = "FormN1mmBridgeSetup"
         Padding = New Padding(3, 46, 3, 3)
         StartPosition = FormStartPosition.CenterParent
