@@ -26,7 +26,7 @@ Partial Class FormContestArena
     Private ReadOnly _bandControlHints As New Dictionary(Of Control, String)
     Private ReadOnly _durationChoices As Integer() = {0, 3, 5, 10, 15, 30, 60}
     Private _styles As New List(Of QsoStyleDefinition)
-    Private _settings As ContestArenaSettings
+    Private _settings As New ContestArenaSettings
     Private _macroSettings As QsoTrainerSettings
     Private _decodingForm As FormDecoding
     Private _loggerLink As ClassArenaLoggerLink

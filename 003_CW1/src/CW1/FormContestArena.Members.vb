@@ -274,6 +274,7 @@ Partial Class FormContestArena
         AddHandler _engine.ConversationAppend, AddressOf Engine_ConversationAppend
         AddHandler _engine.TransmissionStateChanged, AddressOf Engine_TransmissionStateChanged
         AddHandler _engine.QsoLogged, AddressOf Engine_QsoLogged
+        AddHandler _engine.QsoLogEntryChanged, AddressOf Engine_QsoLogEntryChanged
         AddHandler _engine.SessionStateChanged, AddressOf Engine_SessionStateChanged
         AddHandler _engine.BandChanged, AddressOf Engine_BandChanged
         AddHandler _engine.SessionSummaryReady, AddressOf Engine_SessionSummaryReady

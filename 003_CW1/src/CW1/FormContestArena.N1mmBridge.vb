@@ -106,6 +106,14 @@ Partial Public Class FormContestArena
         LoggerLink_ContactApplied(contact, _contactReconciler.Apply(contact, _engine, SelectedStyle().Id))
     End Sub
 
+    ' A QSO edited or removed (by N1MM+ or a logger) changes or leaves its row in the log grid.
+    Private Sub Engine_QsoLogEntryChanged(entry As QsoLogEntry, index As Integer)
+        PostToUi(Sub()
+                     If index < 0 OrElse index >= DgvLog.Rows.Count Then Return
+                     If entry Is Nothing Then DgvLog.Rows.RemoveAt(index) Else FormatLogRow(DgvLog.Rows(index), entry)
+                 End Sub)
+    End Sub
+
     ' Only DX Arena's own transmitter reaches N1MM+; a station sending does not.
     Private Sub BridgeServer_TransmissionStateChanged(isOwn As Boolean, active As Boolean)
         If isOwn Then _bridgeServer?.SendTx(active)

@@ -365,6 +365,7 @@ Namespace CW1
             RemoveHandler _engine.ConversationAppend, AddressOf Engine_ConversationAppend
             RemoveHandler _engine.TransmissionStateChanged, AddressOf Engine_TransmissionStateChanged
             RemoveHandler _engine.QsoLogged, AddressOf Engine_QsoLogged
+            RemoveHandler _engine.QsoLogEntryChanged, AddressOf Engine_QsoLogEntryChanged
             RemoveHandler _engine.SessionStateChanged, AddressOf Engine_SessionStateChanged
             RemoveHandler _engine.BandChanged, AddressOf Engine_BandChanged
             RemoveHandler _engine.SessionSummaryReady, AddressOf Engine_SessionSummaryReady
