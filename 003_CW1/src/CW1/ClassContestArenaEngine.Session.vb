@@ -386,7 +386,7 @@ Partial Public Class ClassContestArenaEngine
             .HisCall = If(fields?.Callsign, "").Trim().ToUpperInvariant(),
             .LastLoggedCall = _deliveredLoggedCall,
             .SentRst = If(String.IsNullOrWhiteSpace(fields?.RstSent), "599", fields.RstSent),
-            .ExchangeTemplate = If(String.IsNullOrWhiteSpace(exchangeOverride), If(cfg.Contest?.SentExchangeTemplate, ""), exchangeOverride),
+            .ExchangeTemplate = If(String.IsNullOrWhiteSpace(exchangeOverride), If(IsQsoStyleSession, EffectiveExchangeTemplate(), If(cfg.Contest?.SentExchangeTemplate, "")), exchangeOverride),
             .SerialNumber = SerialInPlay, .MyZone = cfg.MyZone, .MyItu = cfg.MyItu, .MyNumber = cfg.MyNumber,
             .MyLoc = cfg.MyLocator, .MyState = cfg.MyState, .MyPower = cfg.MyPower, .MyOblast = cfg.MyOblast, .MyDok = cfg.MyDok,
             .CutStyle = If(_cutStyle, New QsoCutNumberStyle())}
@@ -502,24 +502,11 @@ Partial Public Class ClassContestArenaEngine
         If decoder Is Nothing Then Return
     End Sub
 
-    ''' <summary>A decoded or typed own over: in a QSO style the dialogue reads it as one over, in a
-    ''' contest the pool reacts to the action read from the text.</summary>
-    Private Async Function ProcessDecodedOverAsync(tokens As List(Of CwToken), rawText As String, hadErrorSign As Boolean,
-                                                   kind As QsoConversationKind, fromPaddle As Boolean) As Task
-        If Not IsRunning OrElse _cfg Is Nothing Then Return
-        _lastOwnTxUtc = DateTime.UtcNow
-        If IsQsoStyleSession Then
-            Dim parsedQso = ClassCwIntentParser.Parse(tokens, BuildQsoVocabularyContext())
-            DispatchQsoBatch(New List(Of PendingOwnTx) From {
-                New PendingOwnTx With {.Text = rawText, .Action = parsedQso.Action, .SentCall = If(parsedQso.PartnerCallText, ""),
-                                       .Fields = New QsoEntryFieldsSnapshot With {.Callsign = If(parsedQso.PartnerCallText, "")}}},
-                             _sessionCts.Token)
-            Return
-        End If
-        Dim parsed = ClassCwIntentParser.Parse(tokens, BuildVocabularyContext())
-        Dim sentCall = If(parsed.PartnerCallText, "")
-        Await ReactToUserActionAsync(parsed.Action, sentCall, _sessionCts.Token, parsed.NumericExchangeValue.Length > 0,
-                                     False, Nothing, "", fromPaddle, rawText, parsed.Rst.Length > 0)
+    ''' <summary>A decoded or typed own over, as the operator keyed it (postRawText: a paddle over
+    ''' shown again in the log); the reaction core reads and answers it.</summary>
+    Private Function ProcessDecodedOverAsync(tokens As List(Of CwToken), rawText As String, hadErrorSign As Boolean,
+                                             kind As QsoConversationKind, postRawText As Boolean) As Task
+        Return ProcessDecodedOverCoreAsync(tokens, rawText, hadErrorSign, kind, postRawText, False)
     End Function
 
     ''' <summary>A search-and-pounce call opens an attempt at the station on the VFO.</summary>

@@ -140,9 +140,10 @@ Namespace CW1
             Return _audio Is Nothing OrElse _audio.IsAudible(hz)
         End Function
 
-        ''' <summary>Whether the QRM stranger hears a signal on this frequency (within its filter).</summary>
+        ''' <summary>Whether the QRM stranger hears a signal on this frequency (within its filter); one
+        ''' with no carrier frequency of its own sits on the user's.</summary>
         Private Shared Function StrangerHears(ep As QrmEpisodeState, hz As Long) As Boolean
-            Return ep IsNot Nothing AndAlso Math.Abs(hz - ep.StationHz) <= 500
+            Return ep IsNot Nothing AndAlso (ep.StationHz = 0 OrElse Math.Abs(hz - ep.StationHz) <= 500)
         End Function
 
         ''' <summary>A caller standing by who takes the user's TU (or exchange) as his: it comes back
