@@ -5,8 +5,8 @@ Imports CW1
 
 ''' <summary>
 ''' The N1MM+ link: the bridge (002_MorseRunnerStub, under the stand-in window manager of
-''' stubs/user32) relays what N1MM+ sends to DX Arena's pipe server and reports its TX state back;
-''' the installer puts the bridge in place of N1MM+'s Morse Runner.
+''' stubs/user32) relays what N1MM+ sends to DX Arena's pipe server and reports its TX state back.
+''' The installer's rules are regression piece 13's (ArenaRegressionTests).
 ''' </summary>
 Public Class N1mmBridgeTests
 
@@ -46,34 +46,70 @@ Public Class N1mmBridgeTests
         End Try
     End Sub
 
+    ''' <summary>DX Arena with its N1MM+ link on: what N1MM+ sends through the bridge acts on the
+    ''' window (the CQ WW run, the call, the speed, QRN, F1's CQ), and the bridge reads TX 1 while
+    ''' the arena keys its CQ and TX 0 after.</summary>
     <Fact>
-    Public Sub InstallParksTheOriginalOnceAndTellsOutdatedFromInstalled()
-        Dim dir = Path.Combine(Path.GetTempPath(), "openshack-n1mm-" & Guid.NewGuid().ToString("N"))
-        Try
-            Directory.CreateDirectory(dir)
-            Assert.Equal(N1mmBridgeInstallState.UserDirNotFound, ClassN1mmBridgeInstaller.GetState(dir))
-            Assert.NotEqual("", ClassN1mmBridgeInstaller.Install(dir))
-            File.WriteAllText(Path.Combine(dir, "N1MM Logger.ini"), "[Settings]")
-            Dim target = ClassN1mmBridgeInstaller.TargetPath(dir)
-            Directory.CreateDirectory(Path.GetDirectoryName(target))
-            Dim original = Text.Encoding.ASCII.GetBytes("another morse runner")
-            File.WriteAllBytes(target, original)
-            Assert.Equal(N1mmBridgeInstallState.NotInstalled, ClassN1mmBridgeInstaller.GetState(dir))
-
-            Assert.Equal("", ClassN1mmBridgeInstaller.Install(dir))
-            Assert.Equal(N1mmBridgeInstallState.Installed, ClassN1mmBridgeInstaller.GetState(dir))
-            Assert.True(New FileInfo(target).Length >= 1000000)
-            Using f = New FileStream(target, FileMode.Append)
-                f.WriteByte(0)
-            End Using
-            Assert.Equal(N1mmBridgeInstallState.Outdated, ClassN1mmBridgeInstaller.GetState(dir))
-            Assert.Equal("", ClassN1mmBridgeInstaller.Install(dir))
-            Assert.Equal(N1mmBridgeInstallState.Installed, ClassN1mmBridgeInstaller.GetState(dir))
-            Assert.Equal(original, File.ReadAllBytes(target & ".real"))
-        Finally
-            Try : Directory.Delete(dir, True) : Catch : End Try
-        End Try
+    Public Sub ArenaLinkActsOnTheRelayedVerbsAndReportsItsTx()
+        Dim stubDir = StubOutputDir()
+        Dim windowsDir = Path.Combine(Path.GetTempPath(), "openshack-windows-" & Guid.NewGuid().ToString("N"))
+        Dim userDir = Path.Combine(Path.GetTempPath(), "openshack-n1mm-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(userDir)
+        File.WriteAllText(Path.Combine(userDir, "N1MM Logger.ini"), "[Settings]")
+        Assert.Equal("", ClassN1mmBridgeInstaller.Install(userDir))
+        ' The arena opens as a user's who has been welcomed, chosen the N1MM+ folder and entered his call.
+        Dim saved = ClassContestArenaSettingsStore.Load()
+        Dim settings = ClassContestArenaSettingsStore.Load()
+        settings.WelcomeDone = True
+        settings.N1mmUserDir = userDir
+        settings.MyCall = "DL1AAA"
+        ClassContestArenaSettingsStore.Save(settings)
+        SelfTestReport.OnOwnUiThread(
+            Sub()
+                Dim stub As Process = Nothing
+                Using arena As New FormContestArena()
+                    arena.Show()
+                    Dim engine = CType(GetType(FormContestArena).GetField("_engine", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(arena), ClassContestArenaEngine)
+                    Try
+                        arena.ChkN1MMBridge.Checked = True
+                        stub = StartProcess("mono", """" & Path.Combine(stubDir, "MorseRunnerStub.exe") & """ -r1", windowsDir)
+                        Assert.True(PumpUntil(Function() arena.RtbConversation.Text.Contains("N1MM+ CONNECTED (R1)")), arena.RtbConversation.Text)
+                        Send(stubDir, windowsDir, "post 32771")
+                        Assert.True(PumpUntil(Function() engine.IsRunning), arena.RtbConversation.Text)
+                        Send(stubDir, windowsDir, "copy 32775 DL1ABC copy 32778 30 post 32790 32785 1")
+                        Assert.True(PumpUntil(Function() arena.TxtCall.Text = "DL1ABC" AndAlso arena.SegWpm.DisplayText = "30" AndAlso arena.ChkQrn.Checked),
+                                    $"{arena.TxtCall.Text} {arena.SegWpm.DisplayText} {arena.ChkQrn.Checked}")
+                        Send(stubDir, windowsDir, "key F1")
+                        ' The bridge reads TX 1 on its own for 0.8 s after a key; DX Arena's word counts after that.
+                        Dim keyed = Stopwatch.StartNew()
+                        PumpUntil(Function() keyed.ElapsedMilliseconds > 1000)
+                        Assert.True(PumpUntil(Function() Send(stubDir, windowsDir, "tx") = "1"), arena.RtbConversation.Text)
+                        Assert.True(PumpUntil(Function() Send(stubDir, windowsDir, "tx") = "0"), arena.RtbConversation.Text)
+                    Finally
+                        If stub IsNot Nothing Then
+                            Try : Send(stubDir, windowsDir, "post 32797") : Catch : End Try
+                            If Not stub.WaitForExit(5000) Then stub.Kill()
+                        End If
+                        arena.ChkN1MMBridge.Checked = False
+                        arena.Close()
+                        ClassContestArenaSettingsStore.Save(saved)
+                        Try : Directory.Delete(windowsDir, True) : Catch : End Try
+                        Try : Directory.Delete(userDir, True) : Catch : End Try
+                    End Try
+                End Using
+            End Sub)
     End Sub
+
+    ''' <summary>Pumps the GUI thread's messages until the condition holds (30 s at most).</summary>
+    Private Shared Function PumpUntil(condition As Func(Of Boolean)) As Boolean
+        Dim watch = Stopwatch.StartNew()
+        Do
+            Windows.Forms.Application.DoEvents()
+            If condition() Then Return True
+            Thread.Sleep(20)
+        Loop While watch.ElapsedMilliseconds < 30000
+        Return False
+    End Function
 
     ''' <summary>The stub's own build folder, where the stand-ins of stubs/ are built beside it.</summary>
     Private Shared Function StubOutputDir() As String

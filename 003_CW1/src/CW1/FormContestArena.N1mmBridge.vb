@@ -18,7 +18,7 @@ Partial Public Class FormContestArena
     Private ReadOnly _contactReconciler As New ClassArenaContactReconciler()
     Private _n1mmLogFromBroadcast As Boolean
 
-    Private Sub ChkN1MMBridge_CheckedChanged(sender As Object, e As EventArgs) Handles ChkN1MMBridge.CheckedChanged
+    Private Sub ChkN1MMBridge_CheckedChanged(sender As Object, e As EventArgs)
         If ClassDesignerHelper.IsInDesignerHost() Then Return
         If Not ChkN1MMBridge.Checked Then
             StopBridgeLink()
