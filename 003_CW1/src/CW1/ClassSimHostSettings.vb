@@ -85,7 +85,7 @@ Public NotInheritable Class ClassSimHostSettingsStore
             IO.File.WriteAllText(tmpPath, JsonConvert.SerializeObject(settings, Formatting.Indented), Text.Encoding.UTF8)
             ' Writing a .tmp file and then replacing the target means a failed write leaves the
             ' previous settings file intact.
-            IO.File.Move(tmpPath, FilePath, True)
+            MoveFile(tmpPath, FilePath, True)
         Catch ex As Exception
         End Try
     End Sub

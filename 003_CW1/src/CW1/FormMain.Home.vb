@@ -555,6 +555,7 @@ Partial Public Class FormMain
     Private Sub StartHostSimulatorAutoStart()
         FormSplash.CloseSplash()
         OpenFormRemoteHostSimulator()
+        formRemoteHostSimulator.BeginAutoStart()
     End Sub
 
     ''' <summary>The welcome card for users without any licence, until they tick "don't show again".</summary>
