@@ -137,7 +137,7 @@ Public Class RemoteStationTests
             Pump(Function() False, 700)
             ' The host's rigctld port, as the host simulator's profile gives it.
             GetType(FormRemoteConnect).GetField("_simulatorProfile", BindingFlags.NonPublic Or BindingFlags.Instance).
-                SetValue(host, New SimulatorHostProfile With {.CivRigctldPort = port})
+                SetValue(host, New SimulatorHostProfile With {.RigctldPort = port})
             host.Show()
             host.cmbInstanceRole.SelectedItem = "Host"
             host.txtStationId.Text = "TEST1" : host.txtSecret.Text = "secret123"

@@ -1,7 +1,10 @@
+Imports System.Text
+
 Namespace CW1
 Partial Public Class FormRemoteConnect
 
     Private _simulator As ClassSimHostController
+    Private _simulatorRigctld As Process
 
 #Region "Host simulator"
 
@@ -25,10 +28,13 @@ Partial Public Class FormRemoteConnect
         cmbInstanceRole.SelectedItem = "Host"
         txtStationId.Text = profile.StationId
         txtSecret.Text = profile.Secret
+        AddHandler simulator.VirtualBox.DataReceived, AddressOf SimulatorBox_DataReceived
         AppendLog("Host simulator attached: station " & profile.StationId & ".")
     End Sub
 
     Public Sub DetachHostSimulator()
+        If _simulator?.VirtualBox IsNot Nothing Then RemoveHandler _simulator.VirtualBox.DataReceived, AddressOf SimulatorBox_DataReceived
+        StopSimulatorRigctld()
         _simulator = Nothing
         _simulatorProfile = Nothing
         If OpenedForHostSimulator AndAlso Not IsDisposed Then
@@ -38,8 +44,72 @@ Partial Public Class FormRemoteConnect
     End Sub
 
     Public Function SimulatorConnectAsync() As Task
-        Return If(_session Is Nothing, ConnectCoreAsync(), Task.CompletedTask)
+        If _session IsNot Nothing Then Return Task.CompletedTask
+        StartSimulatorRigctld()
+        Return ConnectCoreAsync()
     End Function
+
+    ''' <summary>Hamlib's rigctld on the simulated rig, as the profile's command line gives it: the host's rig link reaches the rig through it.</summary>
+    Private Sub StartSimulatorRigctld()
+        If _simulatorProfile Is Nothing OrElse _simulatorRigctld IsNot Nothing Then Return
+        Try
+            _simulatorRigctld = ClassRigctldProcessManager.StartRigctld(_simulatorProfile.RigctldCommandLine)
+            AppendLog("rigctld " & _simulatorProfile.RigctldCommandLine)
+        Catch ex As Exception
+            AppendLog("rigctld did not start: " & ex.Message)
+        End Try
+    End Sub
+
+    Private Sub StopSimulatorRigctld()
+        Dim rigctld = _simulatorRigctld
+        _simulatorRigctld = Nothing
+        If rigctld Is Nothing Then Return
+        Try
+            If Not rigctld.HasExited Then rigctld.Kill()
+        Catch ex As Exception
+        End Try
+        rigctld.Dispose()
+    End Sub
+
+    ''' <summary>
+    ''' Host with the simulator: the operator's arrival, identity and departure start and end the
+    ''' simulated band and its audio; his Box lines, PTT and transmit audio go to the simulator.
+    ''' </summary>
+    Private Sub HookSimulatorSession(session As ClassRemoteWebRtcSession)
+        AddHandler session.PeerConnectionStatusChanged,
+            Sub(state)
+                If state = "connected" Then
+                    BeginInvokeSafe(Sub()
+                                        _simulator?.OnPeerConnected()
+                                        _simulator?.StartAudioPump()
+                                    End Sub)
+                ElseIf state = "disconnected" OrElse state = "failed" Then
+                    BeginInvokeSafe(Sub() SimulatorPeerGone("connection " & state))
+                End If
+            End Sub
+        AddHandler session.PeerIdentityReceived, Sub(callsign, note) BeginInvokeSafe(Sub() _simulator?.OnPeerIdentity(callsign))
+        AddHandler session.PeerLeft, Sub(peer) BeginInvokeSafe(Sub() SimulatorPeerGone("peer left"))
+        AddHandler session.ScopeSweepChannelOpened, Sub() _simulator?.OnScopeChannelOpen()
+        AddHandler session.DL2CCDataReceived, Sub(data) _simulator?.VirtualBox?.Write(data)
+        AddHandler session.InboundAudioReceived, Sub(pcm, count, rate, channels) _simulator?.PushOperatorTxAudio(pcm, count, rate, channels)
+        AddHandler session.RigProxyDataReceived,
+            Sub(data)
+                For Each line In Encoding.ASCII.GetString(data).Split({ChrW(10), ChrW(13)}, StringSplitOptions.RemoveEmptyEntries)
+                    Dim pttOn As Boolean
+                    If ClassRigctldCommandHub.TryParsePttSetState(line, pttOn) Then _simulator?.OnOperatorPtt(pttOn)
+                Next
+            End Sub
+    End Sub
+
+    Private Sub SimulatorPeerGone(reason As String)
+        _simulator?.StopAudioPump()
+        _simulator?.OnPeerGone(reason)
+    End Sub
+
+    ''' <summary>The virtual Box's answers go to the operator's Box link.</summary>
+    Private Sub SimulatorBox_DataReceived(data As Byte())
+        _session?.SendDl2ccData(data)
+    End Sub
 
     Public Sub SimulatorDisconnect()
         BeginInvokeSafe(AddressOf DisconnectCore)

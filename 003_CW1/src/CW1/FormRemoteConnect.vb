@@ -215,6 +215,7 @@ Partial Public Class FormRemoteConnect
                                          SetStatus("The other side left.")
                                          _wavelogTap?.SetPeerConnected(False)
                                      End Sub
+        If host AndAlso _simulator IsNot Nothing Then HookSimulatorSession(session)
         backend.Connect(session.Signaling)
         _backend = backend
         _session = session
@@ -375,7 +376,7 @@ Partial Public Class FormRemoteConnect
 
     ''' <summary>Host: one link to the station's rigctld for the operator's rig proxy, one for the own hub.</summary>
     Private Async Function ConnectHostRigAsync() As Task
-        Dim port = If(_simulatorProfile IsNot Nothing AndAlso _simulatorProfile.CivRigctldPort > 0, _simulatorProfile.CivRigctldPort,
+        Dim port = If(_simulatorProfile IsNot Nothing AndAlso _simulatorProfile.RigctldPort > 0, _simulatorProfile.RigctldPort,
                       ResolveLocalRigctldPort(_settings.RigctldCommandLine, ""))
         ' rigctld may still be starting (auto launch, simulator): it gets ten tries a second apart.
         For attempt = 1 To 10
