@@ -368,11 +368,11 @@ Public NotInheritable Class ClassSimIcomRig
     ''' or an addressed command — execute it and answer on the same link.
     Private Sub HandleFrame(link As Link, frame() As Byte)
         If frame.Length < 6 Then Return
-        Dim src = frame(2), tgt = frame(3)
-        ' Byte 2 must be this rig's address or 0, and frames whose byte 3 is this rig's own
-        ' address are dropped. That drops the rig's own transceive broadcasts and scope pushes if
-        ' they come back in. The reply is addressed to byte 3.
-        If tgt = CivAddress OrElse (src <> CivAddress AndAlso src <> 0) Then Return
+        Dim tgt = frame(3)
+        ' The rig is alone on its link, so it answers whatever address byte 2 names. Frames whose
+        ' byte 3 is this rig's own address are dropped. That drops the rig's own transceive
+        ' broadcasts and scope pushes if they come back in. The reply is addressed to byte 3.
+        If tgt = CivAddress Then Return
 
         ' The payload runs from the command byte up to, but not including, FD. For example, FE FE
         ' B2 E0 03 FD (length 6) gives p = {03}. The length check above guarantees p(0) exists.

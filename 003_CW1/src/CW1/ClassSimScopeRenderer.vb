@@ -53,8 +53,8 @@ Friend NotInheritable Class ClassSimScopeRenderer
                            ByVal mode As Byte,
                            ByVal lowerHz As Long,
                            ByVal upperHz As Long,
-                           ByVal centerHz As Long,
-                           ByVal spanHz As Long,
+                           Optional ByVal centerHz As Long = 0,
+                           Optional ByVal spanHz As Long = 0,
                            Optional ByVal ownTxHz As Long = 0,
                            Optional ByVal overlay As Func(Of Double, Double, Single) = Nothing) As Byte()
         Dim segment = If(band?.Segment, _segment)
@@ -91,7 +91,7 @@ Friend NotInheritable Class ClassSimScopeRenderer
             Dim cellHiHz = cellRenderedHz + halfCellHz
             ' Peak content in the cell's real-band footprint -> carrier amplitude.
             Dim best As Single = -1
-            If cellHiHz >= bandStartHz AndAlso cellLoHz <= bandEndHz Then
+            If cellRenderedHz >= bandStartHz AndAlso cellRenderedHz <= bandEndHz Then
                 Dim cLo = CInt(Math.Floor((Math.Max(cellLoHz, bandStartHz) - bandStartHz) / bandCellHz))
                 Dim cHi = CInt(Math.Floor((Math.Min(cellHiHz, bandEndHz) - bandStartHz) / bandCellHz))
                 cLo = Math.Max(0, Math.Min(_row.Length - 1, cLo))
@@ -104,8 +104,8 @@ Friend NotInheritable Class ClassSimScopeRenderer
             End If
 
             If best < 0 Then
-                ' Off-band cell: quiet (or a little noise when noise is on).
-                best = If(noiseOn, CSng(_rnd.NextDouble() * 2), 0.0F)
+                ' Off-band cell: quiet, only the floor's speckle.
+                best = 0.0F
             End If
 
             ' An overlay level wins wherever it is stronger than the band content.

@@ -53,6 +53,13 @@ Namespace CW1
             End Set
         End Property
 
+        ''' <summary>The band plan's band that the station's frequency lies in.</summary>
+        Public ReadOnly Property Band As ClassArenaBandPlan.BandEntry
+            Get
+                Return ClassArenaBandPlan.DialBand(FrequencyHz)
+            End Get
+        End Property
+
         Public Property Amplitude As Double = 0.5
         Public Property QsbPercent As Double = 0
         Public Property FlutterPercent As Double = 0
