@@ -36,6 +36,16 @@ Public Class RigControlTests
         SelfTestReport.AssertPassed(TestIcomWaterfallSources.RunTests())
     End Sub
 
+    <Fact>
+    Public Sub RemoteControlV2DigiSelLayout()
+        SelfTestReport.OnOwnUiThread(Sub() SelfTestReport.AssertPassed(TestRemoteControlV2DigiSelLayout.RunTests()))
+    End Sub
+
+    <Fact>
+    Public Sub RemoteControlV2VfoArrows()
+        SelfTestReport.OnOwnUiThread(Sub() SelfTestReport.AssertPassed(TestRemoteControlV2VfoArrows.RunTests()))
+    End Sub
+
     ''' <summary>Starts Hamlib's dummy rig on a free loopback port.</summary>
     Private Shared Function StartDummyRig(ByRef port As Integer, Optional vfoMode As Boolean = False) As Process
         Dim probe As New TcpListener(IPAddress.Loopback, 0)

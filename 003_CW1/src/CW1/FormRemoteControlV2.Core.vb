@@ -52,7 +52,7 @@ Partial Public Class FormRemoteControlV2
     Private ReadOnly _btnAnt1 As ClassRemoteControlV2RigButton = StageButton("ANT", "1", 1)
     Private ReadOnly _btnAnt2 As ClassRemoteControlV2RigButton = StageButton("ANT", "2", 2)
     Private ReadOnly _btnRxAnt As ClassRemoteControlV2RigButton = StageButton("RX ANT", "", 0)
-    Private ReadOnly _btnDigiSel As ClassRemoteControlV2RigButton = StageButton("DIGI-SEL", "", 0)
+    Private ReadOnly _btnDigiSel As ClassRemoteControlV2RigButton = StageButton("DIGI-SEL", "", 0, 90)
     Private ReadOnly _sliderDigiSelShift As New ClassRemoteControlV2Slider() With {.Label = "DIGI SHIFT", .Minimum = 0, .Maximum = 255, .Size = New Size(180, 48)}
     Private ReadOnly _btnIpPlus As ClassRemoteControlV2RigButton = StageButton("IP+", "", 0)
     Private ReadOnly _btnTransverter As ClassRemoteControlV2RigButton = StageButton("XVTR", "", 0)
@@ -64,21 +64,58 @@ Partial Public Class FormRemoteControlV2
     Public Sub New(sendCommand As Action(Of Byte()))
         _sendCommand = sendCommand
         Text = "Remote Control"
-        ClientSize = New Size(660, 330)
+        ClientSize = New Size(720, 420)
         BackColor = ClassRemoteControlV2Theme.PanelBase
-        Dim flow As New FlowLayoutPanel() With {.Dock = DockStyle.Fill, .Padding = New Padding(12), .BackColor = ClassRemoteControlV2Theme.PanelBase}
-        flow.Controls.Add(_vfoAReadout)
-        flow.Controls.Add(_lblMode)
-        flow.SetFlowBreak(_lblMode, True)
-        flow.Controls.Add(_vfoBReadout)
-        flow.SetFlowBreak(_vfoBReadout, True)
-        flow.Controls.AddRange({_btnPreampOff, _btnPreamp1, _btnPreamp2})
-        flow.SetFlowBreak(_btnPreamp2, True)
-        flow.Controls.AddRange({_btnAttOff, _btnAtt1, _btnAtt2, _btnAtt3})
-        flow.SetFlowBreak(_btnAtt3, True)
-        flow.Controls.AddRange({_btnAnt1, _btnAnt2, _btnRxAnt, _btnDigiSel, _sliderDigiSelShift, _btnIpPlus, _btnTransverter, _cboModInput})
-        AddTuneAndNoiseBlankerControls(flow)
-        Controls.Add(flow)
+        ' The VFO column sits on the form; the rig's controls sit in tabs below it.
+        Place(Me, _vfoAReadout, 12, 12)
+        Place(Me, _lblMode, 330, 20)
+        Place(Me, _vfoBReadout, 12, 76)
+        Dim tabBody As New Panel() With {.Location = New Point(0, 164), .Size = New Size(720, 256), .BackColor = ClassRemoteControlV2Theme.PanelBase}
+        Controls.Add(tabBody)
+        Dim tabX = 12
+        For Each tabName In {"MAIN", "AUDIO"}
+            Dim page As New Panel() With {.Dock = DockStyle.Fill, .Visible = tabName = "MAIN", .BackColor = ClassRemoteControlV2Theme.PanelBase}
+            tabBody.Controls.Add(page)
+            _tabPanels(tabName) = page
+            Dim tabButton As New ClassRemoteControlV2RigButton() With {.Caption = tabName, .Size = New Size(80, 28), .IsActive = tabName = "MAIN"}
+            Place(Me, tabButton, tabX, 130)
+            tabX += 86
+            _tabButtons.Add(tabButton)
+            AddHandler tabButton.Click, Sub(s, e) ShowTab(tabName)
+        Next
+
+        ' MAIN: the VFO operations, TUNE, the transverter, the modulation input and the IC-7610's antennas.
+        Dim main = _tabPanels("MAIN")
+        Place(main, _vfoAtoBButton, 12, 8)
+        Place(main, _vfoBtoAButton, 72, 8)
+        Place(main, _vfoSwapButton, 132, 8)
+        Place(main, _splitButton, 198, 8)
+        AddTuneControls(main, 12, 56)
+        Place(main, _btnTransverter, 126, 56)
+        Place(main, _cboModInput, 210, 68)
+        Place(main, _btnAnt1, 12, 112)
+        Place(main, _btnAnt2, 90, 112)
+        Place(main, _btnRxAnt, 168, 112)
+
+        ' AUDIO: gains, the receiver's stages (with DIGI-SEL and IP+ beside them), AGC, noise functions, passband.
+        Dim audio = _tabPanels("AUDIO")
+        Place(audio, _sliderAf, 8, 4)
+        Place(audio, _sliderRf, 166, 4)
+        Place(audio, _sliderSql, 324, 4)
+        PlaceRow(audio, "PREAMP", 54, {_btnPreampOff, _btnPreamp1, _btnPreamp2})
+        Place(audio, _btnDigiSel, _btnPreamp2.Right + 10, 54)
+        Place(audio, _sliderDigiSelShift, _btnDigiSel.Right + 8, 54)
+        PlaceRow(audio, "ATTENUATOR", 104, {_btnAttOff, _btnAtt1, _btnAtt2, _btnAtt3})
+        Place(audio, _btnIpPlus, _btnAtt3.Right + 10, 104)
+        PlaceRow(audio, "AGC", 154, {_btnAgcFast, _btnAgcMid, _btnAgcSlow})
+        Place(audio, _btnNb, 356, 154)
+        Place(audio, _btnNr, 434, 154)
+        Place(audio, _btnAnf, 512, 154)
+        Place(audio, _sliderPbtIn, 8, 204)
+        Place(audio, _sliderPbtOut, 166, 204)
+        AddNoiseBlankerControls(audio, 324, 204)
+        WireTuneAndNoiseBlanker()
+        WireVfoAndAudioControls()
         _cboModInput.Items.AddRange({"MIC", "ACC", "USB", "LAN"})
         For Each b In {_btnPreampOff, _btnPreamp1, _btnPreamp2}
             AddHandler b.Click, Sub(s, e) OnSetPreampFrom(CType(s, ClassRemoteControlV2RigButton))
@@ -99,8 +136,8 @@ Partial Public Class FormRemoteControlV2
         RefreshVendorControls()
     End Sub
 
-    Private Shared Function StageButton(caption As String, subCaption As String, level As Integer) As ClassRemoteControlV2RigButton
-        Return New ClassRemoteControlV2RigButton() With {.Caption = caption, .SubCaption = subCaption, .Tag = level, .ShowActiveLed = True, .Size = New Size(72, 48)}
+    Private Shared Function StageButton(caption As String, subCaption As String, level As Integer, Optional width As Integer = 72) As ClassRemoteControlV2RigButton
+        Return New ClassRemoteControlV2RigButton() With {.Caption = caption, .SubCaption = subCaption, .Tag = level, .ShowActiveLed = True, .Size = New Size(width, 48)}
     End Function
 
     ''' <summary>The session's rig hub: the vendor extension (Icom DIGI-SEL, IP+ ...) comes from it.</summary>
@@ -323,6 +360,8 @@ Partial Public Class FormRemoteControlV2
         _btnIpPlus.Visible = IcomIpPlusExtension() IsNot Nothing
         Dim ext = _hub?.GetVendorExtension()
         _cboModInput.Visible = ext IsNot Nothing AndAlso ext.SupportsModInput
+        _sliderNbDepth.Visible = ext IsNot Nothing AndAlso ext.SupportsNoiseBlankerShape
+        _sliderNbWidth.Visible = _sliderNbDepth.Visible
         _btnTransverter.Visible = ext IsNot Nothing
     End Sub
 

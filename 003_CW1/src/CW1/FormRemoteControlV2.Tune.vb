@@ -27,12 +27,16 @@ Partial Public Class FormRemoteControlV2
     Partial Private Sub WireTuneAndNoiseBlanker()
     End Sub
 
-    Private Sub AddTuneAndNoiseBlankerControls(panel As FlowLayoutPanel)
-        panel.Controls.AddRange({_tuneButton, _ledTune, _sliderNbDepth, _sliderNbWidth})
-        Dim ext = _hub?.GetVendorExtension()
-        _sliderNbDepth.Visible = ext IsNot Nothing AndAlso ext.SupportsNoiseBlankerShape
-        _sliderNbWidth.Visible = _sliderNbDepth.Visible
-        WireTuneAndNoiseBlanker()
+    Private Sub AddTuneControls(panel As Panel, x As Integer, y As Integer)
+        Place(panel, _tuneButton, x, y)
+        Place(panel, _ledTune, x + 80, y + 17)
+    End Sub
+
+    Private Sub AddNoiseBlankerControls(panel As Panel, x As Integer, y As Integer)
+        Place(panel, _sliderNbDepth, x, y)
+        Place(panel, _sliderNbWidth, x + 158, y)
+        _sliderNbDepth.Visible = False
+        _sliderNbWidth.Visible = False
     End Sub
 
     Private Sub SendQuery(query As String)
