@@ -102,6 +102,60 @@ Public Class RigControlTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Remote Station's rig panel on the session's hub, joined as FormRemoteConnect joins it: it shows
+    ''' the rig's frequency when it opens, and a QSY from it tunes the rig (read back with rigctl).
+    ''' </summary>
+    <Fact>
+    Public Sub RigPanelReadsAndTunesRigThroughHub()
+        Dim port As Integer
+        Using rigctld = StartDummyRig(port)
+            Try
+                SelfTestReport.OnOwnUiThread(
+                    Sub()
+                        Dim hub As New ClassRigctldCommandHub()
+                        Dim panel As FormRemoteControlV2 = Nothing
+                        hub.RegisterConsumer("rig-panel", Sub(reply, name) panel?.HandleRigDataReceived(reply))
+                        panel = New FormRemoteControlV2(Sub(bytes) hub.SendCommand("rig-panel", bytes))
+                        panel.SetCommandHub(hub)
+                        Dim backend = ConnectBackend(hub, port)
+                        Dim readout = CType(GetType(FormRemoteControlV2).GetField("_vfoAReadout", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(panel), ClassRemoteControlV2SegmentDisplay)
+                        Try
+                            panel.Show()
+                            Dim until = DateTime.UtcNow.AddSeconds(10)
+                            While readout.DisplayText <> "145.000.000" AndAlso DateTime.UtcNow < until
+                                Windows.Forms.Application.DoEvents()
+                                Threading.Thread.Sleep(20)
+                            End While
+                            Assert.Equal("145.000.000", readout.DisplayText)
+                            panel.QSY(7030000)
+                            until = DateTime.UtcNow.AddSeconds(10)
+                            While hub.IsFrequencySetPending() AndAlso DateTime.UtcNow < until
+                                Threading.Thread.Sleep(20)
+                            End While
+                            Assert.Equal("7030000", RigctlRead(port, "f"))
+                        Finally
+                            panel.Close()
+                            backend.Close()
+                        End Try
+                    End Sub)
+            Finally
+                rigctld.Kill()
+            End Try
+        End Using
+    End Sub
+
+    Private Shared Function ConnectBackend(hub As ClassRigctldCommandHub, port As Integer) As ClassRigctldBackend
+        For attempt = 1 To 50
+            Try
+                Return ClassRigctldBackend.ConnectAsync(hub, "127.0.0.1", port).GetAwaiter().GetResult()
+            Catch ex As SocketException
+                Threading.Thread.Sleep(100)
+            End Try
+        Next
+        Return ClassRigctldBackend.ConnectAsync(hub, "127.0.0.1", port).GetAwaiter().GetResult()
+    End Function
+
     ''' <summary>The remote station host reads the rig through its tap, and a QSY request tunes it (frequency and mode).</summary>
     <Fact>
     Public Sub HostTapReadsRigAndQsyTunesIt()
