@@ -1,6 +1,7 @@
 ' Stand-in for the chat backend on loopback. One port serves both sides:
 ' - HTTP/1.1 (one request a connection): the edge functions issue_chat_token and
-'   chat-room-access (RoomDirectory) and the AI chat-completions call (AiPartner);
+'   chat-room-access (RoomDirectory), the AI chat-completions call (AiPartner), the Admin
+'   window's REST tables (AdminTables) and its request for licence codes, which it refuses;
 ' - the realtime socket of the Supabase stand-in (stubs/supabase): a connection that opens with
 '   the line "REALTIME <key>", then one JSON message {topic, event, payload, ref} a line. Joined
 '   clients get each other's broadcasts and one presence list a topic (presence_state on join,
@@ -16,6 +17,7 @@ Imports Newtonsoft.Json.Linq
 Public Class BackendServer
     Private ReadOnly _listener As TcpListener
     Private ReadOnly _rooms As New RoomDirectory()
+    Private ReadOnly _tables As New AdminTables()
     Private ReadOnly _hub As New Object
     ' topic -> the sessions joined to it
     Private ReadOnly _topics As New Dictionary(Of String, List(Of RealtimeSession))
@@ -106,21 +108,30 @@ Public Class BackendServer
             read += n
         End While
         Dim status = 200
-        Dim reply As JObject
+        Dim reply As JToken
         Try
-            Dim request = If(length > 0, JObject.Parse(Encoding.UTF8.GetString(body, 0, read)), New JObject())
+            Dim json = If(length > 0, JToken.Parse(Encoding.UTF8.GetString(body, 0, read)), New JObject())
+            Dim request = TryCast(json, JObject)
             Dim bearer = If(headers.ContainsKey("Authorization"), headers("Authorization").Replace("Bearer ", ""), "")
-            Dim path = If(parts.Length > 1, parts(1).Split("?"c)(0), "/")
-            Select Case path
-                Case "/functions/v1/issue_chat_token"
-                    reply = _rooms.IssueToken(CStr(request("callsign")))
-                Case "/functions/v1/chat-room-access"
-                    reply = _rooms.Access(bearer, request)
-                Case "/v1/chat/completions"
-                    reply = AiPartner.Complete(request)
-                Case Else
-                    Throw New RoomDirectory.FunctionError(404, "not_found", "No such function: " & path)
-            End Select
+            Dim target = If(parts.Length > 1, parts(1), "/").Split({"?"c}, 2)
+            Dim path = target(0)
+            If path.StartsWith("/rest/v1/", StringComparison.Ordinal) Then
+                reply = _tables.Handle(parts(0), path.Substring(9), If(target.Length > 1, target(1), ""), json)
+            Else
+                Select Case path
+                    Case "/functions/v1/issue_chat_token"
+                        reply = _rooms.IssueToken(CStr(request("callsign")))
+                    Case "/functions/v1/chat-room-access"
+                        reply = _rooms.Access(bearer, request)
+                    Case "/v1/chat/completions"
+                        reply = AiPartner.Complete(request)
+                    Case "/functions/v1/admin-generate-codes"
+                        ' Licence codes come from the licence server alone; this stand-in issues none.
+                        Throw New RoomDirectory.FunctionError(403, "forbidden", "This server does not issue licence codes.")
+                    Case Else
+                        Throw New RoomDirectory.FunctionError(404, "not_found", "No such function: " & path)
+                End Select
+            End If
         Catch ex As RoomDirectory.FunctionError
             status = ex.Status
             reply = New JObject(New JProperty("error", ex.Message), New JProperty("code", ex.Code))
