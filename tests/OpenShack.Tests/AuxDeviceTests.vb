@@ -1,6 +1,8 @@
 Imports System.Collections.Concurrent
 Imports System.IO
+Imports System.Reflection
 Imports System.Threading
+Imports System.Windows.Forms
 Imports CW1
 
 ''' <summary>The aux devices' first-commit self-test modules, and the aux device jobs.</summary>
@@ -30,61 +32,85 @@ Public Class AuxDeviceTests
         SelfTestReport.AssertPassed(report)
     End Sub
 
-    ''' <summary>Job: the host reads an amplifier's telemetry off its serial port and passes the
-    ''' operator's operate and standby on to it. The KPA500 stand-in of stubs/ runs on a socat
-    ''' pseudo-terminal pair, with stubs/ptymodem preloaded (README).</summary>
+    ''' <summary>Job: the aux device window shows an amplifier's telemetry that the host's hub
+    ''' reads from the KPA500 stand-in of stubs/ on a socat pseudo-terminal pair (stubs/ptymodem
+    ''' preloaded, README), and its Operate and Standby buttons reach the stand-in.</summary>
     <SkippableFact>
-    Public Sub AmplifierTelemetryAndStandbyThroughItsPort()
+    Public Sub AuxWindowShowsAmplifierAndSendsStandby()
         Skip.IfNot(File.Exists("/usr/bin/socat"), "socat is not installed")
-        ' Mono sets DTR and RTS on open, which a pseudo-terminal refuses without stubs/ptymodem.
         Skip.IfNot(If(Environment.GetEnvironmentVariable("LD_PRELOAD"), "").Contains("ptymodem"), "stubs/ptymodem is not preloaded")
-        Dim root = AppDomain.CurrentDomain.BaseDirectory
-        While Not Directory.Exists(Path.Combine(root, "stubs"))
-            root = Path.GetDirectoryName(root.TrimEnd(Path.DirectorySeparatorChar))
-        End While
-        Dim dir = Path.Combine(Path.GetTempPath(), "aux-kpa-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(dir)
-        Dim hostEnd = Path.Combine(dir, "host")
-        Dim deviceEnd = Path.Combine(dir, "device")
-        Dim heard As New ConcurrentQueue(Of String)
-        Dim payloads As New ConcurrentQueue(Of String)
-        Using socat = Process.Start(New ProcessStartInfo("socat", $"pty,raw,echo=0,link={hostEnd} pty,raw,echo=0,link={deviceEnd}") With {.UseShellExecute = False})
-            Assert.True(WaitFor(Function() File.Exists(hostEnd) AndAlso File.Exists(deviceEnd), 5000), "socat made no pseudo-terminal pair")
-            Dim info As New ProcessStartInfo("python3", $"""{Path.Combine(root, "stubs", "kpa500", "kpa500_standin.py")}"" {deviceEnd}") With {
-                .UseShellExecute = False, .RedirectStandardOutput = True}
-            Using standIn = Process.Start(info)
-                AddHandler standIn.OutputDataReceived, Sub(s, e) If e.Data IsNot Nothing Then heard.Enqueue(e.Data)
-                standIn.BeginOutputReadLine()
-                Assert.True(WaitFor(Function() heard.Count > 0, 5000), "the stand-in did not start")
-                Dim amp As New ClassAuxDevElecraftKpa500(New Kpa500Config With {.Enabled = True, .ComPort = hostEnd})
-                amp.SetSlot(2)
-                AddHandler amp.AmpModelUpdated, Sub(s, m) payloads.Enqueue(ClassAuxDevicePayload.SerializeAmp(m))
-                Try
-                    amp.StartAsync().Wait()
-                    amp.SendCommandAsync("OPERATE").Wait()
-                    Assert.True(WaitFor(Function() payloads.Select(AddressOf ClassAuxDevicePayload.ParseAmp).
-                        Any(Function(m) Not m.Standby AndAlso m.OutputPower = 450 AndAlso m.Band = "20M"), 10000),
-                        "no telemetry in operate; the stand-in heard: " & String.Join(" | ", heard))
-                    amp.SendCommandAsync("STANDBY").Wait()
-                    Assert.True(WaitFor(Function() heard.Contains("command ^OS0;"), 5000), "the stand-in heard: " & String.Join(" | ", heard))
-                    Assert.True(WaitFor(Function() ClassAuxDevicePayload.ParseAmp(payloads.Last()).Standby, 5000), "no standby read back")
-                Finally
-                    amp.Stop()
-                    standIn.Kill()
-                    socat.Kill()
-                End Try
+        SelfTestReport.OnOwnUiThread(
+            Sub()
+            Dim root = AppDomain.CurrentDomain.BaseDirectory
+            While Not Directory.Exists(Path.Combine(root, "stubs"))
+                root = Path.GetDirectoryName(root.TrimEnd(Path.DirectorySeparatorChar))
+            End While
+            Dim dir = Path.Combine(Path.GetTempPath(), "aux-kpa-" & Guid.NewGuid().ToString("N"))
+            Directory.CreateDirectory(dir)
+            Dim hostEnd = Path.Combine(dir, "host")
+            Dim deviceEnd = Path.Combine(dir, "device")
+            Dim heard As New ConcurrentQueue(Of String)
+            Using socat = Process.Start(New ProcessStartInfo("socat", $"pty,raw,echo=0,link={hostEnd} pty,raw,echo=0,link={deviceEnd}") With {.UseShellExecute = False})
+                Assert.True(WaitPumping(Function() File.Exists(hostEnd) AndAlso File.Exists(deviceEnd), 5000), "socat made no pseudo-terminal pair")
+                Using standIn = Process.Start(New ProcessStartInfo("python3", $"""{Path.Combine(root, "stubs", "kpa500", "kpa500_standin.py")}"" {deviceEnd}") With {
+                        .UseShellExecute = False, .RedirectStandardOutput = True})
+                    AddHandler standIn.OutputDataReceived, Sub(s, e) If e.Data IsNot Nothing Then heard.Enqueue(e.Data)
+                    standIn.BeginOutputReadLine()
+                    Assert.True(WaitPumping(Function() heard.Count > 0, 5000), "the stand-in did not start")
+                    Dim hub As New ClassRemoteAuxDeviceHub()
+                    Dim settings As New ClassAuxDeviceSettings()
+                    settings.ElecraftKpa500 = New Kpa500Config With {.Enabled = True, .ComPort = hostEnd}
+                    Using form As New FormRemoteConnectAuxDevice(2, New HubSink(hub)) With {
+                            .StartPosition = FormStartPosition.Manual, .Location = New System.Drawing.Point(-4000, -4000), .ShowInTaskbar = False}
+                        AddHandler hub.PayloadReadyToSend, Sub(p) If p.StartsWith("AMP_2:", StringComparison.Ordinal) Then form.UpdateFromPayload(p)
+                        form.Show()
+                        Try
+                            hub.StartAsync(settings).Wait()
+                            Assert.True(WaitPumping(Function() form.tabControl1.SelectedTab Is form.tabKpaOnly, 5000), "no KPA500 page")
+                            Click(form.btnKpaOnlyOperate)
+                            Assert.True(WaitPumping(Function() form.lblKpaOnlyStatus.Text = "OPERATE" AndAlso form.barKpaOnlyPwr.ValueText = "450 W", 10000),
+                                        $"no telemetry shown: {form.lblKpaOnlyStatus.Text}, {form.barKpaOnlyPwr.ValueText}")
+                            Assert.Equal("Band: 20M", form.lblKpaOnlyBand.Text)
+                            Click(form.btnKpaOnlyStandby)
+                            Assert.True(WaitPumping(Function() heard.Contains("command ^OS0;") AndAlso form.lblKpaOnlyStatus.Text = "STANDBY", 5000),
+                                        "the stand-in heard: " & String.Join(" | ", heard))
+                        Finally
+                            hub.Stop(False)
+                            standIn.Kill()
+                            socat.Kill()
+                        End Try
+                    End Using
+                End Using
             End Using
-        End Using
+            End Sub)
     End Sub
 
-    Private Shared Function WaitFor(condition As Func(Of Boolean), timeoutMs As Integer) As Boolean
+    Private Shared Sub Click(button As Control)
+        GetType(Control).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(button, New Object() {EventArgs.Empty})
+    End Sub
+
+    ''' <summary>Pumps the window's messages while it waits.</summary>
+    Private Shared Function WaitPumping(condition As Func(Of Boolean), timeoutMs As Integer) As Boolean
         Dim deadline = DateTime.UtcNow.AddMilliseconds(timeoutMs)
         While DateTime.UtcNow < deadline
+            Application.DoEvents()
             If condition() Then Return True
-            Thread.Sleep(100)
+            Thread.Sleep(50)
         End While
         Return condition()
     End Function
+
+    ''' <summary>The host end of the window's commands: they go to the hub's adapters.</summary>
+    Private Class HubSink
+        Implements IAuxDevCommandSink
+        Private ReadOnly _hub As ClassRemoteAuxDeviceHub
+        Public Sub New(hub As ClassRemoteAuxDeviceHub)
+            _hub = hub
+        End Sub
+        Public Function SendAuxDevAsync(payload As String) As Task Implements IAuxDevCommandSink.SendAuxDevAsync
+            Return _hub.SendCommandAsync(payload)
+        End Function
+    End Class
 
     <Fact>
     Public Sub AuxLinkFault()
