@@ -89,6 +89,18 @@ Partial Public Class FormAdmin
         End Try
     End Function
 
+    ''' <summary>Runs the change, reloads the rows it touched, then shows the change's result.</summary>
+    Private Shared Async Function ChangeAsync(status As Label, change As Func(Of Task(Of String)), reload As Func(Of Task)) As Task
+        Dim message As String = Nothing
+        Await RunAsync(status,
+            Async Function()
+                message = Await change()
+                Return message
+            End Function)
+        Await reload()
+        If message IsNot Nothing Then status.Text = message
+    End Function
+
 #End Region
 
 #Region "Grids"
@@ -130,10 +142,15 @@ Partial Public Class FormAdmin
         Return If(TryCast(view(column), String), "")
     End Function
 
+    ''' <summary>The row's value in the column, Nothing where it has none.</summary>
+    Private Shared Function CellOrNothing(gridRow As DataGridViewRow, column As String) As String
+        Dim value = Cell(gridRow, column)
+        Return If(value = "", Nothing, value)
+    End Function
+
     ''' <summary>The id of the grid's current row, Nothing when no row is current.</summary>
     Private Shared Function SelectedId(grid As DataGridView) As String
-        Dim id = Cell(grid.CurrentRow, "id")
-        Return If(id = "", Nothing, id)
+        Return CellOrNothing(grid.CurrentRow, "id")
     End Function
 
     ''' <summary>
@@ -289,7 +306,7 @@ Partial Public Class FormAdmin
 
 #Region "Codes"
 
-    Private Async Sub BtnRefreshCodes_Click(sender As Object, e As EventArgs) Handles BtnRefreshCodes.Click
+    Private Async Function LoadCodesAsync() As Task
         Dim reselect = _selectedLicenseCodeId
         Await RunAsync(LblCodesStatus,
             Async Function()
@@ -297,6 +314,10 @@ Partial Public Class FormAdmin
                 Bind(DgvCodes, rows, reselect)
                 Return $"{rows.Count} code(s)"
             End Function)
+    End Function
+
+    Private Async Sub BtnRefreshCodes_Click(sender As Object, e As EventArgs) Handles BtnRefreshCodes.Click
+        Await LoadCodesAsync()
     End Sub
 
     Private Async Sub DgvCodes_SelectionChanged(sender As Object, e As EventArgs) Handles DgvCodes.SelectionChanged
@@ -319,11 +340,12 @@ Partial Public Class FormAdmin
     Private Async Sub BtnSaveCodesMeta_Click(sender As Object, e As EventArgs) Handles BtnSaveCodesMeta.Click
         Dim id = _selectedLicenseCodeId
         If id Is Nothing Then Return
-        Await RunAsync(LblCodesStatus,
+        Dim fields As New JObject(New JProperty("note", TxtCodesNote.Text.Trim()), New JProperty("purchase_id", TxtCodesPurchaseId.Text.Trim()))
+        Await ChangeAsync(LblCodesStatus,
             Async Function()
-                Await SaveRowAsync("license_codes", id, New JObject(New JProperty("note", TxtCodesNote.Text.Trim()), New JProperty("purchase_id", TxtCodesPurchaseId.Text.Trim())))
+                Await SaveRowAsync("license_codes", id, fields)
                 Return "Saved."
-            End Function)
+            End Function, AddressOf LoadCodesAsync)
     End Sub
 
     Private Async Sub BtnSearchMachineId_Click(sender As Object, e As EventArgs) Handles BtnSearchMachineId.Click
@@ -383,13 +405,11 @@ Partial Public Class FormAdmin
     Private Async Function UpdateHardwareAsync(fields As JObject, done As String) As Task
         Dim id = _selectedHwId
         If id Is Nothing Then Return
-        Await RunAsync(LblHardwareStatus,
+        Await ChangeAsync(LblHardwareStatus,
             Async Function()
                 Await SaveRowAsync("hardware_devices", id, fields)
                 Return done
-            End Function)
-        _selectedHwId = Nothing
-        Await LoadHardwareAsync()
+            End Function, AddressOf LoadHardwareAsync)
     End Function
 
     Private Async Sub BtnSaveHardwareMeta_Click(sender As Object, e As EventArgs) Handles BtnSaveHardwareMeta.Click
@@ -420,12 +440,11 @@ Partial Public Class FormAdmin
     Private Async Sub BtnRemoveDevice_Click(sender As Object, e As EventArgs) Handles BtnRemoveDevice.Click
         Dim id = _selectedHwId
         If id Is Nothing Then Return
-        Await RunAsync(LblHardwareStatus,
+        Await ChangeAsync(LblHardwareStatus,
             Async Function()
                 Await DeleteRowAsync("hardware_devices", id)
                 Return "Device removed."
-            End Function)
-        Await LoadHardwareAsync()
+            End Function, AddressOf LoadHardwareAsync)
     End Sub
 
 #End Region
@@ -476,7 +495,6 @@ Partial Public Class FormAdmin
         Next
         Dim wooId = Cell(DgvCustomers.CurrentRow, "woo_customer_id")
         LblCustWooInfo.Text = If(wooId = "", "", "WooCommerce customer " & wooId)
-        LblCustomerEditStatus.Text = ""
         Await LoadNotesAsync("customer", id, DgvCustomerNotes, LblCustomerNotesStatus)
     End Sub
 
@@ -591,8 +609,8 @@ Partial Public Class FormAdmin
         If id = _selectedSalesOrderId Then Return
         Dim row = DgvSalesOrders.CurrentRow
         _selectedSalesOrderId = id
-        _selectedSalesCustomerId = Cell(row, "customer_id")
-        _selectedSalesWooOrderId = Cell(row, "woo_order_id")
+        _selectedSalesCustomerId = CellOrNothing(row, "customer_id")
+        _selectedSalesWooOrderId = CellOrNothing(row, "woo_order_id")
         _selectedSalesOrderNumber = Cell(row, "order_number")
         _selectedSalesOrderItemId = Nothing
         If id Is Nothing Then
@@ -640,12 +658,11 @@ Partial Public Class FormAdmin
     Private Async Sub BtnSalesMarkDone_Click(sender As Object, e As EventArgs) Handles BtnSalesMarkDone.Click
         Dim id = _selectedSalesOrderId
         If id Is Nothing Then Return
-        Await RunAsync(LblSalesStatus,
+        Await ChangeAsync(LblSalesStatus,
             Async Function()
                 Await SaveRowAsync("sales_orders", id, New JObject(New JProperty("status", "done")))
                 Return "Order marked done."
-            End Function)
-        Await LoadSalesOrdersAsync()
+            End Function, AddressOf LoadSalesOrdersAsync)
     End Sub
 
 #End Region
@@ -685,12 +702,11 @@ Partial Public Class FormAdmin
     Private Async Sub BtnDeleteWebScore_Click(sender As Object, e As EventArgs) Handles BtnDeleteWebScore.Click
         Dim id = SelectedId(DgvWebScores)
         If id Is Nothing Then Return
-        Await RunAsync(LblWebScoresStatus,
+        Await ChangeAsync(LblWebScoresStatus,
             Async Function()
                 Await DeleteRowAsync("web_scores", id)
                 Return "Score deleted."
-            End Function)
-        Await LoadWebScoresAsync()
+            End Function, AddressOf LoadWebScoresAsync)
     End Sub
 
 #End Region
@@ -745,24 +761,22 @@ Partial Public Class FormAdmin
             New JProperty("active", ChkNewsActive.Checked))
         Dim id = _editingNewsId
         Dim savedId As String = Nothing
-        Await RunAsync(LblSaveNewsStatus,
+        Await ChangeAsync(LblSaveNewsStatus,
             Async Function()
                 savedId = Await SaveRowAsync("news", id, row)
                 Return "Saved."
-            End Function)
-        If savedId IsNot Nothing Then Await LoadNewsAsync(savedId)
+            End Function, Function() LoadNewsAsync(savedId))
     End Sub
 
     Private Async Sub BtnDeleteNews_Click(sender As Object, e As EventArgs) Handles BtnDeleteNews.Click
         Dim id = _editingNewsId
         If id Is Nothing Then Return
-        Await RunAsync(LblSaveNewsStatus,
+        _editingNewsId = Nothing
+        Await ChangeAsync(LblSaveNewsStatus,
             Async Function()
                 Await DeleteRowAsync("news", id)
                 Return "Deleted."
-            End Function)
-        _editingNewsId = Nothing
-        Await LoadNewsAsync()
+            End Function, Function() LoadNewsAsync())
     End Sub
 
 #End Region
