@@ -157,7 +157,7 @@ Partial Public Class FormAdmin
     ''' Shows the rows that hold the text in any column (ignoring case), and only the customer's
     ''' rows when a customer id is given.
     ''' </summary>
-    Friend Shared Sub ApplyFilter(table As DataTable, text As String, Optional customerId As String = Nothing)
+    Private Shared Sub ApplyFilter(table As DataTable, text As String, Optional customerId As String = Nothing)
         If table Is Nothing Then Return
         Dim terms As New List(Of String)
         Dim pattern = Regex.Replace(If(text, "").Trim().Replace("'", "''"), "[\[\]%*]", "[$0]")
