@@ -28,7 +28,7 @@ Partial Public Class FormRemoteControlV2
 
     ''' <summary>A VFO operation button: the arrow drawn larger than the letters.</summary>
     Private Shared Function VfoOpButton(caption As String) As ClassRemoteControlV2RigButton
-        Return New ClassRemoteControlV2RigButton() With {.Caption = caption, .ArrowFontSize = 13.0F, .Size = New Size(54, 32)}
+        Return New ClassRemoteControlV2RigButton() With {.Caption = caption, .ArrowFontSize = 13.0F, .ShowActiveLed = False, .Size = New Size(54, 32)}
     End Function
 
     Private Shared Sub Place(parent As Control, child As Control, x As Integer, y As Integer)
