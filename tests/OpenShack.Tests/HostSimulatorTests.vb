@@ -68,13 +68,18 @@ Public Class HostSimulatorTests
             client.cmbInstanceRole.SelectedItem = "Client"
             client.txtStationId.Text = "SIMTEST" : client.txtSecret.Text = "simsecret123"
             client.btnConnect.PerformClick()
-            Assert.True(Pump(Function() FormRemoteConnect.GetCurrentVfoHz() > 0 AndAlso FormRemoteConnect.GetCurrentVfoHz() = controller.FrequencyHz, 30000),
-                        $"The operator reads {FormRemoteConnect.GetCurrentVfoHz()} Hz, the simulated rig is on {controller.FrequencyHz} Hz." & vbLf &
+            Const Fields = BindingFlags.NonPublic Or BindingFlags.Instance
+            Dim panelHz = Function()
+                              Dim panel = GetType(FormRemoteConnect).GetField("_panel", Fields).GetValue(client)
+                              Return If(panel Is Nothing, 0L, CLng(GetType(FormRemoteControlV2).GetField("_vfoAHz", Fields).GetValue(panel)))
+                          End Function
+            Assert.True(Pump(Function() panelHz() > 0 AndAlso panelHz() = controller.FrequencyHz, 30000),
+                        $"The operator's rig panel shows {panelHz()} Hz, the simulated rig is on {controller.FrequencyHz} Hz." & vbLf &
                         "Operator:" & vbLf & logOf(client) & vbLf & "Host:" & vbLf & logOf(host))
             Assert.True(Pump(Function() controller.EngineRunning AndAlso controller.OperatorCallsign = "DL2OP", 10000), "The band did not start for the operator.")
 
             ' The operator's Box link carries his CW text to the station's (virtual) Box.
-            Dim opSession = CType(GetType(FormRemoteConnect).GetField("_session", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(client), ClassRemoteWebRtcSession)
+            Dim opSession = CType(GetType(FormRemoteConnect).GetField("_session", Fields).GetValue(client), ClassRemoteWebRtcSession)
             Assert.True(opSession.SendDl2ccData(Encoding.ASCII.GetBytes("SEND:CQ TEST DL2OP" & vbCrLf)), "The Box link is not open.")
             Assert.True(Pump(Function() controller.TextsKeyed >= 1, 5000), "The CW text did not reach the station.")
 
