@@ -5,6 +5,8 @@ Partial Public Class FormRemoteConnect
 
     Private _simulator As ClassSimHostController
     Private _simulatorRigctld As Process
+    ''' <summary>The role, station ID and secret the window held before the simulator took it over.</summary>
+    Private _beforeSimulator As (Role As Object, StationId As String, Secret As String)
 
 #Region "Host simulator"
 
@@ -25,6 +27,7 @@ Partial Public Class FormRemoteConnect
     Public Sub AttachHostSimulator(simulator As ClassSimHostController, profile As SimulatorHostProfile)
         _simulator = simulator
         _simulatorProfile = profile
+        _beforeSimulator = (cmbInstanceRole.SelectedItem, txtStationId.Text, txtSecret.Text)
         cmbInstanceRole.SelectedItem = "Host"
         txtStationId.Text = profile.StationId
         txtSecret.Text = profile.Secret
@@ -37,6 +40,11 @@ Partial Public Class FormRemoteConnect
         StopSimulatorRigctld()
         _simulator = Nothing
         _simulatorProfile = Nothing
+        If Not IsDisposed Then
+            cmbInstanceRole.SelectedItem = _beforeSimulator.Role
+            txtStationId.Text = _beforeSimulator.StationId
+            txtSecret.Text = _beforeSimulator.Secret
+        End If
         If OpenedForHostSimulator AndAlso Not IsDisposed Then
             OpenedForHostSimulator = False
             Hide()
