@@ -115,6 +115,68 @@ Public Class RemoteStationTests
     End Sub
 
     Private Sub OperatorReadsAndTunesTheHostRigOnUiThread()
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+        Dim rig = Process.Start(New ProcessStartInfo("rigctld", "-m 1 -T 127.0.0.1 -t " & port) With {.UseShellExecute = False})
+        Try
+            WithHostAndOperator(port,
+                Sub(host, client, logs)
+                    Assert.True(Pump(Function() FormRemoteConnect.GetCurrentVfoHz() > 0, 15000),
+                                "The operator never read the rig's frequency." & vbLf & logs())
+                    Assert.True(FormRemoteConnect.TryQSY(7025000), "QSY refused.")
+                    Assert.True(Pump(Function() FormRemoteConnect.GetCurrentVfoHz() = 7025000, 5000),
+                                $"After the QSY the rig reads {FormRemoteConnect.GetCurrentVfoHz()} Hz.")
+                End Sub)
+        Finally
+            Try
+                rig.Kill()
+            Catch
+            End Try
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' CW text from the operator's Box goes through both Remote Station windows to the station's
+    ''' virtual Box, which keys it.
+    ''' </summary>
+    <Fact>
+    Public Sub OperatorBoxTextIsKeyedByTheHostBox()
+        SelfTestReport.OnOwnUiThread(
+            Sub()
+                Using stationBox As New ClassSimBox(Function() 25, Nothing)
+                    Dim operatorBox As New OperatorBoxFixture()
+                    WithHostAndOperator(0,
+                        Sub(host, client, logs)
+                            Assert.True(host.StartBoxRelay(stationBox, "virtual Box") AndAlso client.StartBoxRelay(operatorBox, "operator Box"))
+                            Assert.True(Pump(Function()
+                                                 operatorBox.Emit("SENDWPM:25:CQ TEST" & vbLf)
+                                                 Return Pump(Function() stationBox.TextsKeyed > 0, 300)
+                                             End Function, 20000),
+                                        "The station's Box keyed no text." & vbLf & logs())
+                        End Sub)
+                End Using
+            End Sub)
+    End Sub
+
+    ''' <summary>The operator's Box on the desk: what it sends goes up the relay.</summary>
+    Private NotInheritable Class OperatorBoxFixture
+        Implements IRenredexLocalInterface
+        Public Event DataReceived(data As Byte()) Implements IRenredexLocalInterface.DataReceived
+        Public Sub Write(data As Byte()) Implements IRenredexLocalInterface.Write
+        End Sub
+        Public Sub Emit(line As String)
+            RaiseEvent DataReceived(Encoding.ASCII.GetBytes(line))
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' A host and an operator Remote Station window connected over the backend stand-in; the
+    ''' host's rigctld port as the host simulator's profile gives it. The body gets both windows
+    ''' and their logs.
+    ''' </summary>
+    Private Shared Sub WithHostAndOperator(rigctldPort As Integer, body As Action(Of FormRemoteConnect, FormRemoteConnect, Func(Of String)))
         Dim server As New OpenShackBackend.BackendServer(0)
         server.Start()
         Dim profilePath = ClassBackendProfileProvider.GetUserOverrideProfilePath()
@@ -126,18 +188,12 @@ Public Class RemoteStationTests
         File.WriteAllText(profilePath, "{""SupabaseUrl"":""http://127.0.0.1:" & server.Port & """,""SupabaseAnonKey"":""anon""}")
         ClassGeneralSettingsStore.UseCustomServers = True
         ClassBackendProfileProvider.InvalidateCache()
-        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
-        probe.Stop()
-        Dim rig = Process.Start(New ProcessStartInfo("rigctld", "-m 1 -T 127.0.0.1 -t " & port) With {.UseShellExecute = False})
         Dim host As New FormRemoteConnect()
         Dim client As New FormRemoteConnect()
         Try
             Pump(Function() False, 700)
-            ' The host's rigctld port, as the host simulator's profile gives it.
             GetType(FormRemoteConnect).GetField("_simulatorProfile", BindingFlags.NonPublic Or BindingFlags.Instance).
-                SetValue(host, New SimulatorHostProfile With {.CivRigctldPort = port})
+                SetValue(host, New SimulatorHostProfile With {.CivRigctldPort = rigctldPort})
             host.Show()
             host.cmbInstanceRole.SelectedItem = "Host"
             host.txtStationId.Text = "TEST1" : host.txtSecret.Text = "secret123"
@@ -147,19 +203,11 @@ Public Class RemoteStationTests
             client.txtStationId.Text = "TEST1" : client.txtSecret.Text = "secret123"
             client.btnConnect.PerformClick()
             Dim logOf = Function(f As FormRemoteConnect) CType(GetType(FormRemoteConnect).GetField("txtLog", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), TextBox).Text
-            Assert.True(Pump(Function() FormRemoteConnect.GetCurrentVfoHz() > 0, 15000),
-                        "The operator never read the rig's frequency." & vbLf & "Operator:" & vbLf & logOf(client) & vbLf & "Host:" & vbLf & logOf(host))
-            Assert.True(FormRemoteConnect.TryQSY(7025000), "QSY refused.")
-            Assert.True(Pump(Function() FormRemoteConnect.GetCurrentVfoHz() = 7025000, 5000),
-                        $"After the QSY the rig reads {FormRemoteConnect.GetCurrentVfoHz()} Hz.")
+            body(host, client, Function() "Operator:" & vbLf & logOf(client) & vbLf & "Host:" & vbLf & logOf(host))
         Finally
             client.Close()
             host.Close()
             Pump(Function() False, 300)
-            Try
-                rig.Kill()
-            Catch
-            End Try
             server.Stop()
             ClassGeneralSettingsStore.UseCustomServers = savedCustom
             If savedProfile Is Nothing Then File.Delete(profilePath) Else File.WriteAllText(profilePath, savedProfile)

@@ -136,7 +136,8 @@ Public Class ClassRemoteAudioMonitor
                 Dim fmt As New WaveFormat(sampleRate, 16, channels)
                 ' This holds 500 ms of audio. At 48000 Hz stereo 16-bit that is 192000 bytes/s, so
                 ' 96000 bytes; data that does not fit is discarded rather than raising.
-                _buffer = New BufferedWaveProvider(fmt, TimeSpan.FromMilliseconds(500)) With {
+                _buffer = New BufferedWaveProvider(fmt) With {
+                    .BufferDuration = TimeSpan.FromMilliseconds(500),
                     .DiscardOnBufferOverflow = True
                 }
                 _volProvider = New VolumeWaveProvider16(_buffer) With {.Volume = _volume}

@@ -209,6 +209,7 @@ Partial Public Class FormRemoteConnect
             End Sub
         AddHandler session.PeerIdentityReceived, Sub(cs, nt) BeginInvokeSafe(Sub() lblOpRemoteNote.Text = (cs & " " & nt).Trim())
         AddHandler session.RigProxyDataReceived, AddressOf Session_RigProxyDataReceived
+        AddHandler session.DL2CCDataReceived, AddressOf Session_DL2CCDataReceived
         AddHandler session.ClientSessionAccepted, Sub(peer) _rigHub.NotifyTransportReady()
         AddHandler session.PeerJoined, Sub(peer) If host Then _wavelogTap?.SetPeerConnected(True)
         AddHandler session.PeerLeft, Sub(peer)
@@ -234,6 +235,7 @@ Partial Public Class FormRemoteConnect
         If host Then
             Await ConnectHostRigAsync()
             Await StartAuxHubAsync(session)
+            StartHostSerialKeying()
         Else
             AddHandler session.AuxDevMessageReceived, Sub(m) BeginInvokeSafe(Sub() RouteAuxPayload(m.AuxDevPayload))
             AddHandler session.InboundAudioReceived, AddressOf PlayStationAudio
@@ -256,6 +258,7 @@ Partial Public Class FormRemoteConnect
         _wavelogGateway = Nothing
         _auxHub?.Stop(False)
         _auxHub = Nothing
+        StopBoxRelay()
         _rxOut?.Dispose()
         _rxOut = Nothing
         _stationIn?.Dispose()
@@ -369,6 +372,7 @@ Partial Public Class FormRemoteConnect
             End Try
         End If
         _rxBuffer.AddSamples(pcm16, 0, validByteCount)
+        FeedRemoteAudioDecoders(pcm16, validByteCount, sampleRate, channels)
     End Sub
 
 #Region "Rig"
@@ -456,6 +460,7 @@ Partial Public Class FormRemoteConnect
     End Sub
 
     Private Sub RigPollTimer_Tick(sender As Object, e As EventArgs) Handles _rigPollTimer.Tick
+        _remoteAudioDecoders = Application.OpenForms.OfType(Of FormAudioDecoder)().ToArray()
         Dim stats = _session?.AudioLossStats
         lblAudioLoss.Text = AudioLossCardTitle(False) & ": " &
             FormatAudioLossCard(If(stats Is Nothing, CType(Nothing, ClassRemoteAudioLossStats.Snapshot?), stats.GetSnapshot()), Nothing).Item1
