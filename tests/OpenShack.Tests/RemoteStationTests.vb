@@ -29,6 +29,26 @@ Public Class RemoteStationTests
     End Sub
 
     <Fact>
+    Public Sub TestRemoteConnectLayoutPasses()
+        SelfTestReport.OnOwnUiThread(Sub() SelfTestReport.AssertPassed(TestRemoteConnectLayout.RunTests()))
+    End Sub
+
+    <Fact>
+    Public Sub TestSerialKeyingLayoutPasses()
+        SelfTestReport.OnOwnUiThread(Sub() SelfTestReport.AssertPassed(TestSerialKeyingLayout.RunTests()))
+    End Sub
+
+    <Fact>
+    Public Sub TestAudioCardLayoutPasses()
+        SelfTestReport.OnOwnUiThread(Sub() SelfTestReport.AssertPassed(TestAudioCardLayout.RunTests()))
+    End Sub
+
+    <Fact>
+    Public Sub TestCwKeyingRxMutePasses()
+        SelfTestReport.OnOwnUiThread(Sub() SelfTestReport.AssertPassed(TestCwKeyingRxMute.RunTests()))
+    End Sub
+
+    <Fact>
     Public Sub TestPresenceMonitorRefreshPasses()
         SelfTestReport.AssertPassed(TestPresenceMonitorRefresh.RunTests())
     End Sub

@@ -7,6 +7,17 @@ Partial Public Class FormRemoteConnect
     ''' <summary>The Audio Decoders open at the last poll; those in remote audio mode get the station's audio.</summary>
     Private _remoteAudioDecoders As FormAudioDecoder() = {}
 
+    ' What the CW / PTT card and the receive mute go by.
+    Private _isSignalingConnectedForUi As Boolean
+    Private _isPeerConnected As Boolean
+    Private _isDL2CCStarted As Boolean
+    Private _boxPttOn As Boolean
+    Private _isPttAsserted As Boolean
+    Private _rxMuteApplied As Boolean
+    Private _cwActiveUntilUtc As DateTime
+    Private _pttAuthority As ClassRemotePttAuthority
+    Private ReadOnly _boxLine As New Text.StringBuilder()
+
 #Region "Box relay"
 
     ''' <summary>Relays the given Box through the session; True when the relay runs.</summary>
@@ -26,15 +37,41 @@ Partial Public Class FormRemoteConnect
         _hostKeyingBox = Nothing
     End Sub
 
-    ''' <summary>What the Box of this side sends goes to the other side's Box.</summary>
+    ''' <summary>What the Box of this side sends goes to the other side's Box; the operator's own Box lines also drive the CW / PTT card.</summary>
     Private Sub RENREDEXService_BytesOutbound(data As Byte())
-        _session?.SendDl2ccData(data)
+        Dim session = _session
+        session?.SendDl2ccData(data)
+        If session IsNot Nothing AndAlso Not session.IsHost Then NoteBoxLines(data)
     End Sub
 
-    ''' <summary>Host: the operator's Box lines (keying, SEND text, settings) go to the station's Box.</summary>
+    ''' <summary>Host: the operator's Box lines (keying, SEND text, PTT, settings) go to the station's Box and drive the CW / PTT card.</summary>
     Private Sub Session_DL2CCDataReceived(data As Byte())
         Dim session = _session
-        If session IsNot Nothing AndAlso session.IsHost Then _renredexService.WriteToDevice(data)
+        If session Is Nothing OrElse Not session.IsHost Then Return
+        _renredexService.WriteToDevice(data)
+        NoteBoxLines(data)
+    End Sub
+
+    ''' <summary>Splits Box bytes into lines: keying edges light the CW light, PTT lines key the over.</summary>
+    Private Sub NoteBoxLines(data As Byte())
+        Dim lines As New List(Of String)
+        SyncLock _boxLine
+            _boxLine.Append(System.Text.Encoding.ASCII.GetString(data))
+            Dim all = _boxLine.ToString()
+            Dim cut = all.LastIndexOf(ControlChars.Lf)
+            If cut < 0 Then Return
+            lines.AddRange(all.Substring(0, cut).Split(ControlChars.Lf).Select(Function(l) l.Trim()).Where(Function(l) l.Length > 0))
+            _boxLine.Remove(0, cut + 1)
+        End SyncLock
+        BeginInvokeSafe(Sub()
+                            For Each line In lines
+                                Select Case line.ToUpperInvariant()
+                                    Case "PTT:ON", "PTT:SET:ON" : DL2CCService_PttStateChanged(True)
+                                    Case "PTT:OFF", "PTT:SET:OFF" : DL2CCService_PttStateChanged(False)
+                                    Case Else : NoteEmulatorKeyingActivity(line)
+                                End Select
+                            Next
+                        End Sub)
     End Sub
 
     ''' <summary>Host without a Box: the serial keying of the settings keys the radio from the operator's Box lines.</summary>
@@ -54,6 +91,98 @@ Partial Public Class FormRemoteConnect
         End If
         _hostKeyingBox = box
         StartBoxRelay(box, _settings.HostSerialKeyingComPort)
+    End Sub
+
+#End Region
+
+#Region "CW / PTT card and receive mute"
+
+    ''' <summary>Keying lines light the CW light for a moment; a release (STOP:ALL) puts it back at once. Keying is no PTT.</summary>
+    Private Sub NoteEmulatorKeyingActivity(line As String)
+        If line.StartsWith("TX:", StringComparison.OrdinalIgnoreCase) Then
+            _cwActiveUntilUtc = DateTime.UtcNow.AddSeconds(1.5)
+        ElseIf line.StartsWith("STOP:ALL", StringComparison.OrdinalIgnoreCase) Then
+            _cwActiveUntilUtc = DateTime.MinValue
+        End If
+        UpdateCwTrafficLight()
+    End Sub
+
+    ''' <summary>The PTT line of the Box (the operator's, or the one the operator keys on the station).</summary>
+    Private Sub DL2CCService_PttStateChanged(isOn As Boolean)
+        _boxPttOn = isOn
+        UpdatePttState()
+    End Sub
+
+    Private Sub PttAuthority_StateChanged(isKeyed As Boolean, source As PttSource)
+        UpdatePttState()
+    End Sub
+
+    ''' <summary>The serial footswitch keys the over through the PTT authority.</summary>
+    Private Sub BeginSerialFootswitchPtt()
+        _pttAuthority?.HandleIntentOn(Nothing)
+    End Sub
+
+    Private Sub EndSerialFootswitchPtt(reason As String)
+        AppendLog("Footswitch PTT off: " & reason)
+        _pttAuthority?.HandleIntentOff(True)
+    End Sub
+
+    Private Sub UpdatePttState()
+        _isPttAsserted = _boxPttOn OrElse (_pttAuthority IsNot Nothing AndAlso _pttAuthority.IsKeyed)
+        ApplyRxMute()
+        UpdatePttTrafficLight()
+    End Sub
+
+    Private Sub MuteRx_CheckedChanged(sender As Object, e As EventArgs) Handles cbMuteRx.CheckedChanged, cbMuteRxDuringTx.CheckedChanged
+        If Not _layoutReady Then Return
+        ApplyRxMute()
+    End Sub
+
+    ''' <summary>The receive audio goes quiet with Mute RX, or while keyed with Mute RX during TX.</summary>
+    Private Sub ApplyRxMute()
+        _rxMuteApplied = cbMuteRx.Checked OrElse (cbMuteRxDuringTx.Checked AndAlso _isPttAsserted)
+    End Sub
+
+    Private Function LinkLightText() As String
+        If Not _isSignalingConnectedForUi Then Return "● Disconnected"
+        If Not _isPeerConnected Then Return "● Waiting for other side"
+        Return "● Ready"
+    End Function
+
+    Private Sub UpdateCwTrafficLight()
+        Dim active = _isPeerConnected AndAlso DateTime.UtcNow < _cwActiveUntilUtc
+        lblCwTrafficLight.Text = If(active, "● CW Active", LinkLightText())
+        lblCwTrafficLight.ForeColor = If(active, Color.OrangeRed, ForeColor)
+    End Sub
+
+    Private Sub UpdatePttTrafficLight()
+        lblPttTrafficLight.Text = If(Not _isPeerConnected, LinkLightText(), If(_isPttAsserted, "● PTT ON", "● PTT OFF"))
+        lblPttTrafficLight.ForeColor = If(_isPttAsserted, Color.Red, ForeColor)
+    End Sub
+
+    ''' <summary>The session's state on the lights; the PTT authority lives as long as the peer connection.</summary>
+    Private Sub NoteLinkState(signalingUp As Boolean, peerConnected As Boolean)
+        _isSignalingConnectedForUi = signalingUp
+        If peerConnected AndAlso Not _isPeerConnected Then
+            Dim session = _session
+            _pttAuthority = New ClassRemotePttAuthority(Function() session.IsHost, Nothing, Function() "", Function() _settings.HostAudioPttTimeoutSeconds,
+                Function() CType(Math.Max(0, cmbMicPolicy.SelectedIndex), MicPolicy),
+                Sub(keyed) _rigHub.SendCommand(RigConsumer, System.Text.Encoding.ASCII.GetBytes("T " & GetHostRigctldPttValue(keyed, cbHostPttDataInput.Checked) & vbLf)),
+                Sub(gateOn)
+                End Sub,
+                Function() CType(_isPeerConnected, Boolean?),
+                Sub(verb) session.SendDl2ccData(System.Text.Encoding.ASCII.GetBytes(verb & vbLf)),
+                Sub(category, message) AppendLog(category & ": " & message))
+            AddHandler _pttAuthority.AuthorityStateChanged, Sub(keyed, source) BeginInvokeSafe(Sub() PttAuthority_StateChanged(keyed, source))
+        ElseIf Not peerConnected AndAlso _pttAuthority IsNot Nothing Then
+            _pttAuthority.ForceReleaseAll("the session ended")
+            _pttAuthority = Nothing
+            _boxPttOn = False
+        End If
+        _isPeerConnected = peerConnected
+        _isDL2CCStarted = peerConnected AndAlso _renredexService.IsRunning
+        UpdatePttState()
+        UpdateCwTrafficLight()
     End Sub
 
 #End Region

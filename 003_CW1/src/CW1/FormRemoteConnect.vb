@@ -29,18 +29,6 @@ Partial Public Class FormRemoteConnect
 
     Private Shared _activeInstance As FormRemoteConnect
 
-    Friend WithEvents tabMain As ClassRemoteControlV2TabHost
-    Friend WithEvents tabOperation As TabPage
-    Friend WithEvents tabDebug As TabPage
-    Friend WithEvents cmbInstanceRole As ComboBox
-    Friend WithEvents lblInstanceRole As Label
-    Friend WithEvents txtStationId As TextBox
-    Friend WithEvents txtSecret As TextBox
-    Friend WithEvents btnConnect As ClassRemoteControlV2RigButton
-    Friend WithEvents lblOpConnectSection As Label
-    Friend WithEvents lblOpRemoteNote As Label
-    Private ReadOnly lblAudioLoss As New Label() With {.Location = New Point(16, 258), .Size = New Size(520, 40)}
-    Private ReadOnly txtLog As New TextBox()
     Private WithEvents _rigPollTimer As New Timer() With {.Interval = 1000}
 
     Private _session As ClassRemoteWebRtcSession
@@ -59,7 +47,7 @@ Partial Public Class FormRemoteConnect
     Private _hostRigLink As TcpClient
     Private _simulatorProfile As SimulatorHostProfile
     Private _settingsLoaded As Boolean
-    Private _settings As ClassRemoteConnectSettings
+    Private _settings As New ClassRemoteConnectSettings()
 
     ''' <summary>The open Remote Station window, or Nothing.</summary>
     Public Shared ReadOnly Property ActiveInstance As FormRemoteConnect
@@ -76,36 +64,16 @@ Partial Public Class FormRemoteConnect
     Public Shared Property AutoOnHandledByAutostart As Boolean
 
     Public Sub New()
-        Text = "Remote Station"
-        ClientSize = New Size(560, 420)
-        tabMain = New ClassRemoteControlV2TabHost() With {.Dock = DockStyle.Fill}
-        tabOperation = New TabPage("Operation")
-        tabDebug = New TabPage("Debug")
-        tabMain.TabPages.AddRange({tabOperation, tabDebug})
-        lblInstanceRole = New Label() With {.Text = "Role", .Location = New Point(16, 20), .AutoSize = True}
-        cmbInstanceRole = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Location = New Point(130, 16), .Width = 160}
-        cmbInstanceRole.Items.AddRange({"Client", "Host"})
-        cmbInstanceRole.SelectedIndex = 0
-        txtStationId = New TextBox() With {.Location = New Point(130, 50), .Width = 240}
-        txtSecret = New TextBox() With {.Location = New Point(130, 84), .Width = 240, .UseSystemPasswordChar = True}
-        btnConnect = New ClassRemoteControlV2RigButton() With {.Text = "Connect", .Location = New Point(130, 120), .Size = New Size(140, 36)}
-        lblOpConnectSection = New Label() With {.Text = "Not connected.", .Location = New Point(16, 170), .Size = New Size(520, 40)}
-        lblOpRemoteNote = New Label() With {.Text = "", .Location = New Point(16, 214), .Size = New Size(520, 40)}
-        tabOperation.Controls.AddRange({lblInstanceRole, cmbInstanceRole,
-            New Label() With {.Text = "Station ID", .Location = New Point(16, 54), .AutoSize = True}, txtStationId,
-            New Label() With {.Text = "Secret", .Location = New Point(16, 88), .AutoSize = True}, txtSecret,
-            btnConnect, lblOpConnectSection, lblOpRemoteNote, lblAudioLoss})
-        txtLog.Multiline = True
-        txtLog.ReadOnly = True
-        txtLog.ScrollBars = ScrollBars.Vertical
-        txtLog.Dock = DockStyle.Fill
-        tabDebug.Controls.Add(txtLog)
-        Controls.Add(tabMain)
+        InitializeComponent()
+        InitializeCatControls()
+        _layoutReady = True
+        AddHandler btnCommandCenter.Click, Sub() If _session IsNot Nothing AndAlso Not _session.IsHost Then ShowRigPanel()
         _rigHub.RegisterConsumer(RigConsumer, Sub(reply, name) BeginInvokeSafe(AddressOf ShowRigFrequency))
         _rigHub.RegisterConsumer(PanelConsumer, Sub(reply, name) _panel?.HandleRigDataReceived(reply))
         _rigHub.Log = AddressOf AppendLog
         _activeInstance = Me
-        LoadSettings()
+        ApplyRoleControls()
+        If System.ComponentModel.LicenseManager.UsageMode <> System.ComponentModel.LicenseUsageMode.Designtime Then LoadSettings()
     End Sub
 
     ''' <summary>The role and the active station of the saved Remote Station settings.</summary>
@@ -117,7 +85,10 @@ Partial Public Class FormRemoteConnect
             txtStationId.Text = station.StationId
             txtSecret.Text = station.Secret
         End If
+        LoadControlsFromSettings()
+        ApplyInstanceRoleMode()
         _settingsLoaded = True
+        _isLoadingSettings = False
     End Sub
 
     ''' <summary>Keeps the role and the station connected to as the active one (not while the simulator drives the window).</summary>
@@ -131,6 +102,7 @@ Partial Public Class FormRemoteConnect
         End If
         station.Secret = txtSecret.Text
         _settings.ActiveHostId = station.Id
+        SaveControlsToSettings()
         Try
             ClassRemoteConnectSettingsStore.Save(_settings)
         Catch ex As Exception
@@ -200,14 +172,18 @@ Partial Public Class FormRemoteConnect
         SaveSettings(stationId)
         Dim session As New ClassRemoteWebRtcSession(host, _settings.OperatorCallsign, If(_simulatorProfile?.OperatorNote, _settings.OperatorNote))
         AddHandler session.SessionStateChanged, AddressOf AppendLog
-        AddHandler session.SignalingStatusChanged, Sub(isUp, text) SetStatus(text)
+        AddHandler session.SignalingStatusChanged, Sub(isUp, text)
+                                                       SetStatus(text)
+                                                       BeginInvokeSafe(Sub() NoteLinkState(isUp, _isPeerConnected))
+                                                   End Sub
         AddHandler session.PeerConnectionStatusChanged,
             Sub(state)
                 SetStatus("Connection: " & state)
+                BeginInvokeSafe(Sub() If _session Is session Then NoteLinkState(_isSignalingConnectedForUi, state = "connected"))
                 If Not host AndAlso state = "connected" Then BeginInvokeSafe(AddressOf ShowRigPanel)
                 If host AndAlso _simulatorProfile Is Nothing AndAlso state = "connected" Then BeginInvokeSafe(AddressOf StartStationAudio)
             End Sub
-        AddHandler session.PeerIdentityReceived, Sub(cs, nt) BeginInvokeSafe(Sub() lblOpRemoteNote.Text = (cs & " " & nt).Trim())
+        AddHandler session.PeerIdentityReceived, Sub(cs, nt) BeginInvokeSafe(Sub() UpdateRemoteIdentityDisplay(cs, nt))
         AddHandler session.RigProxyDataReceived, AddressOf Session_RigProxyDataReceived
         AddHandler session.DL2CCDataReceived, AddressOf Session_DL2CCDataReceived
         AddHandler session.ClientSessionAccepted, Sub(peer) _rigHub.NotifyTransportReady()
@@ -279,6 +255,7 @@ Partial Public Class FormRemoteConnect
             session.DisconnectAsync().ContinueWith(Sub(t) backend?.Dispose())
         End If
         If Not IsDisposed Then
+            NoteLinkState(False, False)
             btnConnect.Text = "Connect"
             SetStatus("Not connected.")
         End If
@@ -371,7 +348,7 @@ Partial Public Class FormRemoteConnect
                 _rxBuffer = New NAudio.Wave.BufferedWaveProvider(New NAudio.Wave.WaveFormat(sampleRate, 16, channels)) With {.DiscardOnBufferOverflow = True}
             End Try
         End If
-        _rxBuffer.AddSamples(pcm16, 0, validByteCount)
+        If Not _rxMuteApplied Then _rxBuffer.AddSamples(pcm16, 0, validByteCount)
         FeedRemoteAudioDecoders(pcm16, validByteCount, sampleRate, channels)
     End Sub
 
@@ -461,6 +438,7 @@ Partial Public Class FormRemoteConnect
 
     Private Sub RigPollTimer_Tick(sender As Object, e As EventArgs) Handles _rigPollTimer.Tick
         _remoteAudioDecoders = Application.OpenForms.OfType(Of FormAudioDecoder)().ToArray()
+        UpdateCwTrafficLight()
         Dim stats = _session?.AudioLossStats
         lblAudioLoss.Text = AudioLossCardTitle(False) & ": " &
             FormatAudioLossCard(If(stats Is Nothing, CType(Nothing, ClassRemoteAudioLossStats.Snapshot?), stats.GetSnapshot()), Nothing).Item1
@@ -470,7 +448,7 @@ Partial Public Class FormRemoteConnect
 
     Private Sub ShowRigFrequency()
         Dim hz = _rigHub.GetCachedVfoAFrequency()
-        If hz > 0 Then lblOpConnectSection.Text = $"Rig: {hz / 1000.0:F1} kHz"
+        If hz > 0 Then lblConnectionStatus.Text = $"Rig: {hz / 1000.0:F1} kHz"
     End Sub
 
     ''' <summary>QSY of the open station's rig (DX cluster spot); False when no rig is reachable.</summary>
@@ -614,7 +592,7 @@ Partial Public Class FormRemoteConnect
 #End Region
 
     Private Sub SetStatus(text As String)
-        BeginInvokeSafe(Sub() lblOpConnectSection.Text = text)
+        BeginInvokeSafe(Sub() lblConnectionStatus.Text = text)
         AppendLog(text)
     End Sub
 
