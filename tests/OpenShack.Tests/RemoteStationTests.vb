@@ -44,6 +44,11 @@ Public Class RemoteStationTests
     End Sub
 
     <Fact>
+    Public Sub TestBoxQuickSettingsPasses()
+        SelfTestReport.OnOwnUiThread(Sub() SelfTestReport.AssertPassed(TestBoxQuickSettings.RunTests()))
+    End Sub
+
+    <Fact>
     Public Sub TestCwKeyingRxMutePasses()
         SelfTestReport.OnOwnUiThread(Sub() SelfTestReport.AssertPassed(TestCwKeyingRxMute.RunTests()))
     End Sub

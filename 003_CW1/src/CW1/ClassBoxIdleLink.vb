@@ -20,7 +20,7 @@ Public NotInheritable Class ClassBoxIdleLink
     Private ReadOnly _writeSync As New Object()
     Private ReadOnly _rx As New StringBuilder()
     Private _port As SerialPort
-    Private _virtual As IDl2ccLocalInterface
+    Private _virtual As IRenredexLocalInterface
     Private _portName As String = ""
 
     Public Event LineReceived(ByVal line As String)
@@ -96,7 +96,7 @@ Public NotInheritable Class ClassBoxIdleLink
     ''' DL2CC local interface. It has the same tokens and line formats
     ''' as a Box serial port, so no translation is needed.
     ''' </summary>
-    Public Function OpenVirtual(ByVal device As IDl2ccLocalInterface) As Boolean
+    Public Function OpenVirtual(ByVal device As IRenredexLocalInterface) As Boolean
         Close()
         LastError = ""
         If device Is Nothing Then Return False
@@ -111,7 +111,7 @@ Public NotInheritable Class ClassBoxIdleLink
 
     Public Sub Close()
         Dim idlePort As SerialPort
-        Dim localDevice As IDl2ccLocalInterface
+        Dim localDevice As IRenredexLocalInterface
         ' The fields are swapped out under the lock, but the port is closed and disposed after the
         ' lock is released, so _sync is not held while the port shuts down.
         SyncLock _sync
@@ -141,7 +141,7 @@ Public NotInheritable Class ClassBoxIdleLink
     Public Function WriteLine(ByVal command As String) As Boolean
         If String.IsNullOrEmpty(command) Then Return False
         Dim idlePort As SerialPort
-        Dim localDevice As IDl2ccLocalInterface
+        Dim localDevice As IRenredexLocalInterface
         SyncLock _sync
             idlePort = _port
             localDevice = _virtual

@@ -16,7 +16,8 @@ Partial Public Class FormRemoteConnect
     Private _rxMuteApplied As Boolean
     Private _cwActiveUntilUtc As DateTime
     Private _pttAuthority As ClassRemotePttAuthority
-    Private ReadOnly _boxLine As New Text.StringBuilder()
+    Private ReadOnly _relayLine As New System.Text.StringBuilder()
+    Private ReadOnly _sessionLine As New System.Text.StringBuilder()
 
 #Region "Box relay"
 
@@ -25,53 +26,81 @@ Partial Public Class FormRemoteConnect
         RemoveHandler _renredexService.BytesOutbound, AddressOf RENREDEXService_BytesOutbound
         RemoveHandler _renredexService.StatusChanged, AddressOf AppendLog
         AddHandler _renredexService.StatusChanged, AddressOf AppendLog
+        EndBoxIdleAccess("CW&PTT starting")
         If Not _renredexService.StartClientVirtual(device, name) Then Return False
         AddHandler _renredexService.BytesOutbound, AddressOf RENREDEXService_BytesOutbound
+        _isRENREDEXStarted = True
+        _isRenredexStartedDeviceless = False
+        _isRenredexStartedOnSerialKeying = TypeOf device Is ClassSerialKeyingBox
+        _isRENREDEXError = False
+        RefreshBoxQuickSettings("CW&PTT started", 0)
         Return True
     End Function
 
     Private Sub StopBoxRelay()
         RemoveHandler _renredexService.BytesOutbound, AddressOf RENREDEXService_BytesOutbound
+        Dim wasStarted = _isRENREDEXStarted
         _renredexService.Stop()
         _hostKeyingBox?.Dispose()
         _hostKeyingBox = Nothing
+        _isRENREDEXStarted = False
+        If wasStarted Then RefreshBoxQuickSettings("CW&PTT stopped", 0)
     End Sub
 
-    ''' <summary>What the Box of this side sends goes to the other side's Box; the operator's own Box lines also drive the CW / PTT card.</summary>
+    ''' <summary>What the Box of this side sends goes to the other side's Box; its lines also drive the CW / PTT card.</summary>
     Private Sub RENREDEXService_BytesOutbound(data As Byte())
         Dim session = _session
         session?.SendDl2ccData(data)
-        If session IsNot Nothing AndAlso Not session.IsHost Then NoteBoxLines(data)
+        Dim lines = SplitBoxLines(_relayLine, data)
+        If lines.Count = 0 Then Return
+        Dim apply As Action = Sub()
+                                  For Each line In lines
+                                      If IsBoxRelayReadable Then ApplyBoxLine(line)
+                                      If session IsNot Nothing AndAlso Not session.IsHost Then NoteBoxLine(line)
+                                  Next
+                              End Sub
+        If InvokeRequired Then BeginInvokeSafe(apply) Else apply()
     End Sub
 
-    ''' <summary>Host: the operator's Box lines (keying, SEND text, PTT, settings) go to the station's Box and drive the CW / PTT card.</summary>
+    ''' <summary>
+    ''' Host: the operator's Box lines (keying, SEND text, PTT, settings) go to the station's Box and
+    ''' drive the CW / PTT card. Operator: the station Box's answers to a stats query.
+    ''' </summary>
     Private Sub Session_DL2CCDataReceived(data As Byte())
         Dim session = _session
-        If session Is Nothing OrElse Not session.IsHost Then Return
-        _renredexService.WriteToDevice(data)
-        NoteBoxLines(data)
-    End Sub
-
-    ''' <summary>Splits Box bytes into lines: keying edges light the CW light, PTT lines key the over.</summary>
-    Private Sub NoteBoxLines(data As Byte())
-        Dim lines As New List(Of String)
-        SyncLock _boxLine
-            _boxLine.Append(System.Text.Encoding.ASCII.GetString(data))
-            Dim all = _boxLine.ToString()
-            Dim cut = all.LastIndexOf(ControlChars.Lf)
-            If cut < 0 Then Return
-            lines.AddRange(all.Substring(0, cut).Split(ControlChars.Lf).Select(Function(l) l.Trim()).Where(Function(l) l.Length > 0))
-            _boxLine.Remove(0, cut + 1)
-        End SyncLock
+        If session Is Nothing Then Return
+        If session.IsHost Then _renredexService.WriteToDevice(data)
+        Dim lines = SplitBoxLines(_sessionLine, data)
         BeginInvokeSafe(Sub()
                             For Each line In lines
-                                Select Case line.ToUpperInvariant()
-                                    Case "PTT:ON", "PTT:SET:ON" : DL2CCService_PttStateChanged(True)
-                                    Case "PTT:OFF", "PTT:SET:OFF" : DL2CCService_PttStateChanged(False)
-                                    Case Else : NoteEmulatorKeyingActivity(line)
-                                End Select
+                                If session.IsHost Then
+                                    NoteBoxLine(line)
+                                ElseIf DateTime.UtcNow < _boxStatsUntilUtc Then
+                                    txtBoxStats.AppendText(line & Environment.NewLine)
+                                End If
                             Next
                         End Sub)
+    End Sub
+
+    ''' <summary>The whole lines in the bytes so far; a partial line waits in the buffer.</summary>
+    Private Shared Function SplitBoxLines(buffer As System.Text.StringBuilder, data As Byte()) As List(Of String)
+        SyncLock buffer
+            buffer.Append(System.Text.Encoding.ASCII.GetString(data))
+            Dim all = buffer.ToString()
+            Dim cut = all.LastIndexOf(ControlChars.Lf)
+            If cut < 0 Then Return New List(Of String)
+            buffer.Remove(0, cut + 1)
+            Return all.Substring(0, cut).Split(ControlChars.Lf).Select(Function(l) l.Trim()).Where(Function(l) l.Length > 0).ToList()
+        End SyncLock
+    End Function
+
+    ''' <summary>Keying edges light the CW light, PTT lines key the over.</summary>
+    Private Sub NoteBoxLine(line As String)
+        Select Case line.ToUpperInvariant()
+            Case "PTT:ON", "PTT:SET:ON" : DL2CCService_PttStateChanged(True)
+            Case "PTT:OFF", "PTT:SET:OFF" : DL2CCService_PttStateChanged(False)
+            Case Else : NoteEmulatorKeyingActivity(line)
+        End Select
     End Sub
 
     ''' <summary>Host without a Box: the serial keying of the settings keys the radio from the operator's Box lines.</summary>

@@ -89,6 +89,7 @@ Partial Public Class FormRemoteConnect
 
     ' Status and debug
     Friend WithEvents txtBoxStats As TextBox
+    Friend WithEvents btnBoxStats As ClassRemoteControlV2RigButton
     Private txtLog As TextBox
 
     ' Settings, host rig
@@ -189,17 +190,17 @@ Partial Public Class FormRemoteConnect
         ' ---- Operate: CW / PTT
         cardOpCwPtt = Card("cardOpCwPtt", 376, 8, 350, 168)
         lblOpCwPttSection = Caption(cardOpCwPtt, "lblOpCwPttSection", "CW / PTT", 14, 10, 150)
-        Lbl(cardOpCwPtt, "lblCwCaption", "CW", 14, 35)
-        Lbl(cardOpCwPtt, "lblPttCaption", "PTT", 14, 59)
-        lblCwTrafficLight = Note(cardOpCwPtt, "lblCwTrafficLight", "● Disconnected", 50, 34, 136, 20)
-        lblPttTrafficLight = Note(cardOpCwPtt, "lblPttTrafficLight", "● Disconnected", 50, 58, 136, 20)
-        cbLocalKeyOut = Check(cardOpCwPtt, "cbLocalKeyOut", "Local key out", 190, 32, 150)
-        cbLocalPttOut = Check(cardOpCwPtt, "cbLocalPttOut", "Local PTT out", 190, 56, 150)
-        BoxRow("Tone", "Tone", 14, 84, lblBoxToneCaption, btnBoxToneDown, lblBoxToneValue, btnBoxToneUp)
-        BoxRow("ToneVol", "Tone vol", 14, 110, lblBoxToneVolCaption, btnBoxToneVolDown, lblBoxToneVolValue, btnBoxToneVolUp)
-        BoxRow("Phones", "Phones", 14, 136, lblBoxPhonesCaption, btnBoxPhonesDown, lblBoxPhonesValue, btnBoxPhonesUp)
-        BoxRow("Speaker", "Speaker", 180, 84, lblBoxSpeakerCaption, btnBoxSpeakerDown, lblBoxSpeakerValue, btnBoxSpeakerUp)
-        BoxRow("Wpm", "Speed", 180, 110, lblBoxWpmCaption, btnBoxWpmDown, lblBoxWpmValue, btnBoxWpmUp)
+        Lbl(cardOpCwPtt, "lblCwCaption", "CW", 14, 30)
+        lblCwTrafficLight = Note(cardOpCwPtt, "lblCwTrafficLight", "● Disconnected", 14, 48, 150, 18)
+        Lbl(cardOpCwPtt, "lblPttCaption", "PTT", 14, 68)
+        lblPttTrafficLight = Note(cardOpCwPtt, "lblPttTrafficLight", "● Disconnected", 14, 86, 150, 18)
+        cbLocalKeyOut = Check(cardOpCwPtt, "cbLocalKeyOut", "Local key out", 14, 112, 140)
+        cbLocalPttOut = Check(cardOpCwPtt, "cbLocalPttOut", "Local PTT out", 14, 136, 140)
+        BoxRow("Tone", "Sidetone", 34, lblBoxToneCaption, btnBoxToneDown, lblBoxToneValue, btnBoxToneUp)
+        BoxRow("ToneVol", "Sidetone vol", 60, lblBoxToneVolCaption, btnBoxToneVolDown, lblBoxToneVolValue, btnBoxToneVolUp)
+        BoxRow("Phones", "Headphones", 86, lblBoxPhonesCaption, btnBoxPhonesDown, lblBoxPhonesValue, btnBoxPhonesUp)
+        BoxRow("Speaker", "Speaker", 112, lblBoxSpeakerCaption, btnBoxSpeakerDown, lblBoxSpeakerValue, btnBoxSpeakerUp)
+        BoxRow("Wpm", "Speed", 138, lblBoxWpmCaption, btnBoxWpmDown, lblBoxWpmValue, btnBoxWpmUp)
 
         ' ---- Operate: rig services
         cardOpRig = Card("cardOpRig", 376, 184, 350, 112)
@@ -245,6 +246,7 @@ Partial Public Class FormRemoteConnect
         ' ---- Status and debug
         txtBoxStats = New TextBox() With {.Name = "txtBoxStats", .Multiline = True, .ReadOnly = True, .ScrollBars = ScrollBars.Vertical,
                                           .Location = New Point(8, 8), .Size = New Size(720, 200)}
+        btnBoxStats = Button(tabStatus, "btnBoxStats", "Box stats", 8, 216, 150)
         tabStatus.Controls.Add(txtBoxStats)
         txtLog = New TextBox() With {.Name = "txtLog", .Multiline = True, .ReadOnly = True, .ScrollBars = ScrollBars.Vertical, .Dock = DockStyle.Fill}
         tabDebug.Controls.Add(txtLog)
@@ -419,12 +421,13 @@ Partial Public Class FormRemoteConnect
     End Function
 
     ''' <summary>One Box quick-setting row of the CW / PTT card: caption, -, value, +; hidden until a Box answers.</summary>
-    Private Sub BoxRow(key As String, caption As String, x As Integer, y As Integer,
+    Private Sub BoxRow(key As String, caption As String, y As Integer,
                        ByRef cap As Label, ByRef down As ClassRemoteControlV2RigButton, ByRef value As Label, ByRef up As ClassRemoteControlV2RigButton)
-        cap = Lbl(cardOpCwPtt, "lblBox" & key & "Caption", caption, x, y + 3)
-        down = Button(cardOpCwPtt, "btnBox" & key & "Down", "-", x + 62, y, 22)
-        value = Note(cardOpCwPtt, "lblBox" & key & "Value", "—", x + 86, y + 3, 54, 16)
-        up = Button(cardOpCwPtt, "btnBox" & key & "Up", "+", x + 142, y, 22)
+        cap = Lbl(cardOpCwPtt, "lblBox" & key & "Caption", caption, 166, y + 2)
+        down = Button(cardOpCwPtt, "btnBox" & key & "Down", "-", 241, y, 22)
+        value = Note(cardOpCwPtt, "lblBox" & key & "Value", "—", 264, y + 2, 61, 17)
+        value.TextAlign = ContentAlignment.MiddleCenter
+        up = Button(cardOpCwPtt, "btnBox" & key & "Up", "+", 326, y, 22)
         down.Height = 21
         up.Height = 21
         For Each c As Control In {cap, down, value, up}

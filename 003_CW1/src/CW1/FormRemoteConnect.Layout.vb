@@ -23,6 +23,9 @@ Partial Public Class FormRemoteConnect
         ApplyUniformButtonWidths()
         PositionCommandCenterButton()
         MyBase.OnLoad(e)
+        If System.ComponentModel.LicenseManager.UsageMode = System.ComponentModel.LicenseUsageMode.Designtime Then Return
+        RefreshBoxQuickSettings("Remote Station opened", 0)
+        _boxIdleWatchdog.Start()
     End Sub
 
 #Region "Shell and role layout"

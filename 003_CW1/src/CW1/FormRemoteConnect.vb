@@ -113,7 +113,9 @@ Partial Public Class FormRemoteConnect
     Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)
         If _activeInstance Is Me Then _activeInstance = Nothing
         _rigPollTimer.Stop()
+        _boxIdleWatchdog.Stop()
         DisconnectCore()
+        EndBoxIdleAccess("window closed")
         MyBase.OnFormClosed(e)
     End Sub
 
