@@ -47,12 +47,14 @@ Partial Public Class FormRemoteConnect
         If wasStarted Then RefreshBoxQuickSettings("CW&PTT stopped", 0)
     End Sub
 
-    ''' <summary>What the Box of this side sends goes to the other side's Box; its lines also drive the CW / PTT card.</summary>
+    ''' <summary>What the Box of this side sends (keying, text, PTT) goes to the other side's Box; its lines also drive the CW / PTT card.</summary>
     Private Sub RENREDEXService_BytesOutbound(data As Byte())
         Dim session = _session
-        session?.SendDl2ccData(data)
         Dim lines = SplitBoxLines(_relayLine, data)
         If lines.Count = 0 Then Return
+        ' The Box's own replies ("<KEYER ...>") stay on this side.
+        Dim onward = String.Concat(lines.Where(Function(l) Not l.StartsWith("<")).Select(Function(l) l & vbLf))
+        If onward.Length > 0 Then session?.SendDl2ccData(System.Text.Encoding.ASCII.GetBytes(onward))
         Dim apply As Action = Sub()
                                   For Each line In lines
                                       If IsBoxRelayReadable Then ApplyBoxLine(line)
@@ -97,8 +99,8 @@ Partial Public Class FormRemoteConnect
     ''' <summary>Keying edges light the CW light, PTT lines key the over.</summary>
     Private Sub NoteBoxLine(line As String)
         Select Case line.ToUpperInvariant()
-            Case "PTT:ON", "PTT:SET:ON" : DL2CCService_PttStateChanged(True)
-            Case "PTT:OFF", "PTT:SET:OFF" : DL2CCService_PttStateChanged(False)
+            Case "PTT:SET:ON" : DL2CCService_PttStateChanged(True)
+            Case "PTT:SET:OFF" : DL2CCService_PttStateChanged(False)
             Case Else : NoteEmulatorKeyingActivity(line)
         End Select
     End Sub
@@ -106,20 +108,66 @@ Partial Public Class FormRemoteConnect
     ''' <summary>Host without a Box: the serial keying of the settings keys the radio from the operator's Box lines.</summary>
     Private Sub StartHostSerialKeying()
         If _renredexService.IsRunning OrElse Not (_settings.HostSerialKeyingCwEnabled OrElse _settings.HostSerialKeyingPttEnabled) Then Return
+        Dim box = OpenSerialKeyingBox()
+        If box Is Nothing Then Return
+        _hostKeyingBox = box
+        StartBoxRelay(box, _settings.HostSerialKeyingComPort)
+        BeginInvokeSafe(Sub() ShowHostSerialKeyingStatus(
+            $"Ready: CW on {If(_settings.HostSerialKeyingCwEnabled, _settings.HostSerialKeyingCwLine, "off")}, PTT on {If(_settings.HostSerialKeyingPttEnabled, _settings.HostSerialKeyingPttLine, "off")} of {_settings.HostSerialKeyingComPort}.",
+            HostSerialKeyingLevel.Running))
+    End Sub
+
+    ''' <summary>The keying box of the saved settings, started; Nothing (and the reason on the card) when the port does not open.</summary>
+    Private Function OpenSerialKeyingBox() As ClassSerialKeyingBox
         Dim lineOf = Function(enabled As Boolean, name As String) As ClassSerialKeyingBox.KeyLine
                          If Not enabled Then Return ClassSerialKeyingBox.KeyLine.None
                          Return If(String.Equals(name, "RTS", StringComparison.OrdinalIgnoreCase), ClassSerialKeyingBox.KeyLine.Rts, ClassSerialKeyingBox.KeyLine.Dtr)
                      End Function
         Dim box As New ClassSerialKeyingBox(AddressOf AppendLog)
-        AddHandler box.StatusChanged, Sub(text, isError) AppendLog("Serial keying: " & text)
-        If Not box.Start(_settings.HostSerialKeyingComPort,
-                         lineOf(_settings.HostSerialKeyingCwEnabled, _settings.HostSerialKeyingCwLine),
-                         lineOf(_settings.HostSerialKeyingPttEnabled, _settings.HostSerialKeyingPttLine), False, Nothing) Then
-            box.Dispose()
+        Dim failure = ""
+        AddHandler box.StatusChanged, Sub(text, isError)
+                                          AppendLog("Serial keying: " & text)
+                                          If isError Then failure = text
+                                      End Sub
+        If box.Start(_settings.HostSerialKeyingComPort,
+                     lineOf(_settings.HostSerialKeyingCwEnabled, _settings.HostSerialKeyingCwLine),
+                     lineOf(_settings.HostSerialKeyingPttEnabled, _settings.HostSerialKeyingPttLine), False, Nothing) Then Return box
+        box.Dispose()
+        BeginInvokeSafe(Sub() ShowHostSerialKeyingStatus(failure, HostSerialKeyingLevel.Fault))
+        Return Nothing
+    End Function
+
+    ''' <summary>Keys the radio once from the card (a short CW text, or one second of PTT) while the station is free.</summary>
+    Private Async Sub HostSerialKeyingTest_Click(sender As Object, e As EventArgs) Handles btnHostSerialKeyingTest.Click, btnHostSerialKeyingPttTest.Click
+        Dim ptt = sender Is btnHostSerialKeyingPttTest
+        If _session IsNot Nothing OrElse _hostKeyingBox IsNot Nothing Then
+            ShowHostSerialKeyingStatus("A client is connected. Test when the station is free.", HostSerialKeyingLevel.Note)
             Return
         End If
-        _hostKeyingBox = box
-        StartBoxRelay(box, _settings.HostSerialKeyingComPort)
+        If Not If(ptt, cbHostSerialKeyingPtt, cbHostSerialKeyingCw).Checked Then
+            ShowHostSerialKeyingStatus(If(ptt, "Tick ""PTT on"" first.", "Tick ""CW on"" first."), HostSerialKeyingLevel.Note)
+            Return
+        End If
+        SaveControlsToSettings()
+        Dim box = OpenSerialKeyingBox()
+        If box Is Nothing Then Return
+        ShowHostSerialKeyingStatus(If(ptt, "PTT on for one second.", "Keying TEST."), HostSerialKeyingLevel.Running)
+        box.Write(System.Text.Encoding.ASCII.GetBytes(If(ptt, "PTT:SET:ON", "SENDWPM:20:TEST") & vbLf))
+        Await Task.Delay(If(ptt, 1000, 3000))
+        If ptt Then box.Write(System.Text.Encoding.ASCII.GetBytes("PTT:SET:OFF" & vbLf))
+        Await Task.Delay(200)
+        box.Dispose()
+        RefreshHostSerialKeyingStatus()
+    End Sub
+
+    ''' <summary>Operator: the Box on the desk keys the own radio only while these are ticked.</summary>
+    Private Sub LocalOutputs_CheckedChanged(sender As Object, e As EventArgs) Handles cbLocalKeyOut.CheckedChanged, cbLocalPttOut.CheckedChanged
+        If Not _layoutReady Then Return
+        If sender Is cbLocalKeyOut Then
+            SendBoxCommand(If(cbLocalKeyOut.Checked, "KEYOUT:ON", "KEYOUT:OFF"))
+        Else
+            SendBoxCommand(If(cbLocalPttOut.Checked, "PTT:ON", "PTT:OFF"))
+        End If
     End Sub
 
 #End Region
@@ -200,7 +248,7 @@ Partial Public Class FormRemoteConnect
                 Sub(gateOn)
                 End Sub,
                 Function() CType(_isPeerConnected, Boolean?),
-                Sub(verb) session.SendDl2ccData(System.Text.Encoding.ASCII.GetBytes(verb & vbLf)),
+                Sub(verb) session.SendDl2ccData(System.Text.Encoding.ASCII.GetBytes(If(verb = "PTT:ON", "PTT:SET:ON", "PTT:SET:OFF") & vbLf)),
                 Sub(category, message) AppendLog(category & ": " & message))
             AddHandler _pttAuthority.AuthorityStateChanged, Sub(keyed, source) BeginInvokeSafe(Sub() PttAuthority_StateChanged(keyed, source))
         ElseIf Not peerConnected AndAlso _pttAuthority IsNot Nothing Then
