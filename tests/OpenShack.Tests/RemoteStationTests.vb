@@ -185,6 +185,51 @@ Public Class RemoteStationTests
             End Sub)
     End Sub
 
+    ''' <summary>The station's receive audio (CW keyed at 20 WPM) reaches the operator's Audio Decoder in remote audio mode, which reads it.</summary>
+    <Fact>
+    Public Sub StationAudioIsDecodedByTheOperatorsAudioDecoder()
+        SelfTestReport.OnOwnUiThread(
+            Sub()
+                WithHostAndOperator(0,
+                    Sub(host, client, logs)
+                        Dim sessionOf = Function(f As FormRemoteConnect) CType(GetType(FormRemoteConnect).GetField("_session", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), ClassRemoteWebRtcSession)
+                        Dim decoder As New FormAudioDecoder()
+                        Try
+                            decoder.Show()
+                            Assert.True(Pump(Function() sessionOf(client)?.IsOneToOneEstablished, 20000), "No session." & vbLf & logs())
+                            Assert.True(Pump(Function() decoder.cbRemoteAudio.Visible, 3000), "The decoder offers no remote audio.")
+                            decoder.cbRemoteAudio.Checked = True
+                            Pump(Function() False, 1200)
+                            ' 60 ms units of a 600 Hz tone: TEST TEST, then a second of silence.
+                            Dim keyed As New List(Of Boolean)
+                            For Each c In "- . ... -   - . ... -"
+                                Select Case c
+                                    Case "-"c : keyed.AddRange({True, True, True, False})
+                                    Case "."c : keyed.AddRange({True, False})
+                                    Case Else : keyed.AddRange({False, False})
+                                End Select
+                            Next
+                            keyed.AddRange(Enumerable.Repeat(False, 17))
+                            Dim samples = keyed.SelectMany(Function(k) Enumerable.Repeat(k, 2880)).ToArray()
+                            Dim hostSession = sessionOf(host)
+                            For start = 0 To samples.Length - 960 Step 960
+                                Dim frame(1919) As Byte
+                                For i = 0 To 959
+                                    Dim n = start + i
+                                    Dim v = If(samples(n), CShort(9000 * Math.Sin(2 * Math.PI * 600 * n / 48000)), 0S)
+                                    frame(2 * i) = CByte(v And &HFF) : frame(2 * i + 1) = CByte((v >> 8) And &HFF)
+                                Next
+                                hostSession.SendAudioFrame(frame, 48000, 1)
+                                Pump(Function() False, 20)
+                            Next
+                            Assert.True(Pump(Function() decoder.txtDecoded.Text.Contains("TEST"), 8000), "Decoded: '" & decoder.txtDecoded.Text & "'")
+                        Finally
+                            decoder.Close()
+                        End Try
+                    End Sub)
+            End Sub)
+    End Sub
+
     ''' <summary>The operator's Box on the desk: what it sends goes up the relay.</summary>
     Private NotInheritable Class OperatorBoxFixture
         Implements IRenredexLocalInterface

@@ -173,6 +173,7 @@ Partial Public Class FormRemoteConnect
     End Sub
 
     Private Sub BoxIdleLink_LineReceived(line As String) Handles _boxIdleLink.LineReceived
+        FeedSentTextDecoders(line)
         If InvokeRequired Then
             BeginInvokeSafe(Sub() ApplyBoxLine(line))
         Else

@@ -57,6 +57,7 @@ Partial Public Class FormRemoteConnect
         If onward.Length > 0 Then session?.SendDl2ccData(System.Text.Encoding.ASCII.GetBytes(onward))
         Dim apply As Action = Sub()
                                   For Each line In lines
+                                      FeedSentTextDecoders(line)
                                       If IsBoxRelayReadable Then ApplyBoxLine(line)
                                       If session IsNot Nothing AndAlso Not session.IsHost Then NoteBoxLine(line)
                                   Next
@@ -107,7 +108,8 @@ Partial Public Class FormRemoteConnect
 
     ''' <summary>Host without a Box: the serial keying of the settings keys the radio from the operator's Box lines.</summary>
     Private Sub StartHostSerialKeying()
-        If _renredexService.IsRunning OrElse Not (_settings.HostSerialKeyingCwEnabled OrElse _settings.HostSerialKeyingPttEnabled) Then Return
+        If _renredexService.IsRunning OrElse _simulatorProfile IsNot Nothing OrElse
+           Not (_settings.HostSerialKeyingCwEnabled OrElse _settings.HostSerialKeyingPttEnabled) Then Return
         Dim box = OpenSerialKeyingBox()
         If box Is Nothing Then Return
         _hostKeyingBox = box
@@ -263,6 +265,13 @@ Partial Public Class FormRemoteConnect
     End Sub
 
 #End Region
+
+    ''' <summary>The Box's lines of this side (its keying, its keyer reports) go to the Audio Decoders that decode the remote audio's sent text.</summary>
+    Private Sub FeedSentTextDecoders(line As String)
+        For Each decoder In _remoteAudioDecoders.Where(Function(d) Not d.IsDisposed AndAlso d.IsRemoteAudioMode)
+            decoder.InjectRemoteBoxBytes(System.Text.Encoding.ASCII.GetBytes(line & vbLf))
+        Next
+    End Sub
 
     ''' <summary>Operator: the station's receive audio also goes to the Audio Decoders that listen to the remote audio.</summary>
     Private Sub FeedRemoteAudioDecoders(pcm16 As Byte(), validByteCount As Integer, sampleRate As Integer, channels As Integer)

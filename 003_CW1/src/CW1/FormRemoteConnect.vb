@@ -470,7 +470,8 @@ Partial Public Class FormRemoteConnect
 
     ''' <summary>Asks the local Box keyer for its settings; False when no Box is linked to this window.</summary>
     Public Shared Function TryRequestLocalKeyerSettings() As Boolean
-        Return False
+        Dim f = ActiveInstance
+        Return f IsNot Nothing AndAlso f.SendBoxCommand("KEYER:SHOW")
     End Function
 
     ''' <summary>True when the rigctld command line holds the --vfo option as a whole token.</summary>
