@@ -263,7 +263,7 @@ Public Class RemoteStationTests
         Try
             Pump(Function() False, 700)
             GetType(FormRemoteConnect).GetField("_simulatorProfile", BindingFlags.NonPublic Or BindingFlags.Instance).
-                SetValue(host, New SimulatorHostProfile With {.CivRigctldPort = rigctldPort})
+                SetValue(host, New SimulatorHostProfile With {.RigctldPort = rigctldPort})
             host.Show()
             host.cmbInstanceRole.SelectedItem = "Host"
             host.txtStationId.Text = "TEST1" : host.txtSecret.Text = "secret123"
