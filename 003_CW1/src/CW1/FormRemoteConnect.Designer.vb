@@ -86,6 +86,7 @@ Partial Public Class FormRemoteConnect
     Friend WithEvents cardStations As ClassRemoteControlV2CardPanel
     Friend WithEvents txtStationId As TextBox
     Friend WithEvents txtSecret As TextBox
+    Friend WithEvents btnEditSecret As ClassRemoteControlV2RigButton
 
     ' Status and debug
     Friend WithEvents txtBoxStats As TextBox
@@ -241,6 +242,7 @@ Partial Public Class FormRemoteConnect
         Lbl(cardStations, "lblSecret", "Secret", 14, 72)
         txtSecret = Field(cardStations, "txtSecret", 130, 68, 240)
         txtSecret.UseSystemPasswordChar = True
+        btnEditSecret = Button(cardStations, "btnEditSecret", "Secret…", 390, 64, 150)
         tabStations.Controls.Add(cardStations)
 
         ' ---- Status and debug

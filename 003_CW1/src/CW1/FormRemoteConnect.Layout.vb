@@ -120,6 +120,14 @@ Partial Public Class FormRemoteConnect
 
 #End Region
 
+    ''' <summary>The station's secret in its own dialog, where one can be generated.</summary>
+    Private Sub btnEditSecret_Click(sender As Object, e As EventArgs) Handles btnEditSecret.Click
+        Using dialog As New FormRemoteStationEdit(txtStationId.Text.Trim(), txtSecret.Text, False, "",
+                                                  Function(secret) If(secret.Length < 8, "The secret needs 8 characters or more.", ""))
+            If dialog.ShowDialog(Me) = DialogResult.OK Then txtSecret.Text = dialog.SecretValue
+        End Using
+    End Sub
+
 #Region "Settings on the controls"
 
     Private Sub LoadControlsFromSettings()

@@ -292,23 +292,45 @@ Partial Public Class FormRemoteConnect
         Dim slot As Integer
         If sep <= 0 OrElse Not Integer.TryParse(modelId.Substring(sep + 1), slot) OrElse _session Is Nothing Then Return
         Dim window As Form = Nothing
-        If Not _auxWindows.TryGetValue(modelId, window) OrElse window.IsDisposed Then
-            Select Case modelId.Substring(0, sep)
+        Dim kind = modelId.Substring(0, sep)
+        ' Amplifier, tuner, antenna switch and stack of one slot share the slot's aux device window.
+        Dim slotDevice = {"AMP", "TUNER", "ANT", "STACK"}.Contains(kind)
+        Dim key = If(slotDevice, "AUX_" & slot, modelId)
+        If Not _auxWindows.TryGetValue(key, window) OrElse window.IsDisposed Then
+            Select Case kind
                 Case "ROTATOR" : window = New FormRemoteConnectRotator(slot, _session)
                 Case "SHUTDOWN" : window = New FormRemoteConnectShutdown(slot, _session)
                 Case "SWITCH" : window = New FormRemoteConnectUrlSwitcher(slot, _session)
+                Case "AMP", "TUNER", "ANT", "STACK" : window = New FormRemoteConnectAuxDevice(slot, _session, _rigHub)
                 Case Else : Return
             End Select
-            _auxWindows(modelId) = window
+            _auxWindows(key) = window
             window.Show(Me)
         End If
-        If TypeOf window Is FormRemoteConnectRotator Then
+        If TypeOf window Is FormRemoteConnectAuxDevice Then
+            DirectCast(window, FormRemoteConnectAuxDevice).UpdateFromPayload(payload)
+        ElseIf TypeOf window Is FormRemoteConnectRotator Then
             DirectCast(window, FormRemoteConnectRotator).UpdateFromPayload(payload)
         ElseIf TypeOf window Is FormRemoteConnectShutdown Then
             DirectCast(window, FormRemoteConnectShutdown).UpdateFromPayload(payload)
         Else
             DirectCast(window, FormRemoteConnectUrlSwitcher).UpdateFromPayload(payload)
         End If
+    End Sub
+
+    ''' <summary>Brings the station's aux device windows to the front.</summary>
+    Private Sub btnOpenAuxDevices_Click(sender As Object, e As EventArgs) Handles btnOpenAuxDevices.Click
+        Dim windows = _auxWindows.Values.Where(Function(w) Not w.IsDisposed).ToList()
+        If windows.Count = 0 Then
+            SetStatus(If(_session Is Nothing, "Connect to a station first: its aux devices open as they announce themselves.",
+                         "The station has announced no aux devices."))
+            Return
+        End If
+        For Each window In windows
+            window.Show()
+            window.WindowState = FormWindowState.Normal
+            window.BringToFront()
+        Next
     End Sub
 
 #End Region
