@@ -30,27 +30,27 @@ Public Class RemoteStationTests
 
     <Fact>
     Public Sub TestRemoteConnectLayoutPasses()
-        SelfTestReport.OnOwnUiThread(Sub() SelfTestReport.AssertPassed(TestRemoteConnectLayout.RunTests()))
+        OnUiThreadKeepingContext(AddressOf TestRemoteConnectLayout.RunTests)
     End Sub
 
     <Fact>
     Public Sub TestSerialKeyingLayoutPasses()
-        SelfTestReport.OnOwnUiThread(Sub() SelfTestReport.AssertPassed(TestSerialKeyingLayout.RunTests()))
+        OnUiThreadKeepingContext(AddressOf TestSerialKeyingLayout.RunTests)
     End Sub
 
     <Fact>
     Public Sub TestAudioCardLayoutPasses()
-        SelfTestReport.OnOwnUiThread(Sub() SelfTestReport.AssertPassed(TestAudioCardLayout.RunTests()))
+        OnUiThreadKeepingContext(AddressOf TestAudioCardLayout.RunTests)
     End Sub
 
     <Fact>
     Public Sub TestBoxQuickSettingsPasses()
-        SelfTestReport.OnOwnUiThread(Sub() SelfTestReport.AssertPassed(TestBoxQuickSettings.RunTests()))
+        OnUiThreadKeepingContext(AddressOf TestBoxQuickSettings.RunTests)
     End Sub
 
     <Fact>
     Public Sub TestCwKeyingRxMutePasses()
-        SelfTestReport.OnOwnUiThread(Sub() SelfTestReport.AssertPassed(TestCwKeyingRxMute.RunTests()))
+        OnUiThreadKeepingContext(AddressOf TestCwKeyingRxMute.RunTests)
     End Sub
 
     <Fact>
@@ -284,6 +284,19 @@ Public Class RemoteStationTests
             If savedStations Is Nothing Then File.Delete(stationsPath) Else File.WriteAllText(stationsPath, savedStations)
             ClassBackendProfileProvider.InvalidateCache()
         End Try
+    End Sub
+
+    ''' <summary>Runs a window self-test on the GUI thread; the module clears the thread's synchronization context, which is given back after it.</summary>
+    Private Shared Sub OnUiThreadKeepingContext(run As Func(Of String))
+        SelfTestReport.OnOwnUiThread(
+            Sub()
+                Dim context = SynchronizationContext.Current
+                Try
+                    SelfTestReport.AssertPassed(run())
+                Finally
+                    SynchronizationContext.SetSynchronizationContext(context)
+                End Try
+            End Sub)
     End Sub
 
     ''' <summary>Runs the window messages until the condition holds or the time is up; True when it held.</summary>

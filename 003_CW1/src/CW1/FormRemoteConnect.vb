@@ -116,6 +116,13 @@ Partial Public Class FormRemoteConnect
         _boxIdleWatchdog.Stop()
         DisconnectCore()
         EndBoxIdleAccess("window closed")
+        If _settingsLoaded AndAlso _simulatorProfile Is Nothing Then
+            SaveControlsToSettings()
+            Try
+                ClassRemoteConnectSettingsStore.Save(_settings)
+            Catch ex As Exception
+            End Try
+        End If
         MyBase.OnFormClosed(e)
     End Sub
 
