@@ -36,6 +36,7 @@ Partial Public Class FormRemoteConnect
     Private _wavelogTap As ClassHostRigFrequencyTap
     Private _auxHub As ClassRemoteAuxDeviceHub
     Private _rxOut As NAudio.Wave.WaveOutEvent
+    Private _audioMonitor As ClassRemoteAudioMonitor
     Private _stationIn As NAudio.Wave.WaveInEvent
     Private ReadOnly _stationFrame As New List(Of Byte)()
     Private _rxBuffer As NAudio.Wave.BufferedWaveProvider
@@ -222,6 +223,7 @@ Partial Public Class FormRemoteConnect
             Await ConnectHostRigAsync()
             Await StartAuxHubAsync(session)
             StartHostSerialKeying()
+            StartAudioMonitor(session)
         Else
             AddHandler session.AuxDevMessageReceived, Sub(m) BeginInvokeSafe(Sub() RouteAuxPayload(m.AuxDevPayload))
             AddHandler session.InboundAudioReceived, AddressOf PlayStationAudio
@@ -248,6 +250,8 @@ Partial Public Class FormRemoteConnect
         _rxOut?.Dispose()
         _rxOut = Nothing
         _stationIn?.Dispose()
+        _audioMonitor?.StopAll()
+        _audioMonitor = Nothing
         _stationIn = Nothing
         _rxBuffer = Nothing
         For Each window In _auxWindows.Values.Where(Function(w) Not w.IsDisposed).ToList()
@@ -352,7 +356,9 @@ Partial Public Class FormRemoteConnect
                     SyncLock _stationFrame
                         _stationFrame.AddRange(e.Buffer.Take(e.BytesRecorded))
                         While _stationFrame.Count >= 1920
-                            _session?.SendAudioFrame(_stationFrame.GetRange(0, 1920).ToArray(), 48000, 1)
+                            Dim frame = _stationFrame.GetRange(0, 1920).ToArray()
+                            _session?.SendAudioFrame(frame, 48000, 1)
+                            _audioMonitor?.PushRx(frame, frame.Length, 48000, 1)
                             _stationFrame.RemoveRange(0, 1920)
                         End While
                     End SyncLock
@@ -362,6 +368,19 @@ Partial Public Class FormRemoteConnect
         Catch ex As Exception
             AppendLog("No audio input: " & ex.Message)
         End Try
+    End Sub
+
+    ''' <summary>Host: the operator's transmit audio and the station's receive audio on the monitor device of the settings.</summary>
+    Private Sub StartAudioMonitor(session As ClassRemoteWebRtcSession)
+        If String.IsNullOrEmpty(_settings.MonitorDeviceId) OrElse Not (_settings.MonitorTxEnabled OrElse _settings.MonitorRxEnabled) Then Return
+        Dim monitor As New ClassRemoteAudioMonitor()
+        monitor.SetDevice(_settings.MonitorDeviceId, _settings.MonitorDeviceName)
+        monitor.SetTxVolume(_settings.MonitorTxVolume / 100.0F)
+        monitor.SetRxVolume(_settings.MonitorRxVolume / 100.0F)
+        monitor.SetTxEnabled(_settings.MonitorTxEnabled)
+        monitor.SetRxEnabled(_settings.MonitorRxEnabled)
+        AddHandler session.InboundAudioReceived, Sub(pcm, count, rate, channels) monitor.PushTx(If(count = pcm.Length, pcm, pcm.Take(count).ToArray()), rate, channels)
+        _audioMonitor = monitor
     End Sub
 
     ''' <summary>Operator: the station's receive audio on the default output device.</summary>
