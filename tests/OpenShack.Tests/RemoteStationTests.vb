@@ -163,26 +163,44 @@ Public Class RemoteStationTests
     End Sub
 
     ''' <summary>
-    ''' CW text from the operator's Box goes through both Remote Station windows to the station's
-    ''' virtual Box, which keys it.
+    ''' CW text from the operator's Box (the Box service of Keyer and CW Link, on the network Box
+    ''' of the hardware settings) goes through both Remote Station windows, relayed from the
+    ''' session's start, to the station's virtual Box, which keys it.
     ''' </summary>
     <Fact>
     Public Sub OperatorBoxTextIsKeyedByTheHostBox()
-        SelfTestReport.OnOwnUiThread(
-            Sub()
-                Using stationBox As New ClassSimBox(Function() 25, Nothing)
-                    Dim operatorBox As New OperatorBoxFixture()
-                    WithHostAndOperator(0,
-                        Sub(host, client, logs)
-                            Assert.True(host.StartBoxRelay(stationBox, "virtual Box") AndAlso client.StartBoxRelay(operatorBox, "operator Box"))
-                            Assert.True(Pump(Function()
-                                                 operatorBox.Emit("SENDWPM:25:CQ TEST" & vbLf)
-                                                 Return Pump(Function() stationBox.TextsKeyed > 0, 300)
-                                             End Function, 20000),
-                                        "The station's Box keyed no text." & vbLf & logs())
-                        End Sub)
-                End Using
-            End Sub)
+        Dim saved = (ClassGeneralSettingsStore.HardwareConnectThroughNetwork, ClassGeneralSettingsStore.HardwareIPAddress, ClassGeneralSettingsStore.DoNotUseRENREDEXBox)
+        ClassGeneralSettingsStore.HardwareConnectThroughNetwork = True
+        ClassGeneralSettingsStore.HardwareIPAddress = "127.0.0.1"
+        ClassGeneralSettingsStore.DoNotUseRENREDEXBox = False
+        Dim deskBox As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, ClassHardware.NETWORK_PORT)
+        deskBox.Start()
+        Try
+            SelfTestReport.OnOwnUiThread(
+                Sub()
+                    Using stationBox As New ClassSimBox(Function() 25, Nothing)
+                        WithHostAndOperator(0,
+                            Sub(host, client, logs)
+                                Assert.True(Pump(Function() deskBox.Pending(), 20000), "The operator's session did not open his Box." & vbLf & logs())
+                                Using link = deskBox.AcceptTcpClient()
+                                    Assert.True(host.StartBoxRelay(stationBox, "virtual Box"))
+                                    Dim line = Encoding.ASCII.GetBytes("SENDWPM:25:CQ TEST" & vbLf)
+                                    Assert.True(Pump(Function()
+                                                         link.GetStream().Write(line, 0, line.Length)
+                                                         Return Pump(Function() stationBox.TextsKeyed > 0, 300)
+                                                     End Function, 20000),
+                                                "The station's Box keyed no text." & vbLf & logs())
+                                End Using
+                            End Sub)
+                    End Using
+                End Sub)
+        Finally
+            deskBox.Stop()
+            ClassRenredexBoxService.Instance.Disconnect()
+            ClassGeneralSettingsStore.HardwareConnectThroughNetwork = saved.Item1
+            ClassGeneralSettingsStore.HardwareIPAddress = saved.Item2
+            ClassGeneralSettingsStore.DoNotUseRENREDEXBox = saved.Item3
+        End Try
     End Sub
 
     ''' <summary>The station's receive audio (CW keyed at 20 WPM) reaches the operator's Audio Decoder in remote audio mode, which reads it.</summary>
@@ -229,17 +247,6 @@ Public Class RemoteStationTests
                     End Sub)
             End Sub)
     End Sub
-
-    ''' <summary>The operator's Box on the desk: what it sends goes up the relay.</summary>
-    Private NotInheritable Class OperatorBoxFixture
-        Implements IRenredexLocalInterface
-        Public Event DataReceived(data As Byte()) Implements IRenredexLocalInterface.DataReceived
-        Public Sub Write(data As Byte()) Implements IRenredexLocalInterface.Write
-        End Sub
-        Public Sub Emit(line As String)
-            RaiseEvent DataReceived(Encoding.ASCII.GetBytes(line))
-        End Sub
-    End Class
 
     ''' <summary>
     ''' A host and an operator Remote Station window connected over the backend stand-in; the

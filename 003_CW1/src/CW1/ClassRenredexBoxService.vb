@@ -7,6 +7,7 @@ Namespace CW1
 ''' switches the Box's rig outputs off while it is used for training.
 ''' </summary>
 Public NotInheritable Class ClassRenredexBoxService
+    Implements IRenredexLocalInterface
 
     Private Shared ReadOnly _instance As New ClassRenredexBoxService()
     Private ReadOnly _sync As New Object()
@@ -15,9 +16,16 @@ Public NotInheritable Class ClassRenredexBoxService
     Private _rigOutputsGated As Boolean
 
     Public Event LineReceived(ByVal line As String)
+    ''' <summary>The Box's lines as bytes, LF ended: the Box's stream for a relay that carries it (Remote Station).</summary>
+    Public Event DataReceived(data As Byte()) Implements IRenredexLocalInterface.DataReceived
 
     Private Sub New()
-        AddHandler _serial.LineReceived, Sub(line As String) RaiseEvent LineReceived(line)
+        AddHandler _serial.LineReceived, AddressOf OnLineReceived
+    End Sub
+
+    Private Sub OnLineReceived(line As String)
+        RaiseEvent LineReceived(line)
+        RaiseEvent DataReceived(Text.Encoding.ASCII.GetBytes(line & vbLf))
     End Sub
 
     Public Shared ReadOnly Property Instance As ClassRenredexBoxService
@@ -67,7 +75,7 @@ Public NotInheritable Class ClassRenredexBoxService
                 Do
                     Dim line As String = reader.ReadLine()
                     If line Is Nothing Then Exit Do
-                    If line.Trim() <> "" Then RaiseEvent LineReceived(line.Trim())
+                    If line.Trim() <> "" Then OnLineReceived(line.Trim())
                 Loop
             End Using
         Catch
@@ -76,20 +84,29 @@ Public NotInheritable Class ClassRenredexBoxService
 
     ''' <summary>Sends one command line; False when no link is open or the write failed.</summary>
     Public Function SendCommandAsync(command As String) As Task(Of Boolean)
-        Return Task.Run(Function()
-                            SyncLock _sync
-                                If _serial.IsOpen Then Return _serial.WriteLine(command)
-                                If _tcp Is Nothing OrElse Not _tcp.Connected Then Return False
-                                Try
-                                    Dim bytes = Text.Encoding.ASCII.GetBytes(command & vbCrLf)
-                                    _tcp.GetStream().Write(bytes, 0, bytes.Length)
-                                    Return True
-                                Catch
-                                    Return False
-                                End Try
-                            End SyncLock
-                        End Function)
+        Return Task.Run(Function() SendCommand(command))
     End Function
+
+    Private Function SendCommand(command As String) As Boolean
+        SyncLock _sync
+            If _serial.IsOpen Then Return _serial.WriteLine(command)
+            If _tcp Is Nothing OrElse Not _tcp.Connected Then Return False
+            Try
+                Dim bytes = Text.Encoding.ASCII.GetBytes(command & vbCrLf)
+                _tcp.GetStream().Write(bytes, 0, bytes.Length)
+                Return True
+            Catch
+                Return False
+            End Try
+        End SyncLock
+    End Function
+
+    ''' <summary>Command lines for the Box as a relay hands them on, each sent as one command.</summary>
+    Public Sub Write(data As Byte()) Implements IRenredexLocalInterface.Write
+        For Each line In Text.Encoding.ASCII.GetString(data).Split({ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
+            SendCommand(line)
+        Next
+    End Sub
 
     ''' <summary>
     ''' Queues <paramref name="text"/> for keying on the Box at the given speed, tone and

@@ -4,6 +4,8 @@ Partial Public Class FormRemoteConnect
     ''' <summary>The Box of this side, relayed over the session's Box channel: the operator's Box lines go to the station's Box, its answers come back.</summary>
     Private ReadOnly _renredexService As New ClassRemoteRENREDEXService()
     Private _hostKeyingBox As ClassSerialKeyingBox
+    ''' <summary>True when the session opened the desk's Box service; it closes it again when the session ends.</summary>
+    Private _localBoxOpened As Boolean
     ''' <summary>The Audio Decoders open at the last poll; those in remote audio mode get the station's audio.</summary>
     Private _remoteAudioDecoders As FormAudioDecoder() = {}
 
@@ -37,12 +39,30 @@ Partial Public Class FormRemoteConnect
         Return True
     End Function
 
+    ''' <summary>
+    ''' The Box on this desk, the Box service of Keyer and CW Link, relayed through the session at its
+    ''' start (a host with the simulator keys its virtual Box instead).
+    ''' </summary>
+    Private Async Function StartLocalBoxRelayAsync() As Task
+        If _simulatorProfile IsNot Nothing OrElse Not ClassHardware.Instance.HasConfiguredTarget Then Return
+        EndBoxIdleAccess("CW&PTT starting")
+        Dim box = ClassRenredexBoxService.Instance
+        _localBoxOpened = Not box.IsConnected
+        If Await box.EnsureConnectedAsync() Then
+            If _session IsNot Nothing Then StartBoxRelay(box, "OpenShack Box")
+        Else
+            AppendLog("The OpenShack Box does not answer: the session runs without it.")
+        End If
+    End Function
+
     Private Sub StopBoxRelay()
         RemoveHandler _renredexService.BytesOutbound, AddressOf RENREDEXService_BytesOutbound
         Dim wasStarted = _isRENREDEXStarted
         _renredexService.Stop()
         _hostKeyingBox?.Dispose()
         _hostKeyingBox = Nothing
+        If _localBoxOpened Then ClassRenredexBoxService.Instance.Disconnect()
+        _localBoxOpened = False
         _isRENREDEXStarted = False
         If wasStarted Then RefreshBoxQuickSettings("CW&PTT stopped", 0)
     End Sub

@@ -7,6 +7,8 @@ Partial Public Class FormRemoteConnect
     Private _simulatorRigctld As Process
     ''' <summary>The role, station ID and secret the window held before the simulator took it over.</summary>
     Private _beforeSimulator As (Role As Object, StationId As String, Secret As String)
+    ''' <summary>The session whose demo contest menu was offered.</summary>
+    Private _demoMenuSession As ClassRemoteWebRtcSession
 
 #Region "Host simulator"
 
@@ -138,6 +140,26 @@ Partial Public Class FormRemoteConnect
 
     Public Sub SimulatorSendScopeSweepData(data As Byte())
         _session?.SendScopeSweepData(data)
+    End Sub
+
+    ''' <summary>
+    ''' Operator at a demo station: the station's contest menu, once a session, lets him pick the
+    ''' contest it hosts; a pick goes to the station's Box as its contest command.
+    ''' </summary>
+    Private Sub OfferDemoContest(data As Byte())
+        Dim menu = ClassScopeSweepFrame.UnpackDemoMenu(data)
+        Dim session = _session
+        If Not menu.HasValue OrElse session Is Nothing OrElse _demoMenuSession Is session Then Return
+        _demoMenuSession = session
+        Dim picker As New FormRemoteDemoContest(txtStationId.Text, menu.Value.contestId,
+            menu.Value.contests.Select(Function(c) (c.Id, c.Name, c.Hint)).ToList())
+        AddHandler picker.FormClosed,
+            Sub()
+                If picker.DialogResult = DialogResult.OK AndAlso picker.SelectedContestId <> menu.Value.contestId Then
+                    session.SendDl2ccData(Encoding.ASCII.GetBytes("SIM:CONTEST:" & picker.SelectedContestId & vbLf))
+                End If
+            End Sub
+        picker.Show(Me)
     End Sub
 
 #End Region

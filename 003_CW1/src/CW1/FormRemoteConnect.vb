@@ -222,11 +222,14 @@ Partial Public Class FormRemoteConnect
         If host Then
             Await ConnectHostRigAsync()
             Await StartAuxHubAsync(session)
+            Await StartLocalBoxRelayAsync()
             StartHostSerialKeying()
             StartAudioMonitor(session)
         Else
             AddHandler session.AuxDevMessageReceived, Sub(m) BeginInvokeSafe(Sub() RouteAuxPayload(m.AuxDevPayload))
             AddHandler session.InboundAudioReceived, AddressOf PlayStationAudio
+            AddHandler session.ScopeSweepDataReceived, Sub(data) BeginInvokeSafe(Sub() OfferDemoContest(data))
+            Await StartLocalBoxRelayAsync()
         End If
         _rigPollTimer.Start()
     End Function
