@@ -16,7 +16,8 @@ Public Class HostSimulatorTests
     ''' <summary>
     ''' The Host Simulator publishes its demo station over the backend stand-in and an operator's
     ''' Remote Station connects: he reads the simulated rig's frequency, a CW text from his side
-    ''' is keyed by the virtual Box, and the band's audio packets reach him.
+    ''' is keyed by the virtual Box, the band's audio packets reach him, and he picks the contest the
+    ''' station hosts from its menu.
     ''' </summary>
     <Fact>
     Public Sub OperatorWorksTheSimulatedStation()
@@ -85,6 +86,16 @@ Public Class HostSimulatorTests
 
             Assert.True(Pump(Function() opSession.AudioLossStats.GetSnapshot().Received >= 25, 10000),
                         $"audio packets counted: {opSession.AudioLossStats.GetSnapshot().Received} (sent {controller.AudioFramesSent})")
+
+            ' The station's contest menu opens the operator's contest picker; his pick switches the station's contest.
+            Dim picker As FormRemoteDemoContest = Nothing
+            Assert.True(Pump(Function()
+                                 picker = Application.OpenForms.OfType(Of FormRemoteDemoContest)().FirstOrDefault()
+                                 Return picker IsNot Nothing
+                             End Function, 10000), "The operator was offered no contest menu.")
+            picker.FlowContests.Controls.OfType(Of RadioButton)().First(Function(r) CStr(r.Tag) = "wpx").Checked = True
+            picker.BtnUse.PerformClick()
+            Assert.True(Pump(Function() controller.ActiveContestId = "wpx", 5000), "The station hosts " & controller.ActiveContestId & ", not the operator's pick.")
         Finally
             client?.Close()
             simulator.Close()
