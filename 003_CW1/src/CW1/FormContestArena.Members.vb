@@ -273,6 +273,7 @@ Partial Class FormContestArena
     Private Sub WireEngine()
         AddHandler _engine.ConversationAppend, AddressOf Engine_ConversationAppend
         AddHandler _engine.TransmissionStateChanged, AddressOf Engine_TransmissionStateChanged
+        AddHandler _engine.BandSoundingChanged, AddressOf Engine_BandSoundingChanged
         AddHandler _engine.QsoLogged, AddressOf Engine_QsoLogged
         AddHandler _engine.SessionStateChanged, AddressOf Engine_SessionStateChanged
         AddHandler _engine.BandChanged, AddressOf Engine_BandChanged

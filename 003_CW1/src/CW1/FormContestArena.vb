@@ -364,6 +364,7 @@ Namespace CW1
 
             RemoveHandler _engine.ConversationAppend, AddressOf Engine_ConversationAppend
             RemoveHandler _engine.TransmissionStateChanged, AddressOf Engine_TransmissionStateChanged
+            RemoveHandler _engine.BandSoundingChanged, AddressOf Engine_BandSoundingChanged
             RemoveHandler _engine.QsoLogged, AddressOf Engine_QsoLogged
             RemoveHandler _engine.SessionStateChanged, AddressOf Engine_SessionStateChanged
             RemoveHandler _engine.BandChanged, AddressOf Engine_BandChanged
