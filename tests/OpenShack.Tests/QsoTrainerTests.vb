@@ -1,3 +1,5 @@
+Imports System.Text.RegularExpressions
+Imports System.Windows.Forms
 Imports CW1
 
 ''' <summary>QSO trainer jobs: a QSO with a simulated partner, and the Wavelog QSO upload.</summary>
@@ -48,5 +50,75 @@ Public Class QsoTrainerTests
         Assert.True(final.QsoComplete)
         Assert.StartsWith("TU", final.ResponseText)
     End Sub
+
+    ''' <summary>The QSO Trainer as the program opens it, the DX Arena welcome's QSO TRAINER
+    ''' choice: a first QSO (RST only) typed on the window's keys, from CQ to the partner's 73 in
+    ''' the log; a wrong call in the exchange makes the partner key its call again.</summary>
+    <Fact>
+    Public Sub QsoTrainerWindowRunsAQso()
+        SelfTestReport.OnOwnUiThread(
+            Sub()
+                ' The welcome is answered here as the window answers it: the QSO TRAINER choice.
+                Dim saved = ClassContestArenaSettingsStore.Load()
+                saved.WelcomeDone = True
+                ClassContestArenaSettingsStore.Save(saved)
+                Using arena As New FormContestArena()
+                    arena.Show()
+                    arena.ApplyWelcomeChoice("DL1AAA", "OTTO", DxArenaWelcomeChoice.QsoTrainer)
+                    ' The partner's over that matches, once it has been played (the RX lamp lit and out again).
+                    Dim after = Function(mark As Integer, pattern As String)
+                                    Dim played = False
+                                    Return WaitFor(Function()
+                                                       played = played OrElse arena.LedRx.IsLit
+                                                       Dim over = Regex.Match(arena.RtbConversation.Text.Substring(mark), pattern).Value
+                                                       Return If(played AndAlso Not arena.LedRx.IsLit, over, "")
+                                                   End Function)
+                                End Function
+                    Try
+                        For i = 1 To 16
+                            arena.HandleKeyFromWaterfall(Keys.PageUp)
+                        Next
+                        arena.ChkTx.Checked = True
+                        Assert.True(arena.HandleKeyFromWaterfall(Keys.F1))
+                        Dim partner = Regex.Match(after(0, "· (\w*\d\w*) \1"), "· (\w+)").Groups(1).Value
+                        Assert.False(partner = "", arena.RtbConversation.Text)
+
+                        Dim mark = arena.RtbConversation.TextLength
+                        arena.TxtCall.Text = partner.Substring(0, partner.Length - 1) & If(partner.EndsWith("Q"), "X", "Q")
+                        Assert.True(arena.HandleKeyFromWaterfall(Keys.Insert))
+                        Assert.NotEqual("", after(mark, "· DE " & partner & " " & partner))
+
+                        mark = arena.RtbConversation.TextLength
+                        arena.TxtCall.Text = partner
+                        Assert.True(arena.HandleKeyFromWaterfall(Keys.Insert))
+                        Dim report = Regex.Match(after(mark, "· .*\b[1-5][1-9N][1-9N]\b"), "\b[1-5][1-9N][1-9N]\b").Value.Replace("N", "9")
+                        Assert.False(report = "", arena.RtbConversation.Text)
+
+                        mark = arena.RtbConversation.TextLength
+                        arena.TxtRstR.Text = report
+                        Assert.True(arena.HandleKeyFromWaterfall(Keys.Add))
+                        Assert.NotEqual("", after(mark, "· .*73"))
+                        Assert.Equal(1, arena.DgvLog.Rows.Count)
+                        Assert.Equal(partner, CStr(arena.DgvLog.Rows(0).Cells("ColCall").Value))
+                        Assert.Equal(report, CStr(arena.DgvLog.Rows(0).Cells("ColRstR").Value))
+                    Catch ex As Exception
+                        Throw New Exception(arena.RtbConversation.Text, ex)
+                    Finally
+                        arena.Close()
+                    End Try
+                End Using
+            End Sub)
+    End Sub
+
+    ''' <summary>Pumps the window's messages until the probe has a value (60 s at most).</summary>
+    Private Shared Function WaitFor(probe As Func(Of String)) As String
+        Dim watch = Stopwatch.StartNew()
+        Do
+            Application.DoEvents()
+            Dim value = probe()
+            If Not String.IsNullOrEmpty(value) OrElse watch.ElapsedMilliseconds > 60000 Then Return value
+            Threading.Thread.Sleep(20)
+        Loop
+    End Function
 
 End Class

@@ -21,8 +21,11 @@ Partial Public Class ClassContestArenaEngine
 
     Public Event LogFilled As EventHandler
 
+    ''' <summary>A QSO-style entry went into the log: it also reaches the window as the logged QSO.</summary>
     Private Sub OnLogFilled(e As EventArgs)
         RaiseEvent LogFilled(Me, e)
+        Dim entry = LoggedQsos.LastOrDefault()
+        If entry IsNot Nothing Then RaiseEvent QsoLogged(entry)
     End Sub
 
 #Region "Session start"
@@ -386,7 +389,7 @@ Partial Public Class ClassContestArenaEngine
             .HisCall = If(fields?.Callsign, "").Trim().ToUpperInvariant(),
             .LastLoggedCall = _deliveredLoggedCall,
             .SentRst = If(String.IsNullOrWhiteSpace(fields?.RstSent), "599", fields.RstSent),
-            .ExchangeTemplate = If(String.IsNullOrWhiteSpace(exchangeOverride), If(cfg.Contest?.SentExchangeTemplate, ""), exchangeOverride),
+            .ExchangeTemplate = If(String.IsNullOrWhiteSpace(exchangeOverride), If(cfg.Style?.ExchangeTemplate, If(cfg.Contest?.SentExchangeTemplate, "")), exchangeOverride),
             .SerialNumber = SerialInPlay, .MyZone = cfg.MyZone, .MyItu = cfg.MyItu, .MyNumber = cfg.MyNumber,
             .MyLoc = cfg.MyLocator, .MyState = cfg.MyState, .MyPower = cfg.MyPower, .MyOblast = cfg.MyOblast, .MyDok = cfg.MyDok,
             .CutStyle = If(_cutStyle, New QsoCutNumberStyle())}

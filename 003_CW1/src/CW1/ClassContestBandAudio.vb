@@ -322,7 +322,8 @@ Public Class ClassContestBandAudio
                 buffer(offset + i) = _buffer(i) * gain
             Next
             Interlocked.Add(_frames, n)
-            If n = 0 Then Ended.TrySetResult(True)
+            ' The mixer drops an input after its first short read, so a short read is the end.
+            If n < count Then Ended.TrySetResult(True)
             Return n
         End Function
     End Class
