@@ -79,25 +79,26 @@ Public Class QsoTrainerTests
                             arena.HandleKeyFromWaterfall(Keys.PageUp)
                         Next
                         arena.ChkTx.Checked = True
+                        arena.ChkEye.Checked = True
                         Assert.True(arena.HandleKeyFromWaterfall(Keys.F1))
-                        Dim partner = Regex.Match(after(0, "· (\w*\d\w*) \1"), "· (\w+)").Groups(1).Value
+                        Dim partner = Regex.Match(after(0, "(?m)^[·<] ([\w/]*\d[\w/]*)(?: \1)?\r?$"), "[·<] ([\w/]+)").Groups(1).Value
                         Assert.False(partner = "", arena.RtbConversation.Text)
 
                         Dim mark = arena.RtbConversation.TextLength
                         arena.TxtCall.Text = partner.Substring(0, partner.Length - 1) & If(partner.EndsWith("Q"), "X", "Q")
                         Assert.True(arena.HandleKeyFromWaterfall(Keys.Insert))
-                        Assert.NotEqual("", after(mark, "· DE " & partner & " " & partner))
+                        Assert.NotEqual("", after(mark, "[·<] DE " & partner & " " & partner))
 
                         mark = arena.RtbConversation.TextLength
                         arena.TxtCall.Text = partner
                         Assert.True(arena.HandleKeyFromWaterfall(Keys.Insert))
-                        Dim report = Regex.Match(after(mark, "· .*\b[1-5][1-9N][1-9N]\b"), "\b[1-5][1-9N][1-9N]\b").Value.Replace("N", "9")
+                        Dim report = Regex.Match(after(mark, "[·<] .*\b[1-5][1-9N][1-9N]\b"), "\b[1-5][1-9N][1-9N]\b").Value.Replace("N", "9")
                         Assert.False(report = "", arena.RtbConversation.Text)
 
                         mark = arena.RtbConversation.TextLength
                         arena.TxtRstR.Text = report
                         Assert.True(arena.HandleKeyFromWaterfall(Keys.Add))
-                        Assert.NotEqual("", after(mark, "· .*73"))
+                        Assert.NotEqual("", after(mark, "[·<] .*73"))
                         Assert.Equal(1, arena.DgvLog.Rows.Count)
                         Assert.Equal(partner, CStr(arena.DgvLog.Rows(0).Cells("ColCall").Value))
                         Assert.Equal(report, CStr(arena.DgvLog.Rows(0).Cells("ColRstR").Value))
