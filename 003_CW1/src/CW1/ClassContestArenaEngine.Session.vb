@@ -21,8 +21,11 @@ Partial Public Class ClassContestArenaEngine
 
     Public Event LogFilled As EventHandler
 
+    ''' <summary>A QSO-style entry went into the log: it also reaches the window as the logged QSO.</summary>
     Private Sub OnLogFilled(e As EventArgs)
         RaiseEvent LogFilled(Me, e)
+        Dim entry = LoggedQsos.LastOrDefault()
+        If entry IsNot Nothing Then RaiseEvent QsoLogged(entry)
     End Sub
 
 #Region "Session start"
