@@ -41,13 +41,7 @@ Partial Public Class ClassContestArenaEngine
         entry.OpName = If(fields.OpName, "").Trim().ToUpperInvariant()
         entry.Qth = If(fields.Qth, "").Trim().ToUpperInvariant()
         If fields.Comment IsNot Nothing Then entry.Comment = fields.Comment
-        If entry.HasTruth Then
-            Dim contest = If(_cfg?.Contest, ClassContestDefinition.Dxpedition())
-            entry.CallOk = entry.Callsign = entry.TrueCall
-            entry.RstOk = Not contest.UsesRst OrElse NormalizeRst(entry.RstRcvd) = entry.TrueRst
-            entry.NameOk = Not contest.UsesField1 OrElse ClassContestDefinition.FieldMatches(entry.OpName, entry.TrueName, contest.Field1Numeric)
-            entry.QthOk = Not contest.UsesField2 OrElse ClassContestDefinition.FieldMatches(entry.Qth, entry.TrueQth, contest.Field2Numeric)
-        End If
+        GradeLoggedEntry(entry)
         Dim isCleanNow = IsClean(entry)
         If isCleanNow <> wasClean Then _cleanQsos += If(isCleanNow, 1, -1)
         _scorer?.Recount()

@@ -434,18 +434,10 @@ Partial Public Class ClassContestArenaEngine
             entry.TrueRst = p.RstGiven.ToString()
             entry.TrueName = contest.ExpectedField1(p)
             entry.TrueQth = contest.ExpectedField2(p)
-            entry.CallOk = entry.Callsign = entry.TrueCall
-            entry.RstOk = Not contest.UsesRst OrElse NormalizeRst(entry.RstRcvd) = entry.TrueRst
-            entry.NameOk = Not contest.UsesField1 OrElse ClassContestDefinition.FieldMatches(entry.OpName, entry.TrueName, contest.Field1Numeric)
-            entry.QthOk = Not contest.UsesField2 OrElse ClassContestDefinition.FieldMatches(entry.Qth, entry.TrueQth, contest.Field2Numeric)
-            If contest.IsFocContest AndAlso entry.OpName.Length = 0 AndAlso entry.Qth.Length = 0 Then
-                ' A report-only QSO with a non-member: nothing to grade but the call.
-                entry.NameOk = True
-                entry.QthOk = True
-            End If
-            If entry.CallOk AndAlso entry.RstOk AndAlso entry.NameOk AndAlso entry.QthOk Then _cleanQsos += 1
         End If
         entry.BandMeters = CurrentLogBandMeters()
+        GradeLoggedEntry(entry)
+        If IsClean(entry) Then _cleanQsos += 1
         SyncLock _sessionLog
             _sessionLog.Add(entry)
         End SyncLock

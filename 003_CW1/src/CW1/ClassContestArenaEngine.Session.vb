@@ -39,6 +39,7 @@ Partial Public Class ClassContestArenaEngine
         Dim ct = _sessionCts.Token
         SyncLock _sessionLog
             _sessionLog.Clear()
+            _pendingNil.Clear()
         End SyncLock
         SyncLock _ownTxQueue
             _ownTxQueue.Clear()
@@ -120,7 +121,7 @@ Partial Public Class ClassContestArenaEngine
             .Band = _band, .Vfo = _vfo, .Policy = StationPolicy,
             .DxSideSplit = cfg.Contest IsNot Nothing AndAlso cfg.Contest.SplitDxSide,
             .SplitPileSize = SplitPileSizeFor(cfg.Activity, cfg.BandPlanEntry),
-            .IsWorked = Function(c) IsWorkedOnBand(c),
+            .IsWorked = Function(c) IsWorkedOnBand(c), .QsoNotConfirmed = AddressOf MarkNotInPartnerLog,
             .CreateBystander = Function() CreateCallerPersona()}
     End Function
 

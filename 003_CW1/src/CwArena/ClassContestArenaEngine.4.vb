@@ -16,7 +16,7 @@ Partial Public Class ClassContestArenaEngine
             ' whatever made it to the air is an unfinished over. Key it WHOLE — complete
             ' every word already transmitted — so the partner reacts to a fair block, not
             ' a truncated fragment.
-            Dim whole = ClassQsoOwnTxKeyer.CompleteWords(cleaned, cleaned.EndsWith(" "c))
+            Dim whole = ClassQsoOwnTxKeyer.CompleteWords(cleaned, If(text, "").EndsWith(" "c))
             ' CompleteWords keeps only fully keyed words. A trailing space marks the last word as
             ' finished. An empty result means no whole word reached the air.
             If whole.Length = 0 Then

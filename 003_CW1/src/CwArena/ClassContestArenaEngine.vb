@@ -433,7 +433,10 @@ Partial Public Class ClassContestArenaEngine
             Dim cfg = _cfg
             If txHz > 0 AndAlso txHz <> rxHz AndAlso vfo IsNot Nothing Then
                 ' A separate TX frequency is taken from the rig only on the split DX side.
-                If cfg?.Contest IsNot Nothing AndAlso cfg.Contest.SplitDxSide Then vfo.SetTx(txHz)
+                If cfg?.Contest IsNot Nothing AndAlso cfg.Contest.SplitDxSide Then
+                    vfo.Split = True
+                    vfo.SetTx(txHz)
+                End If
             End If
             ' This is checked before VfoHz clamps the value into the segment, so it reflects the
             ' real dial.
