@@ -51,7 +51,7 @@ Partial Public Class ClassContestArenaEngine
     Private _dokUserIsGerman As Boolean
 
     ' ---- VFO, rig and band ----
-    Private _nextBand As ClassArenaBandPlan.BandEntry
+    Private _nextBand As ClassArenaBandPlan.BandEntry = ClassArenaBandPlan.Band20
     Private _nextVfoHz As Long = ClassArenaBandPlan.Band20.RunStartHz
     Private _vfoStepHz As Integer = 50
     Private _vfoChangeIsTuning As Boolean

@@ -413,6 +413,8 @@ Partial Public Class ClassContestArenaEngine
     ''' the contest expects them), counted by the scorer, numbered and reported.</summary>
     Private Sub LogQso(fields As QsoEntryFieldsSnapshot)
         If fields Is Nothing OrElse String.IsNullOrWhiteSpace(fields.Callsign) Then Return
+        ' A run whose time is up logs nothing more.
+        If _sessionDeadlineUtc <> DateTime.MinValue AndAlso DateTime.UtcNow >= _sessionDeadlineUtc Then Return
         If IsQsoStyleSession Then
             LogQsoStyleQso(fields)
             Return

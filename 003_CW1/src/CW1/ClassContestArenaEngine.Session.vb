@@ -107,6 +107,7 @@ Partial Public Class ClassContestArenaEngine
             Task.Run(Function() FollowSunAsync(cfg, ct), ct)
         End If
         StartQsoPartners(cfg)
+        StartRunWatch()
         Post(Sub() RaiseEvent SessionStateChanged())
     End Sub
 

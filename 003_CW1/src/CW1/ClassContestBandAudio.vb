@@ -106,17 +106,14 @@ Public Class ClassContestBandAudio
         Return Math.Abs(offsetHz + ritHz) <= RenderableHz
     End Function
 
-    ''' <summary>Waits until a voice on hz sounds in the receiver; the ms of its over still to come, or
-    ''' -1 when none came within timeoutMs (or less than 300 ms of it was left).</summary>
+    ''' <summary>Waits until a station on hz comes within the receiver's pre-render margin (by the
+    ''' VFO or the RIT): the ms that passed meanwhile, the point of its over it joins at, or -1 when
+    ''' it did not come within timeoutMs.</summary>
     Public Async Function WaitForReceiverAsync(hz As Long, timeoutMs As Integer) As Task(Of Integer)
         Dim watch = Stopwatch.StartNew()
         Do
-            For Each v In Snapshot()
-                If Math.Abs(v.StationHz - hz) <= ClassContestReceiver.StopbandEdgeHz(RxBandwidthHz) Then
-                    Dim left = v.RemainingMs
-                    If left >= 300 Then Return left
-                End If
-            Next
+            Dim offsetHz = CInt(Math.Max(Integer.MinValue, Math.Min(Integer.MaxValue, hz - VfoHz)))
+            If IsRenderableOffset(offsetHz, RitHz, RxBandwidthHz) Then Return CInt(watch.ElapsedMilliseconds)
             If watch.ElapsedMilliseconds >= timeoutMs Then Return -1
             Await Task.Delay(20)
         Loop

@@ -1,0 +1,15 @@
+''' <summary>The DX Arena regression pieces of the engine: bands, callers, pile-ups, scoring,
+''' contests (one Fact a piece, run as <see cref="ArenaRegressionTests"/> runs its own).</summary>
+Partial Public Class ArenaRegressionTests
+
+    <Fact>
+    Public Sub Piece4()
+        RunPiece("4")
+    End Sub
+
+    <Fact>
+    Public Sub Piece12()
+        RunPiece("12")
+    End Sub
+
+End Class
