@@ -12,4 +12,9 @@ Partial Public Class ArenaRegressionTests
         RunPiece("12")
     End Sub
 
+    <Fact>
+    Public Sub Piece15()
+        RunPiece("15")
+    End Sub
+
 End Class

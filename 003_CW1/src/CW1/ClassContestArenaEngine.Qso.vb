@@ -7,8 +7,8 @@ Partial Public Class ClassContestArenaEngine
     Private ReadOnly _sessionLog As New List(Of QsoLogEntry)
     Private ReadOnly _debrief As New ClassArenaDebrief()
     Private _pool As ClassContestCallerPool
-    Private _lastSentHisCall As String
-    Private _deliveredCall As String
+    Private _lastSentHisCall As String = ""
+    Private _deliveredCall As String = ""
     Private _exchangeDelivered As Boolean
     Private _cleanQsos As Integer
     Private _fillsRequested As Integer

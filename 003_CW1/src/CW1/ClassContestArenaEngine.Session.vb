@@ -374,7 +374,9 @@ Partial Public Class ClassContestArenaEngine
                                                overSentNumeric As Boolean) As (QsoUserActionKind, Boolean, Boolean, Boolean)
         Dim words = OverWords(overText)
         Dim myCall = If(_cfg?.MyCall, "").Trim().ToUpperInvariant()
-        Dim cqWithoutCall = action = QsoUserActionKind.Cq AndAlso myCall.Length > 0 AndAlso Not words.Contains(myCall)
+        ' A QRZ? asks who calls: it needs no own call.
+        Dim cqWithoutCall = action = QsoUserActionKind.Cq AndAlso myCall.Length > 0 AndAlso Not words.Contains(myCall) AndAlso
+                            Not words.Any(Function(w) w.TrimEnd("?"c) = "QRZ")
         If action = QsoUserActionKind.Cq AndAlso (words.Contains("TU") OrElse words.Contains("TNX")) Then tuBeforeCq = True
         Dim numeric = overSentNumeric AndAlso _cfg.Contest.UsesNumericExchange
         Return (action, tuBeforeCq, numeric, cqWithoutCall)
@@ -388,7 +390,7 @@ Partial Public Class ClassContestArenaEngine
             .HisCall = If(fields?.Callsign, "").Trim().ToUpperInvariant(),
             .LastLoggedCall = _deliveredLoggedCall,
             .SentRst = If(String.IsNullOrWhiteSpace(fields?.RstSent), "599", fields.RstSent),
-            .ExchangeTemplate = If(String.IsNullOrWhiteSpace(exchangeOverride), If(cfg.Contest?.SentExchangeTemplate, ""), exchangeOverride),
+            .ExchangeTemplate = If(String.IsNullOrWhiteSpace(exchangeOverride), If(cfg.Contest?.SentExchangeTemplate, If(cfg.Style?.ExchangeTemplate, "")), exchangeOverride),
             .SerialNumber = SerialInPlay, .MyZone = cfg.MyZone, .MyItu = cfg.MyItu, .MyNumber = cfg.MyNumber,
             .MyLoc = cfg.MyLocator, .MyState = cfg.MyState, .MyPower = cfg.MyPower, .MyOblast = cfg.MyOblast, .MyDok = cfg.MyDok,
             .CutStyle = If(_cutStyle, New QsoCutNumberStyle())}

@@ -14,6 +14,10 @@ Partial Friend Class ClassContestCallerPool
         Dim created As New List(Of ClassContestCaller)
         SyncLock _lock
             Dim waiting = _callers.Where(Function(c) c.State = ContestCallerState.Waiting).ToList()
+            ' The CQ reopens the pile: who stood by calls again.
+            For Each c In waiting
+                c.Parked = False
+            Next
             Dim want = If(_cfg.SingleCalls, 1, Math.Max(1, Math.Min(_cfg.MaxVoices, 1 + _rnd.Next(Math.Max(1, _cfg.Activity + 1)))))
             If _cfg.SingleCalls AndAlso waiting.Count > 0 Then want = 0
             For i = waiting.Count + 1 To want

@@ -41,7 +41,7 @@ Public Module ClassCwIntentParser
             Dim bare = w.TrimEnd("?"c)
             Dim asks = w.EndsWith("?") OrElse nextWord = "?"
             Select Case True
-                Case w = "CQ" OrElse (w = "TEST" AndAlso cqAt < 0 AndAlso words.Contains(userCall))
+                Case w = "CQ" OrElse bare = "QRZ" OrElse (w = "TEST" AndAlso cqAt < 0 AndAlso words.Contains(userCall))
                     If cqAt < 0 Then cqAt = i
                 Case TuWords.Contains(w) OrElse (w = "R" AndAlso TuWords.Contains(nextWord))
                     If tuAt < 0 Then tuAt = i
