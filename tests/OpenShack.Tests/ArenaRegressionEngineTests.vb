@@ -3,6 +3,11 @@
 Partial Public Class ArenaRegressionTests
 
     <Fact>
+    Public Sub Piece3()
+        RunPiece("3")
+    End Sub
+
+    <Fact>
     Public Sub Piece4()
         RunPiece("4")
     End Sub

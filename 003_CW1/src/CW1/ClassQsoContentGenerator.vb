@@ -358,11 +358,12 @@ Public Class ClassQsoContentGenerator
             If Not p.ZoneLeadingZero Then Return z
             z = "0" & z
         End If
-        Return CutDigits(z, p.CutNumberStyle)
+        Return If(p.PrefersCutNumbers, CutDigits(z, p.CutNumberStyle), z)
     End Function
 
     Private Shared Function SerialText(p As QsoPersona) As String
-        Return CutDigits(Math.Max(1, p.SerialGiven).ToString("000", CultureInfo.InvariantCulture), p.CutNumberStyle)
+        Dim digits = Math.Max(1, p.SerialGiven).ToString("000", CultureInfo.InvariantCulture)
+        Return If(p.PrefersCutNumbers, CutDigits(digits, p.CutNumberStyle), digits)
     End Function
 
     Private Shared Function ContestRst(p As QsoPersona) As String
