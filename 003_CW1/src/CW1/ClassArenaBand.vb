@@ -214,9 +214,11 @@ Public Class ClassArenaBand
         Dim spans As New List(Of (StartMs As Integer, EndMs As Integer))()
         Dim t = 0.0
         Dim pendingGap = 0
-        For Each ch In ClassContestArenaEngine.StripKeyingMarkup(If(text, "")).ToUpperInvariant()
+        ' Keying markup is no sound; each blank is a word gap of its own, as the voices key it.
+        Dim keyed = System.Text.RegularExpressions.Regex.Replace(If(text, ""), "\{[^}]*\}|\[[^\]]*\]", "")
+        For Each ch In keyed.ToUpperInvariant()
             If ch = " "c Then
-                If spans.Count > 0 Then pendingGap = 7
+                If spans.Count > 0 Then pendingGap += 7
                 Continue For
             End If
             Dim code As String = Nothing

@@ -104,9 +104,13 @@ Namespace CW1
             Return New String(c)
         End Function
 
-        ''' <summary>How long an over takes to copy: its Morse length at the speed.</summary>
+        ''' <summary>When the station's over confirms the QSO: the ms into it at which its TU ends,
+        ''' or -1 for an over without a TU.</summary>
         Friend Shared Function ConfirmationMs(text As String, wpm As Integer) As Integer
-            Return ClassArenaBand.MorseDurationMs(text, wpm)
+            Dim words = ClassContestArenaEngine.StripKeyingMarkup(If(text, "")).ToUpperInvariant().Split(" "c)
+            Dim tuAt = Array.IndexOf(words, "TU")
+            If tuAt < 0 Then Return -1
+            Return ClassArenaBand.MorseDurationMs(String.Join(" ", words.Take(tuAt + 1)), wpm)
         End Function
 
         ''' <summary>The length of the user's last over, in ms (0 before the first).</summary>

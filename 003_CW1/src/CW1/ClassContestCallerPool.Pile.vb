@@ -13,6 +13,16 @@ Partial Friend Class ClassContestCallerPool
     Friend Function OnUserCq(fresh As Boolean) As Integer
         Dim created As New List(Of ClassContestCaller)
         SyncLock _lock
+            ' A caller left on another frequency (the user moved) does not hear the CQ: he leaves.
+            Dim vfo = _cfg.Vfo
+            If vfo IsNot Nothing AndAlso Not _cfg.DxSideSplit Then
+                For Each gone In _callers.Where(Function(c) c.State <> ContestCallerState.Active AndAlso c.FrequencyHz > 0 AndAlso
+                                                          Math.Abs(c.FrequencyHz - vfo.RxHz) > 400).ToList()
+                    gone.State = ContestCallerState.Gone
+                    _callers.Remove(gone)
+                    If _standingBy Is gone Then _standingBy = Nothing
+                Next
+            End If
             Dim waiting = _callers.Where(Function(c) c.State = ContestCallerState.Waiting).ToList()
             ' The CQ reopens the pile: who stood by calls again.
             For Each c In waiting
