@@ -13,6 +13,11 @@ Partial Public Class ArenaRegressionTests
     End Sub
 
     <Fact>
+    Public Sub Piece7()
+        RunPiece("7")
+    End Sub
+
+    <Fact>
     Public Sub Piece12()
         RunPiece("12")
     End Sub

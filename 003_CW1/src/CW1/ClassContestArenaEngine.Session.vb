@@ -161,6 +161,9 @@ Partial Public Class ClassContestArenaEngine
             Dim inRange = ClassVhfLocatorService.Stations().Where(
                 Function(st) ClassMaidenhead.DistanceKm(cfg.MyLocator, st.Locator) >= 0 AndAlso
                              ClassMaidenhead.DistanceKm(cfg.MyLocator, st.Locator) <= 1000.0).ToList()
+            ' A station already in the log calls again only as the rare dupe.
+            Dim fresh = inRange.Where(Function(st) Not IsWorkedOnBand(st.Callsign)).ToList()
+            If fresh.Count > 0 AndAlso _rnd.NextDouble() >= DupeCallerShare Then inRange = fresh
             If inRange.Count > 0 Then vhf = inRange(_rnd.Next(inRange.Count))
         End If
         Dim persona = ClassQsoContentGenerator.Instance.CreatePersona(cfg.Wpm, cfg.ToneHz, level, 0.5,
