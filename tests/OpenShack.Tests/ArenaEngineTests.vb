@@ -171,6 +171,40 @@ Public Class ArenaEngineTests
         End Try
     End Function
 
+    ''' <summary>A QSO on the Box: the partner's replies go out as the Box's announcement at his
+    ''' speed, pitched by the Box sidetone's offset from the own tone.</summary>
+    <Fact>
+    Public Async Function BoxQsoPartnerIsTheBoxAnnouncement() As Task
+        Dim style = QsoStyleDefinition.BuiltInStyles().First(Function(s) s.Id = "standard")
+        Dim commands As New List(Of String)
+        Dim router As New SilentRouter() With {.BoxSidetoneHz = 650, .BoxSendCommand = Function(command As String)
+                                                                                         SyncLock commands
+                                                                                             commands.Add(command)
+                                                                                         End SyncLock
+                                                                                         Return Task.CompletedTask
+                                                                                     End Function}
+        Dim engine As New ClassContestArenaEngine(router)
+        engine.StartSession(New ContestArenaSessionConfig With {
+            .Style = style, .MyCall = "DL1AAA", .MyName = "OTTO", .MyQth = "ULM", .Wpm = 45, .ToneHz = 600,
+            .AudioSource = QsoAudioSink.Box, .Mode = ContestArenaMode.SingleCalls, .HeadlessAudio = True,
+            .NoiseEnabled = False, .DurationMinutes = 0})
+        Try
+            Dim announced As String = Nothing
+            For attempt = 1 To 3
+                Await engine.SendFreeTextAsync("CQ CQ DE DL1AAA DL1AAA K")
+                announced = Await WaitFor(Function()
+                                              SyncLock commands
+                                                  Return commands.FirstOrDefault(Function(c) c.StartsWith("ANNOUNCEWPMFREQ:") AndAlso c.Contains("DL1AAA DE "))
+                                              End SyncLock
+                                          End Function, 8000)
+                If announced IsNot Nothing Then Exit For
+            Next
+            Assert.True(announced IsNot Nothing, String.Join(vbLf, commands))
+        Finally
+            engine.StopSession()
+        End Try
+    End Function
+
     ''' <summary>The call of the first station that answered the CQ.</summary>
     Private Shared Function QsoCaller(heard As List(Of String)) As String
         SyncLock heard

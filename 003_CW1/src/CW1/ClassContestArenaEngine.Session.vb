@@ -89,9 +89,7 @@ Partial Public Class ClassContestArenaEngine
             _band = Nothing
         End If
 
-        _pool = New ClassContestCallerPool(BuildPoolConfig(cfg), _bandAudio, ct, AddressOf CreateCallerPersona,
-                                           AddressOf PostNote, AddressOf LogLine, AddressOf PostStationText,
-                                           Sub() LogLine("··", "FILL ASKED"), Sub() LogLine("··", "CALLER GAVE UP"))
+        _pool = CreateSessionPool(cfg)
         _bandAudio.StartNoise(cfg.NoiseHeavy, cfg.Volume, cfg.QrmEnabled, cfg.NoiseEnabled,
                               cfg.QsbEnabled, cfg.FlutterEnabled, True)
         _IsRunning = True
@@ -111,6 +109,13 @@ Partial Public Class ClassContestArenaEngine
         Post(Sub() RaiseEvent SessionStateChanged())
     End Sub
 
+    ''' <summary>The session's caller pool, on the session's band audio and token.</summary>
+    Friend Function CreateSessionPool(cfg As ContestArenaSessionConfig) As ClassContestCallerPool
+        Return New ClassContestCallerPool(BuildPoolConfig(cfg), _bandAudio, _sessionCts.Token, AddressOf CreateCallerPersona,
+                                          AddressOf PostNote, AddressOf LogLine, AddressOf PostStationText,
+                                          Sub() LogLine("··", "FILL ASKED"), Sub() LogLine("··", "CALLER GAVE UP"))
+    End Function
+
     ''' <summary>The caller pool's rules for this session.</summary>
     Private Function BuildPoolConfig(cfg As ContestArenaSessionConfig) As ContestPoolConfig
         Return New ContestPoolConfig With {
@@ -123,6 +128,8 @@ Partial Public Class ClassContestArenaEngine
             .DxSideSplit = cfg.Contest IsNot Nothing AndAlso cfg.Contest.SplitDxSide,
             .SplitPileSize = SplitPileSizeFor(cfg.Activity, cfg.BandPlanEntry),
             .IsWorked = Function(c) IsWorkedOnBand(c), .QsoNotConfirmed = AddressOf MarkNotInPartnerLog,
+            .PartnerVoice = If(PartnerVoiceViaRouter OrElse (cfg.IsQsoStyle AndAlso _router.Sink = QsoAudioSink.Box),
+                               Function(c As ClassContestCaller, text As String) _router.PlayPartnerAsync(text, c.Persona), Nothing),
             .CreateBystander = Function() CreateCallerPersona()}
     End Function
 
