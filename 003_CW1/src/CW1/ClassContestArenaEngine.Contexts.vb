@@ -78,7 +78,7 @@ Partial Public Class ClassContestArenaEngine
             If MeterLevels.TryGetValue(meters, level) Then Return level
             Dim c = Engine._conditions
             Dim seg = ClassArenaBandPlan.ByMeters(meters)
-            level = If(c Is Nothing OrElse seg Is Nothing, 1.0, Math.Max(0.0, Math.Min(1.0, c.BandStats(seg).Activity)))
+            level = If(c Is Nothing OrElse seg Is Nothing, 1.0, ClassArenaBandConditions.FillFor(c.BandStats(seg).Activity))
             MeterLevels(meters) = level
             Return level
         End Function
