@@ -400,7 +400,7 @@ Partial Public Class ClassContestArenaEngine
             .HisCall = If(fields?.Callsign, "").Trim().ToUpperInvariant(),
             .LastLoggedCall = _deliveredLoggedCall,
             .SentRst = If(String.IsNullOrWhiteSpace(fields?.RstSent), "599", fields.RstSent),
-            .ExchangeTemplate = If(String.IsNullOrWhiteSpace(exchangeOverride), If(cfg.Contest?.SentExchangeTemplate, If(cfg.Style?.ExchangeTemplate, "")), exchangeOverride),
+            .ExchangeTemplate = If(String.IsNullOrWhiteSpace(exchangeOverride), If(IsQsoStyleSession, EffectiveExchangeTemplate(), If(cfg.Contest?.SentExchangeTemplate, "")), exchangeOverride),
             .SerialNumber = SerialInPlay, .MyZone = cfg.MyZone, .MyItu = cfg.MyItu, .MyNumber = cfg.MyNumber,
             .MyLoc = cfg.MyLocator, .MyState = cfg.MyState, .MyPower = cfg.MyPower, .MyOblast = cfg.MyOblast, .MyDok = cfg.MyDok,
             .CutStyle = If(_cutStyle, New QsoCutNumberStyle())}
