@@ -18,7 +18,7 @@ Partial Public Class FormContestArena
     Private ReadOnly _contactReconciler As New ClassArenaContactReconciler()
     Private _n1mmLogFromBroadcast As Boolean
 
-    Private Sub ChkN1MMBridge_CheckedChanged(sender As Object, e As EventArgs) Handles ChkN1MMBridge.CheckedChanged
+    Private Sub ChkN1MMBridge_CheckedChanged(sender As Object, e As EventArgs)
         If ClassDesignerHelper.IsInDesignerHost() Then Return
         If Not ChkN1MMBridge.Checked Then
             StopBridgeLink()
@@ -104,6 +104,14 @@ Partial Public Class FormContestArena
     Private Sub OnN1mmContact(contact As N1mmContact)
         If contact Is Nothing OrElse Not _n1mmLogFromBroadcast Then Return
         LoggerLink_ContactApplied(contact, _contactReconciler.Apply(contact, _engine, SelectedStyle().Id))
+    End Sub
+
+    ' A QSO edited or removed (by N1MM+ or a logger) changes or leaves its row in the log grid.
+    Private Sub Engine_QsoLogEntryChanged(entry As QsoLogEntry, index As Integer)
+        PostToUi(Sub()
+                     If index < 0 OrElse index >= DgvLog.Rows.Count Then Return
+                     If entry Is Nothing Then DgvLog.Rows.RemoveAt(index) Else FormatLogRow(DgvLog.Rows(index), entry)
+                 End Sub)
     End Sub
 
     ' Only DX Arena's own transmitter reaches N1MM+; a station sending does not.
