@@ -171,6 +171,25 @@ Public Class ArenaEngineTests
         End Try
     End Function
 
+    ''' <summary>ARRL DX scores from the user's side: a W/VE station's QSO with a DX station is a
+    ''' multiplier of its country; the DX user's multipliers are the states he hears.</summary>
+    <Fact>
+    Public Sub ArrlDxScoresFromTheUsersSide()
+        Dim contest = ClassContestDefinition.BuiltIns().Single(Function(c) c.Id = "arrldx")
+        For Each side In {("K1ZZ", "DL1ABC", "100"), ("DL1AAA", "K1ZZ", "MA")}
+            Dim engine As New ClassContestArenaEngine(New SilentRouter())
+            engine.StartSession(New ContestArenaSessionConfig With {
+                .Contest = contest, .Style = QsoStyleDefinition.FromContest(contest), .MyCall = side.Item1, .Wpm = 28,
+                .Mode = ContestArenaMode.SingleCalls, .HeadlessAudio = True, .NoiseEnabled = False, .DurationMinutes = 0})
+            Try
+                engine.LogManually(New QsoEntryFieldsSnapshot With {.Callsign = side.Item2, .RstRcvd = "599", .OpName = side.Item3})
+                Assert.Equal(1, engine.Multipliers)
+            Finally
+                engine.StopSession()
+            End Try
+        Next
+    End Sub
+
     ''' <summary>A QSO on the Box: the partner's replies go out as the Box's announcement at his
     ''' speed, pitched by the Box sidetone's offset from the own tone.</summary>
     <Fact>

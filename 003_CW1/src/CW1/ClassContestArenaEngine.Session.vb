@@ -47,7 +47,9 @@ Partial Public Class ClassContestArenaEngine
         _serial = 1
         _sessionStartUtc = DateTime.UtcNow
         _sessionDeadlineUtc = If(cfg.DurationMinutes > 0, _sessionStartUtc.AddMinutes(cfg.DurationMinutes), DateTime.MinValue)
-        _scorer = If(cfg.Contest IsNot Nothing, New ClassContestScorer(cfg.Contest, _sessionStartUtc), Nothing)
+        _scorer = If(cfg.Contest IsNot Nothing, New ClassContestScorer(cfg.Contest, _sessionStartUtc) With {
+            .MyCall = cfg.MyCall.ToUpperInvariant(), .ArrlDxUserIsWve = cfg.ArrlDxUserIsWve}, Nothing)
+        _arrlUserIsWve = cfg.ArrlDxUserIsWve
         _rdxcUserIsRussian = cfg.RdxcUserIsRussian
         _dokUserIsGerman = cfg.DokUserIsGerman
         _myCallDelivered = False
@@ -264,6 +266,8 @@ Partial Public Class ClassContestArenaEngine
         Dim st As New ClassArenaBandStation(persona, newOp(), hz) With {
             .OpFactory = newOp, .Amplitude = MemberBaseAmplitude(persona, cfg), .StationDb = MemberStationDb(persona, cfg),
             .LeaveAfterCqs = StationPolicy.LeaveAfterCqs}
+        ' ARRL DX: a runner works only the other side (W/VE the DX, the DX W/VE).
+        If IsArrlDx Then st.WorksUser = ClassArrlDxService.IsWveCall(persona.Callsign) <> _arrlUserIsWve
         Dim fading = FadingRolls(persona)
         If cfg.QsbEnabled Then st.QsbPercent = 100 * fading.Item2 * If(cfg.QsbHeavy, 0.8, 0.4)
         If cfg.FlutterEnabled Then st.FlutterPercent = 100 * fading.Item1 * If(cfg.FlutterHeavy, 0.6, 0.25)
