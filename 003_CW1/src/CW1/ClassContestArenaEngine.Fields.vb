@@ -19,7 +19,12 @@ Partial Public Class ClassContestArenaEngine
     Private _ownTxPumpRunning As Boolean
     Private _ownTxApplied As Boolean
     Private ReadOnly _ownTxStateLock As New Object()
-    Private _userBusy As Boolean
+    ''' <summary>The user keys or transmits now (the watches hold their ticks meanwhile).</summary>
+    Private ReadOnly Property _userBusy As Boolean
+        Get
+            Return QsoUserBusy
+        End Get
+    End Property
     Private _userInput As String = ""
     Private _liveEditedCall As String
     Private _myCallDelivered As Boolean
