@@ -29,6 +29,31 @@ Public Class RemoteStationTests
     End Sub
 
     <Fact>
+    Public Sub TestRemoteConnectLayoutPasses()
+        OnUiThreadKeepingContext(AddressOf TestRemoteConnectLayout.RunTests)
+    End Sub
+
+    <Fact>
+    Public Sub TestSerialKeyingLayoutPasses()
+        OnUiThreadKeepingContext(AddressOf TestSerialKeyingLayout.RunTests)
+    End Sub
+
+    <Fact>
+    Public Sub TestAudioCardLayoutPasses()
+        OnUiThreadKeepingContext(AddressOf TestAudioCardLayout.RunTests)
+    End Sub
+
+    <Fact>
+    Public Sub TestBoxQuickSettingsPasses()
+        OnUiThreadKeepingContext(AddressOf TestBoxQuickSettings.RunTests)
+    End Sub
+
+    <Fact>
+    Public Sub TestCwKeyingRxMutePasses()
+        OnUiThreadKeepingContext(AddressOf TestCwKeyingRxMute.RunTests)
+    End Sub
+
+    <Fact>
     Public Sub TestPresenceMonitorRefreshPasses()
         SelfTestReport.AssertPassed(TestPresenceMonitorRefresh.RunTests())
     End Sub
@@ -115,6 +140,113 @@ Public Class RemoteStationTests
     End Sub
 
     Private Sub OperatorReadsAndTunesTheHostRigOnUiThread()
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+        Dim rig = Process.Start(New ProcessStartInfo("rigctld", "-m 1 -T 127.0.0.1 -t " & port) With {.UseShellExecute = False})
+        Try
+            WithHostAndOperator(port,
+                Sub(host, client, logs)
+                    Assert.True(Pump(Function() FormRemoteConnect.GetCurrentVfoHz() > 0, 15000),
+                                "The operator never read the rig's frequency." & vbLf & logs())
+                    Assert.True(FormRemoteConnect.TryQSY(7025000), "QSY refused.")
+                    Assert.True(Pump(Function() FormRemoteConnect.GetCurrentVfoHz() = 7025000, 5000),
+                                $"After the QSY the rig reads {FormRemoteConnect.GetCurrentVfoHz()} Hz.")
+                End Sub)
+        Finally
+            Try
+                rig.Kill()
+            Catch
+            End Try
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' CW text from the operator's Box goes through both Remote Station windows to the station's
+    ''' virtual Box, which keys it.
+    ''' </summary>
+    <Fact>
+    Public Sub OperatorBoxTextIsKeyedByTheHostBox()
+        SelfTestReport.OnOwnUiThread(
+            Sub()
+                Using stationBox As New ClassSimBox(Function() 25, Nothing)
+                    Dim operatorBox As New OperatorBoxFixture()
+                    WithHostAndOperator(0,
+                        Sub(host, client, logs)
+                            Assert.True(host.StartBoxRelay(stationBox, "virtual Box") AndAlso client.StartBoxRelay(operatorBox, "operator Box"))
+                            Assert.True(Pump(Function()
+                                                 operatorBox.Emit("SENDWPM:25:CQ TEST" & vbLf)
+                                                 Return Pump(Function() stationBox.TextsKeyed > 0, 300)
+                                             End Function, 20000),
+                                        "The station's Box keyed no text." & vbLf & logs())
+                        End Sub)
+                End Using
+            End Sub)
+    End Sub
+
+    ''' <summary>The station's receive audio (CW keyed at 20 WPM) reaches the operator's Audio Decoder in remote audio mode, which reads it.</summary>
+    <Fact>
+    Public Sub StationAudioIsDecodedByTheOperatorsAudioDecoder()
+        SelfTestReport.OnOwnUiThread(
+            Sub()
+                WithHostAndOperator(0,
+                    Sub(host, client, logs)
+                        Dim sessionOf = Function(f As FormRemoteConnect) CType(GetType(FormRemoteConnect).GetField("_session", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), ClassRemoteWebRtcSession)
+                        Dim decoder As New FormAudioDecoder()
+                        Try
+                            decoder.Show()
+                            Assert.True(Pump(Function() sessionOf(client)?.IsOneToOneEstablished, 20000), "No session." & vbLf & logs())
+                            Assert.True(Pump(Function() decoder.cbRemoteAudio.Visible, 3000), "The decoder offers no remote audio.")
+                            decoder.cbRemoteAudio.Checked = True
+                            Pump(Function() False, 1200)
+                            ' 60 ms units of a 600 Hz tone: TEST TEST, then a second of silence.
+                            Dim keyed As New List(Of Boolean)
+                            For Each c In "- . ... -   - . ... -"
+                                Select Case c
+                                    Case "-"c : keyed.AddRange({True, True, True, False})
+                                    Case "."c : keyed.AddRange({True, False})
+                                    Case Else : keyed.AddRange({False, False})
+                                End Select
+                            Next
+                            keyed.AddRange(Enumerable.Repeat(False, 17))
+                            Dim samples = keyed.SelectMany(Function(k) Enumerable.Repeat(k, 2880)).ToArray()
+                            Dim hostSession = sessionOf(host)
+                            For start = 0 To samples.Length - 960 Step 960
+                                Dim frame(1919) As Byte
+                                For i = 0 To 959
+                                    Dim n = start + i
+                                    Dim v = If(samples(n), CShort(9000 * Math.Sin(2 * Math.PI * 600 * n / 48000)), 0S)
+                                    frame(2 * i) = CByte(v And &HFF) : frame(2 * i + 1) = CByte((v >> 8) And &HFF)
+                                Next
+                                hostSession.SendAudioFrame(frame, 48000, 1)
+                                Pump(Function() False, 20)
+                            Next
+                            Assert.True(Pump(Function() decoder.txtDecoded.Text.Contains("TEST"), 8000), "Decoded: '" & decoder.txtDecoded.Text & "'")
+                        Finally
+                            decoder.Close()
+                        End Try
+                    End Sub)
+            End Sub)
+    End Sub
+
+    ''' <summary>The operator's Box on the desk: what it sends goes up the relay.</summary>
+    Private NotInheritable Class OperatorBoxFixture
+        Implements IRenredexLocalInterface
+        Public Event DataReceived(data As Byte()) Implements IRenredexLocalInterface.DataReceived
+        Public Sub Write(data As Byte()) Implements IRenredexLocalInterface.Write
+        End Sub
+        Public Sub Emit(line As String)
+            RaiseEvent DataReceived(Encoding.ASCII.GetBytes(line))
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' A host and an operator Remote Station window connected over the backend stand-in; the
+    ''' host's rigctld port as the host simulator's profile gives it. The body gets both windows
+    ''' and their logs.
+    ''' </summary>
+    Private Shared Sub WithHostAndOperator(rigctldPort As Integer, body As Action(Of FormRemoteConnect, FormRemoteConnect, Func(Of String)))
         Dim server As New OpenShackBackend.BackendServer(0)
         server.Start()
         Dim profilePath = ClassBackendProfileProvider.GetUserOverrideProfilePath()
@@ -126,18 +258,12 @@ Public Class RemoteStationTests
         File.WriteAllText(profilePath, "{""SupabaseUrl"":""http://127.0.0.1:" & server.Port & """,""SupabaseAnonKey"":""anon""}")
         ClassGeneralSettingsStore.UseCustomServers = True
         ClassBackendProfileProvider.InvalidateCache()
-        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
-        probe.Stop()
-        Dim rig = Process.Start(New ProcessStartInfo("rigctld", "-m 1 -T 127.0.0.1 -t " & port) With {.UseShellExecute = False})
         Dim host As New FormRemoteConnect()
         Dim client As New FormRemoteConnect()
         Try
             Pump(Function() False, 700)
-            ' The host's rigctld port, as the host simulator's profile gives it.
             GetType(FormRemoteConnect).GetField("_simulatorProfile", BindingFlags.NonPublic Or BindingFlags.Instance).
-                SetValue(host, New SimulatorHostProfile With {.RigctldPort = port})
+                SetValue(host, New SimulatorHostProfile With {.RigctldPort = rigctldPort})
             host.Show()
             host.cmbInstanceRole.SelectedItem = "Host"
             host.txtStationId.Text = "TEST1" : host.txtSecret.Text = "secret123"
@@ -147,25 +273,30 @@ Public Class RemoteStationTests
             client.txtStationId.Text = "TEST1" : client.txtSecret.Text = "secret123"
             client.btnConnect.PerformClick()
             Dim logOf = Function(f As FormRemoteConnect) CType(GetType(FormRemoteConnect).GetField("txtLog", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), TextBox).Text
-            Assert.True(Pump(Function() FormRemoteConnect.GetCurrentVfoHz() > 0, 15000),
-                        "The operator never read the rig's frequency." & vbLf & "Operator:" & vbLf & logOf(client) & vbLf & "Host:" & vbLf & logOf(host))
-            Assert.True(FormRemoteConnect.TryQSY(7025000), "QSY refused.")
-            Assert.True(Pump(Function() FormRemoteConnect.GetCurrentVfoHz() = 7025000, 5000),
-                        $"After the QSY the rig reads {FormRemoteConnect.GetCurrentVfoHz()} Hz.")
+            body(host, client, Function() "Operator:" & vbLf & logOf(client) & vbLf & "Host:" & vbLf & logOf(host))
         Finally
             client.Close()
             host.Close()
             Pump(Function() False, 300)
-            Try
-                rig.Kill()
-            Catch
-            End Try
             server.Stop()
             ClassGeneralSettingsStore.UseCustomServers = savedCustom
             If savedProfile Is Nothing Then File.Delete(profilePath) Else File.WriteAllText(profilePath, savedProfile)
             If savedStations Is Nothing Then File.Delete(stationsPath) Else File.WriteAllText(stationsPath, savedStations)
             ClassBackendProfileProvider.InvalidateCache()
         End Try
+    End Sub
+
+    ''' <summary>Runs a window self-test on the GUI thread; the module clears the thread's synchronization context, which is given back after it.</summary>
+    Private Shared Sub OnUiThreadKeepingContext(run As Func(Of String))
+        SelfTestReport.OnOwnUiThread(
+            Sub()
+                Dim context = SynchronizationContext.Current
+                Try
+                    SelfTestReport.AssertPassed(run())
+                Finally
+                    SynchronizationContext.SetSynchronizationContext(context)
+                End Try
+            End Sub)
     End Sub
 
     ''' <summary>Runs the window messages until the condition holds or the time is up; True when it held.</summary>
