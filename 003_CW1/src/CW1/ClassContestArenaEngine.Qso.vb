@@ -440,9 +440,9 @@ Partial Public Class ClassContestArenaEngine
             (Not exchangeSentTill OrElse Not ReceivedReportEmpty(fields))
         ' In run mode the sent-flags below count only while this is true. Editing the entry call
         ' away from the call last sent closes them and the ESM sequence starts over. S&P never
-        ' closes them.
+        ' closes them; nor does a partner, working or done and not yet logged, when no call was keyed.
         Dim callsOpen As Boolean = Not EffectiveRunMode OrElse callSentTill OrElse
-            esmExchSent OrElse (QsoHasActivePartner AndAlso _lastSentHisCall.Length = 0)
+            esmExchSent OrElse ((QsoHasActivePartner OrElse _completedOp IsNot Nothing) AndAlso _lastSentHisCall.Length = 0)
         Dim partner = PartnerOp()
         Dim fillAsk As Boolean = partner IsNot Nothing AndAlso partner.State = QsoOperatorState.WaitingFillResend
         ' The partner has sent its info and is the op already logged, so it is waiting for the

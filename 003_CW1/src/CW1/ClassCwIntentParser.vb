@@ -10,9 +10,10 @@ Namespace CW1
 Public Module ClassCwIntentParser
 
     Private ReadOnly QueryWords As String() = {"RST", "NAME", "QTH", "REF", "NR", "ZONE", "LOC", "WWL", "DOK", "PWR"}
-    Private ReadOnly TuWords As String() = {"TU", "TNX", "TKS", "73", "QSL", "EE"}
+    ' TUEE and 73TU: the sign-off keyed without a word gap.
+    Private ReadOnly TuWords As String() = {"TU", "TNX", "TKS", "73", "QSL", "EE", "TUEE", "73TU"}
     Private ReadOnly Keywords As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
-        "CQ", "TEST", "DE", "K", "KN", "BK", "R", "RR", "TU", "TNX", "TKS", "73", "QSL", "AGN", "RPT", "PSE",
+        "CQ", "TEST", "DE", "K", "KN", "BK", "R", "RR", "TU", "TNX", "TKS", "73", "QSL", "TUEE", "73TU", "AGN", "RPT", "PSE",
         "QRL", "QSY", "QRS", "QRQ", "HW", "B4", "UR", "RST", "NAME", "QTH", "OP", "NR", "LOC", "ZONE", "REF",
         "DOK", "PWR", "WWL", "CALL", "CL", "ES", "IS", "HR", "CFM", "?", "EE", "SRI", "QRZ"}
 

@@ -256,7 +256,7 @@ Public Class ClassQsoAudioRouter
 
     ''' <summary>Plays the partner's text at its speed and pitch; on the Box as its announcement,
     ''' moved by the Box sidetone's offset from the own tone. False when aborted.</summary>
-    Public Async Function PlayPartnerAsync(text As String, partner As QsoPersona) As Task(Of Boolean)
+    Public Overridable Async Function PlayPartnerAsync(text As String, partner As QsoPersona) As Task(Of Boolean)
         If String.IsNullOrWhiteSpace(text) Then Return True
         Dim wpm = If(partner IsNot Nothing, partner.Wpm, OwnWpm)
         Dim tone = If(partner IsNot Nothing, partner.ToneHz, OwnToneHz)

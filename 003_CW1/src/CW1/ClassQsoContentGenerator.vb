@@ -600,9 +600,9 @@ Public Class ClassQsoContentGenerator
         Return Clean($"{userCall} QRL SRI")
     End Function
 
-    ''' <summary>The German sign-off dit: a single E after the partner's TU.</summary>
+    ''' <summary>The closing dits: mostly TU EE, now and then the bare EE.</summary>
     Public Function BuildDitFinal() As String
-        Return "E E"
+        Return If(Roll() < 0.75, "TU EE", "EE")
     End Function
 
 #End Region

@@ -19,6 +19,7 @@ Public Class ClassQsoSimOperator
     Private _recoveryTicks As Integer
     Private _stateBeforeGone As QsoOperatorState = QsoOperatorState.Idle
     Private _infoSent As Boolean
+    Private _qrmFillSent As Boolean
     Private _snapshot As Snapshot
     Private ReadOnly _isCaller As Boolean
 
@@ -33,6 +34,7 @@ Public Class ClassQsoSimOperator
         Public RevealedQth As Boolean
         Public LastFillElement As String
         Public InfoSent As Boolean
+        Public QrmFillSent As Boolean
     End Structure
 
     Public ReadOnly Property Persona As QsoPersona
@@ -175,6 +177,9 @@ Public Class ClassQsoSimOperator
         Dim r As New QsoOperatorReaction()
         If State = QsoOperatorState.Done OrElse State = QsoOperatorState.Gone Then Return r
 
+        ' HW? at the end of an over that carries the report hands that over back; it asks nothing.
+        If action = QsoUserActionKind.HowCopy AndAlso Not String.IsNullOrWhiteSpace(heardUserRst) Then action = QsoUserActionKind.ExchangeOnly
+
         If action = QsoUserActionKind.B4 Then
             State = QsoOperatorState.Gone
             Return r
@@ -294,6 +299,22 @@ Public Class ClassQsoSimOperator
             End If
         End If
 
+        ' A station that breaks off under QRM asks once through the QRM, then gives up with a goodbye.
+        If delivered AndAlso Persona.AbortsUnderQrm AndAlso Not IsContest Then
+            If Not _qrmFillSent Then
+                _qrmFillSent = True
+                r.ResponseText = Respond(Clean($"{UserCall} DE {Persona.Callsign} QRM QRM {If(Persona.SpeaksGerman, "BTE", "PSE")} AGN ? K"))
+                r.IsFillRequest = True
+                _LastFillElement = "RST"
+                State = QsoOperatorState.WaitingFillResend
+            Else
+                r.ResponseText = Respond(Clean($"{UserCall} DE {Persona.Callsign} SRI QRM NIL CPI {If(StyleId = "sota", "44", "73")} SK"))
+                r.AbortedByStation = True
+                State = QsoOperatorState.Gone
+            End If
+            Return r
+        End If
+
         If (delivered OrElse action = QsoUserActionKind.HisCallOnly) AndAlso missing.Length > 0 Then
             r.ResponseText = Respond(FillRequest(missing))
             r.IsFillRequest = True
@@ -345,6 +366,17 @@ Public Class ClassQsoSimOperator
         End If
 
         If delivered OrElse action = QsoUserActionKind.HisCallOnly Then
+            If HasSentExchange AndAlso IsNameStyle AndAlso State = QsoOperatorState.SentExchange Then
+                ' The operator's reply round: the station answers with a round of its own that
+                ' hands the mic back (its station and weather first, then an acknowledgement),
+                ' and keeps the QSO open for the operator's 73.
+                r.ResponseText = Respond(If(_infoSent,
+                    Clean($"{UserCall} DE {Persona.Callsign} R R FB {If(heardUserName, "")} {Persona.HwPhrase} {UserCall} DE {Persona.Callsign} KN"),
+                    _gen.BuildInfoOver(Persona, UserCall, If(heardUserName, ""), "")))
+                _infoSent = True
+                State = QsoOperatorState.SentInfo
+                Return r
+            End If
             If HasSentExchange Then
                 ' The exchange again after a fill: the station confirms and waits for TU.
                 r.ResponseText = Respond(If(IsContest, "R", $"R R {Persona.ThanksWord} {UserCall} DE {Persona.Callsign} K"))
@@ -376,13 +408,21 @@ Public Class ClassQsoSimOperator
 
     ''' <summary>The station's answer to a query after its final: the asked element, else its last over.</summary>
     Public Function CourtesyReply(action As QsoUserActionKind, queryElement As String) As String
+        ' Each answer ends with the goodbye again: the QSO is over.
+        Dim bye = _gen.TuBlock(True, False, StyleId)
         Dim asked = QueryElements(queryElement)
-        If asked.Count > 0 Then Return Respond(TargetedRepeat(asked))
+        If asked.Count > 0 Then
+            Dim part = TargetedRepeat(asked)
+            If part.EndsWith(" BK") Then part = part.Substring(0, part.Length - 3)
+            Return Respond(If(IsContest, part, Clean($"{part} {bye}")))
+        End If
         Select Case action
             Case QsoUserActionKind.Agn, QsoUserActionKind.QuestionMark, QsoUserActionKind.NrQuery, QsoUserActionKind.HowCopy
-                Return If(_lastText.Length > 0, _lastText, "")
+                ' A bare query after the final asks for the report.
+                If IsContest Then Return If(_lastText.Length > 0, _lastText, "")
+                Return Respond(_gen.ReportExchange(Persona, StyleId))
             Case QsoUserActionKind.CallQuery
-                Return Persona.Callsign
+                Return If(IsContest, Persona.Callsign, Respond($"DE {Persona.Callsign} {Persona.Callsign} {bye}"))
         End Select
         Return ""
     End Function
@@ -530,7 +570,7 @@ Public Class ClassQsoSimOperator
     Private Function TakeSnapshot() As Snapshot
         Return New Snapshot With {.LastText = _lastText, .TargetedFill = _targetedFill, .HasSentExchange = _HasSentExchange,
             .HasHeardUserReport = _HasHeardUserReport, .HasHeardUserExchange = _HasHeardUserExchange,
-            .RevealedName = _RevealedName, .RevealedQth = _RevealedQth, .LastFillElement = _LastFillElement, .InfoSent = _infoSent}
+            .RevealedName = _RevealedName, .RevealedQth = _RevealedQth, .LastFillElement = _LastFillElement, .InfoSent = _infoSent, .QrmFillSent = _qrmFillSent}
     End Function
 
     Private Sub RestoreSnapshot(s As Snapshot)
@@ -538,7 +578,7 @@ Public Class ClassQsoSimOperator
         _lastText = s.LastText : _targetedFill = s.TargetedFill : _HasSentExchange = s.HasSentExchange
         _HasHeardUserReport = s.HasHeardUserReport : _HasHeardUserExchange = s.HasHeardUserExchange
         _RevealedName = s.RevealedName : _RevealedQth = s.RevealedQth : _LastFillElement = s.LastFillElement
-        _infoSent = s.InfoSent
+        _infoSent = s.InfoSent : _qrmFillSent = s.QrmFillSent
     End Sub
 
 #End Region

@@ -2,6 +2,8 @@ Namespace CW1
 
 ''' <summary>Where a simulated operator stands in its QSO.</summary>
 Public Enum QsoOperatorState
+    ' 0: the station waits in silence for the operator's over (after a bare call).
+    ListeningToUser
     Idle
     Cqing
     AnsweredCq
@@ -10,7 +12,6 @@ Public Enum QsoOperatorState
     SentInfo
     Waiting
     WaitingFillResend
-    ListeningToUser
     Pot
     Done
     Gone

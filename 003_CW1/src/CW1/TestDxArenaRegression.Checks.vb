@@ -89,6 +89,11 @@ Partial Module TestDxArenaRegression
         SeedEngine(engine, New ContestArenaSessionConfig With {
             .Style = style, .QsoMode = mode, .Level = level,
             .MyCall = myCall, .MyName = myName, .MyQth = myQth})
+        If TypeOf router Is FarewellRouter Then
+            ' The partner's replies go to the router, which records them.
+            engine.PartnerVoiceViaRouter = True
+            SetField(engine, "_pool", engine.CreateSessionPool(GetField(Of ContestArenaSessionConfig)(engine, "_cfg")))
+        End If
         Return engine
     End Function
 
