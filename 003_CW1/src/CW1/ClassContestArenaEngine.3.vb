@@ -135,7 +135,7 @@ Partial Public Class ClassContestArenaEngine
                 m.PendingTx.SentCall = If(_liveEditedCall, m.PendingTx.Fields.Callsign)
                 pump.Add(m.PendingTx)
                 ' Outside run mode, a completed my-call send marks the call as delivered.
-                If Not EffectiveRunMode AndAlso m.PendingTx.Action = QsoUserActionKind.MyCall Then _myCallDelivered = True
+                If Not EffectiveRunMode AndAlso m.PendingTx.Action = QsoUserActionKind.MyCall Then _myCallDelivered = True : _HisCallSent = True
             End If
 
             _lastOwnTxUtc = Date.UtcNow

@@ -75,7 +75,7 @@ Partial Public Class ClassContestArenaEngine
                 ' mode.
                 If Not EffectiveRunMode Then
                     OpenSearchPounceAttempt()
-                    _myCallDelivered = True
+                    _myCallDelivered = True : _HisCallSent = True
                 End If
             Case QsoUserActionKind.HisCallOnly
                 If Not EffectiveRunMode AndAlso intent.OwnCallText.Length > 0 Then

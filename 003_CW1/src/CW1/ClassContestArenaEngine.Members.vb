@@ -51,6 +51,8 @@ Partial Public Class ClassContestArenaEngine
         If String.IsNullOrWhiteSpace(text) Then Return
         Dim line = If(String.IsNullOrEmpty(callsign), text, callsign & ": " & text)
         Post(Sub() RaiseEvent ConversationAppend(QsoConversationKind.Note, line))
+        ' A QSO partner's over also goes out bare, as the hidden copy the window does not show.
+        If String.IsNullOrEmpty(callsign) Then Post(Sub() RaiseEvent ConversationAppend(QsoConversationKind.Hidden, text))
     End Sub
 
     ''' <summary>A line of the run log: time, a short tag and the text.</summary>
@@ -567,9 +569,10 @@ Partial Public Class ClassContestArenaEngine
         ResetInterruptedTxProgress()
     End Sub
 
-    ''' <summary>Rolls back the marks of a transmission that did not go out whole.</summary>
+    ''' <summary>Rolls back the marks of a transmission that did not go out whole; in S&amp;P my call,
+    ''' once delivered, stays sent.</summary>
     Private Sub ResetInterruptedTxProgress()
-        HisCallSent = False
+        HisCallSent = Not EffectiveRunMode AndAlso _myCallDelivered
         ExchSent = False
         TuSent = False
     End Sub

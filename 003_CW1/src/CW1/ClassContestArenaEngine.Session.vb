@@ -619,13 +619,9 @@ Partial Public Class ClassContestArenaEngine
     End Function
 
     ''' <summary>One QSO with a CQing operator on the search-and-pounce side (no VFO).</summary>
-    Private Async Function DriveQsoLoop(ct As CancellationToken) As Task
-        If ct.IsCancellationRequested OrElse Not IsRunning OrElse _cfg Is Nothing Then Return
-        Dim persona = CreateQsoPersona(True)
-        Dim op As New ClassQsoSimOperator(ClassQsoContentGenerator.Instance, persona, _cfg.Style.Id, _cfg.MyCall, QsoOperatorState.Cqing, Nothing, True)
-        Dim caller = PutPartner(op)
-        StartSpStation(caller, ct)
-        Await Task.CompletedTask
+    Private Function DriveQsoLoop(ct As CancellationToken) As Task
+        If ct.IsCancellationRequested OrElse Not IsRunning OrElse _cfg Is Nothing Then Return Task.CompletedTask
+        Return New CqingSpawnContext With {.SpDelayMs = 0, .SpCancelToken = ct, .SpEngine = Me}.RunSpCqAsync()
     End Function
 
 #End Region

@@ -416,6 +416,9 @@ Partial Public Class ClassContestArenaEngine
         Dim ct = _sessionCts.Token
 
         Dim Gen = Interlocked.Increment(_autoIdleWatchGen)
+        ' The user's silence: after eight seconds a station calls CQ.
+        Dim idle As New AutoIdleContext(Nothing) With {.StartToken = ct, .StartGeneration = Gen, .StartEngine = Me}
+        Task.Run(Function() idle.RunIdleWatchAsync(), ct)
         Task.Run(Async Function()
                      While Not ct.IsCancellationRequested AndAlso _cfg IsNot Nothing AndAlso
                            _qsoMode = QsoTrainerMode.AutoMode AndAlso Gen = _autoIdleWatchGen AndAlso

@@ -10,11 +10,12 @@ Public Enum QsoOperatorState
     SentCall
     SentExchange
     SentInfo
-    Waiting
     WaitingFillResend
     Pot
     Done
     Gone
+    ' The station that answered the CQ waits for the reply: the same state.
+    Waiting = AnsweredCq
 End Enum
 
 End Namespace

@@ -219,7 +219,7 @@ Partial Public Class ClassContestArenaEngine
                 ' MyCall opens an attempt only when not in run mode.
                 If Not EffectiveRunMode Then
                     OpenSearchPounceAttempt()
-                    _myCallDelivered = True
+                    _myCallDelivered = True : _HisCallSent = True
                 End If
             Case QsoUserActionKind.Tu
                 _TuSent = True

@@ -156,7 +156,7 @@ Partial Public Class ClassContestArenaEngine
                                   handedOver)
         Dim spStation = _spStation
         If spStation IsNot Nothing AndAlso ReferenceEquals(spStation.Op, op) AndAlso
-           op.State <> QsoOperatorState.Cqing AndAlso spStation.State = VfoState.Idle Then spStation.BeginUserQso()
+           op.State <> QsoOperatorState.Cqing AndAlso spStation.State = ArenaBandStationState.Cqing Then spStation.BeginUserQso()
 
         ' Fill requests are counted
         If reaction.IsFillRequest Then _fillsRequested += 1
