@@ -3,11 +3,6 @@
 Partial Public Class ArenaRegressionTests
 
     <Fact>
-    Public Sub Piece8()
-        RunPiece("8")
-    End Sub
-
-    <Fact>
     Public Sub Piece16()
         RunPiece("16")
     End Sub

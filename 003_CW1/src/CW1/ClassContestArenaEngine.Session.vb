@@ -533,6 +533,8 @@ Partial Public Class ClassContestArenaEngine
     ''' <summary>A search-and-pounce call opens an attempt at the station on the VFO.</summary>
     Private Sub OpenSearchPounceAttempt()
         _spUserMark = DateTime.UtcNow
+        ' A new attempt: the exchange, TU and serial of the QSO before it no longer count.
+        _ExchSent = False : _TuSent = False : _exchangeDelivered = False : _loggedQsoSerialOnAir = 0
     End Sub
 
     ''' <summary>The ESM meaning of F-key index.</summary>

@@ -4,7 +4,7 @@ Namespace CW1
 ''' its switches change them, the own messages' spacing and cut numbers, and the finished run.</summary>
 Partial Public Class ClassContestArenaEngine
 
-    Private _cutStyle As QsoCutNumberStyle
+    Private _cutStyle As New QsoCutNumberStyle()
     Private _macroSpacingUnits As Double = 7
 
     ''' <summary>The kind of session that runs (or ran last).</summary>
