@@ -364,8 +364,10 @@ Partial Class FormContestArena
             CancelCqRepeat("a call in the entry")
             Return
         End If
-        ' The next CQ waits for the band to be quiet: no own or received transmission.
-        If Date.UtcNow < _cqRepeatDueUtc OrElse LedTx.IsLit OrElse LedRx.IsLit Then Return
+        ' The next CQ waits for the band to be quiet: the delay runs from the end of the last own
+        ' or received transmission.
+        If LedTx.IsLit OrElse LedRx.IsLit Then _cqRepeatDueUtc = Date.UtcNow.AddSeconds(_cqRepeatSeconds)
+        If Date.UtcNow < _cqRepeatDueUtc Then Return
         _cqRepeatTimer.Stop()
         SendFunctionKey(0)
     End Sub

@@ -1,0 +1,51 @@
+Imports System.Text.RegularExpressions
+Imports System.Windows.Forms
+Imports CW1
+
+''' <summary>A CQ WW QSO logged through the DX Arena window's own entry path.</summary>
+Public Class ArenaWindowJobTests
+
+    <Fact>
+    Public Sub QsoLoggedThroughTheEntryLine()
+        SelfTestReport.OnOwnUiThread(
+            Sub()
+                Using arena As New FormContestArena()
+                    arena.Show()
+                    arena.TxtMyCall.Text = "DL1AAA"
+                    arena.CmbStyle.SelectedIndex = arena.CmbStyle.Items.IndexOf(ClassContestDefinition.Builtin("cqww").DisplayName)
+                    arena.CmbMode.SelectedIndex = CInt(ContestArenaMode.SingleCalls)
+                    Try
+                        For i = 1 To 20
+                            arena.HandleKeyFromWaterfall(Keys.PageUp)
+                        Next
+                        Assert.True(arena.HandleKeyFromWaterfall(Keys.F1))
+                        Dim caller = WaitFor(Function() Regex.Match(arena.RtbConversation.Text, "([A-Z0-9/]+): \1").Groups(1).Value)
+                        Assert.False(String.IsNullOrEmpty(caller), arena.RtbConversation.Text)
+                        arena.TxtCall.Text = caller
+                        Assert.True(arena.HandleKeyFromWaterfall(Keys.Insert))
+                        Dim zone = WaitFor(Function() Regex.Match(arena.RtbConversation.Text, Regex.Escape(caller) & ": .*NN (\d+)").Groups(1).Value)
+                        Assert.False(String.IsNullOrEmpty(zone), arena.RtbConversation.Text)
+                        arena.TxtRstR.Text = "599"
+                        arena.TxtName.Text = zone
+                        Assert.True(arena.HandleKeyFromWaterfall(Keys.Add))
+                        Assert.Equal("1", WaitFor(Function() If(arena.DgvLog.Rows.Count > 0, arena.DgvLog.Rows.Count.ToString(), "")))
+                        Assert.Equal(caller, CStr(arena.DgvLog.Rows(0).Cells("ColCall").Value))
+                        Assert.NotEqual("0", arena.SegScore.DisplayText)
+                    Finally
+                        arena.Close()
+                    End Try
+                End Using
+            End Sub)
+    End Sub
+
+    ''' <summary>Pumps the window's messages until the probe has a value (40 s at most).</summary>
+    Private Shared Function WaitFor(probe As Func(Of String)) As String
+        Dim watch = Stopwatch.StartNew()
+        Do
+            Application.DoEvents()
+            Dim value = probe()
+            If Not String.IsNullOrEmpty(value) OrElse watch.ElapsedMilliseconds > 40000 Then Return value
+            Threading.Thread.Sleep(20)
+        Loop
+    End Function
+End Class
