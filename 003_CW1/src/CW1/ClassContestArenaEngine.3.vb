@@ -101,6 +101,8 @@ Partial Public Class ClassContestArenaEngine
             ' bumps it, and the check below then sees a mismatch.
             m.Generation = Volatile.Read(_ownAbortGeneration)
             Dim dropByTheme As Boolean
+            ' A message stacked behind another of the same over follows it after the macro spacing.
+            If pump.Count > 0 Then Await Task.Delay(MacroGapMs)
             dropByTheme = Await _router.QueueOwnAsync(m.PendingTx.Text, AddressOf IsOwnTxQueueEmpty, m.PendingTx.CallToken)
             ' On stop or cancel the gathered batch is dropped with no reaction.
             If Not IsRunning OrElse m.Context.Token.IsCancellationRequested Then Exit While

@@ -29,6 +29,13 @@ Partial Public Class ClassContestArenaEngine
         _macroSpacingUnits = units
     End Sub
 
+    ''' <summary>The pause between two messages keyed in one over: the macro spacing at the own speed.</summary>
+    Private ReadOnly Property MacroGapMs As Integer
+        Get
+            Return CInt(Math.Round(_macroSpacingUnits * 1200.0 / Math.Max(5, If(_cfg?.Wpm, 20))))
+        End Get
+    End Property
+
     ''' <summary>How the own messages cut the digits of numbers (T for 0, N for 9 ...).</summary>
     Public Sub SetCutNumberStyle(style As QsoCutNumberStyle)
         _cutStyle = style
