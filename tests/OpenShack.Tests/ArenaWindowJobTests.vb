@@ -23,7 +23,7 @@ Public Class ArenaWindowJobTests
                         Assert.False(String.IsNullOrEmpty(caller), arena.RtbConversation.Text)
                         arena.TxtCall.Text = caller
                         Assert.True(arena.HandleKeyFromWaterfall(Keys.Insert))
-                        Dim zone = WaitFor(Function() Regex.Match(arena.RtbConversation.Text, Regex.Escape(caller) & ": .*NN (\d+)").Groups(1).Value)
+                        Dim zone = WaitFor(Function() Regex.Match(arena.RtbConversation.Text, Regex.Escape(caller) & ": .*NN ([0-9ATNOE]+)").Groups(1).Value)
                         Assert.False(String.IsNullOrEmpty(zone), arena.RtbConversation.Text)
                         arena.TxtRstR.Text = "599"
                         arena.TxtName.Text = zone
