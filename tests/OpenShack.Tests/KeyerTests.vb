@@ -196,7 +196,7 @@ Public Class KeyerTests
         Assert.Equal("AN", buffer.SentText)
     End Sub
 
-    ''' <summary>WinKeyer pointer commands edit what is not keyed yet, never what went out.</summary>
+    ''' <summary>WinKeyer pointer commands (positions from 1) edit what is not keyed yet, never what went out.</summary>
     <Fact>
     Public Sub SendBufferPointerEditsSpareKeyedPart()
         Dim buffer As New ClassWinkeySendBuffer()
@@ -206,11 +206,11 @@ Public Class KeyerTests
         Dim entry As New ClassWinkeySendBuffer.Entry()
         buffer.TryLockNext(entry)
         buffer.TryLockNext(entry)
-        buffer.PointerMoveOverwrite(0)
+        buffer.PointerMoveOverwrite(1)
         buffer.AppendCharacter("X"c)
-        buffer.PointerMoveOverwrite(2)
+        buffer.PointerMoveOverwrite(3)
         buffer.AppendCharacter("2"c)
-        buffer.PointerMoveAppend(5)
+        buffer.PointerMoveAppend(6)
         Do While buffer.TryLockNext(entry)
         Loop
         Assert.Equal("DL2CC", buffer.SentText)

@@ -98,6 +98,9 @@ Public NotInheritable Class ClassSoftwareCwKeyer
                 End If
                 If Char.IsWhiteSpace(c) Then
                     pendingGap = Math.Max(pendingGap, 3 * dotMs) + 4 * dotMs
+                    ' A space goes out as the word gap, and is echoed and reported like any character.
+                    If _echo Then OnCharKeyed?.Invoke(" "c)
+                    OnCharacterDone?.Invoke(" "c)
                     Continue While
                 End If
                 Dim pattern As String = ClassCwMorseCode.PatternForChar(c.ToString())

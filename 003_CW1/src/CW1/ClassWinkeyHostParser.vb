@@ -126,6 +126,11 @@ Friend NotInheritable Class ClassWinkeyHostParser
                 If args(0) > 0 Then _keyer.HostWpm = args(0)
             Case &H7
                 _upstream(CByte(&H80 Or (_keyer.HostWpm And &H3F)))
+            Case &H8
+                _buffer.Backspace()
+            Case &HE
+                ' The mode register's bit 2 switches the serial echo.
+                _keyer.SetSerialEcho((args(0) And 4) <> 0)
             Case &HA
                 _buffer.Clear()
                 _keyer.Abort()

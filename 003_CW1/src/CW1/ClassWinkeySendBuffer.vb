@@ -48,10 +48,10 @@ Public NotInheritable Class ClassWinkeySendBuffer
         End SyncLock
     End Sub
 
-    ''' <summary>0x16 0x01 nn: new input overwrites from position nn on.</summary>
+    ''' <summary>0x16 0x01 nn: new input overwrites from position nn on (the first character is 1).</summary>
     Public Sub PointerMoveOverwrite(position As Integer)
         SyncLock _sync
-            _pointer = Math.Max(0, position)
+            _pointer = Math.Max(0, position - 1)
         End SyncLock
     End Sub
 
@@ -59,7 +59,7 @@ Public NotInheritable Class ClassWinkeySendBuffer
     ''' input is appended there.</summary>
     Public Sub PointerMoveAppend(position As Integer)
         SyncLock _sync
-            Dim cut As Integer = Math.Max(_locked, Math.Min(position, _entries.Count))
+            Dim cut As Integer = Math.Max(_locked, Math.Min(position - 1, _entries.Count))
             _entries.RemoveRange(cut, _entries.Count - cut)
             _pointer = -1
         End SyncLock
@@ -73,6 +73,13 @@ Public NotInheritable Class ClassWinkeySendBuffer
             For i As Integer = 1 To count
                 _entries.Insert(at, New Entry With {.Kind = EntryKind.Null})
             Next
+        End SyncLock
+    End Sub
+
+    ''' <summary>0x08: the last character not yet keyed is taken back.</summary>
+    Public Sub Backspace()
+        SyncLock _sync
+            If _pointer < 0 AndAlso _entries.Count > _locked Then _entries.RemoveAt(_entries.Count - 1)
         End SyncLock
     End Sub
 
