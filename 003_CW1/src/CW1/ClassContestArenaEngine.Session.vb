@@ -8,7 +8,7 @@ Partial Public Class ClassContestArenaEngine
     ' The paddle's key trace for the TX meter (fed by the Box's key periods).
     Private _paddle As ClassOperatorKeyTrace
     ' When the logger last keyed through the Box (the paddle's echo is ignored then).
-    Private _loggerKeyedUtc As DateTime = DateTime.MinValue
+    Private _externalKeyingEndedUtc As DateTime = DateTime.MinValue
     Private _externalKeying As Boolean
     ' The auto-log call the paddle overs build up (call, last action).
     Private _autoCall As String = ""
@@ -473,7 +473,7 @@ Partial Public Class ClassContestArenaEngine
     ''' <summary>A logger keys (or stops keying): the own transmitter is held as for a keyed over.</summary>
     Public Sub SetExternalKeying(active As Boolean)
         _externalKeying = active
-        _loggerKeyedUtc = DateTime.UtcNow
+        _externalKeyingEndedUtc = DateTime.UtcNow
         _userKeyingActive = active
         OwnTxSourceChanged()
     End Sub
@@ -492,7 +492,7 @@ Partial Public Class ClassContestArenaEngine
     Private ReadOnly Property LoggerKeyedRecently As Boolean
         Get
             Return IgnorePaddleDuringExternalKeying AndAlso
-                   (_externalKeying OrElse (DateTime.UtcNow - _loggerKeyedUtc).TotalMilliseconds < 1000)
+                   (_externalKeying OrElse (DateTime.UtcNow - _externalKeyingEndedUtc).TotalMilliseconds < 1000)
         End Get
     End Property
 

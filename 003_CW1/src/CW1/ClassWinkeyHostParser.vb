@@ -30,6 +30,15 @@ Friend NotInheritable Class ClassWinkeyHostParser
     Private ReadOnly _args As New List(Of Byte)()
     Private _argsNeeded As Integer
     Private _speedBeforeBuffered As Integer
+    Private _hostOpen As Boolean
+
+    ''' <summary>True between the logger's host open and host close: only then does the keyer
+    ''' answer with echoes and unsolicited status bytes.</summary>
+    Public ReadOnly Property HostOpen As Boolean
+        Get
+            Return Volatile.Read(_hostOpen)
+        End Get
+    End Property
 
     Public Sub New(buffer As ClassWinkeySendBuffer, keyer As ClassSoftwareCwKeyer, upstream As Action(Of Byte),
                    keyImmediate As Action(Of Boolean), abort As Action)
@@ -46,6 +55,7 @@ Friend NotInheritable Class ClassWinkeyHostParser
             _command = -1
             _args.Clear()
             _argsNeeded = 0
+            _hostOpen = False
             _status.Reset()
         End SyncLock
     End Sub
@@ -58,7 +68,8 @@ Friend NotInheritable Class ClassWinkeyHostParser
 
     Public Sub Feed(b As Byte)
         SyncLock _sync
-            _status.NoteInput(_clock.ElapsedMilliseconds)
+            ' A poll (speed pot, NOP, status) is no input that holds the idle back.
+            If _command >= 0 OrElse Not IsPoll(b) Then _status.NoteInput(_clock.ElapsedMilliseconds)
             If _command >= 0 Then
                 _args.Add(b)
                 ' The pointer command's length depends on its first argument.
@@ -90,6 +101,10 @@ Friend NotInheritable Class ClassWinkeyHostParser
         End SyncLock
         ProcessStatus()
     End Sub
+
+    Private Shared Function IsPoll(b As Byte) As Boolean
+        Return b = &H7 OrElse b = &H13 OrElse b = &H15 OrElse b = &H1F
+    End Function
 
     Private Shared Function ArgCount(command As Byte) As Integer
         Select Case command
@@ -164,9 +179,11 @@ Friend NotInheritable Class ClassWinkeyHostParser
     Private Sub ExecuteAdmin(args As Byte())
         Select Case args(0)
             Case &H2
+                Volatile.Write(_hostOpen, True)
                 _upstream(HostVersion)
                 RaiseEvent Diagnostic("host open")
             Case &H3
+                Volatile.Write(_hostOpen, False)
                 RaiseEvent Diagnostic("host close")
             Case &H4
                 _upstream(args(1))
@@ -189,7 +206,7 @@ Friend NotInheritable Class ClassWinkeyHostParser
             notification = _status.TakeNotification(now, _keyer.IsBusy OrElse _buffer.HasPending, False)
             settleMs = If(_status.CompletionPending, _status.SettleRemainingMs(now), -1)
         End SyncLock
-        If notification >= 0 Then _upstream(CByte(notification))
+        If notification >= 0 AndAlso HostOpen Then _upstream(CByte(notification))
         If settleMs > 0 Then _settleTimer.Change(settleMs + 1, Timeout.Infinite)
     End Sub
 

@@ -189,8 +189,8 @@ Public NotInheritable Class ClassArenaWinkeyEndpoint
     End Sub
 
     Private Sub OnKeyerEcho(c As Char)
-        ' Echo each keyed character back to the logger.
-        WriteUpstream(CByte(AscW(c) And &HFF))
+        ' Echo each keyed character back to the logger once it has opened the host mode.
+        If _parser.HostOpen Then WriteUpstream(CByte(AscW(c) And &HFF))
     End Sub
 
     Private Sub OnKeyerBusyChanged(busy As Boolean)
