@@ -80,4 +80,54 @@ Public Class ArenaWindowTests
             engine.StopSession()
         End Try
     End Sub
+
+    ''' <summary>The Logger Link on virtual COM pairs (stubs/com0com): Hamlib's rigctl with its TS-2000
+    ''' model on the other end of the CAT pair reads DX Arena's VFO and tunes it.</summary>
+    <Fact>
+    Public Sub RigctlReadsAndTunesTheArenasVfo()
+        If String.IsNullOrEmpty(Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH")) Then
+            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", IO.Path.Combine(IO.Path.GetTempPath(), "openshack-registry-" & Guid.NewGuid().ToString("N")))
+        End If
+        Dim script = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "com0com", "com0com-pairs.sh"))
+        Dim pairs = Process.Start(New ProcessStartInfo("sh", $"""{script}"" ""{Environment.CurrentDirectory}"" ""{Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH")}"" 41:42 43:44") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True})
+        ' One line per pair, "pair <id> COM41<->COM42"; the pairs run on in the background.
+        Dim holders = Enumerable.Range(0, 2).Select(Function(i) CInt(pairs.StandardOutput.ReadLine().Split(" "c)(1))).ToList()
+        pairs.WaitForExit(5000)
+        Dim contest = ClassContestDefinition.Builtin("cqww")
+        Dim engine As New ClassContestArenaEngine()
+        Using link As New ClassArenaLoggerLink(engine, Nothing)
+            Try
+                Dim deadline = Date.UtcNow.AddSeconds(5)
+                Do Until IO.File.Exists("COM41") AndAlso IO.File.Exists("COM44") OrElse Date.UtcNow > deadline
+                    Threading.Thread.Sleep(50)
+                Loop
+                engine.StartSession(New ContestArenaSessionConfig With {
+                    .Contest = contest, .Style = QsoStyleDefinition.FromContest(contest), .MyCall = "DL1AAA", .BandEnabled = True, .BandMeters = 20,
+                    .Mode = ContestArenaMode.SingleCalls, .HeadlessAudio = True, .NoiseEnabled = False, .DurationMinutes = 0})
+                Dim problems = link.Start("COM41", "COM43", 0)
+                Assert.True(problems.Count = 0, String.Join(" | ", problems))
+                engine.VfoHz = 14027500
+                Assert.Equal("14027500", Rigctl("f"))
+                Rigctl("F 14031000")
+                Assert.Equal(14031000L, engine.VfoHz)
+            Finally
+                link.Stop()
+                engine.StopSession()
+                For Each holder In holders
+                    Process.Start("kill", holder.ToString()).WaitForExit()
+                Next
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>One rigctl command to the TS-2000 on COM42; what it prints.</summary>
+    Private Shared Function Rigctl(command As String) As String
+        Using tool = Process.Start(New ProcessStartInfo("rigctl", $"-m 2014 -r COM42 -s 57600 {command}") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+            Dim output = tool.StandardOutput.ReadToEnd().Trim()
+            tool.WaitForExit()
+            Return output
+        End Using
+    End Function
 End Class
