@@ -386,16 +386,35 @@ Partial Class FormContestArena
         End Try
     End Sub
 
+    ''' <summary>A sign the decoder read while the paddle keys: the readout keeps the last 512. With
+    ''' the straight key only the finished over shows; after one, a word gap keeps it and the next
+    ''' sign starts a fresh line.</summary>
     Private Sub AppendPaddleDecodeSign(sign As String)
         PostToUi(Sub()
-                     TxtPaddleDecode.AppendText(If(sign, ""))
+                     If _straightKeyEnabled OrElse String.IsNullOrEmpty(sign) Then Return
+                     If _paddleOverShown Then
+                         If sign.Trim().Length = 0 Then Return
+                         TxtPaddleDecode.Clear()
+                         _paddleOverShown = False
+                     End If
+                     Dim text = TxtPaddleDecode.Text & sign
+                     If text.Length > PaddleReadoutChars Then text = text.Substring(text.Length - PaddleReadoutChars)
+                     TxtPaddleDecode.Text = text
                      TxtPaddleDecode.SelectionStart = TxtPaddleDecode.TextLength
                  End Sub)
+    End Sub
+
+    ''' <summary>The finished own over replaces what the readout showed while it was keyed.</summary>
+    Private Sub CompletePaddleReadout(text As String)
+        TxtPaddleDecode.Text = If(text, "")
+        TxtPaddleDecode.SelectionStart = TxtPaddleDecode.TextLength
+        _paddleOverShown = True
     End Sub
 
     Private Sub ResetPaddleReadout()
         TxtPaddleDecode.Clear()
         LblPaddleHeard.Text = ""
+        _paddleOverShown = False
     End Sub
 
     ''' <summary>The paddle line names what it reads: the straight key or the paddle.</summary>

@@ -92,6 +92,9 @@ Partial Class FormContestArena
     Private _startingSession As Boolean
     Private _stationPanelExpanded As Boolean
     Private _straightKeyEnabled As Boolean
+    ''' <summary>The paddle readout holds a finished own over.</summary>
+    Private _paddleOverShown As Boolean
+    Private Const PaddleReadoutChars As Integer = 512
     Private _suppressBandConditionEvents As Boolean
     Private _suppressKeyboardEvents As Boolean
     Private _syncingBandCombo As Boolean

@@ -184,13 +184,16 @@ Partial Class FormContestArena
         RtbConversation.ScrollToCaret()
     End Sub
 
-    ''' <summary>The engine's transcript: received text with EYE, the own TX with TX, notes always.</summary>
+    ''' <summary>The engine's transcript: received text with EYE, the own TX with TX, notes always; a
+    ''' finished paddle over goes to the paddle readout.</summary>
     Private Sub Engine_ConversationAppend(kind As QsoConversationKind, text As String)
         PostToUi(Sub()
                      Select Case kind
                          Case QsoConversationKind.Hidden
                              Return
-                         Case QsoConversationKind.OwnTx, QsoConversationKind.OwnPaddle
+                         Case QsoConversationKind.OwnPaddle
+                             CompletePaddleReadout(text)
+                         Case QsoConversationKind.OwnTx
                              If ChkTx.Checked Then AppendConversation(ClassTrainerConsoleTheme.TxText, "> ", text)
                          Case QsoConversationKind.Note
                              AppendConversation(ClassTrainerConsoleTheme.NoteText, "· ", text)
