@@ -81,6 +81,14 @@ Public Class ArenaWindowTests
         End Try
     End Sub
 
+    ''' <summary>The TX side of the window's meter block: the lamp, the key trace, the sidetone latch.</summary>
+    <Fact>
+    Public Sub TxMeterSelfTest()
+        Dim report = ""
+        SelfTestReport.OnOwnUiThread(Sub() report = TestDxArenaTxMeter.RunAlone())
+        SelfTestReport.AssertPassed(report)
+    End Sub
+
     ''' <summary>The Logger Link on virtual COM pairs (stubs/com0com): Hamlib's rigctl with its TS-2000
     ''' model on the other end of the CAT pair reads DX Arena's VFO and tunes it.</summary>
     <Fact>

@@ -34,6 +34,7 @@ Partial Class FormContestArena
         CmbStyle.Items.AddRange(_styles.Select(Function(st) CObj(st.DisplayName)).ToArray())
         _toolTip.ShowAlways = True
         InitializeToolTips()
+        PlaceMeterTxLamp()
         AddHandler Load, AddressOf FormContestArena_Load
         AddHandler Shown, AddressOf FormContestArena_Shown
         AddHandler FormClosing, AddressOf FormContestArena_FormClosing
@@ -267,6 +268,9 @@ Partial Class FormContestArena
         RtbSessionSummary.ReadOnly = True
         TxtPaddleDecode.Font = ClassTrainerConsoleTheme.MonoFont(10.0F)
         TxtPaddleDecode.ReadOnly = True
+        LedMeterTx.OnColor = ClassRemoteControlV2Theme.LedRedOn
+        LedMeterTx.OffColor = ClassRemoteControlV2Theme.LedRedOff
+        LedMeterTx.BackColor = Color.Transparent
         For Each box In New TextBox() {TxtCall, TxtRstS, TxtRstR, TxtName, TxtQth, TxtComment}
             box.CharacterCasing = CharacterCasing.Upper
             box.Font = ClassTrainerConsoleTheme.MonoFontBold(12.0F)
@@ -367,7 +371,13 @@ Partial Class FormContestArena
 
     Private Sub Engine_TransmissionStateChanged(isOwn As Boolean, active As Boolean)
         PostToUi(Sub()
-                     If isOwn Then LedTx.IsLit = active Else LedRx.IsLit = active
+                     If isOwn Then
+                         LedTx.IsLit = active
+                         LedMeterTx.Visible = active
+                         LedMeterTx.IsOn = active
+                     Else
+                         LedRx.IsLit = active
+                     End If
                  End Sub)
     End Sub
 
@@ -532,7 +542,14 @@ Partial Class FormContestArena
         If IsDisposed OrElse Not MeterS.Visible Then Return
         Dim keyDown = ActiveEngine.OperatorKeyDown
         MeterS.SetValue(MeterReading(ActiveEngine.TakeSignalMeterAmplitude(), keyDown, LedTx.IsLit AndAlso Not keyDown))
-        LedMeterTx.IsOn = keyDown
+    End Sub
+
+    ''' <summary>The meter's TX lamp sits on the meter's face, where the designer placed it over the
+    ''' meter; it shows and lights with the own transmission.</summary>
+    Private Sub PlaceMeterTxLamp()
+        Dim at = LedMeterTx.Location - New Size(MeterS.Location)
+        LedMeterTx.Parent = MeterS
+        LedMeterTx.Location = at
     End Sub
 
 #End Region

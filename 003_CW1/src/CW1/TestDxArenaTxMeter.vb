@@ -330,6 +330,9 @@ Friend Module TestDxArenaTxMeter
     ''' <summary>Reads the control's own visible-state flag through GetState.
     ''' This lets the check see "showing" while the parent stays hidden.</summary>
     Private Function IntendedVisible(control As Control) As Boolean
+        ' Mono's Windows Forms keeps the flag in a field of its own (it has no GetState).
+        Dim monoFlag As FieldInfo = GetType(Control).GetField("is_visible", BindingFlags.Instance Or BindingFlags.NonPublic)
+        If monoFlag IsNot Nothing Then Return CBool(monoFlag.GetValue(control))
         ' GetState is non-public, so it is found by name and by its single parameter.
         Dim method As MethodInfo = Enumerable.First(GetType(Control).GetMethods(BindingFlags.Instance Or BindingFlags.NonPublic),
                                                     Function(m) m.Name = "GetState" AndAlso m.GetParameters().Length = 1)
