@@ -564,7 +564,7 @@ Partial Class FormContestArena
 
     ''' <summary>The hint a locked band control shows: what it is and that the licence opens it.</summary>
     Private Shared Function LockedHint(hint As String) As String
-        Return (If(hint, "").Trim() & " Needs the OpenShack CW licence.").Trim()
+        Return (If(hint, "").Trim() & " (needs OpenShack CW license)").Trim()
     End Function
 
     Private Shared Function LoggerTooltip() As String

@@ -4,7 +4,7 @@ Partial Public Class FormContestArena
     ''' <summary>The band features (VFO, bands, waterfall, spots, check partial, cluster, auto-log) need the OpenShack CW licence.</summary>
     Private ReadOnly Property BandLicensed As Boolean
         Get
-            Return ClassLicenseService.Instance.HasCW
+            Return BandLicenseCheck.Invoke()
         End Get
     End Property
 

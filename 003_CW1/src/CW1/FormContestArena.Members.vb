@@ -232,6 +232,8 @@ Partial Class FormContestArena
 #Region "Setup"
 
     Private Sub PopulateCombos()
+        ' Before the stored settings load, the lists show the defaults.
+        If _settings Is Nothing Then _settings = New ContestArenaSettings()
         Dim styleIndex = _styles.FindIndex(Function(s) String.Equals(s.Id, _settings.StyleId, StringComparison.OrdinalIgnoreCase))
         CmbStyle.SelectedIndex = If(styleIndex >= 0, styleIndex, 0)
         CmbMode.Items.Clear()
