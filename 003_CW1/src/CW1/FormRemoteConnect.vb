@@ -29,18 +29,6 @@ Partial Public Class FormRemoteConnect
 
     Private Shared _activeInstance As FormRemoteConnect
 
-    Friend WithEvents tabMain As ClassRemoteControlV2TabHost
-    Friend WithEvents tabOperation As TabPage
-    Friend WithEvents tabDebug As TabPage
-    Friend WithEvents cmbInstanceRole As ComboBox
-    Friend WithEvents lblInstanceRole As Label
-    Friend WithEvents txtStationId As TextBox
-    Friend WithEvents txtSecret As TextBox
-    Friend WithEvents btnConnect As ClassRemoteControlV2RigButton
-    Friend WithEvents lblOpConnectSection As Label
-    Friend WithEvents lblOpRemoteNote As Label
-    Private ReadOnly lblAudioLoss As New Label() With {.Location = New Point(16, 258), .Size = New Size(520, 40)}
-    Private ReadOnly txtLog As New TextBox()
     Private WithEvents _rigPollTimer As New Timer() With {.Interval = 1000}
 
     Private _session As ClassRemoteWebRtcSession
@@ -48,6 +36,7 @@ Partial Public Class FormRemoteConnect
     Private _wavelogTap As ClassHostRigFrequencyTap
     Private _auxHub As ClassRemoteAuxDeviceHub
     Private _rxOut As NAudio.Wave.WaveOutEvent
+    Private _audioMonitor As ClassRemoteAudioMonitor
     Private _stationIn As NAudio.Wave.WaveInEvent
     Private ReadOnly _stationFrame As New List(Of Byte)()
     Private _rxBuffer As NAudio.Wave.BufferedWaveProvider
@@ -59,7 +48,7 @@ Partial Public Class FormRemoteConnect
     Private _hostRigLink As TcpClient
     Private _simulatorProfile As SimulatorHostProfile
     Private _settingsLoaded As Boolean
-    Private _settings As ClassRemoteConnectSettings
+    Private _settings As New ClassRemoteConnectSettings()
 
     ''' <summary>The open Remote Station window, or Nothing.</summary>
     Public Shared ReadOnly Property ActiveInstance As FormRemoteConnect
@@ -76,36 +65,16 @@ Partial Public Class FormRemoteConnect
     Public Shared Property AutoOnHandledByAutostart As Boolean
 
     Public Sub New()
-        Text = "Remote Station"
-        ClientSize = New Size(560, 420)
-        tabMain = New ClassRemoteControlV2TabHost() With {.Dock = DockStyle.Fill}
-        tabOperation = New TabPage("Operation")
-        tabDebug = New TabPage("Debug")
-        tabMain.TabPages.AddRange({tabOperation, tabDebug})
-        lblInstanceRole = New Label() With {.Text = "Role", .Location = New Point(16, 20), .AutoSize = True}
-        cmbInstanceRole = New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Location = New Point(130, 16), .Width = 160}
-        cmbInstanceRole.Items.AddRange({"Client", "Host"})
-        cmbInstanceRole.SelectedIndex = 0
-        txtStationId = New TextBox() With {.Location = New Point(130, 50), .Width = 240}
-        txtSecret = New TextBox() With {.Location = New Point(130, 84), .Width = 240, .UseSystemPasswordChar = True}
-        btnConnect = New ClassRemoteControlV2RigButton() With {.Text = "Connect", .Location = New Point(130, 120), .Size = New Size(140, 36)}
-        lblOpConnectSection = New Label() With {.Text = "Not connected.", .Location = New Point(16, 170), .Size = New Size(520, 40)}
-        lblOpRemoteNote = New Label() With {.Text = "", .Location = New Point(16, 214), .Size = New Size(520, 40)}
-        tabOperation.Controls.AddRange({lblInstanceRole, cmbInstanceRole,
-            New Label() With {.Text = "Station ID", .Location = New Point(16, 54), .AutoSize = True}, txtStationId,
-            New Label() With {.Text = "Secret", .Location = New Point(16, 88), .AutoSize = True}, txtSecret,
-            btnConnect, lblOpConnectSection, lblOpRemoteNote, lblAudioLoss})
-        txtLog.Multiline = True
-        txtLog.ReadOnly = True
-        txtLog.ScrollBars = ScrollBars.Vertical
-        txtLog.Dock = DockStyle.Fill
-        tabDebug.Controls.Add(txtLog)
-        Controls.Add(tabMain)
+        InitializeComponent()
+        InitializeCatControls()
+        _layoutReady = True
+        AddHandler btnCommandCenter.Click, Sub() If _session IsNot Nothing AndAlso Not _session.IsHost Then ShowRigPanel()
         _rigHub.RegisterConsumer(RigConsumer, Sub(reply, name) BeginInvokeSafe(AddressOf ShowRigFrequency))
         _rigHub.RegisterConsumer(PanelConsumer, Sub(reply, name) _panel?.HandleRigDataReceived(reply))
         _rigHub.Log = AddressOf AppendLog
         _activeInstance = Me
-        LoadSettings()
+        ApplyRoleControls()
+        If System.ComponentModel.LicenseManager.UsageMode <> System.ComponentModel.LicenseUsageMode.Designtime Then LoadSettings()
     End Sub
 
     ''' <summary>The role and the active station of the saved Remote Station settings.</summary>
@@ -117,7 +86,10 @@ Partial Public Class FormRemoteConnect
             txtStationId.Text = station.StationId
             txtSecret.Text = station.Secret
         End If
+        LoadControlsFromSettings()
+        ApplyInstanceRoleMode()
         _settingsLoaded = True
+        _isLoadingSettings = False
     End Sub
 
     ''' <summary>Keeps the role and the station connected to as the active one (not while the simulator drives the window).</summary>
@@ -131,6 +103,7 @@ Partial Public Class FormRemoteConnect
         End If
         station.Secret = txtSecret.Text
         _settings.ActiveHostId = station.Id
+        SaveControlsToSettings()
         Try
             ClassRemoteConnectSettingsStore.Save(_settings)
         Catch ex As Exception
@@ -141,7 +114,16 @@ Partial Public Class FormRemoteConnect
     Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)
         If _activeInstance Is Me Then _activeInstance = Nothing
         _rigPollTimer.Stop()
+        _boxIdleWatchdog.Stop()
         DisconnectCore()
+        EndBoxIdleAccess("window closed")
+        If _settingsLoaded AndAlso _simulatorProfile Is Nothing Then
+            SaveControlsToSettings()
+            Try
+                ClassRemoteConnectSettingsStore.Save(_settings)
+            Catch ex As Exception
+            End Try
+        End If
         MyBase.OnFormClosed(e)
     End Sub
 
@@ -200,15 +182,20 @@ Partial Public Class FormRemoteConnect
         SaveSettings(stationId)
         Dim session As New ClassRemoteWebRtcSession(host, _settings.OperatorCallsign, If(_simulatorProfile?.OperatorNote, _settings.OperatorNote))
         AddHandler session.SessionStateChanged, AddressOf AppendLog
-        AddHandler session.SignalingStatusChanged, Sub(isUp, text) SetStatus(text)
+        AddHandler session.SignalingStatusChanged, Sub(isUp, text)
+                                                       SetStatus(text)
+                                                       BeginInvokeSafe(Sub() NoteLinkState(isUp, _isPeerConnected))
+                                                   End Sub
         AddHandler session.PeerConnectionStatusChanged,
             Sub(state)
                 SetStatus("Connection: " & state)
+                BeginInvokeSafe(Sub() If _session Is session Then NoteLinkState(_isSignalingConnectedForUi, state = "connected"))
                 If Not host AndAlso state = "connected" Then BeginInvokeSafe(AddressOf ShowRigPanel)
                 If host AndAlso _simulatorProfile Is Nothing AndAlso state = "connected" Then BeginInvokeSafe(AddressOf StartStationAudio)
             End Sub
-        AddHandler session.PeerIdentityReceived, Sub(cs, nt) BeginInvokeSafe(Sub() lblOpRemoteNote.Text = (cs & " " & nt).Trim())
+        AddHandler session.PeerIdentityReceived, Sub(cs, nt) BeginInvokeSafe(Sub() UpdateRemoteIdentityDisplay(cs, nt))
         AddHandler session.RigProxyDataReceived, AddressOf Session_RigProxyDataReceived
+        AddHandler session.DL2CCDataReceived, AddressOf Session_DL2CCDataReceived
         AddHandler session.ClientSessionAccepted, Sub(peer) _rigHub.NotifyTransportReady()
         AddHandler session.PeerJoined, Sub(peer) If host Then _wavelogTap?.SetPeerConnected(True)
         AddHandler session.PeerLeft, Sub(peer)
@@ -235,6 +222,8 @@ Partial Public Class FormRemoteConnect
         If host Then
             Await ConnectHostRigAsync()
             Await StartAuxHubAsync(session)
+            StartHostSerialKeying()
+            StartAudioMonitor(session)
         Else
             AddHandler session.AuxDevMessageReceived, Sub(m) BeginInvokeSafe(Sub() RouteAuxPayload(m.AuxDevPayload))
             AddHandler session.InboundAudioReceived, AddressOf PlayStationAudio
@@ -257,9 +246,12 @@ Partial Public Class FormRemoteConnect
         _wavelogGateway = Nothing
         _auxHub?.Stop(False)
         _auxHub = Nothing
+        StopBoxRelay()
         _rxOut?.Dispose()
         _rxOut = Nothing
         _stationIn?.Dispose()
+        _audioMonitor?.StopAll()
+        _audioMonitor = Nothing
         _stationIn = Nothing
         _rxBuffer = Nothing
         For Each window In _auxWindows.Values.Where(Function(w) Not w.IsDisposed).ToList()
@@ -277,6 +269,7 @@ Partial Public Class FormRemoteConnect
             session.DisconnectAsync().ContinueWith(Sub(t) backend?.Dispose())
         End If
         If Not IsDisposed Then
+            NoteLinkState(False, False)
             btnConnect.Text = "Connect"
             SetStatus("Not connected.")
         End If
@@ -310,23 +303,45 @@ Partial Public Class FormRemoteConnect
         Dim slot As Integer
         If sep <= 0 OrElse Not Integer.TryParse(modelId.Substring(sep + 1), slot) OrElse _session Is Nothing Then Return
         Dim window As Form = Nothing
-        If Not _auxWindows.TryGetValue(modelId, window) OrElse window.IsDisposed Then
-            Select Case modelId.Substring(0, sep)
+        Dim kind = modelId.Substring(0, sep)
+        ' Amplifier, tuner, antenna switch and stack of one slot share the slot's aux device window.
+        Dim slotDevice = {"AMP", "TUNER", "ANT", "STACK"}.Contains(kind)
+        Dim key = If(slotDevice, "AUX_" & slot, modelId)
+        If Not _auxWindows.TryGetValue(key, window) OrElse window.IsDisposed Then
+            Select Case kind
                 Case "ROTATOR" : window = New FormRemoteConnectRotator(slot, _session)
                 Case "SHUTDOWN" : window = New FormRemoteConnectShutdown(slot, _session)
                 Case "SWITCH" : window = New FormRemoteConnectUrlSwitcher(slot, _session)
+                Case "AMP", "TUNER", "ANT", "STACK" : window = New FormRemoteConnectAuxDevice(slot, _session, _rigHub)
                 Case Else : Return
             End Select
-            _auxWindows(modelId) = window
+            _auxWindows(key) = window
             window.Show(Me)
         End If
-        If TypeOf window Is FormRemoteConnectRotator Then
+        If TypeOf window Is FormRemoteConnectAuxDevice Then
+            DirectCast(window, FormRemoteConnectAuxDevice).UpdateFromPayload(payload)
+        ElseIf TypeOf window Is FormRemoteConnectRotator Then
             DirectCast(window, FormRemoteConnectRotator).UpdateFromPayload(payload)
         ElseIf TypeOf window Is FormRemoteConnectShutdown Then
             DirectCast(window, FormRemoteConnectShutdown).UpdateFromPayload(payload)
         Else
             DirectCast(window, FormRemoteConnectUrlSwitcher).UpdateFromPayload(payload)
         End If
+    End Sub
+
+    ''' <summary>Brings the station's aux device windows to the front.</summary>
+    Private Sub btnOpenAuxDevices_Click(sender As Object, e As EventArgs) Handles btnOpenAuxDevices.Click
+        Dim windows = _auxWindows.Values.Where(Function(w) Not w.IsDisposed).ToList()
+        If windows.Count = 0 Then
+            SetStatus(If(_session Is Nothing, "Connect to a station first: its aux devices open as they announce themselves.",
+                         "The station has announced no aux devices."))
+            Return
+        End If
+        For Each window In windows
+            window.Show()
+            window.WindowState = FormWindowState.Normal
+            window.BringToFront()
+        Next
     End Sub
 
 #End Region
@@ -341,7 +356,9 @@ Partial Public Class FormRemoteConnect
                     SyncLock _stationFrame
                         _stationFrame.AddRange(e.Buffer.Take(e.BytesRecorded))
                         While _stationFrame.Count >= 1920
-                            _session?.SendAudioFrame(_stationFrame.GetRange(0, 1920).ToArray(), 48000, 1)
+                            Dim frame = _stationFrame.GetRange(0, 1920).ToArray()
+                            _session?.SendAudioFrame(frame, 48000, 1)
+                            _audioMonitor?.PushRx(frame, frame.Length, 48000, 1)
                             _stationFrame.RemoveRange(0, 1920)
                         End While
                     End SyncLock
@@ -351,6 +368,19 @@ Partial Public Class FormRemoteConnect
         Catch ex As Exception
             AppendLog("No audio input: " & ex.Message)
         End Try
+    End Sub
+
+    ''' <summary>Host: the operator's transmit audio and the station's receive audio on the monitor device of the settings.</summary>
+    Private Sub StartAudioMonitor(session As ClassRemoteWebRtcSession)
+        If String.IsNullOrEmpty(_settings.MonitorDeviceId) OrElse Not (_settings.MonitorTxEnabled OrElse _settings.MonitorRxEnabled) Then Return
+        Dim monitor As New ClassRemoteAudioMonitor()
+        monitor.SetDevice(_settings.MonitorDeviceId, _settings.MonitorDeviceName)
+        monitor.SetTxVolume(_settings.MonitorTxVolume / 100.0F)
+        monitor.SetRxVolume(_settings.MonitorRxVolume / 100.0F)
+        monitor.SetTxEnabled(_settings.MonitorTxEnabled)
+        monitor.SetRxEnabled(_settings.MonitorRxEnabled)
+        AddHandler session.InboundAudioReceived, Sub(pcm, count, rate, channels) monitor.PushTx(If(count = pcm.Length, pcm, pcm.Take(count).ToArray()), rate, channels)
+        _audioMonitor = monitor
     End Sub
 
     ''' <summary>Operator: the station's receive audio on the default output device.</summary>
@@ -369,7 +399,8 @@ Partial Public Class FormRemoteConnect
                 _rxBuffer = New NAudio.Wave.BufferedWaveProvider(New NAudio.Wave.WaveFormat(sampleRate, 16, channels)) With {.DiscardOnBufferOverflow = True}
             End Try
         End If
-        _rxBuffer.AddSamples(pcm16, 0, validByteCount)
+        If Not _rxMuteApplied Then _rxBuffer.AddSamples(pcm16, 0, validByteCount)
+        FeedRemoteAudioDecoders(pcm16, validByteCount, sampleRate, channels)
     End Sub
 
 #Region "Rig"
@@ -457,6 +488,8 @@ Partial Public Class FormRemoteConnect
     End Sub
 
     Private Sub RigPollTimer_Tick(sender As Object, e As EventArgs) Handles _rigPollTimer.Tick
+        _remoteAudioDecoders = Application.OpenForms.OfType(Of FormAudioDecoder)().ToArray()
+        UpdateCwTrafficLight()
         Dim stats = _session?.AudioLossStats
         lblAudioLoss.Text = AudioLossCardTitle(False) & ": " &
             FormatAudioLossCard(If(stats Is Nothing, CType(Nothing, ClassRemoteAudioLossStats.Snapshot?), stats.GetSnapshot()), Nothing).Item1
@@ -466,7 +499,7 @@ Partial Public Class FormRemoteConnect
 
     Private Sub ShowRigFrequency()
         Dim hz = _rigHub.GetCachedVfoAFrequency()
-        If hz > 0 Then lblOpConnectSection.Text = $"Rig: {hz / 1000.0:F1} kHz"
+        If hz > 0 Then lblConnectionStatus.Text = $"Rig: {hz / 1000.0:F1} kHz"
     End Sub
 
     ''' <summary>QSY of the open station's rig (DX cluster spot); False when no rig is reachable.</summary>
@@ -486,7 +519,8 @@ Partial Public Class FormRemoteConnect
 
     ''' <summary>Asks the local Box keyer for its settings; False when no Box is linked to this window.</summary>
     Public Shared Function TryRequestLocalKeyerSettings() As Boolean
-        Return False
+        Dim f = ActiveInstance
+        Return f IsNot Nothing AndAlso f.SendBoxCommand("KEYER:SHOW")
     End Function
 
     ''' <summary>True when the rigctld command line holds the --vfo option as a whole token.</summary>
@@ -610,7 +644,7 @@ Partial Public Class FormRemoteConnect
 #End Region
 
     Private Sub SetStatus(text As String)
-        BeginInvokeSafe(Sub() lblOpConnectSection.Text = text)
+        BeginInvokeSafe(Sub() lblConnectionStatus.Text = text)
         AppendLog(text)
     End Sub
 
