@@ -1,8 +1,16 @@
 Imports System.Net.Sockets
 Imports CW1
 
-''' <summary>The DX Arena window and its companions: the logger's telnet cluster.</summary>
+''' <summary>The DX Arena window and its companions: the Logger Link (telnet cluster, contacts, TS-2000 CAT), the window's rules and its meter.</summary>
 Public Class ArenaWindowTests
+
+    ''' <summary>The virtual COM pairs are registered in a registry of the test run's own (Mono reads
+    ''' MONO_REGISTRY_PATH once, at its first registry access).</summary>
+    Shared Sub New()
+        If String.IsNullOrEmpty(Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH")) Then
+            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", IO.Path.Combine(IO.Path.GetTempPath(), "openshack-registry-" & Guid.NewGuid().ToString("N")))
+        End If
+    End Sub
 
     ''' <summary>A telnet client on the arena's cluster port logs in and receives the arena's
     ''' spots as skimmer lines.</summary>
@@ -93,9 +101,6 @@ Public Class ArenaWindowTests
     ''' model on the other end of the CAT pair reads DX Arena's VFO and tunes it.</summary>
     <Fact>
     Public Sub RigctlReadsAndTunesTheArenasVfo()
-        If String.IsNullOrEmpty(Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH")) Then
-            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", IO.Path.Combine(IO.Path.GetTempPath(), "openshack-registry-" & Guid.NewGuid().ToString("N")))
-        End If
         Dim script = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "com0com", "com0com-pairs.sh"))
         Dim pairs = Process.Start(New ProcessStartInfo("sh", $"""{script}"" ""{Environment.CurrentDirectory}"" ""{Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH")}"" 41:42 43:44") With {
             .UseShellExecute = False, .RedirectStandardOutput = True})
