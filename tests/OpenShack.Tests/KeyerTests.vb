@@ -214,6 +214,16 @@ Public Class KeyerTests
         Do While buffer.TryLockNext(entry)
         Loop
         Assert.Equal("DL2CC", buffer.SentText)
+        ' Nulls put in overwrite mode take the places they land on.
+        buffer.Clear()
+        For Each c In "TU5NN"
+            buffer.AppendCharacter(c)
+        Next
+        buffer.PointerMoveOverwrite(3)
+        buffer.PointerInsertNulls(1)
+        Do While buffer.TryLockNext(entry)
+        Loop
+        Assert.Equal("TUNN", buffer.SentText)
     End Sub
 
     <Fact>

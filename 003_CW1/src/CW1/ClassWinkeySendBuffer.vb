@@ -65,15 +65,12 @@ Public NotInheritable Class ClassWinkeySendBuffer
         End SyncLock
     End Sub
 
-    ''' <summary>0x16 0x03 nn: nn nulls at the input position, places that later input can
-    ''' overwrite; the keyer skips them.</summary>
+    ''' <summary>0x16 0x03 nn: nn nulls put at the input position as any input is (appended, or over
+    ''' what stands there in overwrite mode), the pointer moving past them; the keyer skips them.</summary>
     Public Sub PointerInsertNulls(count As Integer)
-        SyncLock _sync
-            Dim at As Integer = If(_pointer < 0, _entries.Count, Math.Max(_locked, Math.Min(_pointer, _entries.Count)))
-            For i As Integer = 1 To count
-                _entries.Insert(at, New Entry With {.Kind = EntryKind.Null})
-            Next
-        End SyncLock
+        For i As Integer = 1 To count
+            Put(New Entry With {.Kind = EntryKind.Null})
+        Next
     End Sub
 
     ''' <summary>0x08: the last character not yet keyed is taken back.</summary>
