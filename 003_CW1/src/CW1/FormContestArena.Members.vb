@@ -282,6 +282,7 @@ Partial Class FormContestArena
     Private Sub WireEngine()
         AddHandler _engine.ConversationAppend, AddressOf Engine_ConversationAppend
         AddHandler _engine.TransmissionStateChanged, AddressOf Engine_TransmissionStateChanged
+        AddHandler _engine.BandSoundingChanged, AddressOf Engine_BandSoundingChanged
         AddHandler _engine.QsoLogged, AddressOf Engine_QsoLogged
         AddHandler _engine.QsoLogEntryChanged, AddressOf Engine_QsoLogEntryChanged
         AddHandler _engine.SessionStateChanged, AddressOf Engine_SessionStateChanged
