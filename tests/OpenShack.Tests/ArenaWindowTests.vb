@@ -89,6 +89,14 @@ Public Class ArenaWindowTests
         End Try
     End Sub
 
+    ''' <summary>The Logger Link's self-test: TS-2000 CAT sessions, the WinKey endpoint and its
+    ''' status bytes, the rig adapter, the cluster server, a keyed over as a paddle over, and the
+    ''' guards against the Box's and the logger's echoes.</summary>
+    <Fact>
+    Public Sub LoggerLinkSelfTest()
+        SelfTestReport.AssertPassed(TestDxArenaLoggerLink.RunAlone())
+    End Sub
+
     ''' <summary>The TX side of the window's meter block: the lamp, the key trace, the sidetone latch.</summary>
     <Fact>
     Public Sub TxMeterSelfTest()
