@@ -118,6 +118,16 @@ Public Class AuxDeviceTests
     End Sub
 
     <Fact>
+    Public Sub AuxAntennaFault()
+        SelfTestReport.OnOwnUiThread(Sub() SelfTestReport.AssertPassed(TestAuxAntennaFault.RunTests()))
+    End Sub
+
+    <Fact>
+    Public Sub RotatorHoldTurn()
+        SelfTestReport.OnOwnUiThread(Sub() SelfTestReport.AssertPassed(TestRotatorHoldTurn.RunTests()))
+    End Sub
+
+    <Fact>
     Public Sub DenkoviRelay()
         SelfTestReport.AssertPassed(TestDenkoviRelay.RunTests())
     End Sub

@@ -49,6 +49,11 @@ Public Class RemoteStationTests
     End Sub
 
     <Fact>
+    Public Sub TestBoxBatteryStatusPasses()
+        OnUiThreadKeepingContext(AddressOf TestBoxBatteryStatus.RunTests)
+    End Sub
+
+    <Fact>
     Public Sub TestCwKeyingRxMutePasses()
         OnUiThreadKeepingContext(AddressOf TestCwKeyingRxMute.RunTests)
     End Sub

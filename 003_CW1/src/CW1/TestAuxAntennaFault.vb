@@ -526,6 +526,9 @@ Module TestAuxAntennaFault
     'Control.Visible returns False for a child of an invisible parent,
     'so here the control's own setting is read
     Private Function IsSetVisible(c As Control) As Boolean
+        ' Mono's Windows Forms keeps the flag in a field of its own (it has no GetState).
+        Dim monoFlag As FieldInfo = GetType(Control).GetField("is_visible", BindingFlags.Instance Or BindingFlags.NonPublic)
+        If monoFlag IsNot Nothing Then Return CBool(monoFlag.GetValue(c))
         ' This reads the Visible bit of the control's private state through reflection, because
         ' Visible also reflects the parents.
         Dim state = GetType(Control).GetNestedType("States", BindingFlags.NonPublic)

@@ -426,6 +426,9 @@ Public Module TestBoxBatteryStatus
     ''' <summary>Whether a control has the visible state; the other visibility
     ''' states (inherited, painting) are not asked.</summary>
     Private Function IsSetVisible(c As Control) As Boolean
+        ' Mono's Windows Forms keeps the flag in a field of its own (it has no GetState).
+        Dim monoFlag As FieldInfo = GetType(Control).GetField("is_visible", BindingFlags.Instance Or BindingFlags.NonPublic)
+        If monoFlag IsNot Nothing Then Return CBool(monoFlag.GetValue(c))
         Dim states As Type = GetType(Control).GetNestedType("States", BindingFlags.NonPublic)
         Dim getter As MethodInfo = If(states Is Nothing, Nothing,
             GetType(Control).GetMethod("GetState", BindingFlags.Instance Or BindingFlags.NonPublic,

@@ -1186,6 +1186,9 @@ Module TestRotatorHoldTurn
 
     ' The control's own Visible setting, independent of its parents.
     Private Function IsSetVisible(c As Control) As Boolean
+        ' Mono's Windows Forms keeps the flag in a field of its own (it has no GetState).
+        Dim monoFlag As FieldInfo = GetType(Control).GetField("is_visible", BindingFlags.Instance Or BindingFlags.NonPublic)
+        If monoFlag IsNot Nothing Then Return CBool(monoFlag.GetValue(c))
         ' Reads the non-public Control.States flag "Visible" through GetState. If the framework
         ' renames these members the lookup returns Nothing and the call throws.
         Dim statesType As Type = GetType(Control).GetNestedType("States", BindingFlags.NonPublic)
