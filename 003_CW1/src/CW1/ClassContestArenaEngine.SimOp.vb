@@ -8,14 +8,6 @@ Partial Public Class ClassContestArenaEngine
         End Get
     End Property
 
-    ''' <summary>The paddle starts or stops keying: the own transmitter is held as for a keyed over,
-    ''' and under full duplex a key-down over the partner marks a double.</summary>
-    Private Sub Paddle_KeyingActivityChanged(active As Boolean)
-        _userKeyingActive = active
-        QsoPaddleKeyingChanged(active)
-        OwnTxSourceChanged()
-    End Sub
-
     ''' <summary>The QSO simulation of the session: the operators of the pile-up that wait, and
     ''' the callers made of them.</summary>
     Friend ReadOnly Property Sim As QsoSimulation
