@@ -6,8 +6,10 @@ Namespace CW1
 ''' the style's flow. As a CQing station (the operator searches and pounces) it answers the
 ''' operator's call with its exchange and closes after the operator's exchange; as a station that
 ''' answered the operator's CQ it sends its exchange once its call and the report came through, and
-''' closes on TU. A missing exchange element makes it ask for that element; a call that is not its
-''' own makes it send its call again; AGN and ? repeat its last over.
+''' closes on TU; in a conversational QSO the operator's reply round gets a round of its own that
+''' hands the mic back, and the QSO ends on the operator's 73. A missing exchange element makes it
+''' ask for that element; a call that is not its own makes it send its call again; AGN and ? repeat
+''' its last over.
 ''' </summary>
 Public Class ClassQsoSimOperator
 
@@ -406,7 +408,8 @@ Public Class ClassQsoSimOperator
         Return r
     End Function
 
-    ''' <summary>The station's answer to a query after its final: the asked element, else its last over.</summary>
+    ''' <summary>The station's answer to a query after its final, with its goodbye again: the asked
+    ''' element, a bare query the report, CL? the call; a contest station its last over or call.</summary>
     Public Function CourtesyReply(action As QsoUserActionKind, queryElement As String) As String
         ' Each answer ends with the goodbye again: the QSO is over.
         Dim bye = _gen.TuBlock(True, False, StyleId)
