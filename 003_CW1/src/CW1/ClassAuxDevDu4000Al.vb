@@ -1,4 +1,3 @@
-Imports System.Net.Sockets
 Imports System.Threading
 
 Namespace CW1
@@ -11,23 +10,18 @@ Namespace CW1
 Public Class ClassAuxDevDu4000Al
     Inherits ClassAuxDeviceAdapterBase
 
-    Private Const ConnectTimeoutMs As Integer = 3000
     Private Const PollMs As Integer = 1000
-    Private Const RetryMs As Integer = 10000
 
-    Private ReadOnly _host As String
-    Private ReadOnly _tcpPort As Integer
+    Private ReadOnly _link As ClassAuxDevTcpLink
     Private ReadOnly _model As AuxTunerModel
     Private ReadOnly _stateLock As New Object()
-    Private _client As TcpClient
-    Private _stream As NetworkStream
     Private _published As AuxTunerModel
     Private _rx As String = ""
 
     Public Sub New(config As Du4000AlConfig)
         MyBase.New("", 0)
-        _host = If(config?.IpAddress, "").Trim()
-        _tcpPort = If(config Is Nothing, 0, config.Port)
+        _link = New ClassAuxDevTcpLink(If(config?.IpAddress, "").Trim(), If(config Is Nothing, 0, config.Port), "DU4000AL",
+                                       AddressOf RaiseDebugMessage, AddressOf RaiseDeviceError)
         _model = New AuxTunerModel() With {.DeviceName = "DU4000AL", .Standby = True, .AntCount = 9}
     End Sub
 
@@ -39,59 +33,40 @@ Public Class ClassAuxDevDu4000Al
 
     Public Overrides Function StartAsync() As Task
         If IsRunning Then Return Task.CompletedTask
-        If _host.Length = 0 Then
+        If _link.Host.Length = 0 Then
             MarkUnreachable("No IP address set in the aux device settings")
             Return Task.CompletedTask
         End If
-        _cts = New CancellationTokenSource()
-        IsRunning = True
-        Dim token As CancellationToken = _cts.Token
-        Task.Run(Function() RunAsync(token))
-        Return Task.CompletedTask
-    End Function
-
-    Public Overrides Sub [Stop]()
-        CloseConnection()
-        MyBase.Stop()
-    End Sub
-
-    Private Async Function RunAsync(ct As CancellationToken) As Task
-        While Not ct.IsCancellationRequested
-            Try
-                _client = New TcpClient()
-                Dim connect As Task = _client.ConnectAsync(_host, _tcpPort)
-                If Await Task.WhenAny(connect, Task.Delay(ConnectTimeoutMs, ct)).ConfigureAwait(False) IsNot connect Then Throw New TimeoutException()
-                Await connect.ConfigureAwait(False)
-                _stream = _client.GetStream()
+        StartOwnLoop(Function(ct) _link.RunAsync(ct,
+            Sub()
                 SyncLock _stateLock
                     _model.LinkFault = ""
                     _rx = ""
                 End SyncLock
-                RaiseDebugMessage($"DU4000AL: connected to {_host}:{_tcpPort}.")
-                Dim buffer(511) As Byte
-                Dim pending As Task(Of Integer) = Nothing
-                While Not ct.IsCancellationRequested
-                    Send("ST")
-                    If pending Is Nothing Then pending = _stream.ReadAsync(buffer, 0, buffer.Length, ct)
-                    If Await Task.WhenAny(pending, Task.Delay(PollMs, ct)).ConfigureAwait(False) Is pending Then
-                        Dim count As Integer = Await pending.ConfigureAwait(False)
-                        pending = Nothing
-                        If count = 0 Then Exit While
-                        Receive(Text.Encoding.ASCII.GetString(buffer, 0, count))
-                        Await Task.Delay(PollMs, ct).ConfigureAwait(False)
-                    End If
-                End While
-            Catch ex As Exception When Not ct.IsCancellationRequested
-                RaiseDebugMessage($"DU4000AL: {_host}:{_tcpPort} - {ex.Message}")
-            End Try
-            CloseConnection()
-            If ct.IsCancellationRequested Then Exit While
-            MarkUnreachable($"No connection to {_host}:{_tcpPort} - tuner off, or another program connected")
-            Try
-                Await Task.Delay(RetryMs, ct).ConfigureAwait(False)
-            Catch
-                Exit While
-            End Try
+            End Sub,
+            Function(stream) PollAsync(stream, ct), "tuner off, or another program connected", AddressOf MarkUnreachable))
+        Return Task.CompletedTask
+    End Function
+
+    Public Overrides Sub [Stop]()
+        _link.Close()
+        MyBase.Stop()
+    End Sub
+
+    ''' <summary>Asks the status every second while the tuner answers.</summary>
+    Private Async Function PollAsync(stream As IO.Stream, ct As CancellationToken) As Task
+        Dim buffer(511) As Byte
+        Dim pending As Task(Of Integer) = Nothing
+        While Not ct.IsCancellationRequested
+            Send("ST")
+            If pending Is Nothing Then pending = stream.ReadAsync(buffer, 0, buffer.Length, ct)
+            If Await Task.WhenAny(pending, Task.Delay(PollMs, ct)).ConfigureAwait(False) Is pending Then
+                Dim count As Integer = Await pending.ConfigureAwait(False)
+                pending = Nothing
+                If count = 0 Then Exit While
+                Receive(Text.Encoding.ASCII.GetString(buffer, 0, count))
+                Await Task.Delay(PollMs, ct).ConfigureAwait(False)
+            End If
         End While
     End Function
 
@@ -133,12 +108,7 @@ Public Class ClassAuxDevDu4000Al
     End Function
 
     Private Sub Send(line As String)
-        Try
-            Dim data As Byte() = Text.Encoding.ASCII.GetBytes(line & vbCr)
-            _stream?.Write(data, 0, data.Length)
-        Catch ex As Exception
-            RaiseDeviceError($"Send failed: {ex.Message}")
-        End Try
+        _link.Send(line & vbCr)
     End Sub
 
     Private Sub MarkUnreachable(reason As String)
@@ -158,13 +128,6 @@ Public Class ClassAuxDevDu4000Al
             End If
         End SyncLock
         If outgoing IsNot Nothing Then RaiseTunerModelUpdated(outgoing)
-    End Sub
-
-    Private Sub CloseConnection()
-        Try : _stream?.Dispose() : Catch : End Try
-        Try : _client?.Close() : Catch : End Try
-        _stream = Nothing
-        _client = Nothing
     End Sub
 
     ''' <summary>Unused: the connection loop polls the tuner itself.</summary>

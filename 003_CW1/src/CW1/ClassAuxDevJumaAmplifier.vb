@@ -8,49 +8,32 @@ Namespace CW1
 ''' current bytes.
 ''' </summary>
 Public Class ClassAuxDevJumaAmplifier
-    Inherits ClassAuxDeviceAdapterBase
+    Inherits ClassAuxAmpAdapterBase
 
     Private Const PacketLength As Integer = 7
     Private Const ReplyWaitMs As Integer = 500
     ''' <summary>Watts per bargraph step for a 1000 W amplifier; scaled to the rated power.</summary>
     Private Shared ReadOnly StepWatts As Integer() = {0, 25, 50, 100, 200, 300, 400, 500, 600, 700, 800, 900, 1000}
 
-    Private ReadOnly _ampModel As AuxAmpModel
-    Private ReadOnly _stateLock As New Object()
     Private ReadOnly _rxBuffer As New List(Of Byte)
-    Private _published As AuxAmpModel
 
     Public Sub New(config As JumaConfig)
-        MyBase.New(If(config?.ComPort, ""), 9600)
+        MyBase.New(If(config?.ComPort, ""), 9600, ModelOf(config))
+    End Sub
+
+    Private Shared Function ModelOf(config As JumaConfig) As AuxAmpModel
         Dim model As String = If(config?.Model, "PA1000").Trim().ToUpperInvariant()
-        _ampModel = New AuxAmpModel() With {
+        Return New AuxAmpModel() With {
             .DeviceName = "JUMA " & If(model = "PA600", "PA600", "PA1000"),
             .RatedPower = If(model = "PA600", 600, 1000),
             .Standby = True,
             .Fault = "OFF",
             .SupportedBands = "160;80;60;40;30;20;17;15;12;10"
         }
-    End Sub
+    End Function
 
-    Public Sub SetSlot(slotNr As Integer)
-        SyncLock _stateLock
-            _ampModel.ModelId = $"AMP_{slotNr}"
-        End SyncLock
-    End Sub
-
-    Protected Overrides Sub OnPortUnavailable(reason As String)
-        SyncLock _stateLock
-            _ampModel.MarkUnreachable(reason)
-        End SyncLock
-        Publish(True)
-    End Sub
-
-    Protected Overrides Sub OnPortOpened()
-        SyncLock _stateLock
-            _ampModel.LinkFault = ""
-            _rxBuffer.Clear()
-        End SyncLock
-        Publish(True)
+    Protected Overrides Sub ClearReceived()
+        _rxBuffer.Clear()
     End Sub
 
     Protected Overrides Function PollDeviceAsync(ct As CancellationToken) As Task
@@ -58,11 +41,7 @@ Public Class ClassAuxDevJumaAmplifier
         Dim packet As Byte() = Nothing
         Dim deadline As Date = Date.UtcNow.AddMilliseconds(ReplyWaitMs)
         Do
-            If Port IsNot Nothing AndAlso Port.IsOpen AndAlso Port.BytesToRead > 0 Then
-                Dim data(Port.BytesToRead - 1) As Byte
-                Dim count As Integer = Port.Read(data, 0, data.Length)
-                _rxBuffer.AddRange(data.Take(count))
-            End If
+            _rxBuffer.AddRange(ReadBytesFromPort())
             Dim start As Integer = FindHeader()
             If start >= 0 AndAlso _rxBuffer.Count >= start + PacketLength Then
                 packet = _rxBuffer.Skip(start).Take(PacketLength).ToArray()
@@ -76,10 +55,7 @@ Public Class ClassAuxDevJumaAmplifier
         Else
             SyncLock _stateLock
                 ' A JUMA that is switched off does not answer.
-                _ampModel.Fault = "OFF"
-                _ampModel.Standby = True
-                _ampModel.OutputPower = 0
-                _ampModel.IsTransmitting = False
+                MarkSilent()
             End SyncLock
             Publish(False)
         End If
@@ -123,17 +99,6 @@ Public Class ClassAuxDevJumaAmplifier
         End Select
         Return Task.CompletedTask
     End Function
-
-    Private Sub Publish(force As Boolean)
-        Dim outgoing As AuxAmpModel = Nothing
-        SyncLock _stateLock
-            If force OrElse _ampModel.HasChangedFrom(_published) Then
-                _published = _ampModel.Clone()
-                outgoing = _ampModel.Clone()
-            End If
-        End SyncLock
-        If outgoing IsNot Nothing Then RaiseAmpModelUpdated(outgoing)
-    End Sub
 
 End Class
 End Namespace

@@ -1,4 +1,3 @@
-Imports System.Net.Sockets
 Imports System.Text.RegularExpressions
 Imports System.Threading
 
@@ -12,39 +11,25 @@ Namespace CW1
 ''' highest power of the frames held back since the last push.
 ''' </summary>
 Public Class ClassAuxDevOmPowerAmplifier
-    Inherits ClassAuxDeviceAdapterBase
+    Inherits ClassAuxAmpAdapterBase
 
     Private Const FrameLength As Integer = 10
     Private Const TxPublishMs As Integer = 250
-    Private Const ConnectTimeoutMs As Integer = 3000
-    Private Const RetryMs As Integer = 10000
 
-    Private ReadOnly _host As String
-    Private ReadOnly _tcpPort As Integer
-    Private ReadOnly _ampModel As AuxAmpModel
-    Private ReadOnly _stateLock As New Object()
+    Private ReadOnly _link As ClassAuxDevTcpLink
     Private ReadOnly _rxBuffer As New List(Of Byte)
-    Private _client As TcpClient
-    Private _stream As NetworkStream
     Private _lastTxPublishUtc As DateTime = DateTime.MinValue
     Private _freshRound As Boolean = True
 
     Public Sub New(config As OmPowerConfig)
-        MyBase.New("", 0)
-        _host = If(config?.IpAddress, "").Trim()
-        _tcpPort = If(config Is Nothing, 0, config.Port)
-        _ampModel = New AuxAmpModel() With {
+        MyBase.New("", 0, New AuxAmpModel() With {
             .DeviceName = "OM Power",
             .Standby = True,
             .Fault = "OFF",
             .SupportedBands = "160;80;60;40;30;20;17;15;12;10;6"
-        }
-    End Sub
-
-    Public Sub SetSlot(slotNr As Integer)
-        SyncLock _stateLock
-            _ampModel.ModelId = $"AMP_{slotNr}"
-        End SyncLock
+        })
+        _link = New ClassAuxDevTcpLink(If(config?.IpAddress, "").Trim(), If(config Is Nothing, 0, config.Port), "OM Power",
+                                       AddressOf RaiseDebugMessage, AddressOf RaiseDeviceError)
     End Sub
 
     ''' <summary>The rated power from the model name: its number rounded down to hundreds of
@@ -57,53 +42,34 @@ Public Class ClassAuxDevOmPowerAmplifier
 
     Public Overrides Function StartAsync() As Task
         If IsRunning Then Return Task.CompletedTask
-        If _host.Length = 0 Then
-            MarkUnreachable("No IP address set in the aux device settings")
+        If _link.Host.Length = 0 Then
+            OnPortUnavailable("No IP address set in the aux device settings")
             Return Task.CompletedTask
         End If
-        _cts = New CancellationTokenSource()
-        IsRunning = True
-        Dim token As CancellationToken = _cts.Token
-        Task.Run(Function() RunAsync(token))
-        Return Task.CompletedTask
-    End Function
-
-    Public Overrides Sub [Stop]()
-        CloseConnection()
-        MyBase.Stop()
-    End Sub
-
-    Private Async Function RunAsync(ct As CancellationToken) As Task
-        While Not ct.IsCancellationRequested
-            Try
-                _client = New TcpClient()
-                Dim connect As Task = _client.ConnectAsync(_host, _tcpPort)
-                If Await Task.WhenAny(connect, Task.Delay(ConnectTimeoutMs, ct)).ConfigureAwait(False) IsNot connect Then Throw New TimeoutException()
-                Await connect.ConfigureAwait(False)
-                _stream = _client.GetStream()
+        StartOwnLoop(Function(ct) _link.RunAsync(ct,
+            Sub()
                 SyncLock _stateLock
                     _ampModel.LinkFault = ""
                     _rxBuffer.Clear()
                 End SyncLock
-                RaiseDebugMessage($"OM Power: connected to {_host}:{_tcpPort}.")
-                Send("INFO;")
-                Dim buffer(1023) As Byte
-                While Not ct.IsCancellationRequested
-                    Dim count As Integer = Await _stream.ReadAsync(buffer, 0, buffer.Length, ct).ConfigureAwait(False)
-                    If count = 0 Then Exit While
-                    Receive(buffer, count)
-                End While
-            Catch ex As Exception When Not ct.IsCancellationRequested
-                RaiseDebugMessage($"OM Power: {_host}:{_tcpPort} - {ex.Message}")
-            End Try
-            CloseConnection()
-            If ct.IsCancellationRequested Then Exit While
-            MarkUnreachable($"No connection to {_host}:{_tcpPort} - amplifier off at the mains, or another program connected")
-            Try
-                Await Task.Delay(RetryMs, ct).ConfigureAwait(False)
-            Catch
-                Exit While
-            End Try
+            End Sub,
+            Function(stream) ReadAsync(stream, ct), "amplifier off at the mains, or another program connected", AddressOf OnPortUnavailable))
+        Return Task.CompletedTask
+    End Function
+
+    Public Overrides Sub [Stop]()
+        _link.Close()
+        MyBase.Stop()
+    End Sub
+
+    ''' <summary>Asks the model name, then reads what the amplifier sends until it closes.</summary>
+    Private Async Function ReadAsync(stream As IO.Stream, ct As CancellationToken) As Task
+        Send("INFO;")
+        Dim buffer(1023) As Byte
+        While Not ct.IsCancellationRequested
+            Dim count As Integer = Await stream.ReadAsync(buffer, 0, buffer.Length, ct).ConfigureAwait(False)
+            If count = 0 Then Exit While
+            Receive(buffer, count)
         End While
     End Function
 
@@ -188,19 +154,7 @@ Public Class ClassAuxDevOmPowerAmplifier
     End Function
 
     Private Sub Send(line As String)
-        Try
-            Dim data As Byte() = Text.Encoding.ASCII.GetBytes(line)
-            _stream?.Write(data, 0, data.Length)
-        Catch ex As Exception
-            RaiseDeviceError($"Send failed: {ex.Message}")
-        End Try
-    End Sub
-
-    Private Sub MarkUnreachable(reason As String)
-        SyncLock _stateLock
-            _ampModel.MarkUnreachable(reason)
-        End SyncLock
-        RaiseAmpModelUpdated(Snapshot())
+        _link.Send(line)
     End Sub
 
     Private Function Snapshot() As AuxAmpModel
@@ -208,13 +162,6 @@ Public Class ClassAuxDevOmPowerAmplifier
             Return _ampModel.Clone()
         End SyncLock
     End Function
-
-    Private Sub CloseConnection()
-        Try : _stream?.Dispose() : Catch : End Try
-        Try : _client?.Close() : Catch : End Try
-        _stream = Nothing
-        _client = Nothing
-    End Sub
 
     ''' <summary>Unused: the connection loop reads the amplifier as it sends.</summary>
     Protected Overrides Function PollDeviceAsync(ct As CancellationToken) As Task

@@ -10,52 +10,36 @@ Namespace CW1
 ''' at all marks the amplifier AMP_n and the tuner TUNER_n unreachable; the next answer clears it.
 ''' </summary>
 Public Class ClassAuxDevRf2ks
-    Inherits ClassAuxDeviceAdapterBase
+    Inherits ClassAuxAmpAdapterBase
 
     Private Const PollMs As Integer = 1000
 
     Private ReadOnly _baseUrl As String
     Private ReadOnly _endpoint As String
-    Private ReadOnly _ampModel As AuxAmpModel
-    Private ReadOnly _tunerModel As AuxTunerModel
-    Private ReadOnly _stateLock As New Object()
     Private ReadOnly _http As New HttpClient() With {.Timeout = TimeSpan.FromSeconds(2)}
     Private _answeredThisPoll As Boolean
     Private _unreachableThisPoll As Boolean
-    Private _published As AuxAmpModel
-    Private _publishedTuner As AuxTunerModel
 
     Public Sub New(config As Rf2ksConfig)
-        MyBase.New("", 0)
+        MyBase.New("", 0,
+                   New AuxAmpModel() With {
+                       .DeviceName = "RF2K S",
+                       .RatedPower = 1500,
+                       .Standby = True,
+                       .AntCount = 3,
+                       .SupportedBands = "160;80;60;40;30;20;17;15;12;10;6"
+                   },
+                   New AuxTunerModel() With {.DeviceName = "RF2K S", .AntCount = 3})
         Dim host As String = If(config?.IpAddress, "").Trim()
         Dim tcpPort As Integer = If(config Is Nothing, 8080, config.Port)
         _endpoint = If(host.Length = 0, "", $"{host}:{tcpPort}")
         _baseUrl = $"http://{_endpoint}"
-        _ampModel = New AuxAmpModel() With {
-            .DeviceName = "RF2K S",
-            .RatedPower = 1500,
-            .Standby = True,
-            .AntCount = 3,
-            .SupportedBands = "160;80;60;40;30;20;17;15;12;10;6"
-        }
-        _tunerModel = New AuxTunerModel() With {.DeviceName = "RF2K S", .AntCount = 3}
-    End Sub
-
-    Public Sub SetSlot(slotNr As Integer)
-        SyncLock _stateLock
-            _ampModel.ModelId = $"AMP_{slotNr}"
-            _tunerModel.ModelId = $"TUNER_{slotNr}"
-        End SyncLock
     End Sub
 
     Public Overrides Function StartAsync() As Task
         If IsRunning Then Return Task.CompletedTask
         If _endpoint.Length = 0 Then
-            SyncLock _stateLock
-                _ampModel.MarkUnreachable("No IP address set in the aux device settings")
-                _tunerModel.MarkUnreachable(_ampModel.LinkFault)
-            End SyncLock
-            Publish(True)
+            OnPortUnavailable("No IP address set in the aux device settings")
             Return Task.CompletedTask
         End If
         _cts = New CancellationTokenSource()
@@ -185,23 +169,6 @@ Public Class ClassAuxDevRf2ks
             End Using
         End Using
     End Function
-
-    Private Sub Publish(force As Boolean)
-        Dim outgoing As AuxAmpModel = Nothing
-        Dim outgoingTuner As AuxTunerModel = Nothing
-        SyncLock _stateLock
-            If force OrElse _ampModel.HasChangedFrom(_published) Then
-                _published = _ampModel.Clone()
-                outgoing = _ampModel.Clone()
-            End If
-            If force OrElse _tunerModel.HasChangedFrom(_publishedTuner) Then
-                _publishedTuner = _tunerModel.Clone()
-                outgoingTuner = _tunerModel.Clone()
-            End If
-        End SyncLock
-        If outgoing IsNot Nothing Then RaiseAmpModelUpdated(outgoing)
-        If outgoingTuner IsNot Nothing Then RaiseTunerModelUpdated(outgoingTuner)
-    End Sub
 
 End Class
 End Namespace

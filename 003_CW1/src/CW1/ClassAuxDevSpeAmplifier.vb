@@ -11,7 +11,7 @@ Namespace CW1
 ''' alarm fields. The amplifier is AMP_n, its tuner TUNER_n.
 ''' </summary>
 Public Class ClassAuxDevSpeAmplifier
-    Inherits ClassAuxDeviceAdapterBase
+    Inherits ClassAuxAmpAdapterBase
 
     Private Const KeyInput As Byte = &H1
     Private Const KeyAntenna As Byte = &H4
@@ -27,48 +27,23 @@ Public Class ClassAuxDevSpeAmplifier
     Private Shared ReadOnly RatedPowerTable As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase) From {
         {"20K", 2000}, {"15K", 1500}, {"13K", 1300}}
 
-    Private ReadOnly _ampModel As AuxAmpModel
-    Private ReadOnly _tunerModel As AuxTunerModel
-    Private ReadOnly _stateLock As New Object()
     Private ReadOnly _rxBuffer As New List(Of Byte)
-    Private _published As AuxAmpModel
-    Private _publishedTuner As AuxTunerModel
 
     Public Sub New(config As SpeAmplifierConfig)
-        MyBase.New(If(config?.ComPort, ""), 115200)
-        _ampModel = New AuxAmpModel() With {
-            .DeviceName = "SPE Expert",
-            .Standby = True,
-            .Fault = "OFF",
-            .AntCount = 6,
-            .SupportedBands = "160;80;60;40;30;20;17;15;12;10;6",
-            .CanTune = True
-        }
-        _tunerModel = New AuxTunerModel() With {.DeviceName = "SPE Expert", .AntCount = 6, .Standby = True}
+        MyBase.New(If(config?.ComPort, ""), 115200,
+                   New AuxAmpModel() With {
+                       .DeviceName = "SPE Expert",
+                       .Standby = True,
+                       .Fault = "OFF",
+                       .AntCount = 6,
+                       .SupportedBands = "160;80;60;40;30;20;17;15;12;10;6",
+                       .CanTune = True
+                   },
+                   New AuxTunerModel() With {.DeviceName = "SPE Expert", .AntCount = 6, .Standby = True})
     End Sub
 
-    Public Sub SetSlot(slotNr As Integer)
-        SyncLock _stateLock
-            _ampModel.ModelId = $"AMP_{slotNr}"
-            _tunerModel.ModelId = $"TUNER_{slotNr}"
-        End SyncLock
-    End Sub
-
-    Protected Overrides Sub OnPortUnavailable(reason As String)
-        SyncLock _stateLock
-            _ampModel.MarkUnreachable(reason)
-            _tunerModel.MarkUnreachable(reason)
-        End SyncLock
-        Publish(True)
-    End Sub
-
-    Protected Overrides Sub OnPortOpened()
-        SyncLock _stateLock
-            _ampModel.LinkFault = ""
-            _tunerModel.LinkFault = ""
-            _rxBuffer.Clear()
-        End SyncLock
-        Publish(True)
+    Protected Overrides Sub ClearReceived()
+        _rxBuffer.Clear()
     End Sub
 
     Protected Overrides Function PollDeviceAsync(ct As CancellationToken) As Task
@@ -76,13 +51,10 @@ Public Class ClassAuxDevSpeAmplifier
         Dim line As String = Nothing
         Dim deadline As Date = Date.UtcNow.AddMilliseconds(ReplyWaitMs)
         Do
-            If Port IsNot Nothing AndAlso Port.IsOpen AndAlso Port.BytesToRead > 0 Then
-                Dim data(Port.BytesToRead - 1) As Byte
-                Dim count As Integer = Port.Read(data, 0, data.Length)
-                SyncLock _stateLock
-                    _rxBuffer.AddRange(data.Take(count))
-                End SyncLock
-            End If
+            Dim data As Byte() = ReadBytesFromPort()
+            SyncLock _stateLock
+                _rxBuffer.AddRange(data)
+            End SyncLock
             line = TakeStatusLine()
             If line IsNot Nothing Then Exit Do
             Thread.Sleep(20)
@@ -92,10 +64,7 @@ Public Class ClassAuxDevSpeAmplifier
         Else
             SyncLock _stateLock
                 ' An SPE that is switched off does not answer.
-                _ampModel.Fault = "OFF"
-                _ampModel.Standby = True
-                _ampModel.OutputPower = 0
-                _ampModel.IsTransmitting = False
+                MarkSilent()
                 _tunerModel.Standby = True
             End SyncLock
         End If
@@ -181,23 +150,6 @@ Public Class ClassAuxDevSpeAmplifier
 
     Private Sub SendKey(key As Byte)
         WriteBytesToPort(New Byte() {&H55, &H55, &H55, &H1, key, key})
-    End Sub
-
-    Private Sub Publish(force As Boolean)
-        Dim outgoing As AuxAmpModel = Nothing
-        Dim outgoingTuner As AuxTunerModel = Nothing
-        SyncLock _stateLock
-            If force OrElse _ampModel.HasChangedFrom(_published) Then
-                _published = _ampModel.Clone()
-                outgoing = _ampModel.Clone()
-            End If
-            If force OrElse _tunerModel.HasChangedFrom(_publishedTuner) Then
-                _publishedTuner = _tunerModel.Clone()
-                outgoingTuner = _tunerModel.Clone()
-            End If
-        End SyncLock
-        If outgoing IsNot Nothing Then RaiseAmpModelUpdated(outgoing)
-        If outgoingTuner IsNot Nothing Then RaiseTunerModelUpdated(outgoingTuner)
     End Sub
 
 End Class

@@ -194,6 +194,14 @@ Public MustInherit Class ClassAuxDeviceAdapterBase
         Return frames
     End Function
 
+    ''' <summary>Takes the bytes waiting on the port; none while it is closed.</summary>
+    Protected Function ReadBytesFromPort() As Byte()
+        If Port Is Nothing OrElse Not Port.IsOpen OrElse Port.BytesToRead = 0 Then Return New Byte() {}
+        Dim data(Port.BytesToRead - 1) As Byte
+        Dim count As Integer = Port.Read(data, 0, data.Length)
+        Return data.Take(count).ToArray()
+    End Function
+
     Protected Function ReadExistingFromPort() As String
         If Port Is Nothing OrElse Not Port.IsOpen Then Return ""
         ' Any failure here returns an empty string without raising an error.
@@ -255,6 +263,14 @@ Public MustInherit Class ClassAuxDeviceAdapterBase
         End Try
 
     End Function
+
+    ''' <summary>Starts a device's own loop in place of the serial port and its poll loop.</summary>
+    Protected Sub StartOwnLoop(loopAsync As Func(Of CancellationToken, Task))
+        _cts = New CancellationTokenSource()
+        IsRunning = True
+        Dim token As CancellationToken = _cts.Token
+        Task.Run(Function() loopAsync(token))
+    End Sub
 
     Protected Overridable Async Function PollLoopAsync(ct As CancellationToken) As Task
 
