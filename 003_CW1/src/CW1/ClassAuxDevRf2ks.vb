@@ -42,10 +42,7 @@ Public Class ClassAuxDevRf2ks
             OnPortUnavailable("No IP address set in the aux device settings")
             Return Task.CompletedTask
         End If
-        _cts = New CancellationTokenSource()
-        IsRunning = True
-        Dim token As CancellationToken = _cts.Token
-        Task.Run(Function() RunAsync(token))
+        StartOwnLoop(AddressOf RunAsync)
         Return Task.CompletedTask
     End Function
 

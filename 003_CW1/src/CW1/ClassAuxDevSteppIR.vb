@@ -8,22 +8,18 @@ Namespace CW1
 ''' the direction, "1" and CR moves the elements there; "@A" with command "S" retracts them.
 ''' </summary>
 Public Class ClassAuxDevSteppIR
-    Inherits ClassAuxDeviceAdapterBase
+    Inherits ClassAuxAntennaAdapterBase
 
     Private Const ReplyWaitMs As Integer = 400
 
-    Private ReadOnly _model As AuxAntennaModel
-    Private ReadOnly _stateLock As New Object()
     Private ReadOnly _rxBuffer As New List(Of Byte)
-    Private _published As AuxAntennaModel
 
     Public Sub New(config As SteppIRConfig)
-        MyBase.New(If(config?.ComPort, ""), If(config Is Nothing OrElse config.BaudRate <= 0, 9600, config.BaudRate))
-        Dim model As String = If(config?.Model, "").Trim()
-        _model = New AuxAntennaModel() With {
-            .DeviceName = ("SteppIR " & model).Trim(),
-            .SupportedBands = BandsOfModel(model)
-        }
+        MyBase.New(If(config?.ComPort, ""), If(config Is Nothing OrElse config.BaudRate <= 0, 9600, config.BaudRate),
+                   New AuxAntennaModel() With {
+                       .DeviceName = ("SteppIR " & If(config?.Model, "").Trim()).Trim(),
+                       .SupportedBands = BandsOfModel(If(config?.Model, "").Trim())
+                   })
     End Sub
 
     Private Shared Function BandsOfModel(model As String) As String
@@ -34,36 +30,15 @@ Public Class ClassAuxDevSteppIR
         End Select
     End Function
 
-    Public Sub SetSlot(slotNr As Integer)
-        SyncLock _stateLock
-            _model.ModelId = $"ANT_{slotNr}"
-        End SyncLock
-    End Sub
-
-    Protected Overrides Sub OnPortUnavailable(reason As String)
-        SyncLock _stateLock
-            _model.Fault = reason
-        End SyncLock
-        Publish()
-    End Sub
-
-    Protected Overrides Sub OnPortOpened()
-        SyncLock _stateLock
-            _model.Fault = ""
-            _rxBuffer.Clear()
-        End SyncLock
-        Publish()
+    Protected Overrides Sub ClearReceived()
+        _rxBuffer.Clear()
     End Sub
 
     Protected Overrides Async Function PollDeviceAsync(ct As CancellationToken) As Task
         WriteToPort("?A" & vbCr)
         Dim deadline As Date = Date.UtcNow.AddMilliseconds(ReplyWaitMs)
         Do
-            If Port IsNot Nothing AndAlso Port.IsOpen AndAlso Port.BytesToRead > 0 Then
-                Dim data(Port.BytesToRead - 1) As Byte
-                Dim count As Integer = Port.Read(data, 0, data.Length)
-                _rxBuffer.AddRange(data.Take(count))
-            End If
+            _rxBuffer.AddRange(ReadBytesFromPort())
             Dim start As Integer = FindAnswer()
             If start >= 0 Then
                 Dim a As List(Of Byte) = _rxBuffer.GetRange(start, 8)
@@ -114,17 +89,6 @@ Public Class ClassAuxDevSteppIR
                           0, CByte(direction), action, 0, 13})
         Return Task.CompletedTask
     End Function
-
-    Private Sub Publish()
-        Dim outgoing As AuxAntennaModel = Nothing
-        SyncLock _stateLock
-            If _model.HasChangedFrom(_published) Then
-                _published = _model.Clone()
-                outgoing = _model.Clone()
-            End If
-        End SyncLock
-        If outgoing IsNot Nothing Then RaiseAntennaModelUpdated(outgoing)
-    End Sub
 
 End Class
 End Namespace

@@ -11,7 +11,7 @@ Namespace CW1
 ''' polls in a row without an answer show the controller as not answering.
 ''' </summary>
 Public Class ClassAuxDevUltrabeam
-    Inherits ClassAuxDeviceAdapterBase
+    Inherits ClassAuxAntennaAdapterBase
 
     Private Const FrameStart As Byte = 245
     Private Const FrameEnd As Byte = 250
@@ -23,39 +23,18 @@ Public Class ClassAuxDevUltrabeam
     Private Const SilentPollsForFault As Integer = 3
     Private Const NotAnsweringText As String = "Not answering - check that the controller is on and the cable"
 
-    Private ReadOnly _model As AuxAntennaModel
-    Private ReadOnly _stateLock As New Object()
     Private ReadOnly _rxBuffer As New List(Of Byte)
-    Private _published As AuxAntennaModel
     Private _silentPolls As Integer = 0
 
     Public Sub New(config As UltrabeamConfig)
-        MyBase.New(If(config?.ComPort, ""), 19200)
-        _model = New AuxAntennaModel() With {.DeviceName = "Ultrabeam", .SupportedBands = "40;30;20;17;15;12;10;6"}
+        MyBase.New(If(config?.ComPort, ""), 19200, New AuxAntennaModel() With {.DeviceName = "Ultrabeam", .SupportedBands = "40;30;20;17;15;12;10;6"})
     End Sub
 
-    Public Sub SetSlot(slotNr As Integer)
-        SyncLock _stateLock
-            _model.ModelId = $"ANT_{slotNr}"
-        End SyncLock
-    End Sub
-
-    Protected Overrides Sub OnPortUnavailable(reason As String)
-        SyncLock _stateLock
-            _model.Fault = reason
-        End SyncLock
-        Publish()
-    End Sub
-
-    Protected Overrides Sub OnPortOpened()
-        SyncLock _stateLock
-            _model.Fault = ""
-            _silentPolls = 0
-        End SyncLock
+    Protected Overrides Sub ClearReceived()
+        _silentPolls = 0
         SyncLock _rxBuffer
             _rxBuffer.Clear()
         End SyncLock
-        Publish()
     End Sub
 
     Protected Overrides Async Function PollDeviceAsync(ct As CancellationToken) As Task
@@ -63,13 +42,10 @@ Public Class ClassAuxDevUltrabeam
         Dim answer As Byte() = Nothing
         Dim deadline As Date = Date.UtcNow.AddMilliseconds(ReplyWaitMs)
         Do
-            If Port IsNot Nothing AndAlso Port.IsOpen AndAlso Port.BytesToRead > 0 Then
-                Dim data(Port.BytesToRead - 1) As Byte
-                Dim count As Integer = Port.Read(data, 0, data.Length)
-                SyncLock _rxBuffer
-                    _rxBuffer.AddRange(data.Take(count))
-                End SyncLock
-            End If
+            Dim data As Byte() = ReadBytesFromPort()
+            SyncLock _rxBuffer
+                _rxBuffer.AddRange(data)
+            End SyncLock
             answer = TakeFrame()
             If answer IsNot Nothing Then Exit Do
             Await Task.Delay(20, ct).ConfigureAwait(False)
@@ -166,17 +142,6 @@ Public Class ClassAuxDevUltrabeam
         WriteBytesToPort(BuildFrame({0, CommandSetFrequency, CByte(freq And &HFF), CByte((freq >> 8) And &HFF), CByte(direction)}))
         Return Task.CompletedTask
     End Function
-
-    Private Sub Publish()
-        Dim outgoing As AuxAntennaModel = Nothing
-        SyncLock _stateLock
-            If _model.HasChangedFrom(_published) Then
-                _published = _model.Clone()
-                outgoing = _model.Clone()
-            End If
-        End SyncLock
-        If outgoing IsNot Nothing Then RaiseAntennaModelUpdated(outgoing)
-    End Sub
 
 End Class
 End Namespace
