@@ -76,25 +76,6 @@ Partial Public Class FormCwSummit
     Friend WithEvents TimerKeying As Timer
     Private components As ComponentModel.IContainer
 
-    ''' <summary>Reads paddle marks into characters at the current speed.</summary>
-    Private NotInheritable Class PaddleReader
-        Private ReadOnly _marks As New List(Of Double)
-        Public Sub Reset()
-            _marks.Clear()
-        End Sub
-        Public Sub AddMark(durationUs As Double)
-            _marks.Add(durationUs)
-        End Sub
-        ''' <summary>The character of the marks so far ("" for none); the marks are cleared.</summary>
-        Public Function EndCharacter(ditUs As Double) As String
-            If _marks.Count = 0 Then Return ""
-            Dim c As Char
-            Dim known = ClassTrainerTxDecoder.TryGetCharacterByPattern(String.Concat(_marks.Select(Function(m) If(m <= ditUs * 2, "."c, "-"c))), c)
-            _marks.Clear()
-            Return If(known, c.ToString(), "*")
-        End Function
-    End Class
-
     ''' <summary>One answered attempt on the canvas.</summary>
     Friend Class Segment
         Public Token As String = ""
@@ -104,7 +85,7 @@ Partial Public Class FormCwSummit
         Public Wpm As Integer
     End Class
 
-    Private ReadOnly _decoder As New PaddleReader()
+    Private ReadOnly _decoder As New ClassPaddleReader()
     Private ReadOnly _rng As New Random()
     Private ReadOnly _bluetoothKeepAlive As New ClassBluetoothCwKeepAlive("CW Summit")
     Private ReadOnly _sharedBoxConnection As ClassTrainerBoxConnection
@@ -221,23 +202,11 @@ Partial Public Class FormCwSummit
     End Sub
 
     Private Function LoadWords() As List(Of String)
-        Select Case _targetSource
-            Case TargetSourceMode.Words
-                If _wordFiles.Count = 0 Then Return New List(Of String)
-                Return IO.File.ReadAllText(_wordFiles(_wordFileIndex)).ToUpperInvariant().
-                    Split(New Char() {" "c, ControlChars.Cr, ControlChars.Lf, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries).
-                    Where(Function(w) w.All(AddressOf ClassTrainerTxDecoder.IsKnownCharacter)).ToList()
-            Case TargetSourceMode.Callsigns
-                Return ClassMasterScpList.GetCallsigns().ToList()
-        End Select
-        Return New List(Of String)
+        Return ClassGameTargets.LoadWords(_targetSource.ToString(), _wordFiles, _wordFileIndex)
     End Function
 
     Private Function CreateTargetToken() As String
-        If _words.Count > 0 Then Return _words(_rng.Next(_words.Count))
-        Dim charset = If(ChkLettersOnly.Checked, "ABCDEFGHIJKLMNOPQRSTUVWXYZ", "ABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789")
-        Dim length = If(_targetSource = TargetSourceMode.Groups, _groupLength, 1)
-        Return New String(Enumerable.Range(0, length).Select(Function(i) charset(_rng.Next(charset.Length))).ToArray())
+        Return ClassGameTargets.NextTarget(_words, _rng, ChkLettersOnly.Checked, If(_targetSource = TargetSourceMode.Groups, _groupLength, 1))
     End Function
 
     ''' <summary>A missed attempt that is heard again: kept hidden until the token is done.</summary>

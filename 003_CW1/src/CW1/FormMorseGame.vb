@@ -102,7 +102,7 @@ Partial Public Class FormMorseGame
     Private _running As Boolean
     Private _lastTickUtc As Date
     Private _box As ClassTrainerBoxConnection
-    Private ReadOnly _keyedMarks As New List(Of Double)
+    Private ReadOnly _keyedMarks As New ClassPaddleReader()
 
     Public Sub New()
         InitializeComponent()
@@ -152,7 +152,7 @@ Partial Public Class FormMorseGame
         _bursts = 0
         _score = 0
         _answer = New ClassBalloonAnswerEntry.AnswerState("", 0)
-        _words = LoadWords()
+        _words = ClassGameTargets.LoadWords(_targetSource, _wordFiles, _wordFileIndex)
         _running = True
         _lastTickUtc = Date.UtcNow
         BtnStartStop.Text = "Stop Game"
@@ -179,30 +179,10 @@ Partial Public Class FormMorseGame
         PnlCanvas.Invalidate()
     End Sub
 
-    Private Function LoadWords() As List(Of String)
-        Select Case _targetSource
-            Case "Words"
-                If _wordFiles.Count = 0 Then Return New List(Of String)
-                Return IO.File.ReadAllText(_wordFiles(_wordFileIndex)).ToUpperInvariant().
-                    Split(New Char() {" "c, ControlChars.Cr, ControlChars.Lf, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries).
-                    Where(Function(w) w.All(AddressOf ClassTrainerTxDecoder.IsKnownCharacter)).ToList()
-            Case "Callsigns"
-                Return ClassMasterScpList.GetCallsigns().ToList()
-        End Select
-        Return New List(Of String)
-    End Function
-
-    Private Function NextTarget() As String
-        If _words.Count > 0 Then Return _words(_rng.Next(_words.Count))
-        Dim charset = If(ChkLettersOnly.Checked, "ABCDEFGHIJKLMNOPQRSTUVWXYZ", "ABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789")
-        Dim length = If(_targetSource = "Groups", _groupLength, 1)
-        Return New String(Enumerable.Range(0, length).Select(Function(i) charset(_rng.Next(charset.Length))).ToArray())
-    End Function
-
     Friend Sub SpawnBalloon()
         Dim width = Math.Max(BalloonRadius * 4, PnlCanvas.ClientSize.Width)
         Dim balloon As New Balloon With {
-            .Target = NextTarget(), .Color = Colors(_rng.Next(Colors.Length)),
+            .Target = ClassGameTargets.NextTarget(_words, _rng, ChkLettersOnly.Checked, If(_targetSource = "Groups", _groupLength, 1)), .Color = Colors(_rng.Next(Colors.Length)),
             .X = BalloonRadius + _rng.NextDouble() * (width - 2 * BalloonRadius),
             .Y = CalculatePlayFloorY(PnlCanvas.ClientSize.Height)}
         Balloons.Add(balloon)
@@ -317,7 +297,7 @@ Partial Public Class FormMorseGame
         TimerKeying.Stop()
         Dim dotUs = 1200000.0 / CurrentWpm()
         If timingType = 0 Then
-            _keyedMarks.Add(durationUs)
+            _keyedMarks.AddMark(durationUs)
             TimerKeying.Start()
         ElseIf durationUs >= dotUs * 2 Then
             EndKeyedCharacter()
@@ -331,12 +311,8 @@ Partial Public Class FormMorseGame
     End Sub
 
     Private Sub EndKeyedCharacter()
-        If _keyedMarks.Count = 0 Then Return
-        Dim dotUs = 1200000.0 / CurrentWpm()
         Dim c As Char
-        Dim pattern = String.Concat(_keyedMarks.Select(Function(m) If(m <= dotUs * 2, "."c, "-"c)))
-        _keyedMarks.Clear()
-        If ClassTrainerTxDecoder.TryGetCharacterByPattern(pattern, c) Then TypeCharacter(c)
+        If _keyedMarks.TryEndCharacter(1200000.0 / CurrentWpm(), c) Then TypeCharacter(c)
     End Sub
 
 #End Region
