@@ -338,14 +338,7 @@ Partial Public Class FormMorseTrainer
     ''' <summary>The trainer's settings (audio, tone, session length, feedback, keying) in a grid;
     ''' saved when the dialog closes.</summary>
     Private Sub BtnSettings_Click(sender As Object, e As EventArgs) Handles BtnSettings.Click
-        If _engine.Profile Is Nothing OrElse _engine.IsRunning Then Return
-        Using dialog As New Form With {.Text = "Trainer settings", .ClientSize = New Size(420, 520), .StartPosition = FormStartPosition.CenterParent}
-            dialog.Controls.Add(New PropertyGrid With {.Dock = DockStyle.Fill, .SelectedObject = _engine.Profile.Settings})
-            dialog.ShowDialog(Me)
-        End Using
-        _engine.RefreshAudioSource()
-        ClassTrainerProfileStore.Save(_engine.Profile)
-        SyncWpmControlsFromProfile()
+        If ClassTrainerSettingsDialog.Edit(Me, _engine) Then SyncWpmControlsFromProfile()
     End Sub
 
     Private Sub BtnAlphabet_Click(sender As Object, e As EventArgs) Handles BtnAlphabet.Click
