@@ -61,26 +61,13 @@ Public NotInheritable Class ClassRenredexBoxService
                                         Return False
                                     End Try
                                     _tcp = client
-                                    Task.Run(Sub() ReadNetwork(client))
+                                    Task.Run(Sub() ClassBoxCommandLines.ReadNetworkLines(client, AddressOf OnLineReceived))
                                     Return True
                                 End If
                                 Return _serial.Open(ClassHardware.ConfiguredPortName())
                             End SyncLock
                         End Function)
     End Function
-
-    Private Sub ReadNetwork(client As TcpClient)
-        Try
-            Using reader As New IO.StreamReader(client.GetStream(), Text.Encoding.ASCII)
-                Do
-                    Dim line As String = reader.ReadLine()
-                    If line Is Nothing Then Exit Do
-                    If line.Trim() <> "" Then OnLineReceived(line.Trim())
-                Loop
-            End Using
-        Catch
-        End Try
-    End Sub
 
     ''' <summary>Sends one command line; False when no link is open or the write failed.</summary>
     Public Function SendCommandAsync(command As String) As Task(Of Boolean)
@@ -92,8 +79,7 @@ Public NotInheritable Class ClassRenredexBoxService
             If _serial.IsOpen Then Return _serial.WriteLine(command)
             If _tcp Is Nothing OrElse Not _tcp.Connected Then Return False
             Try
-                Dim bytes = Text.Encoding.ASCII.GetBytes(command & vbCrLf)
-                _tcp.GetStream().Write(bytes, 0, bytes.Length)
+                ClassBoxCommandLines.WriteNetworkLine(_tcp, command)
                 Return True
             Catch
                 Return False
@@ -133,21 +119,12 @@ Public NotInheritable Class ClassRenredexBoxService
 
     ''' <summary>Training: the rig outputs stay off (unless the user lets CW apps key the rig).</summary>
     Public Async Function EnableTrainingModeAsync() As Task
-        If Not ClassGeneralSettingsStore.CwWorldAppsCwPttOutEnabled Then
-            Await SendCommandAsync("KEYOUT:OFF").ConfigureAwait(False)
-            Await SendCommandAsync("PTT:OFF").ConfigureAwait(False)
-            _rigOutputsGated = True
-        End If
-        Await SendCommandAsync("AUTOSAVE:OFF").ConfigureAwait(False)
+        If Await ClassBoxCommandLines.EnterTrainingAsync(AddressOf SendCommandAsync).ConfigureAwait(False) Then _rigOutputsGated = True
     End Function
 
     Public Async Function DisableTrainingModeAsync() As Task
-        If _rigOutputsGated Then
-            Await SendCommandAsync("KEYOUT:ON").ConfigureAwait(False)
-            Await SendCommandAsync("PTT:ON").ConfigureAwait(False)
-            _rigOutputsGated = False
-        End If
-        Await SendCommandAsync("AUTOSAVE:ON").ConfigureAwait(False)
+        Await ClassBoxCommandLines.LeaveTrainingAsync(AddressOf SendCommandAsync, _rigOutputsGated).ConfigureAwait(False)
+        _rigOutputsGated = False
     End Function
 
     Public Sub Disconnect()

@@ -67,16 +67,7 @@ Public Class ClassTrainerBoxConnection
     End Function
 
     Private Sub ReadNetwork(client As TcpClient)
-        Try
-            Using reader As New IO.StreamReader(client.GetStream(), Text.Encoding.ASCII)
-                Do
-                    Dim line As String = reader.ReadLine()
-                    If line Is Nothing Then Exit Do
-                    If line.Trim() <> "" Then OnLine(line.Trim())
-                Loop
-            End Using
-        Catch
-        End Try
+        ClassBoxCommandLines.ReadNetworkLines(client, AddressOf OnLine)
         If ReferenceEquals(_tcp, client) AndAlso Not _disposed Then RaiseEvent ConnectionStatusChanged(False, "connection closed")
     End Sub
 
@@ -108,8 +99,7 @@ Public Class ClassTrainerBoxConnection
                             If _serial.IsOpen Then
                                 _serial.WriteLine(command)
                             ElseIf _tcp IsNot Nothing AndAlso _tcp.Connected Then
-                                Dim bytes = Text.Encoding.ASCII.GetBytes(command & vbCrLf)
-                                _tcp.GetStream().Write(bytes, 0, bytes.Length)
+                                ClassBoxCommandLines.WriteNetworkLine(_tcp, command)
                             End If
                         End Sub)
     End Function
@@ -125,12 +115,7 @@ Public Class ClassTrainerBoxConnection
 
     ''' <summary>Training: the rig outputs stay off (unless the user lets CW apps key the rig).</summary>
     Public Async Function EnableTrainingModeAsync() As Task
-        If Not ClassGeneralSettingsStore.CwWorldAppsCwPttOutEnabled Then
-            Await SendAsync("KEYOUT:OFF").ConfigureAwait(False)
-            Await SendAsync("PTT:OFF").ConfigureAwait(False)
-            _rigOutputsGated = True
-        End If
-        Await SendAsync("AUTOSAVE:OFF").ConfigureAwait(False)
+        If Await ClassBoxCommandLines.EnterTrainingAsync(AddressOf SendAsync).ConfigureAwait(False) Then _rigOutputsGated = True
     End Function
 
     Public Function QueryKeyerStatusAsync() As Task
@@ -151,12 +136,8 @@ Public Class ClassTrainerBoxConnection
     Public Async Function DisconnectExplicitAsync() As Task
         If IsConnected Then
             Await SendAsync("STOP:ALL").ConfigureAwait(False)
-            If _rigOutputsGated Then
-                Await SendAsync("KEYOUT:ON").ConfigureAwait(False)
-                Await SendAsync("PTT:ON").ConfigureAwait(False)
-                _rigOutputsGated = False
-            End If
-            Await SendAsync("AUTOSAVE:ON").ConfigureAwait(False)
+            Await ClassBoxCommandLines.LeaveTrainingAsync(AddressOf SendAsync, _rigOutputsGated).ConfigureAwait(False)
+            _rigOutputsGated = False
         End If
         Close()
         RaiseEvent ConnectionStatusChanged(False, "disconnected")
