@@ -19,7 +19,7 @@ Public NotInheritable Class ClassB2bClientService
     Private ReadOnly _authKey As String
     Private _client As TcpClient
     Private _writer As IO.StreamWriter
-    Private ReadOnly _writeLock As New Threading.SemaphoreSlim(1, 1)
+    Private ReadOnly _lineWriter As New ClassLinkLineWriter()
     Private _sequence As Long
 
     Public Sub New(host As String, port As Integer, authKey As String)
@@ -109,17 +109,8 @@ Public NotInheritable Class ClassB2bClientService
         Await WriteLineAsync(line).ConfigureAwait(False)
     End Function
 
-    Private Async Function WriteLineAsync(line As String) As Task
-        Dim writer = _writer
-        If writer Is Nothing Then Return
-        Await _writeLock.WaitAsync().ConfigureAwait(False)
-        Try
-            Await writer.WriteLineAsync(line).ConfigureAwait(False)
-            Await writer.FlushAsync().ConfigureAwait(False)
-        Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is ObjectDisposedException
-        Finally
-            _writeLock.Release()
-        End Try
+    Private Function WriteLineAsync(line As String) As Task
+        Return _lineWriter.WriteAsync(_writer, Function() line & vbLf)
     End Function
 
     Private Async Function ReadLoopAsync(client As TcpClient, reader As IO.StreamReader) As Task

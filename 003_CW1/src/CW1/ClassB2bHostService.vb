@@ -26,7 +26,7 @@ Public NotInheritable Class ClassB2bHostService
     Private _listener As TcpListener
     Private _cts As CancellationTokenSource
     Private _writer As IO.StreamWriter
-    Private ReadOnly _writeLock As New SemaphoreSlim(1, 1)
+    Private ReadOnly _lineWriter As New ClassLinkLineWriter()
     Private ReadOnly _decoder As New ElementReader()
     Private _idleTimer As Timer
 
@@ -79,17 +79,8 @@ Public NotInheritable Class ClassB2bHostService
         Await WriteLineAsync(line).ConfigureAwait(False)
     End Function
 
-    Private Async Function WriteLineAsync(line As String) As Task
-        Dim writer = _writer
-        If writer Is Nothing Then Return
-        Await _writeLock.WaitAsync().ConfigureAwait(False)
-        Try
-            Await writer.WriteLineAsync(line).ConfigureAwait(False)
-            Await writer.FlushAsync().ConfigureAwait(False)
-        Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is ObjectDisposedException
-        Finally
-            _writeLock.Release()
-        End Try
+    Private Function WriteLineAsync(line As String) As Task
+        Return _lineWriter.WriteAsync(_writer, Function() line & vbLf)
     End Function
 
     Private Async Function AcceptLoopAsync(listener As TcpListener, token As CancellationToken) As Task

@@ -17,7 +17,7 @@ Public MustInherit Class ClassTcpKeyerServiceBase
     Private ReadOnly _radioName As String
     Private _client As TcpClient
     Private _writer As IO.StreamWriter
-    Private ReadOnly _writeLock As New Threading.SemaphoreSlim(1, 1)
+    Private ReadOnly _lineWriter As New ClassLinkLineWriter()
 
     Protected Sub New(host As String, port As Integer, radioName As String)
         _host = If(host, "")
@@ -79,18 +79,8 @@ Public MustInherit Class ClassTcpKeyerServiceBase
         Return command
     End Function
 
-    Protected Async Function SendCommandAsync(command As String) As Task
-        Dim writer = _writer
-        If writer Is Nothing Then Return
-        Await _writeLock.WaitAsync().ConfigureAwait(False)
-        Try
-            Await writer.WriteAsync(Frame(command)).ConfigureAwait(False)
-            Await writer.FlushAsync().ConfigureAwait(False)
-        Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is ObjectDisposedException
-            RaiseEvent Log(_radioName & ": " & ex.Message)
-        Finally
-            _writeLock.Release()
-        End Try
+    Protected Function SendCommandAsync(command As String) As Task
+        Return _lineWriter.WriteAsync(_writer, Function() Frame(command), Sub(ex) RaiseEvent Log(_radioName & ": " & ex.Message))
     End Function
 
     Private Async Function ReadLoopAsync(client As TcpClient) As Task
