@@ -80,14 +80,4 @@ Public Class AdminTests
             End Sub)
     End Sub
 
-    Private Shared Function Pump(condition As Func(Of Boolean), timeoutMs As Integer) As Boolean
-        Dim clock = Stopwatch.StartNew()
-        While clock.ElapsedMilliseconds < timeoutMs
-            Application.DoEvents()
-            If condition() Then Return True
-            Thread.Sleep(10)
-        End While
-        Return condition()
-    End Function
-
 End Class

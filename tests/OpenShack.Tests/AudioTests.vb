@@ -6,23 +6,11 @@ Public Class AudioTests
 
     ''' <summary>Stands in for the sound device: takes every sample the player hands it.</summary>
     Private NotInheritable Class CapturingOutput
-        Implements IWavePlayer
+        Inherits SoundCardStandIn
         Friend Samples As Single()
         Friend Format As WaveFormat
-        Private _source As IWaveProvider
-        Public Event PlaybackStopped As EventHandler(Of StoppedEventArgs) Implements IWavePlayer.PlaybackStopped
-        Public Property Volume As Single = 1 Implements IWavePlayer.Volume
-        Public ReadOnly Property PlaybackState As PlaybackState Implements IWavePlayer.PlaybackState
-        Public ReadOnly Property OutputWaveFormat As WaveFormat Implements IWavePlayer.OutputWaveFormat
-            Get
-                Return _source.WaveFormat
-            End Get
-        End Property
-        Public Sub Init(provider As IWaveProvider) Implements IWavePlayer.Init
-            _source = provider
-        End Sub
-        Public Sub Play() Implements IWavePlayer.Play
-            Dim provider = _source.ToSampleProvider()
+        Protected Overrides Sub Take(source As IWaveProvider)
+            Dim provider = source.ToSampleProvider()
             Format = provider.WaveFormat
             Dim all As New List(Of Single), block(4095) As Single
             Dim read = provider.Read(block, 0, block.Length)
@@ -31,13 +19,6 @@ Public Class AudioTests
                 read = provider.Read(block, 0, block.Length)
             End While
             Samples = all.ToArray()
-            RaiseEvent PlaybackStopped(Me, New StoppedEventArgs())
-        End Sub
-        Public Sub [Stop]() Implements IWavePlayer.Stop
-        End Sub
-        Public Sub Pause() Implements IWavePlayer.Pause
-        End Sub
-        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 

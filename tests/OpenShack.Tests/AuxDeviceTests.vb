@@ -51,12 +51,12 @@ Public Class AuxDeviceTests
             Dim deviceEnd = Path.Combine(dir, "device")
             Dim heard As New ConcurrentQueue(Of String)
             Using socat = Process.Start(New ProcessStartInfo("socat", $"pty,raw,echo=0,link={hostEnd} pty,raw,echo=0,link={deviceEnd}") With {.UseShellExecute = False})
-                Assert.True(WaitPumping(Function() File.Exists(hostEnd) AndAlso File.Exists(deviceEnd), 5000), "socat made no pseudo-terminal pair")
+                Assert.True(Pump(Function() File.Exists(hostEnd) AndAlso File.Exists(deviceEnd), 5000), "socat made no pseudo-terminal pair")
                 Using standIn = Process.Start(New ProcessStartInfo("python3", $"""{Path.Combine(root, "stubs", "kpa500", "kpa500_standin.py")}"" {deviceEnd}") With {
                         .UseShellExecute = False, .RedirectStandardOutput = True})
                     AddHandler standIn.OutputDataReceived, Sub(s, e) If e.Data IsNot Nothing Then heard.Enqueue(e.Data)
                     standIn.BeginOutputReadLine()
-                    Assert.True(WaitPumping(Function() heard.Count > 0, 5000), "the stand-in did not start")
+                    Assert.True(Pump(Function() heard.Count > 0, 5000), "the stand-in did not start")
                     Dim hub As New ClassRemoteAuxDeviceHub()
                     Dim settings As New ClassAuxDeviceSettings()
                     settings.ElecraftKpa500 = New Kpa500Config With {.Enabled = True, .ComPort = hostEnd}
@@ -66,13 +66,13 @@ Public Class AuxDeviceTests
                         form.Show()
                         Try
                             hub.StartAsync(settings).Wait()
-                            Assert.True(WaitPumping(Function() form.tabControl1.SelectedTab Is form.tabKpaOnly, 5000), "no KPA500 page")
+                            Assert.True(Pump(Function() form.tabControl1.SelectedTab Is form.tabKpaOnly, 5000), "no KPA500 page")
                             Click(form.btnKpaOnlyOperate)
-                            Assert.True(WaitPumping(Function() form.lblKpaOnlyStatus.Text = "OPERATE" AndAlso form.barKpaOnlyPwr.ValueText = "450 W", 10000),
+                            Assert.True(Pump(Function() form.lblKpaOnlyStatus.Text = "OPERATE" AndAlso form.barKpaOnlyPwr.ValueText = "450 W", 10000),
                                         $"no telemetry shown: {form.lblKpaOnlyStatus.Text}, {form.barKpaOnlyPwr.ValueText}")
                             Assert.Equal("Band: 20M", form.lblKpaOnlyBand.Text)
                             Click(form.btnKpaOnlyStandby)
-                            Assert.True(WaitPumping(Function() heard.Contains("command ^OS0;") AndAlso form.lblKpaOnlyStatus.Text = "STANDBY", 5000),
+                            Assert.True(Pump(Function() heard.Contains("command ^OS0;") AndAlso form.lblKpaOnlyStatus.Text = "STANDBY", 5000),
                                         "the stand-in heard: " & String.Join(" | ", heard))
                         Finally
                             hub.Stop(False)
@@ -88,17 +88,6 @@ Public Class AuxDeviceTests
     Private Shared Sub Click(button As Control)
         GetType(Control).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(button, New Object() {EventArgs.Empty})
     End Sub
-
-    ''' <summary>Pumps the window's messages while it waits.</summary>
-    Private Shared Function WaitPumping(condition As Func(Of Boolean), timeoutMs As Integer) As Boolean
-        Dim deadline = DateTime.UtcNow.AddMilliseconds(timeoutMs)
-        While DateTime.UtcNow < deadline
-            Application.DoEvents()
-            If condition() Then Return True
-            Thread.Sleep(50)
-        End While
-        Return condition()
-    End Function
 
     ''' <summary>The host end of the window's commands: they go to the hub's adapters.</summary>
     Private Class HubSink

@@ -237,34 +237,15 @@ Public Class ChatTests
 
     ''' <summary>A sound card that counts the samples it is given.</summary>
     Private NotInheritable Class CountingOutput
-        Implements NAudio.Wave.IWavePlayer
-        Private _source As NAudio.Wave.IWaveProvider
+        Inherits SoundCardStandIn
         Public Samples As Long
-        Public Event PlaybackStopped As EventHandler(Of NAudio.Wave.StoppedEventArgs) Implements NAudio.Wave.IWavePlayer.PlaybackStopped
-        Public Property Volume As Single Implements NAudio.Wave.IWavePlayer.Volume
-        Public ReadOnly Property PlaybackState As NAudio.Wave.PlaybackState Implements NAudio.Wave.IWavePlayer.PlaybackState
-        Public ReadOnly Property OutputWaveFormat As NAudio.Wave.WaveFormat Implements NAudio.Wave.IWavePlayer.OutputWaveFormat
-            Get
-                Return _source.WaveFormat
-            End Get
-        End Property
-        Public Sub Init(provider As NAudio.Wave.IWaveProvider) Implements NAudio.Wave.IWavePlayer.Init
-            _source = provider
-        End Sub
-        Public Sub Play() Implements NAudio.Wave.IWavePlayer.Play
+        Protected Overrides Sub Take(source As NAudio.Wave.IWaveProvider)
             Dim buffer(8191) As Byte
-            Dim count = _source.Read(buffer, 0, buffer.Length)
+            Dim count = source.Read(buffer, 0, buffer.Length)
             While count > 0
                 Samples += count \ 2
-                count = _source.Read(buffer, 0, buffer.Length)
+                count = source.Read(buffer, 0, buffer.Length)
             End While
-            RaiseEvent PlaybackStopped(Me, New NAudio.Wave.StoppedEventArgs())
-        End Sub
-        Public Sub Pause() Implements NAudio.Wave.IWavePlayer.Pause
-        End Sub
-        Public Sub [Stop]() Implements NAudio.Wave.IWavePlayer.Stop
-        End Sub
-        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 

@@ -4,15 +4,6 @@ Imports CW1
 ''' <summary>CW Summit: a right typed answer counts, a wrong one does not.</summary>
 Partial Public Class TrainerTests
 
-    ''' <summary>Waits, letting the window run, until the condition holds (at most ten seconds).</summary>
-    Private Shared Sub WaitFor(condition As Func(Of Boolean))
-        Dim waited = Stopwatch.StartNew()
-        While Not condition() AndAlso waited.ElapsedMilliseconds < 10000
-            Application.DoEvents()
-            Threading.Thread.Sleep(10)
-        End While
-    End Sub
-
     <Fact>
     Public Sub CwSummitScoresTypedAnswers()
         SelfTestReport.OnOwnUiThread(AddressOf CwSummitScoresTypedAnswersOnUiThread)
@@ -28,11 +19,11 @@ Partial Public Class TrainerTests
             GetType(FormCwSummit).GetField("_player", flags).SetValue(form, New ClassMorsePlayer With {.PlaybackFactory = Function() New ToneCounter()})
             Dim awaiting = Function() CStr(GetType(FormCwSummit).GetField("_tokenPhase", flags).GetValue(form).ToString()) = "Awaiting"
             form.BtnStartStop.PerformClick()
-            WaitFor(awaiting)
+            Pump(awaiting, 10000)
             form.TypeCharacter(form._currentToken(0))
-            WaitFor(Function() form.Segments.Count = 1 AndAlso awaiting())
+            Pump(Function() form.Segments.Count = 1 AndAlso awaiting(), 10000)
             form.TypeCharacter(If(form._currentToken = "E", "T"c, "E"c))
-            WaitFor(Function() form.Segments.Count = 2)
+            Pump(Function() form.Segments.Count = 2, 10000)
             Assert.True(form.Segments(0).Correct)
             Assert.False(form.Segments(1).Correct)
             form.BtnStartStop.PerformClick()

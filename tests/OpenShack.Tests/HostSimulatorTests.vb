@@ -116,15 +116,4 @@ Public Class HostSimulatorTests
         End Try
     End Sub
 
-    ''' <summary>Runs the window messages until the condition holds or the time is up; True when it held.</summary>
-    Private Shared Function Pump(condition As Func(Of Boolean), timeoutMs As Integer) As Boolean
-        Dim clock = Stopwatch.StartNew()
-        While clock.ElapsedMilliseconds < timeoutMs
-            Application.DoEvents()
-            If condition() Then Return True
-            Thread.Sleep(10)
-        End While
-        Return condition()
-    End Function
-
 End Class

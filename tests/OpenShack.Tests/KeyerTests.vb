@@ -30,23 +30,11 @@ Public Class KeyerTests
 
     ''' <summary>Stands in for the sound device: keeps the tone's on and off runs in ms.</summary>
     Private NotInheritable Class ToneRecorder
-        Implements IWavePlayer
+        Inherits SoundCardStandIn
         Friend ReadOnly Runs As New List(Of (Tone As Boolean, Ms As Integer))
         Friend ReadOnly Played As New ManualResetEventSlim(False)
-        Private _source As IWaveProvider
-        Public Event PlaybackStopped As EventHandler(Of StoppedEventArgs) Implements IWavePlayer.PlaybackStopped
-        Public Property Volume As Single = 1 Implements IWavePlayer.Volume
-        Public ReadOnly Property PlaybackState As PlaybackState Implements IWavePlayer.PlaybackState
-        Public ReadOnly Property OutputWaveFormat As WaveFormat Implements IWavePlayer.OutputWaveFormat
-            Get
-                Return _source.WaveFormat
-            End Get
-        End Property
-        Public Sub Init(provider As IWaveProvider) Implements IWavePlayer.Init
-            _source = provider
-        End Sub
-        Public Sub Play() Implements IWavePlayer.Play
-            Dim samples = _source.ToSampleProvider()
+        Protected Overrides Sub Take(source As IWaveProvider)
+            Dim samples = source.ToSampleProvider()
             Dim perMs = samples.WaveFormat.SampleRate * samples.WaveFormat.Channels \ 1000
             Dim block(perMs - 1) As Single
             While samples.Read(block, 0, perMs) = perMs
@@ -58,7 +46,6 @@ Public Class KeyerTests
                 End If
             End While
             Played.Set()
-            RaiseEvent PlaybackStopped(Me, New StoppedEventArgs())
         End Sub
         ''' <summary>The runs read as Morse at the dot length: "/" between words.</summary>
         Friend Function Morse(dotMs As Double) As String
@@ -74,12 +61,6 @@ Public Class KeyerTests
             Next
             Return text.ToString().Trim(" "c, "/"c)
         End Function
-        Public Sub [Stop]() Implements IWavePlayer.Stop
-        End Sub
-        Public Sub Pause() Implements IWavePlayer.Pause
-        End Sub
-        Public Sub Dispose() Implements IDisposable.Dispose
-        End Sub
     End Class
 
     ''' <summary>

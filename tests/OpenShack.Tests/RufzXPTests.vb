@@ -23,7 +23,7 @@ Partial Public Class TrainerTests
             Dim state = Function() GetType(FormRufzXPTX).GetField("CurrentState", flags).GetValue(form).ToString()
             Dim results = DirectCast(GetType(FormRufzXPTX).GetField("m_Results", flags).GetValue(form), IList)
             Dim typeAnswer = Sub(answer As String)
-                                 WaitFor(Function() state() = "WaitingForInput")
+                                 Pump(Function() state() = "WaitingForInput", 10000)
                                  form.TextBoxDecoded.Text = answer
                                  GetType(Control).GetMethod("OnKeyDown", flags).Invoke(form.TextBoxDecoded, {New KeyEventArgs(Keys.Enter)})
                              End Sub

@@ -15,7 +15,7 @@ Partial Public Class TrainerTests
             Dim state = Function() GetType(FormRxGroups).GetField("_state", flags).GetValue(form).ToString()
             Dim copyRun = Sub(copyRight As Boolean)
                               form.BtnPlay.PerformClick()
-                              WaitFor(Function() state() = "Copying")
+                              Pump(Function() state() = "Copying", 10000)
                               Dim run = GetType(FormRxGroups).GetField("_run", flags).GetValue(form)
                               Dim message = CStr(run.GetType().GetProperty("Message").GetValue(run))
                               For Each c In If(copyRight, message, "")

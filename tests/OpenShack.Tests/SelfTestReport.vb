@@ -13,6 +13,17 @@ Friend Module SelfTestReport
         Assert.True(CInt(m.Groups(2).Value) = 0 AndAlso CInt(m.Groups(1).Value) > 0, report)
     End Sub
 
+    ''' <summary>Runs the window messages until the condition holds or the time is up; True when it held.</summary>
+    Friend Function Pump(condition As Func(Of Boolean), timeoutMs As Integer) As Boolean
+        Dim clock = Stopwatch.StartNew()
+        While clock.ElapsedMilliseconds < timeoutMs
+            Windows.Forms.Application.DoEvents()
+            If condition() Then Return True
+            Threading.Thread.Sleep(10)
+        End While
+        Return condition()
+    End Function
+
     ''' <summary>Mono's Windows Forms serves one GUI thread: the first that touches it. This thread is
     ''' started before any test runs (TestCollectionOrder), and the window tests that need its
     ''' message loop run their bodies on it, one at a time.</summary>

@@ -7,34 +7,15 @@ Public Class TrainerTests
 
     ''' <summary>Stands in for the sound device: counts the samples that carry tone.</summary>
     Private NotInheritable Class ToneCounter
-        Implements IWavePlayer
+        Inherits SoundCardStandIn
         Friend ToneSamples As Integer
-        Private _source As IWaveProvider
-        Public Event PlaybackStopped As EventHandler(Of StoppedEventArgs) Implements IWavePlayer.PlaybackStopped
-        Public Property Volume As Single = 1 Implements IWavePlayer.Volume
-        Public ReadOnly Property PlaybackState As PlaybackState Implements IWavePlayer.PlaybackState
-        Public ReadOnly Property OutputWaveFormat As WaveFormat Implements IWavePlayer.OutputWaveFormat
-            Get
-                Return _source.WaveFormat
-            End Get
-        End Property
-        Public Sub Init(provider As IWaveProvider) Implements IWavePlayer.Init
-            _source = provider
-        End Sub
-        Public Sub Play() Implements IWavePlayer.Play
-            Dim samples = _source.ToSampleProvider(), block(4095) As Single
+        Protected Overrides Sub Take(source As IWaveProvider)
+            Dim samples = source.ToSampleProvider(), block(4095) As Single
             Dim read = samples.Read(block, 0, block.Length)
             While read > 0
                 ToneSamples += block.Take(read).Count(Function(s) Math.Abs(s) > 0.01)
                 read = samples.Read(block, 0, block.Length)
             End While
-            RaiseEvent PlaybackStopped(Me, New StoppedEventArgs())
-        End Sub
-        Public Sub [Stop]() Implements IWavePlayer.Stop
-        End Sub
-        Public Sub Pause() Implements IWavePlayer.Pause
-        End Sub
-        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 
