@@ -8,43 +8,33 @@ Namespace CW1
 ''' fault code, 0 for none). "POS n", "CAT A", "CAT P", "PWR 1" and "PWR 0" set them.
 ''' </summary>
 Public Class ClassAuxDevDu4000Al
-    Inherits ClassAuxDeviceAdapterBase
+    Inherits ClassAuxAmpTunerAdapterBase
 
     Private Const PollMs As Integer = 1000
 
     Private ReadOnly _link As ClassAuxDevTcpLink
-    Private ReadOnly _model As AuxTunerModel
-    Private ReadOnly _stateLock As New Object()
-    Private _published As AuxTunerModel
     Private _rx As String = ""
 
     Public Sub New(config As Du4000AlConfig)
-        MyBase.New("", 0)
+        MyBase.New("", 0, Nothing, New AuxTunerModel() With {.DeviceName = "DU4000AL", .Standby = True, .AntCount = 9})
         _link = New ClassAuxDevTcpLink(If(config?.IpAddress, "").Trim(), If(config Is Nothing, 0, config.Port), "DU4000AL",
                                        AddressOf RaiseDebugMessage, AddressOf RaiseDeviceError)
-        _model = New AuxTunerModel() With {.DeviceName = "DU4000AL", .Standby = True, .AntCount = 9}
-    End Sub
-
-    Public Sub SetSlot(slotNr As Integer)
-        SyncLock _stateLock
-            _model.ModelId = $"TUNER_{slotNr}"
-        End SyncLock
     End Sub
 
     Public Overrides Function StartAsync() As Task
         If IsRunning Then Return Task.CompletedTask
         If _link.Host.Length = 0 Then
-            MarkUnreachable("No IP address set in the aux device settings")
+            OnPortUnavailable("No IP address set in the aux device settings")
             Return Task.CompletedTask
         End If
         StartOwnLoop(Function(ct) _link.RunAsync(ct,
             Sub()
                 SyncLock _stateLock
-                    _model.LinkFault = ""
+                    _tunerModel.LinkFault = ""
                     _rx = ""
                 End SyncLock
             End Sub,
-            Function(stream) PollAsync(stream, ct), "tuner off, or another program connected", AddressOf MarkUnreachable))
+            Function(stream) PollAsync(stream, ct), "tuner off, or another program connected", AddressOf OnPortUnavailable))
         Return Task.CompletedTask
     End Function
 
@@ -80,14 +70,14 @@ Public Class ClassAuxDevDu4000Al
             Dim f As String() = line.Substring(3).Split(","c)
             If f.Length < 4 Then Continue For
             SyncLock _stateLock
-                _model.SwitchPosition = CInt(Val(f(0)))
-                _model.AntActive = _model.SwitchPosition
-                _model.Passive = (f(1).Trim() = "P")
-                _model.Standby = (f(2).Trim() <> "1")
-                _model.Fault = If(Val(f(3)) = 0, "OK", "FAULT " & f(3).Trim())
+                _tunerModel.SwitchPosition = CInt(Val(f(0)))
+                _tunerModel.AntActive = _tunerModel.SwitchPosition
+                _tunerModel.Passive = (f(1).Trim() = "P")
+                _tunerModel.Standby = (f(2).Trim() <> "1")
+                _tunerModel.Fault = If(Val(f(3)) = 0, "OK", "FAULT " & f(3).Trim())
             End SyncLock
         Next
-        Publish()
+        Publish(False)
     End Sub
 
     Public Overrides Function SendCommandAsync(command As String) As Task
@@ -109,25 +99,6 @@ Public Class ClassAuxDevDu4000Al
 
     Private Sub Send(line As String)
         _link.Send(line & vbCr)
-    End Sub
-
-    Private Sub MarkUnreachable(reason As String)
-        SyncLock _stateLock
-            _model.MarkUnreachable(reason)
-            _published = Nothing
-        End SyncLock
-        Publish()
-    End Sub
-
-    Private Sub Publish()
-        Dim outgoing As AuxTunerModel = Nothing
-        SyncLock _stateLock
-            If _model.HasChangedFrom(_published) Then
-                _published = _model.Clone()
-                outgoing = _model.Clone()
-            End If
-        End SyncLock
-        If outgoing IsNot Nothing Then RaiseTunerModelUpdated(outgoing)
     End Sub
 
     ''' <summary>Unused: the connection loop polls the tuner itself.</summary>

@@ -10,47 +10,27 @@ Namespace CW1
 ''' never switches the tuner off.
 ''' </summary>
 Public Class ClassAuxDevElecraftKat500
-    Inherits ClassAuxDeviceAdapterBase
+    Inherits ClassAuxAmpTunerAdapterBase
 
     Private Const WakeTries As Integer = 20
     Private Const WakeWaitMs As Integer = 100
     Private Const ReplyWaitMs As Integer = 400
 
-    Private ReadOnly _model As AuxTunerModel
-    Private ReadOnly _stateLock As New Object()
-    Private _published As AuxTunerModel
     Private _operatorOff As Boolean = False
     Private _rx As String = ""
 
     Public Sub New(config As Kat500Config)
-        MyBase.New(If(config?.ComPort, ""), If(config Is Nothing OrElse config.BaudRate <= 0, 38400, config.BaudRate))
-        _model = New AuxTunerModel() With {
-            .DeviceName = "KAT500",
-            .AntCount = 3,
-            .Standby = True,
-            .SupportedBands = "160;80;60;40;30;20;17;15;12;10;6"
-        }
+        MyBase.New(If(config?.ComPort, ""), If(config Is Nothing OrElse config.BaudRate <= 0, 38400, config.BaudRate), Nothing,
+                   New AuxTunerModel() With {
+                       .DeviceName = "KAT500",
+                       .AntCount = 3,
+                       .Standby = True,
+                       .SupportedBands = "160;80;60;40;30;20;17;15;12;10;6"
+                   })
     End Sub
 
-    Public Sub SetSlot(slotNr As Integer)
-        SyncLock _stateLock
-            _model.ModelId = $"TUNER_{slotNr}"
-        End SyncLock
-    End Sub
-
-    Protected Overrides Sub OnPortUnavailable(reason As String)
-        SyncLock _stateLock
-            _model.MarkUnreachable(reason)
-        End SyncLock
-        Publish(True)
-    End Sub
-
-    Protected Overrides Sub OnPortOpened()
-        SyncLock _stateLock
-            _model.LinkFault = ""
-            _rx = ""
-        End SyncLock
-        Publish(True)
+    Protected Overrides Sub ClearReceived()
+        _rx = ""
     End Sub
 
     ''' <summary>Wakes the tuner, asks its power state and switches it on when it is off, or
@@ -140,21 +120,21 @@ Public Class ClassAuxDevElecraftKat500
     Private Sub HandleToken(token As String)
         If token.StartsWith("VSWR", StringComparison.Ordinal) Then
             Dim swr As Single
-            If Single.TryParse(token.Substring(4).Trim(), NumberStyles.Float, CultureInfo.InvariantCulture, swr) Then _model.StandingWaveRatio = swr
+            If Single.TryParse(token.Substring(4).Trim(), NumberStyles.Float, CultureInfo.InvariantCulture, swr) Then _tunerModel.StandingWaveRatio = swr
         ElseIf token = "PS0" OrElse token = "PS1" Then
-            _model.Standby = (token = "PS0")
+            _tunerModel.Standby = (token = "PS0")
         ElseIf token.StartsWith("AN", StringComparison.Ordinal) AndAlso token.Length = 3 Then
-            _model.AntActive = Val(token.Substring(2))
+            _tunerModel.AntActive = Val(token.Substring(2))
         ElseIf token.StartsWith("MD", StringComparison.Ordinal) AndAlso token.Length = 3 Then
-            _model.Mode = Select3(token(2), "A"c, "AUTO", "M"c, "MAN", "BYP")
-            _model.Bypass = (token(2) = "B"c)
+            _tunerModel.Mode = Select3(token(2), "A"c, "AUTO", "M"c, "MAN", "BYP")
+            _tunerModel.Bypass = (token(2) = "B"c)
         ElseIf token = "BYPB" OrElse token = "BYPN" Then
-            _model.Bypass = (token = "BYPB")
+            _tunerModel.Bypass = (token = "BYPB")
         ElseIf token = "TP0" OrElse token = "TP1" Then
-            _model.InTune = (token = "TP1")
+            _tunerModel.InTune = (token = "TP1")
         ElseIf token.StartsWith("FLT", StringComparison.Ordinal) Then
             Dim code As String = token.Substring(3).Trim()
-            _model.Fault = If(code = "" OrElse code = "0", "", "FAULT " & code)
+            _tunerModel.Fault = If(code = "" OrElse code = "0", "", "FAULT " & code)
         End If
     End Sub
 
@@ -163,19 +143,6 @@ Public Class ClassAuxDevElecraftKat500
         If value = b Then Return bText
         Return other
     End Function
-
-    ''' <summary>Raises a copy of the model when it changed since the last one raised, or always
-    ''' when forced.</summary>
-    Private Sub Publish(force As Boolean)
-        Dim outgoing As AuxTunerModel = Nothing
-        SyncLock _stateLock
-            If force OrElse _model.HasChangedFrom(_published) Then
-                _published = _model.Clone()
-                outgoing = _model.Clone()
-            End If
-        End SyncLock
-        If outgoing IsNot Nothing Then RaiseTunerModelUpdated(outgoing)
-    End Sub
 
 End Class
 End Namespace

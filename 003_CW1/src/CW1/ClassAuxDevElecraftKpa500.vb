@@ -7,7 +7,7 @@ Namespace CW1
 ''' fault, VI PA voltage and current x 10). An amplifier that does not answer is shown OFF.
 ''' </summary>
 Public Class ClassAuxDevElecraftKpa500
-    Inherits ClassAuxAmpAdapterBase
+    Inherits ClassAuxAmpTunerAdapterBase
 
     Private Const ReplyWaitMs As Integer = 400
     Friend Shared ReadOnly BandLabels As String() = {"160M", "80M", "60M", "40M", "30M", "20M", "17M", "15M", "12M", "10M", "6M"}

@@ -8,7 +8,7 @@ Namespace CW1
 ''' current bytes.
 ''' </summary>
 Public Class ClassAuxDevJumaAmplifier
-    Inherits ClassAuxAmpAdapterBase
+    Inherits ClassAuxAmpTunerAdapterBase
 
     Private Const PacketLength As Integer = 7
     Private Const ReplyWaitMs As Integer = 500

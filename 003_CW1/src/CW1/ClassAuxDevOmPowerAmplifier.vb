@@ -11,7 +11,7 @@ Namespace CW1
 ''' highest power of the frames held back since the last push.
 ''' </summary>
 Public Class ClassAuxDevOmPowerAmplifier
-    Inherits ClassAuxAmpAdapterBase
+    Inherits ClassAuxAmpTunerAdapterBase
 
     Private Const FrameLength As Integer = 10
     Private Const TxPublishMs As Integer = 250

@@ -10,7 +10,7 @@ Namespace CW1
 ''' at all marks the amplifier AMP_n and the tuner TUNER_n unreachable; the next answer clears it.
 ''' </summary>
 Public Class ClassAuxDevRf2ks
-    Inherits ClassAuxAmpAdapterBase
+    Inherits ClassAuxAmpTunerAdapterBase
 
     Private Const PollMs As Integer = 1000
 

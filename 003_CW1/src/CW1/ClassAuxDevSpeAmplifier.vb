@@ -11,7 +11,7 @@ Namespace CW1
 ''' alarm fields. The amplifier is AMP_n, its tuner TUNER_n.
 ''' </summary>
 Public Class ClassAuxDevSpeAmplifier
-    Inherits ClassAuxAmpAdapterBase
+    Inherits ClassAuxAmpTunerAdapterBase
 
     Private Const KeyInput As Byte = &H1
     Private Const KeyAntenna As Byte = &H4

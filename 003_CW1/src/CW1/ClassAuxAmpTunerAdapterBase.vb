@@ -1,12 +1,14 @@
 Namespace CW1
 ''' <summary>
-''' Base for the amplifier adapters: the amplifier model (AMP_n) and, for an amplifier with a
-''' built-in tuner, its tuner model (TUNER_n), the link fault when the port is lost or opened,
-''' the amplifier that does not answer shown OFF, and raising the models when they changed.
+''' Base for the amplifier and tuner adapters: the amplifier model (AMP_n), the tuner model
+''' (TUNER_n) of a tuner or of an amplifier's built-in one, the link fault when the port is lost
+''' or opened, the amplifier that does not answer shown OFF, and raising the models when they
+''' changed.
 ''' </summary>
-Public MustInherit Class ClassAuxAmpAdapterBase
+Public MustInherit Class ClassAuxAmpTunerAdapterBase
     Inherits ClassAuxDeviceAdapterBase
 
+    ''' <summary>Nothing for a tuner alone.</summary>
     Protected ReadOnly _ampModel As AuxAmpModel
     ''' <summary>Nothing for an amplifier without a tuner.</summary>
     Protected ReadOnly _tunerModel As AuxTunerModel
@@ -22,14 +24,14 @@ Public MustInherit Class ClassAuxAmpAdapterBase
 
     Public Sub SetSlot(slotNr As Integer)
         SyncLock _stateLock
-            _ampModel.ModelId = $"AMP_{slotNr}"
+            If _ampModel IsNot Nothing Then _ampModel.ModelId = $"AMP_{slotNr}"
             If _tunerModel IsNot Nothing Then _tunerModel.ModelId = $"TUNER_{slotNr}"
         End SyncLock
     End Sub
 
     Protected Overrides Sub OnPortUnavailable(reason As String)
         SyncLock _stateLock
-            _ampModel.MarkUnreachable(reason)
+            _ampModel?.MarkUnreachable(reason)
             _tunerModel?.MarkUnreachable(reason)
         End SyncLock
         Publish(True)
@@ -37,7 +39,7 @@ Public MustInherit Class ClassAuxAmpAdapterBase
 
     Protected Overrides Sub OnPortOpened()
         SyncLock _stateLock
-            _ampModel.LinkFault = ""
+            If _ampModel IsNot Nothing Then _ampModel.LinkFault = ""
             If _tunerModel IsNot Nothing Then _tunerModel.LinkFault = ""
             ClearReceived()
         End SyncLock
@@ -63,7 +65,7 @@ Public MustInherit Class ClassAuxAmpAdapterBase
         Dim outgoing As AuxAmpModel = Nothing
         Dim outgoingTuner As AuxTunerModel = Nothing
         SyncLock _stateLock
-            If force OrElse _ampModel.HasChangedFrom(_published) Then
+            If _ampModel IsNot Nothing AndAlso (force OrElse _ampModel.HasChangedFrom(_published)) Then
                 _published = _ampModel.Clone()
                 outgoing = _ampModel.Clone()
             End If
