@@ -7,7 +7,62 @@ Public Class ChatTests
     ''' <summary>Two chat sessions see each other in the lobby and join one room; a message sent in
     ''' one arrives in the other, and an empty one is not sent.</summary>
     <Fact>
-    Public Async Function MessageReachesTheOtherOperatorInTheRoom() As Task
+    Public Function MessageReachesTheOtherOperatorInTheRoom() As Task
+        Return WithTwoChatSessions(
+            Async Function(sender, receiver)
+                Dim received As New TaskCompletionSource(Of String)(TaskCreationOptions.RunContinuationsAsynchronously)
+                Dim seen As New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
+                AddHandler receiver.OnMessageReceived, Sub(user, text, time) If text = "CQ CQ DE AA1AA" Then received.TrySetResult(user & ": " & text)
+                AddHandler receiver.OnPresenceChange, Sub(users) If users.Contains("AA1AA") Then seen.TrySetResult(True)
+
+                ' As the lobby window and the chat window do: log in to the lobby, then join the room.
+                For Each session In {(receiver, "BB2BB", "Meeting Point"), (sender, "AA1AA", "meeting point")}
+                    Await session.Item1.ConnectLobbyAsync(Nothing)
+                    Await session.Item1.UpdateLobbyUserAsync(session.Item2)
+                    Await session.Item1.ConnectAsync()
+                    Await session.Item1.JoinRoomAsync(session.Item3, session.Item2)
+                Next
+                Assert.True(Await Task.WhenAny(seen.Task, Task.Delay(10000)) Is seen.Task, "the receiver never saw the sender in the room")
+                ' In the lobby the sender shows in the room under the spelling the room already had.
+                Dim location As String = Nothing
+                For i = 1 To 100
+                    If receiver.GetLobbyLocationsSnapshot().TryGetValue("AA1AA", location) AndAlso location = "Meeting Point" Then Exit For
+                    Await Task.Delay(50)
+                Next
+                Assert.Equal("Meeting Point", location)
+
+                Assert.False(Await sender.TrySendMessageAsync("   "), "an empty message was sent")
+                Assert.True(Await sender.TrySendMessageAsync("CQ CQ DE AA1AA"), "the server did not confirm the message")
+                Assert.True(Await Task.WhenAny(received.Task, Task.Delay(10000)) Is received.Task, "the message did not arrive")
+                Assert.Equal("AA1AA: CQ CQ DE AA1AA", received.Task.Result)
+            End Function)
+    End Function
+
+    ''' <summary>The keyed edges one operator sends reach the other in the room with their
+    ''' sequence numbers, types and lengths.</summary>
+    <Fact>
+    Public Function KeyedTimingsReachTheOtherOperatorInTheRoom() As Task
+        Return WithTwoChatSessions(
+            Async Function(sender, receiver)
+                Dim received As New TaskCompletionSource(Of List(Of ClassTiming))(TaskCreationOptions.RunContinuationsAsynchronously)
+                AddHandler receiver.OnTimingReceived, Sub(user, timings, seqStart) If user = "AA1AA" AndAlso seqStart = 7 Then received.TrySetResult(timings)
+                For Each session In {(receiver, "BB2BB"), (sender, "AA1AA")}
+                    Await session.Item1.ConnectAsync()
+                    Await session.Item1.JoinRoomAsync("Meeting Point", session.Item2)
+                Next
+                Dim keyed As New List(Of ClassTiming) From {
+                    New ClassTiming With {.SequenceNumber = 7, .TimingType = 0, .TimingMicroSeconds = 180000},
+                    New ClassTiming With {.SequenceNumber = 8, .TimingType = 1, .TimingMicroSeconds = 60000}}
+                Await sender.SendTimingsAsync(keyed)
+                Assert.True(Await Task.WhenAny(received.Task, Task.Delay(10000)) Is received.Task, "the keying did not arrive")
+                Assert.Equal({(7L, 0, 180000L), (8L, 1, 60000L)},
+                             received.Task.Result.Select(Function(t) (t.SequenceNumber, t.TimingType, t.TimingMicroSeconds)).ToArray())
+            End Function)
+    End Function
+
+    ''' <summary>Runs the body with two chat sessions (sender, receiver) on the backend stand-in,
+    ''' the chat rules accepted; both leave and the stand-in stops after it.</summary>
+    Private Shared Async Function WithTwoChatSessions(body As Func(Of ChatService, ChatService, Task)) As Task
         Dim server As New OpenShackBackend.BackendServer(0)
         server.Start()
         Dim savedSafety = ClassChatSafety.Current
@@ -19,74 +74,13 @@ Public Class ChatTests
         Dim sender As New ChatService(url, "anon", "room:lobby")
         Dim receiver As New ChatService(url, "anon", "room:lobby")
         Try
-            Dim received As New TaskCompletionSource(Of String)(TaskCreationOptions.RunContinuationsAsynchronously)
-            Dim seen As New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
-            AddHandler receiver.OnMessageReceived, Sub(user, text, time) If text = "CQ CQ DE AA1AA" Then received.TrySetResult(user & ": " & text)
-            AddHandler receiver.OnPresenceChange, Sub(users) If users.Contains("AA1AA") Then seen.TrySetResult(True)
-
-            ' As the lobby window and the chat window do: log in to the lobby, then join the room.
-            For Each session In {(receiver, "BB2BB", "Meeting Point"), (sender, "AA1AA", "meeting point")}
-                Await session.Item1.ConnectLobbyAsync(Nothing)
-                Await session.Item1.UpdateLobbyUserAsync(session.Item2)
-                Await session.Item1.ConnectAsync()
-                Await session.Item1.JoinRoomAsync(session.Item3, session.Item2)
-            Next
-            Assert.True(Await Task.WhenAny(seen.Task, Task.Delay(10000)) Is seen.Task, "the receiver never saw the sender in the room")
-            ' In the lobby the sender shows in the room under the spelling the room already had.
-            Dim location As String = Nothing
-            For i = 1 To 100
-                If receiver.GetLobbyLocationsSnapshot().TryGetValue("AA1AA", location) AndAlso location = "Meeting Point" Then Exit For
-                Await Task.Delay(50)
-            Next
-            Assert.Equal("Meeting Point", location)
-
-            Assert.False(Await sender.TrySendMessageAsync("   "), "an empty message was sent")
-            Assert.True(Await sender.TrySendMessageAsync("CQ CQ DE AA1AA"), "the server did not confirm the message")
-            Assert.True(Await Task.WhenAny(received.Task, Task.Delay(10000)) Is received.Task, "the message did not arrive")
-            Assert.Equal("AA1AA: CQ CQ DE AA1AA", received.Task.Result)
+            Await body(sender, receiver)
         Finally
             sender.LeaveAsync().Wait(5000)
             receiver.LeaveAsync().Wait(5000)
             ClassChatSafety.Current = savedSafety
             server.Stop()
             Directory.Delete(folder, True)
-        End Try
-    End Function
-
-    ''' <summary>The keyed edges one operator sends reach the other in the room with their
-    ''' sequence numbers, types and lengths.</summary>
-    <Fact>
-    Public Async Function KeyedTimingsReachTheOtherOperatorInTheRoom() As Task
-        Dim server As New OpenShackBackend.BackendServer(0)
-        server.Start()
-        Dim savedSafety = ClassChatSafety.Current
-        Dim folder = Path.Combine(Path.GetTempPath(), "chat-keying-test-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
-        ClassChatSafety.Current = New ClassChatSafety(Path.Combine(folder, "safety.json"))
-        ClassChatSafety.Current.AcceptRules()
-        Dim url = $"http://127.0.0.1:{server.Port}"
-        Dim sender As New ChatService(url, "anon", "room:lobby")
-        Dim receiver As New ChatService(url, "anon", "room:lobby")
-        Try
-            Dim received As New TaskCompletionSource(Of List(Of ClassTiming))(TaskCreationOptions.RunContinuationsAsynchronously)
-            AddHandler receiver.OnTimingReceived, Sub(user, timings, seqStart) If user = "AA1AA" AndAlso seqStart = 7 Then received.TrySetResult(timings)
-            For Each session In {(receiver, "BB2BB"), (sender, "AA1AA")}
-                Await session.Item1.ConnectAsync()
-                Await session.Item1.JoinRoomAsync("Meeting Point", session.Item2)
-            Next
-            Dim keyed As New List(Of ClassTiming) From {
-                New ClassTiming With {.SequenceNumber = 7, .TimingType = 0, .TimingMicroSeconds = 180000},
-                New ClassTiming With {.SequenceNumber = 8, .TimingType = 1, .TimingMicroSeconds = 60000}}
-            Await sender.SendTimingsAsync(keyed)
-            Assert.True(Await Task.WhenAny(received.Task, Task.Delay(10000)) Is received.Task, "the keying did not arrive")
-            Assert.Equal({(7L, 0, 180000L), (8L, 1, 60000L)},
-                         received.Task.Result.Select(Function(t) (t.SequenceNumber, t.TimingType, t.TimingMicroSeconds)).ToArray())
-        Finally
-            sender.LeaveAsync().Wait(5000)
-            receiver.LeaveAsync().Wait(5000)
-            ClassChatSafety.Current = savedSafety
-            Directory.Delete(folder, True)
-            server.Stop()
         End Try
     End Function
 

@@ -40,32 +40,28 @@ Public Class DecoderTests
     ''' Decoder (the detector, the speed model and the transcript) reads as that text.</summary>
     <Fact>
     Public Sub AudioDecoderReplaysAGeneratedCwWav()
-        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "OpenShackDecoderTest-" & Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(folder)
-        Try
-            Dim wav = IO.Path.Combine(folder, "cq.wav")
-            WriteCwWav(wav, "CQ DE DL1ABC", 20, 600)
-            Dim report = TestAudioDecoderReplay.ReplayCapture({wav, "0", "0", "False", "600", "150", "AUTO", "10", "38", IO.Path.Combine(folder, "out")})
-            Assert.Contains(" 20wpm CQ DE DL1ABC"" ->", report)
-        Finally
-            IO.Directory.Delete(folder, True)
-        End Try
+        Assert.Contains(" 20wpm CQ DE DL1ABC"" ->", ReplayCq(600, False))
     End Sub
 
     ''' <summary>With AFC on, a station keying 50 Hz above the tuned 600 Hz is followed and read.</summary>
     <Fact>
     Public Sub AudioDecoderAfcFollowsAStationBesideTheTunedFrequency()
+        Assert.Contains(" 20wpm CQ DE DL1ABC"" ->", ReplayCq(650, True))
+    End Sub
+
+    ''' <summary>The Audio Decoder's report on a 20 WPM WAV of "CQ DE DL1ABC" keyed at toneHz,
+    ''' replayed at live pace with the decoder tuned to 600 Hz, AFC on or off.</summary>
+    Private Shared Function ReplayCq(toneHz As Double, afc As Boolean) As String
         Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "OpenShackDecoderTest-" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(folder)
         Try
-            Dim wav = IO.Path.Combine(folder, "cq650.wav")
-            WriteCwWav(wav, "CQ DE DL1ABC", 20, 650)
-            Dim report = TestAudioDecoderReplay.ReplayCapture({wav, "0", "0", "True", "600", "150", "AUTO", "10", "38", IO.Path.Combine(folder, "out")})
-            Assert.Contains(" 20wpm CQ DE DL1ABC"" ->", report)
+            Dim wav = IO.Path.Combine(folder, "cq.wav")
+            WriteCwWav(wav, "CQ DE DL1ABC", 20, toneHz)
+            Return TestAudioDecoderReplay.ReplayCapture({wav, "0", "0", afc.ToString(), "600", "150", "AUTO", "10", "38", IO.Path.Combine(folder, "out")})
         Finally
             IO.Directory.Delete(folder, True)
         End Try
-    End Sub
+    End Function
 
     ' A mono 16-bit 48 kHz WAV of the text keyed at wpm, half a second of silence either side.
     Private Shared Sub WriteCwWav(path As String, text As String, wpm As Integer, toneHz As Double)
