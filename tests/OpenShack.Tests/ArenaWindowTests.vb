@@ -1,8 +1,16 @@
 Imports System.Net.Sockets
 Imports CW1
 
-''' <summary>The DX Arena window and its companions: the logger's telnet cluster.</summary>
+''' <summary>The DX Arena window and its companions: the Logger Link (telnet cluster, contacts, TS-2000 CAT), the window's rules and its meter.</summary>
 Public Class ArenaWindowTests
+
+    ''' <summary>The virtual COM pairs are registered in a registry of the test run's own (Mono reads
+    ''' MONO_REGISTRY_PATH once, at its first registry access).</summary>
+    Shared Sub New()
+        If String.IsNullOrEmpty(Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH")) Then
+            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", IO.Path.Combine(IO.Path.GetTempPath(), "openshack-registry-" & Guid.NewGuid().ToString("N")))
+        End If
+    End Sub
 
     ''' <summary>A telnet client on the arena's cluster port logs in and receives the arena's
     ''' spots as skimmer lines.</summary>
@@ -80,4 +88,67 @@ Public Class ArenaWindowTests
             engine.StopSession()
         End Try
     End Sub
+
+    ''' <summary>The Logger Link's self-test: TS-2000 CAT sessions, the WinKey endpoint and its
+    ''' status bytes, the rig adapter, the cluster server, a keyed over as a paddle over, and the
+    ''' guards against the Box's and the logger's echoes.</summary>
+    <Fact>
+    Public Sub LoggerLinkSelfTest()
+        SelfTestReport.AssertPassed(TestDxArenaLoggerLink.RunAlone())
+    End Sub
+
+    ''' <summary>The TX side of the window's meter block: the lamp, the key trace, the sidetone latch.</summary>
+    <Fact>
+    Public Sub TxMeterSelfTest()
+        Dim report = ""
+        SelfTestReport.OnOwnUiThread(Sub() report = TestDxArenaTxMeter.RunAlone())
+        SelfTestReport.AssertPassed(report)
+    End Sub
+
+    ''' <summary>The Logger Link on virtual COM pairs (stubs/com0com): Hamlib's rigctl with its TS-2000
+    ''' model on the other end of the CAT pair reads DX Arena's VFO and tunes it.</summary>
+    <Fact>
+    Public Sub RigctlReadsAndTunesTheArenasVfo()
+        Dim script = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "com0com", "com0com-pairs.sh"))
+        Dim pairs = Process.Start(New ProcessStartInfo("sh", $"""{script}"" ""{Environment.CurrentDirectory}"" ""{Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH")}"" 41:42 43:44") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True})
+        ' One line per pair, "pair <id> COM41<->COM42"; the pairs run on in the background.
+        Dim holders = Enumerable.Range(0, 2).Select(Function(i) CInt(pairs.StandardOutput.ReadLine().Split(" "c)(1))).ToList()
+        pairs.WaitForExit(5000)
+        Dim contest = ClassContestDefinition.Builtin("cqww")
+        Dim engine As New ClassContestArenaEngine()
+        Using link As New ClassArenaLoggerLink(engine, Nothing)
+            Try
+                Dim deadline = Date.UtcNow.AddSeconds(5)
+                Do Until IO.File.Exists("COM41") AndAlso IO.File.Exists("COM44") OrElse Date.UtcNow > deadline
+                    Threading.Thread.Sleep(50)
+                Loop
+                engine.StartSession(New ContestArenaSessionConfig With {
+                    .Contest = contest, .Style = QsoStyleDefinition.FromContest(contest), .MyCall = "DL1AAA", .BandEnabled = True, .BandMeters = 20,
+                    .Mode = ContestArenaMode.SingleCalls, .HeadlessAudio = True, .NoiseEnabled = False, .DurationMinutes = 0})
+                Dim problems = link.Start("COM41", "COM43", 0)
+                Assert.True(problems.Count = 0, String.Join(" | ", problems))
+                engine.VfoHz = 14027500
+                Assert.Equal("14027500", Rigctl("f"))
+                Rigctl("F 14031000")
+                Assert.Equal(14031000L, engine.VfoHz)
+            Finally
+                link.Stop()
+                engine.StopSession()
+                For Each holder In holders
+                    Process.Start("kill", holder.ToString()).WaitForExit()
+                Next
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>One rigctl command to the TS-2000 on COM42; what it prints.</summary>
+    Private Shared Function Rigctl(command As String) As String
+        Using tool = Process.Start(New ProcessStartInfo("rigctl", $"-m 2014 -r COM42 -s 57600 {command}") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+            Dim output = tool.StandardOutput.ReadToEnd().Trim()
+            tool.WaitForExit()
+            Return output
+        End Using
+    End Function
 End Class

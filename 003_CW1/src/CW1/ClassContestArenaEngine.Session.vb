@@ -8,7 +8,7 @@ Partial Public Class ClassContestArenaEngine
     ' The paddle's key trace for the TX meter (fed by the Box's key periods).
     Private _paddle As ClassOperatorKeyTrace
     ' When the logger last keyed through the Box (the paddle's echo is ignored then).
-    Private _loggerKeyedUtc As DateTime = DateTime.MinValue
+    Private _externalKeyingEndedUtc As DateTime = DateTime.MinValue
     Private _externalKeying As Boolean
     ' The auto-log call the paddle overs build up (call, last action).
     Private _autoCall As String = ""
@@ -42,6 +42,7 @@ Partial Public Class ClassContestArenaEngine
         Dim ct = _sessionCts.Token
         SyncLock _sessionLog
             _sessionLog.Clear()
+            _pendingNil.Clear()
         End SyncLock
         SyncLock _ownTxQueue
             _ownTxQueue.Clear()
@@ -49,7 +50,9 @@ Partial Public Class ClassContestArenaEngine
         _serial = 1
         _sessionStartUtc = DateTime.UtcNow
         _sessionDeadlineUtc = If(cfg.DurationMinutes > 0, _sessionStartUtc.AddMinutes(cfg.DurationMinutes), DateTime.MinValue)
-        _scorer = If(cfg.Contest IsNot Nothing, New ClassContestScorer(cfg.Contest, _sessionStartUtc), Nothing)
+        _scorer = If(cfg.Contest IsNot Nothing, New ClassContestScorer(cfg.Contest, _sessionStartUtc) With {
+            .MyCall = cfg.MyCall.ToUpperInvariant(), .ArrlDxUserIsWve = cfg.ArrlDxUserIsWve}, Nothing)
+        _arrlUserIsWve = cfg.ArrlDxUserIsWve
         _rdxcUserIsRussian = cfg.RdxcUserIsRussian
         _dokUserIsGerman = cfg.DokUserIsGerman
         _myCallDelivered = False
@@ -91,9 +94,7 @@ Partial Public Class ClassContestArenaEngine
             _band = Nothing
         End If
 
-        _pool = New ClassContestCallerPool(BuildPoolConfig(cfg), _bandAudio, ct, AddressOf CreateCallerPersona,
-                                           AddressOf PostNote, AddressOf LogLine, AddressOf PostStationText,
-                                           Sub() LogLine("··", "FILL ASKED"), Sub() LogLine("··", "CALLER GAVE UP"))
+        _pool = CreateSessionPool(cfg)
         _bandAudio.StartNoise(cfg.NoiseHeavy, cfg.Volume, cfg.QrmEnabled, cfg.NoiseEnabled,
                               cfg.QsbEnabled, cfg.FlutterEnabled, True)
         _IsRunning = True
@@ -109,8 +110,16 @@ Partial Public Class ClassContestArenaEngine
             Task.Run(Function() FollowSunAsync(cfg, ct), ct)
         End If
         StartQsoPartners(cfg)
+        StartRunWatch()
         Post(Sub() RaiseEvent SessionStateChanged())
     End Sub
+
+    ''' <summary>The session's caller pool, on the session's band audio and token.</summary>
+    Friend Function CreateSessionPool(cfg As ContestArenaSessionConfig) As ClassContestCallerPool
+        Return New ClassContestCallerPool(BuildPoolConfig(cfg), _bandAudio, _sessionCts.Token, AddressOf CreateCallerPersona,
+                                          AddressOf PostNote, AddressOf LogLine, AddressOf PostStationText,
+                                          Sub() LogLine("··", "FILL ASKED"), Sub() LogLine("··", "CALLER GAVE UP"))
+    End Function
 
     ''' <summary>The caller pool's rules for this session.</summary>
     Private Function BuildPoolConfig(cfg As ContestArenaSessionConfig) As ContestPoolConfig
@@ -123,7 +132,9 @@ Partial Public Class ClassContestArenaEngine
             .Band = _band, .Vfo = _vfo, .Policy = StationPolicy,
             .DxSideSplit = cfg.Contest IsNot Nothing AndAlso cfg.Contest.SplitDxSide,
             .SplitPileSize = SplitPileSizeFor(cfg.Activity, cfg.BandPlanEntry),
-            .IsWorked = Function(c) IsWorkedOnBand(c),
+            .IsWorked = Function(c) IsWorkedOnBand(c), .QsoNotConfirmed = AddressOf MarkNotInPartnerLog,
+            .PartnerVoice = If(PartnerVoiceViaRouter OrElse (cfg.IsQsoStyle AndAlso _router.Sink = QsoAudioSink.Box),
+                               Function(c As ClassContestCaller, text As String) _router.PlayPartnerAsync(text, c.Persona), Nothing),
             .CreateBystander = Function() CreateCallerPersona()}
     End Function
 
@@ -162,6 +173,9 @@ Partial Public Class ClassContestArenaEngine
             Dim inRange = ClassVhfLocatorService.Stations().Where(
                 Function(st) ClassMaidenhead.DistanceKm(cfg.MyLocator, st.Locator) >= 0 AndAlso
                              ClassMaidenhead.DistanceKm(cfg.MyLocator, st.Locator) <= 1000.0).ToList()
+            ' A station already in the log calls again only as the rare dupe.
+            Dim fresh = inRange.Where(Function(st) Not IsWorkedOnBand(st.Callsign)).ToList()
+            If fresh.Count > 0 AndAlso _rnd.NextDouble() >= DupeCallerShare Then inRange = fresh
             If inRange.Count > 0 Then vhf = inRange(_rnd.Next(inRange.Count))
         End If
         Dim persona = ClassQsoContentGenerator.Instance.CreatePersona(cfg.Wpm, cfg.ToneHz, level, 0.5,
@@ -255,6 +269,8 @@ Partial Public Class ClassContestArenaEngine
         Dim st As New ClassArenaBandStation(persona, newOp(), hz) With {
             .OpFactory = newOp, .Amplitude = MemberBaseAmplitude(persona, cfg), .StationDb = MemberStationDb(persona, cfg),
             .LeaveAfterCqs = StationPolicy.LeaveAfterCqs}
+        ' ARRL DX: a runner works only the other side (W/VE the DX, the DX W/VE).
+        If IsArrlDx Then st.WorksUser = ClassArrlDxService.IsWveCall(persona.Callsign) <> _arrlUserIsWve
         Dim fading = FadingRolls(persona)
         If cfg.QsbEnabled Then st.QsbPercent = 100 * fading.Item2 * If(cfg.QsbHeavy, 0.8, 0.4)
         If cfg.FlutterEnabled Then st.FlutterPercent = 100 * fading.Item1 * If(cfg.FlutterHeavy, 0.6, 0.25)
@@ -375,7 +391,9 @@ Partial Public Class ClassContestArenaEngine
                                                overSentNumeric As Boolean) As (QsoUserActionKind, Boolean, Boolean, Boolean)
         Dim words = OverWords(overText)
         Dim myCall = If(_cfg?.MyCall, "").Trim().ToUpperInvariant()
-        Dim cqWithoutCall = action = QsoUserActionKind.Cq AndAlso myCall.Length > 0 AndAlso Not words.Contains(myCall)
+        ' A QRZ? asks who calls: it needs no own call.
+        Dim cqWithoutCall = action = QsoUserActionKind.Cq AndAlso myCall.Length > 0 AndAlso Not words.Contains(myCall) AndAlso
+                            Not words.Any(Function(w) w.TrimEnd("?"c) = "QRZ")
         If action = QsoUserActionKind.Cq AndAlso (words.Contains("TU") OrElse words.Contains("TNX")) Then tuBeforeCq = True
         Dim numeric = overSentNumeric AndAlso _cfg.Contest.UsesNumericExchange
         Return (action, tuBeforeCq, numeric, cqWithoutCall)
@@ -389,7 +407,7 @@ Partial Public Class ClassContestArenaEngine
             .HisCall = If(fields?.Callsign, "").Trim().ToUpperInvariant(),
             .LastLoggedCall = _deliveredLoggedCall,
             .SentRst = If(String.IsNullOrWhiteSpace(fields?.RstSent), "599", fields.RstSent),
-            .ExchangeTemplate = If(String.IsNullOrWhiteSpace(exchangeOverride), If(cfg.Contest?.SentExchangeTemplate, If(cfg.Style?.ExchangeTemplate, "")), exchangeOverride),
+            .ExchangeTemplate = If(String.IsNullOrWhiteSpace(exchangeOverride), If(IsQsoStyleSession, EffectiveExchangeTemplate(), If(cfg.Contest?.SentExchangeTemplate, "")), exchangeOverride),
             .SerialNumber = SerialInPlay, .MyZone = cfg.MyZone, .MyItu = cfg.MyItu, .MyNumber = cfg.MyNumber,
             .MyLoc = cfg.MyLocator, .MyState = cfg.MyState, .MyPower = cfg.MyPower, .MyOblast = cfg.MyOblast, .MyDok = cfg.MyDok,
             .CutStyle = If(_cutStyle, New QsoCutNumberStyle())}
@@ -476,7 +494,7 @@ Partial Public Class ClassContestArenaEngine
     ''' <summary>A logger keys (or stops keying): the own transmitter is held as for a keyed over.</summary>
     Public Sub SetExternalKeying(active As Boolean)
         _externalKeying = active
-        _loggerKeyedUtc = DateTime.UtcNow
+        _externalKeyingEndedUtc = DateTime.UtcNow
         _userKeyingActive = active
         OwnTxSourceChanged()
     End Sub
@@ -495,7 +513,7 @@ Partial Public Class ClassContestArenaEngine
     Private ReadOnly Property LoggerKeyedRecently As Boolean
         Get
             Return IgnorePaddleDuringExternalKeying AndAlso
-                   (_externalKeying OrElse (DateTime.UtcNow - _loggerKeyedUtc).TotalMilliseconds < 1000)
+                   (_externalKeying OrElse (DateTime.UtcNow - _externalKeyingEndedUtc).TotalMilliseconds < 1000)
         End Get
     End Property
 

@@ -13,7 +13,21 @@ Partial Friend Class ClassContestCallerPool
     Friend Function OnUserCq(fresh As Boolean) As Integer
         Dim created As New List(Of ClassContestCaller)
         SyncLock _lock
+            ' A caller left on another frequency (the user moved) does not hear the CQ: he leaves.
+            Dim vfo = _cfg.Vfo
+            If vfo IsNot Nothing AndAlso Not _cfg.DxSideSplit Then
+                For Each gone In _callers.Where(Function(c) c.State <> ContestCallerState.Active AndAlso c.FrequencyHz > 0 AndAlso
+                                                          Math.Abs(c.FrequencyHz - vfo.RxHz) > 400).ToList()
+                    gone.State = ContestCallerState.Gone
+                    _callers.Remove(gone)
+                    If _standingBy Is gone Then _standingBy = Nothing
+                Next
+            End If
             Dim waiting = _callers.Where(Function(c) c.State = ContestCallerState.Waiting).ToList()
+            ' The CQ reopens the pile: who stood by calls again.
+            For Each c In waiting
+                c.Parked = False
+            Next
             Dim want = If(_cfg.SingleCalls, 1, Math.Max(1, Math.Min(_cfg.MaxVoices, 1 + _rnd.Next(Math.Max(1, _cfg.Activity + 1)))))
             If _cfg.SingleCalls AndAlso waiting.Count > 0 Then want = 0
             For i = waiting.Count + 1 To want

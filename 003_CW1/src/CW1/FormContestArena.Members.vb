@@ -34,6 +34,7 @@ Partial Class FormContestArena
         CmbStyle.Items.AddRange(_styles.Select(Function(st) CObj(st.DisplayName)).ToArray())
         _toolTip.ShowAlways = True
         InitializeToolTips()
+        PlaceMeterTxLamp()
         AddHandler Load, AddressOf FormContestArena_Load
         AddHandler Shown, AddressOf FormContestArena_Shown
         AddHandler FormClosing, AddressOf FormContestArena_FormClosing
@@ -184,13 +185,16 @@ Partial Class FormContestArena
         RtbConversation.ScrollToCaret()
     End Sub
 
-    ''' <summary>The engine's transcript: received text with EYE, the own TX with TX, notes always.</summary>
+    ''' <summary>The engine's transcript: received text with EYE, the own TX with TX, notes always; a
+    ''' finished paddle over goes to the paddle readout.</summary>
     Private Sub Engine_ConversationAppend(kind As QsoConversationKind, text As String)
         PostToUi(Sub()
                      Select Case kind
                          Case QsoConversationKind.Hidden
                              Return
-                         Case QsoConversationKind.OwnTx, QsoConversationKind.OwnPaddle
+                         Case QsoConversationKind.OwnPaddle
+                             CompletePaddleReadout(text)
+                         Case QsoConversationKind.OwnTx
                              If ChkTx.Checked Then AppendConversation(ClassTrainerConsoleTheme.TxText, "> ", text)
                          Case QsoConversationKind.Note
                              AppendConversation(ClassTrainerConsoleTheme.NoteText, "· ", text)
@@ -228,6 +232,8 @@ Partial Class FormContestArena
 #Region "Setup"
 
     Private Sub PopulateCombos()
+        ' Before the stored settings load, the lists show the defaults.
+        If _settings Is Nothing Then _settings = New ContestArenaSettings()
         Dim styleIndex = _styles.FindIndex(Function(s) String.Equals(s.Id, _settings.StyleId, StringComparison.OrdinalIgnoreCase))
         CmbStyle.SelectedIndex = If(styleIndex >= 0, styleIndex, 0)
         CmbMode.Items.Clear()
@@ -264,6 +270,9 @@ Partial Class FormContestArena
         RtbSessionSummary.ReadOnly = True
         TxtPaddleDecode.Font = ClassTrainerConsoleTheme.MonoFont(10.0F)
         TxtPaddleDecode.ReadOnly = True
+        LedMeterTx.OnColor = ClassRemoteControlV2Theme.LedRedOn
+        LedMeterTx.OffColor = ClassRemoteControlV2Theme.LedRedOff
+        LedMeterTx.BackColor = Color.Transparent
         For Each box In New TextBox() {TxtCall, TxtRstS, TxtRstR, TxtName, TxtQth, TxtComment}
             box.CharacterCasing = CharacterCasing.Upper
             box.Font = ClassTrainerConsoleTheme.MonoFontBold(12.0F)
@@ -366,7 +375,13 @@ Partial Class FormContestArena
 
     Private Sub Engine_TransmissionStateChanged(isOwn As Boolean, active As Boolean)
         PostToUi(Sub()
-                     If isOwn Then LedTx.IsLit = active Else LedRx.IsLit = active
+                     If isOwn Then
+                         LedTx.IsLit = active
+                         LedMeterTx.Visible = active
+                         LedMeterTx.IsOn = active
+                     Else
+                         LedRx.IsLit = active
+                     End If
                  End Sub)
     End Sub
 
@@ -531,7 +546,14 @@ Partial Class FormContestArena
         If IsDisposed OrElse Not MeterS.Visible Then Return
         Dim keyDown = ActiveEngine.OperatorKeyDown
         MeterS.SetValue(MeterReading(ActiveEngine.TakeSignalMeterAmplitude(), keyDown, LedTx.IsLit AndAlso Not keyDown))
-        LedMeterTx.IsOn = keyDown
+    End Sub
+
+    ''' <summary>The meter's TX lamp sits on the meter's face, where the designer placed it over the
+    ''' meter; it shows and lights with the own transmission.</summary>
+    Private Sub PlaceMeterTxLamp()
+        Dim at = LedMeterTx.Location - New Size(MeterS.Location)
+        LedMeterTx.Parent = MeterS
+        LedMeterTx.Location = at
     End Sub
 
 #End Region
