@@ -19,7 +19,7 @@ Public Class ClassAuxDevSteppIR
                    New AuxAntennaModel() With {
                        .DeviceName = ("SteppIR " & If(config?.Model, "").Trim()).Trim(),
                        .SupportedBands = BandsOfModel(If(config?.Model, "").Trim())
-                   })
+                   }, "SteppIR")
     End Sub
 
     Private Shared Function BandsOfModel(model As String) As String
@@ -62,33 +62,13 @@ Public Class ClassAuxDevSteppIR
         Return -1
     End Function
 
-    ''' <summary>ORI_NORMAL, ORI_180, ORI_BIDIR keep the frequency; FREQ=kHz keeps the
-    ''' direction; RETRACT folds the elements.</summary>
-    Public Overrides Function SendCommandAsync(command As String) As Task
-        Dim c As String = If(command, "").Trim().ToUpperInvariant()
-        RaiseDebugMessage($"SteppIR: command '{c}'.")
-        Dim freq As Integer, direction As Integer
-        SyncLock _stateLock
-            freq = _model.FrequencyKhz
-            direction = _model.Orientation
-        End SyncLock
-        Dim action As Byte = AscW("1"c)
-        Select Case c
-            Case "ORI_NORMAL" : direction = 0
-            Case "ORI_180" : direction = 1
-            Case "ORI_BIDIR" : direction = 2
-            Case "RETRACT" : action = AscW("S"c)
-            Case Else
-                If Not c.StartsWith("FREQ=", StringComparison.Ordinal) OrElse Not Integer.TryParse(c.Substring(5), freq) Then
-                    RaiseDebugMessage($"SteppIR: command '{c}' not supported.")
-                    Return Task.CompletedTask
-                End If
-        End Select
-        Dim steps As Integer = freq * 100
+    ''' <summary>Folding is the move command with action "S" in place of "1".</summary>
+    Protected Overrides Sub SendMove(freqKhz As Integer, direction As Integer, retract As Boolean)
+        Dim action As Byte = If(retract, AscW("S"c), AscW("1"c))
+        Dim steps As Integer = freqKhz * 100
         WriteBytesToPort({AscW("@"c), AscW("A"c), CByte((steps >> 16) And &HFF), CByte((steps >> 8) And &HFF), CByte(steps And &HFF),
                           0, CByte(direction), action, 0, 13})
-        Return Task.CompletedTask
-    End Function
+    End Sub
 
 End Class
 End Namespace

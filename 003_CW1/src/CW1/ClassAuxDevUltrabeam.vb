@@ -27,7 +27,7 @@ Public Class ClassAuxDevUltrabeam
     Private _silentPolls As Integer = 0
 
     Public Sub New(config As UltrabeamConfig)
-        MyBase.New(If(config?.ComPort, ""), 19200, New AuxAntennaModel() With {.DeviceName = "Ultrabeam", .SupportedBands = "40;30;20;17;15;12;10;6"})
+        MyBase.New(If(config?.ComPort, ""), 19200, New AuxAntennaModel() With {.DeviceName = "Ultrabeam", .SupportedBands = "40;30;20;17;15;12;10;6"}, "Ultrabeam")
     End Sub
 
     Protected Overrides Sub ClearReceived()
@@ -116,32 +116,13 @@ Public Class ClassAuxDevUltrabeam
         Return frame.ToArray()
     End Function
 
-    ''' <summary>ORI_NORMAL, ORI_180, ORI_BIDIR keep the frequency and set the direction;
-    ''' FREQ=kHz keeps the direction; RETRACT folds the elements.</summary>
-    Public Overrides Function SendCommandAsync(command As String) As Task
-        Dim c As String = If(command, "").Trim().ToUpperInvariant()
-        RaiseDebugMessage($"Ultrabeam: command '{c}'.")
-        Dim freq As Integer, direction As Integer
-        SyncLock _stateLock
-            freq = _model.FrequencyKhz
-            direction = _model.Orientation
-        End SyncLock
-        Select Case c
-            Case "ORI_NORMAL" : direction = 0
-            Case "ORI_180" : direction = 1
-            Case "ORI_BIDIR" : direction = 2
-            Case "RETRACT"
-                WriteBytesToPort(BuildFrame({0, CommandRetract}))
-                Return Task.CompletedTask
-            Case Else
-                If Not c.StartsWith("FREQ=", StringComparison.Ordinal) OrElse Not Integer.TryParse(c.Substring(5), freq) Then
-                    RaiseDebugMessage($"Ultrabeam: command '{c}' not supported.")
-                    Return Task.CompletedTask
-                End If
-        End Select
-        WriteBytesToPort(BuildFrame({0, CommandSetFrequency, CByte(freq And &HFF), CByte((freq >> 8) And &HFF), CByte(direction)}))
-        Return Task.CompletedTask
-    End Function
+    Protected Overrides Sub SendMove(freqKhz As Integer, direction As Integer, retract As Boolean)
+        If retract Then
+            WriteBytesToPort(BuildFrame({0, CommandRetract}))
+        Else
+            WriteBytesToPort(BuildFrame({0, CommandSetFrequency, CByte(freqKhz And &HFF), CByte((freqKhz >> 8) And &HFF), CByte(direction)}))
+        End If
+    End Sub
 
 End Class
 End Namespace
