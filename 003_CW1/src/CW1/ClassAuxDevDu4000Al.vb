@@ -1,4 +1,3 @@
-Imports System.Net.Sockets
 Imports System.Threading
 
 Namespace CW1
@@ -9,89 +8,55 @@ Namespace CW1
 ''' fault code, 0 for none). "POS n", "CAT A", "CAT P", "PWR 1" and "PWR 0" set them.
 ''' </summary>
 Public Class ClassAuxDevDu4000Al
-    Inherits ClassAuxDeviceAdapterBase
+    Inherits ClassAuxAmpTunerAdapterBase
 
-    Private Const ConnectTimeoutMs As Integer = 3000
     Private Const PollMs As Integer = 1000
-    Private Const RetryMs As Integer = 10000
 
-    Private ReadOnly _host As String
-    Private ReadOnly _tcpPort As Integer
-    Private ReadOnly _model As AuxTunerModel
-    Private ReadOnly _stateLock As New Object()
-    Private _client As TcpClient
-    Private _stream As NetworkStream
-    Private _published As AuxTunerModel
+    Private ReadOnly _link As ClassAuxDevTcpLink
     Private _rx As String = ""
 
     Public Sub New(config As Du4000AlConfig)
-        MyBase.New("", 0)
-        _host = If(config?.IpAddress, "").Trim()
-        _tcpPort = If(config Is Nothing, 0, config.Port)
-        _model = New AuxTunerModel() With {.DeviceName = "DU4000AL", .Standby = True, .AntCount = 9}
-    End Sub
-
-    Public Sub SetSlot(slotNr As Integer)
-        SyncLock _stateLock
-            _model.ModelId = $"TUNER_{slotNr}"
-        End SyncLock
+        MyBase.New("", 0, Nothing, New AuxTunerModel() With {.DeviceName = "DU4000AL", .Standby = True, .AntCount = 9})
+        _link = New ClassAuxDevTcpLink(If(config?.IpAddress, "").Trim(), If(config Is Nothing, 0, config.Port), "DU4000AL",
+                                       AddressOf RaiseDebugMessage, AddressOf RaiseDeviceError)
     End Sub
 
     Public Overrides Function StartAsync() As Task
         If IsRunning Then Return Task.CompletedTask
-        If _host.Length = 0 Then
-            MarkUnreachable("No IP address set in the aux device settings")
+        If _link.Host.Length = 0 Then
+            OnPortUnavailable("No IP address set in the aux device settings")
             Return Task.CompletedTask
         End If
-        _cts = New CancellationTokenSource()
-        IsRunning = True
-        Dim token As CancellationToken = _cts.Token
-        Task.Run(Function() RunAsync(token))
+        StartOwnLoop(Function(ct) _link.RunAsync(ct,
+            Sub()
+                SyncLock _stateLock
+                    _tunerModel.LinkFault = ""
+                    _rx = ""
+                End SyncLock
+            End Sub,
+            Function(stream) PollAsync(stream, ct), "tuner off, or another program connected", AddressOf OnPortUnavailable))
         Return Task.CompletedTask
     End Function
 
     Public Overrides Sub [Stop]()
-        CloseConnection()
+        _link.Close()
         MyBase.Stop()
     End Sub
 
-    Private Async Function RunAsync(ct As CancellationToken) As Task
+    ''' <summary>Asks the status every second while the tuner answers.</summary>
+    Private Async Function PollAsync(stream As IO.Stream, ct As CancellationToken) As Task
+        Dim buffer(511) As Byte
+        Dim pending As Task(Of Integer) = Nothing
         While Not ct.IsCancellationRequested
-            Try
-                _client = New TcpClient()
-                Dim connect As Task = _client.ConnectAsync(_host, _tcpPort)
-                If Await Task.WhenAny(connect, Task.Delay(ConnectTimeoutMs, ct)).ConfigureAwait(False) IsNot connect Then Throw New TimeoutException()
-                Await connect.ConfigureAwait(False)
-                _stream = _client.GetStream()
-                SyncLock _stateLock
-                    _model.LinkFault = ""
-                    _rx = ""
-                End SyncLock
-                RaiseDebugMessage($"DU4000AL: connected to {_host}:{_tcpPort}.")
-                Dim buffer(511) As Byte
-                Dim pending As Task(Of Integer) = Nothing
-                While Not ct.IsCancellationRequested
-                    Send("ST")
-                    If pending Is Nothing Then pending = _stream.ReadAsync(buffer, 0, buffer.Length, ct)
-                    If Await Task.WhenAny(pending, Task.Delay(PollMs, ct)).ConfigureAwait(False) Is pending Then
-                        Dim count As Integer = Await pending.ConfigureAwait(False)
-                        pending = Nothing
-                        If count = 0 Then Exit While
-                        Receive(Text.Encoding.ASCII.GetString(buffer, 0, count))
-                        Await Task.Delay(PollMs, ct).ConfigureAwait(False)
-                    End If
-                End While
-            Catch ex As Exception When Not ct.IsCancellationRequested
-                RaiseDebugMessage($"DU4000AL: {_host}:{_tcpPort} - {ex.Message}")
-            End Try
-            CloseConnection()
-            If ct.IsCancellationRequested Then Exit While
-            MarkUnreachable($"No connection to {_host}:{_tcpPort} - tuner off, or another program connected")
-            Try
-                Await Task.Delay(RetryMs, ct).ConfigureAwait(False)
-            Catch
-                Exit While
-            End Try
+            Send("ST")
+            If pending Is Nothing Then pending = stream.ReadAsync(buffer, 0, buffer.Length, ct)
+            If Await Task.WhenAny(pending, Task.Delay(PollMs, ct)).ConfigureAwait(False) Is pending Then
+                Dim count As Integer = Await pending.ConfigureAwait(False)
+                pending = Nothing
+                If count = 0 Then Exit While
+                Receive(Text.Encoding.ASCII.GetString(buffer, 0, count))
+                Await Task.Delay(PollMs, ct).ConfigureAwait(False)
+            End If
         End While
     End Function
 
@@ -105,14 +70,14 @@ Public Class ClassAuxDevDu4000Al
             Dim f As String() = line.Substring(3).Split(","c)
             If f.Length < 4 Then Continue For
             SyncLock _stateLock
-                _model.SwitchPosition = CInt(Val(f(0)))
-                _model.AntActive = _model.SwitchPosition
-                _model.Passive = (f(1).Trim() = "P")
-                _model.Standby = (f(2).Trim() <> "1")
-                _model.Fault = If(Val(f(3)) = 0, "OK", "FAULT " & f(3).Trim())
+                _tunerModel.SwitchPosition = CInt(Val(f(0)))
+                _tunerModel.AntActive = _tunerModel.SwitchPosition
+                _tunerModel.Passive = (f(1).Trim() = "P")
+                _tunerModel.Standby = (f(2).Trim() <> "1")
+                _tunerModel.Fault = If(Val(f(3)) = 0, "OK", "FAULT " & f(3).Trim())
             End SyncLock
         Next
-        Publish()
+        Publish(False)
     End Sub
 
     Public Overrides Function SendCommandAsync(command As String) As Task
@@ -133,38 +98,7 @@ Public Class ClassAuxDevDu4000Al
     End Function
 
     Private Sub Send(line As String)
-        Try
-            Dim data As Byte() = Text.Encoding.ASCII.GetBytes(line & vbCr)
-            _stream?.Write(data, 0, data.Length)
-        Catch ex As Exception
-            RaiseDeviceError($"Send failed: {ex.Message}")
-        End Try
-    End Sub
-
-    Private Sub MarkUnreachable(reason As String)
-        SyncLock _stateLock
-            _model.MarkUnreachable(reason)
-            _published = Nothing
-        End SyncLock
-        Publish()
-    End Sub
-
-    Private Sub Publish()
-        Dim outgoing As AuxTunerModel = Nothing
-        SyncLock _stateLock
-            If _model.HasChangedFrom(_published) Then
-                _published = _model.Clone()
-                outgoing = _model.Clone()
-            End If
-        End SyncLock
-        If outgoing IsNot Nothing Then RaiseTunerModelUpdated(outgoing)
-    End Sub
-
-    Private Sub CloseConnection()
-        Try : _stream?.Dispose() : Catch : End Try
-        Try : _client?.Close() : Catch : End Try
-        _stream = Nothing
-        _client = Nothing
+        _link.Send(line & vbCr)
     End Sub
 
     ''' <summary>Unused: the connection loop polls the tuner itself.</summary>
