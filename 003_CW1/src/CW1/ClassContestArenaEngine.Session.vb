@@ -385,17 +385,27 @@ Partial Public Class ClassContestArenaEngine
         End Get
     End Property
 
-    ''' <summary>The contest's over rules: a CQ without the full own call goes unanswered (Item4);
-    ''' TU before CQ; a numeric exchange counts only where the contest sends one.</summary>
-    Private Function ApplyCompetitionOverRules(action As QsoUserActionKind, tuBeforeCq As Boolean, overText As String,
+    ''' <summary>The contest's over rules: a CQ (or QRZ with a CQ word) without the full own call
+    ''' goes unanswered (Item4) unless a TU closes a QSO before it; a TU ahead of a CQ or QRZ closes
+    ''' the QSO (Item1) and invites a new caller (Item2) only where the CQ carries the own call or
+    ''' the QRZ asks who calls; the exchange counts (Item3) on a number the contest sends or on the
+    ''' user's exchange word.</summary>
+    Friend Function ApplyCompetitionOverRules(action As QsoUserActionKind, tuBeforeCq As Boolean, overText As String,
                                                overSentNumeric As Boolean) As (QsoUserActionKind, Boolean, Boolean, Boolean)
         Dim words = OverWords(overText)
         Dim myCall = If(_cfg?.MyCall, "").Trim().ToUpperInvariant()
-        ' A QRZ? asks who calls: it needs no own call.
-        Dim cqWithoutCall = action = QsoUserActionKind.Cq AndAlso myCall.Length > 0 AndAlso Not words.Contains(myCall) AndAlso
-                            Not words.Any(Function(w) w.TrimEnd("?"c) = "QRZ")
-        If action = QsoUserActionKind.Cq AndAlso (words.Contains("TU") OrElse words.Contains("TNX")) Then tuBeforeCq = True
-        Dim numeric = overSentNumeric AndAlso _cfg.Contest.UsesNumericExchange
+        Dim hasCall = myCall.Length > 0 AndAlso words.Any(Function(w) w = myCall OrElse w = "CQ" & myCall)
+        Dim cqWord = words.Any(Function(w) w = "TEST" OrElse w.StartsWith("CQ"))
+        Dim qrz = words.Any(Function(w) w.TrimEnd("?"c) = "QRZ")
+        Dim tu = words.Any(Function(w) w = "TU" OrElse w = "TNX")
+        Dim cqWithoutCall = cqWord AndAlso Not hasCall AndAlso Not tu AndAlso myCall.Length > 0
+        If tu AndAlso (cqWord OrElse qrz) Then
+            If action = QsoUserActionKind.Cq Then action = QsoUserActionKind.Tu
+            tuBeforeCq = tuBeforeCq OrElse hasCall OrElse (qrz AndAlso Not cqWord)
+        End If
+        Dim exchange = action = QsoUserActionKind.HisCallAndExchange OrElse action = QsoUserActionKind.ExchangeOnly
+        Dim numeric = (overSentNumeric AndAlso _cfg.Contest.UsesNumericExchange) OrElse
+                      (exchange AndAlso _cfg.OverCarriesExchangeWord(overText))
         Return (action, tuBeforeCq, numeric, cqWithoutCall)
     End Function
 

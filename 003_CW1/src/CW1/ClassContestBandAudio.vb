@@ -25,7 +25,7 @@ Public Class ClassContestBandAudio
     Private ReadOnly _receiver As New ClassContestReceiver()
     Private ReadOnly _bandAgc As New BandAgcController With {.Enabled = True}
     Private ReadOnly _sounding As New Dictionary(Of Object, StationVoice)()
-    Private ReadOnly _tails As New Dictionary(Of Object, Double)()
+    Private ReadOnly _lastTailMs As New Dictionary(Of Object, Double)()
     Private ReadOnly _fades As New Dictionary(Of Object, PileUpFadeMemory)()
     Private ReadOnly _rnd As New Random()
     Private _bandOut As ClassArenaBandOutput
@@ -364,7 +364,7 @@ Public Class ClassContestBandAudio
         Dim count As Integer
         SyncLock _lock
             _sounding(key) = voice
-            _tails(key) = generator.TailMs
+            _lastTailMs(key) = generator.TailMs
             count = _sounding.Count
         End SyncLock
         _bandAgc.SetSounding(key, If(IsAudible(stationHz), CSng(amplitude), 0F))
@@ -438,7 +438,7 @@ Public Class ClassContestBandAudio
     Public Function LastOverTailMs(key As Object) As Double
         SyncLock _lock
             Dim ms As Double
-            Return If(key IsNot Nothing AndAlso _tails.TryGetValue(key, ms), ms, 0.0)
+            Return If(key IsNot Nothing AndAlso _lastTailMs.TryGetValue(key, ms), ms, 0.0)
         End SyncLock
     End Function
 

@@ -70,7 +70,7 @@ Namespace CW1
         ''' from the eighth nobody calls.</summary>
         Friend Property OwnCallGapQsos As Integer
 
-        Private ReadOnly Property CallersSilenced As Boolean
+        Friend ReadOnly Property CallersSilenced As Boolean
             Get
                 Return OwnCallGapQsos >= 8
             End Get

@@ -193,14 +193,18 @@ Partial Friend Class ClassContestCallerPool
         _logLine("··", "A COP ON FREQUENCY: UP UP")
     End Sub
 
-    ''' <summary>The element the caller still misses from the user's exchange ("" when complete).</summary>
-    Private Shared Function MissingElementFor(cfg As ContestPoolConfig, sentNumeric As Boolean, sentReport As Boolean,
+    ''' <summary>The element the caller still misses from the user's exchange (Nothing when complete):
+    ''' where a report is required (the contest sends one, or an FOC style), a missing report comes
+    ''' first, also after a TU; then a missing number.</summary>
+    Friend Shared Function MissingElementFor(cfg As ContestPoolConfig, sentNumeric As Boolean, sentReport As Boolean,
                                               action As QsoUserActionKind, clubOk As Boolean) As String
-        If action <> QsoUserActionKind.HisCallAndExchange AndAlso action <> QsoUserActionKind.ExchangeOnly Then Return ""
-        If cfg.RequireReport AndAlso Not sentReport Then Return "RST"
+        Dim closing = action = QsoUserActionKind.Tu AndAlso cfg.RequireReport
+        If action <> QsoUserActionKind.HisCallAndExchange AndAlso action <> QsoUserActionKind.ExchangeOnly AndAlso Not closing Then Return Nothing
+        Dim contest = cfg.Contest
+        If cfg.RequireReport AndAlso Not sentReport AndAlso (contest Is Nothing OrElse contest.UsesRst OrElse contest.IsFocContest) Then Return "RST"
         If cfg.UserSendsNumber AndAlso Not sentNumeric Then Return "NR"
         If Not clubOk Then Return "NR"
-        Return ""
+        Return Nothing
     End Function
 
     ''' <summary>A caller asks whether his call was meant: "DL1ABC?".</summary>

@@ -534,6 +534,7 @@ Public Class ClassQsoContentGenerator
         If contest Then
             Select Case e
                 Case "AGN" : Return If(r < 0.5, "AGN", "AGN?")
+                Case "RST" : Return If(r < 0.7, "RST?", "RST? AGN")
                 Case "NAME" : Return If(r < 0.6, "NAME?", "NAME AGN")
                 Case "LOC" : Return If(r < 0.4, "LOC?", If(r < 0.7, "QTH?", If(r < 0.85, "LOC AGN", "WWL?")))
             End Select

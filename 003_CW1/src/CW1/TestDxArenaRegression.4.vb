@@ -236,7 +236,7 @@ Partial Module TestDxArenaRegression
         Dim centered = RunReceiver(rx, 600)
         Check($"RX: a station on the centre passes at unity ({ToneAmplitude(centered, 600):F3} of 0.500)",
               nearlyEqual(ToneAmplitude(centered, 600), 0.5) AndAlso
-              centered.All(Function(v) Single.IsFinite(v) AndAlso Math.Abs(v) <= 1))
+              centered.All(Function(v) IsFinite(v) AndAlso Math.Abs(v) <= 1))
 
         ' RIT: +200 Hz moves the sounding station up to 800 Hz in the passband.
         rx = New ClassContestReceiver With {.CenterHz = 600, .BandwidthHz = 500}
