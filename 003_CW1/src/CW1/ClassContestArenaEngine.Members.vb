@@ -26,7 +26,10 @@ Partial Public Class ClassContestArenaEngine
     ' The creator's thread (the window's), where the events are raised.
     Private ReadOnly _uiContext As SynchronizationContext = SynchronizationContext.Current
     Private ReadOnly _runLogLock As New Object()
-    Private _runLogPath As String
+    Private _runLog As TextWriter
+    ' Lines written while no run log is open (newest 200), written into the next run's log.
+    Private ReadOnly _preRunLines As New Queue(Of String)()
+    Private Const PreRunLinesKept As Integer = 200
 
     ''' <summary>Runs an action on the creator's thread; at once where there is none.</summary>
     Private Sub Post(action As Action)
@@ -55,16 +58,49 @@ Partial Public Class ClassContestArenaEngine
 
     ''' <summary>A line of the run log: time, a short tag and the text.</summary>
     Friend Sub LogLine(tag As String, text As String)
-        Dim logPath = _runLogPath
-        If logPath Is Nothing Then Return
-        Dim line = $"{DateTime.UtcNow:HH:mm:ss.fff} {tag,-3} {text}"
-        Try
-            SyncLock _runLogLock
-                File.AppendAllText(logPath, line & Environment.NewLine)
-            End SyncLock
-        Catch ex As IOException
-        Catch ex As UnauthorizedAccessException
-        End Try
+        Dim line = $"{DateTime.UtcNow:HH:mm:ss} {tag,-3} {text}"
+        SyncLock _runLogLock
+            If _runLog Is Nothing Then
+                _preRunLines.Enqueue(line)
+                If _preRunLines.Count > PreRunLinesKept Then _preRunLines.Dequeue()
+                Return
+            End If
+            Try
+                _runLog.WriteLine(line)
+                _runLog.Flush()
+            Catch ex As IOException
+            Catch ex As ObjectDisposedException
+            End Try
+        End SyncLock
+    End Sub
+
+    ''' <summary>Opens a run's log on a writer: its header, then the lines written since the last
+    ''' run (the newest 200), then the run's own lines.</summary>
+    Friend Sub StartRunLog(writer As TextWriter, header As IEnumerable(Of String))
+        SyncLock _runLogLock
+            For Each line In header
+                writer.WriteLine(line)
+            Next
+            While _preRunLines.Count > 0
+                writer.WriteLine(_preRunLines.Dequeue())
+            End While
+            writer.Flush()
+            _runLog = writer
+        End SyncLock
+    End Sub
+
+    ''' <summary>Ends the run's log with its footer and closes it.</summary>
+    Private Sub CloseSessionLog()
+        SyncLock _runLogLock
+            Dim writer = _runLog
+            _runLog = Nothing
+            If writer Is Nothing Then Return
+            Try
+                writer.WriteLine($"Ended   : {DateTime.Now:yyyy-MM-dd HH:mm:ss}")
+                writer.Dispose()
+            Catch ex As IOException
+            End Try
+        End SyncLock
     End Sub
 
     Friend Sub LogDiagnostic(text As String)
@@ -103,10 +139,8 @@ Partial Public Class ClassContestArenaEngine
             Dim folder = Path.Combine(ClassAppDataPaths.GetRoot(), "Logs")
             Directory.CreateDirectory(folder)
             Dim logPath = Path.Combine(folder, RunLogFileName(cfg, DateTime.Now))
-            File.WriteAllLines(logPath, RunLogHeader(cfg, False))
-            _runLogPath = logPath
+            StartRunLog(New StreamWriter(logPath, False), RunLogHeader(cfg, False))
         Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
-            _runLogPath = Nothing
         End Try
     End Sub
 
@@ -358,7 +392,7 @@ Partial Public Class ClassContestArenaEngine
         For Each line In lines
             LogLine("SUM", line)
         Next
-        _runLogPath = Nothing
+        CloseSessionLog()
         Post(Sub()
                  RaiseEvent SessionSummaryReady(lines)
                  RaiseEvent SessionStateChanged()

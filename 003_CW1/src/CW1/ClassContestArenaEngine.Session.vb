@@ -440,6 +440,7 @@ Partial Public Class ClassContestArenaEngine
             .PartnerCall = If(_pool?.Current?.Persona?.Callsign, ""),
             .StyleId = If(cfg?.Style?.Id, "standard"),
             .UserName = If(cfg?.MyName, ""), .UserLocator = If(cfg?.MyLocator, ""), .UserNumber = If(cfg?.MyNumber, ""),
+            .CandidateCalls = If(_pool?.CallsInPile(), New List(Of String)()),
             .ExchangeHasReport = cfg?.Contest Is Nothing OrElse cfg.Contest.UsesRst}
         Return ctx
     End Function
@@ -484,12 +485,14 @@ Partial Public Class ClassContestArenaEngine
            action = QsoUserActionKind.Tu Then SetAutoCall(If(c, "").Trim().ToUpperInvariant(), action.ToString())
     End Sub
 
-    ''' <summary>After a paddle over: a TU over logs the auto-call's QSO.</summary>
+    ''' <summary>After a paddle over: a TU over logs the auto-call's QSO, as does a CQ whose TU closed
+    ''' one; the CQ then starts a fresh auto-call.</summary>
     Private Sub AutoLogAfterDispatch(handled As Boolean, action As QsoUserActionKind)
-        If action <> QsoUserActionKind.Tu OrElse _autoCall.Length = 0 Then Return
+        Dim cq = action = QsoUserActionKind.Cq
+        If (action <> QsoUserActionKind.Tu AndAlso Not cq) OrElse _autoCall.Length = 0 Then Return
         Dim callsign = _autoCall
-        Post(Sub() RaiseEvent AutoLogFieldsSuggested(callsign, "", "", "", False, False))
-        SetAutoCall("", "TU")
+        If Not cq OrElse handled Then Post(Sub() RaiseEvent AutoLogFieldsSuggested(callsign, "", "", "", False, False))
+        SetAutoCall("", action.ToString().ToUpperInvariant())
     End Sub
 
     Private Sub SetAutoCall(callsign As String, action As String)

@@ -151,12 +151,18 @@ Namespace CW1
         End Function
 
         ''' <summary>A caller standing by who takes the user's TU (or exchange) as his: it comes back
-        ''' into the QSO when it heard the over.</summary>
+        ''' into the QSO when it heard the over, for a TU only once it sent its exchange.</summary>
         Private Function TakeStandingBy(heardCallers As IEnumerable(Of ClassContestCaller), onTu As Boolean) As ClassContestCaller
             SyncLock _lock
                 Dim st = _standingBy
                 If st Is Nothing OrElse st.State = ContestCallerState.Gone Then Return Nothing
-                If heardCallers IsNot Nothing AndAlso Not heardCallers.Contains(st) Then Return Nothing
+                If heardCallers IsNot Nothing AndAlso heardCallers.Contains(st) Then Return Nothing
+                If onTu AndAlso Not st.Op.HasSentExchange Then
+                    ' A TU closes no QSO that never got his exchange: he calls again with the pile.
+                    _standingBy = Nothing
+                    st.Op.State = QsoOperatorState.Idle
+                    Return Nothing
+                End If
                 If _callers.Any(Function(c) c.State = ContestCallerState.Active AndAlso c IsNot st) Then Return Nothing
                 _standingBy = Nothing
                 st.State = ContestCallerState.Active

@@ -148,7 +148,7 @@ Partial Module TestDxArenaRegression
         Check($"run log: lines from before the run follow the header with their time, the newest {preRunLines} kept, then the run's own",
             lines.Length = preRunLines + 3 AndAlso lines(0) = "=== HEADER ===" AndAlso lines(1).EndsWith(" DBG before 6") AndAlso
             lines(preRunLines).EndsWith($" DBG before {preRunLines + 5}") AndAlso
-            lines.Skip(1).Take(preRunLines + 1).All(secLine) _
+            lines.Skip(1).Take(preRunLines + 1).All(AddressOf secLine.Invoke) _
             AndAlso lines(preRunLines + 1).EndsWith(" DBG BAND -> 40 M (wheel)") AndAlso
             lines(preRunLines + 2).StartsWith("Ended"))
         ' A line between runs goes to the next run's log only.
