@@ -7,4 +7,9 @@ Partial Public Class ArenaRegressionTests
         RunPiece("8")
     End Sub
 
+    <Fact>
+    Public Sub Piece11()
+        RunPiece("11")
+    End Sub
+
 End Class

@@ -228,6 +228,7 @@ Partial Public Class ClassContestArenaEngine
             tuBeforeCq = rules.Item2
             overSentNumeric = rules.Item3
         End If
+        If Not overSentNumeric AndAlso BarePowerAnswer(pool, overText) Then overSentNumeric = True
         ' Checked after the contest rules, since they may change overSentNumeric.
         If action = QsoUserActionKind.Other AndAlso overSentNumeric Then
             action = QsoUserActionKind.ExchangeOnly

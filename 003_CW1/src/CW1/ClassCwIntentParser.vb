@@ -107,6 +107,15 @@ Public Module ClassCwIntentParser
         Dim bare = w.TrimEnd("?"c)
         If bare.Length = 0 Then Return
         Dim isCall = ExtractCallsignBody(bare) IsNot Nothing
+        ' A report keyed straight onto the call (LZ5KW5NN): the call, then the report.
+        Dim glued = Regex.Match(bare, "^(.+)([1-5E][1-9N][1-9N])$")
+        If Not isCall AndAlso glued.Success AndAlso result.Rst.Length = 0 AndAlso
+           ExtractCallsignBody(glued.Groups(1).Value) = glued.Groups(1).Value Then
+            ReadExchangeOrCall(glued.Groups(1).Value, index, tuAt, candidates, result)
+            TryReadRst(glued.Groups(2).Value, rst)
+            result.Rst = rst
+            Return
+        End If
         If isCall AndAlso Not w.EndsWith("?") Then
             If tuAt >= 0 AndAlso index > tuAt Then
                 result.SignOffCallText = bare

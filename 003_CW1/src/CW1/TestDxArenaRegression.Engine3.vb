@@ -9,5 +9,24 @@ Partial Module TestDxArenaRegression
         Public Players As New List(Of ControlledWavePlayer)
     End Class
 
+    ''' <summary>A contest engine seeded for RENREDEX whose pool holds HA1NA, waiting with his
+    ''' answer to the CQ.</summary>
+    Private Function ContestExchangeFixture(router As ControlledRouter, contest As ClassContestDefinition) As ClassContestArenaEngine
+        Dim style = QsoStyleDefinition.FromContest(contest)
+        Dim engine As New ClassContestArenaEngine(router)
+        SeedEngine(engine, New ContestArenaSessionConfig With {.Style = style, .Contest = contest, .MyCall = "RENREDEX"})
+        Dim pool As New ClassContestCallerPool(
+            New ContestPoolConfig With {.Contest = contest, .StyleId = style.Id, .UserCall = "RENREDEX", .MaxVoices = 2},
+            Nothing, GetField(Of Threading.CancellationTokenSource)(engine, "_sessionCts").Token,
+            Function() Persona("K1ABC"), Sub(s) Return, Sub(a, b) Return, Sub(a, b) Return, Sub() Return, Sub() Return)
+        Dim station = Persona("HA1NA")
+        GetField(Of List(Of ClassContestCaller))(pool, "_callers").Add(New ClassContestCaller(station,
+            New ClassQsoSimOperator(ClassQsoContentGenerator.Instance, station, style.Id, "RENREDEX",
+                                    QsoOperatorState.AnsweredCq, contest, True)) With {
+            .State = ContestCallerState.Waiting, .Patience = 10})
+        SetField(engine, "_pool", pool)
+        Return engine
+    End Function
+
 End Module
 End Namespace
