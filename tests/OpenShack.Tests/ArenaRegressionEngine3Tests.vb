@@ -12,4 +12,9 @@ Partial Public Class ArenaRegressionTests
         RunPiece("11")
     End Sub
 
+    <Fact>
+    Public Sub Piece37()
+        RunPiece("37")
+    End Sub
+
 End Class

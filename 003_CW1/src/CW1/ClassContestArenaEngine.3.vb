@@ -229,6 +229,7 @@ Partial Public Class ClassContestArenaEngine
             overSentNumeric = rules.Item3
         End If
         If Not overSentNumeric AndAlso BarePowerAnswer(pool, overText) Then overSentNumeric = True
+        If ReportClosesWithTu(pool, action, overText) Then action = QsoUserActionKind.Tu
         ' Checked after the contest rules, since they may change overSentNumeric.
         If action = QsoUserActionKind.Other AndAlso overSentNumeric Then
             action = QsoUserActionKind.ExchangeOnly

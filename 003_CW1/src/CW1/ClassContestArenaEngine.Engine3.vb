@@ -1,7 +1,8 @@
 Imports System.Threading
 
 Namespace CW1
-''' <summary>The user's over handed straight to the pile, as keyed; the bare power answer.</summary>
+''' <summary>The user's over handed straight to the pile, as keyed; the bare power answer and
+''' the report that closes with a TU.</summary>
 Partial Public Class ClassContestArenaEngine
 
     ''' <summary>An over of the user's station as keyed: the pool reacts to its action, its call and
@@ -24,6 +25,16 @@ Partial Public Class ClassContestArenaEngine
         Dim power = If(_cfg?.MyPower, "").Trim().ToUpperInvariant()
         If power <> "1000" AndAlso power <> "1K" AndAlso power <> "K" AndAlso power <> "KW" Then Return False
         Return OverWords(overText).SequenceEqual({"K"}) AndAlso pool.ActiveCaller?.Op.LastFillElement = "NR"
+    End Function
+
+    ''' <summary>In a run, the report re-sent with a TU to a caller that sent his exchange closes
+    ''' the QSO: the TU is what the over carries.</summary>
+    Private Function ReportClosesWithTu(pool As ClassContestCallerPool, action As QsoUserActionKind, overText As String) As Boolean
+        If action <> QsoUserActionKind.ExchangeOnly OrElse Not EffectiveRunMode Then Return False
+        Dim last = OverWords(overText).LastOrDefault()
+        If last <> "TU" AndAlso last <> "TNX" Then Return False
+        Dim active = pool.ActiveCaller
+        Return active IsNot Nothing AndAlso active.Op.HasSentExchange
     End Function
 
 End Class

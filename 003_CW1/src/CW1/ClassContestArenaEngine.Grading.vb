@@ -22,13 +22,15 @@ Partial Public Class ClassContestArenaEngine
         End SyncLock
     End Sub
 
-    ''' <summary>Grades a log entry against its truth as the contest expects it (his call,
-    ''' report and exchange); it takes a NIL that waits for its call on its band.</summary>
+    ''' <summary>Grades a log entry against its truth as the contest expects it (his call, a
+    ''' report and the exchange); it takes a NIL that waits for its call on its band.</summary>
     Private Sub GradeLoggedEntry(entry As QsoLogEntry)
         If entry.HasTruth Then
             Dim contest = If(_cfg?.Contest, ClassContestDefinition.Dxpedition())
             entry.CallOk = entry.Callsign = entry.TrueCall
-            entry.RstOk = Not contest.UsesRst OrElse NormalizeRst(entry.RstRcvd) = entry.TrueRst
+            ' Every contest station keys 5NN: any report copied counts.
+            Dim rst = NormalizeRst(entry.RstRcvd)
+            entry.RstOk = Not contest.UsesRst OrElse (rst.Length >= 2 AndAlso rst.Length <= 3 AndAlso rst.All(AddressOf Char.IsDigit))
             entry.NameOk = Not contest.UsesField1 OrElse ClassContestDefinition.FieldMatches(entry.OpName, entry.TrueName, contest.Field1Numeric)
             entry.QthOk = Not contest.UsesField2 OrElse ClassContestDefinition.FieldMatches(entry.Qth, entry.TrueQth, contest.Field2Numeric)
             If contest.IsFocContest AndAlso entry.OpName.Length = 0 AndAlso entry.Qth.Length = 0 Then

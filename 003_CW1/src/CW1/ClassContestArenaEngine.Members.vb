@@ -219,13 +219,21 @@ Partial Public Class ClassContestArenaEngine
 
     Public Function BuildEsmState(fields As QsoEntryFieldsSnapshot) As EsmState Implements IQsoTrainingEngine.BuildEsmState
         If IsQsoStyleSession Then Return BuildQsoEsmState(fields)
+        ' A delivered exchange (and the TU after it) still counts for its call, or for a corrected
+        ' one once a report is copied.
+        Dim entryCall = If(fields.Callsign, "").Trim().ToUpperInvariant()
+        Dim exchangeDelivered = _exchangeDelivered AndAlso entryCall.Length > 0 AndAlso
+                                (entryCall = _deliveredCall OrElse Not ReceivedReportEmpty(fields))
+        ' In a run the sent marks hold for the call they went to: another call starts over.
+        Dim callsOpen = Not EffectiveRunMode OrElse entryCall.Length = 0 OrElse entryCall = _lastSentHisCall OrElse
+                        entryCall = _deliveredCall OrElse exchangeDelivered
         Return New EsmState() With {
             .IsRunMode = EffectiveRunMode,
             .CallsignEmpty = String.IsNullOrWhiteSpace(fields.Callsign),
             .ExchangeValid = IsExchangeValid(fields),
-            .HisCallSent = HisCallSent,
-            .ExchSent = ExchSent,
-            .TuSent = TuSent,
+            .HisCallSent = HisCallSent AndAlso callsOpen,
+            .ExchSent = (ExchSent AndAlso callsOpen) OrElse exchangeDelivered,
+            .TuSent = (TuSent AndAlso callsOpen) OrElse (_tuDelivered AndAlso exchangeDelivered),
             .IsDupe = IsDupe(fields.Callsign),
             .CursorInExchange = fields.CursorInExchange}
     End Function

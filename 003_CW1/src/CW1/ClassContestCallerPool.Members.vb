@@ -120,10 +120,10 @@ Namespace CW1
         End Function
 
         ''' <summary>Whether a station that stopped sending this long into the user's over heard most
-        ''' of it: at most a third of the over went under its own sending.</summary>
-        Private Shared Function HeardMostOfOver(clipMs As Double, overMs As Double) As Boolean
+        ''' of it: at most a third of the over, and no more than 600 ms, went under its own sending.</summary>
+        Friend Shared Function HeardMostOfOver(clipMs As Double, overMs As Double) As Boolean
             If overMs <= 0 OrElse clipMs <= 0 Then Return True
-            Return clipMs <= overMs / 3.0
+            Return clipMs <= Math.Min(overMs / 3.0, 600.0)
         End Function
 
         ''' <summary>The user's TX frequency (the VFO's, else the band's run frequency).</summary>

@@ -46,7 +46,7 @@ Public Class ClassContestScorer
     End Function
 
     Private Shared Function IsVerified(q As QsoLogEntry) As Boolean
-        Return q.HasTruth AndAlso q.CallOk AndAlso q.RstOk AndAlso q.NameOk AndAlso q.QthOk
+        Return q.HasTruth AndAlso q.CallOk AndAlso q.RstOk AndAlso q.NameOk AndAlso q.QthOk AndAlso Not q.NotInPartnerLog
     End Function
 
     Public ReadOnly Property QsoCount As Integer

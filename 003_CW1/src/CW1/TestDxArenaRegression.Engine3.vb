@@ -14,11 +14,9 @@ Partial Module TestDxArenaRegression
     Private Function ContestExchangeFixture(router As ControlledRouter, contest As ClassContestDefinition) As ClassContestArenaEngine
         Dim style = QsoStyleDefinition.FromContest(contest)
         Dim engine As New ClassContestArenaEngine(router)
-        SeedEngine(engine, New ContestArenaSessionConfig With {.Style = style, .Contest = contest, .MyCall = "RENREDEX"})
-        Dim pool As New ClassContestCallerPool(
-            New ContestPoolConfig With {.Contest = contest, .StyleId = style.Id, .UserCall = "RENREDEX", .MaxVoices = 2},
-            Nothing, GetField(Of Threading.CancellationTokenSource)(engine, "_sessionCts").Token,
-            Function() Persona("K1ABC"), Sub(s) Return, Sub(a, b) Return, Sub(a, b) Return, Sub() Return, Sub() Return)
+        Dim cfg As New ContestArenaSessionConfig With {.Style = style, .Contest = contest, .MyCall = "RENREDEX"}
+        SeedEngine(engine, cfg)
+        Dim pool = engine.CreateSessionPool(cfg)
         Dim station = Persona("HA1NA")
         GetField(Of List(Of ClassContestCaller))(pool, "_callers").Add(New ClassContestCaller(station,
             New ClassQsoSimOperator(ClassQsoContentGenerator.Instance, station, style.Id, "RENREDEX",

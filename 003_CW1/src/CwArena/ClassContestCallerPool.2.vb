@@ -46,9 +46,10 @@ Partial Friend Class ClassContestCallerPool
         End SyncLock
         Dim windowMs = UserOverMs()
         ' The set holds the callers that missed the over. A caller is dropped from it when its
-        ' sending had no recorded end (MinValue) or ended after the user began transmitting.
+        ' sending had no recorded end (MinValue) or it heard most of the over.
         ' ToList is needed because the set is changed inside the loop.
-        For Each st In heardCallers.Where(Function(h) h.SoundingEndedUtc = DateTime.MinValue OrElse h.SoundingEndedUtc > _userTxStartUtc).ToList()
+        For Each st In heardCallers.Where(Function(h) h.SoundingEndedUtc = DateTime.MinValue OrElse
+                                              HeardMostOfOver((h.SoundingEndedUtc - _userTxStartUtc).TotalMilliseconds, windowMs)).ToList()
             ' With MinValue the difference is hugely negative, so the log reports that the caller
             ' had already sent its last element.
             Dim clipMs As Double = (st.SoundingEndedUtc - _userTxStartUtc).TotalMilliseconds
