@@ -48,10 +48,10 @@ Public NotInheritable Class ClassWinkeySendBuffer
         End SyncLock
     End Sub
 
-    ''' <summary>0x16 0x01 nn: new input overwrites from position nn on.</summary>
+    ''' <summary>0x16 0x01 nn: new input overwrites from position nn on (the first character is 1).</summary>
     Public Sub PointerMoveOverwrite(position As Integer)
         SyncLock _sync
-            _pointer = Math.Max(0, position)
+            _pointer = Math.Max(0, position - 1)
         End SyncLock
     End Sub
 
@@ -59,20 +59,24 @@ Public NotInheritable Class ClassWinkeySendBuffer
     ''' input is appended there.</summary>
     Public Sub PointerMoveAppend(position As Integer)
         SyncLock _sync
-            Dim cut As Integer = Math.Max(_locked, Math.Min(position, _entries.Count))
+            Dim cut As Integer = Math.Max(_locked, Math.Min(position - 1, _entries.Count))
             _entries.RemoveRange(cut, _entries.Count - cut)
             _pointer = -1
         End SyncLock
     End Sub
 
-    ''' <summary>0x16 0x03 nn: nn nulls at the input position, places that later input can
-    ''' overwrite; the keyer skips them.</summary>
+    ''' <summary>0x16 0x03 nn: nn nulls put at the input position as any input is (appended, or over
+    ''' what stands there in overwrite mode), the pointer moving past them; the keyer skips them.</summary>
     Public Sub PointerInsertNulls(count As Integer)
+        For i As Integer = 1 To count
+            Put(New Entry With {.Kind = EntryKind.Null})
+        Next
+    End Sub
+
+    ''' <summary>0x08: the last character not yet keyed is taken back.</summary>
+    Public Sub Backspace()
         SyncLock _sync
-            Dim at As Integer = If(_pointer < 0, _entries.Count, Math.Max(_locked, Math.Min(_pointer, _entries.Count)))
-            For i As Integer = 1 To count
-                _entries.Insert(at, New Entry With {.Kind = EntryKind.Null})
-            Next
+            If _pointer < 0 AndAlso _entries.Count > _locked Then _entries.RemoveAt(_entries.Count - 1)
         End SyncLock
     End Sub
 
