@@ -21,6 +21,9 @@ Public Class ArenaWindowJobTests
                         Assert.True(arena.HandleKeyFromWaterfall(Keys.F1))
                         Dim caller = WaitFor(Function() Regex.Match(arena.RtbConversation.Text, "([A-Z0-9/]+): \1").Groups(1).Value)
                         Assert.False(String.IsNullOrEmpty(caller), arena.RtbConversation.Text)
+                        ' The caller's line shows as he starts keying: answer once his call is through.
+                        Dim calling = Stopwatch.StartNew()
+                        WaitFor(Function() If(calling.ElapsedMilliseconds > 4000, "through", ""))
                         arena.TxtCall.Text = caller
                         Assert.True(arena.HandleKeyFromWaterfall(Keys.Insert))
                         Dim zone = WaitFor(Function() Regex.Match(arena.RtbConversation.Text, Regex.Escape(caller) & ": .*NN ([0-9ATNOE]+)").Groups(1).Value)
