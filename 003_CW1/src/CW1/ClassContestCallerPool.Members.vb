@@ -70,7 +70,7 @@ Namespace CW1
         ''' from the eighth nobody calls.</summary>
         Friend Property OwnCallGapQsos As Integer
 
-        Private ReadOnly Property CallersSilenced As Boolean
+        Friend ReadOnly Property CallersSilenced As Boolean
             Get
                 Return OwnCallGapQsos >= 8
             End Get
@@ -120,10 +120,10 @@ Namespace CW1
         End Function
 
         ''' <summary>Whether a station that stopped sending this long into the user's over heard most
-        ''' of it: at most a third of the over went under its own sending.</summary>
-        Private Shared Function HeardMostOfOver(clipMs As Double, overMs As Double) As Boolean
+        ''' of it: at most a third of the over, and no more than 600 ms, went under its own sending.</summary>
+        Friend Shared Function HeardMostOfOver(clipMs As Double, overMs As Double) As Boolean
             If overMs <= 0 OrElse clipMs <= 0 Then Return True
-            Return clipMs <= overMs / 3.0
+            Return clipMs <= Math.Min(overMs / 3.0, 600.0)
         End Function
 
         ''' <summary>The user's TX frequency (the VFO's, else the band's run frequency).</summary>
@@ -151,12 +151,18 @@ Namespace CW1
         End Function
 
         ''' <summary>A caller standing by who takes the user's TU (or exchange) as his: it comes back
-        ''' into the QSO when it heard the over.</summary>
+        ''' into the QSO when it heard the over, for a TU only once it sent its exchange.</summary>
         Private Function TakeStandingBy(heardCallers As IEnumerable(Of ClassContestCaller), onTu As Boolean) As ClassContestCaller
             SyncLock _lock
                 Dim st = _standingBy
                 If st Is Nothing OrElse st.State = ContestCallerState.Gone Then Return Nothing
-                If heardCallers IsNot Nothing AndAlso Not heardCallers.Contains(st) Then Return Nothing
+                If heardCallers IsNot Nothing AndAlso heardCallers.Contains(st) Then Return Nothing
+                If onTu AndAlso Not st.Op.HasSentExchange Then
+                    ' A TU closes no QSO that never got his exchange: he calls again with the pile.
+                    _standingBy = Nothing
+                    st.Op.State = QsoOperatorState.Idle
+                    Return Nothing
+                End If
                 If _callers.Any(Function(c) c.State = ContestCallerState.Active AndAlso c IsNot st) Then Return Nothing
                 _standingBy = Nothing
                 st.State = ContestCallerState.Active
