@@ -19,19 +19,19 @@ Public Class ArenaWindowJobTests
                             arena.HandleKeyFromWaterfall(Keys.PageUp)
                         Next
                         Assert.True(arena.HandleKeyFromWaterfall(Keys.F1))
-                        Dim caller = WaitFor(Function() Regex.Match(arena.RtbConversation.Text, "([A-Z0-9/]+): \1").Groups(1).Value)
+                        Dim caller = SelfTestReport.PumpFor(Function() Regex.Match(arena.RtbConversation.Text, "([A-Z0-9/]+): \1").Groups(1).Value, 40000)
                         Assert.False(String.IsNullOrEmpty(caller), arena.RtbConversation.Text)
                         ' The caller's line shows as he starts keying: answer once his call is through.
                         Dim calling = Stopwatch.StartNew()
-                        WaitFor(Function() If(calling.ElapsedMilliseconds > 4000, "through", ""))
+                        SelfTestReport.PumpFor(Function() If(calling.ElapsedMilliseconds > 4000, "through", ""), 40000)
                         arena.TxtCall.Text = caller
                         Assert.True(arena.HandleKeyFromWaterfall(Keys.Insert))
-                        Dim zone = WaitFor(Function() Regex.Match(arena.RtbConversation.Text, Regex.Escape(caller) & ": .*NN ([0-9ATNOE]+)").Groups(1).Value)
+                        Dim zone = SelfTestReport.PumpFor(Function() Regex.Match(arena.RtbConversation.Text, Regex.Escape(caller) & ": .*NN ([0-9ATNOE]+)").Groups(1).Value, 40000)
                         Assert.False(String.IsNullOrEmpty(zone), arena.RtbConversation.Text)
                         arena.TxtRstR.Text = "599"
                         arena.TxtName.Text = zone
                         Assert.True(arena.HandleKeyFromWaterfall(Keys.Add))
-                        Assert.Equal("1", WaitFor(Function() If(arena.DgvLog.Rows.Count > 0, arena.DgvLog.Rows.Count.ToString(), "")))
+                        Assert.Equal("1", SelfTestReport.PumpFor(Function() If(arena.DgvLog.Rows.Count > 0, arena.DgvLog.Rows.Count.ToString(), ""), 40000))
                         Assert.Equal(caller, CStr(arena.DgvLog.Rows(0).Cells("ColCall").Value))
                         Assert.NotEqual("0", arena.SegScore.DisplayText)
                     Finally
@@ -40,15 +40,4 @@ Public Class ArenaWindowJobTests
                 End Using
             End Sub)
     End Sub
-
-    ''' <summary>Pumps the window's messages until the probe has a value (40 s at most).</summary>
-    Private Shared Function WaitFor(probe As Func(Of String)) As String
-        Dim watch = Stopwatch.StartNew()
-        Do
-            Application.DoEvents()
-            Dim value = probe()
-            If Not String.IsNullOrEmpty(value) OrElse watch.ElapsedMilliseconds > 40000 Then Return value
-            Threading.Thread.Sleep(20)
-        Loop
-    End Function
 End Class

@@ -73,18 +73,18 @@ Public Class N1mmBridgeTests
                     Try
                         arena.ChkN1MMBridge.Checked = True
                         stub = StartProcess("mono", """" & Path.Combine(stubDir, "MorseRunnerStub.exe") & """ -r1", windowsDir)
-                        Assert.True(PumpUntil(Function() arena.RtbConversation.Text.Contains("N1MM+ CONNECTED (R1)")), arena.RtbConversation.Text)
+                        Assert.True(SelfTestReport.Pump(Function() arena.RtbConversation.Text.Contains("N1MM+ CONNECTED (R1)"), 30000), arena.RtbConversation.Text)
                         Send(stubDir, windowsDir, "post 32771")
-                        Assert.True(PumpUntil(Function() engine.IsRunning), arena.RtbConversation.Text)
+                        Assert.True(SelfTestReport.Pump(Function() engine.IsRunning, 30000), arena.RtbConversation.Text)
                         Send(stubDir, windowsDir, "copy 32775 DL1ABC copy 32778 30 post 32790 32785 1")
-                        Assert.True(PumpUntil(Function() arena.TxtCall.Text = "DL1ABC" AndAlso arena.SegWpm.DisplayText = "30" AndAlso arena.ChkQrn.Checked),
+                        Assert.True(SelfTestReport.Pump(Function() arena.TxtCall.Text = "DL1ABC" AndAlso arena.SegWpm.DisplayText = "30" AndAlso arena.ChkQrn.Checked, 30000),
                                     $"{arena.TxtCall.Text} {arena.SegWpm.DisplayText} {arena.ChkQrn.Checked}")
                         Send(stubDir, windowsDir, "key F1")
                         ' The bridge reads TX 1 on its own for 0.8 s after a key; DX Arena's word counts after that.
                         Dim keyed = Stopwatch.StartNew()
-                        PumpUntil(Function() keyed.ElapsedMilliseconds > 1000)
-                        Assert.True(PumpUntil(Function() Send(stubDir, windowsDir, "tx") = "1"), arena.RtbConversation.Text)
-                        Assert.True(PumpUntil(Function() Send(stubDir, windowsDir, "tx") = "0"), arena.RtbConversation.Text)
+                        SelfTestReport.Pump(Function() keyed.ElapsedMilliseconds > 1000, 30000)
+                        Assert.True(SelfTestReport.Pump(Function() Send(stubDir, windowsDir, "tx") = "1", 30000), arena.RtbConversation.Text)
+                        Assert.True(SelfTestReport.Pump(Function() Send(stubDir, windowsDir, "tx") = "0", 30000), arena.RtbConversation.Text)
                     Finally
                         If stub IsNot Nothing Then
                             Try : Send(stubDir, windowsDir, "post 32797") : Catch : End Try
@@ -99,17 +99,6 @@ Public Class N1mmBridgeTests
                 End Using
             End Sub)
     End Sub
-
-    ''' <summary>Pumps the GUI thread's messages until the condition holds (30 s at most).</summary>
-    Private Shared Function PumpUntil(condition As Func(Of Boolean)) As Boolean
-        Dim watch = Stopwatch.StartNew()
-        Do
-            Windows.Forms.Application.DoEvents()
-            If condition() Then Return True
-            Thread.Sleep(20)
-        Loop While watch.ElapsedMilliseconds < 30000
-        Return False
-    End Function
 
     ''' <summary>The stub's own build folder, where the stand-ins of stubs/ are built beside it.</summary>
     Private Shared Function StubOutputDir() As String

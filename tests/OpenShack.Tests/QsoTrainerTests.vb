@@ -68,11 +68,11 @@ Public Class QsoTrainerTests
                     ' The partner's over that matches, once it has been played (the RX lamp lit and out again).
                     Dim after = Function(mark As Integer, pattern As String)
                                     Dim played = False
-                                    Return WaitFor(Function()
+                                    Return SelfTestReport.PumpFor(Function()
                                                        played = played OrElse arena.LedRx.IsLit
                                                        Dim over = Regex.Match(arena.RtbConversation.Text.Substring(mark), pattern).Value
                                                        Return If(played AndAlso Not arena.LedRx.IsLit, over, "")
-                                                   End Function)
+                                                   End Function, 60000)
                                 End Function
                     Try
                         For i = 1 To 16
@@ -110,16 +110,5 @@ Public Class QsoTrainerTests
                 End Using
             End Sub)
     End Sub
-
-    ''' <summary>Pumps the window's messages until the probe has a value (60 s at most).</summary>
-    Private Shared Function WaitFor(probe As Func(Of String)) As String
-        Dim watch = Stopwatch.StartNew()
-        Do
-            Application.DoEvents()
-            Dim value = probe()
-            If Not String.IsNullOrEmpty(value) OrElse watch.ElapsedMilliseconds > 60000 Then Return value
-            Threading.Thread.Sleep(20)
-        Loop
-    End Function
 
 End Class

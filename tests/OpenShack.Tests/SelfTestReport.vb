@@ -24,6 +24,16 @@ Friend Module SelfTestReport
         Return condition()
     End Function
 
+    ''' <summary>Pumps the window's messages until the probe gives a value or the time is up; the last value it gave.</summary>
+    Friend Function PumpFor(probe As Func(Of String), timeoutMs As Integer) As String
+        Dim value As String = Nothing
+        Pump(Function()
+                 value = probe()
+                 Return Not String.IsNullOrEmpty(value)
+             End Function, timeoutMs)
+        Return value
+    End Function
+
     ''' <summary>Mono's Windows Forms serves one GUI thread: the first that touches it. This thread is
     ''' started before any test runs (TestCollectionOrder), and the window tests that need its
     ''' message loop run their bodies on it, one at a time.</summary>
