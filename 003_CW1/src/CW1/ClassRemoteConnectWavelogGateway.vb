@@ -73,8 +73,8 @@ Public Class ClassRemoteConnectWavelogGateway
         _LastStartError = ""
         _httpListener = http
         _wsListener = ws
-        Task.Run(Function() AcceptHttpAsync(http))
-        Task.Run(Function() AcceptPagesAsync(ws))
+        Task.Run(Function() AcceptAsync(http, AddressOf ServeHttpAsync))
+        Task.Run(Function() AcceptAsync(ws, AddressOf ServePageAsync))
         _timer = New Timer(AddressOf BroadcastTick, Nothing, BroadcastIntervalMs, BroadcastIntervalMs)
         Return True
     End Function
@@ -96,11 +96,12 @@ Public Class ClassRemoteConnectWavelogGateway
 
 #Region "QSY over HTTP"
 
-    Private Async Function AcceptHttpAsync(listener As TcpListener) As Task
+    ''' <summary>Serves each client the listener accepts until the listener stops.</summary>
+    Private Shared Async Function AcceptAsync(listener As TcpListener, serve As Func(Of TcpClient, Task)) As Task
         Try
             Do
                 Dim client = Await listener.AcceptTcpClientAsync().ConfigureAwait(False)
-                Dim served = Task.Run(Function() ServeHttpAsync(client))
+                Dim served = Task.Run(Function() serve(client))
             Loop
         Catch ex As Exception When TypeOf ex Is SocketException OrElse TypeOf ex Is ObjectDisposedException
         End Try
@@ -171,16 +172,6 @@ Public Class ClassRemoteConnectWavelogGateway
 #End Region
 
 #Region "Radio page over WebSocket"
-
-    Private Async Function AcceptPagesAsync(listener As TcpListener) As Task
-        Try
-            Do
-                Dim client = Await listener.AcceptTcpClientAsync().ConfigureAwait(False)
-                Dim served = Task.Run(Function() ServePageAsync(client))
-            Loop
-        Catch ex As Exception When TypeOf ex Is SocketException OrElse TypeOf ex Is ObjectDisposedException
-        End Try
-    End Function
 
     Private Async Function ServePageAsync(client As TcpClient) As Task
         Using client
