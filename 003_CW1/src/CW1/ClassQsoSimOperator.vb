@@ -317,7 +317,9 @@ Public Class ClassQsoSimOperator
             Return r
         End If
 
-        If (delivered OrElse action = QsoUserActionKind.HisCallOnly) AndAlso missing.Length > 0 Then
+        ' A TU after the station's exchange still asks for what the operator never sent (the report).
+        If (delivered OrElse action = QsoUserActionKind.HisCallOnly OrElse
+            (action = QsoUserActionKind.Tu AndAlso HasSentExchange AndAlso Not stationRuns)) AndAlso missing.Length > 0 Then
             r.ResponseText = Respond(FillRequest(missing))
             r.IsFillRequest = True
             _LastFillElement = missing
