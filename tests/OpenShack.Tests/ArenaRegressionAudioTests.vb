@@ -8,4 +8,14 @@ Partial Public Class ArenaRegressionTests
         RunPiece("2")
     End Sub
 
+    <Fact>
+    Public Sub Piece18()
+        RunPiece("18")
+    End Sub
+
+    <Fact>
+    Public Sub Piece26()
+        RunPiece("26")
+    End Sub
+
 End Class

@@ -24,7 +24,18 @@ Public Class ClassContestBandAudio
     Private ReadOnly _lock As New Object()
     Private ReadOnly _receiver As New ClassContestReceiver()
     Private ReadOnly _bandAgc As New BandAgcController With {.Enabled = True}
-    Private ReadOnly _sounding As New Dictionary(Of Object, StationVoice)()
+    ''' <summary>What sounds on the band, by key: the offset off the VFO it started at, its
+    ''' amplitude and its frequency (0 for a voice placed by its pitch offset alone).</summary>
+    Private ReadOnly _sounding As New Dictionary(Of Object, (Integer, Single, Long))()
+    Private ReadOnly _voices As New Dictionary(Of Object, StationVoice)()
+    ''' <summary>The keys of <see cref="_sounding"/> already reported in the passband.</summary>
+    Private ReadOnly _inPassband As New HashSet(Of Object)()
+    ''' <summary>The voices rendered through the receiver, and those of them outside the passband
+    ''' (pre-rendered in the margin).</summary>
+    Private _soundingCount As Integer
+    Private _marginCount As Integer
+    Private Const MaxPassbandVoices As Integer = 8
+    Private Const MaxMarginVoices As Integer = 4
     Private ReadOnly _lastTailMs As New Dictionary(Of Object, Double)()
     Private ReadOnly _fades As New Dictionary(Of Object, PileUpFadeMemory)()
     Private ReadOnly _rnd As New Random()
@@ -53,7 +64,7 @@ Public Class ClassContestBandAudio
             Return _receiver.VfoHz
         End Get
         Set(value As Long)
-            _receiver.JumpVfo(value)
+            SetVfo(value, False)
         End Set
     End Property
 
@@ -78,15 +89,29 @@ Public Class ClassContestBandAudio
     ''' <summary>Retunes the receiver: tuning glides, a jump snaps.</summary>
     Public Sub SetVfo(hz As Long, tuning As Boolean)
         If tuning Then _receiver.VfoHz = hz Else _receiver.JumpVfo(hz)
-        For Each v In Snapshot()
-            If IsAudible(v.StationHz) AndAlso Not v.InPassband Then
-                v.InPassband = True
-                RaiseEvent VoiceEnteredPassband(v.Key)
-            ElseIf Not IsAudible(v.StationHz) Then
-                v.InPassband = False
-            End If
+        Dim entered As New List(Of Object)
+        SyncLock _lock
+            For Each v In _sounding
+                If Not IsAudible(v.Value.Item3) Then
+                    _inPassband.Remove(v.Key)
+                ElseIf _inPassband.Add(v.Key) Then
+                    entered.Add(v.Key)
+                End If
+            Next
+        End SyncLock
+        For Each key In entered
+            RaiseEvent VoiceEnteredPassband(key)
         Next
     End Sub
+
+    ''' <summary>Whether one more voice offsetHz off the VFO may be rendered: the passband and the
+    ''' pre-render margin each have a fixed number of slots.</summary>
+    Private Function MayRender(offsetHz As Integer) As Boolean
+        If IsAudibleOffset(offsetHz, RitHz, RxBandwidthHz, _receiver.CenterHz) Then
+            Return _soundingCount - _marginCount < MaxPassbandVoices
+        End If
+        Return _marginCount < MaxMarginVoices
+    End Function
 
     ''' <summary>True when a station on hz is heard in the receiver's passband.</summary>
     Public Function IsAudible(hz As Long) As Boolean
@@ -231,13 +256,47 @@ Public Class ClassContestBandAudio
         Return sigma * Math.Sqrt(2.0)
     End Function
 
+    ''' <summary>Renders seconds of the band's noise bed (heavy or not, with QRN and QRM as given)
+    ''' through the output and measures it: the peak, the RMS, the count of samples that are not
+    ''' finite and the DC offset.</summary>
+    Friend Shared Function RenderNoiseStatsForTest(seconds As Double, heavy As Boolean, qrn As Boolean, qrm As Boolean) As Double()
+        Using band As New ClassContestBandAudio()
+            band.StartNoise(heavy, 1.0F, qrm, True, False, False, True)
+            band.SetBandNoise(1.0F, If(qrn, If(heavy, 1.0F, 0.4F), 0F), 1.0F)
+            Dim output = band.HeadlessOutput
+            Dim block(4409) As Single
+            Dim peak, sumSquares, sum As Double
+            Dim nonFinite, total As Long
+            Dim samples = CLng(seconds * SampleRate)
+            Do While total < samples
+                Dim n = output.Read(block, 0, CInt(Math.Min(block.Length, samples - total)))
+                If n <= 0 Then Exit Do
+                For i = 0 To n - 1
+                    Dim v As Double = block(i)
+                    If Double.IsNaN(v) OrElse Double.IsInfinity(v) Then
+                        nonFinite += 1
+                    Else
+                        peak = Math.Max(peak, Math.Abs(v))
+                        sumSquares += v * v
+                        sum += v
+                    End If
+                Next
+                total += n
+            Loop
+            Dim finite = Math.Max(1L, total - nonFinite)
+            Return {peak, Math.Sqrt(sumSquares / finite), nonFinite, Math.Abs(sum / finite)}
+        End Using
+    End Function
+
     Private NotInheritable Class BandNoiseProvider
         Implements ISampleProvider
 
         Private ReadOnly _owner As ClassContestBandAudio
         Private ReadOnly _sigma As Single
         Private ReadOnly _rnd As New Random()
-        Private _gain As Single = -1.0F
+        ''' <summary>The noise's AGC gain now: the hiss opens from silence when the run starts and
+        ''' follows the band AGC's noise target.</summary>
+        Private _agcGcur As Single
         Private _crackle As Double
 
         Public Sub New(owner As ClassContestBandAudio, sigma As Single)
@@ -250,18 +309,22 @@ Public Class ClassContestBandAudio
         Public Function Read(buffer() As Single, offset As Integer, count As Integer) As Integer Implements ISampleProvider.Read
             Dim o = _owner
             Dim level = _sigma * o._bedGain * o._masterVolume * If(o._receiverMuted, 0.1F, 1.0F) / o._bandAgc.Gmax
-            If _gain < 0 Then _gain = o._bandAgc.Gmax
             For i = 0 To count - 1
-                o._bandAgc.AdvanceNoiseGain(_gain)
+                o._bandAgc.AdvanceNoiseGain(_agcGcur)
                 ' Gaussian bed noise (Box-Muller), with QRN crackles now and then.
                 Dim u1 = 1.0 - _rnd.NextDouble(), u2 = _rnd.NextDouble()
                 Dim g = Math.Sqrt(-2.0 * Math.Log(u1)) * Math.Cos(2 * Math.PI * u2)
                 If _rnd.NextDouble() < 0.0002 * o._qrnScale Then _crackle = 3.0 * o._qrnScale
                 _crackle *= 0.995
-                buffer(offset + i) = CSng((g + _crackle * (_rnd.NextDouble() * 2 - 1)) * level * _gain)
+                buffer(offset + i) = CSng((g + _crackle * (_rnd.NextDouble() * 2 - 1)) * level * _agcGcur)
             Next
             Return count
         End Function
+
+        ''' <summary>Puts the gain straight at the AGC's target (at the silence of a band change).</summary>
+        Public Sub Settle()
+            _agcGcur = _owner._bandAgc.NoiseTargetGain
+        End Sub
     End Class
 
 #End Region
@@ -274,8 +337,9 @@ Public Class ClassContestBandAudio
         Friend Key As Object
         Friend StationHz As Long
         Friend Amplitude As Single
-        Friend InPassband As Boolean
         Friend Stage As ISampleProvider
+        ''' <summary>Rendered in the margin, outside the passband, when it started.</summary>
+        Friend InMargin As Boolean
         Friend ReadOnly Ended As New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
         Friend Cut As Boolean
         Private ReadOnly _generator As ClassPileUpMorsePlayer.VoiceGenerator
@@ -327,7 +391,7 @@ Public Class ClassContestBandAudio
 
     Private Function Snapshot() As List(Of StationVoice)
         SyncLock _lock
-            Return _sounding.Values.ToList()
+            Return _voices.Values.ToList()
         End SyncLock
     End Function
 
@@ -338,7 +402,8 @@ Public Class ClassContestBandAudio
                                            flutterPercent As Double, dotDashRatio As Double, keyClickPercent As Double,
                                            chirpShiftHz As Double, humPercent As Double, keyEnvelopeMs As Double,
                                            stationHz As Long, onJoin As Action(Of Integer)) As Task(Of Boolean)
-        If key Is Nothing OrElse String.IsNullOrWhiteSpace(text) OrElse _disposed Then Return False
+        ' After the run's end no voice starts until the next run starts its noise.
+        If key Is Nothing OrElse String.IsNullOrWhiteSpace(text) OrElse _disposed OrElse _runEnding Then Return False
         ReleaseVoice(key)
         Dim offsetHz = If(stationHz > 0, CInt(Math.Max(-100000, Math.Min(100000, stationHz - VfoHz))), pitchOffsetHz)
         Dim pitch = _receiver.CenterHz + offsetHz
@@ -359,11 +424,16 @@ Public Class ClassContestBandAudio
         Dim totalMs = If(marks.Count = 0, 0.0, marks(marks.Count - 1).Item2 * 1000.0 / SampleRate) + generator.TailMs
         Dim voice As New StationVoice(Me, generator, marks, totalMs) With {
             .Key = key, .StationHz = stationHz, .Amplitude = CSng(amplitude)}
-        voice.Stage = If(IsRenderableOffset(offsetHz, RitHz, RxBandwidthHz),
-                         _receiver.CreateStage(voice, VfoHz, 0, p.Frequency), Nothing)
         Dim count As Integer
         SyncLock _lock
-            _sounding(key) = voice
+            If IsRenderableOffset(offsetHz, RitHz, RxBandwidthHz) AndAlso MayRender(offsetHz) Then
+                voice.Stage = _receiver.CreateStage(voice, VfoHz, 0, p.Frequency)
+                voice.InMargin = Not IsAudibleOffset(offsetHz, RitHz, RxBandwidthHz, _receiver.CenterHz)
+                _soundingCount += 1
+                If voice.InMargin Then _marginCount += 1
+            End If
+            _voices(key) = voice
+            _sounding(key) = (offsetHz, CSng(amplitude), stationHz)
             _lastTailMs(key) = generator.TailMs
             count = _sounding.Count
         End SyncLock
@@ -371,10 +441,11 @@ Public Class ClassContestBandAudio
         RaiseEvent SoundingCountChanged(count)
         If voice.Stage IsNot Nothing AndAlso _pulled Then Output().AddVoice(voice.Stage)
         onJoin?.Invoke(0)
-        If IsAudible(stationHz) Then
-            voice.InPassband = True
-            RaiseEvent VoiceEnteredPassband(key)
-        End If
+        Dim entered As Boolean
+        SyncLock _lock
+            entered = IsAudible(stationHz) AndAlso _inPassband.Add(key)
+        End SyncLock
+        If entered Then RaiseEvent VoiceEnteredPassband(key)
         ' Nobody pulls the mix (no sound card): the over still takes its time.
         If voice.Stage Is Nothing OrElse Not _pulled Then
             Dim unused = Task.Delay(CInt(totalMs)).ContinueWith(Sub(t) voice.Ended.TrySetResult(True))
@@ -391,8 +462,8 @@ Public Class ClassContestBandAudio
         Dim removed As Boolean
         SyncLock _lock
             Dim current As StationVoice = Nothing
-            If _sounding.TryGetValue(voice.Key, current) AndAlso current Is voice Then
-                _sounding.Remove(voice.Key)
+            If _voices.TryGetValue(voice.Key, current) AndAlso current Is voice Then
+                Forget(voice)
                 removed = True
             End If
             count = _sounding.Count
@@ -409,7 +480,7 @@ Public Class ClassContestBandAudio
         If key Is Nothing Then Return
         Dim voice As StationVoice = Nothing
         SyncLock _lock
-            If Not _sounding.TryGetValue(key, voice) Then Return
+            If Not _voices.TryGetValue(key, voice) Then Return
         End SyncLock
         voice.Cut = True
         voice.Ended.TrySetResult(False)
@@ -423,7 +494,8 @@ Public Class ClassContestBandAudio
             v.Cut = True
             v.Ended.TrySetResult(False)
             SyncLock _lock
-                _sounding.Remove(v.Key)
+                Dim current As StationVoice = Nothing
+                If _voices.TryGetValue(v.Key, current) AndAlso current Is v Then Forget(v)
             End SyncLock
             If v.Stage IsNot Nothing AndAlso _bandOut IsNot Nothing Then _bandOut.RemoveVoice(v.Stage)
         Next
@@ -444,14 +516,27 @@ Public Class ClassContestBandAudio
 
     ''' <summary>Every voice that sounds: its key, frequency and amplitude.</summary>
     Public Function SoundingVoices() As List(Of (Object, Long, Single))
-        Return Snapshot().Select(Function(v) (v.Key, v.StationHz, v.Amplitude)).ToList()
+        SyncLock _lock
+            Return _sounding.Select(Function(v) (v.Key, v.Value.Item3, v.Value.Item2)).ToList()
+        End SyncLock
     End Function
+
+    ''' <summary>Takes a voice off the band's lists (under _lock), with its render slot.</summary>
+    Private Sub Forget(voice As StationVoice)
+        _voices.Remove(voice.Key)
+        _sounding.Remove(voice.Key)
+        _inPassband.Remove(voice.Key)
+        If voice.Stage IsNot Nothing Then
+            _soundingCount -= 1
+            If voice.InMargin Then _marginCount -= 1
+        End If
+    End Sub
 
     ''' <summary>Whether the voice of key is keyed now; False when it does not sound here.</summary>
     Public Function TryVoiceKeyed(key As Object, ByRef keyed As Boolean) As Boolean
         Dim voice As StationVoice = Nothing
         SyncLock _lock
-            If key Is Nothing OrElse Not _sounding.TryGetValue(key, voice) Then Return False
+            If key Is Nothing OrElse Not _voices.TryGetValue(key, voice) Then Return False
         End SyncLock
         If Not _pulled Then Return False
         keyed = voice.IsKeyed
@@ -481,6 +566,8 @@ Public Class ClassContestBandAudio
                 If qrmLevel.HasValue Then _qrmLevel = qrmLevel.Value
                 If _qrmOn Then _qrmHz = VfoHz + _rnd.Next(-1500, 1500)
                 onReleased?.Invoke()
+                ' The new band fades in with the noise AGC already settled.
+                _noise?.Settle()
             End Sub
         If _pulled Then Output().Crossfade(100, 200, atSilence) Else atSilence()
     End Sub

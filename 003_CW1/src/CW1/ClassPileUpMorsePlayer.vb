@@ -27,6 +27,8 @@ Public Class ClassPileUpMorsePlayer
     Public Property BluetoothPreview As Boolean
     ''' <summary>The receiver the station is heard through; it filters the voice in place of the voice's own filter.</summary>
     Public Property LiveReceiver As ClassContestReceiver
+    ''' <summary>The band's AGC: the station's over counts as sounding while it plays.</summary>
+    Public Property BandAgc As BandAgcController
 
     ''' <summary>Makes the station's random effects repeat from run to run.</summary>
     Public Sub SeedRandomForTest(seed As Integer)
@@ -71,11 +73,15 @@ Public Class ClassPileUpMorsePlayer
         If BluetoothPreview Then samples = New ClassCwFiniteGapProvider(If(LiveReceiver Is Nothing, CType(voice, IWaveProvider), New SampleToWaveProvider16(samples)), generator.Marks, Function() CSng(parameter.Amplitude), PreparationMs, False)
         Dim stopped As New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
         Dim output As IWavePlayer = If(PlaybackFactory IsNot Nothing, PlaybackFactory.Invoke(), CreateDeviceOutput())
+        ' The band's shared output plays each over on a voice of its own and stays open for the next.
+        Dim bandOutput = TryCast(output, ClassArenaBandOutput)
+        If bandOutput IsNot Nothing Then output = bandOutput.CreatePlayer()
         SyncLock _sync
             _output = output
             _voice = voice
         End SyncLock
         AddHandler output.PlaybackStopped, Sub(s, e) stopped.TrySetResult(True)
+        BandAgc?.SetSounding(voice, CSng(parameter.Amplitude))
         Try
             Using ct.Register(Sub() output.Stop())
                 output.Init(If(LiveReceiver Is Nothing AndAlso Not BluetoothPreview, CType(voice, IWaveProvider), New SampleToWaveProvider(samples)))
@@ -83,6 +89,7 @@ Public Class ClassPileUpMorsePlayer
                 Await stopped.Task
             End Using
         Finally
+            BandAgc?.ClearSounding(voice)
             SyncLock _sync
                 If _output Is output Then
                     _output = Nothing
