@@ -14,6 +14,11 @@ Partial Public Class ArenaRegressionTests
     End Sub
 
     <Fact>
+    Public Sub Piece17()
+        RunPiece("17")
+    End Sub
+
+    <Fact>
     Public Sub Piece26()
         RunPiece("26")
     End Sub

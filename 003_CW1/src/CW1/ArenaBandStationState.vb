@@ -5,8 +5,9 @@ Namespace CW1
         Idle
         Tuning
         Ready
-        Cq
         Cqing
+        ''' <summary>The same state as Cqing, under the name the caller pool reads.</summary>
+        Cq = Cqing
         UserQso
         GhostQso
         Moving

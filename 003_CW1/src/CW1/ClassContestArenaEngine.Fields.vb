@@ -14,7 +14,7 @@ Partial Public Class ClassContestArenaEngine
     ' ---- the user's own transmissions ----
     Private _lastOwnTxUtc As DateTime
     Private _lastOwnText As String = ""
-    Private _lastOwnAction As QsoUserActionKind
+    Private _lastOwnAction As QsoUserActionKind = QsoUserActionKind.Other
     Private _ownAbortGeneration As Integer
     Private _ownTxPumpRunning As Boolean
     Private _ownTxApplied As Boolean

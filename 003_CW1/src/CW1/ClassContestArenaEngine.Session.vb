@@ -550,10 +550,10 @@ Partial Public Class ClassContestArenaEngine
         _ExchSent = False : _TuSent = False : _exchangeDelivered = False : _loggedQsoSerialOnAir = 0
     End Sub
 
-    ''' <summary>The ESM meaning of F-key index.</summary>
-    Private Shared Function SemanticForKey(index As Integer) As QsoUserActionKind
+    ''' <summary>The ESM meaning of F-key index; in S&amp;P, F1 is QRL?.</summary>
+    Private Function SemanticForKey(index As Integer) As QsoUserActionKind
         Select Case index
-            Case 0 : Return QsoUserActionKind.Cq
+            Case 0 : Return If(EffectiveRunMode, QsoUserActionKind.Cq, QsoUserActionKind.Qrl)
             Case 1 : Return QsoUserActionKind.ExchangeOnly
             Case 2 : Return QsoUserActionKind.Tu
             Case 3 : Return QsoUserActionKind.MyCall

@@ -2,8 +2,8 @@ Namespace CW1
 
 ''' <summary>What the operator's over was understood to be.</summary>
 Public Enum QsoUserActionKind
-    Other
     Cq
+    Other
     MyCall
     HisCallOnly
     HisCallAndExchange
@@ -13,9 +13,9 @@ Public Enum QsoUserActionKind
     QuestionMark
     CallQuery
     NrQuery
+    Qrl
     HowCopy
     B4
-    Qrl
     Qsy
 End Enum
 
