@@ -184,6 +184,11 @@ Public NotInheritable Class ClassVfoKnobHotkeys
         _failed.Clear()
 
         If Not want Then Exit Sub
+        ' Off Windows there is neither a message-only window nor a system-wide hotkey: every chord fails.
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then
+            _failed.AddRange(Enumerable.Range(0, SlotCount).Select(Function(i) ChordText(i, -1)))
+            Exit Sub
+        End If
 
         ' The window is created on the thread that first registers, and WM_HOTKEY arrives through
         ' that thread's message loop.

@@ -510,6 +510,8 @@ Partial Class FormContestArena
         For Each ctl In New Control() {CmbStyle, CmbMode, CmbDuration, CmbLevel, NudCrowd, ChkVfo, ChkBands}
             ctl.Enabled = Not running
         Next
+        ' The VFO and BANDS switches stay locked while the band is unlicensed.
+        ApplyBandLicenseLock()
         UpdateBoxAudioAvailability()
         UpdateConditionLocks()
         UpdateRunEntryLock()
