@@ -28,6 +28,7 @@ Public Class ArenaCompanionTests
         SelfTestReport.OnOwnUiThread(
             Sub()
                 Dim priorLicense = FormContestArena.BandLicenseCheck
+                Dim priorSettings = ClassContestArenaSettingsStore.Load()
                 ' A returning operator: his call is saved, so no welcome comes up.
                 ClassContestArenaSettingsStore.Save(New ContestArenaSettings With {.MyCall = "DL1AAA"})
                 Using home As New FormMain()
@@ -92,6 +93,7 @@ Public Class ArenaCompanionTests
                         For Each arena In Application.OpenForms.OfType(Of FormContestArena)().ToList()
                             arena.Close()
                         Next
+                        ClassContestArenaSettingsStore.Save(priorSettings)
                     End Try
                 End Using
             End Sub)
