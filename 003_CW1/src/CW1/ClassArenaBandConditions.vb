@@ -80,15 +80,30 @@ Public NotInheritable Class ClassArenaBandConditions
         Return l
     End Function
 
+    ''' <summary>The centre of each US call district, by its digit.</summary>
+    Private Shared ReadOnly UsDistricts As New Dictionary(Of Char, (Lat As Double, Lon As Double)) From {
+        {"1"c, (43.0, -71.5)}, {"2"c, (41.5, -74.5)}, {"3"c, (40.0, -77.0)}, {"4"c, (33.5, -84.0)},
+        {"5"c, (32.5, -97.5)}, {"6"c, (37.0, -120.0)}, {"7"c, (44.0, -114.0)}, {"8"c, (40.5, -82.5)},
+        {"9"c, (41.5, -88.0)}, {"0"c, (41.0, -98.0)}}
+
     Public Shared Function Locate(callsign As String) As (Known As Boolean, Key As String, Lat As Double, Lon As Double)
         If String.IsNullOrWhiteSpace(callsign) Then Return (False, "", 0, 0)
         Return _locateCache.GetOrAdd(callsign.Trim(),
             Function(c)
                 Dim m = ClassCtyDat.Instance.Resolve(c)
                 If m Is Nothing OrElse Not m.HasLocation Then Return (False, "", 0.0, 0.0)
+                Dim lat = m.LatDeg, lon = m.LonDeg
+                ' The USA spans a continent: its call district (W6 California, W1 New England ...)
+                ' places a call better than the country's centre.
+                Dim area = Text.RegularExpressions.Regex.Match(If(m.HomeCall, ""), "^[AKNW][A-Z]?(\d)")
+                Dim district As (Lat As Double, Lon As Double) = Nothing
+                If m.DxccPrefix = "K" AndAlso area.Success AndAlso UsDistricts.TryGetValue(area.Groups(1).Value(0), district) Then
+                    lat = district.Lat
+                    lon = district.Lon
+                End If
                 ' The key rounds to 0.01 degrees, so nearby calls share one cell. That cell keeps
                 ' the coordinates of the first call seen.
-                Return (True, $"{m.LatDeg:0.00},{m.LonDeg:0.00}", m.LatDeg, m.LonDeg)
+                Return (True, $"{lat:0.00},{lon:0.00}", lat, lon)
             End Function)
     End Function
 
@@ -185,6 +200,11 @@ Public NotInheritable Class ClassArenaBandConditions
         _Sun = sun
         _ContestOrPileUp = contestOrPileUp
     End Sub
+
+    ''' <summary>The conditions for a sun state and a clock at the user's point.</summary>
+    Public Shared Function FromState(sun As ClassArenaSolarService.SunState, clock As ClassArenaClock, userLat As Double, userLon As Double, contestOrPileUp As Boolean) As ClassArenaBandConditions
+        Return New ClassArenaBandConditions(userLat, userLon, clock, sun, contestOrPileUp)
+    End Function
 
     ''' <summary>The user's position: from a typed locator if valid, else from the
     ''' callsign's location.</summary>

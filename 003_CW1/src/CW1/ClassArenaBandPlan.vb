@@ -38,6 +38,13 @@ Public NotInheritable Class ClassArenaBandPlan
             CenterMHz = (startHz + endHz) / 2.0 / 1000000.0
         End Sub
 
+        ''' <summary>The run part of the segment: from the run start up to the top edge.</summary>
+        Public ReadOnly Property RunSpanHz As Long
+            Get
+                Return EndHz - RunStartHz
+            End Get
+        End Property
+
         Public ReadOnly Property WidthHz As Long
             Get
                 Return EndHz - StartHz
@@ -81,6 +88,9 @@ Public NotInheritable Class ClassArenaBandPlan
         New BandEntry(12, 24890000, 24915000, 24900000, 24893000, 2, 8, 3, True, 0.4),
         New BandEntry(10, 28000000, 28070000, 28025000, 28025000, 3, 18, 5, False, 0.7)
     }
+
+    ''' <summary>How far either side of the run start the band keeps clear of stations.</summary>
+    Public Const RunKeepClearHz As Integer = ClassArenaBand.KeepClearDistanceHz
 
     ' The 20 M band.
     Public Shared ReadOnly Band20 As BandEntry = Bands(4)

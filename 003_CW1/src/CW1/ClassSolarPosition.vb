@@ -25,7 +25,28 @@ Public NotInheritable Class ClassSolarPosition
         Dim phi = latDeg * Math.PI / 180.0
         Dim sinElev = Math.Sin(phi) * Math.Sin(decRad) + Math.Cos(phi) * Math.Cos(decRad) * Math.Cos(ha)
         ' The clamp keeps rounding just outside ±1 from making Acos return NaN.
-        Return 90.0 - Math.Acos(Math.Max(-1.0, Math.Min(1.0, sinElev))) * 180.0 / Math.PI
+        Dim trueElev = 90.0 - Math.Acos(Math.Max(-1.0, Math.Min(1.0, sinElev))) * 180.0 / Math.PI
+        ' As seen: the air lifts the disc near the horizon, and the sun is up from its upper
+        ' limb (half a degree across), so it rises at a true elevation of about -0.83°.
+        Return trueElev + RefractionDeg(trueElev) + SemiDiameterDeg
+    End Function
+
+    ''' <summary>The sun's apparent radius in degrees.</summary>
+    Private Const SemiDiameterDeg As Double = 0.266
+
+    ''' <summary>Atmospheric refraction in degrees at a true elevation (the usual piecewise fit).</summary>
+    Private Shared Function RefractionDeg(elevDeg As Double) As Double
+        If elevDeg > 85.0 Then Return 0.0
+        Dim t = Math.Tan(elevDeg * Math.PI / 180.0)
+        Dim arcSec As Double
+        If elevDeg > 5.0 Then
+            arcSec = 58.1 / t - 0.07 / (t * t * t) + 0.000086 / Math.Pow(t, 5)
+        ElseIf elevDeg > -0.575 Then
+            arcSec = 1735.0 + elevDeg * (-518.2 + elevDeg * (103.4 + elevDeg * (-12.79 + elevDeg * 0.711)))
+        Else
+            arcSec = -20.772 / t
+        End If
+        Return arcSec / 3600.0
     End Function
 
     ''' <summary>Local solar hour (0-24, no DST) at a longitude for the given UTC instant.</summary>

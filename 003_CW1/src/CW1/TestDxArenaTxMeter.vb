@@ -329,7 +329,7 @@ Friend Module TestDxArenaTxMeter
 
     ''' <summary>Reads the control's own visible-state flag through GetState.
     ''' This lets the check see "showing" while the parent stays hidden.</summary>
-    Private Function IntendedVisible(control As Control) As Boolean
+    Friend Function IntendedVisible(control As Control) As Boolean
         ' Mono's Windows Forms keeps the flag in a field of its own (it has no GetState).
         Dim monoFlag As FieldInfo = GetType(Control).GetField("is_visible", BindingFlags.Instance Or BindingFlags.NonPublic)
         If monoFlag IsNot Nothing Then Return CBool(monoFlag.GetValue(control))

@@ -239,7 +239,7 @@ Partial Public Class ClassContestArenaEngine
         Dim startHz As Long = If(hz > 0 AndAlso newBand.Contains(hz), hz, If(carried > 0, carried, If(splitDxSide, newBand.SplitTxHz, newBand.RunStartHz)))
         vfo.ChangeBand(newBand, startHz)
         vfo.MarkCq()
-        _nextBand = newBand
+        NextBand = newBand
         cfg.BandMeters = meters
         ' This records the new band as the rig's dial band, so TuneFromRig does not try this same
         ' change again.
@@ -306,8 +306,9 @@ Partial Public Class ClassContestArenaEngine
 
     Public ReadOnly Property CurrentBandPlan As ClassArenaBandPlan.BandEntry
         Get
+            ' Between runs the readout is on the next run's band.
             Dim vfo = _vfo
-            Return If(vfo IsNot Nothing, vfo.Segment, _nextBand)
+            Return If(vfo IsNot Nothing AndAlso _IsRunning, vfo.Segment, _nextBand)
         End Get
     End Property
 
@@ -349,14 +350,14 @@ Partial Public Class ClassContestArenaEngine
 
     Public Property VfoHz As Long Implements IQsoTrainingEngine.VfoHz
         Get
-            Return If(_vfo Is Nothing, _nextVfoHz, _vfo.RxHz)
+            Return If(_vfo Is Nothing OrElse Not _IsRunning, _nextVfoHz, _vfo.RxHz)
         End Get
         Set(value As Long)
             Dim segment = CurrentBandPlan
-            ' The frequency is clamped into the current segment. Before the VFO exists, it is
+            ' The frequency is clamped into the current segment. Between runs it is
             ' stored as the pending frequency.
             Dim clampedHz As Long = Math.Max(segment.StartHz, Math.Min(segment.EndHz, value))
-            If _vfo IsNot Nothing Then _vfo.SetRx(clampedHz) Else _nextVfoHz = clampedHz
+            If _vfo IsNot Nothing AndAlso _IsRunning Then _vfo.SetRx(clampedHz) Else _nextVfoHz = clampedHz
         End Set
     End Property
 
