@@ -40,9 +40,13 @@ Partial Module TestDxArenaRegression
         InvokePrivateResult(target, name, args)
     End Sub
 
+    ''' <summary>Calls a private method by name; of several overloads, the one taking as many
+    ''' arguments as given.</summary>
     Private Function InvokePrivateResult(target As Object, name As String, ParamArray args As Object()) As Object
-        Return target.[GetType]().GetMethod(name,
-            BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(target, args)
+        Dim candidates = target.[GetType]().GetMethods(BindingFlags.Instance Or BindingFlags.NonPublic).
+            Where(Function(m) m.Name = name).ToList()
+        Dim method = If(candidates.Count = 1, candidates(0), candidates.First(Function(m) m.GetParameters().Length = args.Length))
+        Return method.Invoke(target, args)
     End Function
 
     ''' <summary>

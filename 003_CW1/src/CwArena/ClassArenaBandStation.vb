@@ -5,7 +5,7 @@ Namespace CW1
     ''' CQ → reply → QSO → leave → (maybe) come back. The band Form supplies
     ''' <see cref="Op"/>, <see cref="Persona"/>, <see cref="FrequencyHz"/> and
     ''' <see cref="Amplitude"/>.</summary>
-    Public Class ClassArenaBandStation
+    Partial Public Class ClassArenaBandStation
         Implements IArenaSetHolder
 
         ''' <summary>The shared persona — built once, handed to roster card and station.</summary>
@@ -939,13 +939,16 @@ Namespace CW1
                                      End Function))
             Next
             Dim allIn As Task = Task.WhenAll(callIns)
+            ' Everybody has called once every keying is done and every call's planned end has
+            ' passed (a playback may return before its sound has gone out).
+            Dim allHeard As Func(Of Boolean) = Function() allIn.IsCompleted AndAlso ghosts.All(Function(g) g.CallEndedUtc <= DateTime.UtcNow)
             Dim early As Integer = -1
-            While Not allIn.IsCompleted
+            While Not allHeard()
                 ' The call-ins are polled every 100 ms for an early pick, which ends the listening
                 ' before everybody has finished.
-                Await Task.WhenAny(allIn, Pause(EarlyListenTickMs, ct))
+                If allIn.IsCompleted Then Await Pause(EarlyListenTickMs, ct) Else Await Task.WhenAny(allIn, Pause(EarlyListenTickMs, ct))
                 Await Halt(ct)
-                If allIn.IsCompleted Then Exit While
+                If allHeard() Then Exit While
                 early = EarlyCandidate(ctx, ghosts, callIns, pileStartUtc)
                 If early >= 0 Then Exit While
             End While

@@ -257,12 +257,11 @@ Partial Public Class ClassContestArenaEngine
         End If
         Dim enCall = Not _arrlUserIsWve
         ' Members with a non-English language always pass. English or language-less members pass
-        ' only when their W/VE status equals the user's, because IsWveCall is compared with the
-        ' negation of the user's flag.
+        ' only when they are on the other side from the user: W/VE for a DX user, DX for W/VE.
         Return Function(m)
                    If m.Persona Is Nothing OrElse String.IsNullOrWhiteSpace(m.Persona.Language) OrElse
                       m.Persona.Language.StartsWith("EN", StringComparison.OrdinalIgnoreCase) Then _
-                       Return ClassArrlDxService.IsWveCall(m.Callsign) <> enCall
+                       Return ClassArrlDxService.IsWveCall(m.Callsign) = enCall
                    Return True
                End Function
     End Function
