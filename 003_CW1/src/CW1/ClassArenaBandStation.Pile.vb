@@ -18,6 +18,13 @@ Partial Public Class ClassArenaBandStation
         End Get
     End Property
 
+    ''' <summary>The band segment the station sits in (<see cref="Band"/>).</summary>
+    Public ReadOnly Property Segment As ClassArenaBandPlan.BandEntry
+        Get
+            Return Band
+        End Get
+    End Property
+
     ''' <summary>Whether a CQ at this band activity draws a caller.</summary>
     Public Shared Function ProbabilityOfDrawingCaller(activity As Integer, rnd As Random) As Boolean
         Return rnd.NextDouble() < CallerDrawShare(activity)
