@@ -82,13 +82,16 @@ Partial Module TestDxArenaRegression
         }
     End Function
 
-    ''' <summary>An engine seeded for a QSO-style session (a conversation, not a contest).</summary>
+    ''' <summary>An engine seeded for a QSO-style session (a conversation, not a contest), with the
+    ''' QSO family's activity, stations and crowd as the window hands them over (ContestArenaSettings).</summary>
     Private Function QsoEngine(router As ClassQsoAudioRouter, style As QsoStyleDefinition, mode As QsoTrainerMode,
                                level As QsoLevelPreset, myCall As String, myName As String, myQth As String) As ClassContestArenaEngine
         Dim engine As New ClassContestArenaEngine(router)
+        Dim QsoDefaults As New ContestArenaSettings()
         SeedEngine(engine, New ContestArenaSessionConfig With {
             .Style = style, .QsoMode = mode, .Level = level,
-            .MyCall = myCall, .MyName = myName, .MyQth = myQth})
+            .MyCall = myCall, .MyName = myName, .MyQth = myQth,
+            .Activity = QsoDefaults.QsoActivity, .MaxVoices = QsoDefaults.QsoMaxVoices, .Crowd = QsoDefaults.QsoCrowd})
         If TypeOf router Is FarewellRouter Then
             ' The partner's replies go to the router, which records them.
             engine.PartnerVoiceViaRouter = True
