@@ -288,6 +288,16 @@ Public Class ClassQsoSimOperator
         ' The operator's call for the station must be its own.
         If Not stationRuns AndAlso (action = QsoUserActionKind.HisCallOnly OrElse action = QsoUserActionKind.HisCallAndExchange) Then
             Dim sent = If(sentCallText, "").Trim().ToUpperInvariant()
+            Dim fragment = sent.Trim("?"c)
+            If IsContest AndAlso action = QsoUserActionKind.HisCallAndExchange AndAlso Not HasSentExchange AndAlso
+               fragment.Length >= 2 AndAlso Persona.Callsign.ToUpperInvariant().Contains(fragment) AndAlso missing.Length = 0 Then
+                ' A part of its call with the exchange: the station takes the exchange and gives its
+                ' own behind its whole call, which corrects the operator's copy.
+                r.ResponseText = Respond($"{Persona.Callsign} {ExchangeOverTo(UserCall, first:=False)}")
+                _HasSentExchange = True
+                State = QsoOperatorState.SentExchange
+                Return r
+            End If
             If sent.Length > 0 AndAlso CallMatchPenaltyWithFragments(sent, Persona.Callsign) > 0 Then
                 ' Not quite its call: the station keys its call again and waits.
                 r.ResponseText = Respond(If(IsContest, $"{Persona.Callsign} {Persona.Callsign}", $"DE {Persona.Callsign} {Persona.Callsign} K"))

@@ -211,7 +211,7 @@ Partial Public Class ClassContestArenaEngine
                 _TuSent = False
                 ' An empty parsed call keeps the previously sent call.
                 If parsed.PartnerCallText.Length > 0 Then
-                    _lastSentHisCall = parsed.PartnerCallText.Trim().ToUpperInvariant()
+                    _lastSentHisCall = parsed.PartnerCallText.Trim().TrimEnd("?"c).ToUpperInvariant()
                 End If
             Case QsoUserActionKind.ExchangeOnly
                 _ExchSent = True

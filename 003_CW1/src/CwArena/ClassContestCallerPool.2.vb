@@ -173,6 +173,7 @@ Partial Friend Class ClassContestCallerPool
             Dim runnerUpPenalty = Integer.MaxValue
             Dim standingMatch As ClassContestCaller = Nothing
             Dim identified As Boolean
+            Dim ambiguous As Boolean
             SyncLock _lock
                 For Each c In _callers
                     If c.State = ContestCallerState.Gone Then Continue For
@@ -194,8 +195,10 @@ Partial Friend Class ClassContestCallerPool
                         runnerUpPenalty = penalty
                     End If
                 Next
-                ' Identified when close enough, or at penalty 3 with no other caller as close.
-                identified = best IsNot Nothing AndAlso (bestPenalty <= 2 OrElse (bestPenalty = 3 AndAlso runnerUpPenalty > 3))
+                ' Identified when close enough and no other caller as close (a part of the call that
+                ' two callers share picks neither), or at penalty 3 with no other caller as close.
+                ambiguous = best IsNot Nothing AndAlso runnerUpPenalty = bestPenalty
+                identified = best IsNot Nothing AndAlso Not ambiguous AndAlso (bestPenalty <= 2 OrElse (bestPenalty = 3 AndAlso runnerUpPenalty > 3))
                 If identified Then
                     ' The caller that was active before is parked rather than dropped, so it can
                     ' return later.
@@ -239,8 +242,10 @@ Partial Friend Class ClassContestCallerPool
             ' An active caller that heard an over for another call still waits and asks again.
             Dim nudgeTarget As ClassContestCaller = Nothing
             SyncLock _lock
+                ' The callers that share the part of the call keep calling; the others stand by.
                 For Each c In _callers
-                    If c.State = ContestCallerState.Waiting Then c.Parked = True
+                    If c.State = ContestCallerState.Waiting Then c.Parked = Not (ambiguous AndAlso bestPenalty <= 2 AndAlso
+                        Not heardCallers.Contains(c) AndAlso ClassQsoSimOperator.CallMatchPenaltyWithFragments(sentCall, c.Persona.Callsign) = bestPenalty)
                 Next
                 ' A nudge goes only to a caller that is still Active and heard the over for
                 ' another call.
