@@ -19,7 +19,19 @@ Partial Public Class ClassQsoOwnTxKeyer
     ''' <summary>Where the message sounds: the PC sidetone or the Box.</summary>
     Public Property Sink As QsoAudioSink = QsoAudioSink.Pc
     Public Property Wpm As Integer = 20
-    Public Property ToneHz As Double = 600.0
+    Public Property ToneHz As Double
+        Get
+            Return _toneHz
+        End Get
+        Set(value As Double)
+            _toneHz = value
+            ' A change reaches the sidetone that sounds now.
+            If _sidetone IsNot Nothing Then _sidetone.Frequency = value
+        End Set
+    End Property
+    Private _toneHz As Double = 600.0
+    ''' <summary>The PC sidetone generator of the keying that sounds now (Nothing when none runs).</summary>
+    Private _sidetone As ClassListenSidetoneGenerator
     ''' <summary>The pause between the end of reception and the first element, in ms.</summary>
     Public Property TurnaroundMsOverride As Integer = 0
     ''' <summary>Writes one command to the Box (Box sink only).</summary>

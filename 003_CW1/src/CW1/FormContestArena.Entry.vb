@@ -485,6 +485,7 @@ Partial Class FormContestArena
     Private Sub NudPitch_ValueChanged(sender As Object, e As EventArgs) Handles NudPitch.ValueChanged
         If _settings Is Nothing Then Return
         _settings.ToneHz = CDbl(NudPitch.Value)
+        If _engine.IsRunning Then _engine.SetToneHz(_settings.ToneHz)
     End Sub
 
     Private Sub NudVolume_ValueChanged(sender As Object, e As EventArgs) Handles NudVolume.ValueChanged, NudSidetoneVolume.ValueChanged
