@@ -395,10 +395,7 @@ Partial Public Class ClassContestArenaEngine
             LogDiagnostic("Stop failed: " & ex.Message)
         End Try
         Dim lines = If(IsQsoStyleSession, BuildQsoSummaryLines(), BuildContestSummaryLines(completed))
-        LastRunEntry = If(IsQsoStyleSession, Nothing, New PersonalBestEntry With {
-            .Mode = "DX Arena", .Category = If(_cfg.Contest?.Id, ""), .Score = Score, .SecondaryValue = QsoCount,
-            .DurationSeconds = CInt((_lastSessionEndUtc - _sessionStartUtc).TotalSeconds), .OnlineGameKey = "dxarena",
-            .OnlineEligible = completed, .Timestamp = Date.Now})
+        LastRunEntry = If(IsQsoStyleSession, Nothing, BuildCompetitionEntry(completed))
         For Each line In lines
             LogLine("SUM", line)
         Next

@@ -70,10 +70,16 @@ Namespace CW1
         ''' from the eighth nobody calls.</summary>
         Friend Property OwnCallGapQsos As Integer
 
-        Friend ReadOnly Property CallersSilenced As Boolean
+        Private _callersSilenced As Boolean
+
+        ''' <summary>Nobody calls: set so, or from the eighth QSO without the own call.</summary>
+        Friend Property CallersSilenced As Boolean
             Get
-                Return OwnCallGapQsos >= 8
+                Return _callersSilenced OrElse OwnCallGapQsos >= 8
             End Get
+            Set(value As Boolean)
+                _callersSilenced = value
+            End Set
         End Property
 
         ''' <summary>A delay scaled by the session's pace.</summary>

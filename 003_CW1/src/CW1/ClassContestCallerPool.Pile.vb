@@ -29,16 +29,12 @@ Partial Friend Class ClassContestCallerPool
                 c.Parked = False
             Next
             Dim want = If(_cfg.SingleCalls, 1, Math.Max(1, Math.Min(_cfg.MaxVoices, 1 + _rnd.Next(Math.Max(1, _cfg.Activity + 1)))))
+            ' On the DX side the first CQ into the swarm forms the whole pile.
+            If _cfg.DxSideSplit AndAlso Not _cfg.SingleCalls Then want = Math.Max(want, _cfg.SplitPileSize)
             If _cfg.SingleCalls AndAlso waiting.Count > 0 Then want = 0
             For i = waiting.Count + 1 To want
-                Dim persona = _createPersona?.Invoke()
-                If persona Is Nothing Then Exit For
-                Dim op As New ClassQsoSimOperator(ClassQsoContentGenerator.Instance, persona, _cfg.StyleId, _cfg.UserCall,
-                                                  QsoOperatorState.AnsweredCq, _cfg.Contest, True)
-                Dim caller As New ClassContestCaller(persona, op) With {
-                    .PitchOffsetHz = _rnd.Next(-350, 351), .Amplitude = 0.3 + 0.6 * _rnd.NextDouble(),
-                    .QsbPercent = If(_cfg.QsbEnabled, persona.QsbPercent, 0), .FlutterPercent = If(_cfg.FlutterEnabled, persona.FlutterPercent, 0)}
-                caller.FrequencyHz = BandHzFor(caller.PitchOffsetHz)
+                Dim caller = CreateCaller()
+                If caller Is Nothing Then Exit For
                 _callers.Add(caller)
                 created.Add(caller)
             Next
@@ -158,6 +154,7 @@ Partial Friend Class ClassContestCallerPool
 
     ''' <summary>The frequency opens: the callers that wait call after delayMs.</summary>
     Private Sub OnQsoOpeningAfter(delayMs As Integer, completed As Boolean)
+        If completed Then ThinPileAfterQso()
         RescheduleWaitingCalls(delayMs)
     End Sub
 
@@ -176,13 +173,17 @@ Partial Friend Class ClassContestCallerPool
                  End Function, _ct)
     End Sub
 
-    ''' <summary>The split's clusters drift away from a frequency just worked.</summary>
+    ''' <summary>The split's hot spot goes where the DX just worked; its clusters drift away from there.</summary>
     Private Sub DriftSplitClusters(workedHz As Long)
+        If workedHz <= 0 Then Return
+        ' The pile's hot spot moves to where the DX just worked (offsets above the TX frequency).
+        Dim workedOffset = workedHz - UserTxHz()
+        _splitHotSpotHz = workedOffset
         Dim clusters = _splitClustersHz
-        If clusters Is Nothing OrElse workedHz <= 0 Then Return
+        If clusters Is Nothing Then Return
         SyncLock _lock
             For i = 0 To clusters.Count - 1
-                If Math.Abs(clusters(i) - workedHz) < 300 Then clusters(i) += If(clusters(i) >= workedHz, 150, -150)
+                If Math.Abs(clusters(i) - workedOffset) < 300 Then clusters(i) += If(clusters(i) >= workedOffset, 150, -150)
             Next
         End SyncLock
     End Sub

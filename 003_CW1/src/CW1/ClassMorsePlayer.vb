@@ -187,7 +187,7 @@ Public Class ClassMorsePlayer
     End Function
 
     ''' <summary>The chosen PC output; the WinMM wave-out where there is no Core Audio device.</summary>
-    Private Shared Function CreateDeviceOutput() As IWavePlayer
+    Friend Shared Function CreateDeviceOutput() As IWavePlayer
         Dim device = ClassPCAudioOutput.GetRenderDevice()
         If device IsNot Nothing Then Return New WasapiOut(device, AudioClientShareMode.Shared, True, 100)
         Return New WaveOutEvent With {.DesiredLatency = 100}

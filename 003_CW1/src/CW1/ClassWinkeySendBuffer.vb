@@ -115,6 +115,15 @@ Public NotInheritable Class ClassWinkeySendBuffer
         End Get
     End Property
 
+    ''' <summary>The places of the current run handed to the keyer (nulls skipped included).</summary>
+    Public ReadOnly Property LockedCount As Integer
+        Get
+            SyncLock _sync
+                Return _locked
+            End SyncLock
+        End Get
+    End Property
+
     ''' <summary>Every character locked for keying since the last <see cref="Clear"/>.</summary>
     Public ReadOnly Property SentText As String
         Get
