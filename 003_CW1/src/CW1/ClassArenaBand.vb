@@ -39,8 +39,8 @@ Public Class ClassArenaBand
     ''' <summary>The user's marked run frequency that stations keep clear of; 0 for none.</summary>
     Public Property KeepClearHz As Long
 
-    ''' <summary>The band's noise level in S-units.</summary>
-    Public Property NoiseSUnits As Double
+    ''' <summary>The band's noise level in S-units (S1 on a quiet band).</summary>
+    Public Property NoiseSUnits As Double = 1.0
 
     Public ReadOnly Property Count As Integer
         Get

@@ -483,6 +483,8 @@ Partial Public Class ClassContestArenaEngine
         Dim c = If(String.IsNullOrWhiteSpace(signOffCall), sentCall, signOffCall)
         If action = QsoUserActionKind.HisCallOnly OrElse action = QsoUserActionKind.HisCallAndExchange OrElse
            action = QsoUserActionKind.Tu Then SetAutoCall(If(c, "").Trim().ToUpperInvariant(), action.ToString())
+        ' A call keyed after the one in the CALL box replaces it.
+        If _autoCall.Length > 0 Then AutoLogEntryCall = ""
     End Sub
 
     ''' <summary>After a paddle over: a TU over logs the auto-call's QSO, as does a CQ whose TU closed

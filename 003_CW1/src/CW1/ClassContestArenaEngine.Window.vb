@@ -38,7 +38,27 @@ Partial Public Class ClassContestArenaEngine
 
     ''' <summary>How the own messages cut the digits of numbers (T for 0, N for 9 ...).</summary>
     Public Sub SetCutNumberStyle(style As QsoCutNumberStyle)
-        _cutStyle = style
+        _cutStyle = If(style, New QsoCutNumberStyle())
+    End Sub
+
+    ''' <summary>AUTO LOG: the call the operator typed or picked into the CALL box ("" for a call the
+    ''' engine filled itself). It outranks the call keyed before it; a call keyed after it clears it.</summary>
+    Public Property AutoLogEntryCall As String = ""
+
+    ''' <summary>AUTO LOG at the end of a QSO: the station that completed it is logged under the CALL
+    ''' box's call, else the keyed one, with the report and exchange it sent; a partial call (with
+    ''' '?') or none logs nothing.</summary>
+    Private Sub AutoLogCompletedQso()
+        Dim station = SentPersona(_pool?.LastCompletedCaller)
+        Dim boxCall = If(AutoLogEntryCall, "").Trim().ToUpperInvariant()
+        Dim callsign = If(boxCall.Length > 0, boxCall, If(_autoCall, "").Trim().ToUpperInvariant())
+        AutoLogEntryCall = ""
+        SetAutoCall("", "LOGGED")
+        If station Is Nothing OrElse callsign.Length = 0 OrElse callsign.Contains("?"c) Then Return
+        Dim contest = If(_cfg?.Contest, ClassContestDefinition.Dxpedition())
+        LogQso(New QsoEntryFieldsSnapshot With {
+            .Callsign = callsign, .RstRcvd = station.RstGiven.ToString(),
+            .OpName = contest.ExpectedField1(station), .Qth = contest.ExpectedField2(station)})
     End Sub
 
     Public Sub SetQrn(enabled As Boolean, heavy As Boolean)

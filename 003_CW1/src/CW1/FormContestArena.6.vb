@@ -32,11 +32,16 @@ Partial Public Class FormContestArena
     End Sub
 
     ''' <summary>Flush the keyboard send box as a single message</summary>
+    Private Sub BtnKeyboardSend_Click(sender As Object, e As EventArgs) Handles BtnKeyboardSend.Click
+        FlushKeyboardSend()
+    End Sub
+
     Private Async Sub FlushKeyboardSend()
         If BlockKeyboardInPaddleCompetition() Then Return
         ' Generation and revision are captured before the box is cleared, so after the await the
-        ' code can tell whether a newer flush or an edit has happened since.
-        Dim generation = _keyboardSendGeneration
+        ' code can tell whether a newer flush or an edit has happened since. The clear below starts
+        ' this flush's generation.
+        Dim generation = _keyboardSendGeneration + 1
         Dim revision = _keyboardEditRevision
         Dim txt As String = If(TxtKeyboardSend.Text, "")
         Dim flushed As String = txt

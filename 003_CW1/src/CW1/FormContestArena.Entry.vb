@@ -69,6 +69,7 @@ Partial Class FormContestArena
             _applyingAutoFields = False
         End Try
         _callTypedByUser = False
+        SyncAutoLogEntryCall()
         _prefilledZone = ""
         TxtCall.BackColor = SystemColors.Window
         If focusCall Then TxtCall.Focus()
@@ -133,6 +134,8 @@ Partial Class FormContestArena
     ''' fill only a call it read itself.</summary>
     Private Sub SyncAutoLogEntryCall()
         TxtCall.ForeColor = If(_callTypedByUser OrElse Not ChkAutoLog.Checked, ClassTrainerConsoleTheme.EntryText, ClassTrainerConsoleTheme.NoteText)
+        ' The engine's AUTO LOG takes the box's call only where the operator typed or picked it.
+        ActiveEngine.AutoLogEntryCall = If(_callTypedByUser, TxtCall.Text.Trim().ToUpperInvariant(), "")
     End Sub
 
     Private Sub Engine_AutoLogFieldsSuggested(callsign As String, field1 As String, field2 As String, rstRcvd As String, uncertain As Boolean, callJustKeyed As Boolean)
@@ -140,7 +143,12 @@ Partial Class FormContestArena
                      If Not ChkAutoLog.Checked Then Return
                      _applyingAutoFields = True
                      Try
-                         If Not _callTypedByUser AndAlso Not String.IsNullOrEmpty(callsign) Then TxtCall.Text = callsign
+                         ' The newest wins: a call just keyed replaces a typed one; an older keyed
+                         ' copy fills only a call the engine filled itself.
+                         If (callJustKeyed OrElse Not _callTypedByUser) AndAlso Not String.IsNullOrEmpty(callsign) Then
+                             TxtCall.Text = callsign
+                             _callTypedByUser = False
+                         End If
                          If Not String.IsNullOrEmpty(field1) AndAlso TxtName.Text.Trim().Length = 0 Then TxtName.Text = field1
                          If Not String.IsNullOrEmpty(field2) AndAlso TxtQth.Text.Trim().Length = 0 Then TxtQth.Text = field2
                          If Not String.IsNullOrEmpty(rstRcvd) Then TxtRstR.Text = rstRcvd
@@ -504,6 +512,7 @@ Partial Class FormContestArena
     End Sub
 
     Private Sub CmbStyle_SelectedIndexChanged(sender As Object, e As EventArgs) Handles CmbStyle.SelectedIndexChanged
+        _styleIsQso = SelectedStyle() IsNot Nothing AndAlso Not SelectedStyle().IsContest
         If _settings Is Nothing OrElse SelectedStyle() Is Nothing Then Return
         _settings.StyleId = SelectedStyle().Id
         SwitchPileUpFamily(SelectedStyleIsQso())
@@ -515,17 +524,38 @@ Partial Class FormContestArena
         UpdateEsmGlow()
         FillMyStationFromCall()
         UpdateCheckPartial()
+        ShowStartHint()
     End Sub
 
     ''' <summary>Contests in the list show in the console's caption colour, QSO styles in the entry colour.</summary>
     Private Sub CmbStyle_DrawItem(sender As Object, e As DrawItemEventArgs) Handles CmbStyle.DrawItem
-        e.DrawBackground()
         If e.Index >= 0 AndAlso e.Index < _styles.Count Then
+            ' In the open list a group's first style carries the group caption above it.
+            Dim bounds = e.Bounds
+            Dim caption = StyleGroupCaption(e.Index)
+            If caption.Length > 0 AndAlso (e.State And DrawItemState.ComboBoxEdit) = 0 AndAlso bounds.Height >= CmbStyle.ItemHeight + StyleCaptionHeight Then
+                Dim captionBounds As New Rectangle(bounds.X, bounds.Y, bounds.Width, StyleCaptionHeight)
+                e.Graphics.FillRectangle(SystemBrushes.Window, captionBounds)
+                TextRenderer.DrawText(e.Graphics, caption, e.Font, captionBounds, ClassTrainerConsoleTheme.NoteText, TextFormatFlags.VerticalCenter)
+                bounds = New Rectangle(bounds.X, bounds.Y + StyleCaptionHeight, bounds.Width, bounds.Height - StyleCaptionHeight)
+            End If
+            Dim selected = (e.State And DrawItemState.Selected) = DrawItemState.Selected
+            e.Graphics.FillRectangle(If(selected, SystemBrushes.Highlight, SystemBrushes.Window), bounds)
             Dim color = If(_styles(e.Index).IsContest, ClassTrainerConsoleTheme.TxText, ClassTrainerConsoleTheme.EntryText)
-            If (e.State And DrawItemState.Selected) = DrawItemState.Selected Then color = SystemColors.HighlightText
-            TextRenderer.DrawText(e.Graphics, _styles(e.Index).DisplayName, e.Font, e.Bounds, color, TextFormatFlags.VerticalCenter)
+            If selected Then color = SystemColors.HighlightText
+            TextRenderer.DrawText(e.Graphics, _styles(e.Index).DisplayName, e.Font, bounds, color, TextFormatFlags.VerticalCenter)
+        Else
+            e.DrawBackground()
         End If
         e.DrawFocusRectangle()
+    End Sub
+
+    ''' <summary>Height of a group caption in the open STYLE list.</summary>
+    Private Const StyleCaptionHeight As Integer = 16
+
+    ''' <summary>A group's first style is taller by its caption; the closed box keeps its height.</summary>
+    Private Sub CmbStyle_MeasureItem(sender As Object, e As MeasureItemEventArgs) Handles CmbStyle.MeasureItem
+        e.ItemHeight = CmbStyle.ItemHeight + If(StyleGroupCaption(e.Index).Length > 0, StyleCaptionHeight, 0)
     End Sub
 
     ''' <summary>AUTO LOG: the engine logs a finished QSO itself.</summary>

@@ -26,6 +26,8 @@ Partial Class FormContestArena
     Private ReadOnly _bandControlHints As New Dictionary(Of Control, String)
     Private ReadOnly _durationChoices As Integer() = {0, 3, 5, 10, 15, 30, 60}
     Private _styles As New List(Of QsoStyleDefinition)
+    ' The selected style is a QSO style (not a contest).
+    Private _styleIsQso As Boolean
     Private _settings As New ContestArenaSettings
     Private _macroSettings As QsoTrainerSettings
     Private _decodingForm As FormDecoding

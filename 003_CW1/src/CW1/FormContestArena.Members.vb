@@ -29,9 +29,12 @@ Partial Class FormContestArena
         InitializeComponent()
         If ClassDesignerHelper.IsInDesignerHost() Then Return
         ' The styles are there before the settings load: the QSO styles, then the arena's contests.
-        _styles = QsoStyleDefinition.BuiltInStyles()
+        _styles = QsoStyleDefinition.BuiltInStyles().Where(Function(st) Not st.IsContest).ToList()
         _styles.AddRange(ClassContestDefinition.ArenaBuiltIns().Select(AddressOf QsoStyleDefinition.FromContest))
         CmbStyle.Items.AddRange(_styles.Select(Function(st) CObj(st.DisplayName)).ToArray())
+        _styleIsQso = _styles.Count > 0 AndAlso Not _styles(0).IsContest
+        ' The open list shows every style and both group captions without scrolling.
+        CmbStyle.DropDownHeight = _styles.Count * (CmbStyle.ItemHeight + 2) + 2 * StyleCaptionHeight + 2
         _toolTip.ShowAlways = True
         InitializeToolTips()
         PlaceMeterTxLamp()
@@ -43,7 +46,6 @@ Partial Class FormContestArena
         AddHandler BtnStation.Click, AddressOf BtnStation_Click
         AddHandler ChkN1MMBridge.CheckedChanged, AddressOf ChkN1MMBridge_CheckedChanged
         AddHandler TxtKeyboardSend.TextChanged, Sub() If Not _suppressKeyboardEvents Then _keyboardEditRevision += 1
-        AddHandler BtnKeyboardSend.Click, Sub() FlushKeyboardSend()
         AddHandler BtnLogView.Click, Sub() ShowSessionSummary(False)
         AddHandler BtnSummaryView.Click, Sub() ShowSessionSummary(True)
     End Sub
@@ -65,8 +67,15 @@ Partial Class FormContestArena
     End Function
 
     Private Function SelectedStyleIsQso() As Boolean
-        Dim style = SelectedStyle()
-        Return style IsNot Nothing AndAlso Not style.IsContest
+        Return _styleIsQso
+    End Function
+
+    ''' <summary>The caption above a group of the STYLE list: QSO PRACTICE above the first QSO
+    ''' style, CONTEST &amp; PILE-UP above the first contest; "" inside a group.</summary>
+    Private Function StyleGroupCaption(index As Integer) As String
+        If index < 0 OrElse index >= _styles.Count Then Return ""
+        If index > 0 AndAlso _styles(index).IsContest = _styles(index - 1).IsContest Then Return ""
+        Return If(_styles(index).IsContest, "CONTEST & PILE-UP", "QSO PRACTICE")
     End Function
 
     Private Function SelectedContest() As ClassContestDefinition
@@ -178,6 +187,8 @@ Partial Class FormContestArena
             PostToUi(Sub() AppendConversation(color, prefix, text))
             Return
         End If
+        ' The first real line replaces the start hint.
+        If _startHintShown Then RtbConversation.Clear() : _startHintShown = False
         RtbConversation.SelectionStart = RtbConversation.TextLength
         RtbConversation.SelectionLength = 0
         RtbConversation.SelectionColor = color
@@ -220,11 +231,20 @@ Partial Class FormContestArena
         UpdateBoxLed()
     End Sub
 
+    ''' <summary>The idle transcript shows how to start the selected style; a run's own lines are
+    ''' never overwritten, and the first of them replaces the hint.</summary>
     Private Sub ShowStartHint()
-        If ActiveEngine.IsRunning OrElse _startHintShown Then Return
+        Dim style = SelectedStyle()
+        If ActiveEngine.IsRunning OrElse style Is Nothing OrElse (RtbConversation.TextLength > 0 AndAlso Not _startHintShown) Then Return
+        RtbConversation.Clear()
+        _startHintShown = False
+        Dim lines As New List(Of String) From {"HOW TO START — " & style.DisplayName.ToUpperInvariant()}
+        If TxtMyCall.Text.Trim().Length < 3 Then lines.Add("Enter MY CALL in SETTINGS first.")
+        lines.Add("F1 calls CQ (or press START); the band answers.")
+        lines.Add(If(style.IsContest, "Type the call you copy: F5 sends it, F2 your exchange, F3 TU. Enter steps through with ESM.",
+                                      "Type his call and report; the QSO runs until the 73. Enter steps through with ESM."))
+        AppendConversation(ClassTrainerConsoleTheme.NoteText, "", String.Join(Environment.NewLine, lines))
         _startHintShown = True
-        AppendConversation(ClassTrainerConsoleTheme.NoteText, "· ",
-            If(TxtMyCall.Text.Trim().Length < 4, "ENTER MY CALL, THEN START (F1 CALLS CQ)", "PRESS START OR F1 — THE BAND IS WAITING"))
     End Sub
 
 #End Region

@@ -118,10 +118,10 @@ Partial Public Class FormContestArenaWaterfall
         _timer = New Timer() With {.Interval = 83}  ' ~12 rows/sec
 
         ' Forward the scope's click‑to‑tune to the owner.
-        AddHandler Waterfall.TuneRequested, Sub(hz As Long) RaiseEvent TuneRequested(hz)
+        AddHandler Waterfall.TuneRequested, Sub(sender As Object, hz As Long) RaiseEvent TuneRequested(hz)
         ' Forward the click on a spot-call sliver to the owner.
         AddHandler Waterfall.SpotClicked,
-            Sub(hz As Long, callsign As String) RaiseEvent SpotClicked(hz, callsign)
+            Sub(sender As Object, hz As Long, callsign As String) RaiseEvent SpotClicked(hz, callsign)
         ' Forward the mouse‑wheel tuning to the owner too.
         AddHandler Waterfall.WheelTuned,
             Sub(e As MouseEventArgs) RaiseEvent WheelTuned(e)

@@ -245,6 +245,9 @@ Partial Module TestDxArenaRegression
     ''' public surface.
     ''' </summary>
     Private Function IntendedVisible(control As Control) As Boolean
+        ' Mono's Windows Forms keeps the flag in a field of its own (it has no GetState).
+        Dim monoFlag As FieldInfo = GetType(Control).GetField("is_visible", BindingFlags.Instance Or BindingFlags.NonPublic)
+        If monoFlag IsNot Nothing Then Return CBool(monoFlag.GetValue(control))
         Dim getState = GetType(Control).GetMethods(
                 BindingFlags.Instance Or BindingFlags.NonPublic) _
             .First(Function(m) m.Name = "GetState" AndAlso m.GetParameters().Length = 1)

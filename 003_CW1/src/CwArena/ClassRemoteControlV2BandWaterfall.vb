@@ -176,11 +176,11 @@ Partial Public Class ClassRemoteControlV2BandWaterfall
     Private _spotFont As Font
 
     ''' <summary>The operator clicked a frequency or a spot: carries the Hz to tune to.</summary>
-    Public Event TuneRequested(ByVal hz As Long)
+    Public Event TuneRequested(ByVal sender As Object, ByVal hz As Long)
 
     ''' <summary>The operator clicked a spot marker: carries its Hz and callsign.
     ''' Fires in addition to <see cref="TuneRequested"/>.</summary>
-    Public Event SpotClicked(ByVal hz As Long, ByVal callsign As String)
+    Public Event SpotClicked(ByVal sender As Object, ByVal hz As Long, ByVal callsign As String)
 
     ''' <summary>The operator scrolled the mouse wheel over the control.</summary>
     Public Event WheelTuned(ByVal e As MouseEventArgs)
@@ -213,7 +213,7 @@ Partial Public Class ClassRemoteControlV2BandWaterfall
 
     ''' <summary>Tunes to the frequency under a client X.</summary>
     Friend Sub ClickAt(ByVal x As Integer)
-        RaiseEvent TuneRequested(XToHz(x))
+        RaiseEvent TuneRequested(Me, XToHz(x))
     End Sub
 
     ''' <summary>The Hz of the spot marker under the client coordinate, or 0.</summary>
@@ -254,8 +254,8 @@ Partial Public Class ClassRemoteControlV2BandWaterfall
             Dim spotHz = SpotHitAt(e.X, e.Y)
             ' SpotHitAt returns 0 for a miss, so only spots with a positive Hz can be clicked.
             If spotHz > 0 Then
-                RaiseEvent TuneRequested(spotHz)
-                RaiseEvent SpotClicked(spotHz, SpotTextAt(e.X, e.Y))
+                RaiseEvent TuneRequested(Me, spotHz)
+                RaiseEvent SpotClicked(Me, spotHz, SpotTextAt(e.X, e.Y))
             ElseIf Not OnSeparator(e.Y) Then
                 ClickAt(e.X)
             End If
@@ -698,7 +698,7 @@ Partial Public Class ClassRemoteControlV2BandWaterfall
     Private _spectrumShareChosen As Double
     Private _dragging As Boolean
     Private _dragOffset As Integer
-    Public Event SpectrumHeightChanged()
+    Public Event SpectrumHeightChanged(ByVal sender As Object, ByVal share As Double)
 
     ''' <summary>Smallest strip height kept when the operator drags the boundary.</summary>
     Public Const MinStripHeight As Integer = 40
@@ -1091,7 +1091,7 @@ Partial Public Class ClassRemoteControlV2BandWaterfall
             _dragging = False
             Me.Capture = False
             ' This fires once per drag, not on every move.
-            RaiseEvent SpectrumHeightChanged()
+            RaiseEvent SpectrumHeightChanged(Me, _spectrumShareChosen)
         End If
     End Sub
 
