@@ -36,6 +36,8 @@ Namespace CW1
             _stationText = If(stationText, Sub(a, b) Return)
             _fillRequested = If(fillRequested, Sub() Return)
             _abandoned = If(abandoned, Sub() Return)
+            ' In an FOC contest the user who sends a number is a member: the callers' words follow.
+            ClassQsoContentGenerator.Instance.UserClubMember = _cfg.Contest IsNot Nothing AndAlso _cfg.Contest.IsFocContest AndAlso _cfg.UserSendsNumber
         End Sub
 
         ''' <summary>The caller the user is working, or Nothing.</summary>
@@ -188,7 +190,7 @@ Namespace CW1
 
         ''' <summary>A non-member the user called (a prefix of his call is in the over) and who heard it.</summary>
         Private Function MatchesUnclubbedPrefix(c As ClassContestCaller, missed As HashSet(Of ClassContestCaller), words As String()) As Boolean
-            If c Is Nothing OrElse c.Persona.ClubMember Then Return False
+            If c Is Nothing OrElse c.Persona.ClubMember OrElse (c.Op IsNot Nothing AndAlso c.Op.ToldContest) Then Return False
             If missed IsNot Nothing AndAlso missed.Contains(c) Then Return False
             Return words.Any(Function(w) w.Length >= 2 AndAlso c.Persona.Callsign.StartsWith(w.TrimEnd("?"c), StringComparison.OrdinalIgnoreCase))
         End Function

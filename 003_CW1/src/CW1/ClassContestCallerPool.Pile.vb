@@ -195,15 +195,15 @@ Partial Friend Class ClassContestCallerPool
 
     ''' <summary>The element the caller still misses from the user's exchange (Nothing when complete):
     ''' where a report is required (the contest sends one, or an FOC style), a missing report comes
-    ''' first, also after a TU; then a missing number.</summary>
+    ''' first, also after a TU; then a missing number, which in the FOC contests only a member asks for
+    ''' (<paramref name="clubOk"/>): a non-member working a member exchanges the report alone.</summary>
     Friend Shared Function MissingElementFor(cfg As ContestPoolConfig, sentNumeric As Boolean, sentReport As Boolean,
                                               action As QsoUserActionKind, clubOk As Boolean) As String
         Dim closing = action = QsoUserActionKind.Tu AndAlso cfg.RequireReport
         If action <> QsoUserActionKind.HisCallAndExchange AndAlso action <> QsoUserActionKind.ExchangeOnly AndAlso Not closing Then Return Nothing
         Dim contest = cfg.Contest
         If cfg.RequireReport AndAlso Not sentReport AndAlso (contest Is Nothing OrElse contest.UsesRst OrElse contest.IsFocContest) Then Return "RST"
-        If cfg.UserSendsNumber AndAlso Not sentNumeric Then Return "NR"
-        If Not clubOk Then Return "NR"
+        If cfg.UserSendsNumber AndAlso Not sentNumeric AndAlso clubOk Then Return "NR"
         Return Nothing
     End Function
 

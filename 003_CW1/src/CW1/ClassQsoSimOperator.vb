@@ -471,6 +471,10 @@ Public Class ClassQsoSimOperator
 
     Private Function ExchangeOverTo(otherCall As String, first As Boolean, Optional userName As String = "") As String
         If IsContest Then
+            ' In the FOC Marathon a non-member working a member sends his report alone.
+            If ClassQsoContentGenerator.MarathonRstOnly(Persona, Contest, _gen.UserClubMember) Then
+                Return Clean(If(first, otherCall, "TU") & " " & ClassQsoContentGenerator.ContestExchangeText(Persona, Nothing, True))
+            End If
             If first Then Return _gen.BuildContestExchange(Persona, Contest, otherCall, True, False)
             Return _gen.BuildContestExchange(Persona, Contest, otherCall, False, True)
         End If
