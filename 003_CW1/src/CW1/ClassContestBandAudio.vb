@@ -158,13 +158,63 @@ Public Class ClassContestBandAudio
         End SyncLock
     End Function
 
-    ''' <summary>The band's mix for a reader that pulls it itself (no sound card).</summary>
-    Public ReadOnly Property HeadlessOutput As ISampleProvider
+    Private _headless As MeteredOutput
+
+    ''' <summary>The band's mix for a reader that pulls it itself (no sound card), with its level meter.</summary>
+    Friend ReadOnly Property HeadlessOutput As MeteredOutput
         Get
             _pulled = True
-            Return Output().Output
+            Dim source = Output().Output
+            SyncLock _lock
+                If _headless Is Nothing OrElse _headless.Source IsNot source Then _headless = New MeteredOutput(source)
+                Return _headless
+            End SyncLock
         End Get
     End Property
+
+    ''' <summary>The mix as read, with the RMS level of what was read since the last reading.</summary>
+    Friend NotInheritable Class MeteredOutput
+        Implements ISampleProvider
+
+        Friend ReadOnly Source As ISampleProvider
+        Private ReadOnly _lock As New Object()
+        Private _sumSquares As Double
+        Private _samples As Long
+
+        Friend Sub New(source As ISampleProvider)
+            Me.Source = source
+        End Sub
+
+        Public ReadOnly Property WaveFormat As WaveFormat Implements ISampleProvider.WaveFormat
+            Get
+                Return Source.WaveFormat
+            End Get
+        End Property
+
+        Public Function Read(buffer() As Single, offset As Integer, count As Integer) As Integer Implements ISampleProvider.Read
+            Dim n = Source.Read(buffer, offset, count)
+            Dim sum As Double
+            For i = offset To offset + n - 1
+                sum += CDbl(buffer(i)) * buffer(i)
+            Next
+            SyncLock _lock
+                _sumSquares += sum
+                _samples += n
+            End SyncLock
+            Return n
+        End Function
+
+        ''' <summary>The RMS level of the mix read since the last call (0 when nothing was read), and
+        ''' a fresh start.</summary>
+        Friend Function TakeMeterPower() As Double
+            SyncLock _lock
+                Dim level = If(_samples = 0, 0.0, Math.Sqrt(_sumSquares / _samples))
+                _sumSquares = 0
+                _samples = 0
+                Return level
+            End SyncLock
+        End Function
+    End Class
 
     ''' <summary>Opens the sound card for the run's mix.</summary>
     Public Sub OpenDevice()
@@ -215,7 +265,7 @@ Public Class ClassContestBandAudio
         _qrmHz = If(qrm, VfoHz + _rnd.Next(-1500, 1500), 0L)
         StopNoise()
         If Not noiseOn Then Return
-        Dim noise As New BandNoiseProvider(Me, If(heavy, 0.12F, 0.06F))
+        Dim noise As New BandNoiseProvider(Me, heavy)
         Dim stage = _receiver.CreateStage(noise)
         SyncLock _lock
             _noise = noise
@@ -251,9 +301,10 @@ Public Class ClassContestBandAudio
         Return (_qrmHz, 0.05 * _qrmLevel)
     End Function
 
-    ''' <summary>The S-meter reading of a noise bed of the given sigma.</summary>
-    Public Shared Function NoiseMeterAmplitude(sigma As Double) As Double
-        Return sigma * Math.Sqrt(2.0)
+    ''' <summary>The S-meter reading of noise of the given mean square in the passband: the
+    ''' amplitude of a sine of that power.</summary>
+    Public Shared Function NoiseMeterAmplitude(power As Double) As Double
+        Return Math.Sqrt(2.0 * Math.Max(0.0, power))
     End Function
 
     ''' <summary>Renders seconds of the band's noise bed (heavy or not, with QRN and QRM as given)
@@ -288,43 +339,218 @@ Public Class ClassContestBandAudio
         End Using
     End Function
 
+    ''' <summary>
+    ''' The noise the antenna brings to the receiver: the band's floor (Gaussian), QRN crackles and
+    ''' QRM, strong local stations keying beside the frequency. Everything it collects follows the
+    ''' band's openness (QrmLevel); the bed gain sets the floor (unity: S1 in a 500 Hz passband),
+    ''' the AF volume and the band AGC what is heard. Its meter reads the mean square of what it
+    ''' collects in the receiver's passband, before the volume.
+    ''' </summary>
     Private NotInheritable Class BandNoiseProvider
         Implements ISampleProvider
 
+        ''' <summary>The floor's mean square in a 500 Hz passband at bed gain 1: the needle rests on S1.</summary>
+        Friend Const FloorMeanSquare As Double = 0.0008
+        Private Const ReferenceBandwidthHz As Integer = 500
+        ''' <summary>The floor's sigma over the whole audio band that gives FloorMeanSquare in the passband.</summary>
+        Private Shared ReadOnly FloorSigma As Double = Math.Sqrt(FloorMeanSquare / PassbandShare(ReferenceBandwidthHz))
+
         Private ReadOnly _owner As ClassContestBandAudio
-        Private ReadOnly _sigma As Single
-        Private ReadOnly _rnd As New Random()
+        Private ReadOnly _scale As Double = 1.0
+        Private _rnd As New Random()
         ''' <summary>The noise's AGC gain now: the hiss opens from silence when the run starts and
         ''' follows the band AGC's noise target.</summary>
         Private _agcGcur As Single
         Private _crackle As Double
+        Private ReadOnly _qrm As New List(Of QrmEvent)()
+        Private ReadOnly _lock As New Object()
+        Private ReadOnly _meterI As New RxLowPass(ReferenceBandwidthHz, SampleRate)
+        Private ReadOnly _meterQ As New RxLowPass(ReferenceBandwidthHz, SampleRate)
+        Private _meterPhase As Double
+        Private _meterSum As Double
+        Private _meterCount As Long
 
-        Public Sub New(owner As ClassContestBandAudio, sigma As Single)
+        Public Property BedGain As Single = 1.0F
+        Public Property Volume As Single = 1.0F
+        Public Property BandwidthHz As Integer = ReferenceBandwidthHz
+        Public Property CenterHz As Double = 600.0
+        Public Property NoiseFloorEnabled As Boolean = True
+        Public Property QrnEnabled As Boolean = True
+        Public Property QrnScale As Single = 0.4F
+        Public Property QrmEnabled As Boolean
+        ''' <summary>The band's openness as an amplitude share (0..1): what the antenna collects scales with it.</summary>
+        Public Property QrmLevel As Single = 1.0F
+
+        ''' <summary>A noise of its own, not tied to a band (heard at its own volume, without AGC).</summary>
+        Private Sub New()
+        End Sub
+
+        Public Sub New(owner As ClassContestBandAudio, heavy As Boolean)
             _owner = owner
-            _sigma = sigma
+            _scale = If(heavy, 2.0, 1.0)
         End Sub
 
         Public ReadOnly Property WaveFormat As WaveFormat = WaveFormat.CreateIeeeFloatWaveFormat(SampleRate, 1) Implements ISampleProvider.WaveFormat
 
+        ''' <summary>The share of white noise's power a passband of bandwidthHz around the centre takes
+        ''' (as the meter measures it): four times its low-pass noise bandwidth over the sample rate.</summary>
+        Private Shared Function PassbandShare(bandwidthHz As Integer) As Double
+            Dim sum As Double = 0
+            For f = 0 To SampleRate \ 2 - 1
+                Dim g = RxLowPass.Gain(f + 0.5, bandwidthHz, SampleRate)
+                sum += g * g
+            Next
+            Return 4.0 * sum / SampleRate
+        End Function
+
+        ''' <summary>The floor's mean square in the passband now (0 with NOISE off).</summary>
+        Friend ReadOnly Property FloorPower As Double
+            Get
+                If Not NoiseFloorEnabled Then Return 0.0
+                Dim a = _scale * BedGain * QrmLevel
+                Return FloorMeanSquare * a * a
+            End Get
+        End Property
+
         Public Function Read(buffer() As Single, offset As Integer, count As Integer) As Integer Implements ISampleProvider.Read
             Dim o = _owner
-            Dim level = _sigma * o._bedGain * o._masterVolume * If(o._receiverMuted, 0.1F, 1.0F) / o._bandAgc.Gmax
-            For i = 0 To count - 1
-                o._bandAgc.AdvanceNoiseGain(_agcGcur)
-                ' Gaussian bed noise (Box-Muller), with QRN crackles now and then.
-                Dim u1 = 1.0 - _rnd.NextDouble(), u2 = _rnd.NextDouble()
-                Dim g = Math.Sqrt(-2.0 * Math.Log(u1)) * Math.Cos(2 * Math.PI * u2)
-                If _rnd.NextDouble() < 0.0002 * o._qrnScale Then _crackle = 3.0 * o._qrnScale
-                _crackle *= 0.995
-                buffer(offset + i) = CSng((g + _crackle * (_rnd.NextDouble() * 2 - 1)) * level * _agcGcur)
-            Next
+            If o IsNot Nothing Then
+                BedGain = o._bedGain
+                QrnScale = o._qrnScale
+                QrnEnabled = o._qrnScale > 0
+                QrmEnabled = o._qrmOn
+                QrmLevel = o._qrmLevel
+                Volume = o._masterVolume * If(o._receiverMuted, 0.1F, 1.0F)
+                BandwidthHz = o._receiver.BandwidthHz
+                CenterHz = o._receiver.CenterHz
+            End If
+            Dim floorSd = FloorSigma * _scale * BedGain
+            Dim phaseStep = 2 * Math.PI * CenterHz / SampleRate
+            Dim meterSum As Double = 0
+            SyncLock _lock
+                _meterI.SetBandwidth(BandwidthHz)
+                _meterQ.SetBandwidth(BandwidthHz)
+                For i = 0 To count - 1
+                    ' Gaussian floor (Box-Muller), with QRN crackles now and then.
+                    Dim u1 = 1.0 - _rnd.NextDouble(), u2 = _rnd.NextDouble()
+                    Dim g = Math.Sqrt(-2.0 * Math.Log(u1)) * Math.Cos(2 * Math.PI * u2)
+                    Dim x = If(NoiseFloorEnabled, g * floorSd, 0.0)
+                    If QrnEnabled Then
+                        If _rnd.NextDouble() < 0.0002 * QrnScale Then _crackle = 3.0 * QrnScale
+                        x += _crackle * FloorSigma * _scale * (_rnd.NextDouble() * 2 - 1)
+                        _crackle *= 0.995
+                    End If
+                    If QrmEnabled Then
+                        ' Now and then a new strong local station starts keying beside the frequency.
+                        If _qrm.Count < 3 AndAlso _rnd.NextDouble() < 1.0 / (8.0 * SampleRate) Then StartQrmEvent(1500.0F)
+                        For k = _qrm.Count - 1 To 0 Step -1
+                            x += _qrm(k).NextSample()
+                            If _qrm(k).Done Then _qrm.RemoveAt(k)
+                        Next
+                    End If
+                    x *= QrmLevel
+                    ' The meter: the passband around the centre, mixed down and low-passed.
+                    Dim mi = _meterI.Process(x * Math.Cos(_meterPhase))
+                    Dim mq = _meterQ.Process(x * Math.Sin(_meterPhase))
+                    meterSum += 2.0 * (mi * mi + mq * mq)
+                    _meterPhase += phaseStep
+                    If _meterPhase > 2 * Math.PI Then _meterPhase -= 2 * Math.PI
+                    Dim gain As Double = 1.0
+                    If o IsNot Nothing Then
+                        o._bandAgc.AdvanceNoiseGain(_agcGcur)
+                        gain = _agcGcur / o._bandAgc.Gmax
+                    End If
+                    buffer(offset + i) = CSng(x * Volume * gain)
+                Next
+                _meterSum += meterSum
+                _meterCount += count
+            End SyncLock
             Return count
+        End Function
+
+        ''' <summary>The mean square the meter read in the passband since the last reading.</summary>
+        Private Function TakeMeterPower() As Double
+            SyncLock _lock
+                Dim power = If(_meterCount = 0, 0.0, _meterSum / _meterCount)
+                _meterSum = 0
+                _meterCount = 0
+                Return power
+            End SyncLock
+        End Function
+
+        ''' <summary>A strong local station starts keying within spreadHz of the passband centre.</summary>
+        Private Sub StartQrmEvent(spreadHz As Single)
+            SyncLock _lock
+                Dim hz = CenterHz + (_rnd.NextDouble() * 2 - 1) * spreadHz
+                _qrm.Add(New QrmEvent(Math.Max(50.0, hz), 0.05 + 0.25 * _rnd.NextDouble(),
+                                      18 + _rnd.Next(18), CInt((3.0 + 5.0 * _rnd.NextDouble()) * SampleRate), _rnd))
+            End SyncLock
+        End Sub
+
+        ''' <summary>The strength of the loudest QRM station on the waterfall (0 when none keys).</summary>
+        Public Function QrmCarrier() As Double
+            SyncLock _lock
+                Dim loudest = 0.0
+                For Each e In _qrm
+                    loudest = Math.Max(loudest, e.Amplitude)
+                Next
+                Return loudest * QrmLevel
+            End SyncLock
         End Function
 
         ''' <summary>Puts the gain straight at the AGC's target (at the silence of a band change).</summary>
         Public Sub Settle()
             _agcGcur = _owner._bandAgc.NoiseTargetGain
         End Sub
+    End Class
+
+    ''' <summary>One QRM station: a tone keyed in random dots and dashes at its speed, with soft
+    ''' edges, for its time.</summary>
+    Private NotInheritable Class QrmEvent
+        Private Const EdgeSamples As Integer = 176
+        Friend ReadOnly Amplitude As Double
+        Private ReadOnly _step As Double
+        Private ReadOnly _dot As Integer
+        Private ReadOnly _rnd As Random
+        Private _left As Integer
+        Private _phase As Double
+        Private _envelope As Double
+        Private _keyed As Boolean
+        Private _elementLeft As Integer
+
+        Friend Sub New(hz As Double, amplitude As Double, wpm As Integer, lengthSamples As Integer, rnd As Random)
+            Me.Amplitude = amplitude
+            _step = 2 * Math.PI * hz / SampleRate
+            _dot = CInt(1.2 / wpm * SampleRate)
+            _left = lengthSamples
+            _rnd = rnd
+        End Sub
+
+        Friend ReadOnly Property Done As Boolean
+            Get
+                Return _left <= 0
+            End Get
+        End Property
+
+        Friend Function NextSample() As Double
+            If _elementLeft <= 0 Then
+                If _keyed Then
+                    ' A gap: mostly between elements, now and then between letters or words.
+                    Dim r = _rnd.NextDouble()
+                    _elementLeft = _dot * If(r < 0.7, 1, If(r < 0.95, 3, 7))
+                Else
+                    _elementLeft = _dot * If(_rnd.NextDouble() < 0.5, 1, 3)
+                End If
+                _keyed = Not _keyed
+            End If
+            _elementLeft -= 1
+            _left -= 1
+            Dim target = If(_keyed AndAlso _left > EdgeSamples, 1.0, 0.0)
+            _envelope += Math.Max(-1.0 / EdgeSamples, Math.Min(1.0 / EdgeSamples, target - _envelope))
+            _phase += _step
+            If _phase > 2 * Math.PI Then _phase -= 2 * Math.PI
+            Return Amplitude * _envelope * Math.Sin(_phase)
+        End Function
     End Class
 
 #End Region
@@ -549,7 +775,8 @@ Public Class ClassContestBandAudio
         For Each v In Snapshot()
             If IsAudible(v.StationHz) AndAlso (Not _pulled OrElse v.IsKeyed) Then peak = Math.Max(peak, v.Amplitude)
         Next
-        If _noise IsNot Nothing Then peak = Math.Max(peak, CSng(NoiseMeterAmplitude(0.06 * _bedGain)))
+        Dim noise = _noise
+        If noise IsNot Nothing Then peak = Math.Max(peak, CSng(NoiseMeterAmplitude(noise.FloorPower)))
         Return peak
     End Function
 
