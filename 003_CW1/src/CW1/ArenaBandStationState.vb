@@ -2,12 +2,14 @@ Namespace CW1
 
     ''' <summary>What a simulated band station is doing.</summary>
     Public Enum ArenaBandStationState
-        Idle
-        Tuning
-        Ready
+        ''' <summary>On its frequency with its CQ, free for a call.</summary>
         Cqing
-        ''' <summary>The same state as Cqing, under the name the caller pool reads.</summary>
+        ' The same state under the names other parts read: the caller pool (Cq, and Idle right
+        ' after a QSO), the QSO band's S&P (Ready) and the cluster (Tuning).
         Cq = Cqing
+        Idle = Cqing
+        Ready = Cqing
+        Tuning = Cqing
         UserQso
         GhostQso
         Moving

@@ -250,8 +250,7 @@ Namespace CW1
             Dim st = LastCompletedCaller?.BandStation
             If st Is Nothing OrElse vfo Is Nothing Then Return Nothing
             If Math.Abs(st.FrequencyHz - vfo.TxHz) > 400L Then Return Nothing
-            ' Right after the QSO the station is back on its CQ (or resting between CQs).
-            If st.State <> ArenaBandStationState.Idle AndAlso st.State <> ArenaBandStationState.Cqing Then Return Nothing
+            If st.State <> ArenaBandStationState.Idle Then Return Nothing
             Return st
         End Function
 
