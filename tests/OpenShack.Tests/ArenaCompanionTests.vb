@@ -6,13 +6,13 @@ Imports CW1
 ''' <summary>DX Arena's companion windows: the waterfall, Check Partial and the DX Cluster, behind the CW licence.</summary>
 Public Class ArenaCompanionTests
 
-    ''' <summary>DX Arena opened from the home screen's card, as a person opens it.</summary>
+    ''' <summary>DX Arena opened by its card on the home screen, as FormMain opens it (the free
+    ''' launches' offer card aside).</summary>
     Private Shared Function OpenArenaFromHome(home As FormMain) As FormContestArena
-        Dim homeMethod = Function(name As String) GetType(FormMain).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic)
-        homeMethod("ShowHero").Invoke(home, {"CW WORLD"})
+        GetType(FormMain).GetMethod("ShowHero", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(home, {"CW WORLD"})
         Dim cards = CType(GetType(FormMain).GetField("_featureCards", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(home),
                           List(Of (Item As FormMain.MenuItemDefinition, Card As ClassRemoteControlV2RigButton)))
-        homeMethod("CardClicked").Invoke(home, {cards.Single(Function(c) c.Item.Title = "DX Arena").Item})
+        cards.Single(Function(c) c.Item.Title = "DX Arena").Item.Open.Invoke()
         Return Application.OpenForms.OfType(Of FormContestArena)().Single(Function(f) Not f.IsDisposed)
     End Function
 
@@ -22,7 +22,8 @@ Public Class ArenaCompanionTests
 
     ''' <summary>A CQ WW run with the VFO: the waterfall gets its rows, Check Partial lists the
     ''' spotted call for a typed part, the cluster window gets the arena's spots, a QSO logged
-    ''' through the entry line moves the score; with the licence refused the windows stay closed.</summary>
+    ''' through the entry line moves the score; with the licence refused the windows stay closed,
+    ''' licensed again they come back where the operator left them.</summary>
     <Fact>
     Public Sub CompanionWindowsFollowARunBehindTheLicence()
         SelfTestReport.OnOwnUiThread(
@@ -76,6 +77,7 @@ Public Class ArenaCompanionTests
                         Assert.True(arena.HandleKeyFromWaterfall(Keys.Add))
                         Assert.Equal(caller, SelfTestReport.PumpFor(Function() If(arena.DgvLog.Rows.Count > 0, CStr(arena.DgvLog.Rows(0).Cells("ColCall").Value), ""), 40000))
                         Assert.NotEqual("0", arena.SegScore.DisplayText)
+                        check.Location = New Drawing.Point(420, 560)
                         arena.Close()
 
                         ' Refused, the licence keeps the windows closed that the last run left on.
@@ -88,6 +90,12 @@ Public Class ArenaCompanionTests
                         Assert.Null(Companion(Of FormContestArenaWaterfall)())
                         Assert.Null(Companion(Of FormContestArenaCheck)())
                         Assert.Null(Companion(Of FormContestArenaCluster)())
+                        refused.Close()
+
+                        ' Licensed again, the windows come back where the operator left them.
+                        FormContestArena.BandLicenseCheck = Function() True
+                        OpenArenaFromHome(home)
+                        Assert.Equal(New Drawing.Point(420, 560).ToString(), SelfTestReport.PumpFor(Function() Companion(Of FormContestArenaCheck)()?.Location.ToString(), 5000))
                     Finally
                         FormContestArena.BandLicenseCheck = priorLicense
                         For Each arena In Application.OpenForms.OfType(Of FormContestArena)().ToList()

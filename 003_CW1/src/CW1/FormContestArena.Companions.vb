@@ -65,6 +65,7 @@ Partial Class FormContestArena
         End If
         If _checkWindow Is Nothing OrElse _checkWindow.IsDisposed Then
             _checkWindow = New FormContestArenaCheck With {.ArenaWindow = Me}
+            PlaceCheckWindow()
             AddHandler _checkWindow.CallPicked, Sub(c) PutSpotCallIntoEntry(c)
             AddHandler _checkWindow.ClosedByUser, Sub() ChkPartial.Checked = False
         End If

@@ -344,6 +344,7 @@ Partial Class FormContestArena
             _settings.ClusterOpen = ChkCluster.Checked
         End If
         If PanelLog.Height > 0 Then _settings.LogbookHeight = PanelLog.Height
+        SaveCompanionGeometry()
         ClassContestArenaSettingsStore.Save(_settings)
     End Sub
 
