@@ -6,4 +6,9 @@ Partial Public Class ArenaRegressionTests
         RunPiece("14")
     End Sub
 
+    <Fact>
+    Public Sub Piece28()
+        RunPiece("28")
+    End Sub
+
 End Class

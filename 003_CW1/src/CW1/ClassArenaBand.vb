@@ -51,10 +51,10 @@ Public Class ClassArenaBand
     End Property
 
     ''' <summary>A snapshot of the stations, in the order they joined.</summary>
-    Public ReadOnly Property Stations As IReadOnlyList(Of ClassArenaBandStation)
+    Public ReadOnly Property Stations As ClassArenaBandStation()
         Get
             SyncLock _lock
-                Return _stations.ToList()
+                Return _stations.ToArray()
             End SyncLock
         End Get
     End Property

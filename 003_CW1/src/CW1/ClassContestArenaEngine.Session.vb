@@ -287,8 +287,8 @@ Partial Public Class ClassContestArenaEngine
 
 #Region "Band follow"
 
-    ''' <summary>One step of the sun: the band's noise, QRM and fill follow the conditions.</summary>
-    Private Sub FollowSunOnce(cfg As ContestArenaSessionConfig)
+    ''' <summary>One step of the sun: the band's noise, QRM and stations follow the conditions.</summary>
+    Friend Sub FollowSunOnce(cfg As ContestArenaSessionConfig)
         Dim c = _conditions
         Dim band = _band
         If c Is Nothing OrElse band Is Nothing Then Return
@@ -297,6 +297,7 @@ Partial Public Class ClassContestArenaEngine
         _bandAudio.SetBandNoise(CSng(ClassArenaPropagation.BedGainFor(stats.NoiseS)),
                                 CSng(ClassArenaPropagation.QrnScale(band.Segment, c.Clock.UtcNow, c.UserLat, c.UserLon)),
                                 CSng(ClassArenaPropagation.QrmLevelFor(stats.Level)))
+        FollowBandStations(cfg, c, band)
     End Sub
 
     ''' <summary>A station's signal follows its propagation path to the user.</summary>

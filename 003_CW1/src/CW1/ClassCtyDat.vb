@@ -102,6 +102,13 @@ Public Class ClassCtyDat
         Next
     End Sub
 
+    ''' <summary>The main prefixes of the DXCC entities in the file.</summary>
+    Public ReadOnly Property MainPrefixes As IReadOnlyCollection(Of String)
+        Get
+            Return _mainPrefixes
+        End Get
+    End Property
+
     ''' <summary>Whether the code is the main prefix of a DXCC entity (e.g. DL, KH6, 9A; not HQ, which is Honduras' HR).</summary>
     Public Function IsMainDxccPrefix(code As String) As Boolean
         Return Not String.IsNullOrWhiteSpace(code) AndAlso _mainPrefixes.Contains(code.Trim())

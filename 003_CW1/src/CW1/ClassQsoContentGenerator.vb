@@ -217,6 +217,11 @@ Public Class ClassQsoContentGenerator
                             _callsigns.Add(prefix & digit & suffix)
                         Next
                     Next
+                    ' One station from every DXCC entity, so the band hears the whole world.
+                    For Each prefix In ClassCtyDat.Instance.MainPrefixes.Where(Function(x) x.All(AddressOf Char.IsLetterOrDigit)).OrderBy(Function(x) x, StringComparer.Ordinal)
+                        Dim digit = If(Char.IsDigit(prefix(prefix.Length - 1)), "", seeded.Next(10).ToString(CultureInfo.InvariantCulture))
+                        _callsigns.Add(prefix & digit & New String(Enumerable.Range(0, 2 + seeded.Next(2)).Select(Function(n) ChrW(65 + seeded.Next(26))).ToArray()))
+                    Next
                 End If
                 Return _callsigns
             End SyncLock
