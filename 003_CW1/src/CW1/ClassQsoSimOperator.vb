@@ -327,7 +327,9 @@ Public Class ClassQsoSimOperator
             Return r
         End If
 
-        If (delivered OrElse action = QsoUserActionKind.HisCallOnly) AndAlso missing.Length > 0 Then
+        ' A TU after the station's exchange still asks for what the operator never sent (the report).
+        If (delivered OrElse action = QsoUserActionKind.HisCallOnly OrElse
+            (action = QsoUserActionKind.Tu AndAlso HasSentExchange AndAlso Not stationRuns)) AndAlso missing.Length > 0 Then
             r.ResponseText = Respond(FillRequest(missing))
             r.IsFillRequest = True
             _LastFillElement = missing
@@ -481,6 +483,10 @@ Public Class ClassQsoSimOperator
 
     Private Function ExchangeOverTo(otherCall As String, first As Boolean, Optional userName As String = "") As String
         If IsContest Then
+            ' In the FOC Marathon a non-member working a member sends his report alone.
+            If ClassQsoContentGenerator.MarathonRstOnly(Persona, Contest, _gen.UserClubMember) Then
+                Return Clean(If(first, otherCall, "TU") & " " & ClassQsoContentGenerator.ContestExchangeText(Persona, Nothing, True))
+            End If
             If first Then Return _gen.BuildContestExchange(Persona, Contest, otherCall, True, False)
             Return _gen.BuildContestExchange(Persona, Contest, otherCall, False, True)
         End If
