@@ -61,6 +61,7 @@ Partial Class FormContestArena
 
     ''' <summary>Clears the entry line; with focus the cursor goes back to CALL.</summary>
     Private Sub WipeFields(keepReport As Boolean, focusCall As Boolean)
+        CancelEsmFocus()
         _applyingAutoFields = True
         Try
             TxtCall.Clear() : TxtName.Clear() : TxtQth.Clear() : TxtComment.Clear() : TxtRstR.Clear()
@@ -118,12 +119,21 @@ Partial Class FormContestArena
     ''' <summary>After ESM sends the call: the cursor into the exchange field, once the call went out.</summary>
     Private Function PrepareEsmFocus(engine As ClassContestArenaEngine) As Action
         Dim target = GetEsmCursorTargetBox()
+        Dim gen = _esmFocusGen
         Return Sub() PostToUi(Sub()
-                                  If engine IsNot ActiveEngine OrElse target.IsDisposed Then Return
+                                  If engine IsNot ActiveEngine OrElse target.IsDisposed OrElse gen <> _esmFocusGen Then Return
                                   target.Focus()
                                   target.SelectAll()
                               End Sub)
     End Function
+
+    ' Counts the ESM focus moves called off: one prepared before a change no longer moves the cursor.
+    Private _esmFocusGen As Integer
+
+    ''' <summary>A pending ESM cursor move is called off: the operator left CALL, or the fields were wiped.</summary>
+    Private Sub CancelEsmFocus()
+        _esmFocusGen += 1
+    End Sub
 
     Private Sub UpdateDupeTint()
         Dim callsign = TxtCall.Text.Trim()
@@ -193,7 +203,7 @@ Partial Class FormContestArena
 
     Private Sub EntryField_Leave(sender As Object, e As EventArgs) Handles TxtCall.Leave, TxtRstS.Leave, TxtRstR.Leave,
             TxtName.Leave, TxtQth.Leave, TxtComment.Leave
-        If sender Is TxtCall Then PrefillFromDatabases()
+        If sender Is TxtCall Then PrefillFromDatabases() : CancelEsmFocus()
     End Sub
 
     ''' <summary>The wheel over an entry field tunes the VFO, as over the dial.</summary>

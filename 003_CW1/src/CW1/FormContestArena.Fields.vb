@@ -10,7 +10,7 @@ Partial Class FormContestArena
     Private Shared ReadOnly HWND_TOP As IntPtr = IntPtr.Zero
     Private Const BwStepHz As Integer = 50
     Private Const PitchMinHz As Integer = 300
-    Private Const PitchMaxHz As Integer = 1000
+    Private Const PitchMaxHz As Integer = 1200
     Private Const VfoRepeatIntervalMs As Integer = 60
     Private Const RestackDelayMs As Integer = 150
     Private Const KeyboardBackWindowMs As Integer = 600
