@@ -405,6 +405,8 @@ Partial Public Class ClassQsoOwnTxKeyer
         SyncLock _routerSync
             If Not _inTx Then Return
             _txFailure = New InvalidOperationException("The sidetone output stopped while the message was sent.", e?.Exception)
+            ' The rest of the failed message is not keyed later.
+            _buffer.Clear()
         End SyncLock
         _softKeyer.Abort()
     End Sub
