@@ -208,6 +208,12 @@ Public Class ClassQsoAudioRouter
         End Try
     End Function
 
+    ''' <summary>Puts a new call in place of the one the own message going out carries, as far as it
+    ''' is not keyed yet; False when that cannot be.</summary>
+    Public Function UpdateLiveCall(callsign As String) As Boolean
+        Return _ownKeyer.UpdateLiveCall(callsign)
+    End Function
+
     ''' <summary>Keys an own message after those already queued; False when an abort dropped it.</summary>
     Public Function QueueOwnAsync(text As String, turnaroundGate As Func(Of Boolean), callToken As String) As Task(Of Boolean)
         Dim generation = Volatile.Read(_abortGeneration)
