@@ -40,9 +40,13 @@ Partial Module TestDxArenaRegression
         InvokePrivateResult(target, name, args)
     End Sub
 
+    ''' <summary>Calls a private method by name; of several overloads, the one taking as many
+    ''' arguments as given.</summary>
     Private Function InvokePrivateResult(target As Object, name As String, ParamArray args As Object()) As Object
-        Return target.[GetType]().GetMethod(name,
-            BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(target, args)
+        Dim candidates = target.[GetType]().GetMethods(BindingFlags.Instance Or BindingFlags.NonPublic).
+            Where(Function(m) m.Name = name).ToList()
+        Dim method = If(candidates.Count = 1, candidates(0), candidates.First(Function(m) m.GetParameters().Length = args.Length))
+        Return method.Invoke(target, args)
     End Function
 
     ''' <summary>
@@ -82,13 +86,16 @@ Partial Module TestDxArenaRegression
         }
     End Function
 
-    ''' <summary>An engine seeded for a QSO-style session (a conversation, not a contest).</summary>
+    ''' <summary>An engine seeded for a QSO-style session (a conversation, not a contest), with the
+    ''' QSO family's activity, stations and crowd as the window hands them over (ContestArenaSettings).</summary>
     Private Function QsoEngine(router As ClassQsoAudioRouter, style As QsoStyleDefinition, mode As QsoTrainerMode,
                                level As QsoLevelPreset, myCall As String, myName As String, myQth As String) As ClassContestArenaEngine
         Dim engine As New ClassContestArenaEngine(router)
+        Dim QsoDefaults As New ContestArenaSettings()
         SeedEngine(engine, New ContestArenaSessionConfig With {
             .Style = style, .QsoMode = mode, .Level = level,
-            .MyCall = myCall, .MyName = myName, .MyQth = myQth})
+            .MyCall = myCall, .MyName = myName, .MyQth = myQth,
+            .Activity = QsoDefaults.QsoActivity, .MaxVoices = QsoDefaults.QsoMaxVoices, .Crowd = QsoDefaults.QsoCrowd})
         If TypeOf router Is FarewellRouter Then
             ' The partner's replies go to the router, which records them.
             engine.PartnerVoiceViaRouter = True
