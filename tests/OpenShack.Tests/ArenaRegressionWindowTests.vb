@@ -4,6 +4,11 @@
 Partial Public Class ArenaRegressionTests
 
     <Fact>
+    Public Sub Piece6()
+        RunPiece("6")
+    End Sub
+
+    <Fact>
     Public Sub PieceRuntime()
         RunPiece("Runtime")
     End Sub

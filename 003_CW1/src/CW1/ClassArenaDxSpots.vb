@@ -4,7 +4,7 @@ Namespace CW1
 ''' <summary>
 ''' The active DX spot markers shown in the lines view.
 ''' 
-''' On our own band, every station currently on the frequency (tuning, or in a ghost
+''' On our own band, every station currently on the frequency (calling CQ, or in a ghost
 ''' or user QSO) carries one spot, which keeps its first-seen time for as long as the
 ''' station stays on the frequency. The spots for the other bands are pushed in
 ''' wholesale (SetOtherBands). The user can add one more spot (their own) directly.
@@ -31,11 +31,11 @@ Public NotInheritable Class ClassArenaDxSpots
         End Get
     End Property
 
-    ' A station counts as on the frequency while it is tuning, or in a ghost or a
+    ' A station counts as on the frequency while it is calling CQ, or in a ghost or a
     ' user QSO; in any other state it carries no spot.
     Private Shared Function IsOnFrequency(st As ClassArenaBandStation) As Boolean
         Select Case st.State
-            Case ArenaBandStationState.Tuning, ArenaBandStationState.GhostQso, ArenaBandStationState.UserQso
+            Case ArenaBandStationState.Cqing, ArenaBandStationState.GhostQso, ArenaBandStationState.UserQso
                 Return True
             Case Else
                 Return False

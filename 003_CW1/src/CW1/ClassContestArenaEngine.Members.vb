@@ -222,10 +222,13 @@ Partial Public Class ClassContestArenaEngine
     Public Function BuildEsmState(fields As QsoEntryFieldsSnapshot) As EsmState Implements IQsoTrainingEngine.BuildEsmState
         If IsQsoStyleSession Then Return BuildQsoEsmState(fields)
         ' A delivered exchange (and the TU after it) still counts for its call, or for a corrected
-        ' one once a report is copied.
+        ' one once a report is copied (his exchange, where the contest has one beside the RST).
         Dim entryCall = If(fields.Callsign, "").Trim().ToUpperInvariant()
+        Dim reportCopied = If(_cfg?.Contest IsNot Nothing AndAlso _cfg.Contest.UsesField1,
+                              Not String.IsNullOrWhiteSpace(fields.OpName) OrElse Not String.IsNullOrWhiteSpace(fields.Qth),
+                              Not ReceivedReportEmpty(fields))
         Dim exchangeDelivered = _exchangeDelivered AndAlso entryCall.Length > 0 AndAlso
-                                (entryCall = _deliveredCall OrElse Not ReceivedReportEmpty(fields))
+                                (entryCall = _deliveredCall OrElse reportCopied)
         ' In a run the sent marks hold for the call they went to: another call starts over.
         Dim callsOpen = Not EffectiveRunMode OrElse entryCall.Length = 0 OrElse entryCall = _lastSentHisCall OrElse
                         entryCall = _deliveredCall OrElse exchangeDelivered
@@ -447,10 +450,15 @@ Partial Public Class ClassContestArenaEngine
     End Sub
 
     ''' <summary>The caller a logged call is graded against: the one in the QSO, else the one
-    ''' completed last.</summary>
-    Private Function TruthCallerFor() As ClassContestCaller
+    ''' completed last; once that station is logged, another call is graded against the pile's
+    ''' station of that call (Nothing when nobody has it).</summary>
+    Private Function TruthCallerFor(callsign As String) As ClassContestCaller
         Dim pool = _pool
-        Return If(pool Is Nothing, Nothing, pool.Current)
+        If pool Is Nothing Then Return Nothing
+        Dim current = pool.Current
+        If current IsNot Nothing AndAlso IsLoggedCaller(current) AndAlso
+           Not String.Equals(current.Persona.Callsign, callsign, StringComparison.OrdinalIgnoreCase) Then Return pool.CallerByCall(callsign)
+        Return current
     End Function
 
     ''' <summary>Logs the entry: graded against the caller's truth (his call, report and exchange as
@@ -473,7 +481,14 @@ Partial Public Class ClassContestArenaEngine
             .OpName = If(fields.OpName, "").Trim().ToUpperInvariant(),
             .Qth = If(fields.Qth, "").Trim().ToUpperInvariant(),
             .Comment = If(fields.Comment, "")}
-        Dim p = SentPersona(TruthCallerFor())
+        Dim truthCaller = TruthCallerFor(entry.Callsign)
+        ' In a Competition a station earns once: logged again, it carries no truth.
+        If truthCaller IsNot Nothing AndAlso IsLoggedCaller(truthCaller) AndAlso SessionMode = ContestArenaMode.Competition Then
+            entry.StationAlreadyLogged = True
+            truthCaller = Nothing
+        End If
+        If truthCaller IsNot Nothing Then MarkLoggedCaller(truthCaller)
+        Dim p = SentPersona(truthCaller)
         If p IsNot Nothing Then
             entry.HasTruth = True
             entry.TrueCall = p.Callsign.ToUpperInvariant()
@@ -491,7 +506,7 @@ Partial Public Class ClassContestArenaEngine
         _serial += 1
         HisCallSent = False : ExchSent = False : TuSent = False
         _lastSentHisCall = "" : _deliveredCall = "" : _exchangeDelivered = False : _tuDelivered = False
-        _deliveredLoggedCall = "" : _myCallDelivered = False
+        _deliveredLoggedCall = entry.Callsign : _myCallDelivered = False
         If _vfo IsNot Nothing Then
             SyncLock _logFrequencies
                 _logFrequencies(entry) = _vfo.TxHz

@@ -43,6 +43,7 @@ Partial Public Class ClassContestArenaEngine
         SyncLock _sessionLog
             _sessionLog.Clear()
             _pendingNil.Clear()
+            _loggedCallers.Clear() : _autoLoggedCaller = Nothing
         End SyncLock
         SyncLock _ownTxQueue
             _ownTxQueue.Clear()
@@ -474,6 +475,11 @@ Partial Public Class ClassContestArenaEngine
 
     ''' <summary>Marks what the over delivered: the exchange (for the log's check) and the TU.</summary>
     Private Sub NoteDeliveredExchange(action As QsoUserActionKind, tuBeforeCq As Boolean, exchangeSent As Boolean, sentCall As String)
+        ' After a log, a fill or TU sent before any new call still belongs to the logged QSO.
+        Dim closesLogged = _deliveredLoggedCall.Length > 0 AndAlso _deliveredCall.Length = 0 AndAlso
+                           _lastSentHisCall.Length = 0 AndAlso String.IsNullOrWhiteSpace(sentCall)
+        If Not String.IsNullOrWhiteSpace(sentCall) OrElse action = QsoUserActionKind.Cq Then _deliveredLoggedCall = ""
+        If closesLogged Then Return
         If exchangeSent Then _exchangeDelivered = True
         If tuBeforeCq OrElse action = QsoUserActionKind.Tu Then _tuDelivered = True
     End Sub
@@ -549,7 +555,7 @@ Partial Public Class ClassContestArenaEngine
     Private Sub OpenSearchPounceAttempt()
         _spUserMark = DateTime.UtcNow
         ' A new attempt: the exchange, TU and serial of the QSO before it no longer count.
-        _ExchSent = False : _TuSent = False : _exchangeDelivered = False : _loggedQsoSerialOnAir = 0
+        _ExchSent = False : _TuSent = False : _exchangeDelivered = False : _loggedQsoSerialOnAir = 0 : _deliveredLoggedCall = ""
     End Sub
 
     ''' <summary>The ESM meaning of F-key index.</summary>

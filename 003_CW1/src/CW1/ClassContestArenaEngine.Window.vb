@@ -45,20 +45,40 @@ Partial Public Class ClassContestArenaEngine
     ''' engine filled itself). It outranks the call keyed before it; a call keyed after it clears it.</summary>
     Public Property AutoLogEntryCall As String = ""
 
+    ' The station AUTO LOG logged last, and every station of the pile the log graded a QSO against.
+    Private _autoLoggedCaller As ClassContestCaller
+    Private ReadOnly _loggedCallers As New HashSet(Of ClassContestCaller)
+
+    ''' <summary>Whether the session logged a QSO with this station already.</summary>
+    Private Function IsLoggedCaller(caller As ClassContestCaller) As Boolean
+        SyncLock _loggedCallers
+            Return caller IsNot Nothing AndAlso (caller Is _autoLoggedCaller OrElse _loggedCallers.Contains(caller))
+        End SyncLock
+    End Function
+
+    Private Sub MarkLoggedCaller(caller As ClassContestCaller)
+        SyncLock _loggedCallers
+            _loggedCallers.Add(caller)
+        End SyncLock
+    End Sub
+
     ''' <summary>AUTO LOG at the end of a QSO: the station that completed it is logged under the CALL
     ''' box's call, else the keyed one, with the report and exchange it sent; a partial call (with
     ''' '?') or none logs nothing.</summary>
     Private Sub AutoLogCompletedQso()
-        Dim station = SentPersona(_pool?.LastCompletedCaller)
+        Dim completed = _pool?.LastCompletedCaller
+        Dim station = SentPersona(completed)
         Dim boxCall = If(AutoLogEntryCall, "").Trim().ToUpperInvariant()
         Dim callsign = If(boxCall.Length > 0, boxCall, If(_autoCall, "").Trim().ToUpperInvariant())
         AutoLogEntryCall = ""
         SetAutoCall("", "LOGGED")
-        If station Is Nothing OrElse callsign.Length = 0 OrElse callsign.Contains("?"c) Then Return
+        ' A station logged already (by hand, or by AUTO LOG before) is not logged twice.
+        If station Is Nothing OrElse IsLoggedCaller(completed) OrElse callsign.Length = 0 OrElse callsign.Contains("?"c) Then Return
         Dim contest = If(_cfg?.Contest, ClassContestDefinition.Dxpedition())
         LogQso(New QsoEntryFieldsSnapshot With {
             .Callsign = callsign, .RstRcvd = station.RstGiven.ToString(),
             .OpName = contest.ExpectedField1(station), .Qth = contest.ExpectedField2(station)})
+        _autoLoggedCaller = completed
     End Sub
 
     Public Sub SetQrn(enabled As Boolean, heavy As Boolean)

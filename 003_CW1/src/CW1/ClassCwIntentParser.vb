@@ -42,7 +42,7 @@ Public Module ClassCwIntentParser
             Dim bare = w.TrimEnd("?"c)
             Dim asks = w.EndsWith("?") OrElse nextWord = "?"
             Select Case True
-                Case w = "CQ" OrElse bare = "QRZ" OrElse (w = "TEST" AndAlso cqAt < 0 AndAlso words.Contains(userCall))
+                Case w = "CQ" OrElse bare = "QRZ" OrElse (w = "TEST" AndAlso cqAt < 0 AndAlso words.Contains(userCall)) OrElse IsGluedCq(w)
                     If cqAt < 0 Then cqAt = i
                 Case TuWords.Contains(w) OrElse (w = "R" AndAlso TuWords.Contains(nextWord))
                     If tuAt < 0 Then tuAt = i
@@ -90,6 +90,14 @@ Public Module ClassCwIntentParser
                                  howCopy, b4, qrl, qsy, bareQuestion, callQuery, queried.Count > 0)
         Annotate(result)
         Return result
+    End Function
+
+    ''' <summary>CQ keyed without the word gap before a call (CQDL2CC, CQDEDL2CC): a CQ, and no call.</summary>
+    Private Function IsGluedCq(w As String) As Boolean
+        If Not w.StartsWith("CQ") OrElse w.Length < 5 Then Return False
+        Dim rest = w.Substring(2)
+        If rest.StartsWith("DE") AndAlso ExtractCallsignBody(rest.Substring(2)) IsNot Nothing Then Return True
+        Return ExtractCallsignBody(rest) IsNot Nothing
     End Function
 
     ''' <summary>One word that is no keyword: a report, a number, a call or a fragment of one.</summary>

@@ -419,9 +419,13 @@ Partial Class FormContestArena
     ''' sent serial shows in serial contests.</summary>
     Private Sub SetupLogGrid()
         If DgvLog.Columns.Count = 0 Then
-            For Each col In {("ColTime", "UTC"), ("ColFreq", "FREQ"), ("ColCall", "CALL"), ("ColRstS", "SENT"), ("ColSntNr", "NR"),
+            For Each col In {("ColTime", "UTC"), ("ColFreq", "FREQ"), ("ColCall", "CALL"), ("ColSnt", "SENT"), ("ColSntNr", "NR"),
                              ("ColRstR", "RCVD"), ("ColName", "NAME"), ("ColQth", "QTH"), ("ColComment", "NOTE"), ("ColResult", "CHECK")}
                 DgvLog.Columns.Add(col.Item1, col.Item2)
+            Next
+            ' The log keeps the order it was worked in: no column sorts it.
+            For Each column As DataGridViewColumn In DgvLog.Columns
+                column.SortMode = DataGridViewColumnSortMode.NotSortable
             Next
         End If
         DgvLog.ReadOnly = False
@@ -451,7 +455,7 @@ Partial Class FormContestArena
         row.Cells("ColTime").Value = entry.TimeUtc.ToString("HH:mm")
         row.Cells("ColFreq").Value = If(entry.BandMeters > 0, $"{entry.BandMeters} M", "")
         row.Cells("ColCall").Value = entry.Callsign
-        row.Cells("ColRstS").Value = entry.RstSent
+        row.Cells("ColSnt").Value = entry.RstSent
         row.Cells("ColSntNr").Value = If(entry.SerialSent > 0, entry.SerialSent.ToString("000"), "")
         row.Cells("ColRstR").Value = entry.RstRcvd
         row.Cells("ColName").Value = entry.OpName
