@@ -36,6 +36,22 @@ Public Class ClassRemoteControlV2CheckBox
         End Set
     End Property
 
+    ' The state CheckStateChanged last reported.
+    Private _notifiedState As CheckState
+
+    ''' <summary>Mono's Checked setter raises CheckedChanged alone; here CheckStateChanged follows
+    ''' every change of the state, as on Windows, and once.</summary>
+    Protected Overrides Sub OnCheckedChanged(e As EventArgs)
+        MyBase.OnCheckedChanged(e)
+        If CheckState <> _notifiedState Then OnCheckStateChanged(e)
+    End Sub
+
+    Protected Overrides Sub OnCheckStateChanged(e As EventArgs)
+        If CheckState = _notifiedState Then Return
+        _notifiedState = CheckState
+        MyBase.OnCheckStateChanged(e)
+    End Sub
+
     ''' <summary>
     ''' A three-state click steps OFF, ON, third state, OFF, as on Windows; Mono's CheckBox would
     ''' step OFF, third state, ON. The Click event still follows the change.

@@ -84,6 +84,17 @@ Partial Public Class FormContestArena
 		Return {BandPreset.Clean, BandPreset.Calm, BandPreset.Real, BandPreset.Wild, BandPreset.Custom}
 	End Function
 
+	''' <summary>Picks a BAND preset (CLEAN, CALM, REAL, WILD or CUSTOM) as the BAND list does.</summary>
+	Private Sub ApplySwitchGroup(preset As String)
+		Dim p As BandPreset
+		If [Enum].TryParse(preset, True, p) Then CmbBand.SelectedIndex = Array.IndexOf(OfferedBandPresets(), p)
+	End Sub
+
+	''' <summary>Whether BAND shows this preset for the switches as they stand.</summary>
+	Private Function SwitchPresetMatches(preset As String) As Boolean
+		Return String.Equals(BandPresetAt(CmbBand.SelectedIndex).ToString(), preset, StringComparison.OrdinalIgnoreCase)
+	End Function
+
 	Private Function BandPresetAt(index As Integer) As BandPreset
 		Dim presets = OfferedBandPresets()
 		' A missing selection (-1) or any index past the list maps to CUSTOM.

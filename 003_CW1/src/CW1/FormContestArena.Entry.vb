@@ -4,7 +4,7 @@ Partial Class FormContestArena
 #Region "Entry line"
 
     ''' <summary>The entry fields the selected style shows, in Tab order.</summary>
-    Private Function EntryRing() As List(Of TextBox)
+    Private Function EntryFieldRing() As List(Of TextBox)
         Dim style = SelectedStyle()
         Dim ring As New List(Of TextBox) From {TxtCall}
         If style Is Nothing Then Return ring
@@ -17,7 +17,7 @@ Partial Class FormContestArena
 
     ''' <summary>Tab's neighbour of a field in the style's ring; Shift+Tab goes the other way.</summary>
     Friend Function GetNextEntryField(field As TextBox, backwards As Boolean) As TextBox
-        Dim ring = EntryRing()
+        Dim ring = EntryFieldRing()
         Dim i = ring.IndexOf(field)
         If i < 0 Then Return TxtCall
         Return ring((i + If(backwards, ring.Count - 1, 1)) Mod ring.Count)
@@ -56,7 +56,7 @@ Partial Class FormContestArena
             .Qth = TxtQth.Text.Trim().ToUpperInvariant(),
             .Comment = TxtComment.Text.Trim(),
             .SerialSent = ActiveEngine.NextSerial,
-            .CursorInExchange = ActiveControl IsNot TxtCall AndAlso ActiveControl IsNot Nothing AndAlso EntryRing().Contains(TryCast(ActiveControl, TextBox))}
+            .CursorInExchange = ActiveControl IsNot TxtCall AndAlso ActiveControl IsNot Nothing AndAlso EntryFieldRing().Contains(TryCast(ActiveControl, TextBox))}
     End Function
 
     ''' <summary>Clears the entry line; with focus the cursor goes back to CALL.</summary>
@@ -327,7 +327,7 @@ Partial Class FormContestArena
         End If
         If HandleKeyFromWaterfall(keyData) Then Return True
         Dim field = TryCast(ActiveControl, TextBox)
-        Dim inEntry = field IsNot Nothing AndAlso EntryRing().Contains(field)
+        Dim inEntry = field IsNot Nothing AndAlso EntryFieldRing().Contains(field)
         If inEntry Then
             Select Case keyData
                 Case Keys.Enter

@@ -156,8 +156,11 @@ Partial Class FormContestArena
         Return keySet
     End Function
 
+    ''' <summary>BOX AUDIO (a QSO on the Box sidetone) needs a QSO style with the BAND switches off
+    ''' and STATIONS 1: the sidetone carries one clean voice.</summary>
     Private Function CanUseBoxAudio() As Boolean
-        Return SelectedStyleIsQso() AndAlso _decodingForm IsNot Nothing AndAlso Not _decodingForm.IsDisposed AndAlso _decodingForm.IsHardwareConnected
+        Return SelectedStyleIsQso() AndAlso Not (ChkQrn.Checked OrElse ChkQrm.Checked OrElse ChkQsb.Checked OrElse ChkFlutter.Checked) AndAlso
+               NudVoices.Value <= 1
     End Function
 
     ''' <summary>Pitch as the spinner takes it: within its range, in its 10 Hz steps.</summary>
@@ -229,6 +232,7 @@ Partial Class FormContestArena
         LblStatus.Text = text
         LedEsm.IsLit = _esmEnabled
         UpdateBoxLed()
+        SyncRxControls()
     End Sub
 
     ''' <summary>The idle transcript shows how to start the selected style; a run's own lines are
@@ -439,6 +443,25 @@ Partial Class FormContestArena
         Dim contest = SelectedContest()
         DgvLog.Columns("ColSntNr").Visible = contest IsNot Nothing AndAlso contest.SentExchangeHasSerial(False, False)
         DgvLog.Columns("ColFreq").Visible = VfoSelected()
+    End Sub
+
+    ''' <summary>The log may be edited in practice; a Competition's log stands as it was worked.</summary>
+    Private Function LogEditAllowed() As Boolean
+        Return If(_logOwner, _engine).SessionMode <> ContestArenaMode.Competition
+    End Function
+
+    Private Sub DgvLog_CellBeginEdit(sender As Object, e As DataGridViewCellCancelEventArgs) Handles DgvLog.CellBeginEdit
+        If Not LogEditAllowed() Then e.Cancel = True
+    End Sub
+
+    ''' <summary>An edited cell goes to the log: the QSO is graded again and its row repainted.</summary>
+    Private Sub DgvLog_CellEndEdit(sender As Object, e As DataGridViewCellEventArgs) Handles DgvLog.CellEndEdit
+        Dim row = DgvLog.Rows(e.RowIndex)
+        Dim cell = Function(name As String) CStr(If(row.Cells(name).Value, ""))
+        Dim edited = If(_logOwner, _engine).EditLoggedQso(e.RowIndex, New QsoEntryFieldsSnapshot With {
+            .Callsign = cell("ColCall"), .RstSent = cell("ColSnt"), .RstRcvd = cell("ColRstR"),
+            .OpName = cell("ColName"), .Qth = cell("ColQth"), .Comment = cell("ColComment")})
+        If edited IsNot Nothing Then FormatLogRow(row, edited)
     End Sub
 
     Private Sub AddLogRow(entry As QsoLogEntry)

@@ -12,6 +12,7 @@ Namespace CW1
         Private Sub InitializeToolTips()
             ' STYLE row
             SetControlToolTip(CmbStyle, "QSO style or contest.", LblStyle)
+            SetControlToolTip(CmbMode, "SINGLE CALLS, PILE-UP, or a timed COMPETITION with one scoreboard.", LblMode)
             SetControlToolTip(CmbDuration, "Run length. OFF = no limit. Competition: 3, 5 or 10 min.", LblDuration)
             SetControlToolTip(CmbLevel, "Beginner: patient op, your speed, 599. Realistic: varied speed, fists, reports.", LblLevel)
             SetControlToolTip(BtnEsm, "ESM: Enter sends the next message, then logs. Ctrl+M.")
@@ -69,6 +70,8 @@ Namespace CW1
             ' station
             SetControlToolTip(TxtMyCall, "Your call.", LblMyCall)
             SetControlToolTip(TxtMyName, "Your name as you send it.", LblMyName)
+            SetControlToolTip(TxtMyQth, "Your QTH as you send it. SOTA / POTA: your reference.", LblMyQth)
+            SetControlToolTip(TxtMyNumber, "Your member number (CWops, FOC) as you send it.", LblMyNumber)
             SetControlToolTip(TxtMyZone, "Your CQ zone, 1-40.", LblMyZone)
             SetControlToolTip(TxtMyItu, "Your ITU zone, 1-90.", LblMyItu)
             SetControlToolTip(TxtMyLoc, "Your locator, e.g. JO40AB.", LblMyLoc)
@@ -92,10 +95,12 @@ Namespace CW1
             SetControlToolTip(TxtCall, "His call. Space: next field. Alt+W: wipe/unwipe. Ctrl+Home: back here.", LblCall)
             SetControlToolTip(TxtRstS, "RST sent. Prefilled 599.", LblRstS)
             SetControlToolTip(TxtRstR, "RST rcvd. Prefilled 599. Shift+Tab from the exchange.", LblRstR)
+            SetControlToolTip(TxtName, "His exchange: name, zone or number, as the style asks.", LblName)
+            SetControlToolTip(TxtQth, "His QTH, reference or second exchange field.", LblQth)
             SetControlToolTip(TxtComment, "Notes.", LblComment)
             ' log
             SetControlToolTip(ChkAutoLog,
-                "QSO experience without a keyboard - use your paddle to make QSOs (needs OpenShack Box)")
+                "Log QSOs made with the paddle alone, no keyboard (needs OpenShack Box).")
             SetControlToolTip(TxtKeyboardSend, "FREE TX: type, Enter sends. Ctrl+K in/out. Esc aborts.",
                 LblKeyboard)
             SetControlToolTip(BtnKeyboardSend, "Send the line.")
@@ -111,7 +116,7 @@ Namespace CW1
             SetControlToolTip(DgvLog, "Log. Double-click a cell to fix it. Ctrl+Enter logs without sending.")
             SetControlToolTip(SplitterLog, "Drag to resize the log.")
             ' SHOW: the transcript visibility row
-            SetControlToolTip(RtbConversation, "Transcript. SHOW picks RX, TX.")
+            SetControlToolTip(RtbConversation, "Transcript. SHOW picks RX, TX, NOTES.")
             _toolTip.SetToolTip(LblShow, "What the transcript shows.")
             SetControlToolTip(ChkEye, "Show RX text. Off in Competition.")
             SetControlToolTip(ChkTx, "Show your TX text. Off in Competition.")
