@@ -129,6 +129,7 @@ Partial Public Class ClassContestArenaEngine
             .Activity = cfg.Activity, .MaxVoices = cfg.MaxVoices,
             .LidsEnabled = cfg.LidsEnabled, .LidsHeavy = cfg.LidsHeavy, .QsbEnabled = cfg.QsbEnabled, .QsbHeavy = cfg.QsbHeavy,
             .FlutterEnabled = cfg.FlutterEnabled, .FlutterHeavy = cfg.FlutterHeavy, .QrmEnabled = cfg.QrmEnabled, .QrmHeavy = cfg.QrmHeavy,
+            .WeakPile = cfg.NoiseEnabled AndAlso cfg.NoiseHeavy,
             .Band = _band, .Vfo = _vfo, .Policy = StationPolicy,
             .DxSideSplit = cfg.Contest IsNot Nothing AndAlso cfg.Contest.SplitDxSide,
             .SplitPileSize = SplitPileSizeFor(cfg.Activity, cfg.BandPlanEntry),

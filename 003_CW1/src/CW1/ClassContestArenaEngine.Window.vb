@@ -50,29 +50,34 @@ Partial Public Class ClassContestArenaEngine
         If _cfg Is Nothing Then Return
         _cfg.QrmEnabled = enabled : _cfg.QrmHeavy = heavy
         RestartNoise()
+        ApplyLevelsToPile()
     End Sub
 
     Public Sub SetQsb(enabled As Boolean, heavy As Boolean)
         If _cfg Is Nothing Then Return
         _cfg.QsbEnabled = enabled : _cfg.QsbHeavy = heavy
         RestartNoise()
+        ApplyLevelsToPile()
     End Sub
 
     Public Sub SetFlutter(enabled As Boolean, heavy As Boolean)
         If _cfg Is Nothing Then Return
         _cfg.FlutterEnabled = enabled : _cfg.FlutterHeavy = heavy
         RestartNoise()
+        ApplyLevelsToPile()
     End Sub
 
     Public Sub SetLids(enabled As Boolean, heavy As Boolean)
         If _cfg Is Nothing Then Return
         _cfg.LidsEnabled = enabled : _cfg.LidsHeavy = heavy
+        ApplyLevelsToPile()
     End Sub
 
     Public Sub SetNoiseFloor(enabled As Boolean, heavy As Boolean)
         If _cfg Is Nothing Then Return
         _cfg.NoiseEnabled = enabled : _cfg.NoiseHeavy = heavy
         RestartNoise()
+        ApplyLevelsToPile()
     End Sub
 
     ''' <summary>How busy the band is (1 to 9): read live by the callers' pacing.</summary>

@@ -1,6 +1,13 @@
 Namespace CW1
 Partial Friend Class ClassContestCallerPool
 
+    ''' <summary>The pool's live rules: the engine changes them in place while the session runs.</summary>
+    Friend ReadOnly Property Config As ContestPoolConfig
+        Get
+            Return _cfg
+        End Get
+    End Property
+
     ''' <summary>A station heard calling in the pile: a caller of the pool's own making under the
     ''' heard call, waiting, that calls on for at most <paramref name="patience"/> overs. Its heard
     ''' words tell whether it gave a member number (an FOC member in the Marathon).</summary>
