@@ -34,4 +34,27 @@ Partial Public Class ArenaRegressionTests
         End Try
     End Sub
 
+    ''' <summary>The user's over carries his exchange where the contest wants it: a power behind the
+    ''' report (K there is the power, after a call the prosign), a state or a DOK also keyed together
+    ''' with the report, never a call; the CWT code as the last word. A DX station's power goes
+    ''' out cut like any number.</summary>
+    <Fact>
+    Public Sub ContestOverWordsCarryTheExchange()
+        Dim arrlDx = ClassContestDefinition.Builtin("arrldx")
+        Dim dxSide As New ContestArenaSessionConfig With {.Contest = arrlDx, .MyCall = "DL5XYZ", .MyPower = "1000"}
+        Assert.True({"5NNKW", "K1ZZ 5NN K TU", "NR 1K", "K"}.All(AddressOf dxSide.OverCarriesExchangeWord))
+        Assert.False({"K1ZZ K", "5NN", "R"}.Any(AddressOf dxSide.OverCarriesExchangeWord))
+        Dim wveSide As New ContestArenaSessionConfig With {.Contest = arrlDx, .MyCall = "K1ZZ", .MyState = ""}
+        Assert.True({"TU 5NN DE", "5NNON", "NR OK"}.All(AddressOf wveSide.OverCarriesExchangeWord))
+        Assert.False({"DL1AA DE K1ZZ", "5NN XX"}.Any(AddressOf wveSide.OverCarriesExchangeWord))
+        Dim wag As New ContestArenaSessionConfig With {.Contest = ClassContestDefinition.Builtin("wag"), .MyCall = "DL5XYZ", .MyDok = ""}
+        Assert.True({"5NNB36", "NR Z50"}.All(AddressOf wag.OverCarriesExchangeWord))
+        Assert.False({"5NN DK1AB", "5NN 5NN", "QSL"}.Any(AddressOf wag.OverCarriesExchangeWord))
+        Dim cwt As New ContestArenaSessionConfig With {.Contest = ClassContestDefinition.Builtin("cwt"), .MyCall = "DL5XYZ", .MyNumber = "1"}
+        Assert.True({"FRANK G BK", "DL"}.All(AddressOf cwt.OverCarriesExchangeWord))
+        Assert.False({"FRANK VE", "TU DL5XYZ"}.Any(AddressOf cwt.OverCarriesExchangeWord))
+        Assert.Equal("5NN 1TT", ClassQsoContentGenerator.ContestExchangeText(
+            New QsoPersona With {.Callsign = "DL1AA", .ArrlDxText = "100", .CutNumberStyle = 1, .SendsEnnRst = False}, arrlDx, True))
+    End Sub
+
 End Class

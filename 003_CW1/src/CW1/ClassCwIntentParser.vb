@@ -240,12 +240,35 @@ Public Module ClassCwIntentParser
         Return False
     End Function
 
-    ''' <summary>Whether a word of the over is a code that the test accepts (state, oblast, DOK);
-    ''' with allowDigits False a code holds letters only.</summary>
-    Public Function CarriesExchangeCode(phrase As String, isCode As Func(Of String, Boolean), allowDigits As Boolean) As Boolean
+    ''' <summary>The words of an over that may carry its exchange, each with whether it stands right
+    ''' behind the report or the question for it (NR, R): a report keyed together with a code
+    ''' ("5NNKW", "ENNK") gives the code behind it; the reports themselves are left out.</summary>
+    Private Function ExchangeWords(phrase As String) As List(Of (Word As String, Behind As Boolean))
+        Dim result As New List(Of (Word As String, Behind As Boolean))
         Dim rst As String = ""
+        Dim behind = False
         For Each w In Words(phrase)
-            If TryReadRst(w, rst) OrElse IsCommonCwWord(w) Then Continue For
+            If TryReadRst(w, rst) Then
+                behind = True
+            ElseIf w.Length > 3 AndAlso TryReadRst(w.Substring(0, 3), rst) AndAlso ClassCwMorseCode.ExtractCallsignBody(w) <> w Then
+                result.Add((w.Substring(3), True))
+                behind = False
+            Else
+                result.Add((w, behind))
+                behind = w = "NR" OrElse w = "R"
+            End If
+        Next
+        Return result
+    End Function
+
+    ''' <summary>Whether a word of the over is a code that the test accepts (state, oblast, DOK):
+    ''' never a call, and a CW word (DE, OK, ON) only right behind the report or NR; with
+    ''' allowDigits False a code holds letters only.</summary>
+    Public Function CarriesExchangeCode(phrase As String, isCode As Func(Of String, Boolean), allowDigits As Boolean) As Boolean
+        For Each x In ExchangeWords(phrase)
+            Dim w = x.Word
+            If ClassCwMorseCode.ExtractCallsignBody(w) IsNot Nothing Then Continue For
+            If IsCommonCwWord(w) AndAlso Not x.Behind Then Continue For
             If Not allowDigits AndAlso w.Any(AddressOf Char.IsDigit) Then Continue For
             If isCode(w) Then Return True
         Next
@@ -253,16 +276,26 @@ Public Module ClassCwIntentParser
     End Function
 
     ''' <summary>Whether the over carries a power: a number (cut or not) after the report, KW or
-    ''' watts such as 100W.</summary>
+    ''' watts such as 100W, 1K, and K where it is no over prosign: behind the report or NR, or
+    ''' alone as the answer to NR?.</summary>
     Public Function CarriesPowerWord(phrase As String) As Boolean
-        Return Words(phrase).Any(Function(w) w = "KW" OrElse Regex.IsMatch(w, "^[0-9TONA]+K?W$")) OrElse
+        Dim candidates = ExchangeWords(phrase)
+        Return candidates.Any(Function(x) x.Word = "KW" OrElse Regex.IsMatch(x.Word, "^[0-9TONA]+K?W$") OrElse
+                                          Regex.IsMatch(x.Word, "^[0-9][0-9TONA]*K$") OrElse
+                                          (x.Word = "K" AndAlso (x.Behind OrElse Words(phrase).Length = 1))) OrElse
                CarriesNumericExchange(phrase)
     End Function
 
-    ''' <summary>Whether a word after the first (the name) fills the slot with a code the test
-    ''' accepts.</summary>
+    ''' <summary>Whether the over's last word, closing words (TU, BK, 73) aside, fills the slot with
+    ''' a code the test accepts (never a call).</summary>
     Public Function CarriesSlotCode(phrase As String, isCode As Func(Of String, Boolean)) As Boolean
-        Return Words(phrase).Skip(1).Any(Function(w) Not IsCommonCwWord(w) AndAlso isCode(w))
+        Dim ws = Words(phrase).ToList()
+        While ws.Count > 0 AndAlso {"TU", "BK", "73", "TNX", "TKS"}.Contains(ws(ws.Count - 1))
+            ws.RemoveAt(ws.Count - 1)
+        End While
+        If ws.Count = 0 Then Return False
+        Dim last = ws(ws.Count - 1)
+        Return ClassCwMorseCode.ExtractCallsignBody(last) Is Nothing AndAlso isCode(last)
     End Function
 
 End Module

@@ -401,7 +401,9 @@ Public Class ClassQsoContentGenerator
             Case ContestExchangeKind.Rdxc
                 parts.Add(If(p.RdxcOblast.Length > 0, p.RdxcOblast, SerialText(p)))
             Case ContestExchangeKind.ArrlDx
-                parts.Add(If(p.ArrlDxText.Length > 0, p.ArrlDxText, "100"))
+                ' A power in digits goes out cut like any number (100 as 1TT); KW, K and states stay.
+                Dim sent = If(p.ArrlDxText.Length > 0, p.ArrlDxText, "100")
+                parts.Add(If(p.PrefersCutNumbers AndAlso sent.All(AddressOf Char.IsDigit), CutDigits(sent, p.CutNumberStyle), sent))
             Case ContestExchangeKind.VhfLocator
                 parts.Add(SerialText(p))
                 parts.Add(p.Locator)
