@@ -7,6 +7,11 @@ Partial Public Class ArenaRegressionTests
     End Sub
 
     <Fact>
+    Public Sub Piece24()
+        RunPiece("24")
+    End Sub
+
+    <Fact>
     Public Sub Piece25()
         RunPiece("25")
     End Sub
