@@ -43,6 +43,7 @@ Partial Public Class ClassContestArenaEngine
         SyncLock _sessionLog
             _sessionLog.Clear()
             _pendingNil.Clear()
+            _loggedCallers.Clear() : _autoLoggedCaller = Nothing
         End SyncLock
         SyncLock _ownTxQueue
             _ownTxQueue.Clear()
@@ -129,6 +130,7 @@ Partial Public Class ClassContestArenaEngine
             .Activity = cfg.Activity, .MaxVoices = cfg.MaxVoices,
             .LidsEnabled = cfg.LidsEnabled, .LidsHeavy = cfg.LidsHeavy, .QsbEnabled = cfg.QsbEnabled, .QsbHeavy = cfg.QsbHeavy,
             .FlutterEnabled = cfg.FlutterEnabled, .FlutterHeavy = cfg.FlutterHeavy, .QrmEnabled = cfg.QrmEnabled, .QrmHeavy = cfg.QrmHeavy,
+            .WeakPile = cfg.NoiseEnabled AndAlso cfg.NoiseHeavy,
             .Band = _band, .Vfo = _vfo, .Policy = StationPolicy,
             .DxSideSplit = cfg.Contest IsNot Nothing AndAlso cfg.Contest.SplitDxSide,
             .SplitPileSize = SplitPileSizeFor(cfg.Activity, cfg.BandPlanEntry),
@@ -287,8 +289,8 @@ Partial Public Class ClassContestArenaEngine
 
 #Region "Band follow"
 
-    ''' <summary>One step of the sun: the band's noise, QRM and fill follow the conditions.</summary>
-    Private Sub FollowSunOnce(cfg As ContestArenaSessionConfig)
+    ''' <summary>One step of the sun: the band's noise, QRM and stations follow the conditions.</summary>
+    Friend Sub FollowSunOnce(cfg As ContestArenaSessionConfig)
         Dim c = _conditions
         Dim band = _band
         If c Is Nothing OrElse band Is Nothing Then Return
@@ -297,6 +299,7 @@ Partial Public Class ClassContestArenaEngine
         _bandAudio.SetBandNoise(CSng(ClassArenaPropagation.BedGainFor(stats.NoiseS)),
                                 CSng(ClassArenaPropagation.QrnScale(band.Segment, c.Clock.UtcNow, c.UserLat, c.UserLon)),
                                 CSng(ClassArenaPropagation.QrmLevelFor(stats.Level)))
+        FollowBandStations(cfg, c, band)
     End Sub
 
     ''' <summary>A station's signal follows its propagation path to the user.</summary>
@@ -474,6 +477,11 @@ Partial Public Class ClassContestArenaEngine
 
     ''' <summary>Marks what the over delivered: the exchange (for the log's check) and the TU.</summary>
     Private Sub NoteDeliveredExchange(action As QsoUserActionKind, tuBeforeCq As Boolean, exchangeSent As Boolean, sentCall As String)
+        ' After a log, a fill or TU sent before any new call still belongs to the logged QSO.
+        Dim closesLogged = _deliveredLoggedCall.Length > 0 AndAlso _deliveredCall.Length = 0 AndAlso
+                           _lastSentHisCall.Length = 0 AndAlso String.IsNullOrWhiteSpace(sentCall)
+        If Not String.IsNullOrWhiteSpace(sentCall) OrElse action = QsoUserActionKind.Cq Then _deliveredLoggedCall = ""
+        If closesLogged Then Return
         If exchangeSent Then _exchangeDelivered = True
         If tuBeforeCq OrElse action = QsoUserActionKind.Tu Then _tuDelivered = True
     End Sub
@@ -549,7 +557,7 @@ Partial Public Class ClassContestArenaEngine
     Private Sub OpenSearchPounceAttempt()
         _spUserMark = DateTime.UtcNow
         ' A new attempt: the exchange, TU and serial of the QSO before it no longer count.
-        _ExchSent = False : _TuSent = False : _exchangeDelivered = False : _loggedQsoSerialOnAir = 0
+        _ExchSent = False : _TuSent = False : _exchangeDelivered = False : _loggedQsoSerialOnAir = 0 : _deliveredLoggedCall = ""
     End Sub
 
     ''' <summary>The ESM meaning of F-key index; in S&amp;P, F1 is QRL?.</summary>

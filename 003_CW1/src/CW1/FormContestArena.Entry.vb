@@ -4,7 +4,7 @@ Partial Class FormContestArena
 #Region "Entry line"
 
     ''' <summary>The entry fields the selected style shows, in Tab order.</summary>
-    Private Function EntryRing() As List(Of TextBox)
+    Private Function EntryFieldRing() As List(Of TextBox)
         Dim style = SelectedStyle()
         Dim ring As New List(Of TextBox) From {TxtCall}
         If style Is Nothing Then Return ring
@@ -17,7 +17,7 @@ Partial Class FormContestArena
 
     ''' <summary>Tab's neighbour of a field in the style's ring; Shift+Tab goes the other way.</summary>
     Friend Function GetNextEntryField(field As TextBox, backwards As Boolean) As TextBox
-        Dim ring = EntryRing()
+        Dim ring = EntryFieldRing()
         Dim i = ring.IndexOf(field)
         If i < 0 Then Return TxtCall
         Return ring((i + If(backwards, ring.Count - 1, 1)) Mod ring.Count)
@@ -56,11 +56,12 @@ Partial Class FormContestArena
             .Qth = TxtQth.Text.Trim().ToUpperInvariant(),
             .Comment = TxtComment.Text.Trim(),
             .SerialSent = ActiveEngine.NextSerial,
-            .CursorInExchange = ActiveControl IsNot TxtCall AndAlso ActiveControl IsNot Nothing AndAlso EntryRing().Contains(TryCast(ActiveControl, TextBox))}
+            .CursorInExchange = ActiveControl IsNot TxtCall AndAlso ActiveControl IsNot Nothing AndAlso EntryFieldRing().Contains(TryCast(ActiveControl, TextBox))}
     End Function
 
     ''' <summary>Clears the entry line; with focus the cursor goes back to CALL.</summary>
     Private Sub WipeFields(keepReport As Boolean, focusCall As Boolean)
+        CancelEsmFocus()
         _applyingAutoFields = True
         Try
             TxtCall.Clear() : TxtName.Clear() : TxtQth.Clear() : TxtComment.Clear() : TxtRstR.Clear()
@@ -118,12 +119,21 @@ Partial Class FormContestArena
     ''' <summary>After ESM sends the call: the cursor into the exchange field, once the call went out.</summary>
     Private Function PrepareEsmFocus(engine As ClassContestArenaEngine) As Action
         Dim target = GetEsmCursorTargetBox()
+        Dim gen = _esmFocusGen
         Return Sub() PostToUi(Sub()
-                                  If engine IsNot ActiveEngine OrElse target.IsDisposed Then Return
+                                  If engine IsNot ActiveEngine OrElse target.IsDisposed OrElse gen <> _esmFocusGen Then Return
                                   target.Focus()
                                   target.SelectAll()
                               End Sub)
     End Function
+
+    ' Counts the ESM focus moves called off: one prepared before a change no longer moves the cursor.
+    Private _esmFocusGen As Integer
+
+    ''' <summary>A pending ESM cursor move is called off: the operator left CALL, or the fields were wiped.</summary>
+    Private Sub CancelEsmFocus()
+        _esmFocusGen += 1
+    End Sub
 
     Private Sub UpdateDupeTint()
         Dim callsign = TxtCall.Text.Trim()
@@ -193,7 +203,7 @@ Partial Class FormContestArena
 
     Private Sub EntryField_Leave(sender As Object, e As EventArgs) Handles TxtCall.Leave, TxtRstS.Leave, TxtRstR.Leave,
             TxtName.Leave, TxtQth.Leave, TxtComment.Leave
-        If sender Is TxtCall Then PrefillFromDatabases()
+        If sender Is TxtCall Then PrefillFromDatabases() : CancelEsmFocus()
     End Sub
 
     ''' <summary>The wheel over an entry field tunes the VFO, as over the dial.</summary>
@@ -327,7 +337,7 @@ Partial Class FormContestArena
         End If
         If HandleKeyFromWaterfall(keyData) Then Return True
         Dim field = TryCast(ActiveControl, TextBox)
-        Dim inEntry = field IsNot Nothing AndAlso EntryRing().Contains(field)
+        Dim inEntry = field IsNot Nothing AndAlso EntryFieldRing().Contains(field)
         If inEntry Then
             Select Case keyData
                 Case Keys.Enter
