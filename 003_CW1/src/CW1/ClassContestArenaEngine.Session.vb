@@ -134,6 +134,7 @@ Partial Public Class ClassContestArenaEngine
             .DxSideSplit = cfg.Contest IsNot Nothing AndAlso cfg.Contest.SplitDxSide,
             .SplitPileSize = SplitPileSizeFor(cfg.Activity, cfg.BandPlanEntry),
             .IsWorked = Function(c) IsWorkedOnBand(c), .QsoNotConfirmed = AddressOf MarkNotInPartnerLog,
+            .QsoConfirmed = Sub(c) If AutoLogEnabled Then AutoLogCompletedQso(),
             .PartnerVoice = If(PartnerVoiceViaRouter OrElse (cfg.IsQsoStyle AndAlso _router.Sink = QsoAudioSink.Box),
                                Function(c As ClassContestCaller, text As String) _router.PlayPartnerAsync(text, c.Persona), Nothing),
             .CreateBystander = Function() CreateCallerPersona()}
@@ -487,10 +488,13 @@ Partial Public Class ClassContestArenaEngine
     ''' <summary>The call a paddle over carries, for the auto-log.</summary>
     Private Sub AutoLogCaptureCall(action As QsoUserActionKind, sentCall As String, signOffCall As String)
         Dim c = If(String.IsNullOrWhiteSpace(signOffCall), sentCall, signOffCall)
-        If action = QsoUserActionKind.HisCallOnly OrElse action = QsoUserActionKind.HisCallAndExchange OrElse
-           action = QsoUserActionKind.Tu Then SetAutoCall(If(c, "").Trim().ToUpperInvariant(), action.ToString())
-        ' A call keyed after the one in the CALL box replaces it.
-        If _autoCall.Length > 0 Then AutoLogEntryCall = ""
+        ' A TU without a call closes the call keyed before it.
+        If (action = QsoUserActionKind.HisCallOnly OrElse action = QsoUserActionKind.HisCallAndExchange OrElse
+            action = QsoUserActionKind.Tu) AndAlso Not String.IsNullOrWhiteSpace(c) Then
+            SetAutoCall(c.Trim().ToUpperInvariant(), action.ToString())
+            ' A call keyed after the one in the CALL box replaces it.
+            AutoLogEntryCall = ""
+        End If
     End Sub
 
     ''' <summary>After a paddle over: a TU over logs the auto-call's QSO, as does a CQ whose TU closed
