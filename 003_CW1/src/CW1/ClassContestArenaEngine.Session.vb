@@ -130,6 +130,7 @@ Partial Public Class ClassContestArenaEngine
             .Activity = cfg.Activity, .MaxVoices = cfg.MaxVoices,
             .LidsEnabled = cfg.LidsEnabled, .LidsHeavy = cfg.LidsHeavy, .QsbEnabled = cfg.QsbEnabled, .QsbHeavy = cfg.QsbHeavy,
             .FlutterEnabled = cfg.FlutterEnabled, .FlutterHeavy = cfg.FlutterHeavy, .QrmEnabled = cfg.QrmEnabled, .QrmHeavy = cfg.QrmHeavy,
+            .WeakPile = cfg.NoiseEnabled AndAlso cfg.NoiseHeavy,
             .Band = _band, .Vfo = _vfo, .Policy = StationPolicy,
             .DxSideSplit = cfg.Contest IsNot Nothing AndAlso cfg.Contest.SplitDxSide,
             .SplitPileSize = SplitPileSizeFor(cfg.Activity, cfg.BandPlanEntry),
@@ -289,8 +290,8 @@ Partial Public Class ClassContestArenaEngine
 
 #Region "Band follow"
 
-    ''' <summary>One step of the sun: the band's noise, QRM and fill follow the conditions.</summary>
-    Private Sub FollowSunOnce(cfg As ContestArenaSessionConfig)
+    ''' <summary>One step of the sun: the band's noise, QRM and stations follow the conditions.</summary>
+    Friend Sub FollowSunOnce(cfg As ContestArenaSessionConfig)
         Dim c = _conditions
         Dim band = _band
         If c Is Nothing OrElse band Is Nothing Then Return
@@ -299,6 +300,7 @@ Partial Public Class ClassContestArenaEngine
         _bandAudio.SetBandNoise(CSng(ClassArenaPropagation.BedGainFor(stats.NoiseS)),
                                 CSng(ClassArenaPropagation.QrnScale(band.Segment, c.Clock.UtcNow, c.UserLat, c.UserLon)),
                                 CSng(ClassArenaPropagation.QrmLevelFor(stats.Level)))
+        FollowBandStations(cfg, c, band)
     End Sub
 
     ''' <summary>A station's signal follows its propagation path to the user.</summary>
@@ -562,10 +564,10 @@ Partial Public Class ClassContestArenaEngine
         _ExchSent = False : _TuSent = False : _exchangeDelivered = False : _loggedQsoSerialOnAir = 0 : _deliveredLoggedCall = ""
     End Sub
 
-    ''' <summary>The ESM meaning of F-key index.</summary>
-    Private Shared Function SemanticForKey(index As Integer) As QsoUserActionKind
+    ''' <summary>The ESM meaning of F-key index; in S&amp;P, F1 is QRL?.</summary>
+    Private Function SemanticForKey(index As Integer) As QsoUserActionKind
         Select Case index
-            Case 0 : Return QsoUserActionKind.Cq
+            Case 0 : Return If(EffectiveRunMode, QsoUserActionKind.Cq, QsoUserActionKind.Qrl)
             Case 1 : Return QsoUserActionKind.ExchangeOnly
             Case 2 : Return QsoUserActionKind.Tu
             Case 3 : Return QsoUserActionKind.MyCall

@@ -217,6 +217,11 @@ Public Class ClassQsoContentGenerator
                             _callsigns.Add(prefix & digit & suffix)
                         Next
                     Next
+                    ' One station from every DXCC entity, so the band hears the whole world.
+                    For Each prefix In ClassCtyDat.Instance.MainPrefixes.Where(Function(x) x.All(AddressOf Char.IsLetterOrDigit)).OrderBy(Function(x) x, StringComparer.Ordinal)
+                        Dim digit = If(Char.IsDigit(prefix(prefix.Length - 1)), "", seeded.Next(10).ToString(CultureInfo.InvariantCulture))
+                        _callsigns.Add(prefix & digit & New String(Enumerable.Range(0, 2 + seeded.Next(2)).Select(Function(n) ChrW(65 + seeded.Next(26))).ToArray()))
+                    Next
                 End If
                 Return _callsigns
             End SyncLock
@@ -401,7 +406,9 @@ Public Class ClassQsoContentGenerator
             Case ContestExchangeKind.Rdxc
                 parts.Add(If(p.RdxcOblast.Length > 0, p.RdxcOblast, SerialText(p)))
             Case ContestExchangeKind.ArrlDx
-                parts.Add(If(p.ArrlDxText.Length > 0, p.ArrlDxText, "100"))
+                ' A power in digits goes out cut like any number (100 as 1TT); KW, K and states stay.
+                Dim sent = If(p.ArrlDxText.Length > 0, p.ArrlDxText, "100")
+                parts.Add(If(p.PrefersCutNumbers AndAlso sent.All(AddressOf Char.IsDigit), CutDigits(sent, p.CutNumberStyle), sent))
             Case ContestExchangeKind.VhfLocator
                 parts.Add(SerialText(p))
                 parts.Add(p.Locator)
