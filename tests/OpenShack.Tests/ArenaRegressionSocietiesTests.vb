@@ -57,4 +57,32 @@ Partial Public Class ArenaRegressionTests
             New QsoPersona With {.Callsign = "DL1AA", .ArrlDxText = "100", .CutNumberStyle = 1, .SendsEnnRst = False}, arrlDx, True))
     End Sub
 
+
+    ''' <summary>The contests that mix their field draw their callers so: in the WAG a user outside
+    ''' Germany hears German stations only, each with its DOK (or NM); in the RSGB 80m CC a user
+    ''' outside the UK hears UK and Crown Dependency stations only; the MWC's callers are European.</summary>
+    <Fact>
+    Public Sub ContestCallersFollowTheContestsMix()
+        For Each setup In {("wag", "G4ABC"), ("rsgb80cc", "DL2CC"), ("mwc", "DL2CC")}
+            Dim contest = ClassContestDefinition.Builtin(setup.Item1)
+            Dim engine As New ClassContestArenaEngine()
+            engine.StartSession(New ContestArenaSessionConfig With {
+                .Contest = contest, .Style = QsoStyleDefinition.FromContest(contest), .MyCall = setup.Item2,
+                .Mode = ContestArenaMode.SingleCalls, .HeadlessAudio = True, .NoiseEnabled = False, .DurationMinutes = 0})
+            Try
+                Dim callers = Enumerable.Range(0, 200).Select(Function(i) engine.NextPersona()).ToList()
+                Select Case setup.Item1
+                    Case "wag"
+                        Assert.All(callers, Sub(p) Assert.True(ClassDarcDokService.IsGermanCall(p.Callsign) AndAlso p.Dok.Length > 0, p.Callsign))
+                    Case "rsgb80cc"
+                        Assert.All(callers, Sub(p) Assert.True(ClassContestArenaEngine.IsUkCdCall(p.Callsign), p.Callsign))
+                    Case Else
+                        Assert.All(callers, Sub(p) Assert.Equal("EU", ClassCtyDat.Instance.Resolve(p.Callsign).Continent))
+                End Select
+            Finally
+                engine.StopSession()
+            End Try
+        Next
+    End Sub
+
 End Class

@@ -55,6 +55,7 @@ Partial Public Class ClassContestArenaEngine
         _arrlUserIsWve = cfg.ArrlDxUserIsWve
         _rdxcUserIsRussian = cfg.RdxcUserIsRussian
         _dokUserIsGerman = cfg.DokUserIsGerman
+        _ukUserIsUk = IsUkCdCall(cfg.MyCall)
         _myCallDelivered = False
         _tuDelivered = False
         _router.OwnWpm = cfg.Wpm
@@ -167,6 +168,8 @@ Partial Public Class ClassContestArenaEngine
     Private Function CreateConcurrentMemberPersona(isUk As Boolean, meters As Integer) As QsoPersona
         Dim cfg = _cfg
         If cfg Is Nothing Then Return Nothing
+        Dim mixed = ContestMixPersona(cfg)
+        If mixed IsNot Nothing Then Return mixed
         Dim level = If(cfg.Level, QsoLevelPreset.BuiltInLevels()(0))
         ' A VHF locator contest draws its callers from the published pool, within 1000 km.
         Dim vhf As ClassVhfLocatorService.VhfStation = Nothing
