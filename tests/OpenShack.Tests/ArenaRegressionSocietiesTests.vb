@@ -85,16 +85,4 @@ Partial Public Class ArenaRegressionTests
         Next
     End Sub
 
-    ''' <summary>The DOK list reads Debian's layout too: '#' comments and call,DOK lines with no
-    ''' "!!Order!!" header.</summary>
-    <Fact>
-    Public Sub DokListReadsTheHeaderlessLayout()
-        Dim text = "# DOK database file for DARC contests" & vbLf &
-                   String.Join(vbLf, Enumerable.Range(1, 1000).Select(Function(i) $"DL{i}AA,P{i Mod 100:00}")) & vbLf & "DA0C,F69" & vbLf
-        Dim list = ClassDarcDokService.Parse(text)
-        Assert.True(list.IsValid)
-        Assert.Equal(1001, list.Stations.Count)
-        Assert.Contains(list.Stations, Function(s) s.Callsign = "DA0C" AndAlso s.Dok = "F69")
-    End Sub
-
 End Class

@@ -201,10 +201,8 @@ Public NotInheritable Class ClassDarcDokService
             Return result
         End If
 
-        ' Without a "!!Order!!" header the call comes first and the DOK second, as in the DOK list of
-        ' Debian's hamradio-files.
-        Dim callIndex As Integer = 0
-        Dim dokIndex As Integer = 1
+        Dim callIndex As Integer = -1
+        Dim dokIndex As Integer = -1
         Dim seen As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
         For Each rawLine As String In text.Split(ChrW(10))
@@ -220,7 +218,7 @@ Public NotInheritable Class ClassDarcDokService
                 Continue For
             End If
 
-            ' Lines too short for either column are skipped.
+            ' Data lines before the header, or lines too short for either column, are skipped.
             If callIndex < 0 OrElse dokIndex < 0 OrElse f.Length <= Math.Max(callIndex, dokIndex) Then Continue For
 
             Dim call2 As String = f(callIndex).ToUpperInvariant()
