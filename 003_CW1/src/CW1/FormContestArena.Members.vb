@@ -156,8 +156,11 @@ Partial Class FormContestArena
         Return keySet
     End Function
 
+    ''' <summary>BOX AUDIO (a QSO on the Box sidetone) needs a QSO style with the BAND switches off
+    ''' and STATIONS 1: the sidetone carries one clean voice.</summary>
     Private Function CanUseBoxAudio() As Boolean
-        Return SelectedStyleIsQso() AndAlso _decodingForm IsNot Nothing AndAlso Not _decodingForm.IsDisposed AndAlso _decodingForm.IsHardwareConnected
+        Return SelectedStyleIsQso() AndAlso Not (ChkQrn.Checked OrElse ChkQrm.Checked OrElse ChkQsb.Checked OrElse ChkFlutter.Checked) AndAlso
+               NudVoices.Value <= 1
     End Function
 
     ''' <summary>Pitch as the spinner takes it: within its range, in its 10 Hz steps.</summary>
@@ -229,6 +232,7 @@ Partial Class FormContestArena
         LblStatus.Text = text
         LedEsm.IsLit = _esmEnabled
         UpdateBoxLed()
+        SyncRxControls()
     End Sub
 
     ''' <summary>The idle transcript shows how to start the selected style; a run's own lines are
@@ -364,6 +368,7 @@ Partial Class FormContestArena
             _settings.ClusterOpen = ChkCluster.Checked
         End If
         If PanelLog.Height > 0 Then _settings.LogbookHeight = PanelLog.Height
+        SaveCompanionGeometry()
         ClassContestArenaSettingsStore.Save(_settings)
     End Sub
 
@@ -419,9 +424,13 @@ Partial Class FormContestArena
     ''' sent serial shows in serial contests.</summary>
     Private Sub SetupLogGrid()
         If DgvLog.Columns.Count = 0 Then
-            For Each col In {("ColTime", "UTC"), ("ColFreq", "FREQ"), ("ColCall", "CALL"), ("ColRstS", "SENT"), ("ColSntNr", "NR"),
+            For Each col In {("ColTime", "UTC"), ("ColFreq", "FREQ"), ("ColCall", "CALL"), ("ColSnt", "SENT"), ("ColSntNr", "NR"),
                              ("ColRstR", "RCVD"), ("ColName", "NAME"), ("ColQth", "QTH"), ("ColComment", "NOTE"), ("ColResult", "CHECK")}
                 DgvLog.Columns.Add(col.Item1, col.Item2)
+            Next
+            ' The log keeps the order it was worked in: no column sorts it.
+            For Each column As DataGridViewColumn In DgvLog.Columns
+                column.SortMode = DataGridViewColumnSortMode.NotSortable
             Next
         End If
         DgvLog.ReadOnly = False
@@ -435,6 +444,25 @@ Partial Class FormContestArena
         Dim contest = SelectedContest()
         DgvLog.Columns("ColSntNr").Visible = contest IsNot Nothing AndAlso contest.SentExchangeHasSerial(False, False)
         DgvLog.Columns("ColFreq").Visible = VfoSelected()
+    End Sub
+
+    ''' <summary>The log may be edited in practice; a Competition's log stands as it was worked.</summary>
+    Private Function LogEditAllowed() As Boolean
+        Return If(_logOwner, _engine).SessionMode <> ContestArenaMode.Competition
+    End Function
+
+    Private Sub DgvLog_CellBeginEdit(sender As Object, e As DataGridViewCellCancelEventArgs) Handles DgvLog.CellBeginEdit
+        If Not LogEditAllowed() Then e.Cancel = True
+    End Sub
+
+    ''' <summary>An edited cell goes to the log: the QSO is graded again and its row repainted.</summary>
+    Private Sub DgvLog_CellEndEdit(sender As Object, e As DataGridViewCellEventArgs) Handles DgvLog.CellEndEdit
+        Dim row = DgvLog.Rows(e.RowIndex)
+        Dim cell = Function(name As String) CStr(If(row.Cells(name).Value, ""))
+        Dim edited = If(_logOwner, _engine).EditLoggedQso(e.RowIndex, New QsoEntryFieldsSnapshot With {
+            .Callsign = cell("ColCall"), .RstSent = cell("ColSnt"), .RstRcvd = cell("ColRstR"),
+            .OpName = cell("ColName"), .Qth = cell("ColQth"), .Comment = cell("ColComment")})
+        If edited IsNot Nothing Then FormatLogRow(row, edited)
     End Sub
 
     Private Sub AddLogRow(entry As QsoLogEntry)
@@ -451,7 +479,7 @@ Partial Class FormContestArena
         row.Cells("ColTime").Value = entry.TimeUtc.ToString("HH:mm")
         row.Cells("ColFreq").Value = If(entry.BandMeters > 0, $"{entry.BandMeters} M", "")
         row.Cells("ColCall").Value = entry.Callsign
-        row.Cells("ColRstS").Value = entry.RstSent
+        row.Cells("ColSnt").Value = entry.RstSent
         row.Cells("ColSntNr").Value = If(entry.SerialSent > 0, entry.SerialSent.ToString("000"), "")
         row.Cells("ColRstR").Value = entry.RstRcvd
         row.Cells("ColName").Value = entry.OpName
