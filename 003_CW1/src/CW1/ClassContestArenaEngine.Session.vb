@@ -135,7 +135,7 @@ Partial Public Class ClassContestArenaEngine
             .DxSideSplit = cfg.Contest IsNot Nothing AndAlso cfg.Contest.SplitDxSide,
             .SplitPileSize = SplitPileSizeFor(cfg.Activity, cfg.BandPlanEntry),
             .IsWorked = Function(c) IsWorkedOnBand(c), .QsoNotConfirmed = AddressOf MarkNotInPartnerLog,
-            .QsoConfirmed = Sub(c) If AutoLogEnabled Then AutoLogCompletedQso(),
+            .QsoCompleted = Sub(c) If AutoLogEnabled Then AutoLogCompletedQso(),
             .PartnerVoice = If(PartnerVoiceViaRouter OrElse (cfg.IsQsoStyle AndAlso _router.Sink = QsoAudioSink.Box),
                                Function(c As ClassContestCaller, text As String) _router.PlayPartnerAsync(text, c.Persona), Nothing),
             .CreateBystander = Function() CreateCallerPersona()}
