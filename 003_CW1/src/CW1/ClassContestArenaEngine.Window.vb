@@ -77,7 +77,8 @@ Partial Public Class ClassContestArenaEngine
         Dim contest = If(_cfg?.Contest, ClassContestDefinition.Dxpedition())
         LogQso(New QsoEntryFieldsSnapshot With {
             .Callsign = callsign, .RstRcvd = station.RstGiven.ToString(),
-            .OpName = contest.ExpectedField1(station), .Qth = contest.ExpectedField2(station)})
+            .OpName = If(IsQsoStyleSession, station.OpName, contest.ExpectedField1(station)),
+            .Qth = If(IsQsoStyleSession, station.QthText, contest.ExpectedField2(station))})
         _autoLoggedCaller = completed
     End Sub
 
