@@ -3,7 +3,7 @@ Namespace CW1
 ''' Holds the callbacks and settings that tie simulated stations to audio, logging and the user; a
 ''' callback may be left unset.
 ''' </summary>
-Public Class ArenaBandContext
+Partial Public Class ArenaBandContext
 
     Public Property PlayStation As Func(Of ClassArenaBandStation, String, Task(Of Boolean))
 

@@ -2,7 +2,7 @@ Namespace CW1
 
     ''' <summary>The shape of the QSO being logged: which exchange fields apply, and the
     ''' sent-exchange template used for the quick message buttons.</summary>
-    Public Class QsoStyleDefinition
+    Partial Public Class QsoStyleDefinition
         Public Property Id As String = ""
         Public Property DisplayName As String = ""
         ''' <summary>Operator's name — false for RST-only kinds (e.g. SOTA).</summary>

@@ -868,6 +868,7 @@ Namespace CW1
 
         ''' <summary>Keys one over of the station.</summary>
         Private Async Function KeyAsync(ctx As ArenaBandContext, text As String, ct As CancellationToken) As Task
+            If Not String.IsNullOrWhiteSpace(text) Then ctx.PostOver?.Invoke(Persona.Callsign, text)
             ' Blank text or no playback leaves LastText, the key spans and the flags untouched.
             If String.IsNullOrWhiteSpace(text) OrElse ctx.PlayStation Is Nothing Then Return
             LastText = text
@@ -1144,10 +1145,10 @@ Namespace CW1
             Dim gen As ClassQsoContentGenerator = ClassQsoContentGenerator.Instance
             Dim rnd As Random = ctx.Rnd
             Dim randomPauseMs As New ValueProvider(Of Integer)(Function() 600 + rnd.Next(900))
-            Dim style As String = ctx.StyleId
+            Dim style As String = StyleIdFor(ctx)
             ' German is used only when both stations' entities are German-speaking.
-            Dim german As Boolean = ClassQsoContentGenerator.IsGermanSpeakingEntity(Persona.DxccPrefix) AndAlso
-                ClassQsoContentGenerator.IsGermanSpeakingEntity(won.Persona.DxccPrefix)
+            Dim german As Boolean = ClassQsoContentGenerator.IsGermanSpeakingEntity(EntityOf(Persona)) AndAlso
+                ClassQsoContentGenerator.IsGermanSpeakingEntity(EntityOf(won.Persona))
             Dim mine As QsoPersona = gen.PersonaSpeaking(Persona, german)
             Dim theirs As QsoPersona = gen.PersonaSpeaking(won.Persona, german)
             ' Names and QTH are exchanged only in the "standard" and "ragchew" styles; "ragchew"
@@ -1184,11 +1185,14 @@ Namespace CW1
                 Await KeyGhostAsync(ctx, won, theirFinal, ct)
             End If
             ctx.GhostQsoMade?.Invoke(Me, won)
-            ctx.Log?.Invoke("··", $"BAND QSO {Persona.Callsign} ↔ {won.Persona.Callsign}{If(german, " (DE)", "")} @ {ClassArenaVfo.Format(FrequencyHz)}")
+            Dim heard As String = $"BAND QSO {Persona.Callsign} ↔ {won.Persona.Callsign}{If(german, " (DE)", "")} @ {ClassArenaVfo.Format(FrequencyHz)}"
+            ctx.Log?.Invoke("··", heard)
+            ctx.PostLog?.Invoke(heard)
         End Function
 
         ''' <summary>Keys one over of a ghost caller.</summary>
         Private Async Function KeyGhostAsync(ctx As ArenaBandContext, ghost As ArenaBandGhost, text As String, ct As CancellationToken) As Task
+            If Not String.IsNullOrWhiteSpace(text) Then ctx.PostOver?.Invoke(ghost.Persona.Callsign, text)
             If String.IsNullOrWhiteSpace(text) OrElse ctx.PlayGhost Is Nothing Then Return
             ghost.KeySpans = ClassArenaBand.MorseKeySpans(text, ghost.Persona.Wpm)
             ghost.OverStartedUtc = DateTime.UtcNow
