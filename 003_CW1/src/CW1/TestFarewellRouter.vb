@@ -10,6 +10,8 @@ Friend Class FarewellRouter
 
     Private ReadOnly _partnerMessages As New List(Of String)
     Private ReadOnly _heldPartner As New List(Of TaskCompletionSource(Of Boolean))
+    ' The creator's thread (the window's), where the engine raises its conversation lines.
+    Private ReadOnly _uiContext As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
 
     Public Sub New()
         CompleteNormally = True
@@ -17,7 +19,8 @@ Friend Class FarewellRouter
 
     Public Property HoldPartner As Boolean
 
-    ''' <summary>Completes when the first partner reply starts.</summary>
+    ''' <summary>Completes when the first partner reply starts, as the creator's thread sees it: after
+    ''' the lines the engine posted to that thread before the reply.</summary>
     Public ReadOnly Property PartnerStarted As New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
 
     ''' <summary>The partner's replies so far, oldest first.</summary>
@@ -39,7 +42,11 @@ Friend Class FarewellRouter
                 _heldPartner.Add(onAir)
             End If
         End SyncLock
-        PartnerStarted.TrySetResult(True)
+        If _uiContext Is Nothing Then
+            PartnerStarted.TrySetResult(True)
+        Else
+            _uiContext.Post(Sub(state) PartnerStarted.TrySetResult(True), Nothing)
+        End If
         Return If(onAir Is Nothing, Task.FromResult(True), onAir.Task)
     End Function
 
