@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports System.Windows.Forms
 Imports CW1
 
-''' <summary>Competition mode's desk: competitors registered, one chosen to run the tests, one scoreboard.</summary>
+''' <summary>Competition mode: its desk (competitors registered, one chosen to run the tests, one scoreboard) and PileUp Training.</summary>
 Public Class CompetitionTests
 
     <Fact>
@@ -37,6 +37,51 @@ Public Class CompetitionTests
                         ClassGeneralSettingsStore.CompetitionModeEnabled = savedMode
                         ClassGeneralSettingsStore.CompetitionCallsign = savedCall
                         ClassGeneralSettingsStore.Save()
+                    End Try
+                End Using
+            End Sub)
+    End Sub
+
+    ''' <summary>PileUp Training: a typed call of a calling station is copied, scores its length and
+    ''' another station joins; a call nobody sends is not; the attempt's score is raised at its end.</summary>
+    <Fact>
+    Public Sub PileUpTrainingCopiesTheCallingStations()
+        Dim savedMode = ClassGeneralSettingsStore.CompetitionModeEnabled
+        SelfTestReport.OnOwnUiThread(
+            Sub()
+                Using home As New FormMain()
+                    Try
+                        ClassGeneralSettingsStore.CompetitionModeEnabled = True
+                        GetType(FormMain).GetMethod("OpenFormPileUpCompetition", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(home, Nothing)
+                        Dim training = CType(GetType(FormMain).GetField("formPileUpCompetition", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(home), FormPileUpCompetition)
+                        Dim member = Function(name As String) GetType(FormPileUpCompetition).GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(training)
+                        Dim callers = CType(member("_callers"), IList)
+                        Dim copied = CType(member("LstCopied"), ListBox)
+                        Dim completed As PileUpAttemptCompletedEventArgs = Nothing
+                        AddHandler training.AttemptCompleted, Sub(sender, e) completed = e
+                        Dim enter = Sub(text As String)
+                                        CType(member("TxtCall"), TextBox).Text = text
+                                        GetType(FormPileUpCompetition).GetMethod("TxtCall_KeyDown", BindingFlags.Instance Or BindingFlags.NonPublic).
+                                            Invoke(training, {Nothing, New KeyEventArgs(Keys.Enter)})
+                                    End Sub
+
+                        CType(member("BtnStartStop"), Button).PerformClick()
+                        Assert.Equal(ClassGeneralSettingsStore.CompPileUpSimultaneous, callers.Count)
+                        Dim calling = CStr(callers(0).GetType().GetField("Callsign").GetValue(callers(0)))
+                        enter(calling)
+                        Assert.Equal(calling.Length, training.Score)
+                        Assert.Equal($"{calling}   +{calling.Length}", CStr(copied.Items(0)))
+                        Assert.Equal(ClassGeneralSettingsStore.CompPileUpSimultaneous, callers.Count)
+                        enter("Q0QQQQ")
+                        Assert.Equal(calling.Length, training.Score)
+                        Assert.Equal("Q0QQQQ   not calling", CStr(copied.Items(0)))
+
+                        CType(member("BtnStartStop"), Button).PerformClick()
+                        Assert.Equal(calling.Length, completed.Score)
+                        Assert.Equal(0, callers.Count)
+                        training.Close()
+                    Finally
+                        ClassGeneralSettingsStore.CompetitionModeEnabled = savedMode
                     End Try
                 End Using
             End Sub)

@@ -1,6 +1,6 @@
 Imports CW1
 
-''' <summary>The Audio Decoder and the TX Decoder: turning keyed timings into text.</summary>
+''' <summary>The Audio Decoder and the TX Decoder: turning keyed timings into text; the CW Lab Decoder's window.</summary>
 Public Class DecoderTests
 
     ''' <summary>A 20 WPM buffer of "CQ DE DL1ABC" (marks and the pauses after them, as the capture
@@ -132,6 +132,31 @@ Public Class DecoderTests
         Skip.IfNot(IO.File.Exists(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(ClassMasterScpList).Assembly.Location), "Resources", "SCP.DB")),
                    "Resources/SCP.DB (the full Super Check Partial database) is not shipped")
         SelfTestReport.AssertPassed(TestMasterScpList.RunTests())
+    End Sub
+
+    ''' <summary>CW Lab Decoder, opened from its home card, keeps its input settings from one opening to the next.</summary>
+    <Fact>
+    Public Sub LabDecoderKeepsItsInputSettings()
+        SelfTestReport.OnOwnUiThread(
+            Sub()
+                Using home As New FormMain()
+                    Dim field = GetType(FormMain).GetField("formCwPileupDecoder", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+                    Dim open = Function()
+                                   GetType(FormMain).GetMethod("OpenFormCwPileupDecoder", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(home, Nothing)
+                                   Return CType(field.GetValue(home), FormCwPileupDecoder)
+                               End Function
+                    Dim control = Function(lab As FormCwPileupDecoder, name As String) GetType(FormCwPileupDecoder).GetField(name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(lab)
+                    Dim first = open()
+                    CType(control(first, "NudGain"), Windows.Forms.NumericUpDown).Value = 7.5D
+                    CType(control(first, "CmbBandMode"), Windows.Forms.ComboBox).SelectedItem = "Narrow"
+                    first.Close()
+                    Dim second = open()
+                    Assert.NotSame(first, second)
+                    Assert.Equal(7.5D, CType(control(second, "NudGain"), Windows.Forms.NumericUpDown).Value)
+                    Assert.Equal("Narrow", CType(control(second, "CmbBandMode"), Windows.Forms.ComboBox).SelectedItem)
+                    second.Close()
+                End Using
+            End Sub)
     End Sub
 
 End Class
