@@ -1,5 +1,4 @@
 Imports System.Reflection
-Imports System.Text.RegularExpressions
 Imports System.Windows.Forms
 Imports CW1
 
@@ -63,18 +62,7 @@ Public Class ArenaCompanionTests
                         Assert.Contains(spotted, spotsPane.Matches.Select(Function(m) m.Callsign))
                         arena.TxtCall.Clear()
 
-                        Assert.True(arena.HandleKeyFromWaterfall(Keys.F1))
-                        Dim caller = SelfTestReport.PumpFor(Function() Regex.Match(arena.RtbConversation.Text, "([A-Z0-9/]+): \1").Groups(1).Value, 40000)
-                        Assert.False(String.IsNullOrEmpty(caller), arena.RtbConversation.Text)
-                        Dim calling = Stopwatch.StartNew()
-                        SelfTestReport.PumpFor(Function() If(calling.ElapsedMilliseconds > 4000, "through", ""), 40000)
-                        arena.TxtCall.Text = caller
-                        Assert.True(arena.HandleKeyFromWaterfall(Keys.Insert))
-                        Dim zone = SelfTestReport.PumpFor(Function() Regex.Match(arena.RtbConversation.Text, Regex.Escape(caller) & ": .*NN ([0-9ATNOE]+)").Groups(1).Value, 40000)
-                        Assert.False(String.IsNullOrEmpty(zone), arena.RtbConversation.Text)
-                        arena.TxtRstR.Text = "599"
-                        arena.TxtName.Text = zone
-                        Assert.True(arena.HandleKeyFromWaterfall(Keys.Add))
+                        Dim caller = ArenaWindowJobTests.WorkOneQsoThroughTheEntryLine(arena)
                         Assert.Equal(caller, SelfTestReport.PumpFor(Function() If(arena.DgvLog.Rows.Count > 0, CStr(arena.DgvLog.Rows(0).Cells("ColCall").Value), ""), 40000))
                         Assert.NotEqual("0", arena.SegScore.DisplayText)
                         check.Location = New Drawing.Point(420, 560)

@@ -7,19 +7,10 @@ Partial Public Class ArenaEngineTests
     ''' put in the CALL box, graded and scored, with no log key pressed.</summary>
     <Fact>
     Public Async Function AutoLogLogsTheCompletedQso() As Task
-        Dim contest = ClassContestDefinition.Builtin("cqww")
         Dim engine As New ClassContestArenaEngine(New SilentRouter()) With {.AutoLogEnabled = True}
-        Dim heard As New List(Of String)
-        AddHandler engine.ConversationAppend, Sub(kind, text)
-                                                  SyncLock heard
-                                                      heard.Add(kind.ToString() & ": " & text)
-                                                  End SyncLock
-                                              End Sub
-        engine.StartSession(New ContestArenaSessionConfig With {
-            .Contest = contest, .Style = QsoStyleDefinition.FromContest(contest), .MyCall = "DL1AAA", .Wpm = 45,
-            .Mode = ContestArenaMode.SingleCalls, .HeadlessAudio = True, .NoiseEnabled = False, .DurationMinutes = 0})
+        Dim heard = Recorder(engine)
+        Dim keys = StartCqWw(engine)
         Try
-            Dim keys = ClassCwMessageMacros.GetDefaultKeySet(QsoStyleDefinition.FromContest(contest), True)
             Await engine.SendFunctionKeyAsync(0, keys, New QsoEntryFieldsSnapshot())
             Dim callsign = Await WaitFor(Function() StationCall(heard))
             Assert.True(callsign IsNot Nothing, String.Join(vbLf, heard))

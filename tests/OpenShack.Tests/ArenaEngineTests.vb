@@ -79,19 +79,10 @@ Public Class ArenaEngineTests
     ''' and scored; the logger's edit grades it again and its removal takes it off the score.</summary>
     <Fact>
     Public Async Function CqToLoggedScoredQso() As Task
-        Dim contest = ClassContestDefinition.Builtin("cqww")
         Dim engine As New ClassContestArenaEngine(New SilentRouter())
-        Dim heard As New List(Of String)
-        AddHandler engine.ConversationAppend, Sub(kind, text)
-                                                  SyncLock heard
-                                                      heard.Add(kind.ToString() & ": " & text)
-                                                  End SyncLock
-                                              End Sub
-        engine.StartSession(New ContestArenaSessionConfig With {
-            .Contest = contest, .Style = QsoStyleDefinition.FromContest(contest), .MyCall = "DL1AAA", .Wpm = 45,
-            .Mode = ContestArenaMode.SingleCalls, .HeadlessAudio = True, .NoiseEnabled = False, .DurationMinutes = 0})
+        Dim heard = Recorder(engine)
+        Dim keys = StartCqWw(engine)
         Try
-            Dim keys = ClassCwMessageMacros.GetDefaultKeySet(QsoStyleDefinition.FromContest(contest), True)
             Await engine.SendFunctionKeyAsync(0, keys, New QsoEntryFieldsSnapshot())
             Dim callsign = Await WaitFor(Function() StationCall(heard))
             Assert.True(callsign IsNot Nothing, String.Join(vbLf, heard))
@@ -134,12 +125,7 @@ Public Class ArenaEngineTests
     Public Async Function TypedQsoWithTheSimulatedPartner() As Task
         Dim style = QsoStyleDefinition.BuiltInStyles().First(Function(s) s.Id = "standard")
         Dim engine As New ClassContestArenaEngine(New SilentRouter())
-        Dim heard As New List(Of String)
-        AddHandler engine.ConversationAppend, Sub(kind, text)
-                                                  SyncLock heard
-                                                      heard.Add(kind.ToString() & ": " & text)
-                                                  End SyncLock
-                                              End Sub
+        Dim heard = Recorder(engine)
         engine.StartSession(New ContestArenaSessionConfig With {
             .Style = style, .MyCall = "DL1AAA", .MyName = "OTTO", .MyQth = "ULM", .Wpm = 45,
             .Mode = ContestArenaMode.SingleCalls, .HeadlessAudio = True, .NoiseEnabled = False, .DurationMinutes = 0})
@@ -239,6 +225,26 @@ Public Class ArenaEngineTests
         SyncLock heard
             Return heard.Skip(count).ToList()
         End SyncLock
+    End Function
+
+    ''' <summary>The engine's conversation, a line "kind: text" each, as it comes.</summary>
+    Private Shared Function Recorder(engine As ClassContestArenaEngine) As List(Of String)
+        Dim heard As New List(Of String)
+        AddHandler engine.ConversationAppend, Sub(kind, text)
+                                                  SyncLock heard
+                                                      heard.Add(kind.ToString() & ": " & text)
+                                                  End SyncLock
+                                              End Sub
+        Return heard
+    End Function
+
+    ''' <summary>Starts a headless CQ WW run as DL1AAA and gives its run-mode keys.</summary>
+    Private Shared Function StartCqWw(engine As ClassContestArenaEngine) As QsoFunctionKeySet
+        Dim contest = ClassContestDefinition.Builtin("cqww")
+        engine.StartSession(New ContestArenaSessionConfig With {
+            .Contest = contest, .Style = QsoStyleDefinition.FromContest(contest), .MyCall = "DL1AAA", .Wpm = 45,
+            .Mode = ContestArenaMode.SingleCalls, .HeadlessAudio = True, .NoiseEnabled = False, .DurationMinutes = 0})
+        Return ClassCwMessageMacros.GetDefaultKeySet(QsoStyleDefinition.FromContest(contest), True)
     End Function
 
     ''' <summary>The call of the first station heard in the conversation.</summary>
