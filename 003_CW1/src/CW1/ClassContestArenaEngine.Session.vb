@@ -97,6 +97,7 @@ Partial Public Class ClassContestArenaEngine
         End If
 
         _pool = CreateSessionPool(cfg)
+        _pool.StartQrmRolls()
         _bandAudio.StartNoise(cfg.NoiseHeavy, cfg.Volume, cfg.QrmEnabled, cfg.NoiseEnabled,
                               cfg.QsbEnabled, cfg.FlutterEnabled, True)
         _IsRunning = True

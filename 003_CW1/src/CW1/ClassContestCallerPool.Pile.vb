@@ -224,6 +224,7 @@ Partial Friend Class ClassContestCallerPool
                 For Each c In _callers
                     If c.Sounding Then _missedUserOver.Add(c)
                 Next
+                CoverQrmStranger()
             Else
                 _userTxEndUtc = DateTime.UtcNow
             End If
