@@ -135,21 +135,11 @@ Partial Public Class ClassContestArenaEngine
             .Band = _band, .Vfo = _vfo, .Policy = StationPolicy,
             .DxSideSplit = cfg.Contest IsNot Nothing AndAlso cfg.Contest.SplitDxSide,
             .SplitPileSize = SplitPileSizeFor(cfg.Activity, cfg.BandPlanEntry),
-            .IsWorked = Function(c) IsWorkedOnBand(c), .QsoNotConfirmed = AddressOf MarkNotInPartnerLog,
+            .IsWorked = AddressOf IsDupe, .QsoNotConfirmed = AddressOf MarkNotInPartnerLog,
             .QsoCompleted = Sub(c) If AutoLogEnabled Then AutoLogCompletedQso(),
             .PartnerVoice = If(PartnerVoiceViaRouter OrElse (cfg.IsQsoStyle AndAlso _router.Sink = QsoAudioSink.Box),
                                Function(c As ClassContestCaller, text As String) _router.PlayPartnerAsync(text, c.Persona), Nothing),
             .CreateBystander = Function() CreateCallerPersona()}
-    End Function
-
-    ''' <summary>Whether the call is already in the log on the current band.</summary>
-    Private Function IsWorkedOnBand(callsign As String) As Boolean
-        ' The band the log books its QSOs on (0 without BANDS: any band).
-        Dim meters = CurrentLogBandMeters()
-        SyncLock _sessionLog
-            Return _sessionLog.Any(Function(e) String.Equals(e.Callsign, callsign, StringComparison.OrdinalIgnoreCase) AndAlso
-                                               (meters = 0 OrElse e.BandMeters = meters))
-        End SyncLock
     End Function
 
     ''' <summary>The next caller of the pile-up: a QSO-style persona, else a contest station.</summary>
@@ -180,7 +170,7 @@ Partial Public Class ClassContestArenaEngine
                 Function(st) ClassMaidenhead.DistanceKm(cfg.MyLocator, st.Locator) >= 0 AndAlso
                              ClassMaidenhead.DistanceKm(cfg.MyLocator, st.Locator) <= 1000.0).ToList()
             ' A station already in the log calls again only as the rare dupe.
-            Dim fresh = inRange.Where(Function(st) Not IsWorkedOnBand(st.Callsign)).ToList()
+            Dim fresh = inRange.Where(Function(st) Not IsDupe(st.Callsign)).ToList()
             If fresh.Count > 0 AndAlso _rnd.NextDouble() >= DupeCallerShare Then inRange = fresh
             If inRange.Count > 0 Then vhf = inRange(_rnd.Next(inRange.Count))
         End If

@@ -334,11 +334,7 @@ Partial Public Class ClassQsoOwnTxKeyer
         Dim p = 0
         While p < bytes.Count
             If bytes(p) = &H16 AndAlso p + 2 < bytes.Count Then
-                Select Case bytes(p + 1)
-                    Case 1 : _buffer.PointerMoveOverwrite(bytes(p + 2))
-                    Case 2 : _buffer.PointerMoveAppend(bytes(p + 2))
-                    Case 3 : _buffer.PointerInsertNulls(bytes(p + 2))
-                End Select
+                ClassWinkeyHostParser.ApplyPointerCommand(_buffer, bytes(p + 1), bytes(p + 2))
                 p += 3
             Else
                 _buffer.AppendCharacter(ChrW(bytes(p)))

@@ -330,11 +330,8 @@ Public Class ClassQsoSimOperator
         ' A TU after the station's exchange still asks for what the operator never sent (the report).
         If (delivered OrElse action = QsoUserActionKind.HisCallOnly OrElse
             (action = QsoUserActionKind.Tu AndAlso HasSentExchange AndAlso Not stationRuns)) AndAlso missing.Length > 0 Then
-            r.ResponseText = Respond(FillRequest(missing))
-            r.IsFillRequest = True
-            _LastFillElement = missing
+            AskFill(r, missing)
             _targetedFill = ""
-            State = QsoOperatorState.WaitingFillResend
             Return r
         End If
 
@@ -356,10 +353,7 @@ Public Class ClassQsoSimOperator
                 r.QsoComplete = True
                 State = QsoOperatorState.Done
             ElseIf action = QsoUserActionKind.Tu Then
-                r.ResponseText = Respond(FillRequest(If(IsContest, "NR", "RST")))
-                r.IsFillRequest = True
-                _LastFillElement = If(IsContest, "NR", "RST")
-                State = QsoOperatorState.WaitingFillResend
+                AskFill(r, If(IsContest, "NR", "RST"))
             End If
             Return r
         End If
@@ -371,10 +365,7 @@ Public Class ClassQsoSimOperator
                 r.QsoComplete = True
                 State = QsoOperatorState.Done
             Else
-                r.ResponseText = Respond(FillRequest(If(IsContest, "NR", "RST")))
-                r.IsFillRequest = True
-                _LastFillElement = If(IsContest, "NR", "RST")
-                State = QsoOperatorState.WaitingFillResend
+                AskFill(r, If(IsContest, "NR", "RST"))
             End If
             Return r
         End If
@@ -506,6 +497,14 @@ Public Class ClassQsoSimOperator
         If IsContest Then Return _gen.BuildContestFinal(Persona, isRunner, Contest, _gen.UserClubMember)
         Return _gen.BuildFinal(Persona, StyleId, UserCall, If(userName, ""), isRunner, "")
     End Function
+
+    ''' <summary>The station asks for the element again and waits for it.</summary>
+    Private Sub AskFill(r As QsoOperatorReaction, element As String)
+        r.ResponseText = Respond(FillRequest(element))
+        r.IsFillRequest = True
+        _LastFillElement = element
+        State = QsoOperatorState.WaitingFillResend
+    End Sub
 
     Private Function FillRequest(element As String) As String
         If IsContest Then

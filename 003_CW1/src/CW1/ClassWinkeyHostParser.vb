@@ -157,11 +157,7 @@ Friend NotInheritable Class ClassWinkeyHostParser
             Case &H15
                 _upstream(_status.CurrentByte(_clock.ElapsedMilliseconds, _keyer.IsBusy OrElse _buffer.HasPending, False))
             Case &H16
-                Select Case args(0)
-                    Case 1 : _buffer.PointerMoveOverwrite(args(1))
-                    Case 2 : _buffer.PointerMoveAppend(args(1))
-                    Case 3 : _buffer.PointerInsertNulls(args(1))
-                End Select
+                If args.Length > 1 Then ApplyPointerCommand(_buffer, args(0), args(1))
             Case &H1B
                 _buffer.AppendCharacter(Char.ToUpperInvariant(ChrW(args(0))))
                 _buffer.AppendCharacter(ChrW(1))
@@ -173,6 +169,16 @@ Friend NotInheritable Class ClassWinkeyHostParser
                 _buffer.AppendSpeedSet(args(0))
             Case &H1E
                 If _speedBeforeBuffered > 0 Then _buffer.AppendSpeedSet(_speedBeforeBuffered)
+        End Select
+    End Sub
+
+    ''' <summary>The pointer command 0x16 on a send buffer: 1 overwrite from the place, 2 append
+    ''' from it, 3 that many nulls (places from 1). The own keyer's live call edits use it too.</summary>
+    Friend Shared Sub ApplyPointerCommand(buffer As ClassWinkeySendBuffer, subCommand As Integer, argument As Integer)
+        Select Case subCommand
+            Case 1 : buffer.PointerMoveOverwrite(argument)
+            Case 2 : buffer.PointerMoveAppend(argument)
+            Case 3 : buffer.PointerInsertNulls(argument)
         End Select
     End Sub
 
