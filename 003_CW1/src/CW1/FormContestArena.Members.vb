@@ -141,9 +141,10 @@ Partial Class FormContestArena
         End Get
     End Property
 
-    ''' <summary>A run operation: CQ on the own frequency (F1 then repeats it).</summary>
+    ''' <summary>A run operation: CQ on the own frequency (F1 then repeats it); before a start the
+    ''' keys begin in Run.</summary>
     Private Function IsRunOperation() As Boolean
-        Return ActiveEngine.IsRunning AndAlso ActiveEngine.EffectiveRunMode
+        Return Not ActiveEngine.IsRunning OrElse ActiveEngine.EffectiveRunMode
     End Function
 
     Private Function CurrentKeySet() As QsoFunctionKeySet
@@ -159,7 +160,7 @@ Partial Class FormContestArena
     ''' <summary>BOX AUDIO (a QSO on the Box sidetone) needs a QSO style with the BAND switches off
     ''' and STATIONS 1: the sidetone carries one clean voice.</summary>
     Private Function CanUseBoxAudio() As Boolean
-        Return SelectedStyleIsQso() AndAlso Not (ChkQrn.Checked OrElse ChkQrm.Checked OrElse ChkQsb.Checked OrElse ChkFlutter.Checked) AndAlso
+        Return SelectedStyleIsQso() AndAlso Not VfoSelected() AndAlso Not (ChkQrn.Checked OrElse ChkQrm.Checked OrElse ChkQsb.Checked OrElse ChkFlutter.Checked) AndAlso
                NudVoices.Value <= 1
     End Function
 

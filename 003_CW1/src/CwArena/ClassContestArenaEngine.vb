@@ -606,7 +606,7 @@ Partial Public Class ClassContestArenaEngine
     Friend Shared Function BandStationCount(cfg As ContestArenaSessionConfig, segment As ClassArenaBandPlan.BandEntry) As Integer
         ' With bands disabled the count does not depend on the segment. Pile-up contests count as
         ' not contest style.
-        If Not cfg.BandsEnabled Then Return ClassArenaBand.StationCountFor(cfg.Crowd)
+        If Not cfg.BandsEnabled Then Return ClassArenaBand.StationCountFor(BandTableLevel(cfg))
         Dim contestStyle = cfg.Contest IsNot Nothing AndAlso Not cfg.Contest.IsPileUp
         Return segment.StationCountFor(cfg.Crowd, contestStyle)
     End Function
