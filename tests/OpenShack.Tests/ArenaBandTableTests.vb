@@ -43,6 +43,8 @@ Public Class ArenaBandTableTests
                         arena.ChkVfo.Checked = True
                         Assert.False(arena.ChkBoxAudio.Checked)
                         Assert.True(CBool(GetType(FormContestArena).GetMethod("IsRunOperation", Members).Invoke(arena, Nothing)))
+                        ' Switched off again, the Arena hands back the VFO knob hotkeys it took.
+                        arena.ChkVfo.Checked = False
                     End Using
                 Finally
                     FormContestArena.BandLicenseCheck = prior
