@@ -11,13 +11,6 @@ Partial Public Class ClassContestArenaEngine
         Return If(cfg.IsQsoStyle, cfg.Activity, cfg.Crowd)
     End Function
 
-    ''' <summary>The band's runners follow the contest table's rule in every style: they stay.</summary>
-    Private Shared ReadOnly Property BandRunnerPolicy As ClassArenaStationPolicy
-        Get
-            Return ClassArenaStationPolicy.Contest
-        End Get
-    End Property
-
     ''' <summary>A QSO style's runner spots its reference; a contest runner spots nothing.</summary>
     Private Shared Function BandSpotComment(persona As QsoPersona, cfg As ContestArenaSessionConfig) As String
         Return If(cfg.IsQsoStyle, If(persona.Reference, ""), "")

@@ -265,7 +265,7 @@ Partial Public Class ClassContestArenaEngine
                                                QsoOperatorState.Cqing, cfg.Contest, False)
         Dim st As New ClassArenaBandStation(persona, newOp(), hz) With {
             .OpFactory = newOp, .Amplitude = MemberBaseAmplitude(persona, cfg), .StationDb = MemberStationDb(persona, cfg),
-            .LeaveAfterCqs = BandRunnerPolicy.LeaveAfterCqs, .SpotComment = BandSpotComment(persona, cfg)}
+            .LeaveAfterCqs = ClassArenaStationPolicy.Contest.LeaveAfterCqs, .SpotComment = BandSpotComment(persona, cfg)}
         ' ARRL DX: a runner works only the other side (W/VE the DX, the DX W/VE).
         If IsArrlDx Then st.WorksUser = ClassArrlDxService.IsWveCall(persona.Callsign) <> _arrlUserIsWve
         Dim fading = FadingRolls(persona)
