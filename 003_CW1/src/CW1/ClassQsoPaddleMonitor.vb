@@ -41,14 +41,14 @@ Public NotInheritable Class ClassQsoPaddleMonitor
         DetachDecoder()
         _decoder = decoder
         _timer = New Timer(AddressOf Timer_Tick, Nothing, Timeout.Infinite, Timeout.Infinite)
-        AddHandler decoder.SignalDetected, AddressOf Decoder_SignalDetected
+        AddHandler decoder.KeyPeriodReceived, AddressOf Decoder_KeyPeriodReceived
         AddHandler decoder.TextDecoded, AddressOf Decoder_TextDecoded
         AddHandler decoder.KeyerWpmReported, AddressOf Decoder_KeyerWpmReported
     End Sub
 
     Public Sub DetachDecoder()
         If _decoder Is Nothing Then Return
-        RemoveHandler _decoder.SignalDetected, AddressOf Decoder_SignalDetected
+        RemoveHandler _decoder.KeyPeriodReceived, AddressOf Decoder_KeyPeriodReceived
         RemoveHandler _decoder.TextDecoded, AddressOf Decoder_TextDecoded
         RemoveHandler _decoder.KeyerWpmReported, AddressOf Decoder_KeyerWpmReported
         _decoder = Nothing
@@ -65,7 +65,9 @@ Public NotInheritable Class ClassQsoPaddleMonitor
         _reportedWpm = wpm
     End Sub
 
-    Private Sub Decoder_SignalDetected()
+    ''' <summary>Every keying line counts: a pause line means the key went down again, so a word
+    ''' gap inside the over does not end it while the next element is still being keyed.</summary>
+    Private Sub Decoder_KeyPeriodReceived(keyDown As Boolean, durationUs As Long)
         Dim started As Boolean
         SyncLock _sync
             _lastSignalMs = _clock.Elapsed.TotalMilliseconds

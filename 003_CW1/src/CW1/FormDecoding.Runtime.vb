@@ -12,6 +12,7 @@ Partial Public Class FormDecoding
 
     Public Event TextDecoded As TextDecodedEventHandler
     Public Event SignalDetected As SignalDetectedEventHandler
+    Public Event KeyPeriodReceived As KeyPeriodReceivedEventHandler
     Public Event BoxDiagnosticReceived As BoxDiagnosticReceivedEventHandler
     Public Event BoxConnectionStatusChanged As BoxConnectionStatusChangedEventHandler
     Public Event KeyerWpmReported As KeyerWpmReportedEventHandler
@@ -226,6 +227,8 @@ Partial Public Class FormDecoding
 
     Private Sub ReceiveTiming(sequence As Long, kind As Integer, microseconds As Long)
         If _decodingStopped Then Return
+        ' A line comes when its period ends: after a pause line the key is down.
+        RaiseEvent KeyPeriodReceived(kind = TimingType.Signal, microseconds)
         SyncLock LocalTimingLock
             _lastLineUtc = DateTime.UtcNow
             Dim stamp As TimeSpan = If(_competitionRunning, _localStopwatch.Elapsed, TimeSpan.Zero)
