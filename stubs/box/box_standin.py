@@ -7,8 +7,10 @@ FW:SHOW, MAC:SHOW, BOARD:SHOW, KEYER:SHOW, SIDETONE:SHOW, TX:SHOW, BATTERY:SHOW,
 B2B:SHOW, WIFI:SHOW, SHOW:ALL (every line above, the B2B state last), the setters
 KEYER:WPM:n (also as KEYER_WPM:n), SIDETONE:FREQ:n, SIDETONE:GAIN:n, AUDIO:HP:n, AUDIO:SPK:n, the switches
 (KEYOUT, PTT, AUTOSAVE, MODE, STOP:ALL), PING:<t>, the B2B setters (B2B:ON, B2B:OFF,
-B2B:ROLE:r, B2B:TARGET:h, B2B:PORT:n, ...) and SEND text, which the Box reports as its
-keying: one "TX:<seq> <0 mark|1 pause> <microseconds>" line an element. The boot wake
+B2B:ROLE:r, B2B:TARGET:h, B2B:PORT:n, ...), SEND text, which the Box reports as its
+keying: one "TX:<seq> <0 mark|1 pause> <microseconds>" line an element, and WINKEY:BYTES:<hex>,
+a WinKeyer host's bytes, whose text the Box keys at the WinKeyer speed and reports the same
+way (its other commands are read past). The boot wake
 "+++RENREDEX+++" is taken silently; anything else gets "<ERR unsupported command>".
 Every command received is printed on its own line to stdout.
 
@@ -37,6 +39,9 @@ class Box:
         self.autosave = True
         self.tx_seq = 0
         self.b2b = {"on": "0", "role": "off"}
+        self.wk_wpm = None
+        self.wk_command = None
+        self.wk_args = []
 
     b2b = None
 
@@ -54,9 +59,12 @@ class Box:
             wpm = int(number) if number.isdigit() else self.wpm
             for _ in range(head.count("FREQ") + head.count("FARNS")):
                 rest = rest.partition(":")[2]
+        return self.key_text(rest, wpm)
+
+    def key_text(self, text, wpm):
         unit = 1200000 // max(5, wpm)
         timings = []
-        for i, char in enumerate(rest.upper()):
+        for i, char in enumerate(text.upper()):
             code = MORSE.get(char)
             if code is None:
                 continue
@@ -64,13 +72,42 @@ class Box:
                 timings.append((0, unit * (3 if element == "-" else 1)))
                 if j < len(code) - 1:
                     timings.append((1, unit))
-            word_ends = i + 1 < len(rest) and rest[i + 1] == " "
+            word_ends = i + 1 < len(text) and text[i + 1] == " "
             timings.append((1, unit * (7 if word_ends else 3)))
         lines = []
         for kind, us in timings:
             self.tx_seq += 1
             lines.append("TX:%d %d %d" % (self.tx_seq, kind, us))
         return lines
+
+    def winkey(self, data):
+        """The TX lines of the WinKeyer bytes: text (0x20-0x7F) keyed at the speed of the host's
+        speed commands (0x02, buffered 0x1C, load defaults 0x0F), every command read with its argument bytes."""
+        lines, text = [], ""
+        for b in data:
+            if self.wk_command is None:
+                if 0x20 <= b < 0x80:
+                    text += chr(b)
+                if b < 0x20:
+                    self.wk_command, self.wk_args = b, []
+            else:
+                self.wk_args.append(b)
+            command, args = self.wk_command, self.wk_args
+            if command is None:
+                continue
+            needed = WK_ARGS.get(command, 0)
+            if args and command == 0x00:
+                needed += WK_ADMIN_ARGS.get(args[0], 0)
+            if args and command == 0x16 and args[0]:
+                needed += 1
+            if len(args) < needed:
+                continue
+            self.wk_command = None
+            speed = args[1] if command == 0x0F else args[0] if command in (0x02, 0x1C) else 0
+            if speed:
+                lines += self.key_text(text, self.wk_wpm or self.wpm)
+                text, self.wk_wpm = "", speed
+        return lines + self.key_text(text, self.wk_wpm or self.wpm)
 
     def keyer_dump(self):
         return ("<KEYER SPK=%d HP=%d PADDLE=3 ORIENT=L WPM=%d FARN=OFF SWPT=65/45 WGT=50 RATIO=300 "
@@ -140,6 +177,8 @@ class Box:
             return ["PONG:" + line[5:]]
         if upper.startswith("SEND"):
             return self.keying(line)
+        if upper.startswith("WINKEY:BYTES:"):
+            return self.winkey(bytes.fromhex(line[13:]))
         if upper.startswith("TX:"):
             return []
         if upper in ("B2B:ON", "B2B:OFF"):
@@ -156,6 +195,13 @@ MORSE = dict(zip("ABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789/?=.,", (
     ".- -... -.-. -.. . ..-. --. .... .. .--- -.- .-.. -- -. --- .--. --.- .-. ... - ..- ...- .-- "
     "-..- -.-- --.. ----- .---- ..--- ...-- ....- ..... -.... --... ---.. ----. -..-. ..--.. -...- "
     ".-.-.- --..--").split()))
+
+# The argument bytes of the WinKeyer host commands; admin (0x00) and pointer (0x16) commands
+# take more by their first argument.
+WK_ARGS = dict.fromkeys((0x00, 0x01, 0x02, 0x03, 0x06, 0x09, 0x0B, 0x0C, 0x0D, 0x0E, 0x10, 0x11,
+                         0x12, 0x14, 0x16, 0x17, 0x18, 0x19, 0x1A, 0x1C, 0x1D), 1)
+WK_ARGS.update({0x04: 2, 0x1B: 2, 0x05: 3, 0x0F: 15})
+WK_ADMIN_ARGS = {0x00: 1, 0x04: 1, 0x0D: 256, 0x0E: 1, 0x0F: 1, 0x16: 1, 0x19: 1}
 
 
 def serve(path):

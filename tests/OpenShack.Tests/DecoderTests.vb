@@ -159,4 +159,45 @@ Public Class DecoderTests
             End Sub)
     End Sub
 
+    ''' <summary>Job: text that a logger writes to the TX Decoder's WinKeyer port (COM45 of a com0com
+    ''' stand-in pair, the logger on COM46) reaches the Box stand-in of stubs/box (on the pair
+    ''' COM47/COM48), which keys it at the WinKeyer speed; the window decodes the keying.</summary>
+    <SkippableFact>
+    Public Sub TxDecoderDecodesALoggersWinkeyText()
+        Skip.IfNot(If(Environment.GetEnvironmentVariable("LD_PRELOAD"), "").Contains("ptymodem"), "stubs/ptymodem is not preloaded")
+        Dim stubs = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs"))
+        Dim pairs = Process.Start(New ProcessStartInfo("sh", $"""{stubs}/com0com/com0com-pairs.sh"" ""{Environment.CurrentDirectory}"" ""{Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH")}"" 45:46 47:48") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim holders = Enumerable.Range(0, 2).Select(Function(i) CInt(pairs.StandardOutput.ReadLine().Split(" "c)(1))).ToList()
+        Dim saved = (ClassGeneralSettingsStore.ComboBoxLocalKeyerComPort, ClassGeneralSettingsStore.CwWinkeyProxyEnabled, ClassGeneralSettingsStore.CwWinkeyProxyComPort)
+        Dim box As Process = Nothing
+        Try
+            Assert.True(SelfTestReport.Pump(Function() IO.File.Exists("COM46") AndAlso IO.File.Exists("COM48"), 5000), "no COM pairs")
+            box = Process.Start(New ProcessStartInfo("python3", $"""{stubs}/box/box_standin.py"" COM48") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            ClassGeneralSettingsStore.ComboBoxLocalKeyerComPort = "47"
+            ClassGeneralSettingsStore.CwWinkeyProxyEnabled = True
+            ClassGeneralSettingsStore.CwWinkeyProxyComPort = "COM45"
+            SelfTestReport.OnOwnUiThread(
+                Sub()
+                    Using form As New FormDecoding With {.AllowClose = True}, logger As New IO.Ports.SerialPort("COM46", 1200)
+                        form.Show()
+                        Assert.True(SelfTestReport.Pump(Function() form.LabelWinkeyStatus.Text = "Winkey on COM45", 5000), form.LabelWinkeyStatus.Text)
+                        logger.Open()
+                        ' Host open, 20 WpM, the text.
+                        logger.Write(New Byte() {0, 2, 2, 20, 84, 69, 83, 84}, 0, 8)
+                        Assert.True(SelfTestReport.Pump(Function() form.CurrentDecodedText.Contains("TEST"), 10000), form.CurrentDecodedText)
+                        form.Close()
+                    End Using
+                End Sub)
+        Finally
+            box?.Kill()
+            ClassGeneralSettingsStore.ComboBoxLocalKeyerComPort = saved.Item1
+            ClassGeneralSettingsStore.CwWinkeyProxyEnabled = saved.Item2
+            ClassGeneralSettingsStore.CwWinkeyProxyComPort = saved.Item3
+            For Each holder In holders
+                Process.Start("kill", holder.ToString()).WaitForExit()
+            Next
+        End Try
+    End Sub
+
 End Class
