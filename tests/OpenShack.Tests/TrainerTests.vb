@@ -168,6 +168,21 @@ Public Class TrainerTests
         End Using
     End Sub
 
+    ''' <summary>A start with a dash-only letter: the Box's speed gives the dot, so T's letter gap ends T.</summary>
+    <Fact>
+    Public Sub PaddleAnalyzerReadsADashFirstStartAtTheBoxSpeed()
+        Using form As New FormPaddleAnalyzer With {.BoxWpm = 20}
+            For Each character In {"-", ".", "...", "-"}
+                For i = 0 To character.Length - 1
+                    If i > 0 Then form.AddEdge(1, 60000)
+                    form.AddEdge(0, If(character(i) = "."c, 60000, 180000))
+                Next
+                form.AddEdge(1, 180000)
+            Next
+            Assert.Contains("Read:   TEST", form.LblAnalysis.Text)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub KeyboardSimulatorKeysTypedWords()
         Using form As New FormKeyboardSimulator()

@@ -12,6 +12,8 @@ Public Class FormPaddleAnalyzer
     Private ReadOnly _read As New Text.StringBuilder()
     Private ReadOnly _characterMarks As New List(Of Double)
     Private _box As ClassTrainerBoxConnection
+    ''' <summary>The keyer speed the Box reports, 0 while unknown.</summary>
+    Friend BoxWpm As Integer
     Private WithEvents _idle As New Timer With {.Interval = 800}
 
     Friend ReadOnly BtnConnect As New Button With {.Text = "Connect", .Location = New Point(16, 54), .Width = 100}
@@ -40,6 +42,7 @@ Public Class FormPaddleAnalyzer
         _box?.Dispose()
         _box = New ClassTrainerBoxConnection()
         AddHandler _box.TxEdgeReceived, Sub(timingType, durationUs) BeginInvoke(New Action(Sub() AddEdge(timingType, durationUs)))
+        AddHandler _box.KeyerStatusReported, Sub(wpm, paddleMode) BeginInvoke(New Action(Sub() BoxWpm = wpm))
         AddHandler _box.ConnectionStatusChanged, Sub(connected, message) BeginInvoke(New Action(Sub() LblStatus.Text = If(connected, "CONNECTED · key on the paddle", message)))
         Try
             If ClassGeneralSettingsStore.HardwareConnectThroughNetwork Then
@@ -79,17 +82,19 @@ Public Class FormPaddleAnalyzer
         ShowAnalysis()
     End Sub
 
-    ''' <summary>The dot length: the mean of the marks below the midpoint of the shortest and
-    ''' longest mark (all marks when they are alike).</summary>
+    ''' <summary>The dot length: the mean of the marks up to the cutoff, else the Box's dot.</summary>
     Private Function DotUs() As Double
-        If _marksUs.Count = 0 Then Return 60000
-        Dim cut = Cutoff()
-        Return _marksUs.Where(Function(m) m <= cut).Average()
+        Dim cut = If(_marksUs.Count > 0, Cutoff(), 0.0)
+        If _marksUs.Any(Function(m) m <= cut) Then Return _marksUs.Where(Function(m) m <= cut).Average()
+        Return If(BoxWpm > 0, 1200000.0 / BoxWpm, 60000)
     End Function
 
+    ''' <summary>Dots end at the midpoint of the shortest and longest mark; marks that are alike
+    ''' are dots up to two of the Box's dots (all of them while its speed is unknown).</summary>
     Private Function Cutoff() As Double
         Dim shortest = _marksUs.Min(), longest = _marksUs.Max()
-        Return If(longest < shortest * 1.8, longest, (shortest + longest) / 2)
+        If longest >= shortest * 1.8 Then Return (shortest + longest) / 2
+        Return If(BoxWpm > 0, 2400000.0 / BoxWpm, longest)
     End Function
 
     Private Sub EndCharacter(wordEnds As Boolean)
@@ -104,11 +109,12 @@ Public Class FormPaddleAnalyzer
         Dim cut = Cutoff()
         Dim dots = _marksUs.Where(Function(m) m <= cut).ToList()
         Dim dashes = _marksUs.Where(Function(m) m > cut).ToList()
-        Dim dotMs = dots.Average() / 1000.0
+        Dim dot = DotUs()
+        Dim dotMs = dot / 1000.0
         Dim lines As New List(Of String) From {
             $"Dots:   {dots.Count,4}  {dotMs,6:0.0} ms",
-            $"Dashes: {dashes.Count,4}  " & If(dashes.Count > 0, $"{dashes.Average() / 1000.0,6:0.0} ms   ratio 1 : {dashes.Average() / dots.Average():0.00}", "     -"),
-            "Gaps:   " & If(_gapsUs.Count > 0, $"{_gapsUs.Count,4}  {_gapsUs.Average() / 1000.0,6:0.0} ms   ({_gapsUs.Average() / dots.Average():0.00} dots)", "   -"),
+            $"Dashes: {dashes.Count,4}  " & If(dashes.Count > 0, $"{dashes.Average() / 1000.0,6:0.0} ms   ratio 1 : {dashes.Average() / dot:0.00}", "     -"),
+            "Gaps:   " & If(_gapsUs.Count > 0, $"{_gapsUs.Count,4}  {_gapsUs.Average() / 1000.0,6:0.0} ms   ({_gapsUs.Average() / dot:0.00} dots)", "   -"),
             $"Speed:  {1200.0 / dotMs:0} WpM",
             "Read:   " & _read.ToString()}
         LblAnalysis.Text = String.Join(Environment.NewLine, lines)
@@ -125,8 +131,14 @@ Public Class FormPaddleAnalyzer
         If _marksUs.Count > 0 Then ShowAnalysis()
     End Sub
 
+    ''' <summary>Closing gives the Box its outputs back, as the user's disconnect does.</summary>
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
         _idle.Stop()
+        ' A failed disconnect is ignored; the link is still disposed.
+        Try
+            _box?.DisconnectExplicitAsync().Wait(2000)
+        Catch ex As AggregateException
+        End Try
         _box?.Dispose()
         _box = Nothing
         MyBase.OnFormClosing(e)
