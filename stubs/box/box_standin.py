@@ -14,10 +14,10 @@ way (its other commands are read past). The boot wake
 "+++RENREDEX+++" is taken silently; anything else gets "<ERR unsupported command>".
 Every command received is printed on its own line to stdout.
 
-Run: socat -d -d pty,raw,echo=0,link=/tmp/box-host pty,raw,echo=0,link=/tmp/box-dev &
+Run, in the program's working folder: socat -d -d pty,raw,echo=0,link=COM7 pty,raw,echo=0,link=/tmp/box-dev &
      python3 box_standin.py /tmp/box-dev
-and set the Box's port (OpenShack Box Settings, or ComboBoxLocalKeyerComPort in the
-general settings) to /tmp/box-host.
+and set the Box's port (ComboBoxLocalKeyerComPort in the general settings) to 7: the program
+opens "COM" and the setting, which Mono finds in the working folder (README).
 """
 import os
 import sys
