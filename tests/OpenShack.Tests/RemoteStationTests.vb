@@ -253,12 +253,35 @@ Public Class RemoteStationTests
             End Sub)
     End Sub
 
+    ''' <summary>An operator who joins a running station, whose KPA500 (its port missing) announced
+    ''' its state before he was there, gets the amplifier's aux device window with that state.</summary>
+    <Fact>
+    Public Sub OperatorWhoJoinsLaterGetsTheStationsAuxDevices()
+        SelfTestReport.OnOwnUiThread(
+            Sub()
+                WithHostAndOperator(0,
+                    Sub(host, client, logs)
+                        Dim windows = CType(GetType(FormRemoteConnect).GetField("_auxWindows", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(client), Dictionary(Of String, Form))
+                        Assert.True(Pump(Function() windows.ContainsKey("AUX_2"), 30000), "The station's aux devices did not start." & vbLf & logs())
+                        ' The operator leaves and joins again.
+                        client.btnConnect.PerformClick()
+                        Pump(Function() False, 1000)
+                        client.btnConnect.PerformClick()
+                        Assert.True(Pump(Function() windows.ContainsKey("AUX_2"), 20000), "The operator who joined again got no aux device window." & vbLf & logs())
+                        Assert.Contains("not found", CType(windows("AUX_2"), FormRemoteConnectAuxDevice).lblLinkFault.Text)
+                    End Sub,
+                    Sub(host) CObj(GetType(FormRemoteConnect).GetField("_settings", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(host)).ElecraftKpa500 =
+                        New Kpa500Config With {.Enabled = True, .ComPort = "/nonexistent/kpa500"})
+            End Sub)
+    End Sub
+
     ''' <summary>
     ''' A host and an operator Remote Station window connected over the backend stand-in; the
-    ''' host's rigctld port as the host simulator's profile gives it. The body gets both windows
-    ''' and their logs.
+    ''' host's rigctld port as the host simulator's profile gives it, and what prepareHost sets before
+    ''' it connects. The body gets both windows and their logs.
     ''' </summary>
-    Private Shared Sub WithHostAndOperator(rigctldPort As Integer, body As Action(Of FormRemoteConnect, FormRemoteConnect, Func(Of String)))
+    Private Shared Sub WithHostAndOperator(rigctldPort As Integer, body As Action(Of FormRemoteConnect, FormRemoteConnect, Func(Of String)),
+                                           Optional prepareHost As Action(Of FormRemoteConnect) = Nothing)
         Dim server As New OpenShackBackend.BackendServer(0)
         server.Start()
         Dim profilePath = ClassBackendProfileProvider.GetUserOverrideProfilePath()
@@ -279,6 +302,7 @@ Public Class RemoteStationTests
             host.Show()
             host.cmbInstanceRole.SelectedItem = "Host"
             host.txtStationId.Text = "TEST1" : host.txtSecret.Text = "secret123"
+            prepareHost?.Invoke(host)
             host.btnConnect.PerformClick()
             Pump(Function() False, 1500)
             client.Show()

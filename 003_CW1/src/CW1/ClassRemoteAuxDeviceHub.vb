@@ -15,6 +15,7 @@ Public Class ClassRemoteAuxDeviceHub
     Private ReadOnly _adapters As New List(Of ClassAuxDeviceAdapterBase)
     Private ReadOnly _routes As New Dictionary(Of String, ClassAuxDeviceAdapterBase)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly _announced As New List(Of String)
+    Private ReadOnly _lastPayloads As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
     ''' <summary>The model ids announced so far, in the order they came.</summary>
     Public Function AnnouncedModelIds() As List(Of String)
@@ -84,8 +85,21 @@ Public Class ClassRemoteAuxDeviceHub
         SyncLock _lock
             If Not _announced.Contains(modelId) Then _announced.Add(modelId)
             _routes(modelId) = CType(sender, ClassAuxDeviceAdapterBase)
+            _lastPayloads(modelId) = payload
         End SyncLock
         RaiseEvent PayloadReadyToSend(payload)
+    End Sub
+
+    ''' <summary>Hands on each announced model's last state again: the adapters announce only
+    ''' changes, which an operator who joins later has not seen.</summary>
+    Public Sub RepublishAll()
+        Dim payloads As List(Of String)
+        SyncLock _lock
+            payloads = _announced.Select(Function(id) _lastPayloads(id)).ToList()
+        End SyncLock
+        For Each payload In payloads
+            RaiseEvent PayloadReadyToSend(payload)
+        Next
     End Sub
 
     ''' <summary>Hands a client command "ModelId:CMD:command" to its adapter.</summary>
@@ -108,6 +122,7 @@ Public Class ClassRemoteAuxDeviceHub
             _adapters.Clear()
             _routes.Clear()
             _announced.Clear()
+            _lastPayloads.Clear()
         End SyncLock
         For Each adapter In adapters
             Try

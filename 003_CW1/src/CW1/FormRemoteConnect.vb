@@ -286,6 +286,8 @@ Partial Public Class FormRemoteConnect
     Private Async Function StartAuxHubAsync(session As ClassRemoteWebRtcSession) As Task
         Dim hub As New ClassRemoteAuxDeviceHub()
         AddHandler hub.PayloadReadyToSend, Sub(payload) session.SendAuxDevAsync(payload)
+        ' An operator who joins a running station gets each device's state, not only its next change.
+        AddHandler session.PeerConnectionStatusChanged, Sub(state) If state = "connected" Then hub.RepublishAll()
         AddHandler session.AuxDevMessageReceived,
             Sub(message)
                 If session.IsGuestSession AndAlso Not ClassRemoteGuestAccessFilter.IsAuxTrackingCommandAllowed(message.AuxDevPayload) Then Return
