@@ -5,7 +5,7 @@ Imports CW1
 Public Class ChatTests
 
     ''' <summary>Two chat sessions see each other in the lobby and join one room; a message sent in
-    ''' one arrives in the other, and an empty one is not sent.</summary>
+    ''' one arrives in the other and once in the sender's own room, and an empty one is not sent.</summary>
     <Fact>
     Public Function MessageReachesTheOtherOperatorInTheRoom() As Task
         Return WithTwoChatSessions(
@@ -14,6 +14,8 @@ Public Class ChatTests
                 Dim seen As New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
                 AddHandler receiver.OnMessageReceived, Sub(user, text, time) If text = "CQ CQ DE AA1AA" Then received.TrySetResult(user & ": " & text)
                 AddHandler receiver.OnPresenceChange, Sub(users) If users.Contains("AA1AA") Then seen.TrySetResult(True)
+                Dim own As New List(Of String)
+                AddHandler sender.OnMessageWithPlayback, Sub(user, text, time, classroom) own.Add(user & ": " & text)
 
                 ' As the lobby window and the chat window do: log in to the lobby, then join the room.
                 For Each session In {(receiver, "BB2BB", "Meeting Point"), (sender, "AA1AA", "meeting point")}
@@ -35,6 +37,8 @@ Public Class ChatTests
                 Assert.True(Await sender.TrySendMessageAsync("CQ CQ DE AA1AA"), "the server did not confirm the message")
                 Assert.True(Await Task.WhenAny(received.Task, Task.Delay(10000)) Is received.Task, "the message did not arrive")
                 Assert.Equal("AA1AA: CQ CQ DE AA1AA", received.Task.Result)
+                Await Task.Delay(300)
+                Assert.Equal({"AA1AA: CQ CQ DE AA1AA"}, own.ToArray())
             End Function)
     End Function
 

@@ -297,9 +297,15 @@ Partial Public Class ChatService
         End Select
     End Sub
 
-    ''' <summary>Sends a typed message to the room; True once the server confirmed it.</summary>
-    Public Function TrySendMessageAsync(message As String) As Task(Of Boolean)
-        Return SendConfirmedMessageAsync(_client, _channel, message, MaxMessageLength)
+    ''' <summary>Sends a typed message to the room; True once the server confirmed it. The server
+    ''' relays a broadcast to the other members only, so the sender's own room gets it from here.</summary>
+    Public Async Function TrySendMessageAsync(message As String) As Task(Of Boolean)
+        Dim confirmed = Await SendConfirmedMessageAsync(_client, _channel, message, MaxMessageLength)
+        If confirmed Then
+            RaiseEvent OnMessageReceived(_currentUser, message, DateTime.UtcNow)
+            RaiseEvent OnMessageWithPlayback(_currentUser, message, DateTime.UtcNow, ClassroomPlaybackSnapshot())
+        End If
+        Return confirmed
     End Function
 
     Public Function SendLobbyMessageAsync(message As String) As Task(Of Boolean)
