@@ -23,13 +23,27 @@ Public Class AuxDeviceTests
         SelfTestReport.AssertPassed(TestMicroHamStackMax.RunTests())
     End Sub
 
-    ''' <summary>The module needs the com0com pair COM25/COM26, which only Windows has; without
-    ''' it the module reports SKIPPED and so does this test.</summary>
+    ''' <summary>The module on the com0com pair COM25/COM26, which stubs/com0com makes in the test
+    ''' folder and registers in Mono's registry (README); where the port is held, the module reports
+    ''' SKIPPED and so does this test.</summary>
     <SkippableFact>
     Public Sub Kat500Power()
-        Dim report = TestKat500Power.RunTests()
-        Skip.If(report.Contains("SKIPPED:"), report)
-        SelfTestReport.AssertPassed(report)
+        Dim registry = Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH")
+        Skip.If(Not File.Exists("/usr/bin/socat") OrElse String.IsNullOrEmpty(registry), "needs socat and MONO_REGISTRY_PATH")
+        Dim script = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "com0com", "com0com-pairs.sh"))
+        Dim pairs = Process.Start(New ProcessStartInfo("sh", $"""{script}"" ""{Environment.CurrentDirectory}"" ""{registry}"" 25:26") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True})
+        ' "pair <id> COM25<->COM26"; the pair runs on in the background until its id is killed.
+        Dim holder = pairs.StandardOutput.ReadLine().Split(" "c)(1)
+        pairs.WaitForExit(5000)
+        Try
+            Pump(Function() File.Exists("COM25") AndAlso File.Exists("COM26"), 5000)
+            Dim report = TestKat500Power.RunTests()
+            Skip.If(report.Contains("SKIPPED:"), report)
+            SelfTestReport.AssertPassed(report)
+        Finally
+            Process.Start("kill", holder).WaitForExit()
+        End Try
     End Sub
 
     ''' <summary>Job: the aux device window shows an amplifier's telemetry that the host's hub

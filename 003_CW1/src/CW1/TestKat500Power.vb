@@ -31,7 +31,8 @@ Public Module TestKat500Power
         Dim passed As Integer = 0
         Dim failed As Integer = 0
 
-        Dim ports = SerialPort.GetPortNames()
+        ' Mono lists /dev/tty* here, where Windows lists the ports of SERIALCOMM, which names com0com's pairs.
+        Dim ports = SerialPort.GetPortNames().Concat(ClassCom0comPairs.Load().Ends)
         If Not ports.Contains(AdapterPort, StringComparer.OrdinalIgnoreCase) OrElse
            Not ports.Contains(TunerPort, StringComparer.OrdinalIgnoreCase) Then
             out.Insert(0, $"KAT500 power tests: 0 passed, 0 failed. SKIPPED: com0com pair {AdapterPort}/{TunerPort} not present.{vbCrLf}")
