@@ -6,8 +6,8 @@ Imports CW1
 Public Class CompetitionTests
 
     ''' <summary>Runs <paramref name="body"/> on the window FormMain's <paramref name="opener"/> shows in
-    ''' competition mode, handing it the window's private members by name; the mode and the
-    ''' competition callsign are put back after.</summary>
+    ''' competition mode, handing it the window's private members by name, with an empty session; the
+    ''' mode and the competition callsign are put back after.</summary>
     Private Shared Sub InCompetitionMode(Of T As Form)(opener As String, field As String, body As Action(Of T, Func(Of String, Object)))
         Dim savedMode = ClassGeneralSettingsStore.CompetitionModeEnabled
         Dim savedCall = ClassGeneralSettingsStore.CompetitionCallsign
@@ -15,6 +15,7 @@ Public Class CompetitionTests
             Sub()
                 Using home As New FormMain()
                     Try
+                        If IO.File.Exists(FormCompetition.SessionPath()) Then IO.File.Delete(FormCompetition.SessionPath())
                         ClassGeneralSettingsStore.CompetitionModeEnabled = True
                         GetType(FormMain).GetMethod(opener, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(home, Nothing)
                         Dim window = CType(GetType(FormMain).GetField(field, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(home), T)
@@ -52,11 +53,16 @@ Public Class CompetitionTests
     End Sub
 
     ''' <summary>PileUp Training: a typed call of a calling station is copied, scores its length and
-    ''' another station joins; a call nobody sends is not; the attempt's score is raised at its end.</summary>
+    ''' another station joins; a call nobody sends is not; the attempt's score is raised at its end
+    ''' and lands in the running competitor's results, on the board of a desk opened after.</summary>
     <Fact>
     Public Sub PileUpTrainingCopiesTheCallingStations()
         InCompetitionMode(Of FormPileUpCompetition)("OpenFormPileUpCompetition", "formPileUpCompetition",
             Sub(training, member)
+                Using desk As New FormCompetition()
+                    desk.Register("DL1AAA", "Regular")
+                End Using
+                ClassGeneralSettingsStore.CompetitionCallsign = "DL1AAA"
                 Dim callers = CType(member("_callers"), IList)
                 Dim copied = CType(member("LstCopied"), ListBox)
                 Dim completed As PileUpAttemptCompletedEventArgs = Nothing
@@ -81,6 +87,10 @@ Public Class CompetitionTests
                 CType(member("BtnStartStop"), Button).PerformClick()
                 Assert.Equal(calling.Length, completed.Score)
                 Assert.Equal(0, callers.Count)
+                Using desk As New FormCompetition()
+                    Dim board = CType(GetType(FormCompetition).GetField("DgvScores", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(desk), DataGridView)
+                    Assert.Equal(calling.Length, CInt(board.Rows(0).Cells("PileUp").Value))
+                End Using
             End Sub)
     End Sub
 

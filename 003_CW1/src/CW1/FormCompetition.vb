@@ -48,7 +48,7 @@ Public Class FormCompetition
         RefreshBoard()
     End Sub
 
-    Private Shared Function SessionPath() As String
+    Friend Shared Function SessionPath() As String
         Return Path.Combine(ClassAppDataPaths.GetRoot(), "competition", "CompetitionSession.json")
     End Function
 
@@ -63,10 +63,10 @@ Public Class FormCompetition
         Return New CompetitionSession With {.SessionName = Date.Now.ToString("yyyy-MM-dd")}
     End Function
 
-    Private Sub SaveSession()
+    Private Shared Sub SaveSession(session As CompetitionSession)
         Try
             Directory.CreateDirectory(Path.GetDirectoryName(SessionPath()))
-            File.WriteAllText(SessionPath(), JsonSerializer.Serialize(_session, New JsonSerializerOptions With {.WriteIndented = True}))
+            File.WriteAllText(SessionPath(), JsonSerializer.Serialize(session, New JsonSerializerOptions With {.WriteIndented = True}))
         Catch ex As Exception
         End Try
     End Sub
@@ -81,7 +81,7 @@ Public Class FormCompetition
             _session.Competitors.Add(record)
         End If
         record.CompetitorCategory = If(String.IsNullOrEmpty(category), "Regular", category)
-        SaveSession()
+        SaveSession(_session)
         TxtCall.Clear()
         RefreshBoard()
     End Sub
@@ -92,6 +92,51 @@ Public Class FormCompetition
         ClassGeneralSettingsStore.CompetitionCallsign = CStr(DgvScores.CurrentRow.Cells(0).Value)
         ClassGeneralSettingsStore.Save()
         RefreshBoard()
+    End Sub
+
+    ''' <summary>FormMain hands each window it creates here: an attempt that a test window completes
+    ''' lands in the running competitor's results of its discipline.</summary>
+    Friend Shared Sub FollowAttempts(window As Form)
+        If TypeOf window Is FormPileUpCompetition Then
+            AddHandler CType(window, FormPileUpCompetition).AttemptCompleted,
+                Sub(s, e) RecordAttempt(Function(r) r.PileUpResults, New CompetitionPileUpResult With {.Score = e.Score})
+        ElseIf TypeOf window Is FormTX Then
+            AddHandler CType(window, FormTX).AttemptCompleted,
+                Sub(s, e) RecordAttempt(Function(r) r.TxResults, New CompetitionAttemptResult With {.Category = e.Category, .Score = e.Score,
+                    .Position = e.Position, .Errors = e.Errors, .SpacesDeviation = e.SpacesDeviation})
+        ElseIf TypeOf window Is FormRufzXPTX Then
+            AddHandler CType(window, FormRufzXPTX).AttemptCompleted,
+                Sub(s, e) RecordAttempt(Function(r) r.RufzXPResults, New CompetitionRufzXPResult With {.Score = e.Score, .BestCpM = e.BestWPM * 5})
+        ElseIf TypeOf window Is FormGehoerlesen Then
+            AddHandler CType(window, FormGehoerlesen).AttemptCompleted,
+                Sub(s, e) RecordAttempt(Function(r) r.ListeningResults, New CompetitionListeningQuizResult With {.Score = CInt(Math.Round(e.SimilarityPercent))})
+        ElseIf TypeOf window Is FormQualitaetshoeren Then
+            AddHandler CType(window, FormQualitaetshoeren).AttemptCompleted,
+                Sub(s, e) RecordAttempt(Function(r) r.RxResults, New CompetitionListeningResult With {.SimilarityPercent = e.SimilarityPercent,
+                    .TimeMs = e.TimeMs, .CpM = e.Wpm * 5, .Frequency = e.Frequency})
+        End If
+    End Sub
+
+    ''' <summary>In competition mode, adds an attempt to the running competitor's results, numbered in
+    ''' the session, and saves the session; an open desk shows it. An attempt past the maximum per
+    ''' discipline is kept but does not count.</summary>
+    Private Shared Sub RecordAttempt(Of T)(results As Func(Of CompetitionCompetitorRecord, List(Of T)), result As T)
+        If Not ClassGeneralSettingsStore.CompetitionModeEnabled Then Return
+        Dim session = LoadSession()
+        Dim record = session.Competitors.FirstOrDefault(Function(c) c.Callsign = ClassGeneralSettingsStore.CompetitionCallsign)
+        If record Is Nothing Then Return
+        Dim attempt As Object = result
+        attempt.SequenceNumber = session.NextSequenceNumber
+        attempt.CompetitorCategory = record.CompetitorCategory
+        attempt.Attempt = results(record).Count + 1
+        attempt.Valid = results(record).Count < ClassGeneralSettingsStore.CompMaxAttempts
+        session.NextSequenceNumber += 1
+        results(record).Add(result)
+        SaveSession(session)
+        For Each desk In Application.OpenForms.OfType(Of FormCompetition)()
+            desk._session = session
+            desk.RefreshBoard()
+        Next
     End Sub
 
     ''' <summary>Each discipline counts with its competitor's best valid attempt.</summary>

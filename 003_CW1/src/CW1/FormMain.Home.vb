@@ -283,6 +283,7 @@ Partial Public Class FormMain
     Private Sub ShowForm(Of T As Form)(ByRef field As T, cardTitle As String, create As Func(Of T))
         If field Is Nothing OrElse field.IsDisposed Then
             field = create()
+            FormCompetition.FollowAttempts(field)
             Dim reset As New CardHighlightReset With {.CardId = "/" & cardTitle, .Owner = Me}
             AddHandler field.FormClosed, AddressOf reset.OnFormClosed
         End If

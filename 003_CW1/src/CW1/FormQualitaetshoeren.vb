@@ -7,11 +7,15 @@ Namespace CW1
 Public Class FormQualitaetshoeren
     Inherits ClassRemoteControlV2FormBase
 
+    ''' <summary>A copy evaluated after its text was played.</summary>
+    Public Event AttemptCompleted As EventHandler(Of ListeningAttemptCompletedEventArgs)
+
     Private Const TextCount As Integer = 5
     Private Const GroupsPerText As Integer = 20
 
     Private ReadOnly _wideSpacing As Boolean
     Private ReadOnly _player As New ClassMorsePlayer()
+    Private _played As Boolean
     Friend ReadOnly CmbText As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Location = New Point(16, 56), .Width = 200}
     Friend ReadOnly NudWpm As New NumericUpDown With {.Minimum = 5, .Maximum = 60, .Value = 20, .Location = New Point(232, 56), .Width = 70}
     Friend ReadOnly BtnPlay As New Button With {.Text = "Play", .Location = New Point(320, 54), .Width = 90}
@@ -84,6 +88,7 @@ Public Class FormQualitaetshoeren
         TxtCopy.Clear()
         LblResult.Text = "Copy what you hear."
         Dim wpm = CInt(NudWpm.Value)
+        _played = True
         Try
             Await _player.PlayTextAsync(CurrentText(), wpm, If(_wideSpacing, Math.Max(5, wpm * 2 \ 3), -1), False)
         Catch ex As Exception
@@ -100,6 +105,10 @@ Public Class FormQualitaetshoeren
         Dim total = Math.Max(1, result.ReferenceNonSpaceCount)
         LblResult.Text = $"Errors: {result.Errors} of {result.ReferenceNonSpaceCount} characters · " &
                          $"{Math.Max(0, total - result.Errors) * 100 \ total} %{Environment.NewLine}Sent: {reference}"
+        If Not _played Then Return
+        _played = False
+        RaiseEvent AttemptCompleted(Me, New ListeningAttemptCompletedEventArgs With {.SimilarityPercent = 100.0F * Math.Max(0, total - result.Errors) / total,
+            .Wpm = CInt(NudWpm.Value), .Frequency = CInt(_player.Frequency)})
     End Sub
 
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)

@@ -17,6 +17,8 @@ Partial Public Class FormRufzXPTX
 
     Private Shared ReadOnly ButtonRunningFace As Color = ClassRemoteControlV2Theme.LedGreenCalm
 
+    Public Event AttemptCompleted As EventHandler(Of RufzXPAttemptCompletedEventArgs)
+
     Private components As System.ComponentModel.IContainer
     Private ReadOnly _useKeyboardInput As Boolean
     Private ReadOnly _competitionMode As Boolean
@@ -183,6 +185,7 @@ Partial Public Class FormRufzXPTX
         ButtonStop.Text = "Stop"
         LabelMessage.Text = If(aborted, "Aborted.", $"Finished! Score: {Score}")
         If aborted Then Exit Sub
+        RaiseEvent AttemptCompleted(Me, New RufzXPAttemptCompletedEventArgs With {.Score = Score, .BestWPM = BestWPM})
         Dim eligibleReason As String = LeaderboardIneligibleReason()
         LnkRunLeaderboard.LocalOnly = _useKeyboardInput
         LnkRunLeaderboard.RecordLocalEntry(New PersonalBestEntry With {

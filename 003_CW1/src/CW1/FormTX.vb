@@ -8,6 +8,8 @@ Namespace CW1
 Public Class FormTX
     Inherits ClassRemoteControlV2FormBase
 
+    Public Event AttemptCompleted As EventHandler(Of TxAttemptCompletedEventArgs)
+
     Friend ReadOnly CmbCategory As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Location = New Point(16, 52), .Width = 130}
     Friend ReadOnly BtnStart As New Button With {.Text = "Start", .Location = New Point(156, 50), .Width = 90}
     Friend ReadOnly BtnImport As New Button With {.Text = "Import…", .Location = New Point(256, 50), .Width = 90}
@@ -223,6 +225,10 @@ Public Class FormTX
         _finishedAttempt = New TxFinishedAttempt With {.Reference = _attemptReferenceText, .Decoded = LastDecodedText,
             .Category = CStr(CmbCategory.SelectedItem), .DurationSeconds = _durationSeconds, .Timings = timings}
         ShowAssessment(ClassTxScoring.Assess(_attemptReferenceText, LastDecodedText, _ruleset, _durationSeconds, timings))
+        RaiseEvent AttemptCompleted(Me, New TxAttemptCompletedEventArgs With {.Category = _finishedAttempt.Category,
+            .Score = If(_ruleset = TxRuleset.IaruHst, _shownAssessment.CreditedMarks, CInt(Math.Round(_shownAssessment.DtmScore))),
+            .Position = _shownAssessment.Comparison.LastCorrectPosition, .Errors = _shownAssessment.Comparison.Errors,
+            .SpacesDeviation = _shownAssessment.Spaces.Detected - _shownAssessment.Spaces.Expected})
         Try
             IO.Directory.CreateDirectory(ResultsFolder())
             Dim path = IO.Path.Combine(ResultsFolder(), $"TX {Date.Now:yyyy-MM-dd HHmmss}.txt")
