@@ -107,7 +107,7 @@ Public Class FormQualitaetshoeren
                          $"{Math.Max(0, total - result.Errors) * 100 \ total} %{Environment.NewLine}Sent: {reference}"
         If Not _played Then Return
         _played = False
-        RaiseEvent AttemptCompleted(Me, New ListeningAttemptCompletedEventArgs With {.SimilarityPercent = 100.0F * Math.Max(0, total - result.Errors) / total,
+        RaiseEvent AttemptCompleted(Me, New ListeningAttemptCompletedEventArgs With {.SimilarityPercent = Math.Max(0, total - result.Errors) * 100 \ total,
             .Wpm = CInt(NudWpm.Value), .Frequency = CInt(_player.Frequency)})
     End Sub
 
