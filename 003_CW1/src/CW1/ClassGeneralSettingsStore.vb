@@ -70,7 +70,7 @@ Public NotInheritable Class ClassGeneralSettingsStore
     Public Shared Property CompEnableRufzXP As Boolean = True
     Public Shared Property CompEnablePileUp As Boolean = True
     Public Shared Property CompEnableNewcomer As Boolean = True
-    Public Shared Property CompMaxAttempts As Integer = 1
+    Public Shared Property CompMaxAttempts As Integer = 2
     Public Shared Property CompPileUpDurationMinutes As Integer = 5
     Public Shared Property CompPileUpSimultaneous As Integer = 3
     Public Shared Property CompPileUpRepetitions As Integer = 1
