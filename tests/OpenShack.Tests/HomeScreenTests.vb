@@ -51,4 +51,17 @@ Public Class HomeScreenTests
         End Using
     End Sub
 
+    ''' <summary>Settings → Network Box opens the Network Box: the Standalone Box scenarios only, the station and operator roles closed.</summary>
+    <Fact>
+    Public Sub NetworkBoxOpensTheStandaloneBoxScenariosOnly()
+        Using home As New FormMain()
+            CallPrivate(home, "OpenFormNetworkBox")
+            Using box = DirectCast(GetType(FormMain).GetField("formNetworkBox", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(home), FormCwLink)
+                Assert.Equal("Network Box", box.Text)
+                Assert.Equal({"Standalone Box — Host", "Standalone Box — Operator"}, box.CmbScenario.Items.Cast(Of String)().ToArray())
+                Assert.False(box.RbSetupStation.Enabled OrElse box.RbSetupOperator.Enabled)
+            End Using
+        End Using
+    End Sub
+
 End Class

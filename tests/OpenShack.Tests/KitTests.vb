@@ -112,6 +112,25 @@ Public Class KitTests
         End Using
     End Sub
 
+    ''' <summary>A saved place reaching past the working area, and a window centred on a smaller owner, are moved inside the area.</summary>
+    <Fact>
+    Public Sub WindowIsKeptInsideTheWorkingArea()
+        Dim key = "KitTests-" & Guid.NewGuid().ToString("N")
+        Dim area = Screen.PrimaryScreen.WorkingArea
+        Using form As New Form() With {.StartPosition = FormStartPosition.Manual, .Bounds = New Rectangle(area.X - 110, area.Y - 93, 1164, 756)}
+            ClassWindowStateManager.SaveWindowState(form, key)
+        End Using
+        Using form As New Form() With {.Size = New Size(1164, 756)}
+            ClassWindowStateManager.RestoreWindowState(form, key, False)
+            Assert.Equal(area.Location, form.Location)
+        End Using
+        Using owner As New Form() With {.StartPosition = FormStartPosition.Manual, .Bounds = New Rectangle(area.X, area.Y + 20, 900, 500)},
+              form As New Form() With {.StartPosition = FormStartPosition.CenterParent, .Size = New Size(1164, 756), .Owner = owner}
+            ClassWindowStateManager.RestoreWindowState(form, key & "-new", False)
+            Assert.Equal(area.Location, form.Location)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub TabStripSelectsThePageUnderAClick()
         Using tabs As New TabControl(), strip As New ClassRemoteControlV2TabStrip() With {.Size = New Size(600, 30), .BaseTabControl = tabs}

@@ -96,6 +96,8 @@ Partial Public Class FormCwLink
             Case LinkEngine.HostFlex : Return _settings.Box2WinFlex
             Case LinkEngine.HostK4 : Return _settings.Box2WinK4
             Case LinkEngine.HostBox : Return _settings.Box2WinBox
+            ' The standalone Box at the radio listens as the host Box does; the operator's Box connects as an operator.
+            Case LinkEngine.BoxConfig : Return If(CurrentScenario().Mode = CwLinkMode.Host, _settings.Box2WinBox, _settings.ClientLink)
             Case Else : Return _settings.ClientLink
         End Select
     End Function
@@ -763,15 +765,15 @@ Partial Public Class FormCwLink
     Private Async Sub BtnB2bApply_Click(sender As Object, e As EventArgs) Handles BtnB2bApply.Click
         Dim role = If(CmbB2bRole.SelectedIndex = 1, "HOST", If(CmbB2bRole.SelectedIndex = 2, "CLIENT", "OFF"))
         _b2bSavePending = False
-        Await SendBoxCommandsAsync("B2B:ROLE:" & role,
-                                   "B2B:NET:" & If(CmbB2bMode.SelectedIndex = 1, "ETH", "WIFI"),
-                                   "B2B:TARGET:" & TxtB2bTarget.Text.Trim(),
-                                   "B2B:PORT:" & TxtB2bTargetPort.Text.Trim(),
-                                   "B2B:AUTH:" & TxtB2bAuth.Text,
-                                   "B2B:JB:" & TxtB2bJbMin.Text.Trim(),
-                                   "B2B:UDP:" & If(ChkB2bUdp.Checked, "ON", "OFF"),
-                                   "B2B:" & If(ChkB2bEnable.Checked AndAlso role <> "OFF", "ON", "OFF"),
-                                   "B2B:SHOW")
+        Dim commands As New List(Of String) From {"B2B:ROLE:" & role, "B2B:NET:" & If(CmbB2bMode.SelectedIndex = 1, "ETH", "WIFI")}
+        ' A field left empty is not sent, so the Box keeps its value (a blank password keeps the current one).
+        For Each field In {("TARGET", TxtB2bTarget.Text.Trim()), ("PORT", TxtB2bTargetPort.Text.Trim()), ("AUTH", TxtB2bAuth.Text), ("JB", TxtB2bJbMin.Text.Trim())}
+            If field.Item2 <> "" Then commands.Add("B2B:" & field.Item1 & ":" & field.Item2)
+        Next
+        commands.AddRange({"B2B:UDP:" & If(ChkB2bUdp.Checked, "ON", "OFF"),
+                           "B2B:" & If(ChkB2bEnable.Checked AndAlso role <> "OFF", "ON", "OFF"),
+                           "B2B:SHOW"})
+        Await SendBoxCommandsAsync(commands.ToArray())
         AppendLog("Standalone Box settings sent to the Box.")
     End Sub
 

@@ -301,7 +301,7 @@ Partial Public Class FormMain
     End Sub
 
     Private Sub OpenFormNetworkBox()
-        ShowForm(formNetworkBox, "Network Box")
+        ShowForm(formNetworkBox, "Network Box", Function() New FormCwLink(True))
     End Sub
 
     Private Sub OpenFormDXCluster()
@@ -634,7 +634,13 @@ Partial Public Class FormMain
         If isFirmware AndAlso Not String.IsNullOrWhiteSpace(linkUrl) Then
             clicked = AddressOf New FirmwareUpdatePrompt With {.BrowserUrl = linkUrl, .Owner = _homeContext}.OnFirmwareLinkClicked
         ElseIf Not String.IsNullOrWhiteSpace(linkUrl) Then
-            clicked = Sub(s, e) Process.Start(New ProcessStartInfo(linkUrl) With {.UseShellExecute = True})
+            ' A link that cannot be opened (no browser) is ignored, as the program's other links do.
+            clicked = Sub(s, e)
+                          Try
+                              Process.Start(New ProcessStartInfo(linkUrl) With {.UseShellExecute = True})
+                          Catch ex As Exception
+                          End Try
+                      End Sub
         ElseIf Not String.IsNullOrWhiteSpace(releaseNotes) Then
             clicked = AddressOf New ReleaseNotesDisplay With {.ReleaseNotes = releaseNotes, .Owner = _homeContext}.OnReleaseNotesLinkClicked
             If String.IsNullOrEmpty(linkText) Then linkText = "Details"

@@ -2,10 +2,14 @@ Namespace CW1
 ''' <summary>The Settings window's Theme tab: presets, levels, tone and accent, previewed live and kept on OK/Apply.</summary>
 Partial Public Class FormSettings
 
-    ''' <summary>The presets in the order of the preset list, with their text, muted, surface and border levels; Custom keeps the sliders.</summary>
-    Private Shared ReadOnly ThemePresets() As (Name As String, Text As Integer, Muted As Integer, Surfaces As Integer, Borders As Integer) = {
-        ("Clear", 45, 30, 4, 10), ("Bright", 80, 60, 6, 20), ("Classic", 0, 0, 0, 0),
-        ("Soft", 25, 15, 2, 5), ("High Contrast", 100, 100, 12, 50), ("Custom", -1, -1, -1, -1)}
+    ''' <summary>The presets in the order of the preset list, with their text, muted, surface and border levels and their description; Custom keeps the sliders.</summary>
+    Private Shared ReadOnly ThemePresets() As (Name As String, Text As Integer, Muted As Integer, Surfaces As Integer, Borders As Integer, Description As String) = {
+        ("Clear", 45, 30, 4, 10, "Clear moves normal text closer to white and separates cards slightly, without changing status or signal colours."),
+        ("Bright", 80, 60, 6, 20, "Bright lifts normal and muted text well towards white and sets cards and borders further apart, for a bright room."),
+        ("Classic", 0, 0, 0, 0, "Classic keeps the original dark console: text, cards and borders at their designed shades."),
+        ("Soft", 25, 15, 2, 5, "Soft lifts text a little and keeps cards and borders close to the original, for a dim room."),
+        ("High Contrast", 100, 100, 12, 50, "High Contrast shows all text at full brightness, with strongly separated cards and borders."),
+        ("Custom", -1, -1, -1, -1, "Custom keeps the levels set with the sliders below.")}
 
     ''' <summary>The profile that the Theme tab's controls describe.</summary>
     Private Function GetThemeSettingsFromControls() As ClassRemoteControlV2ThemeSettings
@@ -25,10 +29,10 @@ Partial Public Class FormSettings
         _isUpdatingThemeControls = True
         Try
             cmbThemePreset.SelectedIndex = Math.Max(0, Array.FindIndex(ThemePresets, Function(p) p.Name = settings.Preset))
-            sliderThemeText.Value = settings.TextVisibility
-            sliderThemeMuted.Value = settings.MutedTextVisibility
-            sliderThemeSurfaces.Value = settings.SurfaceSeparation
-            sliderThemeBorders.Value = settings.BorderContrast
+            SetThemeLevel(sliderThemeText, settings.TextVisibility)
+            SetThemeLevel(sliderThemeMuted, settings.MutedTextVisibility)
+            SetThemeLevel(sliderThemeSurfaces, settings.SurfaceSeparation)
+            SetThemeLevel(sliderThemeBorders, settings.BorderContrast)
             cmbThemeTone.SelectedItem = settings.Tone
             cmbThemeAccent.SelectedItem = settings.Accent
             _customThemeAccentArgb = settings.CustomAccentArgb
@@ -36,6 +40,12 @@ Partial Public Class FormSettings
         Finally
             _isUpdatingThemeControls = False
         End Try
+    End Sub
+
+    ''' <summary>Sets a level's slider and its % readout.</summary>
+    Private Shared Sub SetThemeLevel(slider As ClassRemoteControlV2Slider, value As Integer)
+        slider.Value = value
+        slider.ValueText = slider.Value & "%"
     End Sub
 
     ''' <summary>Puts the controls' profile in force for the preview; only OK/Apply save it.</summary>
@@ -51,14 +61,16 @@ Partial Public Class FormSettings
     End Sub
 
     Private Sub cmbThemePreset_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbThemePreset.SelectedIndexChanged
-        If _isUpdatingThemeControls OrElse cmbThemePreset.SelectedIndex < 0 Then Return
+        If cmbThemePreset.SelectedIndex < 0 Then Return
         Dim preset = ThemePresets(cmbThemePreset.SelectedIndex)
+        lblThemePresetDescription.Text = preset.Description
+        If _isUpdatingThemeControls Then Return
         If preset.Text >= 0 Then
             _isUpdatingThemeControls = True
-            sliderThemeText.Value = preset.Text
-            sliderThemeMuted.Value = preset.Muted
-            sliderThemeSurfaces.Value = preset.Surfaces
-            sliderThemeBorders.Value = preset.Borders
+            SetThemeLevel(sliderThemeText, preset.Text)
+            SetThemeLevel(sliderThemeMuted, preset.Muted)
+            SetThemeLevel(sliderThemeSurfaces, preset.Surfaces)
+            SetThemeLevel(sliderThemeBorders, preset.Borders)
             _isUpdatingThemeControls = False
         End If
         PreviewTheme()
