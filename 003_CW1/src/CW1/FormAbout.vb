@@ -131,7 +131,12 @@ Public Class FormAbout
         Try
             Dim path As String = ClassThirdPartyNotices.EnsureDeployed()
             If File.Exists(path) Then
-                Process.Start(New ProcessStartInfo(path) With {.UseShellExecute = True})
+                If Environment.OSVersion.Platform = PlatformID.Win32NT Then
+                    Process.Start(New ProcessStartInfo(path) With {.UseShellExecute = True})
+                Else
+                    ' Mono's shell execute hands no document to the desktop's opener; xdg-open does.
+                    Process.Start("xdg-open", """" & path & """")
+                End If
             Else
                 MessageBox.Show("The third-party notices file is not available in this build.",
                                 "About", MessageBoxButtons.OK, MessageBoxIcon.Information)
