@@ -186,6 +186,8 @@ class Box:
             return [self.b2b_line()]
         if upper.startswith("B2B:") and upper.count(":") >= 2:
             _, key, value = line.split(":", 2)
+            # switches (UDP:ON) are shown as 1/0, as B2B:ON/OFF are
+            value = {"ON": "1", "OFF": "0"}.get(value.upper(), value)
             self.b2b[key.lower()] = value.lower() if key.upper() == "ROLE" else value
             return [self.b2b_line()]
         return ["<ERR unsupported command>"]
