@@ -1,7 +1,8 @@
 ' Stand-in for the chat backend on loopback. One port serves both sides:
 ' - HTTP/1.1 (one request a connection): the edge functions issue_chat_token and
 '   chat-room-access (RoomDirectory), the AI chat-completions call (AiPartner), the Admin
-'   window's REST tables (AdminTables) and its request for licence codes, which it refuses;
+'   window's REST tables (AdminTables) and its request for licence codes, which it refuses, and
+'   the online scores' submit-score and leaderboard (ScoreBoard);
 ' - the realtime socket of the Supabase stand-in (stubs/supabase): a connection that opens with
 '   the line "REALTIME <key>", then one JSON message {topic, event, payload, ref} a line. Joined
 '   clients get each other's broadcasts and one presence list a topic (presence_state on join,
@@ -18,6 +19,7 @@ Public Class BackendServer
     Private ReadOnly _listener As TcpListener
     Private ReadOnly _rooms As New RoomDirectory()
     Private ReadOnly _tables As New AdminTables()
+    Private ReadOnly _scores As New ScoreBoard()
     Private ReadOnly _hub As New Object
     ' topic -> the sessions joined to it
     Private ReadOnly _topics As New Dictionary(Of String, List(Of RealtimeSession))
@@ -123,6 +125,10 @@ Public Class BackendServer
                         reply = _rooms.IssueToken(CStr(request("callsign")))
                     Case "/functions/v1/chat-room-access"
                         reply = _rooms.Access(bearer, request)
+                    Case "/functions/v1/submit-score"
+                        reply = _scores.Submit(request)
+                    Case "/functions/v1/leaderboard"
+                        reply = _scores.Snapshot()
                     Case "/v1/chat/completions"
                         reply = AiPartner.Complete(request)
                     Case "/functions/v1/admin-generate-codes"

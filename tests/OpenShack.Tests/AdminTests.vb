@@ -53,6 +53,17 @@ Public Class AdminTests
     ''' <summary>Runs the body on the GUI thread with the app pointed at a fresh backend stand-in;
     ''' open() shows a new Admin window on its News tab.</summary>
     Private Shared Sub WithAdminWindows(body As Action(Of Func(Of FormAdmin)))
+        WithBackendStandIn(
+            Sub() body(Function()
+                           Dim admin As New FormAdmin()
+                           admin.Show()
+                           admin.tabMain.SelectedTab = admin.tabPageNews
+                           Return admin
+                       End Function))
+    End Sub
+
+    ''' <summary>Runs the body on the GUI thread with the app pointed at a fresh backend stand-in.</summary>
+    Friend Shared Sub WithBackendStandIn(body As Action)
         SelfTestReport.OnOwnUiThread(
             Sub()
                 Dim server As New OpenShackBackend.BackendServer(0)
@@ -65,12 +76,7 @@ Public Class AdminTests
                 ClassGeneralSettingsStore.UseCustomServers = True
                 ClassBackendProfileProvider.InvalidateCache()
                 Try
-                    body(Function()
-                             Dim admin As New FormAdmin()
-                             admin.Show()
-                             admin.tabMain.SelectedTab = admin.tabPageNews
-                             Return admin
-                         End Function)
+                    body()
                 Finally
                     server.Stop()
                     ClassGeneralSettingsStore.UseCustomServers = savedCustom

@@ -655,10 +655,15 @@ Partial Class FormMorseGame
         ' 
         ' LnkRunLeaderboard
         ' 
-        LnkRunLeaderboard.Location = New Point(145, AnswerEchoMs)
+        LnkRunLeaderboard.Location = New Point(145, 300)
         LnkRunLeaderboard.Name = "LnkRunLeaderboard"
         LnkRunLeaderboard.Size = New Size(360, BalloonRadius)
         LnkRunLeaderboard.TabIndex = 0
+        LnkRunLeaderboard.Text = "Show Leaderboard or Publish Score"
+        LnkRunLeaderboard.Font = New Font("Segoe UI", 10.0F)
+        LnkRunLeaderboard.LinkColor = Color.White
+        LnkRunLeaderboard.ActiveLinkColor = Color.White
+        LnkRunLeaderboard.VisitedLinkColor = Color.White
         LnkRunLeaderboard.Visible = False
         ' 
         ' TimerGame

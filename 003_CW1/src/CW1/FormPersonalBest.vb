@@ -3,9 +3,11 @@ Imports System.Text.Json
 
 Namespace CW1
 ''' <summary>
-''' The Leaderboard: the world board of the games' published results, as the latest activity of
-''' the operators or as the ranked best scores of one class. The board comes from the backend's
-''' leaderboard function; without a reachable backend the window says so.
+''' The Leaderboard: the results of this PC's finished runs, ranked by game and class, of which a
+''' selected run is published under a callsign, and the world board of the games' published
+''' results, as the latest activity of the operators or as the ranked best scores of one class.
+''' The board comes from the backend's leaderboard function; without a reachable backend the
+''' window says so.
 ''' </summary>
 Public Class FormPersonalBest
     Inherits ClassRemoteControlV2FormBase
@@ -19,6 +21,15 @@ Public Class FormPersonalBest
 
     Private ReadOnly PnlScrollContent As New Panel With {.Dock = DockStyle.Fill, .AutoScroll = True}
     Private ReadOnly LblStatus As New Label With {.Dock = DockStyle.Bottom, .Height = 24, .ForeColor = ClassRemoteControlV2Theme.TextPrimary}
+    Private ReadOnly PnlPersonal As New Panel With {.Dock = DockStyle.Top, .Height = 250}
+    Friend ReadOnly DgvPersonal As New DataGridView With {.Dock = DockStyle.Fill, .ReadOnly = True, .AllowUserToAddRows = False,
+        .AllowUserToDeleteRows = False, .RowHeadersVisible = False, .MultiSelect = False,
+        .SelectionMode = DataGridViewSelectionMode.FullRowSelect, .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill}
+    Friend ReadOnly TxtCallsign As New TextBox With {.Width = 140, .CharacterCasing = CharacterCasing.Upper}
+    Friend ReadOnly BtnPublish As New Button With {.Text = "Publish selected run", .AutoSize = True, .Enabled = False}
+    ''' <summary>The run the window opens at, from a finished run's link.</summary>
+    Private ReadOnly _openAt As PersonalBestEntry
+    Private _publishing As Boolean
     Private _snapshot As CwLeaderboardSnapshot
     Private _resetWorldFiltersOnBuild As Boolean = True
     Private _worldGame As String = AllGames
@@ -26,11 +37,25 @@ Public Class FormPersonalBest
 
     Public Sub New()
         Text = "Leaderboard"
-        ClientSize = New Size(820, 600)
+        ClientSize = New Size(820, 850)
         BackColor = ClassRemoteControlV2Theme.Surface
         Padding = New Padding(8, 44, 8, 8)
         Controls.Add(PnlScrollContent)
         Controls.Add(LblStatus)
+        Dim publishRow As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .Height = 36}
+        publishRow.Controls.AddRange({New Label With {.Text = "Callsign", .AutoSize = True, .Padding = New Padding(0, 6, 0, 0), .ForeColor = ClassRemoteControlV2Theme.TextPrimary}, TxtCallsign, BtnPublish})
+        PnlPersonal.Controls.Add(DgvPersonal)
+        PnlPersonal.Controls.Add(publishRow)
+        PnlPersonal.Controls.Add(New Label With {.Dock = DockStyle.Top, .Height = 24, .Text = "Your results on this PC", .ForeColor = ClassRemoteControlV2Theme.TextPrimary})
+        Controls.Add(PnlPersonal)
+        ' Made now: Mono's grids go back to their first row when the form's binding context is made.
+        BindingContext = New BindingContext()
+        For Each column In {"Game", "Class", "Rank", "Score", "Date", "Online"}
+            DgvPersonal.Columns.Add(column, column)
+        Next
+        AddHandler DgvPersonal.SelectionChanged, Sub() UpdatePublishButton()
+        AddHandler TxtCallsign.TextChanged, Sub() UpdatePublishButton()
+        AddHandler BtnPublish.Click, Async Sub() Await PublishSelectedAsync()
         If Not ClassDesignerHelper.IsInDesignerHost() Then
             Dim chromeBar As New ClassRemoteControlV2ChromeBar With {
                 .Location = New Point(0, 0), .Size = New Size(ClientSize.Width, 40),
@@ -40,7 +65,14 @@ Public Class FormPersonalBest
         End If
     End Sub
 
+    ''' <summary>The Leaderboard with a run of this PC selected (Nothing: the first).</summary>
+    Public Sub New(openAt As PersonalBestEntry)
+        Me.New()
+        _openAt = openAt
+    End Sub
+
     Private Async Sub FormPersonalBest_Shown(sender As Object, e As EventArgs) Handles Me.Shown
+        ShowPersonalBests()
         If _snapshot IsNot Nothing Then Return
         LblStatus.Text = "Loading the world leaderboard…"
         _snapshot = Await LoadSnapshotAsync()
@@ -60,6 +92,62 @@ Public Class FormPersonalBest
         Catch ex As Exception
             Return Nothing
         End Try
+    End Function
+
+    ''' <summary>This PC's results, best first in each game and class, with their rank there.</summary>
+    Private Sub ShowPersonalBests()
+        TxtCallsign.Text = ClassCwOnlineScores.NormalizeCallsign(ClassGeneralSettingsStore.CompetitionCallsign)
+        Dim entries = ClassPersonalBestStore.LoadEntries().OrderBy(Function(entry) entry.Mode).ThenBy(Function(entry) entry.Category).
+            ThenByDescending(Function(entry) entry.Score).ThenBy(Function(entry) entry.Timestamp).ToList()
+        DgvPersonal.Rows.Clear()
+        Dim rank = 0
+        For i = 0 To entries.Count - 1
+            Dim entry = entries(i)
+            rank = If(i > 0 AndAlso entries(i - 1).Mode = entry.Mode AndAlso entries(i - 1).Category = entry.Category, rank + 1, 1)
+            Dim row = DgvPersonal.Rows(DgvPersonal.Rows.Add(entry.Mode, ClassPersonalBestStore.DisplayCategory(entry.Category), rank,
+                entry.Score.ToString("0.#"), entry.Timestamp.ToString("yyyy-MM-dd HH:mm"),
+                If(entry.OnlineEligible, "can be published", If(entry.OnlineIneligibleReason = "", "this PC only", entry.OnlineIneligibleReason))))
+            row.Tag = entry
+        Next
+        Dim openRow = DgvPersonal.Rows.Cast(Of DataGridViewRow)().FirstOrDefault(Function(row) CType(row.Tag, PersonalBestEntry).EntryId = _openAt?.EntryId)
+        If openRow IsNot Nothing Then DgvPersonal.CurrentCell = openRow.Cells(0)
+        UpdatePublishButton()
+    End Sub
+
+    Private Function SelectedEntry() As PersonalBestEntry
+        Return TryCast(DgvPersonal.CurrentRow?.Tag, PersonalBestEntry)
+    End Function
+
+    Private Sub UpdatePublishButton()
+        Dim entry = SelectedEntry()
+        BtnPublish.Enabled = Not _publishing AndAlso entry IsNot Nothing AndAlso entry.OnlineEligible AndAlso
+            ClassCwOnlineScores.IsValidCallsign(TxtCallsign.Text)
+    End Sub
+
+    ''' <summary>Publishes the selected run under the callsign, which is kept for the next time; the
+    ''' world board then shows the run's class.</summary>
+    Private Async Function PublishSelectedAsync() As Task
+        If Not BtnPublish.Enabled Then Return
+        Dim entry = SelectedEntry()
+        Dim callsign = ClassCwOnlineScores.NormalizeCallsign(TxtCallsign.Text)
+        ClassGeneralSettingsStore.CompetitionCallsign = callsign
+        ClassGeneralSettingsStore.Save()
+        _publishing = True
+        UpdatePublishButton()
+        LblStatus.Text = $"Publishing {callsign}'s score…"
+        Dim result = Await ClassCwOnlineScores.PublishAsync(entry, callsign, "class")
+        If result.Success Then _snapshot = Await LoadSnapshotAsync()
+        _publishing = False
+        If IsDisposed Then Return
+        UpdatePublishButton()
+        If Not result.Success Then
+            LblStatus.Text = "Not published: " & result.ErrorMessage
+            Return
+        End If
+        LblStatus.Text = $"Published for {callsign}: {result.CategoryLabel}" & If(result.Duplicate, " (published before)", "")
+        _worldGame = entry.OnlineGameKey
+        _worldCategory = result.CategoryId
+        BuildWorldUI()
     End Function
 
     Private Shared Function GameName(gameKey As String) As String
