@@ -4,7 +4,7 @@ Imports System.Text
 Namespace CW1
 ''' <summary>
 ''' The Audio Decoder's diagnostic log: one text file per session
-''' (decoder_yyyyMMdd_HHmmss.log) in the decoder's log directory, with a line for each
+''' (decoder_yyyyMMdd_HHmmss_fff.log) in the decoder's log directory, with a line for each
 ''' signal change, speed and threshold update and each repair or drop the decoder makes.
 ''' Lines are buffered and written on Flush and EndSession; outside a session nothing is kept.
 ''' </summary>
@@ -38,7 +38,7 @@ Public NotInheritable Class ClassAudioDecoderLog
         EndSession()
         SyncLock _sync
             _startUtc = DateTime.UtcNow
-            _path = Path.Combine(GetLogDirectory(), $"decoder_{_startUtc:yyyyMMdd_HHmmss}.log")
+            _path = Path.Combine(GetLogDirectory(), $"decoder_{_startUtc:yyyyMMdd_HHmmss_fff}.log")
             _open = True
         End SyncLock
         Write($"SESSION source={source} rate={sampleRate} freq={frequencyHz:F0}Hz bw={bandwidthHz:F0}Hz")

@@ -313,7 +313,6 @@ Partial Public Class FormAudioDecoder
             _onStateBands.Clear()
             _onStateGapUs = Long.MaxValue
             _detectorFill = 0
-            _ignoreFirstPause = True
             ForgetKeptStep()
         End SyncLock
         _waterfall.Clear()
@@ -474,15 +473,7 @@ Partial Public Class FormAudioDecoder
             _fftFill += 1
             If _fftFill < _fftBuffer.Length Then Continue For
             _fftFill = 0
-            Dim bins(_fftBuffer.Length - 1) As NAudio.Dsp.Complex
-            For i As Integer = 0 To bins.Length - 1
-                bins(i).X = CSng(_fftBuffer(i) * NAudio.Dsp.FastFourierTransform.HannWindow(i, bins.Length))
-            Next
-            NAudio.Dsp.FastFourierTransform.FFT(True, 12, bins)
-            Dim mags(bins.Length \ 2 - 1) As Double
-            For i As Integer = 0 To mags.Length - 1
-                mags(i) = Math.Sqrt(bins(i).X * bins(i).X + bins(i).Y * bins(i).Y)
-            Next
+            Dim mags = MagnitudeFrame(_fftBuffer)
             _waterfall.PushRow(mags, sampleRate)
             If _afcEnabled Then FollowSignal(mags, sampleRate)
             If picSpectrum IsNot Nothing AndAlso picSpectrum.IsHandleCreated AndAlso Not picSpectrum.IsDisposed Then
@@ -490,6 +481,20 @@ Partial Public Class FormAudioDecoder
             End If
         Next
     End Sub
+
+    ''' <summary>The magnitudes, 0 Hz to Nyquist, of a Hann-windowed 4096-point frame.</summary>
+    Friend Shared Function MagnitudeFrame(frame As Single()) As Double()
+        Dim bins(frame.Length - 1) As NAudio.Dsp.Complex
+        For i As Integer = 0 To bins.Length - 1
+            bins(i).X = CSng(frame(i) * NAudio.Dsp.FastFourierTransform.HannWindow(i, bins.Length))
+        Next
+        NAudio.Dsp.FastFourierTransform.FFT(True, 12, bins)
+        Dim mags(bins.Length \ 2 - 1) As Double
+        For i As Integer = 0 To mags.Length - 1
+            mags(i) = Math.Sqrt(bins(i).X * bins(i).X + bins(i).Y * bins(i).Y)
+        Next
+        Return mags
+    End Function
 
     ''' <summary>AFC: eases toward the peak within ±100 Hz of the tuned frequency, and jumps to a
     ''' new station within ±250 Hz of home once the followed one has gone quiet, unless the
@@ -528,16 +533,23 @@ Partial Public Class FormAudioDecoder
 
     Private Sub RenderSpectrum()
         If picSpectrum.IsDisposed OrElse picSpectrum.Height <= 0 Then Return
-        Dim bmp As New Bitmap(176, Math.Max(1, picSpectrum.Height))
+        ShowWaterfall(picSpectrum, _waterfall, {_cachedFrequency})
+    End Sub
+
+    ''' <summary>The waterfall into the picture box, with a line at each tuned frequency.</summary>
+    Friend Shared Sub ShowWaterfall(picture As PictureBox, waterfall As ClassAudioDecoderWaterfall, tunedHz As IEnumerable(Of Double))
+        Dim bmp As New Bitmap(176, Math.Max(1, picture.Height))
         Using g As Graphics = Graphics.FromImage(bmp)
-            _waterfall.Render(g, New Rectangle(0, 0, bmp.Width, bmp.Height))
-            Dim x As Single = CSng((_cachedFrequency - ClassAudioDecoderWaterfall.LowHz) / 2)
+            waterfall.Render(g, New Rectangle(0, 0, bmp.Width, bmp.Height))
             Using pen As New Pen(Color.FromArgb(160, Color.OrangeRed))
-                g.DrawLine(pen, x, 0, x, bmp.Height)
+                For Each hz In tunedHz
+                    Dim x As Single = CSng((hz - ClassAudioDecoderWaterfall.LowHz) / 2)
+                    g.DrawLine(pen, x, 0, x, bmp.Height)
+                Next
             End Using
         End Using
-        Dim old = picSpectrum.Image
-        picSpectrum.Image = bmp
+        Dim old = picture.Image
+        picture.Image = bmp
         old?.Dispose()
     End Sub
 

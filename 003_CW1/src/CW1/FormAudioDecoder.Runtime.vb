@@ -108,6 +108,8 @@ Partial Public Class FormAudioDecoder
         End Try
         _diagLog.StartSession(cmbDevices.Text, 48000, _cachedFrequency, _cachedBandwidth)
         _decodingTimer.Start()
+        btnStart.Enabled = False
+        btnStop.Enabled = True
         UpdateReadouts(True)
     End Sub
 
@@ -124,6 +126,8 @@ Partial Public Class FormAudioDecoder
         End If
         _decodingTimer.Stop()
         _diagLog.EndSession()
+        btnStart.Enabled = True
+        btnStop.Enabled = False
         UpdateSignalLed(False)
         UpdateReadouts(True)
     End Sub

@@ -105,7 +105,7 @@ Partial Public Class FormAudioDecoder
     Friend Sub ReplayConfigure(ByVal afcEnabled As Boolean, ByVal frequencyHz As Double,
                                ByVal bandwidthHz As Double, ByVal gainChoice As String,
                                ByVal minWpm As Integer, ByVal maxWpm As Integer,
-                               ByVal sampleRate As Integer)
+                               ByVal sampleRate As Integer, Optional ByVal source As String = "Replay")
         _afcEnabled = afcEnabled
         _cachedFrequency = frequencyHz
         _afcHomeHz = frequencyHz
@@ -122,7 +122,7 @@ Partial Public Class FormAudioDecoder
         ResetSignalDetector()
         ' The session starts only after the transcript and detector are reset, so it opens on a
         ' clean state.
-        _diagLog.StartSession("Replay", sampleRate, frequencyHz, bandwidthHz)
+        _diagLog.StartSession(source, sampleRate, frequencyHz, bandwidthHz)
     End Sub
 
     ''' <summary>The feed path, run by the Replay form on its paced timer:
