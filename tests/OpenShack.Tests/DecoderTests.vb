@@ -63,6 +63,62 @@ Public Class DecoderTests
         End Try
     End Function
 
+    ''' <summary>Audio Decoder: Start opens the sound card's input and offers Stop; Stop ends the
+    ''' session (END in its log) and offers Start again.</summary>
+    <Fact>
+    Public Sub AudioDecoderStopEndsTheSession()
+        SelfTestReport.OnOwnUiThread(
+            Sub()
+                Using form As New FormAudioDecoder()
+                    form.Show()
+                    form.btnStart.PerformClick()
+                    Assert.True(form.btnStop.Enabled AndAlso Not form.btnStart.Enabled, "Stop is offered during the session")
+                    form.btnStop.PerformClick()
+                    Assert.True(form.btnStart.Enabled AndAlso Not form.btnStop.Enabled, "Start is offered again")
+                    Assert.EndsWith(" END", IO.File.ReadAllText(form.ReplayLogPath()).TrimEnd())
+                End Using
+            End Sub)
+    End Sub
+
+    ''' <summary>CW Lab Decoder: two stations keying at once, CQ at 28 WPM on 550 Hz and TEST at 20 WPM
+    ''' on 750 Hz, handed on as its capture does when the window is busy (200 ms at a time), are found
+    ''' in the spectrum and each read under its own tone.</summary>
+    <Fact>
+    Public Sub LabDecoderReadsTwoStationsAtOnce()
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "OpenShackLabTest-" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(folder)
+        Dim rate As Integer
+        Dim wav = IO.Path.Combine(folder, "cw.wav")
+        WriteCwWav(wav, "CQ DE DL1ABC", 28, 550)
+        Dim cq = TestAudioDecoderReplay.ReadPcm16Mono(wav, rate)
+        WriteCwWav(wav, "TEST OE3XYZ", 20, 750)
+        Dim test = TestAudioDecoderReplay.ReadPcm16Mono(wav, rate)
+        IO.Directory.Delete(folder, True)
+        Dim text As String = Nothing
+        SelfTestReport.OnOwnUiThread(
+            Sub()
+                Using lab As New FormCwPileupDecoder()
+                    Dim clock = Stopwatch.StartNew()
+                    Dim blocks As New List(Of Byte())
+                    For block = 0 To (test.Length + 2 * rate) \ 960
+                        Dim pcm(1919) As Byte
+                        For i = 0 To 959
+                            Dim n = block * 960 + i
+                            BitConverter.GetBytes(CShort((If(n < cq.Length, CInt(cq(n)), 0) + If(n < test.Length, test(n), 0)) \ 2)).CopyTo(pcm, 2 * i)
+                        Next
+                        blocks.Add(pcm)
+                        If blocks.Count < 10 Then Continue For
+                        lab.Feed(blocks.ToArray())
+                        blocks.Clear()
+                        Dim ahead = (block + 1) * 20 - clock.ElapsedMilliseconds
+                        If ahead > 0 Then Threading.Thread.Sleep(CInt(ahead))
+                    Next
+                    text = CType(GetType(FormCwPileupDecoder).GetField("TxtSignals", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(lab), Windows.Forms.TextBox).Text
+                End Using
+            End Sub)
+        Assert.Matches("^551 Hz\s+\S+ \d+wpm CQ DE DL1ABC\s+750 Hz\s+\S+ \d+wpm TEST OE3XYZ\s*$", text)
+    End Sub
+
     ' A mono 16-bit 48 kHz WAV of the text keyed at wpm, half a second of silence either side.
     Private Shared Sub WriteCwWav(path As String, text As String, wpm As Integer, toneHz As Double)
         Const rate As Integer = 48000

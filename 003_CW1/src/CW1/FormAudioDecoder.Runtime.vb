@@ -118,18 +118,23 @@ Partial Public Class FormAudioDecoder
     End Sub
 
     Private Sub StopCapture()
-        Dim waveIn = _waveIn
-        _waveIn = Nothing
-        If waveIn IsNot Nothing Then
-            waveIn.StopRecording()
-            waveIn.Dispose()
-        End If
+        CloseCapture(_waveIn)
         _decodingTimer.Stop()
         _diagLog.EndSession()
         btnStart.Enabled = True
         btnStop.Enabled = False
         UpdateSignalLed(False)
         UpdateReadouts(True)
+    End Sub
+
+    ''' <summary>Stops and closes the capture, if one is open, and forgets it.</summary>
+    Friend Shared Sub CloseCapture(ByRef waveIn As WaveInEvent)
+        Dim open = waveIn
+        waveIn = Nothing
+        If open IsNot Nothing Then
+            open.StopRecording()
+            open.Dispose()
+        End If
     End Sub
 
     Private Sub BtnClear_Click(sender As Object, e As EventArgs) Handles BtnClear.Click

@@ -141,12 +141,7 @@ Public Class FormCwPileupDecoder
     End Sub
 
     Private Sub StopCapture()
-        Dim waveIn = _waveIn
-        _waveIn = Nothing
-        If waveIn IsNot Nothing Then
-            waveIn.StopRecording()
-            waveIn.Dispose()
-        End If
+        FormAudioDecoder.CloseCapture(_waveIn)
         For Each signal In _signals.ToList()
             Park(signal)
         Next
