@@ -8,12 +8,13 @@ Public Class TrainerTests
     ''' <summary>Stands in for the sound device: counts the samples that carry tone.</summary>
     Private NotInheritable Class ToneCounter
         Inherits SoundCardStandIn
-        Friend ToneSamples As Integer
+        Friend ToneSamples, AllSamples As Integer
         Protected Overrides Sub Take(source As IWaveProvider)
             Dim samples = source.ToSampleProvider(), block(4095) As Single
             Dim read = samples.Read(block, 0, block.Length)
             While read > 0
                 ToneSamples += block.Take(read).Count(Function(s) Math.Abs(s) > 0.01)
+                AllSamples += read
                 read = samples.Read(block, 0, block.Length)
             End While
         End Sub
@@ -147,6 +148,10 @@ Public Class TrainerTests
             form.TxtCopy.Text = sent.Substring(2)
             form.BtnEvaluate_Click(form.BtnEvaluate, EventArgs.Empty)
             Assert.StartsWith("Errors: 2 of", form.LblResult.Text)
+            ' The second half not copied: each of its characters is missing.
+            form.TxtCopy.Text = sent.Substring(0, sent.Length \ 2)
+            form.BtnEvaluate_Click(form.BtnEvaluate, EventArgs.Empty)
+            Assert.StartsWith($"Errors: {sent.Substring(sent.Length \ 2).Count(Function(c) c <> " "c)} of", form.LblResult.Text)
         End Using
     End Sub
 
@@ -183,14 +188,20 @@ Public Class TrainerTests
             keyPress.Invoke(form, New Object() {form.TxtType, New KeyPressEventArgs(ChrW(Keys.Enter))})
             form.TxtType.Text = "CQ"
             keyPress.Invoke(form, New Object() {form.TxtType, New KeyPressEventArgs(" "c)})
+            ' A second space sends nothing again.
+            form.TxtType.Text = "CQ "
+            keyPress.Invoke(form, New Object() {form.TxtType, New KeyPressEventArgs(" "c)})
             Dim waited = Stopwatch.StartNew()
             While (outputs.Count < 2 OrElse outputs.Last().ToneSamples = 0) AndAlso waited.ElapsedMilliseconds < 5000
                 Application.DoEvents()
                 Threading.Thread.Sleep(10)
             End While
+            SelfTestReport.Pump(Function() outputs.Count > 2, 300)
             ' E is one dot of tone; CQ (-.-. --.-) eighteen.
             Assert.Equal("E CQ", form.LblSent.Text)
             Assert.InRange(outputs(1).ToneSamples / CDbl(outputs(0).ToneSamples), 17.0, 19.0)
+            ' E at 20 WpM with its word space: 50 ms lead-in, a 60 ms dot, 420 ms.
+            Assert.InRange(outputs(0).AllSamples / 44.1, 525, 540)
         End Using
     End Sub
 
@@ -211,6 +222,24 @@ Public Class TrainerTests
             Assert.Equal(score, form.LblScore.Text)
             Assert.Equal(keyed, form.TxtDecoded.Text)
             IO.File.Delete(saved)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TxLiveResultsShowTheSendingSpeed()
+        Dim flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+        Using form As New FormTX()
+            form.Show()
+            form.ChkShowLiveResults.Checked = True
+            form.BtnStart.PerformClick()
+            ' E E keyed with 48 ms dots (25 WpM) on a keyer set to 20 WpM.
+            Dim decoding = DirectCast(GetType(FormTX).GetProperty("_decodingForm", flags).GetValue(form), FormDecoding)
+            decoding.InjectRawData("<KEYER WPM=20 PADDLE=2>" & vbLf & "TX:1 0 48000" & vbLf & "TX:2 1 420000" & vbLf & "TX:3 0 48000" & vbLf & "TX:4 1 420000" & vbLf)
+            Dim live = Application.OpenForms.OfType(Of FormTxLiveResults)().Single()
+            Dim wpm = GetType(ClassTxLiveResultsHeader).GetField("_wpm", flags)
+            Assert.True(SelfTestReport.Pump(Function() CInt(wpm.GetValue(live.LiveHeader)) > 0, 5000), form.TxtDecoded.Text)
+            Assert.Equal(25, CInt(wpm.GetValue(live.LiveHeader)))
+            live.Close()
         End Using
     End Sub
 

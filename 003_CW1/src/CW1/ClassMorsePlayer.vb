@@ -117,7 +117,8 @@ Public Class ClassMorsePlayer
             endMs = AddPattern(marks, pattern, dotMs, t)
             gapDots = 0
         Next
-        Return endMs
+        ' A trailing space keeps its word space, so the next text follows a word apart.
+        Return endMs + gapDots * spaceDotMs
     End Function
 
     Private Shared Function AddPattern(marks As List(Of CwToneSpan), pattern As String, dotMs As Double, startMs As Double) As Double

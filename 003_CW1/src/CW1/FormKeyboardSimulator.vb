@@ -51,10 +51,11 @@ Public Class FormKeyboardSimulator
         If e.KeyChar <> " "c AndAlso e.KeyChar <> ChrW(Keys.Enter) Then Return
         If e.KeyChar = ChrW(Keys.Enter) Then e.Handled = True
         Dim words = TxtType.Text.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
-        If words.Length = 0 Then Return
-        Dim word = words(words.Length - 1)
+        ' After a space the last word has gone out already.
+        Dim sent = TxtType.Text.EndsWith(" ")
         If e.KeyChar = ChrW(Keys.Enter) Then TxtType.Clear()
-        Send(word)
+        If words.Length = 0 OrElse sent Then Return
+        Send(words(words.Length - 1))
     End Sub
 
     ''' <summary>Queues the text for keying; words go out one after the other.</summary>

@@ -96,7 +96,7 @@ Public Class FormQualitaetshoeren
     ''' <summary>Scores the copy: each sent character missed, wrong or extra is an error.</summary>
     Friend Sub BtnEvaluate_Click(sender As Object, e As EventArgs)
         Dim reference = CurrentText()
-        Dim result = New TextComparer().Compare(reference, TxtCopy.Text, False, Nothing)
+        Dim result = New TextComparer().Compare(reference, TxtCopy.Text, False, Nothing, True)
         Dim total = Math.Max(1, result.ReferenceNonSpaceCount)
         LblResult.Text = $"Errors: {result.Errors} of {result.ReferenceNonSpaceCount} characters · " &
                          $"{Math.Max(0, total - result.Errors) * 100 \ total} %{Environment.NewLine}Sent: {reference}"

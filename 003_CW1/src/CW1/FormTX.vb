@@ -167,9 +167,17 @@ Public Class FormTX
     Private Sub Clock_Tick(sender As Object, e As EventArgs) Handles _clock.Tick
         Dim left = _durationSeconds - (Date.UtcNow - _attemptStartUtc).TotalSeconds
         LblTime.Text = $"{Math.Max(0, Math.Ceiling(left)):0} s left"
-        _liveResults?.SetClock(_durationSeconds - Math.Max(0, left), _durationSeconds, 0)
+        _liveResults?.SetClock(_durationSeconds - Math.Max(0, left), _durationSeconds, SendingWpm())
         If left <= 0 Then FinishAttempt()
     End Sub
+
+    ''' <summary>The sending speed measured from the decoder's dots so far; 0 before the first.</summary>
+    Private Function SendingWpm() As Integer
+        Dim timings As New List(Of ClassTiming)
+        CollectDecoderTimings(timings)
+        Dim dots = ClassTxQuality.Measure(LastDecodedText, Enumerable.Range(0, LastDecodedText.Length), timings).Statistics.FirstOrDefault(Function(s) s.Name = "dots" AndAlso s.SampleCount > 0)
+        Return If(dots Is Nothing, 0, CInt(1200000.0 / dots.MeanMicroseconds))
+    End Function
 
     ''' <summary>The decoder's text of the attempt so far; lastChar is the character just read.</summary>
     Friend Sub OnDecodedTextReceived(decodedText As String, lastChar As String)

@@ -9,7 +9,8 @@ Namespace CW1
 ''' matching where it has the reference character's Morse code: M a match, S a wrong character,
 ''' D a skipped reference character, I an extra one, F and J a character keyed with a pause
 ''' inside (two marks that together make its code; counted once, as correct). The reference
-''' after the last sent character is not yet sent and costs nothing.
+''' after the last sent character is not yet sent and costs nothing; in receive scoring all of
+''' it was sent, and each reference character not copied is missing.
 ''' </summary>
 Public Class TextComparer
     Private Const MarkPattern As String = "<[^>]+>|\S"
@@ -21,7 +22,7 @@ Public Class TextComparer
         Return Regex.Matches(If(decoded, ""), MarkPattern).Cast(Of Match).Select(Function(m) (m.Index, m.Length)).ToList()
     End Function
 
-    Public Function Compare(reference As String, sent As String, hst As Boolean, errorSignalDits As List(Of Integer)) As CompareResult
+    Public Function Compare(reference As String, sent As String, hst As Boolean, errorSignalDits As List(Of Integer), Optional receive As Boolean = False) As CompareResult
         Dim result As New CompareResult()
         Dim refChars = If(reference, "").ToUpperInvariant().Where(Function(c) Not Char.IsWhiteSpace(c)).ToArray()
         result.ReferenceNonSpaceCount = refChars.Length
@@ -64,7 +65,7 @@ Public Class TextComparer
         result.ComparedSourcePositions = kept.Select(Function(m) m.Source).ToList()
         result.SentNonSpaceCount = kept.Count
 
-        Align(result, refChars, kept.Select(Function(m) m.Text).ToArray())
+        Align(result, refChars, kept.Select(Function(m) m.Text).ToArray(), receive)
         Dim aligned = result.Alignment
         Dim lastRef = aligned.Where(Function(s) s.ReferenceIndex >= 0).Select(Function(s) s.ReferenceIndex + 1).DefaultIfEmpty(0).Max()
         result.MatchedCount = aligned.Where(Function(s) s.Operation = "M"c OrElse s.Operation = "F"c).Count()
@@ -103,7 +104,7 @@ Public Class TextComparer
     End Function
 
     ''' <summary>Aligns the kept marks with the reference at the least number of errors.</summary>
-    Private Shared Sub Align(result As CompareResult, reference As Char(), marks As String())
+    Private Shared Sub Align(result As CompareResult, reference As Char(), marks As String(), receive As Boolean)
         Dim n = marks.Length, m = reference.Length
         Dim cost(n, m) As Integer, move(n, m) As Char
         For j = 1 To m
@@ -125,8 +126,9 @@ Public Class TextComparer
             Next
         Next
         ' The reference after the last sent character is not sent yet: the cheapest end wins.
-        Dim endJ = 0
-        For j = 1 To m
+        ' A copy ends with the reference: what it lacks there is missing.
+        Dim endJ = If(receive, m, 0)
+        For j = endJ + 1 To m
             If cost(n, j) < cost(n, endJ) Then endJ = j
         Next
         Dim steps As New List(Of TxAlignmentStep)
