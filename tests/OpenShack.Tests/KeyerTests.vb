@@ -88,6 +88,39 @@ Public Class KeyerTests
     End Sub
 
     ''' <summary>
+    ''' A voice memory on the sound card's WinMM path (there is no Core Audio here): Record Mode
+    ''' records F1 from the wave-in into Keyer/voice1.wav, and F1 plays with PTT keyed for its
+    ''' length; a memory never recorded plays nothing and says so.
+    ''' </summary>
+    <Fact>
+    Public Sub VoiceMemoryRecordsAndPlaysWithPtt()
+        ClassGeneralSettingsStore.SuspendDiskWritesForTests = True
+        SelfTestReport.OnOwnUiThread(
+            Sub()
+                Using keyer As New FormKeyer()
+                    keyer.Show()
+                    keyer.TabMain.SelectedTab = keyer.TabVoice
+                    Assert.Equal("OpenShack stand-in input", keyer.CmbVoiceSource.Text)
+                    keyer.BtnVoiceRecordMode.PerformClick()
+                    keyer.BtnVoice1.PerformClick()
+                    SelfTestReport.Pump(Function() False, 1000)
+                    keyer.BtnVoice1.PerformClick()
+                    keyer.BtnVoiceRecordMode.PerformClick()
+                    Using recorded As New WaveFileReader(IO.Path.Combine(ClassAppDataPaths.GetRoot(), "Keyer", "voice1.wav"))
+                        Assert.InRange(recorded.TotalTime.TotalMilliseconds, 800, 1300)
+                    End Using
+                    Dim played = Stopwatch.StartNew()
+                    keyer.BtnVoice1.PerformClick()
+                    Assert.Equal("● TX", keyer.LblVoicePttState.Text)
+                    Assert.True(SelfTestReport.Pump(Function() keyer.LblVoicePttState.Text = "● RX", 5000), keyer.TxtLog.Text)
+                    Assert.InRange(played.ElapsedMilliseconds, 800, 2500)
+                    keyer.BtnVoice9.PerformClick()
+                    Assert.Contains("F9: nothing recorded", keyer.TxtLog.Text)
+                End Using
+            End Sub)
+    End Sub
+
+    ''' <summary>
     ''' The Box link over TCP: a search on the configured address finds the Box, and its MAC and
     ''' firmware date come from its answers. The listener plays the Box on this machine.
     ''' </summary>

@@ -340,7 +340,19 @@ Partial Public Class FormKeyer
                 Next
             End Using
         Catch ex As Exception
-            ' No Windows Core Audio here: the lists stay empty.
+            ' No Windows Core Audio here: the WinMM devices; without a sound card the lists stay empty.
+            _voiceWinMm = True
+            Try
+                For i = 0 To WaveInEvent.DeviceCount - 1
+                    _voiceCaptureDevices.Add(New ClassRemoteAudioDevice(CStr(i), WaveInEvent.GetCapabilities(i).ProductName, DataFlow.Capture))
+                Next
+                For i = 0 To WaveInterop.waveOutGetNumDevs() - 1
+                    Dim caps As WaveOutCapabilities
+                    NAudio.MmException.Try(WaveInterop.waveOutGetDevCaps(New IntPtr(i), caps, Runtime.InteropServices.Marshal.SizeOf(caps)), "waveOutGetDevCaps")
+                    _voiceRenderDevices.Add(New ClassRemoteAudioDevice(CStr(i), caps.ProductName, DataFlow.Render))
+                Next
+            Catch noSoundCard As Exception When TypeOf noSoundCard Is DllNotFoundException OrElse TypeOf noSoundCard Is NAudio.MmException
+            End Try
         End Try
         CmbVoiceSource.Items.Clear()
         CmbVoiceSource.Items.AddRange(_voiceCaptureDevices.ToArray())
@@ -395,9 +407,13 @@ Partial Public Class FormKeyer
         Try
             Dim file As String = VoiceSlotFile(slot)
             IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(file))
-            Using enumerator As New MMDeviceEnumerator()
-                _voiceCapture = New WasapiCapture(If(device Is Nothing, enumerator.GetDefaultAudioEndpoint(DataFlow.Capture, Role.Communications), enumerator.GetDevice(device.Id)))
-            End Using
+            If _voiceWinMm Then
+                _voiceCapture = New WaveInEvent With {.DeviceNumber = If(device Is Nothing, 0, CInt(device.Id)), .WaveFormat = New WaveFormat(44100, 16, 1)}
+            Else
+                Using enumerator As New MMDeviceEnumerator()
+                    _voiceCapture = New WasapiCapture(If(device Is Nothing, enumerator.GetDefaultAudioEndpoint(DataFlow.Capture, Role.Communications), enumerator.GetDevice(device.Id)))
+                End Using
+            End If
             _voiceWriter = New WaveFileWriter(file, _voiceCapture.WaveFormat)
             AddHandler _voiceCapture.DataAvailable, Sub(s, a) _voiceWriter?.Write(a.Buffer, 0, a.BytesRecorded)
             _voiceCapture.StartRecording()
@@ -438,15 +454,19 @@ Partial Public Class FormKeyer
         Try
             Dim device = TryCast(CmbVoiceTarget.SelectedItem, ClassRemoteAudioDevice)
             SetVoicePtt(True)
-            Using enumerator As New MMDeviceEnumerator()
-                _voicePlayback = New WasapiOut(If(device Is Nothing, enumerator.GetDefaultAudioEndpoint(DataFlow.Render, Role.Multimedia), enumerator.GetDevice(device.Id)), AudioClientShareMode.Shared, True, 100)
-            End Using
+            If _voiceWinMm Then
+                _voicePlayback = New WaveOutEvent With {.DeviceNumber = If(device Is Nothing, 0, CInt(device.Id))}
+            Else
+                Using enumerator As New MMDeviceEnumerator()
+                    _voicePlayback = New WasapiOut(If(device Is Nothing, enumerator.GetDefaultAudioEndpoint(DataFlow.Render, Role.Multimedia), enumerator.GetDevice(device.Id)), AudioClientShareMode.Shared, True, 100)
+                End Using
+            End If
             _voicePlaybackReader = New AudioFileReader(file)
             _voicePlayback.Init(_voicePlaybackReader)
             AddHandler _voicePlayback.PlaybackStopped, Sub(s, a) BeginInvoke(Sub() StopVoicePlayback())
             _voicePlayback.Play()
             If SliderVoiceMonitor.Value > 0 Then
-                _voiceMonitor = New WasapiOut()
+                _voiceMonitor = If(_voiceWinMm, New WaveOutEvent(), DirectCast(New WasapiOut(), IWavePlayer))
                 _voiceMonitorReader = New AudioFileReader(file) With {.Volume = SliderVoiceMonitor.Value / CSng(SliderVoiceMonitor.Maximum)}
                 _voiceMonitor.Init(_voiceMonitorReader)
                 _voiceMonitor.Play()

@@ -10,15 +10,17 @@ Partial Public Class FormKeyer
 
     Private components As System.ComponentModel.IContainer
 
-    Private _voiceCapture As NAudio.CoreAudioApi.WasapiCapture
+    Private _voiceCapture As NAudio.Wave.IWaveIn
+    ''' <summary>No Windows Core Audio: the voice memories take the WinMM devices, by number.</summary>
+    Private _voiceWinMm As Boolean
     ''' <summary>
     ''' NAudio's WaveFileWriter writes the final RIFF and data chunk lengths only when it is
     ''' disposed. A file whose writer is never disposed keeps wrong length fields.
     ''' </summary>
     Private _voiceWriter As NAudio.Wave.WaveFileWriter
-    Private _voicePlayback As NAudio.Wave.WasapiOut
+    Private _voicePlayback As NAudio.Wave.IWavePlayer
     Private _voicePlaybackReader As NAudio.Wave.AudioFileReader
-    Private _voiceMonitor As NAudio.Wave.WasapiOut
+    Private _voiceMonitor As NAudio.Wave.IWavePlayer
     Private _voiceMonitorReader As NAudio.Wave.AudioFileReader
     Private Const FormContentBottomMargin As Integer = 12
     ''' <summary>
