@@ -2,7 +2,8 @@ Imports System.Text.RegularExpressions
 Imports System.Windows.Forms
 Imports CW1
 
-''' <summary>A CQ WW QSO logged through the DX Arena window's own entry path.</summary>
+''' <summary>A CQ WW QSO logged through the DX Arena window's own entry path: the rate panel
+''' counts it, and the session's run log holds it.</summary>
 Public Class ArenaWindowJobTests
 
     <Fact>
@@ -22,6 +23,13 @@ Public Class ArenaWindowJobTests
                         Assert.Equal("1", SelfTestReport.PumpFor(Function() If(arena.DgvLog.Rows.Count > 0, arena.DgvLog.Rows.Count.ToString(), ""), 40000))
                         Assert.Equal(caller, CStr(arena.DgvLog.Rows(0).Cells("ColCall").Value))
                         Assert.NotEqual("0", arena.SegScore.DisplayText)
+                        Assert.StartsWith("QSOS 1  ·", SelfTestReport.PumpFor(Function() arena.LblRateQuality.Text, 2000))
+                        Assert.Equal("LAST 1 MIN  60/H", arena.LblRateShort.Text)
+                        arena.BtnStartStop.PerformClick()
+                        Dim logs = New IO.DirectoryInfo(IO.Path.Combine(ClassAppDataPaths.GetRoot(), "Logs")).GetFiles("contest_arena_*.log")
+                        Dim runLog = IO.File.ReadAllText(logs.OrderBy(Function(f) f.LastWriteTimeUtc).Last().FullName)
+                        Assert.Contains("=== OpenShack DX Arena Contest Run Log ===", runLog)
+                        Assert.Contains($"CALL {caller} vs {caller}", runLog)
                     Finally
                         arena.Close()
                     End Try

@@ -109,20 +109,11 @@ Public Class ArenaWindowTests
     ''' model on the other end of the CAT pair reads DX Arena's VFO and tunes it.</summary>
     <Fact>
     Public Sub RigctlReadsAndTunesTheArenasVfo()
-        Dim script = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "com0com", "com0com-pairs.sh"))
-        Dim pairs = Process.Start(New ProcessStartInfo("sh", $"""{script}"" ""{Environment.CurrentDirectory}"" ""{Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH")}"" 41:42 43:44") With {
-            .UseShellExecute = False, .RedirectStandardOutput = True})
-        ' One line per pair, "pair <id> COM41<->COM42"; the pairs run on in the background.
-        Dim holders = Enumerable.Range(0, 2).Select(Function(i) CInt(pairs.StandardOutput.ReadLine().Split(" "c)(1))).ToList()
-        pairs.WaitForExit(5000)
+        Dim holders = StartComPairs()
         Dim contest = ClassContestDefinition.Builtin("cqww")
         Dim engine As New ClassContestArenaEngine()
         Using link As New ClassArenaLoggerLink(engine, Nothing)
             Try
-                Dim deadline = Date.UtcNow.AddSeconds(5)
-                Do Until IO.File.Exists("COM41") AndAlso IO.File.Exists("COM44") OrElse Date.UtcNow > deadline
-                    Threading.Thread.Sleep(50)
-                Loop
                 engine.StartSession(New ContestArenaSessionConfig With {
                     .Contest = contest, .Style = QsoStyleDefinition.FromContest(contest), .MyCall = "DL1AAA", .BandEnabled = True, .BandMeters = 20,
                     .Mode = ContestArenaMode.SingleCalls, .HeadlessAudio = True, .NoiseEnabled = False, .DurationMinutes = 0})
@@ -135,11 +126,75 @@ Public Class ArenaWindowTests
             Finally
                 link.Stop()
                 engine.StopSession()
-                For Each holder In holders
-                    Process.Start("kill", holder.ToString()).WaitForExit()
-                Next
+                StopComPairs(holders)
             End Try
         End Using
+    End Sub
+
+    ''' <summary>The CAT pair COM41-COM42 and the WinKey pair COM43-COM44 (stubs/com0com) in the
+    ''' working folder; gives the ids that stop them.</summary>
+    Private Shared Function StartComPairs() As List(Of Integer)
+        Dim script = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "com0com", "com0com-pairs.sh"))
+        Dim pairs = Process.Start(New ProcessStartInfo("sh", $"""{script}"" ""{Environment.CurrentDirectory}"" ""{Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH")}"" 41:42 43:44") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True})
+        ' One line per pair, "pair <id> COM41<->COM42"; the pairs run on in the background.
+        Dim holders = Enumerable.Range(0, 2).Select(Function(i) CInt(pairs.StandardOutput.ReadLine().Split(" "c)(1))).ToList()
+        pairs.WaitForExit(5000)
+        Dim deadline = Date.UtcNow.AddSeconds(5)
+        Do Until IO.File.Exists("COM41") AndAlso IO.File.Exists("COM44") OrElse Date.UtcNow > deadline
+            Threading.Thread.Sleep(50)
+        Loop
+        Return holders
+    End Function
+
+    Private Shared Sub StopComPairs(holders As List(Of Integer))
+        For Each holder In holders
+            Process.Start("kill", holder.ToString()).WaitForExit()
+        Next
+    End Sub
+
+    ''' <summary>LOGGER on the station row: without the CW licence shown locked, unticked, its setup
+    ''' hint with the licence note, and a tick refused; with the licence (granted for this run) a
+    ''' tick on the saved COM pairs switches the Logger Link on.</summary>
+    <Fact>
+    Public Sub LoggerSwitchIsLockedWithoutTheLicenceAndLinksWithIt()
+        Dim holders = StartComPairs()
+        Dim saved = ClassContestArenaSettingsStore.Load()
+        Dim listener As New TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim clusterPort = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+        listener.Stop()
+        ClassContestArenaSettingsStore.Save(New ContestArenaSettings With {.MyCall = "DL1AAA", .WelcomeDone = True,
+            .LoggerCatPort = "COM41", .LoggerWinkeyPort = "COM43", .LoggerClusterPort = clusterPort})
+        Dim priorLicense = FormContestArena.BandLicenseCheck
+        SelfTestReport.OnOwnUiThread(
+            Sub()
+                Try
+                    Using locked As New FormContestArena()
+                        locked.Show()
+                        Dim hint = CType(GetType(FormContestArena).GetField("_toolTip", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(locked), Windows.Forms.ToolTip).GetToolTip(locked.ChkLogger)
+                        Assert.True(locked.ChkLogger.Visible AndAlso Not locked.ChkLogger.Enabled, hint)
+                        Assert.StartsWith("Drive DX Arena from your logger", hint)
+                        Assert.EndsWith(" (needs OpenShack CW license)", hint)
+                        locked.ChkLogger.Checked = True
+                        Assert.False(locked.ChkLogger.Checked)
+                        locked.Close()
+                    End Using
+                    FormContestArena.BandLicenseCheck = Function() True
+                    Using arena As New FormContestArena()
+                        arena.Show()
+                        Assert.True(arena.ChkLogger.Visible AndAlso arena.ChkLogger.Enabled)
+                        arena.ChkLogger.Checked = True
+                        Assert.True(SelfTestReport.Pump(Function() arena.RtbConversation.Text.Contains("LOGGER ON"), 20000), arena.RtbConversation.Text)
+                        arena.ChkLogger.Checked = False
+                        arena.Close()
+                    End Using
+                Finally
+                    FormContestArena.BandLicenseCheck = priorLicense
+                    ClassContestArenaSettingsStore.Save(saved)
+                    StopComPairs(holders)
+                End Try
+            End Sub)
     End Sub
 
     ''' <summary>One rigctl command to the TS-2000 on COM42; what it prints.</summary>

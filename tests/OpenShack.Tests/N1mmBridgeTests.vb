@@ -47,8 +47,8 @@ Public Class N1mmBridgeTests
     End Sub
 
     ''' <summary>DX Arena with its N1MM+ link on: what N1MM+ sends through the bridge acts on the
-    ''' window (the CQ WW run, the call, the speed, QRN, F1's CQ), and the bridge reads TX 1 while
-    ''' the arena keys its CQ and TX 0 after.</summary>
+    ''' window (the CQ WW run with F1's CQ sent right after its START, the call, the speed the
+    ''' session keys, QRN), and the bridge reads TX 1 while the arena keys its CQ and TX 0 after.</summary>
     <Fact>
     Public Sub ArenaLinkActsOnTheRelayedVerbsAndReportsItsTx()
         Dim stubDir = StubOutputDir()
@@ -63,6 +63,7 @@ Public Class N1mmBridgeTests
         settings.WelcomeDone = True
         settings.N1mmUserDir = userDir
         settings.MyCall = "DL1AAA"
+        settings.Wpm = 25
         ClassContestArenaSettingsStore.Save(settings)
         SelfTestReport.OnOwnUiThread(
             Sub()
@@ -76,15 +77,17 @@ Public Class N1mmBridgeTests
                         Assert.True(SelfTestReport.Pump(Function() arena.RtbConversation.Text.Contains("N1MM+ CONNECTED (R1)"), 30000), arena.RtbConversation.Text)
                         Send(stubDir, windowsDir, "post 32771")
                         Assert.True(SelfTestReport.Pump(Function() engine.IsRunning, 30000), arena.RtbConversation.Text)
-                        Send(stubDir, windowsDir, "copy 32775 DL1ABC copy 32778 30 post 32790 32785 1")
-                        Assert.True(SelfTestReport.Pump(Function() arena.TxtCall.Text = "DL1ABC" AndAlso arena.SegWpm.DisplayText = "30" AndAlso arena.ChkQrn.Checked, 30000),
-                                    $"{arena.TxtCall.Text} {arena.SegWpm.DisplayText} {arena.ChkQrn.Checked}")
-                        Send(stubDir, windowsDir, "key F1")
+                        ' N1MM+ starts the run again and sends F1 at once.
+                        Send(stubDir, windowsDir, "post 32771 key F1")
                         ' The bridge reads TX 1 on its own for 0.8 s after a key; DX Arena's word counts after that.
                         Dim keyed = Stopwatch.StartNew()
                         SelfTestReport.Pump(Function() keyed.ElapsedMilliseconds > 1000, 30000)
                         Assert.True(SelfTestReport.Pump(Function() Send(stubDir, windowsDir, "tx") = "1", 30000), arena.RtbConversation.Text)
                         Assert.True(SelfTestReport.Pump(Function() Send(stubDir, windowsDir, "tx") = "0", 30000), arena.RtbConversation.Text)
+                        Send(stubDir, windowsDir, "copy 32775 DL1ABC copy 32778 30 post 32790 32785 1")
+                        Assert.True(SelfTestReport.Pump(Function() arena.TxtCall.Text = "DL1ABC" AndAlso arena.SegWpm.DisplayText = "30" AndAlso arena.ChkQrn.Checked, 30000),
+                                    $"{arena.TxtCall.Text} {arena.SegWpm.DisplayText} {arena.ChkQrn.Checked}")
+                        Assert.Equal(30, engine.ActiveSessionConfig.Wpm)
                     Finally
                         If stub IsNot Nothing Then
                             Try : Send(stubDir, windowsDir, "post 32797") : Catch : End Try

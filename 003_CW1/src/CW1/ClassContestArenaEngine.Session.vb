@@ -101,6 +101,7 @@ Partial Public Class ClassContestArenaEngine
         _bandAudio.StartNoise(cfg.NoiseHeavy, cfg.Volume, cfg.QrmEnabled, cfg.NoiseEnabled,
                               cfg.QsbEnabled, cfg.FlutterEnabled, True)
         _IsRunning = True
+        StartRunLog(cfg)
         LogLine("··", $"SESSION START — {If(cfg.Contest?.DisplayName, cfg.Style.Id)} AS {cfg.MyCall.ToUpperInvariant()} AT {cfg.Wpm} WPM")
         If _band IsNot Nothing Then
             _bandCts = CancellationTokenSource.CreateLinkedTokenSource(ct)

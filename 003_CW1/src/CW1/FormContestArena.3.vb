@@ -117,7 +117,7 @@ Partial Public Class FormContestArena
         ApplyCheckPartialUi()
         ApplyClusterUi()
         ' the logger switch is licensed-only
-        ChkLogger.Enabled = licensed
+        ApplyLoggerVisibility(licensed, SelectedArenaMode() = ContestArenaMode.Competition, LoggerDrivesArena)
         ' Runs after the Enabled assignments above, so while unlicensed its disabled and unchecked
         ' state is the one that stays.
         ApplyBandLicenseLock()
@@ -127,6 +127,15 @@ Partial Public Class FormContestArena
 #End Region
 
 #Region "Unlicensed lock-out"
+
+    ''' <summary>LOGGER stands beside N1MM+ LINK on the station row: shown outside Competition (as
+    ''' N1MM+ LINK), and while its link is on, so it can be switched off; locked and unticked without
+    ''' the CW licence.</summary>
+    Private Sub ApplyLoggerVisibility(licensed As Boolean, competition As Boolean, linkActive As Boolean)
+        ChkLogger.Visible = Not competition OrElse linkActive
+        ChkLogger.Enabled = licensed
+        If Not licensed AndAlso ChkLogger.Checked Then ChkLogger.Checked = False
+    End Sub
 
     Private Function BandLicenseControls() As Control()
         ' disabled while unlicensed

@@ -52,9 +52,14 @@ Partial Public Class FormContestArena
         If _startingSession Then Return False
         _startingSession = True
         Try
-            Return Await StartSessionCoreAsync(bridgeMode, preserveFocus)
+            _sessionStart = StartSessionCoreAsync(bridgeMode, preserveFocus)
+            Dim started = Await _sessionStart
+            ' The new run ends the last run's input lock.
+            If started Then _runEndInputUntilUtc = Date.MinValue
+            Return started
         Finally
             _startingSession = False
+            _sessionStart = Nothing
         End Try
     End Function
 

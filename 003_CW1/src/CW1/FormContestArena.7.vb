@@ -3,18 +3,18 @@ Partial Public Class FormContestArena
   Inherits ClassRemoteControlV2FormBase
   Implements IVfoKnobListener
 
-  Private Async Sub StartBridgeRunAsync(contest As String)
+  Private Async Function StartBridgeRunAsync(contest As String) As Task(Of Boolean)
     If ActiveEngine.IsRunning Then
       ' A session is already running. Only a run that came over the N1MM+ link is
       ' restarted; a run from any other source is left alone.
-      If Not _bridgeLinkActive Then Return
+      If Not _bridgeLinkActive Then Return False
       AppendConversation(ClassTrainerConsoleTheme.NoteText, "· ", "N1MM+ RESTARTS THE RUN")
       _engine.LogDiagnostic("N1MM+ restart: stopping the running bridge run")
       ActiveEngine.StopSession()
       ' Give the stopped session a moment before the new run starts.
       Await Task.Delay(PitchMinHz)
       ' If the old session is still running after the wait, no second run is started.
-      If ActiveEngine.IsRunning Then Return
+      If ActiveEngine.IsRunning Then Return False
     End If
     ' Clear any stale reconciler counts before a fresh bridge run.
     _contactReconciler.Reset()
@@ -22,10 +22,15 @@ Partial Public Class FormContestArena
     Dim contestId = If(contest.ToUpperInvariant() = "CQWPX", "wpx", "cqww")
     Dim styleIndex = _styles.FindIndex(Function(s) s.StyleKey = contestId)
     If styleIndex >= 0 Then CmbStyle.SelectedIndex = styleIndex
-    Await StartSessionAsync(True, False)
-  End Sub
+    Return Await StartSessionAsync(True, False)
+  End Function
 
   Private Async Sub SendFunctionKey(index As Integer)
+    ' A key that comes while a start is on its way (N1MM+'s F1 right after its START, also one
+    ' that restarts the run) is carried out once that start has run.
+    For Each start In {_bridgeStart, _sessionStart}
+      If start IsNot Nothing Then Await start
+    Next
     If RunEndInputBlocked OrElse BlockKeyboardInPaddleCompetition() Then Return
     Dim keySet = CurrentKeySet()
     If index < 0 OrElse index >= keySet.Keys.Count Then Return

@@ -598,6 +598,7 @@ Partial Class FormContestArena
             _suppressBandConditionEvents = False
         End Try
         UpdateBandSwitchVisibility()
+        ApplyLoggerVisibility(BandLicensed, SelectedArenaMode() = ContestArenaMode.Competition, LoggerDrivesArena)
         UpdatePaddleReadoutMode()
         PnlInput.Visible = SelectedArenaMode() = ContestArenaMode.Competition
         LblInput.Visible = PnlInput.Visible
@@ -609,7 +610,7 @@ Partial Class FormContestArena
     End Function
 
     Private Shared Function LoggerTooltip() As String
-        Return "LOGGER: your own logger (N1MM+, DXLog.net, Win-Test) drives the arena — TS-2000 CAT and WinKey on virtual COM port pairs, the arena's spots on telnet 127.0.0.1:7373."
+        Return "Drive DX Arena from your logger (N1MM+, DXLog.net, Win-Test): TS-2000 CAT and WinKey on virtual COM port pairs, the arena's spots on telnet 127.0.0.1:7373."
     End Function
 
     ''' <summary>The ARRL DX side fields (state or power) show for the contest that asks them.</summary>

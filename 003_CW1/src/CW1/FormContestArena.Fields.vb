@@ -92,6 +92,8 @@ Partial Class FormContestArena
     Private _showingLoc As Boolean
     Private _startHintShown As Boolean
     Private _startingSession As Boolean
+    ' The start in flight while _startingSession is set.
+    Private _sessionStart As Task(Of Boolean)
     Private _stationPanelExpanded As Boolean
     Private _straightKeyEnabled As Boolean
     ''' <summary>The paddle readout holds a finished own over.</summary>

@@ -505,10 +505,20 @@ Partial Class FormContestArena
     Private Sub Engine_ScoreChanged(score As Integer, qsos As Integer, mults As Integer, ratePerHour As Integer)
         PostToUi(Sub()
                      SegScore.DisplayText = score.ToString()
-                     SegRateFive.DisplayText = ratePerHour.ToString()
-                     LblRateAverage.Text = $"{ratePerHour}/HR"
+                     ShowRates()
                      UpdateStatus()
                  End Sub)
+    End Sub
+
+    ''' <summary>The rate panel reads the engine's rate statistics: the last five minutes, the last
+    ''' minute, the run's averages and its QSOs, all and clean.</summary>
+    Private Sub ShowRates()
+        Dim rates = ActiveEngine.RateStatistics
+        SegRateFive.DisplayText = rates.FiveMinuteRate.ToString()
+        LblRateShort.Text = $"LAST 1 MIN  {rates.OneMinuteRate}/H"
+        LblRateAverage.Text = $"AVERAGE  {rates.AverageRate(False)}/H  ·  CLEAN  {rates.AverageRate(True)}/H"
+        LblRateQuality.Text = $"QSOS {rates.QsoCount}  ·  CLEAN {rates.CleanQsoCount}  ·  " &
+            If(rates.QsoCount = 0, "—", $"{CInt(Math.Round(100.0 * rates.CleanQsoCount / rates.QsoCount))}%")
     End Sub
 
     Private Sub Engine_SessionStateChanged()
@@ -585,6 +595,7 @@ Partial Class FormContestArena
         SegClock.DisplayText = $"{CInt(Math.Floor(shown.TotalMinutes)):00}:{shown.Seconds:00}"
         ShowUtc()
         If Not RunEndInputBlocked AndAlso Not _publicationPromptPending Then UpdateRunEntryLock()
+        ShowRates()
         If _clusterWindow IsNot Nothing AndAlso Not _clusterWindow.IsDisposed AndAlso _clusterWindow.Visible Then
             Dim fresh = _clusterFeed.Update(ClassArenaClusterServer.ReportsFrom(_engine, Nothing), TxtMyCall.Text.Trim().ToUpperInvariant() & "-#", Date.UtcNow)
             If fresh.Count > 0 Then _clusterWindow.AppendLogLines(fresh.Select(Function(s) s.Line))

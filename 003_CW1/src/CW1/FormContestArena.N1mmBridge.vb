@@ -17,6 +17,8 @@ Partial Public Class FormContestArena
     Private _contactListener As ClassN1mmContactListener
     Private ReadOnly _contactReconciler As New ClassArenaContactReconciler()
     Private _n1mmLogFromBroadcast As Boolean
+    ' N1MM+'s last START, with the restart's stop and wait.
+    Private _bridgeStart As Task(Of Boolean)
 
     Private Sub ChkN1MMBridge_CheckedChanged(sender As Object, e As EventArgs)
         If ClassDesignerHelper.IsInDesignerHost() Then Return
@@ -138,17 +140,13 @@ Partial Public Class FormContestArena
             Case "MYZONE"
                 TxtMyZone.Text = arg.Trim()
             Case "WPM"
-                If number Then
-                    _wpm = Math.Max(8, value)
-                    _settings.Wpm = _wpm
-                    SegWpm.DisplayText = _wpm.ToString()
-                End If
+                If number Then SetWpm(value)
             Case "DURATION"
                 If number Then _bridgeDurationMinutes = value
             Case "ACTIVITY"
                 If number Then NudActivity.Value = Math.Min(NudActivity.Maximum, Math.Max(NudActivity.Minimum, value))
             Case "START"
-                StartBridgeRunAsync(arg)
+                _bridgeStart = StartBridgeRunAsync(arg)
             Case "STOP", "END"
                 If ActiveEngine.IsRunning Then ActiveEngine.StopSession()
             Case "BC"
