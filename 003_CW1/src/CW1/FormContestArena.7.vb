@@ -29,7 +29,7 @@ Partial Public Class FormContestArena
     ' A key that comes while a start is on its way (N1MM+'s F1 right after its START, also one
     ' that restarts the run) is carried out once that start has run.
     For Each start In {_bridgeStart, _sessionStart}
-      If start IsNot Nothing Then Await start
+      If start IsNot Nothing AndAlso Not start.IsCompleted Then Await start
     Next
     If RunEndInputBlocked OrElse BlockKeyboardInPaddleCompetition() Then Return
     Dim keySet = CurrentKeySet()
