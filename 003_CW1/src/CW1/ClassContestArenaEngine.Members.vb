@@ -447,13 +447,14 @@ Partial Public Class ClassContestArenaEngine
     End Sub
 
     ''' <summary>The caller a logged call is graded against: the one in the QSO, else the one
-    ''' completed last; once that station is logged, another call is graded against the pile's
-    ''' station of that call (Nothing when nobody has it).</summary>
+    ''' completed last; with neither (a QSO logged before the over with his call is through), or
+    ''' once that station is logged, another call is graded against the pile's station of that
+    ''' call (Nothing when nobody has it).</summary>
     Private Function TruthCallerFor(callsign As String) As ClassContestCaller
         Dim pool = _pool
         If pool Is Nothing Then Return Nothing
         Dim current = pool.Current
-        If current IsNot Nothing AndAlso IsLoggedCaller(current) AndAlso
+        If current Is Nothing OrElse IsLoggedCaller(current) AndAlso
            Not String.Equals(current.Persona.Callsign, callsign, StringComparison.OrdinalIgnoreCase) Then Return pool.CallerByCall(callsign)
         Return current
     End Function
