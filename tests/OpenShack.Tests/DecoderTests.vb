@@ -36,6 +36,27 @@ Public Class DecoderTests
         Assert.Empty(decoder.DecodePauseCharacters(timings, lock, Function(elements) "?"))
     End Sub
 
+    ''' <summary>28 WPM, no decode tick between the word gap's border and the next key-down: the
+    ''' Audio Decoder's silence decode closed "E" as a character, and the key-down's pause of seven
+    ''' dots still writes the word space before "T".</summary>
+    <Fact>
+    Public Sub WordGapHeardOnlyAtTheKeyDownWritesItsSpace()
+        Const dotUs As Long = 43000
+        Dim lock As New Object
+        Dim timings As New List(Of ClassTiming) From {New ClassTiming With {.TimingType = TimingType.Signal, .TimingMicroSeconds = dotUs, .DotDash = DotDash.Dot}}
+        Dim decoder = FormAudioDecoder.CreateMorseDecoder(New MorseTimingAnalyzer())
+        Dim table As New MorseTable()
+        Dim decode = Function(elements As List(Of Integer)) FormAudioDecoder.DecodeElements(table, elements)
+        Dim thresholds As New List(Of Double) From {dotUs, 1.5 * dotUs, 4.5 * dotUs}
+        Dim text = String.Concat(decoder.DecodeTrailingSignalsOnSilence(timings, lock, DateTime.UtcNow.AddMilliseconds(-100), Nothing, thresholds, decode, 500000, 1.5, 5, 2.2, False))
+        timings.Add(New ClassTiming With {.TimingType = TimingType.Pause, .TimingMicroSeconds = 7 * dotUs})
+        timings.Add(New ClassTiming With {.TimingType = TimingType.Signal, .TimingMicroSeconds = 3 * dotUs})
+        timings.Add(New ClassTiming With {.TimingType = TimingType.Pause, .TimingMicroSeconds = 3 * dotUs})
+        decoder.AssignDotDash(timings, lock, dotUs, 3 * dotUs)
+        decoder.AssignPauseTypes(timings, lock, thresholds, dotUs, 3 * dotUs)
+        Assert.Equal("E T", text & String.Concat(decoder.DecodePauseCharacters(timings, lock, decode)))
+    End Sub
+
     ''' <summary>A 20 WPM 600 Hz WAV of "CQ DE DL1ABC" replayed at live pace through the Audio
     ''' Decoder (the detector, the speed model and the transcript) reads as that text.</summary>
     <Fact>

@@ -73,7 +73,9 @@ Public Class MorseDecoder
     ''' <summary>
     ''' Decodes each run of marks whose closing character or word gap carries no sign yet,
     ''' up to the first pause not classified. The sign is written to the closing pause
-    ''' (with a trailing space after a word gap) and returned in order.
+    ''' (with a trailing space after a word gap) and returned in order. A word gap that follows
+    ''' a virtual character gap (the silence decode closed its run before the gap's end was heard)
+    ''' writes the word space.
     ''' </summary>
     Public Function DecodePauseCharacters(list As List(Of ClassTiming), lock As Object, decode As Func(Of List(Of Integer), String)) As List(Of String)
         Dim signs As New List(Of String)
@@ -85,6 +87,11 @@ Public Class MorseDecoder
                 If t.PauseType >= PauseType.InterCharacter Then
                     If String.IsNullOrEmpty(t.DecodedSign) Then
                         signs.AddRange(DecodeRun(list, runStart, i - 1, t, t.PauseType >= PauseType.InterWord, decode))
+                        If runStart = i AndAlso i > 0 AndAlso list(i - 1).IsVirtual AndAlso list(i - 1).PauseType = PauseType.InterCharacter AndAlso
+                                t.PauseType >= PauseType.InterWord Then
+                            t.DecodedSign = " "
+                            signs.Add(" ")
+                        End If
                     End If
                     runStart = i + 1
                 ElseIf t.PauseType = PauseType.Audio Then
