@@ -313,6 +313,7 @@ Partial Public Class FormAudioDecoder
             _onStateBands.Clear()
             _onStateGapUs = Long.MaxValue
             _detectorFill = 0
+            _ignoreFirstPause = True
             ForgetKeptStep()
         End SyncLock
         _waterfall.Clear()

@@ -35,13 +35,9 @@ Partial Public Class FormAudioDecoder : Inherits ClassRemoteControlV2FormBase
         If _ignoreFirstPause Then
 
             SyncLock LocalTimingLock
-                ' Look for the first gap and set it to checked
-                For Each timing In LocalTimingList
-                    If timing.TimingType = TimingType.Pause Then
-                        timing.checked = True
-                        Exit For
-                    End If
-                Next
+                ' Only a gap before the first mark is the silence before the keying; a later one is
+                ' a gap in the keying (the first element gap of a C would make it an R).
+                If LocalTimingList.Count > 0 AndAlso LocalTimingList(0).TimingType = TimingType.Pause Then LocalTimingList(0).checked = True
             End SyncLock
 
             ' Only the first pause after the flag is set is ignored.
