@@ -16,6 +16,8 @@ Public MustInherit Class ClassAuxDeviceAdapterBase
     Public Property IsRunning As Boolean = False
     Public Property PowerDownOnStop As Boolean = True
     Protected _pollCount As Integer = 0
+    ' Mono opens the port non-blocking: a write while another thread writes fails at once (EAGAIN).
+    Private ReadOnly _writeLock As New Object()
 
     Public Event AmpModelUpdated(sender As Object, e As AuxAmpModel)
     Public Event TunerModelUpdated(sender As Object, e As AuxTunerModel)
@@ -156,14 +158,14 @@ Public MustInherit Class ClassAuxDeviceAdapterBase
 
     Protected Sub WriteToPort(data As String)
         If Port Is Nothing OrElse Not Port.IsOpen Then Return
-        Try : Port.Write(data) : Catch ex As Exception
+        Try : SyncLock _writeLock : Port.Write(data) : End SyncLock : Catch ex As Exception
             RaiseDeviceError($"Write failed: {ex.Message}")
         End Try
     End Sub
 
     Protected Overridable Sub WriteBytesToPort(data As Byte())
         If Port Is Nothing OrElse Not Port.IsOpen Then Return
-        Try : Port.Write(data, 0, data.Length) : Catch ex As Exception
+        Try : SyncLock _writeLock : Port.Write(data, 0, data.Length) : End SyncLock : Catch ex As Exception
             RaiseDeviceError($"Write bytes failed: {ex.Message}")
         End Try
     End Sub
