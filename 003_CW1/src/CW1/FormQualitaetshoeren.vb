@@ -103,11 +103,12 @@ Public Class FormQualitaetshoeren
         Dim reference = CurrentText()
         Dim result = New TextComparer().Compare(reference, TxtCopy.Text, False, Nothing, True)
         Dim total = Math.Max(1, result.ReferenceNonSpaceCount)
+        Dim percent = Math.Max(0, total - result.Errors) * 100 \ total
         LblResult.Text = $"Errors: {result.Errors} of {result.ReferenceNonSpaceCount} characters · " &
-                         $"{Math.Max(0, total - result.Errors) * 100 \ total} %{Environment.NewLine}Sent: {reference}"
+                         $"{percent} %{Environment.NewLine}Sent: {reference}"
         If Not _played Then Return
         _played = False
-        RaiseEvent AttemptCompleted(Me, New ListeningAttemptCompletedEventArgs With {.SimilarityPercent = Math.Max(0, total - result.Errors) * 100 \ total,
+        RaiseEvent AttemptCompleted(Me, New ListeningAttemptCompletedEventArgs With {.SimilarityPercent = percent,
             .Wpm = CInt(NudWpm.Value), .Frequency = CInt(_player.Frequency)})
     End Sub
 
