@@ -211,7 +211,8 @@ Public Class DecoderTests
         SelfTestReport.AssertPassed(TestMasterScpList.RunTests())
     End Sub
 
-    ''' <summary>CW Lab Decoder, opened from its home card, keeps its input settings from one opening to the next.</summary>
+    ''' <summary>CW Lab Decoder, opened from its home card and closed with the close box at its top right,
+    ''' keeps its input settings from one opening to the next.</summary>
     <Fact>
     Public Sub LabDecoderKeepsItsInputSettings()
         SelfTestReport.OnOwnUiThread(
@@ -226,7 +227,10 @@ Public Class DecoderTests
                     Dim first = open()
                     CType(control(first, "NudGain"), Windows.Forms.NumericUpDown).Value = 7.5D
                     CType(control(first, "CmbBandMode"), Windows.Forms.ComboBox).SelectedItem = "Narrow"
-                    first.Close()
+                    Dim bar = first.GetChildAtPoint(New Drawing.Point(first.ClientSize.Width - 20, 20))
+                    Assert.IsType(Of ClassRemoteControlV2ChromeBar)(bar)
+                    GetType(Windows.Forms.Control).GetMethod("OnMouseUp", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(bar,
+                        {New Windows.Forms.MouseEventArgs(Windows.Forms.MouseButtons.Left, 1, first.ClientSize.Width - 20 - bar.Left, 20, 0)})
                     Dim second = open()
                     Assert.NotSame(first, second)
                     Assert.Equal(7.5D, CType(control(second, "NudGain"), Windows.Forms.NumericUpDown).Value)

@@ -65,7 +65,7 @@ Public Class FormCwPileupDecoder
         Controls.AddRange({TxtSignals, New Splitter With {.Dock = DockStyle.Bottom}, TxtParked, LblLive, PicSpectrum, bar})
         If Not ClassDesignerHelper.IsInDesignerHost() Then
             Dim chromeBar As New ClassRemoteControlV2ChromeBar With {
-                .Location = New Point(0, 0), .Size = New Size(760, 40),
+                .Location = New Point(0, 0), .Size = New Size(ClientSize.Width, 40),
                 .Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right, .BrandText = "CW LAB DECODER"}
             Controls.Add(chromeBar)
             chromeBar.BringToFront()
