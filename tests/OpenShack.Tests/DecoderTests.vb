@@ -238,7 +238,8 @@ Public Class DecoderTests
 
     ''' <summary>Job: text that a logger writes to the TX Decoder's WinKeyer port (COM45 of a com0com
     ''' stand-in pair, the logger on COM46) reaches the Box stand-in of stubs/box (on the pair
-    ''' COM47/COM48), which keys it at the WinKeyer speed; the window decodes the keying.</summary>
+    ''' COM47/COM48), which keys it at the WinKeyer speed; the window decodes the keying at the
+    ''' logger's speed (15 WPM, the Box keyer at 25), also after the Keyer's 30 WPM text.</summary>
     <SkippableFact>
     Public Sub TxDecoderDecodesALoggersWinkeyText()
         Skip.IfNot(If(Environment.GetEnvironmentVariable("LD_PRELOAD"), "").Contains("ptymodem"), "stubs/ptymodem is not preloaded")
@@ -260,9 +261,13 @@ Public Class DecoderTests
                         form.Show()
                         Assert.True(SelfTestReport.Pump(Function() form.LabelWinkeyStatus.Text = "Winkey on COM45", 5000), form.LabelWinkeyStatus.Text)
                         logger.Open()
-                        ' Host open, 20 WpM, the text.
-                        logger.Write(New Byte() {0, 2, 2, 20, 84, 69, 83, 84}, 0, 8)
-                        Assert.True(SelfTestReport.Pump(Function() form.CurrentDecodedText.Contains("TEST"), 10000), form.CurrentDecodedText)
+                        ' Host open, 15 WpM, the text.
+                        logger.Write(New Byte() {0, 2, 2, 15, 80, 65, 82, 73, 83}, 0, 9)
+                        Assert.True(SelfTestReport.Pump(Function() form.CurrentDecodedText.Contains("PARIS"), 10000), form.CurrentDecodedText)
+                        Dim unused = form.SendCommandAsync("SENDWPM:30:CQ")
+                        Assert.True(SelfTestReport.Pump(Function() form.CurrentDecodedText.Contains("CQ"), 10000), form.CurrentDecodedText)
+                        logger.Write("TU")
+                        Assert.True(SelfTestReport.Pump(Function() form.CurrentDecodedText.EndsWith("TU"), 10000), form.CurrentDecodedText)
                         form.Close()
                     End Using
                 End Sub)

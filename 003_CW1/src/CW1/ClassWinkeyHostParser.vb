@@ -40,6 +40,9 @@ Friend NotInheritable Class ClassWinkeyHostParser
         End Get
     End Property
 
+    ''' <summary>True once the host set a speed (0x02 n, or load defaults).</summary>
+    Public ReadOnly Property HostSpeedSet As Boolean
+
     Public Sub New(buffer As ClassWinkeySendBuffer, keyer As ClassSoftwareCwKeyer, upstream As Action(Of Byte),
                    keyImmediate As Action(Of Boolean), abort As Action)
         _buffer = buffer
@@ -139,6 +142,7 @@ Friend NotInheritable Class ClassWinkeyHostParser
                 ExecuteAdmin(args)
             Case &H2
                 If args(0) > 0 Then _keyer.HostWpm = args(0)
+                _HostSpeedSet = _HostSpeedSet OrElse args(0) > 0
             Case &H7
                 _upstream(CByte(&H80 Or (_keyer.HostWpm And &H3F)))
             Case &H8
@@ -154,6 +158,7 @@ Friend NotInheritable Class ClassWinkeyHostParser
                 _keyImmediate?.Invoke(args(0) <> 0)
             Case &HF
                 If args(1) > 0 Then _keyer.HostWpm = args(1)
+                _HostSpeedSet = _HostSpeedSet OrElse args(1) > 0
             Case &H15
                 _upstream(_status.CurrentByte(_clock.ElapsedMilliseconds, _keyer.IsBusy OrElse _buffer.HasPending, False))
             Case &H16

@@ -38,6 +38,13 @@ Public NotInheritable Class ClassWinkeyProxyService
         End Get
     End Property
 
+    ''' <summary>The WinKeyer speed the logger set, which the Box keys its text at; 0 before it set one.</summary>
+    Public ReadOnly Property HostWpm As Integer
+        Get
+            Return If(_parser.HostSpeedSet, _keyer.HostWpm, 0)
+        End Get
+    End Property
+
     ''' <summary>Where the logger's bytes go: a Box command line such as "WINKEY:BYTES:0202".</summary>
     Public Sub SetSendCommandDelegate(sendCommand As Func(Of String, Task))
         _sendCommand = sendCommand

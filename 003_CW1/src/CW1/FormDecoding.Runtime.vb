@@ -21,7 +21,7 @@ Partial Public Class FormDecoding
     Private Shared ReadOnly WpmPattern As New Regex("\bWPM[= ](\d+)", RegexOptions.IgnoreCase)
     Private Shared ReadOnly PaddlePattern As New Regex("\bPADDLE=(\d+)", RegexOptions.IgnoreCase)
     Private Shared ReadOnly FreqPattern As New Regex("\bfreq=(\d+)Hz", RegexOptions.IgnoreCase)
-    Private Shared ReadOnly SendWpmPattern As New Regex("^SENDWPM:(\d+):", RegexOptions.IgnoreCase)
+    Private Shared ReadOnly SendWpmPattern As New Regex("^(?:SENDWPM:(\d+):|WINKEY:BYTES:)", RegexOptions.IgnoreCase)
 
     Private ReadOnly LocalTimingList As New List(Of ClassTiming)
     Private ReadOnly timingAnalyzer As New MorseTimingAnalyzer()
@@ -164,12 +164,13 @@ Partial Public Class FormDecoding
             End Sub)
     End Function
 
-    ''' <summary>Text the Box keys at its own speed (SENDWPM:n:text) is decoded at that speed.</summary>
+    ''' <summary>Text the Box keys at its own speed (SENDWPM:n:text) is decoded at that speed, a
+    ''' WinKeyer host's (WINKEY:BYTES) at the speed the host set, else at the keyer's.</summary>
     Private Sub NoteSentWpmCommand(command As String)
         Dim m = SendWpmPattern.Match(If(command, ""))
-        If Not m.Success Then Return
+        If Not m.Success OrElse (Not m.Groups(1).Success AndAlso _winkeyProxy Is Nothing) Then Return
         SyncLock LocalTimingLock
-            _sentTextWpm = CInt(m.Groups(1).Value)
+            _sentTextWpm = If(m.Groups(1).Success, CInt(m.Groups(1).Value), _winkeyProxy.HostWpm)
             ApplyConfirmedKeyerTiming()
         End SyncLock
     End Sub
@@ -182,8 +183,8 @@ Partial Public Class FormDecoding
         End Try
     End Function
 
-    ''' <summary>The speed keyed text is read at: a SENDWPM speed, else the keyer's; a straight key
-    ''' is measured from its own keying. Callers hold LocalTimingLock.</summary>
+    ''' <summary>The speed keyed text is read at: a SENDWPM or WinKeyer host speed, else the
+    ''' keyer's; a straight key is measured from its own keying. Callers hold LocalTimingLock.</summary>
     Private Sub ApplyConfirmedKeyerTiming()
         Dim wpm As Integer = If(_sentTextWpm > 0, _sentTextWpm, LastKnownKeyerWpm)
         If StraightKeyMode OrElse wpm <= 0 Then
