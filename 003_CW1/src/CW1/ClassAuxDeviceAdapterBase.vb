@@ -18,6 +18,7 @@ Public MustInherit Class ClassAuxDeviceAdapterBase
     Protected _pollCount As Integer = 0
     ' Mono opens the port non-blocking: a write while another thread writes fails at once (EAGAIN).
     Private ReadOnly _writeLock As New Object()
+    Private _pollLoop As Task = Task.CompletedTask
 
     Public Event AmpModelUpdated(sender As Object, e As AuxAmpModel)
     Public Event TunerModelUpdated(sender As Object, e As AuxTunerModel)
@@ -224,6 +225,9 @@ Public MustInherit Class ClassAuxDeviceAdapterBase
             Return
         End If
 
+        ' A loop that Stop cancelled may still be in its last exchange; it ends before the port opens
+        ' again, so it cannot take the wake's answers.
+        Await Task.WhenAny(_pollLoop).ConfigureAwait(False)
         _cts = New CancellationTokenSource()
 
         Try
@@ -243,8 +247,8 @@ Public MustInherit Class ClassAuxDeviceAdapterBase
 
             ' The loop is not awaited, so StartAsync returns once the device is woken. Only a
             ' faulted loop is logged here.
-            Task.Run(Function() PollLoopAsync(_cts.Token)) _
-                .ContinueWith(Sub(t) RaiseDebugMessage($"{Me.GetType().Name} poll loop ended: {t.Exception?.InnerException?.Message}"),
+            _pollLoop = Task.Run(Function() PollLoopAsync(_cts.Token))
+            _pollLoop.ContinueWith(Sub(t) RaiseDebugMessage($"{Me.GetType().Name} poll loop ended: {t.Exception?.InnerException?.Message}"),
             TaskContinuationOptions.OnlyOnFaulted)
 
         Catch ex As Exception
@@ -258,8 +262,8 @@ Public MustInherit Class ClassAuxDeviceAdapterBase
             IsRunning = True
             ' The token is read now so the loop keeps the token of this start.
             Dim token = _cts.Token
-            Task.Run(Function() PollLoopAsync(token)) _
-                .ContinueWith(Sub(t) RaiseDebugMessage($"{Me.GetType().Name} poll loop ended: {t.Exception?.InnerException?.Message}"),
+            _pollLoop = Task.Run(Function() PollLoopAsync(token))
+            _pollLoop.ContinueWith(Sub(t) RaiseDebugMessage($"{Me.GetType().Name} poll loop ended: {t.Exception?.InnerException?.Message}"),
             TaskContinuationOptions.OnlyOnFaulted)
 
         End Try
