@@ -119,6 +119,26 @@ Public Class ArenaEngineTests
         End Try
     End Function
 
+    ''' <summary>STOP while a CQ is keyed cuts the own TX; START and F1 then key the new run's CQ,
+    ''' and the own TX ends after it.</summary>
+    <Fact>
+    Public Async Function F1AfterRestartDuringACqKeysTheNewCq() As Task
+        Dim router As New SilentRouter()
+        Dim engine As New ClassContestArenaEngine(router)
+        Dim keys = StartCqWw(engine)
+        Try
+            Dim oldCq = engine.SendFunctionKeyAsync(0, keys, New QsoEntryFieldsSnapshot())
+            engine.StopSession()
+            Assert.False(router.IsOwnTransmitting)
+            StartCqWw(engine)
+            Await engine.SendFunctionKeyAsync(0, keys, New QsoEntryFieldsSnapshot())
+            Await oldCq
+            Assert.NotNull(Await WaitFor(Function() If(router.Sent.Count = 2 AndAlso Not router.IsOwnTransmitting, router, Nothing), 2000))
+        Finally
+            engine.StopSession()
+        End Try
+    End Function
+
     ''' <summary>A standard QSO typed through the engine: the CQ brings the pile-up's partners, the
     ''' one called gets the report, name and QTH and sends his, and TU brings his 73; the QSO logs.</summary>
     <Fact>

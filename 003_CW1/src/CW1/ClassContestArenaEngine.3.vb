@@ -104,8 +104,14 @@ Partial Public Class ClassContestArenaEngine
             ' A message stacked behind another of the same over follows it after the macro spacing.
             If pump.Count > 0 Then Await Task.Delay(MacroGapMs)
             dropByTheme = Await _router.QueueOwnAsync(m.PendingTx.Text, AddressOf IsOwnTxQueueEmpty, m.PendingTx.CallToken)
-            ' On stop or cancel the gathered batch is dropped with no reaction.
-            If Not IsRunning OrElse m.Context.Token.IsCancellationRequested Then Exit While
+            ' On stop or cancel the gathered batch is dropped with no reaction. What a run started
+            ' since has queued goes out in that run.
+            If Not IsRunning OrElse m.Context.Token.IsCancellationRequested Then
+                If Not IsRunning Then Exit While
+                ws = New CancelContext With {.Engine = Me, .Token = _sessionCts.Token}
+                pump.Clear()
+                Continue While
+            End If
             If Not dropByTheme Then
                 ' The Send did not complete. Unless an ABORT has landed since this
                 ' Send was issued, wipe what is still queued and roll back any

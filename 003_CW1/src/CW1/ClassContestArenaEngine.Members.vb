@@ -376,7 +376,7 @@ Partial Public Class ClassContestArenaEngine
     End Property
 
     ''' <summary>Ends the session: the clock freezes (at the deadline for a run that reached it), the
-    ''' stations stop and the summary goes out once. A Stop without a session does nothing.</summary>
+    ''' own TX and the stations stop and the summary goes out once. A Stop without a session does nothing.</summary>
     Public Sub StopSession()
         If Not _IsRunning Then Return
         Dim nowUtc = DateTime.UtcNow
@@ -390,6 +390,7 @@ Partial Public Class ClassContestArenaEngine
         Catch ex As ObjectDisposedException
         End Try
         Try
+            If _router.IsOwnTransmitting Then _router.AbortAll()
             _pool?.StopAll()
             StopSpStation()
             _bandAudio.StopAllStations()
