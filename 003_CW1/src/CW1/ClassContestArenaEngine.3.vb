@@ -106,8 +106,8 @@ Partial Public Class ClassContestArenaEngine
             dropByTheme = Await _router.QueueOwnAsync(m.PendingTx.Text, AddressOf IsOwnTxQueueEmpty, m.PendingTx.CallToken)
             ' On stop or cancel the gathered batch is dropped with no reaction. What a run started
             ' since has queued goes out in that run.
-            If Not IsRunning OrElse m.Context.Token.IsCancellationRequested Then
-                If Not IsRunning Then Exit While
+            If Not IsRunning Then Exit While
+            If m.Context.Token.IsCancellationRequested Then
                 ws = New CancelContext With {.Engine = Me, .Token = _sessionCts.Token}
                 pump.Clear()
                 Continue While
