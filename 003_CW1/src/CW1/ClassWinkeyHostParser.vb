@@ -141,8 +141,7 @@ Friend NotInheritable Class ClassWinkeyHostParser
             Case &H0
                 ExecuteAdmin(args)
             Case &H2
-                If args(0) > 0 Then _keyer.HostWpm = args(0)
-                _HostSpeedSet = _HostSpeedSet OrElse args(0) > 0
+                If args(0) > 0 Then _keyer.HostWpm = args(0) : _HostSpeedSet = True
             Case &H7
                 _upstream(CByte(&H80 Or (_keyer.HostWpm And &H3F)))
             Case &H8
@@ -157,8 +156,7 @@ Friend NotInheritable Class ClassWinkeyHostParser
             Case &HB
                 _keyImmediate?.Invoke(args(0) <> 0)
             Case &HF
-                If args(1) > 0 Then _keyer.HostWpm = args(1)
-                _HostSpeedSet = _HostSpeedSet OrElse args(1) > 0
+                If args(1) > 0 Then _keyer.HostWpm = args(1) : _HostSpeedSet = True
             Case &H15
                 _upstream(_status.CurrentByte(_clock.ElapsedMilliseconds, _keyer.IsBusy OrElse _buffer.HasPending, False))
             Case &H16
