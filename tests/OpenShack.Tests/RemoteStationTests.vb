@@ -235,6 +235,8 @@ Public Class RemoteStationTests
                             keyed.AddRange(Enumerable.Repeat(False, 17))
                             Dim samples = keyed.SelectMany(Function(k) Enumerable.Repeat(k, 2880)).ToArray()
                             Dim hostSession = sessionOf(host)
+                            ' Live audio comes at the clock's pace: each 20 ms frame goes out when its time is due.
+                            Dim pace = Stopwatch.StartNew()
                             For start = 0 To samples.Length - 960 Step 960
                                 Dim frame(1919) As Byte
                                 For i = 0 To 959
@@ -243,9 +245,10 @@ Public Class RemoteStationTests
                                     frame(2 * i) = CByte(v And &HFF) : frame(2 * i + 1) = CByte((v >> 8) And &HFF)
                                 Next
                                 hostSession.SendAudioFrame(frame, 48000, 1)
-                                Pump(Function() False, 20)
+                                Dim due = (start \ 960 + 1) * 20
+                                Pump(Function() pace.ElapsedMilliseconds >= due, 1000)
                             Next
-                            Assert.True(Pump(Function() decoder.txtDecoded.Text.Contains("TEST"), 8000), "Decoded: '" & decoder.txtDecoded.Text & "'")
+                            Assert.True(Pump(Function() decoder.txtDecoded.Text.Contains("TEST TEST"), 8000), "Decoded: '" & decoder.txtDecoded.Text & "'")
                         Finally
                             decoder.Close()
                         End Try
