@@ -148,9 +148,7 @@ Public Class ClassAIChatService
             If match.Success Then
                 Dim answer As String = match.Groups(1).Value
                 ' Only \", \\ and \n are turned back. Any other JSON escape stays as written.
-                answer = answer.Replace("\" & Q, Q)
-                answer = answer.Replace("\\", "\")
-                answer = answer.Replace("\n", vbCrLf)
+                answer = Regex.Replace(answer, "\\([\\" & Q & "n])", Function(mm) If(mm.Groups(1).Value = "n", vbCrLf, mm.Groups(1).Value))
                 Return answer
             End If
             Return "Error: Could not parse response."
