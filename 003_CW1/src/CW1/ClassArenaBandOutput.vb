@@ -136,6 +136,17 @@ Friend NotInheritable Class ClassArenaBandOutput
 						Dim device = If(_reopenDevice IsNot Nothing, _reopenDevice(), Nothing)
 						_feed.ResetThread()
 						OpenPlayer(device)
+						' Dispose may have run during the attempt and seen no player; the new player
+						' is then released here.
+						Thread.MemoryBarrier()
+						If _disposed Then
+							Dim late = Interlocked.Exchange(_player, Nothing)
+							If late IsNot Nothing Then
+								RemoveHandler late.PlaybackStopped, AddressOf Player_PlaybackStopped
+								Try : late.Stop() : DirectCast(late, IDisposable).Dispose() : Catch : End Try
+							End If
+							Return
+						End If
 						RaiseEvent Diagnostic($"AUDIO OUTPUT REOPENED (ATTEMPT {attempt}, SILENT FOR {clock.ElapsedMilliseconds / 1000.0:0.0} S)")
 						Return
 					Catch ex As Exception
@@ -189,6 +200,8 @@ Friend NotInheritable Class ClassArenaBandOutput
 	''' Without a player it does not wait.</summary>
 	Friend Function FadeOut(ms As Integer) As Boolean
 		If _disposed Then Return True
+		' A new generation stops any pending crossfade callback from fading back in.
+		Interlocked.Increment(_crossfadeGen)
 		_fade.Begin(ms)
 		' With no player, nothing pulls the fade, so waiting would only run into the timeout; the
 		' result shows whether silence is already reached.
@@ -293,8 +306,7 @@ Friend NotInheritable Class ClassArenaBandOutput
 		If Not _disposed Then
 			' Set first, so that the recovery loop and the stop handler stop.
 			_disposed = True
-			Dim player = _player
-			_player = Nothing
+			Dim player = Interlocked.Exchange(_player, Nothing)
 			Try
 				If player IsNot Nothing Then
 					' The handler is removed before Stop, so that a deliberate stop is not taken
