@@ -155,6 +155,7 @@ Public NotInheritable Class ClassArenaBandPlan
         ' The ladder keeps Bands order, low to high, whatever order allowed has; lengths not in
         ' Bands drop out.
         Dim ladder As List(Of Integer) = (From b In Bands Where allowed.Contains(b.Meters) Select m = b.Meters).ToList()
+        If ladder.Count = 0 Then Return meters
         Dim i As Integer = ladder.IndexOf(meters)
         ' A current band outside the allowed set jumps to the lowest allowed band.
         If i < 0 Then Return ladder(0)
