@@ -168,7 +168,13 @@ Namespace CW1
             Dim actual = If(value, "")
             ' Upper casing both sides makes the pattern case indifferent; in pattern mode the
             ' other Like specials such as # and [ ] also apply.
-            If text.IndexOfAny({"*"c, "?"c}) >= 0 Then Return actual.ToUpperInvariant() Like text.ToUpperInvariant()
+            If text.IndexOfAny({"*"c, "?"c}) >= 0 Then
+                Try
+                    Return actual.ToUpperInvariant() Like text.ToUpperInvariant()
+                Catch ex As ArgumentException
+                    Return False
+                End Try
+            End If
             Return actual.IndexOf(text, StringComparison.OrdinalIgnoreCase) >= 0
         End Function
     End Class
