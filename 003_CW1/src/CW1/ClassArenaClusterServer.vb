@@ -310,6 +310,12 @@ Namespace CW1
                     ' The client joins the list and the snapshot is taken under one lock, so a
                     ' concurrent Publish reaches it either through _current or through Broadcast.
                     ' No line is missed, though one may arrive twice.
+                    ' Stop cancels before it clears the list, so a client accepted after that
+                    ' clear is closed here instead of joining.
+                    If token.IsCancellationRequested Then
+                        c.Close()
+                        Exit Do
+                    End If
                     _clients.Add(c)
                     ' The world as it stands, so the new client draws a full cluster
                     ' screen at once.
