@@ -483,19 +483,21 @@ Friend NotInheritable Class ClassArenaContestEntrantSources
                 headers = (From t As Match In _thRegex.Matches(tok.Groups(4).Value)
                            Select TextOf(t.Groups(1).Value).Replace(ChrW(173), "")).ToList
             ElseIf tok.Groups(5).Success AndAlso cls.className IsNot Nothing AndAlso headers.Count > 0 Then
-                Dim cells As List(Of String) = (From c As Match In _cellRegex.Matches(tok.Groups(5).Value)
-                                                Select TextOf(c.Groups(1).Value)).ToList
-                Dim cell As Func(Of String, String) =
-                    Function(name As String) If(headers.FindIndex(Function(h As String) _
-                        h.Equals(name, StringComparison.OrdinalIgnoreCase)) >= 0 AndAlso
-                        headers.FindIndex(Function(h As String) h.Equals(name, StringComparison.OrdinalIgnoreCase)) < cells.Count,
-                        cells(headers.FindIndex(Function(h As String) h.Equals(name, StringComparison.OrdinalIgnoreCase))), "")
-                Dim dok As String = cell("DOK").ToUpperInvariant
-                Dim e As ClassArenaContestEntrants.Entrant = MakeEntrant(
-                    cell("Callsign"), cls.className, 0, ParseNumber(cell("Result")),
-                    CInt(Math.Min(Integer.MaxValue, ParseNumber(cell("QSOs")))), -cls.costHours, label,
-                    If(ClassDarcDokService.IsDok(dok) AndAlso dok <> "NM", dok, ""))
-                If e IsNot Nothing Then entries.Add(e)
+                For Each rowMatch As Match In _rowRegex.Matches(tok.Groups(5).Value)
+                    Dim cells As List(Of String) = (From c As Match In _cellRegex.Matches(rowMatch.Groups(1).Value)
+                                                    Select TextOf(c.Groups(1).Value)).ToList
+                    Dim cell As Func(Of String, String) =
+                        Function(name As String) If(headers.FindIndex(Function(h As String) _
+                            h.Equals(name, StringComparison.OrdinalIgnoreCase)) >= 0 AndAlso
+                            headers.FindIndex(Function(h As String) h.Equals(name, StringComparison.OrdinalIgnoreCase)) < cells.Count,
+                            cells(headers.FindIndex(Function(h As String) h.Equals(name, StringComparison.OrdinalIgnoreCase))), "")
+                    Dim dok As String = cell("DOK").ToUpperInvariant
+                    Dim e As ClassArenaContestEntrants.Entrant = MakeEntrant(
+                        cell("Callsign"), cls.className, 0, ParseNumber(cell("Result")),
+                        CInt(Math.Min(Integer.MaxValue, ParseNumber(cell("QSOs")))), -cls.costHours, label,
+                        If(ClassDarcDokService.IsDok(dok) AndAlso dok <> "NM", dok, ""))
+                    If e IsNot Nothing Then entries.Add(e)
+                Next
             End If
         Next
         AirByQsos(entries)
