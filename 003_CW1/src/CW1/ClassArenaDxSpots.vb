@@ -133,9 +133,9 @@ Public NotInheritable Class ClassArenaDxSpots
             ' Passing Nothing gives an empty list, which clears any other-band spots that were
             ' set.
             If spots IsNot Nothing Then
-                ' ToDictionary throws if prev holds two spots with the same callsign and Hz, so
-                ' keys must be unique.
-                Dim byCallHz = prev.ToDictionary(Function(s) (s.Callsign, s.Hz), Function(s) s)
+                ' If prev holds two spots with the same callsign and Hz, the first of them
+                ' supplies the match.
+                Dim byCallHz = prev.GroupBy(Function(s) (s.Callsign, s.Hz)).ToDictionary(Function(g) g.Key, Function(g) g.First())
                 For Each ns As ArenaDxSpot In spots
                     Dim match As ArenaDxSpot = Nothing
                     If byCallHz.TryGetValue((ns.Callsign, ns.Hz), match) Then
@@ -175,7 +175,7 @@ Public NotInheritable Class ClassArenaDxSpots
             ' The callsign comparison ignores case, so re-adding the same call at the same Hz
             ' returns False and keeps the original first-seen time.
             If ex IsNot Nothing AndAlso ex.Hz = hz AndAlso
-               String.Equals(ex.Callsign, callsign, StringComparison.OrdinalIgnoreCase) Then Return False
+               String.Equals(ex.Callsign, callsign.Trim(), StringComparison.OrdinalIgnoreCase) Then Return False
             ' The user's spot is stored with an empty comment and band zero, and it is flagged as
             ' the user's own.
             _ownSpot = New ArenaDxSpot(callsign.Trim().ToUpperInvariant(), hz, nowUtc, "", 0, snrDb, wpm, True)
