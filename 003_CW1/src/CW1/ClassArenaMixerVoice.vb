@@ -19,6 +19,7 @@ Friend NotInheritable Class ClassArenaMixerVoice
     ''' </summary>
     Private _stoppedRaised As Integer
     Private _volume As Single = 1
+    Private _volumeProvider As VolumeSampleProvider
 
     Public Event PlaybackStopped As EventHandler(Of StoppedEventArgs) Implements IWavePlayer.PlaybackStopped
 
@@ -30,11 +31,13 @@ Friend NotInheritable Class ClassArenaMixerVoice
     End Sub
 
     Friend Sub InitSample(provider As ISampleProvider)
-        _input = provider
+        _volumeProvider = New VolumeSampleProvider(provider) With {.Volume = _volume}
+        _input = _volumeProvider
     End Sub
 
     Public Sub Init(provider As IWaveProvider) Implements IWavePlayer.Init
-        _input = WaveExtensionMethods.ToSampleProvider(provider)
+        _volumeProvider = New VolumeSampleProvider(WaveExtensionMethods.ToSampleProvider(provider)) With {.Volume = _volume}
+        _input = _volumeProvider
     End Sub
 
     Public Sub Play() Implements IWavePlayer.Play
@@ -87,6 +90,7 @@ Friend NotInheritable Class ClassArenaMixerVoice
         End Get
         Set(value As Single)
             _volume = value
+            If _volumeProvider IsNot Nothing Then _volumeProvider.Volume = value
         End Set
     End Property
 
