@@ -48,7 +48,7 @@ Friend NotInheritable Class ClassArenaQuietWait
                                         ct As Threading.CancellationToken) As Task(Of Boolean)
         If ct.IsCancellationRequested Then Return False
         Dim wanted As Task(Of Boolean) = signal.WaitAsync(ms)
-        If wanted.IsCompleted Then Return Not ct.IsCancellationRequested
+        If wanted.IsCompleted AndAlso Not ct.IsCancellationRequested Then Return True
         ' Asynchronous continuations keep the rest of this method off the thread that calls
         ' Cancel.
         Dim halted As New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
@@ -57,7 +57,11 @@ Friend NotInheritable Class ClassArenaQuietWait
             Await Task.WhenAny(wanted, halted.Task).ConfigureAwait(False)
         End Using
         ' Checked again because cancellation may land after WhenAny returns.
-        Return Not ct.IsCancellationRequested
+        If Not ct.IsCancellationRequested Then Return True
+        ' A cancelled wait hands back the slot it took or takes later, so no permit is lost.
+        wanted.ContinueWith(Sub(t As Task(Of Boolean)) If t.Result Then signal.Release(),
+                            TaskContinuationOptions.ExecuteSynchronously)
+        Return False
     End Function
 
 End Class
