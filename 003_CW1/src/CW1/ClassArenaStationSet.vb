@@ -288,9 +288,11 @@ Friend NotInheritable Class ClassArenaStationSet
                 If role = ArenaSetRole.Part AndAlso member.State <> ArenaMemberState.Running Then
                     ' Same bracket as in ApplyPlace. The -1 removes the member from the searching
                     ' counters, and the +1 after the state change adds it to the running counters.
+                    Dim prev = member.Place
                     CountPlace(member, -1)
                     member.State = ArenaMemberState.Running : member.SinceUtc = now
                     CountPlace(member, 1)
+                    moved.Add((member, prev, member.Place))
                 End If
             End If
         End SyncLock
