@@ -182,8 +182,8 @@ Public NotInheritable Class ClassAudioDecoderCapture
         Try
             Dim dir As String = CaptureDirectory
             Directory.CreateDirectory(dir)
-            Dim filePath As String = Path.Combine(dir, $"capture_{startUtc:yyyyMMdd_HHmmss_fff}.wav")
-            Using writer As New WaveFileWriter(filePath, New WaveFormat(CW1.ClassAudioDecoderCapture.TargetSampleRate, 16, 1))
+            Dim filePath As String = Nothing
+            Using writer As New WaveFileWriter(CreateChunkFile(dir, $"{startUtc:yyyyMMdd_HHmmss_fff}", filePath), New WaveFormat(CW1.ClassAudioDecoderCapture.TargetSampleRate, 16, 1))
                 Dim clipped(samples.Length - 1) As Single
                 For i As Integer = 0 To samples.Length - 1
                     ' Values beyond full scale are held at ±1 before the 16-bit write.
@@ -197,6 +197,19 @@ Public NotInheritable Class ClassAudioDecoderCapture
         Catch ex As Exception
         End Try
     End Sub
+
+    ' Creates the chunk file exclusively; a name already taken gets a numeric suffix.
+    Private Shared Function CreateChunkFile(dir As String, stamp As String, ByRef filePath As String) As FileStream
+        Dim n As Integer = 0
+        Do
+            filePath = Path.Combine(dir, If(n = 0, $"capture_{stamp}.wav", $"capture_{stamp}_{n}.wav"))
+            Try
+                Return New FileStream(filePath, FileMode.CreateNew, FileAccess.ReadWrite, FileShare.Read)
+            Catch ex As IOException When File.Exists(filePath)
+                n += 1
+            End Try
+        Loop
+    End Function
 
     Public Shared Sub EnforceRetention()
         ClassDebugRecordingRetention.Enforce(CW1.ClassAudioDecoderCapture.CaptureDirectory, CW1.ClassAudioDecoderCapture.CapturePattern)
