@@ -608,7 +608,7 @@ Namespace CW1
                 End If
             Else
                 ' First copy.
-                If _pendingSpelled.Count >= MaxPendingCalls Then _pendingSpelled.Remove(_pendingSpelled.Keys.First())
+                If _pendingSpelled.Count >= MaxPendingCalls Then _pendingSpelled.Remove(_pendingSpelled.OrderBy(Function(p) p.Value(0).AbsoluteStart).First().Key)
                 _pendingSpelled(callsign) = New List(Of (AbsoluteStart As Long, Length As Integer)) From {(start, length)}
             End If
         End Sub
