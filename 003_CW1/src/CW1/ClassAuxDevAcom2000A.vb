@@ -302,6 +302,10 @@ Public Class ClassAuxDevAcom2000A
         SyncLock _stateLock
             _linkUp = False
             _activePair = ""
+            If _phase = PowerPhase.Ready OrElse _phase = PowerPhase.PoweringOff Then
+                _operate = False
+                SetPhase(PowerPhase.Off, Date.UtcNow)
+            End If
             _ampModel.MarkUnreachable(reason)
             outgoing = TakePublish(Date.UtcNow)
         End SyncLock
