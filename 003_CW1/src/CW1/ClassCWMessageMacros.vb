@@ -194,7 +194,7 @@ Public Module ClassCwMessageMacros
             Case EsmActionKind.SendMyCall : Return 3
             Case EsmActionKind.SendExchAndLog : Return 1
             Case EsmActionKind.SendTuAndLog : Return 2
-            Case EsmActionKind.SendB4 : Return 5
+            Case EsmActionKind.SendB4 : Return -1
             Case EsmActionKind.SendExch : Return 1
             Case EsmActionKind.SendTu : Return 2
             ' -1 means no key to send, as for LogOnly and None.
