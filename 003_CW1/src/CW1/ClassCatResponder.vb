@@ -182,7 +182,7 @@ Public Class ClassTs2000CatResponder
         ' This must stay ahead of the "AG" prefix branch, which would otherwise read "AG0" as
         ' setting the gain to 0.
         If text = "AG0" Then
-            Reply(responseSink, "AG0000;")
+            Reply(responseSink, $"AG0{_afGain:000};")
             Exit Sub
         End If
 
