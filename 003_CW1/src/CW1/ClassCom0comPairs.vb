@@ -35,6 +35,12 @@ Namespace CW1
                     Dim end_ As (Pair As Integer, Digit As Integer) = (pair, CInt(m.Groups(1).Value))
                     ' A later entry with the same port replaces an earlier one, and the lookup
                     ' ignores case.
+                    Dim previous As (Pair As Integer, Digit As Integer)
+                    Dim previousPort As String = Nothing
+                    If _ends.TryGetValue(port, previous) AndAlso
+                       _ports.TryGetValue(previous, previousPort) AndAlso previousPort = port Then
+                        _ports.Remove(previous)
+                    End If
                     _ends(port) = end_
                     _ports(end_) = port
                 End If
