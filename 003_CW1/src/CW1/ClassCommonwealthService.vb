@@ -235,7 +235,7 @@ Public NotInheritable Class ClassCommonwealthService
             Next
         End If
         SyncLock _lock
-            _calls = calls
+            If ReferenceEquals(_list, list) Then _calls = calls
         End SyncLock
         Return calls
     End Function
