@@ -124,7 +124,7 @@ Public Class ClassContainerDataRescue
             Return BestPath
 
         Catch ex As Exception
-            Return ""
+            Throw
         End Try
     End Function
 
