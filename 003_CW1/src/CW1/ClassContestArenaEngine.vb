@@ -354,7 +354,7 @@ Partial Public Class ClassContestArenaEngine
     Private Sub StopSpStation()
         ' The field is cleared before Cancel, so a station started later keeps its own source.
         ' Cancel on a disposed source throws, and that is swallowed here.
-        Dim c = _spStationCts : _spStationCts = Nothing : Try : c?.Cancel() : Catch : End Try
+        Dim c = _spStationCts : _spStationCts = Nothing : Try : c?.Cancel() : Catch : End Try : c?.Dispose()
         Dim Stn = _spStation : _spStation = Nothing
         If Stn IsNot Nothing Then _qsoBand?.Remove(Stn)
     End Sub
@@ -455,7 +455,7 @@ Partial Public Class ClassContestArenaEngine
                              ' candidate on the split.
                              Const Grace = 3 : Dim Total = Candidates.Count
                              While Pool IsNot Nothing AndAlso Candidates.Count > Grace AndAlso
-                                   _rnd.Next(Candidates.Count) >= Grace AndAlso Pool.Remove(Candidates(Grace)) : End While
+                                   _rnd.Next(Candidates.Count) >= Grace AndAlso Pool.Remove(Candidates(Grace)) : Candidates.RemoveAt(Grace) : End While
                              ' The state is checked again after trimming. A replaced pool or a
                              ' newer watch ends this run.
                              If ct.IsCancellationRequested OrElse Gen <> _autoIdleWatchGen OrElse
