@@ -40,8 +40,9 @@ Public Class ClassDecodingViewSettingsStore
     End Sub
 
     Public Shared Function LoadMode(defaultMode As Integer) As Integer
+        If Not File.Exists(GetSettingsFilePath()) Then Return defaultMode
         Dim state = LoadState()
-        ' A missing file gives Mode 0, so defaultMode applies only to a stored negative value.
+        ' defaultMode applies to a missing file or a stored negative value.
         If state.Mode < 0 Then Return defaultMode
         Return state.Mode
     End Function
