@@ -20,6 +20,7 @@ Public Class ClassListenIdleRxCapture
     Private ReadOnly _deviceService As ClassRemoteAudioDeviceService
     Private ReadOnly _sync As New Object()
     Private _capture As WasapiCapture
+    Private _stoppedCapture As Object
     Private _deviceId As String = ""
     Private _deviceName As String = ""
     Private _monoScratch() As Byte = Array.Empty(Of Byte)
@@ -40,7 +41,7 @@ Public Class ClassListenIdleRxCapture
     Public ReadOnly Property IsRunning As Boolean
         Get
             SyncLock _sync
-                Return _capture IsNot Nothing
+                Return _capture IsNot Nothing AndAlso _capture IsNot _stoppedCapture
             End SyncLock
         End Get
     End Property
@@ -66,7 +67,7 @@ Public Class ClassListenIdleRxCapture
         SyncLock _sync
             ' Device ids compare case-insensitively, so a differently cased id does not restart
             ' the stream.
-            If _capture IsNot Nothing AndAlso
+            If _capture IsNot Nothing AndAlso _capture IsNot _stoppedCapture AndAlso
                String.Equals(_deviceId, id, StringComparison.OrdinalIgnoreCase) Then
                 Return True
             End If
@@ -120,6 +121,7 @@ Public Class ClassListenIdleRxCapture
         If capture Is Nothing Then Return
         ' Cleared first so IsRunning reads False at once and a second StopLocked returns early.
         _capture = Nothing
+        _stoppedCapture = Nothing
         ' Handlers are detached before StopRecording, so data flushed by a deliberate stop never
         ' reaches the sink, and its RecordingStopped is not reported.
         RemoveHandler capture.DataAvailable, AddressOf Capture_DataAvailable
@@ -216,6 +218,9 @@ Public Class ClassListenIdleRxCapture
     End Function
 
     Private Sub Capture_RecordingStopped(sender As Object, e As StoppedEventArgs)
+        ' Marked without taking _sync, so a Stop that waits for the capture thread cannot block
+        ' on it; the next Start releases this capture and opens the device again.
+        _stoppedCapture = sender
         If e.Exception IsNot Nothing Then
             RaiseEvent Diagnostic("Idle RX capture stopped with error: " & e.Exception.Message)
         End If
