@@ -128,7 +128,7 @@ Public Class ClassMorseAlphabet
 
             If Char.IsWhiteSpace(ch) Then
                 ' Leading whitespace adds nothing, so the list never starts with a pause.
-                If result.Count > 0 Then
+                If result.Count > 0 AndAlso result(result.Count - 1).ElementType <> ExpectedElementType.WordPause Then
                     ' A word gap replaces the preceding character gap rather than following it.
                     If result(result.Count - 1).ElementType = ExpectedElementType.CharPause Then
                         result.RemoveAt(result.Count - 1)
