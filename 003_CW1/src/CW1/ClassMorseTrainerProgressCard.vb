@@ -349,6 +349,7 @@ Namespace CW1
                             g.FillRectangle(fillBrush, tr.X, tr.Bottom - 3, tr.Width + 1, 4)
                         End Using
                         g.Clip = savedClip
+                        savedClip.Dispose()
                         If _summary.NewestCharacter.HasValue AndAlso tile.Character = _summary.NewestCharacter.Value Then
                             ' Width-1 and Height-1 keep the 1 px outline inside the tile's filled
                             ' area.
