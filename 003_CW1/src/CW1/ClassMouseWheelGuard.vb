@@ -42,8 +42,9 @@ Namespace CW1
         Public Function PreFilterMessage(ByRef m As Message) As Boolean Implements IMessageFilter.PreFilterMessage
             If m.Msg <> WM_MOUSEWHEEL Then Return False
 
-            ' Windows with no WinForms control give Nothing and pass through untouched.
-            Dim target As Control = Control.FromHandle(m.HWnd)
+            ' Windows with no WinForms control around them give Nothing and pass through untouched;
+            ' the native edit window of an editable ComboBox gives the ComboBox.
+            Dim target As Control = Control.FromChildHandle(m.HWnd)
             If target Is Nothing Then Return False
 
             ' The wheel may be reported on the ComboBox itself or on a child window inside it.
