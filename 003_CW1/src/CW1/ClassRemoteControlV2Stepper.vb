@@ -255,6 +255,7 @@ Public Class ClassRemoteControlV2Stepper
                     g.SetClip(path)
                     g.FillRectangle(wash, If(active < 0, 0, Width - ButtonWidth), 0, ButtonWidth, Height)
                     g.Clip = oldClip
+                    oldClip.Dispose()
                 End Using
             End If
 
