@@ -55,9 +55,6 @@ Namespace CW1
             Dim events As New List(Of TuneLineKind)
             SyncLock _sync
                 _lineBuffer.Append(Text.Encoding.ASCII.GetString(data))
-                ' A line with no newline for over 4096 chars is dropped whole, including its
-                ' partial text, so the buffer cannot grow without bound.
-                If _lineBuffer.Length > MaxLineBuffer Then _lineBuffer.Clear()
                 Dim whole = _lineBuffer.ToString()
                 Dim newlineIndex = whole.IndexOf(ControlChars.Lf)
                 While newlineIndex >= 0
@@ -70,6 +67,9 @@ Namespace CW1
                 ' its newline arrives.
                 _lineBuffer.Clear()
                 _lineBuffer.Append(whole)
+                ' A line with no newline for over 4096 chars is dropped whole, including its
+                ' partial text, so the buffer cannot grow without bound.
+                If _lineBuffer.Length > MaxLineBuffer Then _lineBuffer.Clear()
             End SyncLock
             ' Events run outside the lock, in arrival order. A start followed by a stop in one
             ' read ends inactive.
