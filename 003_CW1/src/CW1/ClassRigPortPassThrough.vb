@@ -268,12 +268,15 @@ Public NotInheritable Class ClassRigPortPassThrough
         ' Failures that arrive after the link is closed, including those caused by closing it, are
         ' ignored rather than reported a second time.
         If Not _open Then Return
+        Dim faultedPort = _port
+        If faultedPort Is Nothing OrElse Interlocked.Exchange(_faultedPort, faultedPort) Is faultedPort Then Return
         Dim reason = $"{_portName} stopped working. Is the radio switched off or the USB cable pulled?"
         _log($"Fault on {_portName}: {cause.GetType().Name}: {cause.Message}")
         ' Close runs on a pool thread because Fault is called from the port's receive handler and
         ' from the CAT thread, and Close would otherwise dispose the port from inside its own
         ' event or try to join the thread it is running on.
         ThreadPool.QueueUserWorkItem(Sub()
+                                         If _port IsNot faultedPort Then Return
                                          Close()
                                          Try : RaiseEvent Faulted(reason) : Catch : End Try
                                      End Sub)
@@ -411,18 +414,21 @@ Public NotInheritable Class ClassRigPortPassThrough
         If frame Is Nothing OrElse frame.Length = 0 OrElse Not _open Then Return False
         ' bounded wait while rigctld is inside a frame of its own
         Dim guard = 0
-        ' The wait is bounded at 100 sleeps; after that the frame is written even if rigctld's
-        ' frame still looks open.
-        While Volatile.Read(_hostFrameOpen) AndAlso guard < 100
-            Thread.Sleep(1)
-            guard += 1
-        End While
         Dim port = _port
         If port Is Nothing Then Return False
         Try
-            SyncLock _portWriteSync
-                port.Write(frame, 0, frame.Length)
-            End SyncLock
+            ' The wait is bounded at 100 sleeps; after that the frame is written even if rigctld's
+            ' frame still looks open.
+            Do
+                SyncLock _portWriteSync
+                    If Not _hostFrameOpen OrElse guard >= 100 Then
+                        port.Write(frame, 0, frame.Length)
+                        Exit Do
+                    End If
+                End SyncLock
+                Thread.Sleep(1)
+                guard += 1
+            Loop
             Interlocked.Increment(_tapInjected)
             Return True
         Catch ex As Exception
@@ -483,7 +489,11 @@ Public NotInheritable Class ClassRigPortPassThrough
         Dim link = _catClient
         If link Is Nothing Then Return
         Dim code As SocketError
-        link.Send(bytes, 0, count, SocketFlags.None, code)
+        Try
+            link.Send(bytes, 0, count, SocketFlags.None, code)
+        Catch ex As ObjectDisposedException
+            Return
+        End Try
         ' A failed send drops the client; the CAT loop then sees the closed socket and waits for
         ' rigctld to connect again.
         If code <> SocketError.Success Then CloseCatClient()
@@ -599,6 +609,7 @@ Public NotInheritable Class ClassRigPortPassThrough
     Private _catPort As Integer
     Private _open As Boolean
     Private _disposed As Boolean
+    Private _faultedPort As SerialPort
     Private _tap As Action(Of Byte())
     Private ReadOnly _lineSync As New Object()
     Private ReadOnly _stateSync As New Object()
