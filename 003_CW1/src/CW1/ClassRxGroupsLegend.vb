@@ -12,6 +12,9 @@ Public Class ClassRxGroupsLegend
     Private Const SwatchGap As Integer = 5
     Private Const ItemGap As Integer = 18
 
+    ''' <summary>The font this control creates and owns; disposed with the control.</summary>
+    Private ReadOnly legendFont As Font
+
     ''' <summary>The sheet's one-line hint, drawn after the colour key.</summary>
     Friend Const HoverNote As String = "Top: sent, bottom: typed. Point at a cell for details."
 
@@ -30,7 +33,8 @@ Public Class ClassRxGroupsLegend
         TabStop = False
         BackColor = Color.Transparent
         ' A pixel unit keeps the text 13 px high. ContentWidth measures with this same Font.
-        Font = New Font("Segoe UI", 13.0F, FontStyle.Regular, GraphicsUnit.Pixel)
+        legendFont = New Font("Segoe UI", 13.0F, FontStyle.Regular, GraphicsUnit.Pixel)
+        Font = legendFont
         ' This is a shared event, so it keeps the control reachable until Dispose removes the
         ' handler.
         AddHandler ClassRemoteControlV2Theme.ThemeChanged, AddressOf OnThemeChanged
@@ -39,6 +43,7 @@ Public Class ClassRxGroupsLegend
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         If disposing Then RemoveHandler ClassRemoteControlV2Theme.ThemeChanged, AddressOf OnThemeChanged
         MyBase.Dispose(disposing)
+        If disposing Then legendFont?.Dispose()
     End Sub
 
     Private Sub OnThemeChanged()
