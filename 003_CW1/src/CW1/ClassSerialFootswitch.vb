@@ -54,6 +54,10 @@ Public NotInheritable Class ClassSerialFootswitch
     End Enum
 
     Private ReadOnly _sync As New Object()
+    ' Serializes event raising between the poll and Stop.
+    Private ReadOnly _eventSync As New Object()
+    ' Bumped by Stop so a poll from an earlier run raises nothing afterwards.
+    Private _runId As Long
     Private ReadOnly _clock As Stopwatch = Stopwatch.StartNew()
 
     Private _portName As String = ""
@@ -195,6 +199,7 @@ Public NotInheritable Class ClassSerialFootswitch
         SyncLock _sync
             wasRunning = _isRunning
             _isRunning = False
+            Volatile.Write(_runId, _runId + 1)
             Try
                 _timer?.Dispose()
             Catch
@@ -206,11 +211,13 @@ Public NotInheritable Class ClassSerialFootswitch
         End SyncLock
         ' Events fire only when running changes to stopped, so repeated Stop or Dispose calls stay
         ' silent.
-        If wasRunning Then
-            If wasPressed Then RaisePedal(False)
-            SetStatus(FootswitchStatus.Stopped, "")
-            Log("Stopped")
-        End If
+        SyncLock _eventSync
+            If wasRunning Then
+                If wasPressed Then RaisePedal(False)
+                SetStatus(FootswitchStatus.Stopped, "")
+                Log("Stopped")
+            End If
+        End SyncLock
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -232,9 +239,11 @@ Public NotInheritable Class ClassSerialFootswitch
             Dim newStatus As FootswitchStatus? = Nothing
             Dim statusDetail As String = ""
             Dim logMessage As String = Nothing
+            Dim runId As Long
             SyncLock _sync
                 ' A callback already queued when Stop ran ends here once it gets _sync.
                 If Not _isRunning Then Return
+                runId = _runId
                 Dim nowMs = _clock.ElapsedMilliseconds
 
                 If _port Is Nothing Then
@@ -306,10 +315,13 @@ Public NotInheritable Class ClassSerialFootswitch
             End SyncLock
 
             ' The events are raised after _sync is released, so handlers never run under the lock.
-            ' The order is always log, pedal, then status.
-            If logMessage IsNot Nothing Then Log(logMessage)
-            If toRaise.HasValue Then RaisePedal(toRaise.Value)
-            If newStatus.HasValue Then SetStatus(newStatus.Value, statusDetail)
+            ' The order is always log, pedal, then status. Nothing is raised once Stop has run.
+            SyncLock _eventSync
+                If Volatile.Read(_runId) <> runId Then Return
+                If logMessage IsNot Nothing Then Log(logMessage)
+                If toRaise.HasValue Then RaisePedal(toRaise.Value)
+                If newStatus.HasValue Then SetStatus(newStatus.Value, statusDetail)
+            End SyncLock
         Catch ex As Exception
             Log("Poll error: " & ex.Message)
         Finally
