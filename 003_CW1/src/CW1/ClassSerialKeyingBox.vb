@@ -781,8 +781,7 @@ Public NotInheritable Class ClassSerialKeyingBox
                     StartPing(True)
                 Case Else
                     Dim _cacheMs As Integer
-                    Integer.TryParse(_value, _cacheMs)
-                    _replay.CacheMs = _cacheMs
+                    If Integer.TryParse(_value, _cacheMs) Then _replay.CacheMs = _cacheMs
                     Emit($"<TX cache set to {_replay.CacheMs}ms>")
             End Select
         ElseIf upperBody = "FLUSH" Then
