@@ -344,7 +344,6 @@ Public NotInheritable Class ClassSimHostController
             _form?.DetachHostSimulator()
         Catch ex As Exception
         End Try
-        _form = Nothing
 
         If _box IsNot Nothing Then
             RemoveHandler _box.DecoderLine, AddressOf Box_DecoderLine
@@ -356,6 +355,7 @@ Public NotInheritable Class ClassSimHostController
         CloseHiddenDecoder()
 
         Log("Simulator detached.")
+        _form = Nothing
         RaiseEvent StatusChanged()
     End Sub
 
@@ -633,7 +633,7 @@ Public NotInheritable Class ClassSimHostController
             _rig.SetFrequencyFromEngine(_engine.VfoHz)
         End If
 
-        _engine.RxBandwidthHz = _rig.FilterWidthHz
+        _engine.RxBandwidthHz = Math.Max(100, Math.Min(1000, _rig.FilterWidthHz))
         ' The RIT is clamped to ±500 Hz here as in Rig_RitChanged. For example, a rig RIT of 800
         ' Hz reaches the engine as 500.
         _engine.RitHz = Math.Max(-500, Math.Min(500, _rig.EffectiveRitHz))
