@@ -38,7 +38,7 @@ Public Class SimHostSettings
         If CivRigctldPort < 1024 OrElse CivRigctldPort > 65535 Then CivRigctldPort = 4590
         ' Runs after the CivRigctldPort check, so the fallback builds on a valid port. The two Civ
         ' ports must differ: both at 4590 gives CivCatPort 4591.
-        If CivCatPort < 1024 OrElse CivCatPort > 65535 OrElse CivCatPort = CivRigctldPort Then CivCatPort = CivRigctldPort + 1
+        If CivCatPort < 1024 OrElse CivCatPort > 65535 OrElse CivCatPort = CivRigctldPort Then CivCatPort = If(CivRigctldPort < 65535, CivRigctldPort + 1, CivRigctldPort - 1)
         If RigctldPort < 1024 OrElse RigctldPort > 65535 Then RigctldPort = 4532
     End Sub
 End Class
