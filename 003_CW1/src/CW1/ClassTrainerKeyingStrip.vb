@@ -260,7 +260,8 @@ Public Class ClassTrainerKeyingStrip
                     End Using
                     _regions.Add((badge, "Accepted, but the timing suggests a different reading."))
                 ElseIf c.Explanation.Length > 0 Then
-                    Dim sliceBox As New RectangleF(2, y + 2, ClientSize.Width - 4, 34)
+                    Dim sliceHeight = g.MeasureString(c.Explanation, tutorFont, ClientSize.Width - 4).Height
+                    Dim sliceBox As New RectangleF(2, y + 2, ClientSize.Width - 4, sliceHeight)
                     Using b As New SolidBrush(ClassRemoteControlV2Theme.LedAmberOn)
                         g.DrawString(c.Explanation, tutorFont, b, sliceBox)
                     End Using
