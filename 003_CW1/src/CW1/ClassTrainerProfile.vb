@@ -32,7 +32,7 @@ Public Class ClassTrainerProfile
     End Function
     Public Sub RecordConfusion(expected As String, actual As String)
         ' Blank inputs and identical answers are not treated as confusions, so nothing is counted.
-        If String.IsNullOrEmpty(expected) OrElse String.IsNullOrEmpty(actual) OrElse expected = actual Then Return
+        If String.IsNullOrEmpty(expected) OrElse String.IsNullOrEmpty(actual) OrElse String.Equals(expected, actual, StringComparison.OrdinalIgnoreCase) Then Return
         ' Ordering the pair by case-insensitive comparison makes the key independent of direction,
         ' so ("T","E") and ("E","T") both count under "E|T".
         Dim a = If(String.Compare(expected, actual, StringComparison.OrdinalIgnoreCase) < 0, expected, actual)
