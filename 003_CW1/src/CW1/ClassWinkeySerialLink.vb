@@ -184,6 +184,9 @@ Friend NotInheritable Class ClassWinkeySerialLink
                 RaiseEvent StatusChanged($"{_label}: read task wait error: {ex.Message}")
             End Try
         End If
+
+        ' A reopen that the reader finished after the cleanup above is closed here.
+        CleanupComPort()
     End Function
 
     ''' <summary>
