@@ -233,7 +233,7 @@ Namespace CW1
             SwReadMode.Enabled = isConnected
             If isConnected Then
                 ' Restore the persisted read-mode setting now that the switch is live again.
-                _isReadMode = _engine.Profile.Settings.ReadModeEnabled
+                _isReadMode = _engine.Profile IsNot Nothing AndAlso _engine.Profile.Settings.ReadModeEnabled
                 SwReadMode.Checked = _isReadMode
             Else
                 ' Force read mode off but leave the persisted setting untouched so we
