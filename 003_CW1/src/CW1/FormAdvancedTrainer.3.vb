@@ -328,15 +328,16 @@ Partial Public Class FormAdvancedTrainer
         End If
 
         Try
-            ' The session can be stopped while this delay runs, so IsRunning is checked before
-            ' advancing.
+            ' The session can be stopped, restarted or skipped on while this delay runs, so
+            ' IsRunning and the prompt are checked before advancing.
+            Dim prompt = _engine.CurrentPrompt
             Await Task.Delay(delay)
 
             ' Advance to next prompt and play
             ' If IsRunning is false the session was just stopped (by us or by an
             ' auto-stop driven by a session limit) -- do not start a new prompt or
             ' summary-and-advance chain.
-            If Not _engine.IsRunning Then Exit Sub
+            If Not _engine.IsRunning OrElse _engine.CurrentPrompt IsNot prompt Then Exit Sub
 
             AdvanceToNextPrompt()
 
