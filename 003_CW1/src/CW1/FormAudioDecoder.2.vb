@@ -424,7 +424,7 @@ Partial Public Class FormAudioDecoder
             powers.Add(GoertzelPower(slice, sampleRate, centerHz))
         Next
         ' Four deep windows in a row, 20 ms, confirm the key-up.
-        Return LongestDeepRun(powers, pauseSteps) >= 4
+        Return LongestDeepRun(powers, markSteps) >= 4
 
     End Function
 
