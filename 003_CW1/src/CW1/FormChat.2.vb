@@ -21,7 +21,10 @@ Partial Public Class FormChat
                 _bluetoothKeepAlive.Start(1.0F)
                 _bluetoothListening = True
             End If
-        Catch
+        Catch ex As Exception
+            If _chromeBar IsNot Nothing AndAlso Not IsDisposed Then
+                _chromeBar.StatusText = "Chat connection failed: " & ex.Message
+            End If
         End Try
     End Function
 
