@@ -83,14 +83,19 @@ Private Async Sub ButtonSend_Click(sender As Object, e As EventArgs) Handles But
             ' The no-output state is sent again with the CW setting.
             Await _chatService.SendAdminNoMessageOutputAsync(CBNoMessageOutput.Checked)
             UpdateAdminNoMessageOutputAccess()
-        Catch
+        Catch ex As Exception
+            If _chromeBar IsNot Nothing Then _chromeBar.StatusText = "Admin CW setting not sent: " & ex.Message
         End Try
     End Sub
 
     Private Async Sub CBNoMessageOutput_CheckedChanged(sender As Object, e As EventArgs) Handles CBNoMessageOutput.CheckedChanged
         HideActiveSymbolAnswers()
         If _suppressNoMessageOutputChange OrElse Not _isAdmin OrElse Not _adminListenOnlyActive Then Return
-        Try : Await _chatService.SendAdminNoMessageOutputAsync(CBNoMessageOutput.Checked) : Catch : End Try
+        Try
+            Await _chatService.SendAdminNoMessageOutputAsync(CBNoMessageOutput.Checked)
+        Catch ex As Exception
+            If _chromeBar IsNot Nothing Then _chromeBar.StatusText = "No-output setting not sent: " & ex.Message
+        End Try
     End Sub
 
     Private Async Sub CBAdminAllOthersListen_CheckedChanged(sender As Object, e As EventArgs) Handles CBAdminAllOthersListen.CheckedChanged
@@ -112,7 +117,8 @@ Private Async Sub ButtonSend_Click(sender As Object, e As EventArgs) Handles But
             Await _chatService.SendAdminListenOnlyAsync(CBAdminAllOthersListen.Checked)
             If CBAdminAllOthersListen.Checked Then Await _chatService.SendAdminPlayMessagesAsCwAsync(CBPlayMessagesAsCW.Checked)
             Await _chatService.SendAdminNoMessageOutputAsync(CBNoMessageOutput.Checked)
-        Catch
+        Catch ex As Exception
+            If _chromeBar IsNot Nothing Then _chromeBar.StatusText = "Listen-only setting not sent: " & ex.Message
         Finally
             CBAdminAllOthersListen.Enabled = True
         End Try
