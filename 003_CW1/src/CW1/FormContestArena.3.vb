@@ -20,7 +20,7 @@ Partial Public Class FormContestArena
     End Sub
 
     Private Sub BtnBwDown_Click(sender As Object, e As EventArgs) Handles BtnBwDown.Click
-        StepBw(-50, "key")
+        StepBw(-BwStepHz, "key")
     End Sub
 
     Private Sub SegRit_MouseWheel(sender As Object, e As MouseEventArgs) Handles SegRit.MouseWheel
@@ -515,7 +515,7 @@ Partial Public Class FormContestArena
             If _engine.RitHz <> 0 Then StepRit(-_engine.RitHz, "S&P arrow: RIT off")
             TuneVfo(direction, "arrow")
         Else
-            StepRit((-direction) * 10, "arrow")
+            StepRit(direction * 10, "arrow")
         End If
         Return True
     End Function
