@@ -190,7 +190,14 @@ Partial Public Class FormDXCluster
     Private Shared Function MatchesFilter(value As String, filter As String) As Boolean
         ' With * or ? present, VB Like matches the whole value, and # and [ ] also become pattern
         ' characters. Without them, the filter is a case-insensitive substring match.
-        If filter.IndexOfAny({"*"c, "?"c}) >= 0 Then Return UCase(value) Like UCase(filter)
+        ' A malformed pattern, such as an unclosed [, matches nothing.
+        If filter.IndexOfAny({"*"c, "?"c}) >= 0 Then
+            Try
+                Return UCase(value) Like UCase(filter)
+            Catch ex As ArgumentException
+                Return False
+            End Try
+        End If
         Return value.IndexOf(filter, StringComparison.OrdinalIgnoreCase) >= 0
     End Function
 
