@@ -127,7 +127,8 @@ Partial Public Class FormDXCluster
                     Await ConnectToSelectedServerAsync()
                 End If
             End If
-        Catch
+        Catch ex As Exception
+            If Not Me.IsDisposed Then SetStatus($"Host-only mode change failed: {ex.Message}")
         End Try
     End Sub
 
