@@ -15,7 +15,7 @@ Partial Public Class FormHardwareSettings
 
             ' Remember the switch state before it is forced on, so ReleaseXmit can put it back
             ' afterwards.
-            _pttStateBeforeXmit = isPttOn
+            If Not _xmitTimer.Enabled Then _pttStateBeforeXmit = isPttOn
             Await SendCommand($"PTT:DELAY:{delay}", True)
             Await Task.Delay(30)
             Await SendCommand($"PTT:LEAD:{lead}", True)
