@@ -449,7 +449,9 @@ Partial Public Class FormHardwareSettings
                 _wifiScanInProgress = False
                 btnWifiScan.Enabled = True
                 _bluetoothRadioActive = True
+                ReconcileRadioStatus()
                 lblWifiStatus.Text = "WiFi: paused - the Box is in Bluetooth mode (switch Bluetooth off to return)"
+                Return
             ElseIf line.StartsWith("<WIFI stays off: Bluetooth") Then
                 _bluetoothRadioActive = True
             ElseIf line = "<WIFI stopped for BT>" OrElse line = "<WIFI stopped for BLE>" Then
