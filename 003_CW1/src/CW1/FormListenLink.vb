@@ -99,6 +99,7 @@ Public Class FormListenLink
         If Not String.IsNullOrEmpty(_url) Then
             Try
                 Clipboard.SetText(_url)
+                lblStatus.ForeColor = ClassRemoteControlV2Theme.LedGreenOn
                 lblStatus.Text = "Copied to clipboard"
             Catch ex As Exception
                 lblStatus.ForeColor = ClassRemoteControlV2Theme.LedRedOn
@@ -113,6 +114,7 @@ Public Class FormListenLink
                 ' In .NET, UseShellExecute defaults to False, and it must be True for a URL to
                 ' open in the default browser.
                 System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo(_url) With {.UseShellExecute = True})
+                lblStatus.ForeColor = ClassRemoteControlV2Theme.LedGreenOn
                 lblStatus.Text = "Opened in your browser"
             Catch ex As Exception
                 lblStatus.ForeColor = ClassRemoteControlV2Theme.LedRedOn
