@@ -40,13 +40,16 @@ Partial Public Class FormMain
         ' Any failure, such as a timeout, a network error or a body that is not JSON, ends all
         ' three checks with no banner.
         Try
-            Dim client As New HttpClient() With {.Timeout = TimeSpan.FromSeconds(10)}
-            client.DefaultRequestHeaders.Add("apikey", NotifyAnonKey)
-            Dim response As HttpResponseMessage = Await client.GetAsync(String.Format("{0}/functions/v1/check-version", NotifyServerUrl))
-            If Not response.IsSuccessStatusCode Then
-                Return
-            End If
-            Dim json As String = Await response.Content.ReadAsStringAsync()
+            Dim json As String
+            Using client As New HttpClient() With {.Timeout = TimeSpan.FromSeconds(10)}
+                client.DefaultRequestHeaders.Add("apikey", NotifyAnonKey)
+                Using response As HttpResponseMessage = Await client.GetAsync(String.Format("{0}/functions/v1/check-version", NotifyServerUrl))
+                    If Not response.IsSuccessStatusCode Then
+                        Return
+                    End If
+                    json = Await response.Content.ReadAsStringAsync()
+                End Using
+            End Using
             Dim data As JObject = JObject.Parse(json)
             Dim latestVersion As String = If(data("app_version") IsNot Nothing, CStr(data("app_version")), "")
             Dim downloadUrl As String = If(data("download_url") IsNot Nothing, CStr(data("download_url")), "")
