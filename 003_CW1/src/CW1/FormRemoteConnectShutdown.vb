@@ -218,7 +218,7 @@ Public Class FormRemoteConnectShutdown
             tmrStatusFade.Stop()
             Await _session.SendAuxDevAsync($"SHUTDOWN_{_slotNr}:CMD:SHUTDOWN")
         Catch ex As Exception
-            RaiseEvent DebugMessageRaised($"Shutdown slot {_slotNr}: send SHUTDOWN failed: {ex.Message}")
+            ShowResult($"send SHUTDOWN failed: {ex.Message}")
         End Try
     End Sub
 
@@ -231,7 +231,7 @@ Public Class FormRemoteConnectShutdown
             tmrStatusFade.Stop()
             Await _session.SendAuxDevAsync($"SHUTDOWN_{_slotNr}:CMD:ABORT")
         Catch ex As Exception
-            RaiseEvent DebugMessageRaised($"Shutdown slot {_slotNr}: send ABORT failed: {ex.Message}")
+            ShowResult($"send ABORT failed: {ex.Message}")
         End Try
     End Sub
 End Class
