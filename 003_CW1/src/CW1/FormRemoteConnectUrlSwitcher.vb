@@ -246,9 +246,10 @@ Public Class FormRemoteConnectUrlSwitcher
             tmrStatusFade.Stop()
             Await _session.SendAuxDevAsync($"SWITCH_{_slotNr}:CMD:BTN_{buttonNr}")
         Catch ex As Exception
-            ' A failed send is only reported as a debug message; the status line keeps showing
-            ' "sending…".
+            ' A failed send is reported as a debug message and shown in red on the status line,
+            ' which then fades like a result.
             RaiseEvent DebugMessageRaised($"UrlSwitcher slot {_slotNr}: send BTN_{buttonNr} failed: {ex.Message}")
+            ShowResult(buttonNr, "send failed")
         End Try
     End Sub
 
