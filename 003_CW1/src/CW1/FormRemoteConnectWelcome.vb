@@ -204,7 +204,10 @@ Partial Public Class FormRemoteConnectWelcome
             Return
         End If
         Try
-            Dim mm As MMDevice = New MMDeviceEnumerator().GetDevice(dev.Id)
+            Dim mm As MMDevice
+            Using enumerator As New MMDeviceEnumerator()
+                mm = enumerator.GetDevice(dev.Id)
+            End Using
             Dim tone As ISampleProvider = New SignalGenerator(48000, 1) With {
                 .Frequency = 700,
                 .Gain = 0.2,
@@ -217,9 +220,13 @@ Partial Public Class FormRemoteConnectWelcome
             ' playback ends by itself.
             _testPlayer.Init(tone.Take(TimeSpan.FromSeconds(1)))
             ' Stopping is queued through BeginInvoke so the player is not disposed inside its own
-            ' PlaybackStopped event.
+            ' PlaybackStopped event. Only the player that raised the event is stopped, so a
+            ' newer player started by a re-press keeps playing.
+            Dim player As WasapiOut = _testPlayer
             AddHandler _testPlayer.PlaybackStopped,
-                Sub() BeginInvoke(Sub() StopTestTone())
+                Sub() BeginInvoke(Sub()
+                                      If _testPlayer Is player Then StopTestTone()
+                                  End Sub)
             _testPlayer.Play()
             ShowSetupStatus("Playing a test tone. If you do not hear it, choose another device.", False)
         Catch ex As Exception
