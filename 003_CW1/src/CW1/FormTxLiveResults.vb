@@ -430,10 +430,10 @@ Partial Public Class FormTxLiveResults
         ' entries.
         wholeItem.Enabled = _replayTimings IsNot Nothing
         If groupRange.HasValue Then
-            AddHandler toEndItem.Click, Sub() PlayRange(groupRange.Value.First, _replayTimings.Count - 1, $"Group {groupNumber} to the end")
+            AddHandler toEndItem.Click, Sub() PlayRange(groupRange.Value.First, If(_replayTimings?.Count, 0) - 1, $"Group {groupNumber} to the end")
             AddHandler onlyItem.Click, Sub() PlayRange(groupRange.Value.First, groupRange.Value.Last, $"Group {groupNumber}")
         End If
-        AddHandler wholeItem.Click, Sub() PlayRange(0, _replayTimings.Count - 1, "Whole attempt")
+        AddHandler wholeItem.Click, Sub() PlayRange(0, If(_replayTimings?.Count, 0) - 1, "Whole attempt")
         ClassRemoteControlV2MenuRenderer.Apply(_groupMenu)
         _groupMenu.Show(LiveGrid, location)
     End Sub
