@@ -25,6 +25,7 @@ Partial Public Class FormTxReplayPlayer
     Private _lastReported As Integer = -1
     Private _slowFactor As Integer = 1
     Private _resumeIndex As Integer = -1
+    Private _preparingIndex As Integer = -1
 
     Public Sub New()
         InitializeComponent()
@@ -127,6 +128,7 @@ Partial Public Class FormTxReplayPlayer
 
     Public Sub StopReplay()
         _generation += 1
+        _preparingIndex = -1
         _player.StopPlayback()
         TimerPosition.Stop()
         _plan = Nothing
@@ -183,9 +185,9 @@ Partial Public Class FormTxReplayPlayer
 
     Private Sub ChangeSpeed(ByVal factor As Integer)
         If factor = _slowFactor Then Exit Sub
-        ' Read before _slowFactor changes. Only a running replay restarts at the new speed, from
-        ' the start of its current character.
-        Dim restartIndex = If(_plan IsNot Nothing AndAlso _lastReported >= 0, CharacterStart(_lastReported), -1)
+        ' Read before _slowFactor changes. Only a running or preparing replay restarts at the new
+        ' speed, from the start of its current character or from its requested start.
+        Dim restartIndex = If(_plan IsNot Nothing AndAlso _lastReported >= 0, CharacterStart(_lastReported), _preparingIndex)
         _slowFactor = factor
         ClassGeneralSettingsStore.TxReplaySlowFactor = factor
         ShowSpeed()
@@ -222,12 +224,14 @@ Partial Public Class FormTxReplayPlayer
         Dim firstIndex = Math.Max(_firstIndex, fromIndex)
         Dim lastIndex = _lastIndex
         Dim replayFactor = _slowFactor
+        _preparingIndex = firstIndex
 
         LblPosition.Text = "Preparing..."
         Dim plan = Await Task.Run(Function() ClassTimingReplay.Prepare(timings, firstIndex, lastIndex, replayFactor))
         ' Any StopReplay, SetRange or new StartReplay during the Await changes _generation, so a
         ' plan that is no longer wanted is dropped here instead of played.
         If generation <> _generation OrElse IsDisposed Then Exit Sub
+        _preparingIndex = -1
         ' An empty Wav leaves _plan as Nothing, so IsPlaying stays False.
         If plan.Wav.Length = 0 Then
             LblPosition.Text = "Nothing was keyed here."
