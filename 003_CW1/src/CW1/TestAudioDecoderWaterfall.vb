@@ -60,7 +60,11 @@ Module TestAudioDecoderWaterfall
             ' i Mod 4 in {0, 1} means two rows on and then two rows off.
             Dim toneOn As Boolean = (i Mod 4) < 2
             wf.PushRow(NoiseFrame(rnd, 550, 650, If(toneOn, 600, 0), 30), SampleRate)
-            If i > 120 AndAlso toneOn Then minMarkBrightness = Math.Min(minMarkBrightness, Brightness(NewestRow(wf).GetPixel(mark, 0)))
+            If i > 120 AndAlso toneOn Then
+                Using row As Bitmap = NewestRow(wf)
+                    minMarkBrightness = Math.Min(minMarkBrightness, Brightness(row.GetPixel(mark, 0)))
+                End Using
+            End If
         Next
         Check(sb, passed, failed, "100 Hz filter: a keyed station's marks stay bright", minMarkBrightness >= 400, minMarkBrightness.ToString())
     End Sub
