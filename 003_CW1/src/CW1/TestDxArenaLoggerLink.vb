@@ -1206,8 +1206,8 @@ Module TestDxArenaLoggerLink
                          messageCompleted AndAlso Not keyingBefore AndAlso keyingDuring AndAlso keyingAfter AndAlso Not keyingLater)
         Finally
             keyer.Abort()
+            keyer.StopAsync().GetAwaiter().GetResult()
         End Try
-        Await keyer.StopAsync()
 
         Dim rig As New SilentRouter()
         engine = PileFixture(rig)
@@ -1287,7 +1287,7 @@ Module TestDxArenaLoggerLink
                         New Object() {decode("TU RENREDEX"), "TU RENREDEX", False,
                         QsoConversationKind.OwnPaddle, True}), Task)
                 Else
-                    Await engine.SubmitKeyedOverAsync("TU|RENREDEX", 32, False)
+                    Await engine.SubmitKeyedOverAsync("TU RENREDEX", 32, False)
                 End If
                 Dim loggedCall As String =
                     String.Join(",", engine.LoggedQsos.Select(Function(q As QsoLogEntry) q.Callsign & " " & q.OpName))
