@@ -22,6 +22,7 @@ Partial Module TestDxArenaRegression
         Dim dir = System.IO.Path.Combine(System.IO.Path.GetTempPath(),
                                          "openshack-n1mm-test-" & Guid.NewGuid().ToString("N"))
         Dim prevContext = System.Threading.SynchronizationContext.Current
+        Dim savedN1mmProbe = ClassN1mmContactListener.N1mmRunningCheck
         Try
             IO.Directory.CreateDirectory(dir)
 
@@ -71,7 +72,6 @@ Partial Module TestDxArenaRegression
             ' The setup check reads ClassN1mmContactListener.N1mmRunningCheck;
             ' a probe that never finds a running N1MM+ is set here, and the
             ' original is restored once the form is gone.
-            Dim savedN1mmProbe = ClassN1mmContactListener.N1mmRunningCheck
             ' The setup form reads this probe, so N1MM+ is reported as closed regardless of the
             ' machine.
             ClassN1mmContactListener.N1mmRunningCheck = Function() False
@@ -108,8 +108,8 @@ Partial Module TestDxArenaRegression
                       form.PnlCard.Controls.Cast(Of Control)().All(
                         Function(c) c.Right <= CInt(form.PnlCard.ClientSize.Width * 0.85)))
             End Using
-            ClassN1mmContactListener.N1mmRunningCheck = savedN1mmProbe
         Finally
+            ClassN1mmContactListener.N1mmRunningCheck = savedN1mmProbe
             ' Creating a form installs a Windows Forms synchronization context on this thread, so
             ' the captured one is put back even when a check throws, or later tests would post
             ' work to a context nobody pumps.
