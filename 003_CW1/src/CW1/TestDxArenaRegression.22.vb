@@ -127,9 +127,13 @@ Partial Module TestDxArenaRegression
             audio.VfoHz = stationHz + 100L
             Await pool.HandleUserOverAsync(QsoUserActionKind.Qsy, "QSY QSY")
             Dim backOnSpot = Await waitFor(Function() episodeTask.IsCompleted)
+            Dim apologized As Boolean
+            SyncLock log
+                apologized = log.Any(Function(l) l.StartsWith("RXh (QRM N0CALL): ") AndAlso
+                                                 l.Contains("SRI"))
+            End SyncLock
             Check("back on its spot the QSY reaches it: it apologizes and leaves",
-                  backOnSpot AndAlso log.Any(Function(l) l.StartsWith("RXh (QRM N0CALL): ") AndAlso
-                                                         l.Contains("SRI")))
+                  backOnSpot AndAlso apologized)
 
             ' After a band change the pool's loop must emit nothing more.
             Dim strangerTask = CType(InvokePrivateResult(pool, "RunQrmEpisodeAsync"), Task)
