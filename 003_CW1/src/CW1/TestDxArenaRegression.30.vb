@@ -107,7 +107,7 @@ Partial Module TestDxArenaRegression
             ' instance.
             Check($"band change in a run: 80 → 40 m, the VFO on 7.025.00 ({ClassArenaVfo.Format(hfEngine.VfoHz)}), " &
                   $"{hfStations.Count} stations on 40 m, the log on 40; 30 m refused in CQ WW",
-                  hfLogBand0 = 80 AndAlso Not hfRefused AndAlso hfChanged AndAlso
+                  hfLogBand0 = 80 AndAlso hfRefused AndAlso hfChanged AndAlso
                   hfEngine.Band.Segment Is hb40 AndAlso hfEngine.Vfo.Segment Is hb40 AndAlso
                   hfEngine.VfoHz = 7025000 AndAlso hfStations.Count > 0 AndAlso
                   hfStations.All(Function(s) s.Segment Is hb40) AndAlso
