@@ -17,7 +17,7 @@ Partial Module TestDxArenaRegression
                     .RequireReport = True, .UserSendsNumber = True}, audio, cts.Token,
                     Function() Persona("K1ABC"), Sub(x) Return,
                     Sub(c, r) lines.Add(r), Sub(c, r) qsos.Add(r), Sub() Return, Sub() Return)
-                Dim Voice = Function([call] As String) New ClassContestCaller(pool, vocabulary:=fx)
+                Dim Voice = Function([call] As String) New ClassContestCaller(pool, Persona([call]), vocabulary:=fx)
                 Dim StationOvers = Function() qsos.Count
 
                 ' RT2F ends his over with the exchange — a held-reply station. The user
