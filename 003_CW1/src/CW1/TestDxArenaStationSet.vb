@@ -10,12 +10,13 @@ Partial Module TestDxArenaStationSet
     Friend Function RunAlone() As String
         Dim sb As New StringBuilder
         Dim ok As Integer = 0
+        Dim failed As Integer = 0
         ' Every check appends a line, but only passes raise ok. The lambda captures ok, so the
         ' count written at the end includes all groups.
         Dim check As Action(Of String, Boolean) =
             Sub(text, pass)
                 sb.AppendLine($"{If(pass, "[ OK ]", "[FAIL]")} {text}")
-                If pass Then ok += 1
+                If pass Then ok += 1 Else failed += 1
             End Sub
         TestSetMechanics(check)
         ' GetAwaiter().GetResult() blocks until the async group finishes, so the groups never
@@ -30,7 +31,7 @@ Partial Module TestDxArenaStationSet
         TestIaruHqMembers(check)
         TestMultiTransmitterMembers(check)
         TestIaruHqPerBandAsync(check).GetAwaiter().GetResult()
-        Return $"STATION SET checks: {ok} passed, 0 failed.{vbCrLf}{sb}"
+        Return $"STATION SET checks: {ok} passed, {failed} failed.{vbCrLf}{sb}"
     End Function
 
     ' The person-less set: slots and members, the lease mechanics, the
@@ -274,7 +275,7 @@ Partial Module TestDxArenaStationSet
                 ClassArenaBandPlan.ByMeters(20), member.Persona.Callsign)
             Dim modelDb As Double = ClassArenaPropagation.AmplitudeFor(
                 If(model, -20.0) + member.StationDb)
-            check($"one StationDb per member: {member.Callsign} runs with {dbOnTheBand:0.0} dB, calls with the same ({member.StationDb:0.0} dB) — {ClassQsoContentGenerator.SMeter(atUser.Value.Item1)} both times",
+            check($"one StationDb per member: {member.Callsign} runs with {dbOnTheBand:0.0} dB, calls with the same ({member.StationDb:0.0} dB) — {If(atUser.HasValue, ClassQsoContentGenerator.SMeter(atUser.Value.Item1), "no level")} both times",
                 Not Double.IsNaN(dbOnTheBand) AndAlso member.StationDb = dbOnTheBand AndAlso
                 atUser.HasValue AndAlso atUser.Value.Item1 = atUser2.Value.Item1 AndAlso
                 Math.Abs(atUser.Value.Item1 - modelDb) < 0.000001)
