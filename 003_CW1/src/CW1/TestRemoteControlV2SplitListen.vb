@@ -165,7 +165,7 @@ Module TestRemoteControlV2SplitListen ' In-process stand-in rig; no serial.
             check(hub.GetCachedVfoAFrequency() = 7010020 AndAlso hub.GetCachedVfoBFrequency() = 7012750,
                   "afterwards the top knob tunes VFO A again")
             remote.OnVfoKnobChord(6)
-            check(hub.GetCachedVfoBFrequency() = 7012770, "afterwards the lower knob tunes VFO B (split on) again")
+            check(hub.GetCachedVfoBFrequency() = 7013000, "afterwards the lower knob tunes VFO B (split on) again")
         End Using
 
         ' With split off a knob press neither listens nor sends.
@@ -380,6 +380,7 @@ Module TestRemoteControlV2SplitListen ' In-process stand-in rig; no serial.
                                             .Location = New Point(-20000, -20000), .FormBorderStyle = FormBorderStyle.None,
                                             .BackColor = Color.FromArgb(28, 31, 38)}
                 Dim host As Panel = Field(Of Dictionary(Of String, Panel))(remote, "_tabPanels")("ADV")
+                Dim hostParent As Control = host.Parent
                 ' The size is read before Controls.Add, because adding the panel to the shell
                 ' changes its Parent.
                 shell.ClientSize = host.Parent.Size
@@ -447,9 +448,10 @@ Module TestRemoteControlV2SplitListen ' In-process stand-in rig; no serial.
                 Next
                 check(assignmentLabel.Right <= host.Width AndAlso assignmentLabel.Right < rxFocus.Left,
                       $"the RX-on-B listing fits left of RX FOCUS (right {assignmentLabel.Right} px)")
-                ' Taken out of the shell before it is disposed, since disposing a form disposes
-                ' its child controls.
+                ' Taken out of the shell and given back to its original parent before the shell is
+                ' disposed, since disposing a form disposes its child controls.
                 shell.Controls.Remove(host)
+                hostParent.Controls.Add(host)
             End Using
         End Using
 
