@@ -483,7 +483,7 @@ Namespace CW1
                 Dim lastToolbarControlEnd = layout.Controls.Max(Function(c) screenBounds(c).Right)
                 output.AppendLine($"  {layout.Name}: last control ends at {lastToolbarControlEnd} of {toolbarPanel.Width} px (screen DPI scale {dpiScale:0.##})")
 
-                RenderToolbar(wf, layout.Name, layout.Controls)
+                RenderToolbar(wf, layout.Name, layout.Controls, output)
             Next
         End Sub
 
