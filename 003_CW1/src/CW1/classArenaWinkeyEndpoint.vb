@@ -45,6 +45,8 @@ Public NotInheritable Class ClassArenaWinkeyEndpoint
     Private _overGeneration As Integer
     Private _overEndTimer As System.Threading.Timer
     Private ReadOnly _clock As Stopwatch = Stopwatch.StartNew
+    ' Clock time at which the currently scheduled end of over falls due.
+    Private _overEndDueMs As Long
 
     ' When the keyer last went idle - used to tell whether a cleared over
     ' was cut short.
@@ -214,8 +216,9 @@ Public NotInheritable Class ClassArenaWinkeyEndpoint
             Dim elementMs = 1200.0 / wpm
             ' End the over only after a word gap (seven dit elements) of idle,
             ' plus the lookahead.
-            _overEndTimer.Change(
-                CInt(Math.Ceiling(KeyerLookaheadMs + 7 * elementMs)), Timeout.Infinite)
+            Dim delayMs = CInt(Math.Ceiling(KeyerLookaheadMs + 7 * elementMs))
+            _overEndDueMs = _clock.ElapsedMilliseconds + delayMs
+            _overEndTimer.Change(delayMs, Timeout.Infinite)
         End SyncLock
     End Sub
 
@@ -226,6 +229,12 @@ Public NotInheritable Class ClassArenaWinkeyEndpoint
             ' Check again under the lock, because keying may restart between scheduling and
             ' firing. A tick already running is not stopped by cancelling the timer.
             If Not _onAir OrElse _keyerBusy Then Return
+            ' A tick from an earlier schedule must not end the over before the current one is due.
+            Dim remainingMs = _overEndDueMs - _clock.ElapsedMilliseconds
+            If remainingMs > 0 Then
+                If Not _disposed Then _overEndTimer.Change(CInt(remainingMs), Timeout.Infinite)
+                Return
+            End If
             text = _overText.ToString
             _overText.Clear()
             _onAir = False
