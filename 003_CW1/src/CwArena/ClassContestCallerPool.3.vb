@@ -141,7 +141,7 @@ Partial Friend Class ClassContestCallerPool
 
         ' Outside FOC contests the club-member argument is always True.
         Dim missing As String = MissingElementFor(_cfg, caller.UserSentNumeric, caller.UserSentReport, action,
-            Not _cfg.Contest.IsFocContest OrElse caller.Persona.ClubMember)
+            _cfg.Contest Is Nothing OrElse Not _cfg.Contest.IsFocContest OrElse caller.Persona.ClubMember)
 
         Dim prevState As QsoOperatorState = caller.Op.State
         Dim reaction As QsoOperatorReaction = If(quitOnTuConfirm, caller.Op.ReactToCallConfirmed(),
