@@ -181,6 +181,7 @@ Namespace CW1
                     cts.Cancel()
                 Catch ex As ObjectDisposedException
                 End Try
+                cts.Dispose()
             End If
         End Sub
 
