@@ -328,16 +328,22 @@ Public NotInheritable Class ClassRemoteRigctldSession
     End Function
 
     ''' <summary>
-    ''' Any failure, including a failed chk_vfo question, counts as "not answering", but
-    ''' cancellation of the given token still propagates to the caller.
+    ''' Any failure counts as "not answering", but cancellation of the given token still
+    ''' propagates to the caller. A failed chk_vfo question falls back to the no-argument form.
     ''' </summary>
     Private Async Function ProbeAsync(token As CancellationToken) As Task(Of Boolean)
         Try
             ' The request always carries the radio's own "--vfo" argument.
             ' The reply must hold a positive "Frequency:" value, so the radio
             ' answer is checked, not only the final rigctld return code.
+            Dim vfoArgument As String = ""
+            Try
+                vfoArgument = Await VfoArgumentAsync(token).ConfigureAwait(False)
+            Catch ex As Exception When Not token.IsCancellationRequested
+                _log("rigctld VFO mode: " & ex.Message)
+            End Try
             Dim result = Await ExchangeAsync(
-                "+\get_freq" & Await VfoArgumentAsync(token).ConfigureAwait(False),
+                "+\get_freq" & vfoArgument,
                 ChkVfoTimeoutMs, token).ConfigureAwait(False)
             ' One line must read "Frequency:" and a number, optionally decimal, with an optional
             ' CR. A value of 0 counts as not ready.
