@@ -44,6 +44,7 @@ Partial Public Class ClassRemoteWebRtcSession
 
             'Beacon gen bump first so any in-flight task from the previous link aborts itself on its next generation check
             _beaconGeneration += 1
+            Dim spawnGeneration As Integer = _beaconGeneration
 
             CancelConnReqWatchdog()
             CancelConnAcceptAckWatchdog()
@@ -107,9 +108,9 @@ Partial Public Class ClassRemoteWebRtcSession
                     ArmConnReqWatchdog()
                     Await _signaling.SendConnReqAsync(BuildConnReqPayload()).ConfigureAwait(False)
                 End If
-                ' Not awaited; the loop keeps the generation current at spawn, and the increment
+                ' Not awaited; the loop keeps this connect's generation, and the increment
                 ' above makes older loops exit.
-                Task.Run(Function() RunBeaconLoopAsync(_beaconGeneration))
+                Task.Run(Function() RunBeaconLoopAsync(spawnGeneration))
             Else
                 ' Ownership is released on failure so a later attempt can acquire it again.
                 If _localIsHost Then ReleaseHostOwnership()
