@@ -387,7 +387,7 @@ Public Class ClassRxGroupsSheet
                 Using fill = New SolidBrush(ClassRemoteControlV2Theme.Surface)
                     Using charBrush = New SolidBrush(charColor)
                         Using placeholderBrush = New SolidBrush(placeholderColor)
-                            Dim format = New StringFormat(StringFormat.GenericTypographic) With _
+                            Using format = New StringFormat(StringFormat.GenericTypographic) With _
                                 {.Alignment = StringAlignment.Center,
                                  .LineAlignment = StringAlignment.Center}
                             For row = 0 To rowCount - 1
@@ -424,6 +424,7 @@ Public Class ClassRxGroupsSheet
                                     Next
                                 Next
                             Next
+                            End Using
                         End Using
                     End Using
                 End Using
@@ -494,10 +495,10 @@ Public Class ClassRxGroupsSheet
 
     Private Sub PaintResult(g As Graphics)
         If _resultGroups Is Nothing Then Return
-        Dim resultSymbolFormat = New StringFormat(StringFormat.GenericTypographic) With _
+        Using resultSymbolFormat = New StringFormat(StringFormat.GenericTypographic) With _
             {.Alignment = StringAlignment.Center,
              .LineAlignment = StringAlignment.Center}
-        Dim symbolFormat = New StringFormat(StringFormat.GenericTypographic) With _
+        Using symbolFormat = New StringFormat(StringFormat.GenericTypographic) With _
             {.Alignment = StringAlignment.Center,
              .LineAlignment = StringAlignment.Near}
         Dim charColor = ClassRemoteControlV2Theme.TextStrong
@@ -558,6 +559,8 @@ Public Class ClassRxGroupsSheet
                     End Using
                 End Using
             End Using
+        End Using
+        End Using
         End Using
     End Sub
 
