@@ -29,6 +29,10 @@ Partial Public Class FormChat
                 Await SwitchRoom(_originalFrequency, False)
             End If
         Catch ex As Exception
+            _suppressPrivateToggle = True
+            CheckBoxPrivate.Checked = _isPrivate
+            _suppressPrivateToggle = False
+            AddToChat("System", $"QSY failed: {ex.Message}", DateTime.MinValue)
         Finally
             CheckBoxPrivate.Enabled = True
         End Try
