@@ -110,7 +110,10 @@ Partial Public Class FormDXCluster
     Private Async Sub ReconnectTimer_Tick(sender As Object, e As EventArgs) Handles _reconnectTimer.Tick
         _reconnectTimer.Stop()
         If Not IsSourceConnected AndAlso Not _userDisconnected Then
-            Await ConnectToSelectedServerAsync()
+            Try
+                Await ConnectToSelectedServerAsync()
+            Catch
+            End Try
         End If
     End Sub
 
