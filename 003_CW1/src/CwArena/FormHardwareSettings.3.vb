@@ -7,6 +7,8 @@ Partial Public Class FormHardwareSettings
     ' SEND COMMAND
     ' ========================================
 
+    Private _lastSendFailed As Boolean
+
     Private Async Function SendCommand(cmd As String, Optional logCommand As Boolean = True) As Task
         ' The Box restart drops every socket. While it reboots, the reconnect is
         ' still in flight and _isConnected may already read TRUE - so there is a
@@ -19,6 +21,7 @@ Partial Public Class FormHardwareSettings
             Return
         End If
 
+        _lastSendFailed = False
         Try
             ' The entry is written before the port checks, so it records the request, not a
             ' confirmed send.
@@ -33,6 +36,7 @@ Partial Public Class FormHardwareSettings
                 _serialPort.Write(cmd & vbCrLf)
             End If
         Catch ex As Exception
+            _lastSendFailed = True
             AppendLog("Send error: " & ex.Message)
         End Try
     End Function
@@ -191,6 +195,7 @@ Partial Public Class FormHardwareSettings
         If isChecked = _wifiIpv6On Then Return
         Try
             Await SendCommand("WIFI:IPV6:" & If(isChecked, "ON", "OFF"))
+            If _lastSendFailed Then Return
             _wifiIpv6On = isChecked
             AppendLog(If(isChecked,
                 "IPv6 dual-stack ON — the box acquires a SLAAC address after each association.",
