@@ -9,7 +9,7 @@ Partial Public Class FormRufzXPTX
 
         ' The decoding form takes priority over the direct box connection. If neither is
         ' available, nothing is sent.
-        If (Not _useKeyboardInput) AndAlso (_decodingForm IsNot Nothing) AndAlso (Not _decodingForm.IsDisposed) Then
+        If (Not _useKeyboardInput) AndAlso (_decodingForm IsNot Nothing) AndAlso (Not _decodingForm.IsDisposed) AndAlso (_decodingForm.IsHardwareConnected) Then
 
             Dim normalizedCharWpm As Integer = Math.Max(5, Math.Min(100, characterWpm))
             Dim normalizedText As String = text.ToUpperInvariant()
