@@ -1,6 +1,7 @@
 Option Explicit On
 Option Strict On
 
+Imports System.Runtime.ExceptionServices
 Imports System.Threading
 
 Namespace CW1
@@ -23,6 +24,7 @@ Partial Module TestDxArenaRegression
             .TurnaroundMsOverride = 50}
         keyer.BoxSendCommand = AddressOf box.SendCommandAsync
         Await keyer.StartAsync()
+        Dim failure As ExceptionDispatchInfo = Nothing
         Try
             ' Clearing the log drops commands sent by StartAsync, so the payload checks below see
             ' only this message.
@@ -53,12 +55,15 @@ Partial Module TestDxArenaRegression
             ' an aborted state.
             Check("Box accepts next complete message after abort",
                   Await keyer.PlayMessageAsync("E", "", Nothing))
+        Catch ex As Exception
+            failure = ExceptionDispatchInfo.Capture(ex)
         Finally
             ' This runs even when a check throws, so no message is left playing when StopAsync is
             ' called.
             keyer.Abort()
         End Try
         Await keyer.StopAsync()
+        failure?.Throw()
     End Function
 
     ''' <summary>An abort while the router is still starting the Box keeps
