@@ -36,7 +36,7 @@ Namespace CW1
                 output.AppendLine($"PASS {name}")
             Else
                 failed += 1
-                output.AppendLine($"FAIL {name}{If(detail.Length > 0, " - " & detail, "")}")
+                output.AppendLine($"FAIL {name}{If(Not String.IsNullOrEmpty(detail), " - " & detail, "")}")
             End If
         End Sub
 
