@@ -10,10 +10,13 @@ Namespace My
             ' These two calls run outside any Try, so their exceptions escape Startup.
             ClassContainerDataRescue.RunOnce()
             ClassNetworkPathPolicy.InitializeAtStartup()
-            ' One Try covers both refreshes, so a failure in the remote shortcuts also skips the
+            ' Each refresh has its own Try, so a failure in the remote shortcuts does not skip the
             ' CwLink refresh.
             Try
                 ClassRemoteShortcutManager.RefreshExistingShortcuts()
+            Catch
+            End Try
+            Try
                 ClassCwLinkShortcutManager.RefreshExistingShortcuts()
             Catch
             End Try
