@@ -20,6 +20,7 @@ Partial Friend NotInheritable Class ClassArenaBandOutput
 		_ownVoice?.Dispose()
 		_ownVoice = CreatePlayer()
 		AddHandler _ownVoice.PlaybackStopped, Sub(s, e) RaiseEvent PlaybackStopped(Me, e)
+		_ownVoice.Volume = _playerVolume
 		_ownVoice.Init(provider)
 	End Sub
 
@@ -40,7 +41,16 @@ Partial Friend NotInheritable Class ClassArenaBandOutput
 		End Get
 	End Property
 
-	Private Property PlayerVolume As Single = 1.0F Implements IWavePlayer.Volume
+	Private _playerVolume As Single = 1.0F
+	Private Property PlayerVolume As Single Implements IWavePlayer.Volume
+		Get
+			Return _playerVolume
+		End Get
+		Set(value As Single)
+			_playerVolume = value
+			If _ownVoice IsNot Nothing Then _ownVoice.Volume = value
+		End Set
+	End Property
 
 	Private ReadOnly Property PlayerFormat As WaveFormat Implements IWavePlayer.OutputWaveFormat
 		Get
