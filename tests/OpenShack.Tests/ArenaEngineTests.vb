@@ -21,6 +21,16 @@ Public Class ArenaEngineTests
         Assert.False(ClassArrlDxService.IsWveCall("KH6XYZ"))
     End Sub
 
+    ''' <summary>DARC results: every row of a class table is an entrant, its DOK the exchange.</summary>
+    <Fact>
+    Public Sub DarcTableGivesEveryRow()
+        Dim list = ClassArenaContestEntrantSources.ParseDarcTable(
+            "<h3>Single Operator High Power</h3><thead><tr><th>Callsign</th><th>DOK</th><th>QSOs</th><th>Result</th></tr></thead>" &
+            "<tbody><tr><td>DL1ABC</td><td>B01</td><td>300</td><td>90000</td></tr>" &
+            "<tr><td>DK2XY</td><td>NM</td><td>200</td><td>50000</td></tr></tbody>", "WAG-2025")
+        Assert.Equal({"DL1ABC B01", "DK2XY "}, list.Select(Function(e) e.Callsign & " " & e.Exchange).ToArray())
+    End Sub
+
     ''' <summary>The arena's realism checks (copy by strength, pile size, CQ habits, UP, fading,
     ''' hum, AGC, limiter, dial).</summary>
     <Fact>
