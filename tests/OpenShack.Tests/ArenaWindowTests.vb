@@ -44,7 +44,8 @@ Public Class ArenaWindowTests
 
     ''' <summary>The window's rules: a prefix is complete once a digit follows a letter; a knob
     ''' chord tunes one, five or ten STEPs (the button none); the meter reads S9 key down, nothing
-    ''' in the own over's gaps, the detector otherwise; a blank QTH goes out as MY QTH.</summary>
+    ''' in the own over's gaps, the detector otherwise; a blank QTH goes out as MY QTH; a cluster
+    ''' filter with an unclosed bracket matches nothing.</summary>
     <Fact>
     Public Sub WindowRules()
         Assert.True({"K1LT", "LT1", "4X4AB", "3DA0RS", "1A0KM"}.All(AddressOf FormContestArena.HasCompletePrefix))
@@ -58,6 +59,7 @@ Public Class ArenaWindowTests
         Assert.Equal("MY QTH", FormContestArena.QsoOwnQth(styles.Single(Function(st) st.Id = "standard"), "  "))
         Assert.Equal("DM/BW-001", FormContestArena.QsoOwnQth(styles.Single(Function(st) st.Id = "sota"), "dm/bw-001"))
         Assert.Equal("", FormContestArena.QsoOwnQth(styles.Single(Function(st) st.Id = "rst"), ""))
+        Assert.False(ClassArenaClusterFeed.Matches("DL1ABC", "[DL*"))
     End Sub
 
     ''' <summary>The logger's contacts write the arena's log: a contact is logged once, a replace
