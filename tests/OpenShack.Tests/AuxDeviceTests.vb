@@ -103,6 +103,22 @@ Public Class AuxDeviceTests
         GetType(Control).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(button, New Object() {EventArgs.Empty})
     End Sub
 
+    ''' <summary>A SHUTDOWN that cannot be sent shows its failure, not a request in progress.</summary>
+    <Fact>
+    Public Sub ShutdownWindowShowsAFailedSend()
+        Using form As New FormRemoteConnectShutdown(1, New FailingSink())
+            Click(form.btnShutdown)
+            Assert.Contains("send SHUTDOWN failed: link down", form.lblStatus.Text)
+        End Using
+    End Sub
+
+    Private Class FailingSink
+        Implements IAuxDevCommandSink
+        Public Function SendAuxDevAsync(payload As String) As Task Implements IAuxDevCommandSink.SendAuxDevAsync
+            Return Task.FromException(New IOException("link down"))
+        End Function
+    End Class
+
     ''' <summary>The host end of the window's commands: they go to the hub's adapters.</summary>
     Private Class HubSink
         Implements IAuxDevCommandSink
