@@ -13,6 +13,14 @@ Public Class HostSimulatorTests
         SelfTestReport.AssertPassed(TestSimEchoTest.RunTests())
     End Sub
 
+    ''' <summary>A CI-V rigctld port at the top of the range leaves the CAT port a valid one below it.</summary>
+    <Fact>
+    Public Sub CivCatPortStaysInRange()
+        Dim settings As New SimHostSettings With {.CivRigctldPort = 65535, .CivCatPort = 65535}
+        settings.Normalize()
+        Assert.Equal(65534, settings.CivCatPort)
+    End Sub
+
     ''' <summary>
     ''' The Host Simulator publishes its demo station over the backend stand-in and an operator's
     ''' Remote Station connects: he reads the simulated rig's frequency, a CW text from his side
