@@ -73,6 +73,26 @@ Public Class DXClusterTests
         Assert.Equal(DXClusterLinkState.Disconnected, last)
     End Sub
 
+    ''' <summary>The window lists the host station's spots and filters them by DX call; a wildcard
+    ''' filter still being typed, such as an unclosed [, shows no spot.</summary>
+    <Fact>
+    Public Sub WindowFiltersSpotsByDxCall()
+        SelfTestReport.OnOwnUiThread(
+            Sub()
+                Using window As New FormDXCluster()
+                    window.Show()
+                    window.ApplyHostSpotSnapshot("", {("EA1ABC", 14025000L, 10, 25), ("DL1XYZ", 7012000L, 8, 22)})
+                    Assert.Equal(2, window.LvSpots.Items.Count)
+                    window.TxtFilterDXCall.Text = "EA*"
+                    window.ApplyHostSpotSnapshot("", {("EA1ABC", 14025000L, 10, 25), ("DL1XYZ", 7012000L, 8, 22), ("EA2XYZ", 3520000L, 6, 20)})
+                    Assert.Equal({"EA1ABC", "EA2XYZ"}, window.LvSpots.Items.Cast(Of Windows.Forms.ListViewItem)().Select(Function(i) i.SubItems(1).Text).OrderBy(Function(c) c).ToArray())
+                    window.TxtFilterDXCall.Text = "EA*["
+                    window.ApplyHostSpotSnapshot("", {("EA1ABC", 14025000L, 10, 25), ("DL1XYZ", 7012000L, 8, 22)})
+                    Assert.Empty(window.LvSpots.Items)
+                End Using
+            End Sub)
+    End Sub
+
     <Fact>
     Public Sub CountryFileResolvesPrefixesPortablesAndExactCalls()
         Dim cty = ClassCtyDat.Instance
