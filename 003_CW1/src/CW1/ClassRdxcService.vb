@@ -118,7 +118,7 @@ Public NotInheritable Class ClassRdxcService
                 Next
             End If
             SyncLock _lock
-                _russianCalls = calls
+                If ReferenceEquals(_table, t) Then _russianCalls = calls
             End SyncLock
         End If
         ' An empty list is cached as well, so there is no retry until a refresh resets it.
