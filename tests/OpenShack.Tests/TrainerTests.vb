@@ -258,6 +258,22 @@ Public Class TrainerTests
         End Using
     End Sub
 
+    ''' <summary>A group menu left open while a new run clears the replay source plays nothing.</summary>
+    <Fact>
+    Public Sub TxReplayMenuLeftOpenOverANewRunPlaysNothing()
+        Dim flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+        Using live As New FormTxLiveResults()
+            live.Show()
+            live.ShowResults(New TxLiveResults() With {.IsFinal = True})
+            live.SetReplaySource(New List(Of ClassTiming) From {New ClassTiming With {.TimingType = 0, .TimingMicroSeconds = 60000}}, "E")
+            GetType(FormTxLiveResults).GetMethod("ShowGroupMenu", flags).Invoke(live, New Object() {0, New Drawing.Point(5, 5)})
+            Dim menu = DirectCast(GetType(FormTxLiveResults).GetField("_groupMenu", flags).GetValue(live), ContextMenuStrip)
+            live.ShowWaiting("Waiting for the run")
+            menu.Items.Cast(Of ToolStripItem)().Last().PerformClick()
+            Assert.Empty(Application.OpenForms.OfType(Of FormTxReplayPlayer)())
+        End Using
+    End Sub
+
     <Fact>
     Public Sub StraightKeyReadsAnUnevenHand()
         ' D L 1 on a straight key: dots 50-75 ms, dashes 170-230 ms, the gap between L and 1 short (110 ms).
