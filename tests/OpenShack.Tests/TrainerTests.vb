@@ -274,6 +274,34 @@ Public Class TrainerTests
         End Using
     End Sub
 
+    ''' <summary>A replay speed chosen while the replay is still being prepared is the speed it plays at.</summary>
+    <Fact>
+    Public Sub TxReplaySpeedChosenWhilePreparingIsPlayed()
+        SelfTestReport.OnOwnUiThread(
+            Sub()
+                Dim timings As New List(Of ClassTiming) From {New ClassTiming With {.TimingType = 0, .TimingMicroSeconds = 60000}}
+                Using player As New FormTxReplayPlayer()
+                    player.Show()
+                    Dim output As ToneCounter = Nothing
+                    Dim morse = DirectCast(GetType(FormTxReplayPlayer).GetField("_player", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(player), ClassMorsePlayer)
+                    morse.PlaybackFactory = Function()
+                                                output = New ToneCounter()
+                                                Return output
+                                            End Function
+                    player.SetRange(timings, 0, 0, "E")
+                    player.BtnSpeed1.PerformClick()
+                    player.StartReplay(0)
+                    Assert.True(SelfTestReport.Pump(Function() output IsNot Nothing AndAlso Not player.IsPlaying, 5000))
+                    Dim atFullSpeed = output.ToneSamples
+                    output = Nothing
+                    player.StartReplay(0)
+                    player.BtnSpeed4.PerformClick()
+                    Assert.True(SelfTestReport.Pump(Function() output IsNot Nothing AndAlso Not player.IsPlaying, 5000))
+                    Assert.InRange(output.ToneSamples / CDbl(atFullSpeed), 3.5, 4.5)
+                End Using
+            End Sub)
+    End Sub
+
     <Fact>
     Public Sub StraightKeyReadsAnUnevenHand()
         ' D L 1 on a straight key: dots 50-75 ms, dashes 170-230 ms, the gap between L and 1 short (110 ms).
