@@ -131,6 +131,31 @@ Public Class AuxDeviceTests
         End Function
     End Class
 
+    ''' <summary>The ACOM 2000A's port is lost while the amplifier is ready and the reopened port stays
+    ''' silent: the amplifier shows OFF, not a stale OK.</summary>
+    <Fact>
+    Public Sub Acom2000AShowsOffAfterPortLost()
+        Dim amp As New Acom2000AOnLostPort()
+        Dim last As AuxAmpModel = Nothing
+        AddHandler amp.AmpModelUpdated, Sub(sender, model) last = model
+        Dim t0 = Date.UtcNow
+        amp.ProcessReceived(New Byte() {255, &H41, &H4C, 0}, 4, t0)
+        Assert.Equal("OK", last.Fault)
+        amp.LosePort()
+        amp.Tick(t0.AddSeconds(30))
+        Assert.Equal("OFF", last.Fault)
+    End Sub
+
+    Private Class Acom2000AOnLostPort
+        Inherits ClassAuxDevAcom2000A
+        Public Sub New()
+            MyBase.New(Nothing)
+        End Sub
+        Public Sub LosePort()
+            OnPortUnavailable("COM9 lost")
+        End Sub
+    End Class
+
     <Fact>
     Public Sub AuxLinkFault()
         SelfTestReport.AssertPassed(TestAuxLinkFault.RunTests())
