@@ -53,6 +53,38 @@ Public Class RemoteStationTests
         OnUiThreadKeepingContext(AddressOf TestBoxBatteryStatus.RunTests)
     End Sub
 
+    ''' <summary>Box Settings: XMIT pressed again while the first is still on, then RX: the PTT switch,
+    ''' off before the first XMIT, is off again.</summary>
+    <Fact>
+    Public Sub BoxSettingsXmitTwiceThenRxSwitchesPttOff()
+        SelfTestReport.OnOwnUiThread(
+            Sub()
+                Dim members = BindingFlags.Instance Or BindingFlags.NonPublic
+                Dim click = Sub(form As FormHardwareSettings, handler As String)
+                                GetType(FormHardwareSettings).GetMethod(handler, members).Invoke(form, {Nothing, EventArgs.Empty})
+                                SelfTestReport.Pump(Function() False, 400)
+                            End Sub
+                Dim saved = (ClassGeneralSettingsStore.DoNotUseRENREDEXBox, ClassGeneralSettingsStore.SuspendDiskWritesForTests)
+                ClassGeneralSettingsStore.SuspendDiskWritesForTests = True
+                ClassGeneralSettingsStore.DoNotUseRENREDEXBox = True
+                Try
+                    Using form As New FormHardwareSettings() With {.StartPosition = FormStartPosition.Manual, .Location = New Drawing.Point(-4000, -4000)}
+                        form.Show()
+                        form.swPtt.Checked = False
+                        GetType(FormHardwareSettings).GetField("_isConnected", members).SetValue(form, True)
+                        form.nudPttDuration.Value = 30
+                        click(form, "btnPttApply_Click")
+                        click(form, "btnPttApply_Click")
+                        click(form, "btnPttRx_Click")
+                        Assert.False(form.swPtt.Checked)
+                    End Using
+                Finally
+                    ClassGeneralSettingsStore.DoNotUseRENREDEXBox = saved.Item1
+                    ClassGeneralSettingsStore.SuspendDiskWritesForTests = saved.Item2
+                End Try
+            End Sub)
+    End Sub
+
     <Fact>
     Public Sub TestCwKeyingRxMutePasses()
         OnUiThreadKeepingContext(AddressOf TestCwKeyingRxMute.RunTests)
