@@ -72,11 +72,12 @@ Partial Public Class FormMorseTrainer
         If Not evaluation.IsCorrect AndAlso String.Equals(evaluation.InputMethod, "Keying", StringComparison.OrdinalIgnoreCase) Then
             feedbackDelay = CInt(feedbackDelay * 1.5)
         End If
+        Dim prompt = Me._engine.CurrentPrompt
         Await Task.Delay(feedbackDelay)
 
-        ' The session can be stopped during the delay, so the engine is checked again before
-        ' moving on.
-        If Me._engine.IsRunning Then
+        ' The session can be stopped, restarted or skipped on during the delay, so the engine and
+        ' its prompt are checked again before moving on.
+        If Me._engine.IsRunning AndAlso Me._engine.CurrentPrompt Is prompt Then
             Me._engine.NextItem()
             ' NextItem can end the session, so the next prompt plays only if it is still running.
             If Me._engine.IsRunning Then
