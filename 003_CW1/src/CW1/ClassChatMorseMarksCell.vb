@@ -51,6 +51,7 @@ Public Class ClassChatMorseMarksCell
             Next
         End Using
         graphics.Clip = oldClip
+        oldClip.Dispose()
     End Sub
 
 End Class
