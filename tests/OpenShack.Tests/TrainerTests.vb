@@ -137,6 +137,29 @@ Public Class TrainerTests
     End Sub
 
     <Fact>
+    Public Sub AdvancedTrainerRestartedDuringTheFeedbackKeepsItsFirstPrompt()
+        SelfTestReport.OnOwnUiThread(
+            Sub()
+                Using form As New FormAdvancedTrainer()
+                    form.Show()
+                    Dim engine = DirectCast(GetType(FormAdvancedTrainer).GetField("_engine", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(form), ClassTrainerEngine)
+                    engine.Profile.Settings.AudioSource = "PC"
+                    engine.Profile.Settings.FeedbackDelayMs = 200
+                    engine.MorsePlayer.PlaybackFactory = Function() New ToneCounter()
+                    form.CmbPromptSource.SelectedItem = "Groups"
+                    form.BtnStartStop.PerformClick()
+                    engine.SubmitAnswer(engine.CurrentPrompt.Text)
+                    ' Stopped and started again while the feedback delay runs.
+                    form.BtnStartStop.PerformClick()
+                    form.BtnStartStop.PerformClick()
+                    Dim first = engine.CurrentPrompt
+                    Assert.False(SelfTestReport.Pump(Function() engine.CurrentPrompt IsNot first, 1000))
+                    form.BtnStartStop.PerformClick()
+                End Using
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub QualityRxScoresTheCopy()
         Using form As New FormQualitaetshoeren(True)
             Dim sent = form.CurrentText()
