@@ -46,6 +46,18 @@ Public Class ArenaWindowJobTests
             End Sub)
     End Sub
 
+    ''' <summary>In a run the arrow keys in the entry line move RIT the way they point, as the RIT keys do.</summary>
+    <Fact>
+    Public Sub ArrowUpRaisesRitInARun()
+        OnCqWwArena(
+            Sub(arena)
+                Assert.True(arena.HandleKeyFromWaterfall(Keys.F1))
+                arena.ActiveControl = arena.TxtCall
+                GetType(FormContestArena).GetMethod("ProcessCmdKey", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(arena, {New Message(), Keys.Up})
+                Assert.Equal("10", arena.SegRit.DisplayText)
+            End Sub)
+    End Sub
+
     ''' <summary>A CQ WW run in single calls, from DL1AAA at a raised speed, in a window of its own.</summary>
     Private Shared Sub OnCqWwArena(body As Action(Of FormContestArena))
         SelfTestReport.OnOwnUiThread(
