@@ -318,15 +318,15 @@ Public NotInheritable Class ClassArenaBandConditions
         path = PathTo(band, x.Key, x.Lat, x.Lon)
         ' This is the direct level after the closed short-path penalty. It is returned unless
         ' scatter beats it.
-        Dim boll = path.LevelDb - ClassArenaPropagation.ClosedShortPathDb(path)
+        Dim directDb = path.LevelDb - ClassArenaPropagation.ClosedShortPathDb(path)
         Dim stats = BandStats(band)
         If path.Open < 0.5 AndAlso path.Km < 2500 AndAlso stats.OneHopDb.HasValue Then
             Dim scatterDb = stats.OneHopDb.Value - 40
-            If scatterDb > boll Then
+            If scatterDb > directDb Then
                 scatter = True : Return scatterDb
             End If
         End If
-        Return boll
+        Return directDb
     End Function
 
     ''' <summary>A station's admission to a band, 0..1: how well he is heard, how

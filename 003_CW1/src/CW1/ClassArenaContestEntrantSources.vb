@@ -610,15 +610,15 @@ Friend NotInheritable Class ClassArenaContestEntrantSources
     Friend Shared Sub AirByQsos(entries As List(Of ClassArenaContestEntrants.Entrant))
         ' A negative AirShare marks an entry whose share is still pending; its magnitude is the
         ' cap factor the parser handed in.
-        Dim flying = entries.Where(Function(e) e.AirShare < 0).ToList
-        If flying.Count = 0 Then Return
-        Dim sorted = (From e In flying Select e.Qsos).OrderBy(Function(q) q).ToList
+        Dim pending = entries.Where(Function(e) e.AirShare < 0).ToList
+        If pending.Count = 0 Then Return
+        Dim sorted = (From e In pending Select e.Qsos).OrderBy(Function(q) q).ToList
         ' The QSO count at the 90th percentile of the pending entries is the full-share mark, so a
         ' few outliers do not shrink everyone else. For 20 entries the index is Floor(18) = 18,
         ' the 19th smallest count. Math.Max(1, ...) keeps the division defined when every count is
         ' 0.
         Dim maxQsos = Math.Max(1, sorted(Math.Min(sorted.Count - 1, CInt(Math.Floor(sorted.Count * 0.9)))))
-        For Each e In flying
+        For Each e In pending
             Dim full As Double = Math.Min(1, -e.AirShare)
             ' Example: 500 QSOs against a mark of 1000 with a factor of 0.6 gives Min(0.6, 0.5) =
             ' 0.5. The 0.03 floor matches the clamp used everywhere else.
@@ -721,14 +721,14 @@ Friend NotInheritable Class ClassArenaContestEntrantSources
                 ("OK1WC Memorial", "MWC", Function() FetchMwcAsync(http)),
                 ("CW Open", "CWOPEN", Function() FetchCwOpenAsync(http))}
             For Each source As (label As String, file As String, fetch As Func(Of Task(Of (String, List(Of ClassArenaContestEntrants.Entrant))))) In tasks
-                Dim grief As String = Nothing
+                Dim failure As String = Nothing
                 Try
                     Dim fetched As (label As String, entries As List(Of ClassArenaContestEntrants.Entrant)) =
                         Await source.fetch.Invoke().ConfigureAwait(False)
                     ' A source under MinimumPerSource is treated like a failure: its fresh entries
                     ' are discarded, not merged with the previous ones.
                     If fetched.entries.Count < MinimumPerSource Then
-                        grief = $"{source.label}: only {fetched.entries.Count} entries"
+                        failure = $"{source.label}: only {fetched.entries.Count} entries"
                     Else
                         all.AddRange(fetched.entries)
                         result.Sources.Add(fetched.label)
@@ -736,18 +736,18 @@ Friend NotInheritable Class ClassArenaContestEntrantSources
                 Catch ex As Exception
                     ' GetBaseException reaches the innermost exception, so the failure line shows
                     ' the root message, such as the HttpClient timeout.
-                    grief = $"{source.label}: {ex.GetBaseException.Message}"
+                    failure = $"{source.label}: {ex.GetBaseException.Message}"
                 End Try
-                If grief IsNot Nothing Then
+                If failure IsNot Nothing Then
                     Dim kept As List(Of ClassArenaContestEntrants.Entrant) =
                         If(previous, Enumerable.Empty(Of ClassArenaContestEntrants.Entrant)).
                         Where(Function(e As ClassArenaContestEntrants.Entrant) e.Contest.StartsWith(source.file & "-", StringComparison.OrdinalIgnoreCase)).ToList
                     If kept.Count > 0 Then
                         all.AddRange(kept)
                         result.Sources.Add(kept(0).Contest)
-                        grief &= $" (kept {kept(0).Contest})"
+                        failure &= $" (kept {kept(0).Contest})"
                     End If
-                    result.Failures.Add(grief)
+                    result.Failures.Add(failure)
                 End If
             Next
         End Using

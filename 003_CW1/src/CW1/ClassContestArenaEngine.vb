@@ -527,21 +527,21 @@ Partial Public Class ClassContestArenaEngine
             .RstSent = fields.RstSent.Trim(), .RstRcvd = fields.RstRcvd.Trim(),
             .OpName = fields.OpName.Trim().ToUpperInvariant(), .Qth = fields.Qth.Trim().ToUpperInvariant(),
             .Comment = (If(fields.Comment, "")).Trim()}
-        Dim Labellled = OperatorForLog(fields)
-        If Labellled IsNot Nothing Then
-            With Labellled.Persona
+        Dim Partner = OperatorForLog(fields)
+        If Partner IsNot Nothing Then
+            With Partner.Persona
                 Entry.HasTruth = True : Entry.TrueCall = .Callsign : Entry.TrueRst = .RstGiven.ToString()
                 Entry.TrueName = .OpName
                 Entry.TrueQth = If(_cfg.Style.QthIsReference, .Reference, .QthText)
                 Select Case _cfg.Style.Id
                     Case "standard", "ragchew"
                         ' Name and QTH only count once the partner has sent them.
-                        If Not Labellled.RevealedName Then Entry.TrueName = ""
+                        If Not Partner.RevealedName Then Entry.TrueName = ""
                         ' Once revealed, the persona's Qth is accepted as an alternative to
                         ' TrueQth.
-                        If Labellled.RevealedQth Then Entry.TrueQthAlt = .Qth Else Entry.TrueQth = ""
+                        If Partner.RevealedQth Then Entry.TrueQthAlt = .Qth Else Entry.TrueQth = ""
                     Case "sota"
-                        Entry.TrueQth = If(Labellled.RequiresReference, .Reference.ToUpperInvariant(), "")
+                        Entry.TrueQth = If(Partner.RequiresReference, .Reference.ToUpperInvariant(), "")
                         Entry.TrueQthAlt = .Reference
                 End Select
                 GradeQsoEntry(Entry)
@@ -551,10 +551,10 @@ Partial Public Class ClassContestArenaEngine
         End If
         ' A completed partner adds its stored seconds once and is then cleared. Otherwise the
         ' running timer is used.
-        If Labellled IsNot Nothing AndAlso ReferenceEquals(Labellled, _completedOp) Then _totalQsoSeconds += _completedQsoSeconds : _completedOp = Nothing : _completedEntryCall = "" : _completedQsoSeconds = 0 _
+        If Partner IsNot Nothing AndAlso ReferenceEquals(Partner, _completedOp) Then _totalQsoSeconds += _completedQsoSeconds : _completedOp = Nothing : _completedEntryCall = "" : _completedQsoSeconds = 0 _
         Else If _qsoTiming Then _totalQsoSeconds += (DateTime.UtcNow - _qsoStartUtc).TotalSeconds
         ' Recording the logged operator stops ClearOperator from keeping this partner again.
-        If Labellled IsNot Nothing Then _loggedOp = Labellled
+        If Partner IsNot Nothing Then _loggedOp = Partner
         Entry.BandMeters = CurrentLogBandMeters() : _sessionLog.Add(Entry) : _serial += 1
         _HisCallSent = False : _ExchSent = False : _TuSent = False : _lastSentHisCall = "" : _deliveredCall = "" : _exchangeDelivered = False : _tuDelivered = False : _deliveredLoggedCall = "" : _myCallDelivered = False
         ' The frequency is stored under lock, keyed by the entry object.

@@ -230,11 +230,11 @@ Partial Module TestDxArenaRegression
         SeedEngine(engine, New ContestArenaSessionConfig() With {.Contest = def,
                                                                  .MyCall = "DL2CC",
                                                                  .Wpm = 28, .ToneHz = 600.0})
-        Dim piperdxc = Enumerable.Range(0, 1500).Select(
+        Dim pileRdxc = Enumerable.Range(0, 1500).Select(
             Function(i) engine.HandOffCallerCheat()).ToList()
         ' A caller counts as Russian only when it carries a non-empty oblast.
-        Dim rdxcCallers = piperdxc.Where(Function(x) x.RdxcOblast.Length > 0).ToList()
-        Dim shareRussian = CDbl(rdxcCallers.Count) / piperdxc.Count
+        Dim rdxcCallers = pileRdxc.Where(Function(x) x.RdxcOblast.Length > 0).ToList()
+        Dim shareRussian = CDbl(rdxcCallers.Count) / pileRdxc.Count
         ' With 1500 draws at p = 1/3 the standard deviation is about 0.012, so 0.28 to 0.39 spans
         ' roughly -4 to +5 deviations.
         Check(String.Format("RDXC pile is about 1 in 3 Russian ({0:P1})", shareRussian),
@@ -243,7 +243,7 @@ Partial Module TestDxArenaRegression
               rdxcCallers.All(Function(c) ClassRdxcService.IsRussianCall(c.Callsign) AndAlso
                               (oblastOf(c.Callsign) = c.RdxcOblast OrElse ResourceSourceKnows(c, c.RdxcOblast))))
         Check("RDXC other callers are not Russian",
-              piperdxc.Where(Function(x) x.RdxcOblast.Length = 0).All(
+              pileRdxc.Where(Function(x) x.RdxcOblast.Length = 0).All(
                   Function(x) Not ClassRdxcService.IsRussianCall(x.Callsign)))
         EndFixture(engine)
     End Sub
@@ -375,11 +375,11 @@ Partial Module TestDxArenaRegression
             Function(i) engine.HandOffCallerCheat()).ToList()
         ' A caller counts as an islander only when it carries a non-empty reference.
         Dim islanders = pileIota.Where(Function(c) c.IotaRef.Length > 0).ToList()
-        Dim werid = CDbl(islanders.Count) / pileIota.Count
+        Dim shareIsland = CDbl(islanders.Count) / pileIota.Count
         ' With 1200 draws at p = 1/4 the standard deviation is about 0.0125; 0.2 to 0.31 spans
         ' roughly -4 to +5 deviations.
-        Check(String.Format("IOTA pile is about 1 in 4 island stations ({0:P1})", werid),
-              werid > 0.2 AndAlso werid < 0.31)
+        Check(String.Format("IOTA pile is about 1 in 4 island stations ({0:P1})", shareIsland),
+              shareIsland > 0.2 AndAlso shareIsland < 0.31)
         Check("IOTA island callers carry their listed reference, or an unlisted entrant its result's",
               islanders.All(Function(c) iotaRefOf(c.Callsign) = c.IotaRef OrElse ResourceSourceKnows(c, c.IotaRef)))
         Check("IOTA World callers are neither island nor Russia/Belarus",

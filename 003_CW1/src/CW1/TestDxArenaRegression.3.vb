@@ -16,18 +16,18 @@ Partial Module TestDxArenaRegression
         source.KeySpans = ClassArenaBand.MorseKeySpans("EE", 25)
         source.IsTransmitting = True
         ' Every instant below is an offset from this one, so the wall clock only anchors the over.
-        Dim keydStarted As Date = Date.UtcNow
-        source.OverStartedUtc = keydStarted
+        Dim overStarted As Date = Date.UtcNow
+        source.OverStartedUtc = overStarted
         ' At 48 ms a dit, "EE" keys 0–48 ms, leaves a 144 ms letter gap and keys again 192–240 ms.
         ' So 20 and 200 fall inside a dit, 70 in the gap and 300 after the over.
         Check("waterfall: a station is keying inside a dit and silent in the gap and after the over",
-              source.IsKeyingAt(keydStarted.AddMilliseconds(20)) AndAlso
-              Not source.IsKeyingAt(keydStarted.AddMilliseconds(70)) AndAlso
-              source.IsKeyingAt(keydStarted.AddMilliseconds(200)) AndAlso
-              Not source.IsKeyingAt(keydStarted.AddMilliseconds(300)))
+              source.IsKeyingAt(overStarted.AddMilliseconds(20)) AndAlso
+              Not source.IsKeyingAt(overStarted.AddMilliseconds(70)) AndAlso
+              source.IsKeyingAt(overStarted.AddMilliseconds(200)) AndAlso
+              Not source.IsKeyingAt(overStarted.AddMilliseconds(300)))
         source.IsTransmitting = False
         Check("waterfall: off the air it never keys",
-              Not source.IsKeyingAt(keydStarted.AddMilliseconds(20)))
+              Not source.IsKeyingAt(overStarted.AddMilliseconds(20)))
 
         ' A fixed seed keeps the noise speckle the same on every run.
         Dim band As New ClassArenaBand(New Random(3), Nothing)
@@ -36,7 +36,7 @@ Partial Module TestDxArenaRegression
         Dim row(model.CellCount - 1) As Single
 
         source.IsTransmitting = True
-        Dim inDit As Date = keydStarted.AddMilliseconds(20)
+        Dim inDit As Date = overStarted.AddMilliseconds(20)
         ' With the flag False the checks expect empty cells to read exactly 0.
         model.FillRow(row, band, Nothing, False, inDit, 0)
         Dim cellA As Integer = model.CellOf(14030000)
@@ -46,23 +46,23 @@ Partial Module TestDxArenaRegression
         Check($"waterfall: a keying S9+14 station reads {row(cellA):0.0} S-units above the floor on its cell and nothing 2 kHz away ({row(cellB):0.0})",
               Math.Abs(row(cellA) - ClassArenaWaterfallModel.PeakSUnits(0.5)) < 0.01 AndAlso
               row(cellA) > 20 AndAlso row(cellB) = 0 AndAlso row(cellA + 3) < row(cellA) AndAlso row(cellA + 3) > 0)
-        model.FillRow(row, band, Nothing, False, keydStarted.AddMilliseconds(70), 0)
+        model.FillRow(row, band, Nothing, False, overStarted.AddMilliseconds(70), 0)
         Check("waterfall: between two dits the row is empty",
               row(cellA) = 0)
 
         Dim ghost As New ArenaBandGhost() With {
             .Persona = Persona("UA3ABC"), .Amplitude = 0.1, .OffsetHz = 120}
         ghost.KeySpans = ClassArenaBand.MorseKeySpans("EE", 25)
-        ghost.OverStartedUtc = keydStarted
+        ghost.OverStartedUtc = overStarted
         ghost.IsTransmitting = True
         Check("waterfall: a ghost keys inside its dit and not in its gap",
-              ghost.IsKeyingAt(keydStarted.AddMilliseconds(20)) AndAlso
-              Not ghost.IsKeyingAt(keydStarted.AddMilliseconds(70)))
+              ghost.IsKeyingAt(overStarted.AddMilliseconds(20)) AndAlso
+              Not ghost.IsKeyingAt(overStarted.AddMilliseconds(70)))
         ' AddOnAirGhost is private and is reached by reflection. The station itself is taken off
         ' the air next, so any level on the ghost's cell comes from the ghost alone.
         InvokePrivate(source, "AddOnAirGhost", ghost)
         source.IsTransmitting = False   ' the ghost, not the station, is keying
-        model.FillRow(row, band, Nothing, False, keydStarted.AddMilliseconds(20), 0)
+        model.FillRow(row, band, Nothing, False, overStarted.AddMilliseconds(20), 0)
         Dim cellC As Integer = model.CellOf(14030120)
         ' Amplitude 0.1 is the S9 level over a noise floor of 1.0, the quiet band. The pile and
         ' spectrum checks below reuse this value.
@@ -71,15 +71,15 @@ Partial Module TestDxArenaRegression
               source.OnAirGhosts.Length = 1 AndAlso
               Math.Abs(row(cellC) - ghostLevel) < 0.01 AndAlso row(cellA) = 0)
         InvokePrivate(source, "RemoveOnAirGhost", ghost)
-        model.FillRow(row, band, Nothing, False, keydStarted.AddMilliseconds(20), 0)
+        model.FillRow(row, band, Nothing, False, overStarted.AddMilliseconds(20), 0)
         Check("waterfall: after its over the ghost leaves no trace",
               source.OnAirGhosts.Length = 0 AndAlso row(cellC) = 0)
 
         source.IsTransmitting = True
-        model.FillRow(row, band, Nothing, False, keydStarted.AddMilliseconds(70), 0)
+        model.FillRow(row, band, Nothing, False, overStarted.AddMilliseconds(70), 0)
         ' Each pile entry is (frequency in Hz, amplitude).
         Dim pile = {New ValueTuple(Of Long, Double)(14040000, 0.1)}
-        model.FillRow(row, band, pile, True, keydStarted.AddMilliseconds(70), 0)
+        model.FillRow(row, band, pile, True, overStarted.AddMilliseconds(70), 0)
         ' This row was filled with the flag True. The empty cell 2 kHz away may hold speckle, but
         ' no more than 2 S-units.
         Check("waterfall: a sounding pile caller at S9 shows at its frequency, the noise floor as speckle under 2 S-units",
@@ -112,7 +112,7 @@ Partial Module TestDxArenaRegression
         Check("waterfall: a stronger signal never reads weaker", monotonic)
         band.NoiseSUnits = 7
         model.FillRow(row, band, {New ValueTuple(Of Long, Double)(14040000, 0.1)}, False,
-                      keydStarted.AddMilliseconds(70), 0)
+                      overStarted.AddMilliseconds(70), 0)
         Check($"waterfall: the row is drawn over its band's noise ({row(model.CellOf(14040000)):0.0} for S9 over S7)",
               Math.Abs(row(model.CellOf(14040000)) - levelAt(9, 7)) < 0.01)
         ' ghostLevel was computed over a noise of 1.0. The spectrum checks below compare against
@@ -121,7 +121,7 @@ Partial Module TestDxArenaRegression
         ' This row, the S9 caller at 14.040 with the flag True, is the one pushed into the strip
         ' further down.
         model.FillRow(row, band, {New ValueTuple(Of Long, Double)(14040000, 0.1)}, True,
-                      keydStarted.AddMilliseconds(70), 0)
+                      overStarted.AddMilliseconds(70), 0)
 
         ' A band change to a wider segment: painting before and after its first
         ' row must not throw.
@@ -308,7 +308,7 @@ Partial Module TestDxArenaRegression
 
             ' The spectrum samples on an injected clock: three updates a second,
             ' a peak held for one second.
-            Dim pagedClock As Date = keydStarted
+            Dim pagedClock As Date = overStarted
             ' The injected clock makes the sampling times exact, so no real waiting is needed.
             previewStrip.Clock = Function() pagedClock
             ' Clear drops the rows and sampling state left by the checks above. The first row
@@ -319,28 +319,28 @@ Partial Module TestDxArenaRegression
             Dim shot1Col As Integer = model.CellOf(14030000)
             shot1(shot1Col) = 20
             previewStrip.PushRow(shot1, -1)
-            pagedClock = keydStarted.AddMilliseconds(100)
+            pagedClock = overStarted.AddMilliseconds(100)
             previewStrip.PushRow(shot2, -1)   ' 0.1 s later — within the update interval
             Check("spectrum: the first row shows at once; a row inside the update interval changes nothing",
                   previewStrip.SpectrumLevelAt(shot1Col) = 20)
             ' 400 ms is past the interval of a third of a second, so a sample is taken. The 20
             ' from time 0 is still inside its one-second hold.
-            pagedClock = keydStarted.AddMilliseconds(400)
+            pagedClock = overStarted.AddMilliseconds(400)
             previewStrip.PushRow(shot2, -1)
             Check("spectrum: the next sample 0.4 s later is quiet, the peak is held",
                   previewStrip.SpectrumLevelAt(shot1Col) = 20)
             ' At 1100 ms the hold that began at 0 has run out, and the trace drops to the quiet
             ' sample.
-            pagedClock = keydStarted.AddMilliseconds(1100)   ' one second is up
+            pagedClock = overStarted.AddMilliseconds(1100)   ' one second is up
             previewStrip.PushRow(shot2, -1)
             Check("spectrum: after the hold second the trace drops to the current level",
                   previewStrip.SpectrumLevelAt(shot1Col) = 0)
-            pagedClock = keydStarted.AddMilliseconds(1200)
+            pagedClock = overStarted.AddMilliseconds(1200)
             shot1(shot1Col) = 9                          ' a dit inside the interval
             previewStrip.PushRow(shot1, -1)
             ' 1500 − 1100 = 400 ms, again past the interval. The sample must be the interval's
             ' maximum, 9, not the quiet last row.
-            pagedClock = keydStarted.AddMilliseconds(1500)
+            pagedClock = overStarted.AddMilliseconds(1500)
             previewStrip.PushRow(shot2, -1)
             Check("spectrum: a dit inside the interval is kept — the sample is the interval's maximum",
                   previewStrip.SpectrumLevelAt(shot1Col) = 9)

@@ -30,7 +30,7 @@ Namespace CW1
             '2. From the stations table the pool takes the call, the WWL locator, the
             '   cross-checked QSO count and the part_id of the QSO list; a participant
             '   without a published QSO list is negligible.
-            Dim ustations = Function(p As Integer) String.Format(
+            Dim qsosCell = Function(p As Integer) String.Format(
                 "<td><a href=""../v_qsos/prg_list.php?reset=1&start=1&master_v_qsos_part_id=" &
                 "{0}&master_v_qsos_vw=v_part"">QSOs</a></td>", p)
             ' The DR7Q cell holds line breaks inside the tag, and the locator jn77wm is lower
@@ -42,9 +42,9 @@ Namespace CW1
                 "<tr><td>MO 145 MHz</td><td>1</td><td" & vbLf &
                 "   >" & vbLf &
                 "   DR7Q</td><td>JN48EQ</td><td>567098</td><td>1251</td><td>550841</td><td>1217</td>" &
-                ustations(83796) & "</tr>" &
+                qsosCell(83796) & "</tr>" &
                 "<tr><td></td><td>2</td><td>OE/HA9QZX</td><td>jn77wm</td><td>1</td><td>338</td><td>1</td><td>338</td>" &
-                ustations(84000) & "</tr>" &
+                qsosCell(84000) & "</tr>" &
                 "<tr><td>CHECKLOG</td><td></td><td>DL0XX</td><td>JO40AA</td><td>0</td><td>10</td><td></td><td></td><td></td></tr></table>")
             ' Qsos has to be the cross-checked 1217, not the claimed 1251.
             Check($"VHF pool, robot participants: call, WWL, cross-checked QSOs, part_id; " &

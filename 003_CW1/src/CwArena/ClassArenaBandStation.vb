@@ -537,7 +537,7 @@ Namespace CW1
         ''' <summary>Rolls a pile of callers.</summary>
         Private Function RollPile(ctx As ArenaBandContext, count As Integer) As List(Of ArenaBandGhost)
             Dim rnd As Random = ctx.Rnd
-            Dim calers As New List(Of ArenaBandGhost)
+            Dim callers As New List(Of ArenaBandGhost)
             For n = 1 To count
                 ' Without CreateGhost, CreatePersona must be set; the loop only rolls piles when
                 ' it is.
@@ -548,9 +548,9 @@ Namespace CW1
                 ' 70% of callers land within ±60 Hz, the rest within ±250 Hz, so every caller is
                 ' inside the filter's full-pass range. The upper bound of Next is exclusive.
                 g.OffsetHz = If(rnd.NextDouble() < 0.7, rnd.Next(-60, 61), rnd.Next(-250, 251))
-                calers.Add(g)
+                callers.Add(g)
             Next
-            Return calers
+            Return callers
         End Function
 
         Private Shared Sub EndPiles(ghosts As IEnumerable(Of ArenaBandGhost))
