@@ -23,10 +23,10 @@ Namespace CW1
             _now = If(now, Function() DateTime.UtcNow)
             ' The hour is clamped to 0-23, e.g. 25 becomes 23 and -3 becomes 0.
             Me.OverrideHour = If(overrideHour Is Nothing, CType(Nothing, Integer?),
-                                 CInt(Math.Max(0, Math.Min(23, CInt(overrideHour)))))
+                                 Math.Max(0, Math.Min(23, CInt(overrideHour))))
             ' The month is clamped to 1-12.
             Me.OverrideMonth = If(overrideMonth Is Nothing, CType(Nothing, Integer?),
-                                  CInt(Math.Max(1, Math.Min(12, CInt(overrideMonth)))))
+                                  Math.Max(1, Math.Min(12, CInt(overrideMonth))))
             ' Both start points are taken once; after that the simulated time advances at the real
             ' rate.
             _startedRealUtc = _now()
