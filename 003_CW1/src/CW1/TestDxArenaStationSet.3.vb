@@ -84,7 +84,7 @@ Partial Module TestDxArenaStationSet
             Dim others = Await WaitForOtherBandsAsync(stationSet, {40, 80})
             ' Only the differences from these values count, so outcomes from before the ticks are
             ' left out.
-            Dim q2before = ce.Q2Outcomes, q2opBefore = ce.Q2BandOperatorOutcomes
+            Dim q2before = ce.FirstLegOutcomes, q2opBefore = ce.BandOperatorOutcomes
             ' The third stat is read again after the ticks, so the difference counts only the QRTs
             ' during these 120 minutes.
             Dim first = stationSet.Stats.Item3
@@ -105,7 +105,7 @@ Partial Module TestDxArenaStationSet
                 End If
             Next
             ' the Q2 operator split: during Q2, and over the whole Q1/Q2 band-operator share
-            Dim q2Now = ce.Q2Outcomes
+            Dim q2Now = ce.FirstLegOutcomes
             Dim toBand As Integer = q2Now.Item1 - q2before.Item1
             Dim toSP As Integer = q2Now.Item2 - q2before.Item2
             Dim toCQ As Integer = q2Now.Item3 - q2before.Item3
@@ -117,7 +117,7 @@ Partial Module TestDxArenaStationSet
             Dim bounds As New NumberParamFunc(Of Integer, Double, Boolean)(
                 Function(n, hi) ClassContestGenerator.IsWithinBoundedDistribution(
                     n, total, ClassContestGenerator.StayOnBandFloor, hi))
-            Dim q2opNow = ce.Q2BandOperatorOutcomes
+            Dim q2opNow = ce.BandOperatorOutcomes
             Dim opLeft As Integer = q2opNow.Item1 - q2opBefore.Item1 + (q2opNow.Item2 - q2opBefore.Item2) +
                 (q2opNow.Item3 - q2opBefore.Item3) + (q2opNow.Item4 - q2opBefore.Item4)
             ' The fourth band-operator counter must not move: no band operator of a multi-op may

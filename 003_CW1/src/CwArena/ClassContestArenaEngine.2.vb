@@ -355,16 +355,16 @@ Partial Public Class ClassContestArenaEngine
         Return $"S&P ON {place.BandMeters} M"
     End Function
 
-    ''' <summary>Q2's first-leg outcome counts, in order searching here / searching on
+    ''' <summary>The first-leg outcome counts, in order searching here / searching on
     ''' another band / running / QRT.</summary>
-    Friend ReadOnly Property Q2Outcomes As (Integer, Integer, Integer, Integer)
+    Friend ReadOnly Property FirstLegOutcomes As (Integer, Integer, Integer, Integer)
         Get
             ' Each counter is read on its own, so the four values need not come from the same
             ' moment while runs end.
-            Return (Threading.Volatile.Read(_q2Outcomes(0)),
-                    Threading.Volatile.Read(_q2Outcomes(1)),
-                    Threading.Volatile.Read(_q2Outcomes(2)),
-                    Threading.Volatile.Read(_q2Outcomes(3)))
+            Return (Threading.Volatile.Read(_firstLegOutcomes(0)),
+                    Threading.Volatile.Read(_firstLegOutcomes(1)),
+                    Threading.Volatile.Read(_firstLegOutcomes(2)),
+                    Threading.Volatile.Read(_firstLegOutcomes(3)))
         End Get
     End Property
 
@@ -422,21 +422,21 @@ Partial Public Class ClassContestArenaEngine
             Dim outcome = If(place.BandMeters <> meters, 3,
                              If(place.State = ArenaMemberState.Qrt, 2,
                                 If(place.State = ArenaMemberState.Running, 1, 0)))
-            Threading.Interlocked.Increment(_q2BandOperatorOutcomes(outcome))
+            Threading.Interlocked.Increment(_bandOperatorOutcomes(outcome))
         Else
-            Threading.Interlocked.Increment(_q2Outcomes(otherBand))
+            Threading.Interlocked.Increment(_firstLegOutcomes(otherBand))
         End If
         Return place
     End Function
 
     ''' <summary>The band operators' outcome counts, in order searching / running /
     ''' QRT / other band.</summary>
-    Friend ReadOnly Property Q2BandOperatorOutcomes As (Integer, Integer, Integer, Integer)
+    Friend ReadOnly Property BandOperatorOutcomes As (Integer, Integer, Integer, Integer)
         Get
-            Return (Threading.Volatile.Read(_q2BandOperatorOutcomes(0)),
-                    Threading.Volatile.Read(_q2BandOperatorOutcomes(1)),
-                    Threading.Volatile.Read(_q2BandOperatorOutcomes(2)),
-                    Threading.Volatile.Read(_q2BandOperatorOutcomes(3)))
+            Return (Threading.Volatile.Read(_bandOperatorOutcomes(0)),
+                    Threading.Volatile.Read(_bandOperatorOutcomes(1)),
+                    Threading.Volatile.Read(_bandOperatorOutcomes(2)),
+                    Threading.Volatile.Read(_bandOperatorOutcomes(3)))
         End Get
     End Property
 
@@ -626,8 +626,8 @@ Partial Public Class ClassContestArenaEngine
 
 #Region "QSO-style day model"
 
-    Private ReadOnly _q2Outcomes As Integer() = New Integer(3) {}
-    Private ReadOnly _q2BandOperatorOutcomes As Integer() = New Integer(3) {}
+    Private ReadOnly _firstLegOutcomes As Integer() = New Integer(3) {}
+    Private ReadOnly _bandOperatorOutcomes As Integer() = New Integer(3) {}
 
 #End Region
 
