@@ -1,6 +1,6 @@
 Namespace CW1
     ''' <summary>
-    ''' Tests the building blocks of the Host's presence monitor refresh (#950):
+    ''' Tests the building blocks of the Host's presence monitor refresh:
     ''' The live watch signature (target channels, target roles, and the
     ''' own-Operator-ID) is diffed against the running monitor so roster changes
     ''' (Client &lt;-&gt; Host) and Operator-ID changes refresh the live presence

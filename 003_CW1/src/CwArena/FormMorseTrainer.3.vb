@@ -20,8 +20,8 @@ Partial Public Class FormMorseTrainer
             _sessionCorrect += 1
         End If
 
-        ' Phase 2.29: the tokens prompt echoes chars on keydown.
-        ' Phase 2.31: the diff panel now shows only the rendered
+        ' The tokens prompt echoes chars on keydown.
+        ' The diff panel shows only the rendered
         ' diff (Got swapped for a count banner) — but we keep the
         ' label hidden here so a stale value from the last cycle
         ' can't ghost behind the panel.
@@ -50,7 +50,7 @@ Partial Public Class FormMorseTrainer
             Me.LblFeedback.ForeColor = ClassRemoteControlV2Theme.LedRedOn
         End If
 
-        ' Phase 2.32: feed the right-hand history rail so past
+        ' Feed the right-hand history rail so past
         ' diffs stay visible across prompts.
         Me.PnlHistoryRail.AddEntry(evaluation.DiffColumns,
                                    evaluation.WasRevealed,

@@ -48,7 +48,7 @@ Partial Module TestDxArenaRegression
             Check("an explicit RST request still returns the report",
                   router.PartnerMessages.Last.Contains("599") AndAlso Not router.PartnerMessages.Last.Contains("BRISTOL"))
 
-            ' #081: copied fields pass manual QSO grading like typed ones
+            ' Copied fields pass manual QSO grading like typed ones
             Dim copied As QsoLogEntry = Nothing
             ' Attached before LogManually so the record is captured. If the event never fires,
             ' copied stays Nothing and the check throws rather than fails.
@@ -64,7 +64,7 @@ Partial Module TestDxArenaRegression
             EndFixture(engine)
         End Try
 
-        ' #056: most exchanges are acknowledged with TU, only a few thank for the report
+        ' Most exchanges are acknowledged with TU, only a few thank for the report
         For Each style In {"standard", "ragchew"}
             Dim speaker = Persona("DL7AAA")
             speaker.Verbosity = 1
@@ -112,7 +112,7 @@ Partial Module TestDxArenaRegression
                                  Return caller
                              End Function
 
-            ' SRI ONLY FOC: only his own members file in; a non-member is sent away at once (#248), a member waits on
+            ' SRI ONLY FOC: only his own members file in; a non-member is sent away at once, a member waits on
             Dim nonMember = noteMember("DL9ZZZ", False)
             Dim member = noteMember("K1ZZ", True)
             Await pool.HandleUserOverAsync(QsoUserActionKind.HisCallOnly, "DL9ZZZ SRI ONLY FOC 73", False, False, Nothing, False, False, Nothing, True)

@@ -30,7 +30,7 @@ Partial Module TestDxArenaRegression
         AddHandler engine.ConversationAppend,
             Sub(kind, text) spoken.Add(text)
 
-        ' TU+log in the call field sends the corrected call (#150 #4).
+        ' TU+log in the call field sends the corrected call.
         SetField(engine, "_lastSentHisCall", "DL8LAX")
         ' The last sent call is set to a different value first, so the message can only start with
         ' DL8LAS if it came from the call field.
@@ -39,7 +39,7 @@ Partial Module TestDxArenaRegression
             router.Messages.Last.StartsWith("DL8LAS "))
 
         ' An aborted send drops its incomplete queue entries; the shorter
-        ' conversation does NOT arm ESM (#150 #1).
+        ' conversation does NOT arm ESM.
         router.Hold = True
         Dim abortTask = engine.SendHisCallAndExchAsync(keySet, Fields("DL8LAS"), Nothing)
         engine.AbortTransmissions()
@@ -58,8 +58,8 @@ Partial Module TestDxArenaRegression
         ' Aborting a live function key can return through the pump's
         ' cancelled-wait path before the audio route finishes. The send gate
         ' and keyer activity must clear with it, otherwise the next macro has
-        ' no pump and sits in the UI invisibly (ec2dfa9). This is narrower than
-        ' the #150 acoustic-bleed fix and must stay covered.
+        ' no pump and sits in the UI invisibly. This is narrower than
+        ' the acoustic-bleed fix and must stay covered.
         router.DeferAbortCompletion = True
         ' With abort completion deferred, this send stays pending while the next macro runs.
         ' Release and normal completion must come before that send, and FinishAbort only after it.
@@ -76,7 +76,7 @@ Partial Module TestDxArenaRegression
 
         ' Function-key macros can be terminated, but free text is parsed into
         ' authoritative prefix state first. Aborting TU must not make a later
-        ' complete TU invisible to the collapse/capture gate (ec2dfa9).
+        ' complete TU invisible to the collapse/capture gate.
         router.Hold = True
         ' Earlier sends may already have set this flag, so it is cleared here, otherwise the
         ' aborted-text check would pass or fail for the wrong reason.
@@ -93,7 +93,7 @@ Partial Module TestDxArenaRegression
             GetField(Of Boolean)(engine, "_TuSent"))
 
         ' A lone QRZ? in the callsign field is still meaningful by itself: it
-        ' sends and does not become a poisoned all-QRZ over (ef60b32).
+        ' sends and does not become a poisoned all-QRZ over.
         Dim beforeQrz = router.Messages.Count
         ' The count is taken beforehand so the check can prove exactly one message went out.
         Await engine.SendHisCallAndExchAsync(keySet, Fields("QRZ?"), Nothing)

@@ -97,7 +97,7 @@ Partial Module TestDxArenaStationSet
                   $"members ({stationSet.Stats.Item1} joins, {stationSet.Stats.Item2} reuses)",
                   onTheAir > 0 AndAlso versus > 0 AndAlso afterCall.Count > bandStations.Count)
 
-            ' --- Q2: runners asked to leave leave their frequency, the ---
+            ' --- Runners asked to leave leave their frequency, the ---
             ' --- tick tops the band up from the set.                    ---
             Dim leaving = band.Stations.Where(Function(x) x.State <> ArenaBandStationState.UserQso AndAlso
                                                   x.LastOverEndedUtc > DateTime.UtcNow.AddSeconds(-15)).
@@ -165,7 +165,7 @@ Partial Module TestDxArenaStationSet
                   qrt > 300 AndAlso qrt < 500 AndAlso
                   bandSet.All(Function(x) x.State = ArenaMemberState.Qrt OrElse contest.Bands.Contains(x.BandMeters)))
 
-            ' --- Q4: worked stations still searching come back as callers ---
+            ' --- Worked stations still searching come back as callers ---
             Dim logBefore = GetPrivate(Of List(Of QsoLogEntry))(engine, "_sessionLog")
             Dim workedStations = stationSet.FreeOn(20, ArenaMemberState.Searching)
             Dim homeFellows = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)

@@ -2,7 +2,7 @@ Namespace CW1
 Partial Module TestDxArenaStationSet
 
     ''' <summary>
-    ''' Arena bands — step 6: the band's per-runner serial numbers. Every runner starts its log at "001"
+    ''' Arena bands: the band's per-runner serial numbers. Every runner starts its log at "001"
     ''' and counts up with its own QSOs, also over an hour of ticks on 40 m, while the mode without a
     ''' tuned VFO keeps the callers' random serials.
     ''' </summary>
@@ -10,7 +10,7 @@ Partial Module TestDxArenaStationSet
 
         Dim contest = ClassContestDefinition.BuiltIns().Single(Function(c) c.Id = "wpx")
 
-        ' Q6: all runners on start at 001. Put a crowd on 20 m and make sure every one of them sends
+        ' All runners on start at 001. Put a crowd on 20 m and make sure every one of them sends
         ' "001" first, and at most its third number after its first two QSOs.
         Dim engine As New ClassContestArenaEngine(New QuietRouter())
         Dim cfg20 As New ContestArenaSessionConfig With {.Contest = contest, .Style = QsoStyleDefinition.FromContest(contest), .MyCall = "RENREDEX", .Wpm = 30, .ToneHz = 600.0, .Mode = ContestArenaMode.PileUp, .DurationMinutes = 0, .HeadlessAudio = True, .NoiseEnabled = False, .BandEnabled = True, .Crowd = 3, .Activity = 3}
@@ -63,7 +63,7 @@ Partial Module TestDxArenaStationSet
             engine.StopSession()
         End Try
 
-        ' Q6: an hour on 40 m. The runners there from the start count up with their QSOs; a station that
+        ' An hour on 40 m. The runners there from the start count up with their QSOs; a station that
         ' comes on the band ten minutes before the end starts at 001 and lags far behind in serial.
         Dim engine40 As New ClassContestArenaEngine(New QuietRouter())
         Dim cfg40 = BandsConfig(contest, 10, 22)
@@ -98,7 +98,7 @@ Partial Module TestDxArenaStationSet
             engine40.StopSession()
         End Try
 
-        ' Q6: the normal mode — NO VFO; there the callers' running number jumps randomly between 1 and 250.
+        ' The normal mode — NO VFO; there the callers' running number jumps randomly between 1 and 250.
         Dim engineNoBand As New ClassContestArenaEngine(New QuietRouter())
         Try
             engineNoBand.StartSession(New ContestArenaSessionConfig With {.Contest = contest, .Style = QsoStyleDefinition.FromContest(contest), .MyCall = "RENREDEX", .Wpm = 28, .ToneHz = 600.0, .Mode = ContestArenaMode.PileUp, .DurationMinutes = 0, .HeadlessAudio = True, .NoiseEnabled = False, .BandEnabled = False})
