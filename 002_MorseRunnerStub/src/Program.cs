@@ -125,7 +125,7 @@ namespace MorseRunnerStub
                 // 0x0100-0x0109 is WM_KEYDOWN through WM_UNICHAR; 0x8000-0x8FFF is the WM_APP
                 // range used by the logger. Messages sent with SendMessage bypass this loop and
                 // show up only in WindowProc.
-                if ((m >= 0x0100 && m <= 0x0109) || (m >= 0x8000 && m <= 0x8FFF))
+                if ((m >= WM_KEYDOWN && m <= 0x0109) || (m >= WM_APP && m <= 0x8FFF))
                     Log.Line(string.Format("[LOOP] msg=0x{0:X} hwnd=0x{1:X} wParam=0x{2:X} lParam=0x{3:X}",
                         m, msg.hwnd.ToInt64(), msg.wParam.ToInt64(), msg.lParam.ToInt64()));
 
@@ -408,10 +408,10 @@ namespace MorseRunnerStub
         {
             switch (vk)
             {
-                case 45:  // VK_INSERT
-                case 107: // VK_ADD
-                case 112: case 113: case 115: case 116:
-                case 117: case 118:
+                case VK_INSERT:
+                case VK_ADD:
+                case VK_F1: case VK_F2: case VK_F4: case VK_F5:
+                case VK_F6: case VK_F7:
                     return true;
                 default: return false;
             }
