@@ -536,7 +536,7 @@ Friend Module TestAuxLinkFault
 
         For Each scene In scenes
             Using form = ShowOffScreen()
-                Dim applyReason As CauseAction(Of String) =
+                Dim applyReason As Action(Of String) =
                     Sub(why As String)
                         ' An empty name means the scene has no such device, and no payload is sent
                         ' for it.

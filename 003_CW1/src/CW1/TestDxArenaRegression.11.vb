@@ -29,7 +29,7 @@ Partial Module TestDxArenaRegression
             Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic)
         ' The private method is found by name at run time; if it is renamed, cwtMethod is Nothing
         ' and Invoke throws, rather than the build failing.
-        Dim nonMember As CharFunc(Of String, String) =
+        Dim nonMember As Func(Of String, String) =
             Function(c) CStr(cwtMethod.Invoke(Nothing, New Object() {c}))
         ' HQ9Y maps to "HR", the main prefix of its entity, not to its own letters.
         Check("own CWT non-member exchange is the main DXCC prefix",
@@ -43,7 +43,7 @@ Partial Module TestDxArenaRegression
         Dim oldContext = SynchronizationContext.Current
         Try
             Using arena As New FormContestArena()
-                Dim typedFill As BoxKeyValueDefaultSetter(Of TextBox, String, String, String) =
+                Dim typedFill As Action(Of TextBox, String, String, String) =
                     Sub(box, key, value, previous) InvokePrivate(arena, "MaybeFillMyStationField", box, key, value, previous)
                 arena.TxtMyZone.Text = "14"
                 typedFill(arena.TxtMyZone, "ZONE", "15", "14")
@@ -115,7 +115,7 @@ Partial Module TestDxArenaRegression
 
         ' the oblast from the call: it comes from the call's region digit and
         ' letters
-        Dim oblastOf As CharFunc(Of String, String) =
+        Dim oblastOf As Func(Of String, String) =
             Function(c) ClassRdxcService.OblastOf(c, region)
         ' Example: in R3FA the digit is 3 and the letter F; the row "R3,5;F" gives MO. A portable
         ' /9 replaces the call's digit, so UA3AB/9 resolves in a 9-area oblast.
@@ -290,7 +290,7 @@ Partial Module TestDxArenaRegression
               ClassIotaService.NormalizeReference("EU05") = "")
 
         ' the service's own reference lookup
-        Dim iotaRefOf As CharFunc(Of String, String) =
+        Dim iotaRefOf As Func(Of String, String) =
             Function(c)
                 ' A miss must leave the result empty; the checks treat "" as a World or unknown
                 ' station.

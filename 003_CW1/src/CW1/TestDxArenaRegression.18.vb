@@ -24,7 +24,7 @@ Partial Module TestDxArenaRegression
         ' Both callbacks append under this one lock, so uxPile and uxOvers are never added to at
         ' the same time.
         Dim SyncRoot As Object = New Object()
-        Dim uxCtx As New StyleMapper(Of QsoStyleDefinition, ArenaBandContext)(
+        Dim uxCtx As New Func(Of QsoStyleDefinition, ArenaBandContext)(
             Function(x As QsoStyleDefinition)
                 Return New ArenaBandContext() With {
                     .ToneTargetHz = 1500, .BandMinHz = 300, .BandMaxHz = 3000, .WorkingRxHz = 1750, .SlotMode = SessionSlotMode.Tx,
@@ -40,7 +40,7 @@ Partial Module TestDxArenaRegression
                                     End SyncLock
                                 End Sub}
             End Function)
-        Dim uxStationOf As New StyleMapper(Of QsoStyleDefinition, ClassArenaBandStation)(
+        Dim uxStationOf As New Func(Of QsoStyleDefinition, ClassArenaBandStation)(
             Function(x As QsoStyleDefinition) New ClassArenaBandStation(Persona("DL1ABC"), x, ContentGenerator))
         Dim uxCaller As New ValueProvider(Of ArenaBandGhost)(
             Function()

@@ -168,7 +168,7 @@ Partial Module TestDxArenaRegression
               Math.Abs(quietNoise - loudNoise) < 0.3 * loudNoise)
         ' The scale itself: S9 at −20 dB, 6 dB per S-unit, and invertible — the
         ' amplitude for an S-value reads back the same S.
-        Dim sUnits As OperandFunc(Of Double, Double) = Function(amplitude As Double) ClassQsoContentGenerator.MeterSUnits(amplitude)
+        Dim sUnits As Func(Of Double, Double) = Function(amplitude As Double) ClassQsoContentGenerator.MeterSUnits(amplitude)
         ' Worked numbers from these expectations: 0.05 is about 6 dB under 0.1 and reads S3, and
         ' 0.0794 is 2 dB under and reads S7. 1.0 is 20 dB over and reads 29, shown as "S9+20".
         ' 0.001 would fall below S0 and clamps to 0.
@@ -234,7 +234,7 @@ Partial Module TestDxArenaRegression
         Dim spawn = bandNoiseType.GetMethod("StartQrmEvent", System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance)
         Dim read = bandNoiseType.GetMethod("Read")
         Dim carrier = bandNoiseType.GetMethod("QrmCarrier")
-        Dim renderPair As SeedLevelFunc(Of Integer, Single, (s As Single(), p As Double)) =
+        Dim renderPair As Func(Of Integer, Single, (s As Single(), p As Double)) =
             Function(count As Integer, level As Single)
                 Dim n As Object = Activator.CreateInstance(bandNoiseType, True)
                 bandNoiseType.GetProperty("BedGain").SetValue(n, 1.0F)

@@ -23,7 +23,7 @@ Partial Module TestDxArenaRegression
             "ArenaBoardSortRank", BindingFlags.Static Or BindingFlags.NonPublic)
         ' A lower rank sorts earlier, so each pair below states which board Personal Best lists
         ' first.
-        Dim boardOf As IdFunc(Of String, Long) =
+        Dim boardOf As Func(Of String, Long) =
             Function(contestId As String) CLng(rankMethod.Invoke(Nothing, New Object() {contestId}))
         Check("Personal Best lists Pile-Up 5NN · Band after the zero-beat boards, " &
               "first of the band boards",

@@ -96,7 +96,7 @@ Partial Module TestDxArenaRegression
                 ' This is a single-bin DFT that returns the amplitude of one tone. Over 4410
                 ' samples, 100 Hz and 600 Hz make whole cycles (10 and 60), so a steady 0.5 sine
                 ' reads as 0.5 without leakage from the other tone.
-                Dim levelAt As HzFunc(Of Double, Double) =
+                Dim levelAt As Func(Of Double, Double) =
                     Function(hz As Double) As Double
                         Dim re As Double = 0, im As Double = 0
                         For k = 0 To block.Length - 1

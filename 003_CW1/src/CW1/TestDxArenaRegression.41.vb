@@ -65,8 +65,8 @@ Partial Module TestDxArenaRegression
 
     Friend Class ExchangeSpotFilter
         Public SpotIndex As System.Collections.IDictionary
-        Public GroupByKey As KeyResolver(Of String, List(Of Object))
-        Public FieldAccessor As TargetNameResolver(Of Object, String, Object)
+        Public GroupByKey As Func(Of String, List(Of Object))
+        Public FieldAccessor As Func(Of Object, String, Object)
         Public ContentGenerator As ClassQsoContentGenerator
         Public LevelPreset As QsoLevelPreset
 
@@ -536,7 +536,7 @@ Partial Module TestDxArenaRegression
     Friend Class RdxcFixture
         Public RegionTable As ClassRdxcService.RegionTable
         Public Engine As ClassContestArenaEngine
-        Public OblastLookup As CharFunc(Of String, String)
+        Public OblastLookup As Func(Of String, String)
 
         Public Sub New(other As RdxcFixture)
             If other IsNot Nothing Then
@@ -564,7 +564,7 @@ Partial Module TestDxArenaRegression
 
     Friend Class IotaFixture
         Public Engine As ClassContestArenaEngine
-        Public IotaLookup As CharFunc(Of String, String)
+        Public IotaLookup As Func(Of String, String)
 
         Public Sub New(other As IotaFixture)
             If other IsNot Nothing Then
@@ -674,7 +674,7 @@ Partial Module TestDxArenaRegression
 
     Friend Class AreaNameResolver
         Public Areas As ClassCommonwealthService.AreaList
-        Public CallsignLookup As CharFunc(Of String, String)
+        Public CallsignLookup As Func(Of String, String)
 
         Public Sub New(other As AreaNameResolver)
             If other IsNot Nothing Then

@@ -198,7 +198,7 @@ Partial Module TestDxArenaRegression
                 Dim styles = GetField(Of List(Of QsoStyleDefinition))(form, "_styles")
                 Dim styleCaption = form.[GetType]().GetMethod("StyleGroupCaption",
                     BindingFlags.Instance Or BindingFlags.NonPublic)
-                Dim CaptionAt As IterationFunc(Of Integer, String) =
+                Dim CaptionAt As Func(Of Integer, String) =
                     Function(pos As Integer) CStr(styleCaption.Invoke(form, New Object() {pos}))
                 Dim contestStart = styles.FindIndex(
                     Function(s As QsoStyleDefinition) s.IsContest)

@@ -142,7 +142,7 @@ Partial Module TestDxArenaRegression
         Dim lines = first.ToString.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
         ' Skip(1) and Take(201) keep the header and footer out of this test, since neither carries
         ' the tag; the length guard keeps Substring(8, 5) from throwing on a short line.
-        Dim secLine As ListSelector(Of String, Boolean) = Function(l) l.Length > 13 AndAlso l.Substring(8, 5) = " DBG "
+        Dim secLine As Func(Of String, Boolean) = Function(l) l.Length > 13 AndAlso l.Substring(8, 5) = " DBG "
         ' header, a capped history in order (newest = "before 205" when the cap is 200), then the
         ' line written in the run, and last of all the footer.
         Check($"run log: lines from before the run follow the header with their time, the newest {preRunLines} kept, then the run's own",

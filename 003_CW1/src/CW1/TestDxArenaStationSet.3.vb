@@ -112,9 +112,9 @@ Partial Module TestDxArenaStationSet
             Dim toQRT As Integer = q2Now.Item4 - q2before.Item4
             Dim total As Integer = toBand + toSP + toCQ + toQRT
             ' Max(1, total) keeps the shares defined when nobody left.
-            Dim shareOf As New NumberFunc(Of Integer, Double)(Function(n) n / Math.Max(1, total))
+            Dim shareOf As New Func(Of Integer, Double)(Function(n) n / Math.Max(1, total))
             ' The expected shares passed below are 0.4, 0.25, 0.25 and 0.1, which sum to 1.
-            Dim bounds As New NumberParamFunc(Of Integer, Double, Boolean)(
+            Dim bounds As New Func(Of Integer, Double, Boolean)(
                 Function(n, hi) ClassContestGenerator.IsWithinBoundedDistribution(
                     n, total, ClassContestGenerator.StayOnBandFloor, hi))
             Dim q2opNow = ce.BandOperatorOutcomes

@@ -361,7 +361,7 @@ Public Module TestFlexVendorExtension
                $"get_split_freq:{lf}RPRT -1{lf}")
 
         ' Extended replies stripped by the hub for non-extended clients.
-        Dim hubStrip As ExtensionFunc(Of String, String) =
+        Dim hubStrip As Func(Of String, String) =
             Function(ext As String)
                 ' Replies go through ASCII bytes because ConvertExtendedToNonExtended works on
                 ' bytes.

@@ -77,7 +77,7 @@ Partial Module TestDxArenaRegression
         Dim fixture As New ContestFixture2()
         fixture.Style = QsoStyleDefinition.FromContest(ClassContestDefinition.Dxpedition())
         Dim createPool As New ValueProvider(Of ClassContestCallerPool)(AddressOf fixture.CreatePool)
-        Dim addCaller As New PoolOperationFunc(Of ClassContestCallerPool, String, QsoOperatorState, ClassContestCaller)(AddressOf fixture.AddCaller)
+        Dim addCaller As New Func(Of ClassContestCallerPool, String, QsoOperatorState, ClassContestCaller)(AddressOf fixture.AddCaller)
         Dim pool As ClassContestCallerPool = createPool.Invoke()
         Dim caller As ClassContestCaller = addCaller.Invoke(pool, "K7XC", QsoOperatorState.SentExchange)
         ' The caller is in SentExchange, so this TU must finish its QSO and clear the pool's

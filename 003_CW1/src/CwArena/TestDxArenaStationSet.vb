@@ -16,7 +16,7 @@ Namespace CW1
                 Dim hqs As String = Await WaitForOtherBandsAsync(set_, New Integer() {40, 15})
 
                 ' HQ stations among a group of members, and the group's size.
-                Dim population As GroupFunc(Of IEnumerable(Of ArenaStationMember), (Runners As Integer, Total As Integer)) =
+                Dim population As Func(Of IEnumerable(Of ArenaStationMember), (Runners As Integer, Total As Integer)) =
                     Function(group As IEnumerable(Of ArenaStationMember))
                         Dim members = group.ToList()
                         ' A member counts as HQ when its IaruHqText is non-empty.
@@ -24,10 +24,10 @@ Namespace CW1
                     End Function
                 ' Math.Max keeps an empty group from dividing by zero; it prints as 0 of 0 (0.0
                 ' %). For example, 7 of 28 prints 25.0 %.
-                Dim shareOf As ValueSelector(Of (Runners As Integer, Total As Integer), String) =
+                Dim shareOf As Func(Of (Runners As Integer, Total As Integer), String) =
                     Function(x) $"{x.Runners} of {x.Total} ({x.Runners / Math.Max(1, x.Total):P1})"
                 ' The expected share: roughly a quarter.
-                Dim withinQuarter As RangeCheck(Of (Runners As Integer, Total As Integer), Double, Double, Boolean) =
+                Dim withinQuarter As Func(Of (Runners As Integer, Total As Integer), Double, Double, Boolean) =
                     Function(x, lo, hi) x.Total > 0 AndAlso x.Runners / x.Total > lo AndAlso x.Runners / x.Total < hi
 
                 ' Taken before the first tick of the two-hour loop.
@@ -93,7 +93,7 @@ Namespace CW1
                 Dim awaySince = allMembers.Where(Function(m) m.HomeBandMeters > 0 AndAlso m.BandMeters <> m.HomeBandMeters).Count()
                 check($"multi/multi: {hqBands.Count} HQ stations on the air on two bands or more at once ({String.Join(", ", hqBands.Take(6))}); no official twice ({oddBandStays}); no band operator off its band ({awaySince})", hqBands.Count >= 5 AndAlso oddBandStays = 0 AndAlso awaySince = 0)
 
-                Dim hqWeight = New MetersConverter(Of Integer, Double)(AddressOf HqStampWeight)
+                Dim hqWeight = New Func(Of Integer, Double)(AddressOf HqStampWeight)
                 ' First throws when no member has a home band other than 20.
                 Dim twentyRowHq = allMembers.Where(Function(m) m.HomeBandMeters > 0 AndAlso m.HomeBandMeters <> 20).OrderByDescending(Function(m) hqWeight(m.HomeBandMeters)).First()
                 ' First throws unless some member has no home band and no HQ text.
