@@ -42,7 +42,7 @@ Partial Module TestDxArenaRegression
             End Function)
         Dim uxStationOf As New Func(Of QsoStyleDefinition, ClassArenaBandStation)(
             Function(x As QsoStyleDefinition) New ClassArenaBandStation(Persona("DL1ABC"), x, ContentGenerator))
-        Dim uxCaller As New ValueProvider(Of ArenaBandGhost)(
+        Dim uxCaller As New Func(Of ArenaBandGhost)(
             Function()
                 Dim uxPersona As QsoPersona = Persona("OE3XYZ")
                 uxPersona.DxccPrefix = "OE"

@@ -89,7 +89,7 @@ Partial Module TestDxArenaRegression
             Dim callers = GetField(Of List(Of ClassContestCaller))(pool, "_callers")
             ' The plan is recomputed on each call, so every check sees the operator's current
             ' state rather than a value fixed at setup.
-            Dim expectPlan = New ValueProvider(Of String)(
+            Dim expectPlan = New Func(Of String)(
                 Function()
                     ' Integer division drops the hertz, so 14025100 gives "TM14025".
                     Dim plan = ClassContestPlanner.PlanCaller(runStation.Operator, $"TM{runStation.RunFrequencyHz \ 1000}")

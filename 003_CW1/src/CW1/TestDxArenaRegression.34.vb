@@ -252,7 +252,7 @@ Partial Module TestDxArenaRegression
             .UserOverNow = Function(s) userOver}
         ' The private method is re-invoked on each call, so later changes to BusyFlag and userOver
         ' are seen.
-        Dim early As ValueProvider(Of Integer) = Function() CInt(InvokePrivateResult(station, "EarlyPileAnswer", New Object() {overCtx, Ghosts, Tasks, StartTime}))
+        Dim early As Func(Of Integer) = Function() CInt(InvokePrivateResult(station, "EarlyPileAnswer", New Object() {overCtx, Ghosts, Tasks, StartTime}))
         Check("early answer: the loud call is over, the weak one still calls — the runner takes it", early.Invoke() = 0)
         BusyFlag = True
         userOver = New ArenaBandUserCall With {.Amplitude = 0.9, .OffsetHz = 0, .StartedUtc = StartTime, .EndedUtc = DateTime.UtcNow}

@@ -402,7 +402,7 @@ Partial Module TestDxArenaRegression
         Public TargetType As Type
         Public Log As List(Of String)
         Public Messages As List(Of String)
-        Public Clock As ValueProvider(Of Integer)
+        Public Clock As Func(Of Integer)
         Public Pool As ClassContestCallerPool
         Public Sub New(other As EpisodeContext)
             If other IsNot Nothing Then

@@ -918,7 +918,7 @@ Namespace CW1
             State = ArenaBandStationState.GhostQso
             Dim gen As ClassQsoContentGenerator = ClassQsoContentGenerator.Instance
             Dim rnd As Random = ctx.Rnd
-            Dim pauseMs As New ValueProvider(Of Integer)(Function() 300 + rnd.Next(600))
+            Dim pauseMs As New Func(Of Integer)(Function() 300 + rnd.Next(600))
             ' The pile opens before any call-in task starts, so the user can offer into it from
             ' the first ghost on.
             Threading.Volatile.Write(_pileOpen, 1)
@@ -1144,7 +1144,7 @@ Namespace CW1
         Friend Async Function ConversationAsync(ctx As ArenaBandContext, won As ArenaBandGhost, caught As String, ct As CancellationToken) As Task
             Dim gen As ClassQsoContentGenerator = ClassQsoContentGenerator.Instance
             Dim rnd As Random = ctx.Rnd
-            Dim randomPauseMs As New ValueProvider(Of Integer)(Function() 600 + rnd.Next(900))
+            Dim randomPauseMs As New Func(Of Integer)(Function() 600 + rnd.Next(900))
             Dim style As String = StyleIdFor(ctx)
             ' German is used only when both stations' entities are German-speaking.
             Dim german As Boolean = ClassQsoContentGenerator.IsGermanSpeakingEntity(EntityOf(Persona)) AndAlso

@@ -76,7 +76,7 @@ Partial Module TestDxArenaRegression
     Private Async Function TestAutoLogFieldLogAsync() As Task
         Dim fixture As New ContestFixture2()
         fixture.Style = QsoStyleDefinition.FromContest(ClassContestDefinition.Dxpedition())
-        Dim createPool As New ValueProvider(Of ClassContestCallerPool)(AddressOf fixture.CreatePool)
+        Dim createPool As New Func(Of ClassContestCallerPool)(AddressOf fixture.CreatePool)
         Dim addCaller As New Func(Of ClassContestCallerPool, String, QsoOperatorState, ClassContestCaller)(AddressOf fixture.AddCaller)
         Dim pool As ClassContestCallerPool = createPool.Invoke()
         Dim caller As ClassContestCaller = addCaller.Invoke(pool, "K7XC", QsoOperatorState.SentExchange)
