@@ -97,7 +97,7 @@ Partial Public Class ClassContestArenaEngine
         conditionsCtx.Engine = Me
         If IaruSet() Is Nothing Then Return 0
 
-        conditionsCtx.Conditions2 = _conditions
+        conditionsCtx.Conditions = _conditions
         Dim added As Integer = 0
         Dim loopCtx As BandLoopContext = Nothing
         Dim memberCtx As BandMemberContext = Nothing
@@ -107,10 +107,10 @@ Partial Public Class ClassContestArenaEngine
             loopCtx.HomeMeters = meters
             memberCtx = New BandMemberContext(memberCtx)
             memberCtx.MeterContext = loopCtx
-            memberCtx.Band3 = ClassArenaBandPlan.ByMeters(memberCtx.MeterContext.HomeMeters)
-            If memberCtx.Band3 IsNot Nothing Then
+            memberCtx.Segment = ClassArenaBandPlan.ByMeters(memberCtx.MeterContext.HomeMeters)
+            If memberCtx.Segment IsNot Nothing Then
                 memberCtx.Weight = Nothing
-                If memberCtx.MeterContext.Context.Conditions2 IsNot Nothing Then
+                If memberCtx.MeterContext.Context.Conditions IsNot Nothing Then
                     memberCtx.Weight = New Func(Of QsoPersona, Double)(AddressOf memberCtx.Acceptance)
                 End If
                 Dim matchesHome As Func(Of ArenaStationMember, Boolean) = AddressOf memberCtx.MatchesHomeBand
@@ -128,14 +128,14 @@ Partial Public Class ClassContestArenaEngine
                     End If
                     If member IsNot Nothing Then
                         ' A failed move ends this band's attempts for this tick.
-                        If Not s.MoveFree(member, New ArenaMemberPlace(ArenaMemberState.Running, memberCtx.MeterContext.HomeMeters, FreeSpotOn(memberCtx.Band3))) Then Exit For
+                        If Not s.MoveFree(member, New ArenaMemberPlace(ArenaMemberState.Running, memberCtx.MeterContext.HomeMeters, FreeSpotOn(memberCtx.Segment))) Then Exit For
                     Else
                         Dim persona = If(memberCtx.Weight Is Nothing, createPersona(), DrawByPath(createPersona, memberCtx.Weight, 12))
                         ' Personas without IARU HQ text cannot serve as HQ stations, so the band
                         ' is left as it is.
                         If persona Is Nothing OrElse persona.IaruHqText.Length = 0 Then Exit For
                         If s.Join(persona,
-                                  New ArenaMemberPlace(ArenaMemberState.Running, memberCtx.MeterContext.HomeMeters, FreeSpotOn(memberCtx.Band3)),
+                                  New ArenaMemberPlace(ArenaMemberState.Running, memberCtx.MeterContext.HomeMeters, FreeSpotOn(memberCtx.Segment)),
                                   Nothing,
                                   Function(m) m.State <> ArenaMemberState.Running,
                                   KeptClearReleaseSeconds, False).Item1 Is Nothing Then Exit For
@@ -186,11 +186,11 @@ Partial Public Class ClassContestArenaEngine
 
     Private Function JoinDataRunner(s As ClassArenaStationSet, cfg As ContestArenaSessionConfig, seg As ClassArenaBandPlan.BandEntry) As Boolean
         Dim ctx As New ConditionsAcceptanceContext(Nothing)
-        ctx.Band4 = seg
-        Dim factory As Func(Of QsoPersona) = DataRunnerFactory(cfg, ctx.Band4)
-        ctx.Conditions3 = _conditions
+        ctx.Segment = seg
+        Dim factory As Func(Of QsoPersona) = DataRunnerFactory(cfg, ctx.Segment)
+        ctx.Conditions = _conditions
         Dim weight As Func(Of QsoPersona, Double) = Nothing
-        If ctx.Conditions3 IsNot Nothing Then
+        If ctx.Conditions IsNot Nothing Then
             weight = AddressOf ctx.Acceptance
         End If
         ' Up to four draws; a null persona or a refused join just tries again.
@@ -198,7 +198,7 @@ Partial Public Class ClassContestArenaEngine
             Dim persona = If(weight Is Nothing, factory(), DrawByPath(factory, weight, 12))
             If persona IsNot Nothing Then
                 If s.Join(persona,
-                          New ArenaMemberPlace(ArenaMemberState.Running, ctx.Band4.Meters, FreeSpotOn(ctx.Band4)),
+                          New ArenaMemberPlace(ArenaMemberState.Running, ctx.Segment.Meters, FreeSpotOn(ctx.Segment)),
                           Nothing,
                           Function(m) m.State <> ArenaMemberState.Running,
                           KeptClearReleaseSeconds, False).Item1 IsNot Nothing Then Return True
@@ -349,7 +349,7 @@ Partial Public Class ClassContestArenaEngine
         If PopulatesOtherBands(cfg) Then
             Dim populate As New PopulateContext(Nothing)
             populate.Tracker = tracker
-            populate.Conditions4 = _conditions
+            populate.Conditions = _conditions
             Dim entryCtx As BandEntryContext = Nothing
             Dim otherCtx As OtherBandContext = Nothing
             For Each pair In targets
@@ -358,9 +358,9 @@ Partial Public Class ClassContestArenaEngine
                 entryCtx.MeterEntry = pair
                 otherCtx = New OtherBandContext(otherCtx)
                 otherCtx.Context = entryCtx
-                otherCtx.Band5 = ClassArenaBandPlan.ByMeters(otherCtx.Context.MeterEntry.Key)
+                otherCtx.Segment = ClassArenaBandPlan.ByMeters(otherCtx.Context.MeterEntry.Key)
                 ' The user's band is skipped here; its newcomers come on through the band below.
-                If otherCtx.Band5 IsNot Nothing AndAlso otherCtx.Band5 IsNot seg Then
+                If otherCtx.Segment IsNot Nothing AndAlso otherCtx.Segment IsNot seg Then
                     Dim runningNow As Integer
                     otherCtx.Context.Tracker.Tracker.MeterCounts.TryGetValue(otherCtx.Context.MeterEntry.Key, runningNow)
                     ' At most three new runners per band per tick; a band at or over target gets
@@ -373,9 +373,9 @@ Partial Public Class ClassContestArenaEngine
                         End If
                         Dim candidate = searching.FirstOrDefault(otherCtx.Filter)
                         If candidate IsNot Nothing AndAlso
-                           s.MoveFree(candidate, New ArenaMemberPlace(ArenaMemberState.Running, otherCtx.Context.MeterEntry.Key, FreeSpotOn(otherCtx.Band5))) Then
+                           s.MoveFree(candidate, New ArenaMemberPlace(ArenaMemberState.Running, otherCtx.Context.MeterEntry.Key, FreeSpotOn(otherCtx.Segment))) Then
                             started += 1
-                        ElseIf JoinDataRunner(s, cfg, otherCtx.Band5) Then
+                        ElseIf JoinDataRunner(s, cfg, otherCtx.Segment) Then
                             started += 1
                         End If
                     Next

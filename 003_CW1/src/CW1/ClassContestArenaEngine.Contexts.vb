@@ -6,9 +6,9 @@ Partial Public Class ClassContestArenaEngine
     ''' <summary>The engine and the band conditions a set tick works with.</summary>
     Friend NotInheritable Class ConditionsContext
         Public Engine As ClassContestArenaEngine
-        Public Conditions2 As ClassArenaBandConditions
+        Public Conditions As ClassArenaBandConditions
         Public Sub New(other As ConditionsContext)
-            If other IsNot Nothing Then Engine = other.Engine : Conditions2 = other.Conditions2
+            If other IsNot Nothing Then Engine = other.Engine : Conditions = other.Conditions
         End Sub
     End Class
 
@@ -31,14 +31,14 @@ Partial Public Class ClassContestArenaEngine
     ''' <summary>The band entry and the acceptance weight of the HQ pass.</summary>
     Friend NotInheritable Class BandMemberContext
         Public MeterContext As BandLoopContext
-        Public Band3 As ClassArenaBandPlan.BandEntry
+        Public Segment As ClassArenaBandPlan.BandEntry
         Public Weight As Func(Of QsoPersona, Double)
         Public Sub New(other As BandMemberContext)
-            If other IsNot Nothing Then MeterContext = other.MeterContext : Band3 = other.Band3 : Weight = other.Weight
+            If other IsNot Nothing Then MeterContext = other.MeterContext : Segment = other.Segment : Weight = other.Weight
         End Sub
         Public Function Acceptance(p As QsoPersona) As Double
-            Dim c = MeterContext.Context.Conditions2
-            Return If(c Is Nothing OrElse p Is Nothing, 1.0, c.Acceptance(Band3, p.Callsign))
+            Dim c = MeterContext.Context.Conditions
+            Return If(c Is Nothing OrElse p Is Nothing, 1.0, c.Acceptance(Segment, p.Callsign))
         End Function
         ''' <summary>An HQ member at home on this band (or with no home band).</summary>
         Public Function MatchesHomeBand(m As ArenaStationMember) As Boolean
@@ -48,13 +48,13 @@ Partial Public Class ClassContestArenaEngine
 
     ''' <summary>The band and conditions a data runner joins under.</summary>
     Friend NotInheritable Class ConditionsAcceptanceContext
-        Public Band4 As ClassArenaBandPlan.BandEntry
-        Public Conditions3 As ClassArenaBandConditions
+        Public Segment As ClassArenaBandPlan.BandEntry
+        Public Conditions As ClassArenaBandConditions
         Public Sub New(other As ConditionsAcceptanceContext)
-            If other IsNot Nothing Then Band4 = other.Band4 : Conditions3 = other.Conditions3
+            If other IsNot Nothing Then Segment = other.Segment : Conditions = other.Conditions
         End Sub
         Public Function Acceptance(p As QsoPersona) As Double
-            Return If(Conditions3 Is Nothing OrElse p Is Nothing, 1.0, Conditions3.Acceptance(Band4, p.Callsign))
+            Return If(Conditions Is Nothing OrElse p Is Nothing, 1.0, Conditions.Acceptance(Segment, p.Callsign))
         End Function
     End Class
 
@@ -96,9 +96,9 @@ Partial Public Class ClassContestArenaEngine
 
     Friend NotInheritable Class PopulateContext
         Public Tracker As MeterTracker
-        Public Conditions4 As ClassArenaBandConditions
+        Public Conditions As ClassArenaBandConditions
         Public Sub New(other As PopulateContext)
-            If other IsNot Nothing Then Tracker = other.Tracker : Conditions4 = other.Conditions4
+            If other IsNot Nothing Then Tracker = other.Tracker : Conditions = other.Conditions
         End Sub
     End Class
 
@@ -113,10 +113,10 @@ Partial Public Class ClassContestArenaEngine
     ''' <summary>Another band that gets new runners this tick.</summary>
     Friend NotInheritable Class OtherBandContext
         Public Context As BandEntryContext
-        Public Band5 As ClassArenaBandPlan.BandEntry
+        Public Segment As ClassArenaBandPlan.BandEntry
         Public Filter As Func(Of ArenaStationMember, Boolean)
         Public Sub New(other As OtherBandContext)
-            If other IsNot Nothing Then Context = other.Context : Band5 = other.Band5
+            If other IsNot Nothing Then Context = other.Context : Segment = other.Segment
         End Sub
         ''' <summary>A searcher that may start a run here (HQ members only where their places are free).</summary>
         Public Function PassesRunStart(m As ArenaStationMember) As Boolean
