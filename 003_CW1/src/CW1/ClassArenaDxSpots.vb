@@ -211,15 +211,15 @@ Public NotInheritable Class ClassArenaDxSpots
     ''' </summary>
     Private Sub Compose()
         Dim own As ArenaDxSpot = _ownSpot
-        Dim ownc As Integer = If(own Is Nothing, 0, 1)
+        Dim ownCount As Integer = If(own Is Nothing, 0, 1)
 
         ' VB gives the upper bound, not the length. With 3 band spots, an own spot and 2
         ' other-band spots, the bound is 5, so there are 6 slots. When all sources are empty, the
         ' bound is -1, which gives a zero-length array.
-        Dim arr(_bandSpots.Length + ownc + _otherSpots.Length - 1) As ArenaDxSpot
+        Dim arr(_bandSpots.Length + ownCount + _otherSpots.Length - 1) As ArenaDxSpot
         _bandSpots.CopyTo(arr, 0)
         If own IsNot Nothing Then arr(_bandSpots.Length) = own
-        _otherSpots.CopyTo(arr, _bandSpots.Length + ownc)
+        _otherSpots.CopyTo(arr, _bandSpots.Length + ownCount)
         ' Readers never take _lock, so each publish hands over a new, fully built array and no
         ' published array is changed afterwards. A reader therefore sees either the old list or
         ' the new one, never a half-filled one.

@@ -371,11 +371,11 @@ Friend NotInheritable Class ClassArenaStationSet
                     Not (role.HasValue AndAlso adopt.State = ArenaMemberState.Running AndAlso place.State <> ArenaMemberState.Running) AndAlso
                     (adopt.State <> ArenaMemberState.Qrt OrElse
                       Not OverTransmitters(adopt.Callsign, adopt.Transmitters, place)) Then
-                Dim prev0 = adopt.Place
+                Dim previous = adopt.Place
                 ApplyPlace(adopt, place, now)
                 ' Recorded even when the new place equals the old one, so MemberMoved can fire
                 ' with equal from and to places.
-                moved.Add((adopt, prev0, adopt.Place))
+                moved.Add((adopt, previous, adopt.Place))
                 If role IsNot Nothing Then
                     reused = New ArenaSetLease(adopt, role.Value, place.BandMeters, now, graceSeconds)
                     adopt.CurrentLease = reused
@@ -441,20 +441,20 @@ Friend NotInheritable Class ClassArenaStationSet
     Friend Function MoveFree(member As ArenaStationMember, place As ArenaMemberPlace) As Boolean
         If member Is Nothing Then Return False
         Dim moved As New List(Of (member As ArenaStationMember, fromPlace As ArenaMemberPlace, toPlace As ArenaMemberPlace))()
-        Dim moved1 As Boolean
+        Dim hasMoved As Boolean
         SyncLock _lock
             Dim now = _now()
-            moved1 = Not ResolveLease(member, now, moved) AndAlso
+            hasMoved = Not ResolveLease(member, now, moved) AndAlso
                     (member.State <> ArenaMemberState.Qrt OrElse
                       Not OverTransmitters(member.Callsign, member.Transmitters, place))
-            If moved1 Then
+            If hasMoved Then
                 Dim prev = member.Place
                 ApplyPlace(member, place, now)
                 moved.Add((member, prev, member.Place))
             End If
         End SyncLock
         RaiseMoved(moved)
-        Return moved1
+        Return hasMoved
     End Function
 
     ''' <summary>Adds <paramref name="n"/> QSOs to the member (see

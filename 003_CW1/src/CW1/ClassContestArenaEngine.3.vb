@@ -67,10 +67,10 @@ Partial Public Class ClassContestArenaEngine
         ' live-edited call.
         If Not String.IsNullOrWhiteSpace(callToken) Then _liveEditedCall = Nothing
         ' A QRZ query goes out as a CQ.
-        Dim action0 = action
+        Dim queuedAction = action
         ' Only the queued copy becomes a CQ; _lastOwnAction keeps the action the caller passed.
-        If PendingOwnTx.IsQrzQuery(text) Then action0 = QsoUserActionKind.Cq
-        _ownTxQueue.Enqueue(New PendingOwnTx With {.Text = text, .Action = action0, .Fields = fields, .CallToken = callToken, .OnCompleted = onCompleted})
+        If PendingOwnTx.IsQrzQuery(text) Then queuedAction = QsoUserActionKind.Cq
+        _ownTxQueue.Enqueue(New PendingOwnTx With {.Text = text, .Action = queuedAction, .Fields = fields, .CallToken = callToken, .OnCompleted = onCompleted})
         ' If a pump is already draining, it will take this entry too, so return at once. The
         ' caller's task then finishes before the text is keyed.
         If _ownTxPumpRunning Then Return

@@ -140,14 +140,14 @@ Partial Public Class ClassContestArenaEngine
         ' Newbie cut-in: a fresh participant can join the call directly. It
         ' counts its fires and leaves when its patience runs out unanswered.
         For fi = 1 To freshCount
-            Dim uop = New ClassQsoSimOperator(cg, CreateQsoPersona(False), _cfg.Style.Id, addressCall, QsoOperatorState.AnsweredCq, Nothing, True)
-            Dim tc = NewQsoCaller(uop)
+            Dim freshOp = New ClassQsoSimOperator(cg, CreateQsoPersona(False), _cfg.Style.Id, addressCall, QsoOperatorState.AnsweredCq, Nothing, True)
+            Dim tc = NewQsoCaller(freshOp)
             ' The caller fires now, then in two more pile-ups, and leaves on the third.
             tc.Patience = 3   ' 1 initial + 2 increases
             ' The pile-up list is shared with other tasks, so it is only changed under its lock.
             SyncLock _qsoPileUp : _qsoPileUp.Add(tc) : End SyncLock
             _pool?.AddWaitingCaller(tc)
-            lurchers.Add((tc, uop.AnswerText()))
+            lurchers.Add((tc, freshOp.AnswerText()))
         Next
 
         _currentQsoIsSp = False

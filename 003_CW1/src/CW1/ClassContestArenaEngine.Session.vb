@@ -277,7 +277,7 @@ Partial Public Class ClassContestArenaEngine
 
     ''' <summary>Whether a set member may be the user's caller: it knows the run's call, and in the
     ''' reference style only its side of the contest calls.</summary>
-    Private Function CallerFits(m As ArenaStationMember, qranks As Boolean, sideFits As Func(Of ArenaStationMember, Boolean)) As Boolean
+    Private Function CallerFits(m As ArenaStationMember, referenceOnly As Boolean, sideFits As Func(Of ArenaStationMember, Boolean)) As Boolean
         Return m IsNot Nothing AndAlso m.State <> ArenaMemberState.Qrt AndAlso (sideFits Is Nothing OrElse sideFits(m))
     End Function
 

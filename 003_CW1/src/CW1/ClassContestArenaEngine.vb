@@ -22,19 +22,19 @@ Partial Public Class ClassContestArenaEngine
 
     '''<summary>Returns my own name if the keyed text contains it as a word.</summary>
     Private Function NameHeardIn(text As String) As String
-        Dim me2 = If(_cfg?.MyName, "").Trim().ToUpperInvariant()
-        If me2.Length < 2 OrElse String.IsNullOrEmpty(text) Then Return Nothing
+        Dim myName = If(_cfg?.MyName, "").Trim().ToUpperInvariant()
+        If myName.Length < 2 OrElse String.IsNullOrEmpty(text) Then Return Nothing
         ' This is a whole-word match: "JOHNNY" does not match a name of JOHN. Names shorter than 2
         ' letters are never detected.
-        Return If(text.ToUpperInvariant().Split(" "c, StringSplitOptions.RemoveEmptyEntries).Contains(me2), me2, Nothing)
+        Return If(text.ToUpperInvariant().Split(" "c, StringSplitOptions.RemoveEmptyEntries).Contains(myName), myName, Nothing)
     End Function
 
     '''<summary>Returns my own callsign if the keyed text contains it as a word.</summary>
     Private Function OwnCallHeardIn(text As String) As String
-        Dim me2 = If(_cfg?.MyCall, "").Trim().ToUpperInvariant()
+        Dim myCall = If(_cfg?.MyCall, "").Trim().ToUpperInvariant()
         ' Callsigns shorter than 3 characters are never detected.
-        If me2.Length < 3 OrElse String.IsNullOrEmpty(text) Then Return Nothing
-        Return If(text.ToUpperInvariant().Split(" "c, StringSplitOptions.RemoveEmptyEntries).Contains(me2), me2, Nothing)
+        If myCall.Length < 3 OrElse String.IsNullOrEmpty(text) Then Return Nothing
+        Return If(text.ToUpperInvariant().Split(" "c, StringSplitOptions.RemoveEmptyEntries).Contains(myCall), myCall, Nothing)
     End Function
 
     '''<summary>Detects my QTH inside the transmitted text by a substring test.</summary>
@@ -64,17 +64,17 @@ Partial Public Class ClassContestArenaEngine
         If (action <> QsoUserActionKind.HisCallAndExchange AndAlso
             action <> QsoUserActionKind.ExchangeOnly) OrElse String.IsNullOrWhiteSpace(text) Then Return
         Dim Words = text.Split(" "c, StringSplitOptions.RemoveEmptyEntries).Length
-        Dim B = 0.5
-        If sentName Then B -= 0.25
-        If sentQth Then B -= 0.2
-        If Words <= 4 Then B += 0.3
-        If Words >= 9 Then B -= 0.15  ' long exchange — chatty
+        Dim brevity = 0.5
+        If sentName Then brevity -= 0.25
+        If sentQth Then brevity -= 0.2
+        If Words <= 4 Then brevity += 0.3
+        If Words >= 9 Then brevity -= 0.15  ' long exchange — chatty
         ' Example: name and QTH sent in 3 words gives 0.5 - 0.25 - 0.2 + 0.3 = 0.35. The raw score
         ' runs from -0.1 to 0.8, so the clamp only ever lifts the low end to 0.
-        B = Math.Max(0R, Math.Min(1R, B))
+        brevity = Math.Max(0R, Math.Min(1R, brevity))
         ' The first sample is taken as it is; after that the new value weighs 0.4. Example: a
         ' previous 0.8 and a new 0.35 give 0.48 + 0.14 = 0.62.
-        _userBrevityEma = If(_userStyleSamples = 0, B, 0.6 * _userBrevityEma + 0.4 * B)
+        _userBrevityEma = If(_userStyleSamples = 0, brevity, 0.6 * _userBrevityEma + 0.4 * brevity)
         _userStyleSamples += 1
     End Sub
 
@@ -208,26 +208,26 @@ Partial Public Class ClassContestArenaEngine
         ' Without any callsign content every caller would match equally.
         If Not Call_.Any(Function(ch) Char.IsLetterOrDigit(ch)) Then Return Nothing
         Dim Snap = QsoPileUpSnapshot()
-        Dim Best As ClassContestCaller = Nothing, BestD = Integer.MaxValue
+        Dim Best As ClassContestCaller = Nothing, bestPenalty = Integer.MaxValue
         For Each c In Snap
-            Dim D = ClassQsoSimOperator.CallMatchPenaltyWithFragments(Call_, c.Persona.Callsign)
+            Dim penalty = ClassQsoSimOperator.CallMatchPenaltyWithFragments(Call_, c.Persona.Callsign)
             ' Strict less-than means a tie goes to the caller that comes first in the snapshot.
-            If D < BestD Then Best = c : BestD = D
+            If penalty < bestPenalty Then Best = c : bestPenalty = penalty
         Next
         ' An empty pile-up, or a best penalty above 2, picks nobody and leaves every caller
         ' waiting.
-        If Best Is Nothing OrElse BestD > 2 Then Return Nothing
+        If Best Is Nothing OrElse bestPenalty > 2 Then Return Nothing
         SyncLock _qsoPileUp : _qsoPileUp.Remove(Best) : End SyncLock
         _pool?.AddPartner(Best) : _currentQsoIsSp = False
         ' The waiting count comes from the snapshot taken before the removal.
         LogLine("··", $"PILE-UP: {Best.Persona.Callsign} PICKED, {Snap.Count - 1} WAIT")
-        Dim Wctk = If(_sessionCts?.Token, CancellationToken.None)
+        Dim sessionToken = If(_sessionCts?.Token, CancellationToken.None)
         ' The callers left over keep calling.
         For Each Walker In Snap.Where(Function(c) c IsNot Best)
             Dim W = Walker
             ' Each leftover caller gets its own task. Without a session these tasks run with
             ' CancellationToken.None.
-            Task.Run(Async Function() Await WalkerCallForConstantPressure(W, Wctk), Wctk)
+            Task.Run(Async Function() Await WalkerCallForConstantPressure(W, sessionToken), sessionToken)
         Next
         Return Best
     End Function
@@ -340,7 +340,7 @@ Partial Public Class ClassContestArenaEngine
         Dim Cts = CancellationTokenSource.CreateLinkedTokenSource(sessionCt) : _spStationCts = Cts
         ' Marks of the last overs on both sides; see SpMayCq.
         _spOwnMark = _lastPartnerTxUtc : _spUserMark = _lastOwnTxUtc
-        Dim BC As New ArenaBandContext() With {
+        Dim bandContext As New ArenaBandContext() With {
             .Band = _qsoBand, .StyleId = _cfg.Style.Id, .Rnd = _rnd,
             .Log = AddressOf LogLine, .UserTransmitting = Function() QsoUserBusy,
             .PlayStation = Function(st, body) PlaySpCqAsync(caller, Me.DxText(body)),
@@ -348,15 +348,15 @@ Partial Public Class ClassContestArenaEngine
             .StationLeft = Sub(st) SpStationLeft(st, caller)
         }
         Dim Ct = Cts.Token
-        Task.Run(Function() Station.RunLifeAsync(BC, Ct), Ct)
+        Task.Run(Function() Station.RunLifeAsync(bandContext, Ct), Ct)
     End Sub
 
     Private Sub StopSpStation()
         ' The field is cleared before Cancel, so a station started later keeps its own source.
         ' Cancel on a disposed source throws, and that is swallowed here.
         Dim c = _spStationCts : _spStationCts = Nothing : Try : c?.Cancel() : Catch : End Try : c?.Dispose()
-        Dim Stn = _spStation : _spStation = Nothing
-        If Stn IsNot Nothing Then _qsoBand?.Remove(Stn)
+        Dim station = _spStation : _spStation = Nothing
+        If station IsNot Nothing Then _qsoBand?.Remove(station)
     End Sub
 
     '''<summary>The SP station may CQ only while it is the current partner, CQing,

@@ -95,8 +95,8 @@ Partial Public Class FormContestArena
 
         ' A VHF/UHF session carries the own Maidenhead locator — it must be a European one;
         ' an empty field defaults to JN58TD.
-        Dim SelectedContest2 = SelectedContest()
-        If SelectedContest2.Kind = ContestExchangeKind.VhfLocator Then
+        Dim contest = SelectedContest()
+        If contest.Kind = ContestExchangeKind.VhfLocator Then
             ' Uses the same JN58TD default as MyLocator in the session config below; keep both in
             ' sync.
             Dim grid = If(String.IsNullOrWhiteSpace(TxtMyLoc.Text), "JN58TD", TxtMyLoc.Text.Trim().ToUpperInvariant())
@@ -106,8 +106,8 @@ Partial Public Class FormContestArena
                 TxtMyLoc.Focus() : Return False
             End If
         End If
-        If SelectedContest2.Kind = ContestExchangeKind.ArrlDx AndAlso Not EnsureArrlOwnExchange(CallSign) Then Return False
-        If SelectedContest2.CommonwealthOnly AndAlso Not ClassCommonwealthService.IsCommonwealthCall(CallSign) Then
+        If contest.Kind = ContestExchangeKind.ArrlDx AndAlso Not EnsureArrlOwnExchange(CallSign) Then Return False
+        If contest.CommonwealthOnly AndAlso Not ClassCommonwealthService.IsCommonwealthCall(CallSign) Then
             AppendConversation(ClassTrainerConsoleTheme.ErrorText, "· ", "COMMONWEALTH: MY CALL MUST BE IN A COMMONWEALTH CALL AREA, E.G. M/DA0ZZ FROM ENGLAND")
             SetStationPanelExpanded(True) : TxtMyCall.Focus() : Return False
         End If
@@ -116,7 +116,7 @@ Partial Public Class FormContestArena
         TxtMyDok.Text = ClassDarcDokService.NormalizeUserDok(TxtMyDok.Text)
         ' Only German calls need a DOK. One attempt is made to fill it from the own call before
         ' asking the user.
-        If SelectedContest2.UsesDok AndAlso ClassDarcDokService.IsGermanCall(CallSign) AndAlso
+        If contest.UsesDok AndAlso ClassDarcDokService.IsGermanCall(CallSign) AndAlso
            Not ClassDarcDokService.IsValidUserDok(TxtMyDok.Text) Then
             FillMyStationFromCall()
             If Not ClassDarcDokService.IsValidUserDok(TxtMyDok.Text) Then
@@ -125,7 +125,7 @@ Partial Public Class FormContestArena
             End If
         End If
         ' Only Russian calls need an oblast. As with the DOK, the own call is tried first.
-        If SelectedContest2.Kind = ContestExchangeKind.Rdxc AndAlso ClassRdxcService.IsRussianCall(CallSign) AndAlso
+        If contest.Kind = ContestExchangeKind.Rdxc AndAlso ClassRdxcService.IsRussianCall(CallSign) AndAlso
            Not ClassRdxcService.IsOblastCode(TxtMyOblast.Text.Trim()) Then
             FillMyStationFromCall()
             If Not ClassRdxcService.IsOblastCode(TxtMyOblast.Text.Trim()) Then
@@ -133,7 +133,7 @@ Partial Public Class FormContestArena
                 SetStationPanelExpanded(True) : UpdateArrlSideUi() : TxtMyOblast.Focus() : Return False
             End If
         End If
-        If SelectedContest2.Kind = ContestExchangeKind.CwtNameNumber AndAlso TxtMyNumber.Text.Trim().Length = 0 Then
+        If contest.Kind = ContestExchangeKind.CwtNameNumber AndAlso TxtMyNumber.Text.Trim().Length = 0 Then
             ' Fresh setup: seed the CWops nr from the own call first.
             FillMyStationFromCall()
             If TxtMyNumber.Text.Trim().Length = 0 Then
@@ -177,7 +177,7 @@ Partial Public Class FormContestArena
             .ToneHz = _settings.ToneHz,
             .Volume = _settings.PcVolume,
             .SidetoneVolume = _settings.SidetoneVolume,
-            .Contest = SelectedContest2,
+            .Contest = contest,
             .Style = SelectedStyle(),
             .Mode = mode,
             .CompetitionPaddle = IsPaddle,
@@ -208,7 +208,7 @@ Partial Public Class FormContestArena
             .AudioSource = QsoAudioSink.Pc,
             .MyZone = If(String.IsNullOrWhiteSpace(TxtMyZone.Text), "14", TxtMyZone.Text.Trim()),
             .MyItu = If(String.IsNullOrWhiteSpace(TxtMyItu.Text), "28", TxtMyItu.Text.Trim()),
-            .MyNumber = If(String.IsNullOrWhiteSpace(TxtMyNumber.Text), If(SelectedContest2.IsFocContest, "", "1"), TxtMyNumber.Text.Trim()),
+            .MyNumber = If(String.IsNullOrWhiteSpace(TxtMyNumber.Text), If(contest.IsFocContest, "", "1"), TxtMyNumber.Text.Trim()),
             .MyLocator = If(String.IsNullOrWhiteSpace(TxtMyLoc.Text), "JN58TD", TxtMyLoc.Text.Trim().ToUpperInvariant()),
             .MyLocatorTyped = _locTyped,
             .SunSetting = SelectedSunSetting(),
@@ -221,12 +221,12 @@ Partial Public Class FormContestArena
             .RunLogSettings = RememberRunLogSettings()
         }
         ' CWT, open-serial-name and FOC runs exchange a name; default "OP" when nothing is typed.
-        If SelectedContest2.Kind = ContestExchangeKind.CwtNameNumber OrElse
-           SelectedContest2.Kind = ContestExchangeKind.CwOpenSerialName OrElse SelectedContest2.IsFocContest Then
+        If contest.Kind = ContestExchangeKind.CwtNameNumber OrElse
+           contest.Kind = ContestExchangeKind.CwOpenSerialName OrElse contest.IsFocContest Then
             If SessionConfig.MyName.Length = 0 Then SessionConfig.MyName = "OP"
         End If
         ' The club roster is loaded before the UI is cleared and the engine started.
-        If SelectedContest2.ClubRoster IsNot Nothing Then Await EnsureClubRosterAsync(SelectedContest2.ClubRoster)
+        If contest.ClubRoster IsNot Nothing Then Await EnsureClubRosterAsync(contest.ClubRoster)
         DgvLog.Rows.Clear() : RtbConversation.Clear() : _startHintShown = False : ResetPaddleReadout() : WipeFields(False, Not preserveFocus)
         ' A fresh run starts with an empty score, session summary and PB result.
         SegScore.DisplayText = "0"
@@ -245,7 +245,7 @@ Partial Public Class FormContestArena
         _logOwner = _engine
         ' A duration of zero or less means the run has no time limit.
         Dim durTxt = If(SessionConfig.DurationMinutes > 0, $"{SessionConfig.DurationMinutes} MIN", "OPEN END")
-        AppendConversation(ClassTrainerConsoleTheme.NoteText, "· ", $"RUN STARTED — {SelectedContest2.DisplayName.ToUpperInvariant()} — {CmbMode.Text.ToUpperInvariant()} — {durTxt}")
+        AppendConversation(ClassTrainerConsoleTheme.NoteText, "· ", $"RUN STARTED — {contest.DisplayName.ToUpperInvariant()} — {CmbMode.Text.ToUpperInvariant()} — {durTxt}")
         If IsCompetition Then
             AppendConversation(ClassTrainerConsoleTheme.NoteText, "· ", $"COMPETITION ({If(IsPaddle, "PADDLE", "KEYBOARD")}) — CONDITIONS LOCKED, RESULT GOES TO PERSONAL BEST")
             If IsPaddle Then AppendConversation(ClassTrainerConsoleTheme.NoteText, "· ", "KEY EVERYTHING WITH THE PADDLE — WHAT YOU KEY IS WHAT GETS LOGGED")

@@ -91,7 +91,7 @@ Partial Public Class ClassContestArenaEngine
         If s Is Nothing Then Return Nothing
         ' In the reference style, searching members are never taken as runners, and fresh runners
         ' join as activators, so they never search after a run.
-        Dim qranks = ReferenceStyle(cfg)
+        Dim referenceOnly = ReferenceStyle(cfg)
         Dim c = _conditions
         Dim runnerFit As Func(Of ArenaStationMember, Boolean) =
            Function(m) m.HomeBandMeters <= 0 AndAlso m.State <> ArenaMemberState.Qrt AndAlso
@@ -111,7 +111,7 @@ Partial Public Class ClassContestArenaEngine
         Dim lease As ArenaSetLease =
             s.Take(seg.Meters, ArenaSetRole.Runner, ArenaMemberState.Running,
                    Nothing, runnerWeight, 12, 0, KeptClearReleaseSeconds)
-        If lease Is Nothing AndAlso Not qranks Then
+        If lease Is Nothing AndAlso Not referenceOnly Then
             Dim hq = HqRunnersFull(seg.Meters, False)
             ' Without HQ pressure and without a side rule, no filter applies here. Otherwise the
             ' member must be non-resident, not QRT, and fit the side.
@@ -124,7 +124,7 @@ Partial Public Class ClassContestArenaEngine
             lease = JoinSetLease(factory, accept, tries,
                                  New ArenaMemberPlace(ArenaMemberState.Running, seg.Meters, 0), ArenaSetRole.Runner,
                                  Function(m) m.HomeBandMeters <= 0 AndAlso (sideFits Is Nothing OrElse sideFits(m)),
-                                 KeptClearReleaseSeconds, qranks)
+                                 KeptClearReleaseSeconds, referenceOnly)
         End If
         Return lease
     End Function
@@ -181,7 +181,7 @@ Partial Public Class ClassContestArenaEngine
         If s Is Nothing OrElse band Is Nothing OrElse cfg Is Nothing Then _
             Return If(accept Is Nothing, factory(), DrawByPath(factory, accept, tries))
         Dim seg = band.Segment
-        Dim qranks = ReferenceStyle(cfg)
+        Dim referenceOnly = ReferenceStyle(cfg)
         Dim workedHere = WorkedCallsOnBand()
         Dim sideFits = UserCallerSideFits(role)
         Dim lease As ArenaSetLease = Nothing
@@ -199,12 +199,12 @@ Partial Public Class ClassContestArenaEngine
         End If
         If lease Is Nothing Then _
             lease = s.Take(seg.Meters, role, ArenaMemberState.Searching,
-                           Function(m) CallerFits(m, qranks, sideFits) AndAlso Not workedHere.Contains(m.Callsign),
+                           Function(m) CallerFits(m, referenceOnly, sideFits) AndAlso Not workedHere.Contains(m.Callsign),
                            accept, 12, SetReuseScale(cfg, seg), graceSeconds)
         If lease Is Nothing Then
             lease = JoinSetLease(factory, accept, tries,
                                  New ArenaMemberPlace(ArenaMemberState.Searching, seg.Meters, 0), role,
-                                 Function(m) CallerFits(m, qranks, sideFits), graceSeconds, False)
+                                 Function(m) CallerFits(m, referenceOnly, sideFits), graceSeconds, False)
         End If
         If lease IsNot Nothing Then Return lease.Member.Persona
         ' Reached when the set has no free call and none could join. The station drawn here has no
@@ -226,7 +226,7 @@ Partial Public Class ClassContestArenaEngine
         Dim cfg = _cfg
         If s Is Nothing OrElse band Is Nothing OrElse cfg Is Nothing Then Return Nothing
         Dim seg = band.Segment
-        Dim qranks = ReferenceStyle(cfg)
+        Dim referenceOnly = ReferenceStyle(cfg)
         Dim liveCall = runner.Persona.Callsign
         Dim arrlDx = IsArrlDx
         Dim wve = ClassArrlDxService.IsWveCall(liveCall)

@@ -38,8 +38,8 @@ Partial Public Class ClassContestArenaEngine
         ' A dit instead of a goodbye when the user's TU ends with closing dits
         ' (standard and ragchew styles only)
         Dim styleId = _cfg.Style.Id
-        Dim isSarenaStyle = styleId = "standard" OrElse styleId = "ragchew"
-        Dim replyWithDit As Boolean = isSarenaStyle AndAlso action = QsoUserActionKind.Tu AndAlso
+        Dim isStandardOrRagchew = styleId = "standard" OrElse styleId = "ragchew"
+        Dim replyWithDit As Boolean = isStandardOrRagchew AndAlso action = QsoUserActionKind.Tu AndAlso
                                       EndsWithClosingDits(heardUserText)
         ' An active QSO, a CQ or a B4 ends any pending courtesy return
         Dim strongAvailability As Boolean = QsoHasActivePartner OrElse

@@ -29,16 +29,16 @@ Partial Friend Class ClassContestCallerPool
             _note("QRL? — NEW SPOT IS CLEAR, GO AHEAD")
             Return
         End If
-        Dim posneg As Double
+        Dim occupantChance As Double
         If _cfg.Policy.Conversational Then
-            posneg = If(_cfg.QrmEnabled, 0.3, 0.15)
+            occupantChance = If(_cfg.QrmEnabled, 0.3, 0.15)
         Else
             ' Chance that a new occupant appears. For example, a conversational policy gives 0.3
             ' with QRM and 0.15 without; otherwise heavy QRM uses
             ' ListeningAnnouncementFollowShare, light QRM 0.4 and no QRM 0.25.
-            posneg = If(_cfg.QrmEnabled, If(_cfg.QrmHeavy, ListeningAnnouncementFollowShare, 0.4), 0.25)
+            occupantChance = If(_cfg.QrmEnabled, If(_cfg.QrmHeavy, ListeningAnnouncementFollowShare, 0.4), 0.25)
         End If
-        If allowOccupant AndAlso _rnd.NextDouble() < posneg Then
+        If allowOccupant AndAlso _rnd.NextDouble() < occupantChance Then
             ' Expiry falls 45 to 75 s ahead, speed is 24 to 33 WPM, and level is 8000 to 23999 of
             ' 32767, about 0.24 to 0.73.
             Dim newOcc As New FrequencyOccupant With {
