@@ -224,10 +224,9 @@ Partial Public Class ClassContestArenaEngine
         Dim sessionToken = If(_sessionCts?.Token, CancellationToken.None)
         ' The callers left over keep calling.
         For Each Walker In Snap.Where(Function(c) c IsNot Best)
-            Dim W = Walker
             ' Each leftover caller gets its own task. Without a session these tasks run with
             ' CancellationToken.None.
-            Task.Run(Async Function() Await WalkerCallForConstantPressure(W, sessionToken), sessionToken)
+            Task.Run(Async Function() Await WalkerCallForConstantPressure(Walker, sessionToken), sessionToken)
         Next
         Return Best
     End Function

@@ -226,7 +226,6 @@ Partial Public Class ClassContestArenaEngine
         Dim cfg = _cfg
         If s Is Nothing OrElse band Is Nothing OrElse cfg Is Nothing Then Return Nothing
         Dim seg = band.Segment
-        Dim referenceOnly = ReferenceStyle(cfg)
         Dim liveCall = runner.Persona.Callsign
         Dim arrlDx = IsArrlDx
         Dim wve = ClassArrlDxService.IsWveCall(liveCall)
