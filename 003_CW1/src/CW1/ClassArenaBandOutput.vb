@@ -84,7 +84,7 @@ Friend NotInheritable Class ClassArenaBandOutput
 			' The failed player must not trigger recovery when it stops later.
 			RemoveHandler player.PlaybackStopped, AddressOf Player_PlaybackStopped
 			' The original error is rethrown even if disposing the half-open player fails.
-			Try : DirectCast(player, IDisposable).Dispose() : Catch : End Try
+			Try : player.Dispose() : Catch : End Try
 			Throw
 		End Try
 		' The player is stored only after Play succeeded, so the stop handler ignores a player
@@ -120,7 +120,7 @@ Friend NotInheritable Class ClassArenaBandOutput
 				' The handler is removed before disposing, so the old player's stop cannot start a
 				' second recovery.
 				RemoveHandler old.PlaybackStopped, AddressOf Player_PlaybackStopped
-				Try : DirectCast(old, IDisposable).Dispose() : Catch : End Try
+				Try : old.Dispose() : Catch : End Try
 			End If
 			Dim rate = _mixer.WaveFormat.SampleRate
 			' Pump block of a fiftieth of a second: 44100 \ 50 = 882 samples.
@@ -143,7 +143,7 @@ Friend NotInheritable Class ClassArenaBandOutput
 							Dim late = Interlocked.Exchange(_player, Nothing)
 							If late IsNot Nothing Then
 								RemoveHandler late.PlaybackStopped, AddressOf Player_PlaybackStopped
-								Try : late.Stop() : DirectCast(late, IDisposable).Dispose() : Catch : End Try
+								Try : late.Stop() : late.Dispose() : Catch : End Try
 							End If
 							Return
 						End If
@@ -313,7 +313,7 @@ Friend NotInheritable Class ClassArenaBandOutput
 					' as a lost device.
 					RemoveHandler player.PlaybackStopped, AddressOf Player_PlaybackStopped
 					player.Stop()
-					DirectCast(player, IDisposable).Dispose()
+					player.Dispose()
 				End If
 			Catch
 			End Try
