@@ -64,7 +64,7 @@ Partial Public Class ClassContestArenaEngine
     Private Function JoinSetLease(factory As Func(Of QsoPersona), accept As Func(Of QsoPersona, Double),
                                   tries As Integer, place As ArenaMemberPlace, role As ArenaSetRole,
                                   compatible As Func(Of ArenaStationMember, Boolean),
-                                  Optional graceSeconds As Double = 30.0,
+                                  Optional graceSeconds As Double = ClassArenaStationSet.DefaultGraceSeconds,
                                   Optional activator As Boolean = False) As ArenaSetLease
         Dim s = _set
         If s Is Nothing Then Return Nothing
@@ -174,7 +174,7 @@ Partial Public Class ClassContestArenaEngine
     ''' </summary>
     Private Function DrawCallerPersona(role As ArenaSetRole, factory As Func(Of QsoPersona),
                                        accept As Func(Of QsoPersona, Double), tries As Integer,
-                                       Optional graceSeconds As Double = 30.0) As QsoPersona
+                                       Optional graceSeconds As Double = ClassArenaStationSet.DefaultGraceSeconds) As QsoPersona
         Dim s = _set
         Dim band = _band
         Dim cfg = _cfg
