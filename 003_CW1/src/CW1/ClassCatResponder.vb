@@ -94,8 +94,8 @@ Public Class ClassTs2000CatResponder
         Dim filler3 As Integer = 0
         Dim filler4 As Integer = 0
         Dim filler5 As Integer = 0
-        Dim filler6 As String = If(ritOffset < 0, "-", "+") & Math.Abs(ritOffset).ToString("00000")
-        Return $"IF{activeVfoHz:00000000000}{stepHz:0000}{filler6}{ritEnabled}{xitEnabled}{filler}{filler2:00}{ptt}{modeCode}{rxVfo}{vfo}{splitEnabled}{filler3}{filler4:00}{filler5};"
+        Dim ritOffsetText As String = If(ritOffset < 0, "-", "+") & Math.Abs(ritOffset).ToString("00000")
+        Return $"IF{activeVfoHz:00000000000}{stepHz:0000}{ritOffsetText}{ritEnabled}{xitEnabled}{filler}{filler2:00}{ptt}{modeCode}{rxVfo}{vfo}{splitEnabled}{filler3}{filler4:00}{filler5};"
     End Function
 
     Private Sub ProcessCommand(command As String, responseSink As Action(Of String))

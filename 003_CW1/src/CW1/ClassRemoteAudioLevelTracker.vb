@@ -57,10 +57,10 @@ Public Class ClassRemoteAudioLevelTracker
 
         ' First |raw| that clips AFTER the linear gain -- i.e. the gain knob pushing the raw
         ' signal over full scale.  Samples are before gain, so compare against that raw level.
-        Dim twoClip As Integer = Integer.MaxValue
+        Dim outClipLevel As Integer = Integer.MaxValue
         ' Example: gain 2.0 gives ceil(32112 / 2) = 16056. A gain of zero or less leaves MaxValue,
         ' so no output clipping is counted. The Min keeps CInt from overflowing for tiny gains.
-        If gain > 0.0F Then twoClip = CInt(Math.Min(2147483647.0, Math.Ceiling(CDbl(ClipLevelInt) / gain)))
+        If gain > 0.0F Then outClipLevel = CInt(Math.Min(2147483647.0, Math.Ceiling(CDbl(ClipLevelInt) / gain)))
 
         Dim peak As Integer = 0, rawClip As Integer = 0, outClip As Integer = 0
         For i = 0 To sampleCount * 2 - 1 Step 2
@@ -69,7 +69,7 @@ Public Class ClassRemoteAudioLevelTracker
             Dim a As Integer = Math.Abs(CInt(BitConverter.ToInt16(pcm16LittleEndian, i)))
             If a > peak Then peak = a
             If a >= ClipLevelInt Then rawClip += 1
-            If a >= twoClip Then outClip += 1
+            If a >= outClipLevel Then outClip += 1
         Next
         Commit(peak / 32768.0F, rawClip, outClip, sampleCount, gain, sampleRate, channels, nowUtc)
     End Sub
@@ -81,14 +81,14 @@ Public Class ClassRemoteAudioLevelTracker
         If buffer Is Nothing OrElse validByteCount < 4 Then Exit Sub
         Dim sampleCount As Integer = Math.Min(validByteCount, buffer.Length) \ 4
         If sampleCount <= 0 Then Exit Sub
-        Dim twoClip As Single = Single.MaxValue
-        If gain > 0.0F Then twoClip = ClipLevel / gain
+        Dim outClipLevel As Single = Single.MaxValue
+        If gain > 0.0F Then outClipLevel = ClipLevel / gain
         Dim peak As Single = 0, rawClip As Integer = 0, outClip As Integer = 0
         For i = 0 To sampleCount * 4 - 4 Step 4
             Dim a As Single = Math.Abs(BitConverter.ToSingle(buffer, i))
             If a > peak Then peak = a
             If a >= ClipLevel Then rawClip += 1
-            If a >= twoClip Then outClip += 1
+            If a >= outClipLevel Then outClip += 1
         Next
         ' Float samples can exceed 1.0, so only the peak is clamped to full scale. The clip counts
         ' use the unclamped values.

@@ -349,10 +349,10 @@ Public Class ClassRigctldCommandHub
         Dim untilReport = If(verb.StartsWith("\"), verb <> "\chk_vfo" AndAlso Not verb.StartsWith("\get_"),
                              verb.Length = 1 AndAlso Char.IsUpper(verb(0)))
         Dim wanted = If(untilReport, Integer.MaxValue, GetExpectedGetResponseLineCount(command.Wire))
-        Dim length2 = 0
+        Dim replyLength = 0
         For i = 0 To lines.Length - 2
-            length2 += lines(i).Length + 1
-            If lines(i).StartsWith("RPRT") OrElse i + 1 >= wanted Then Return text.Substring(0, length2)
+            replyLength += lines(i).Length + 1
+            If lines(i).StartsWith("RPRT") OrElse i + 1 >= wanted Then Return text.Substring(0, replyLength)
         Next
         Return Nothing
     End Function

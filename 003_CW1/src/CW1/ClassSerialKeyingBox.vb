@@ -951,9 +951,9 @@ Public NotInheritable Class ClassSerialKeyingBox
     Private Sub OutboundLoop(state As Object)
         ' The loop works on the queue it was given, not on _outbound, and it is the only place
         ' that queue is disposed.
-        Dim _loopQue As BlockingCollection(Of Byte()) = DirectCast(state, BlockingCollection(Of Byte()))
+        Dim _loopQueue As BlockingCollection(Of Byte()) = DirectCast(state, BlockingCollection(Of Byte()))
         Try
-            For Each _data As Byte() In _loopQue.GetConsumingEnumerable()
+            For Each _data As Byte() In _loopQueue.GetConsumingEnumerable()
                 Try
                     RaiseEvent DataReceived(_data)
                 Catch _ex As Exception
@@ -964,7 +964,7 @@ Public NotInheritable Class ClassSerialKeyingBox
         End Try
         ' Reached only after CompleteAdding and a full drain, or after an exception leaves the
         ' loop.
-        _loopQue.Dispose()
+        _loopQueue.Dispose()
     End Sub
 
 #End Region

@@ -65,14 +65,14 @@ Partial Public Class ClassRemoteWebRtcSession
             .type = RTCSdpType.offer,
             .sdp = If(IsForceP2pActive(), StripRelayCandidatesFromSdp(message.Sdp), message.Sdp)
         }
-        Dim setDescriptionResumt = peer.setRemoteDescription(remoteDescription)
-        _lastRemoteSdpApplyResult = $"offer: {setDescriptionResumt} ({DescribeSdpCandidates(remoteDescription.sdp)})"
-        RaiseEvent SessionStateChanged($"Remote offer applied — result={setDescriptionResumt}, {DescribeSdpCandidates(remoteDescription.sdp)}.")
+        Dim setDescriptionResult = peer.setRemoteDescription(remoteDescription)
+        _lastRemoteSdpApplyResult = $"offer: {setDescriptionResult} ({DescribeSdpCandidates(remoteDescription.sdp)})"
+        RaiseEvent SessionStateChanged($"Remote offer applied — result={setDescriptionResult}, {DescribeSdpCandidates(remoteDescription.sdp)}.")
 
         ' A non-OK result here means the WebRTC stack rejected the remote offer.
-        If setDescriptionResumt <> SetDescriptionResultEnum.OK Then
+        If setDescriptionResult <> SetDescriptionResultEnum.OK Then
             RaiseEvent SessionStateChanged(
-                $"Remote offer REJECTED by the WebRTC stack ({setDescriptionResumt}) — ICE cannot start for this round. " &
+                $"Remote offer REJECTED by the WebRTC stack ({setDescriptionResult}) — ICE cannot start for this round. " &
                 "This is a local media/SDP negotiation failure, not a network problem.")
         End If
 

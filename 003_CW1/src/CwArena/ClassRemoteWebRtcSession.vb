@@ -124,11 +124,11 @@ Partial Public Class ClassRemoteWebRtcSession
             RaiseEvent SessionStateChanged($"ConnectAsync threw {ex.GetType().FullName}: {ex.Message}")
             If stackStr.Length > 0 Then RaiseEvent SessionStateChanged($"Stack: {stackStr}")
             Dim inner = ex.InnerException
-            Dim ttt As Integer = 0
+            Dim innerIndex As Integer = 0
             ' At most five inner exceptions are reported.
-            Do While inner IsNot Nothing AndAlso ttt < 5
-                RaiseEvent SessionStateChanged($"Inner[{ttt}] {inner.GetType().FullName}: {inner.Message}")
-                inner = inner.InnerException : ttt += 1
+            Do While inner IsNot Nothing AndAlso innerIndex < 5
+                RaiseEvent SessionStateChanged($"Inner[{innerIndex}] {inner.GetType().FullName}: {inner.Message}")
+                inner = inner.InnerException : innerIndex += 1
             Loop
             If _localIsHost Then ReleaseHostOwnership()
             Return False
