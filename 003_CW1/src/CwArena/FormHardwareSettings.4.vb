@@ -69,7 +69,7 @@ Partial Public Class FormHardwareSettings
             ' Stays disabled until the scan flag is cleared or the 15 s timeout below runs out.
             btnWifiScan.Enabled = False
             lvWifiScan.Items.Clear()
-            CType(lvWifiScan, Control).Focus()
+            lvWifiScan.Focus()
             _wifiScanInProgress = True
 
             ' 2026-07-25: the ESP now always starts with WiFi OFF. For a scan the WiFi therefore
