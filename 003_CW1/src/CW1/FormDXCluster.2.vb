@@ -244,16 +244,16 @@ Partial Public Class FormDXCluster
 
     Private Sub RigFreqTimer_Tick(sender As Object, e As EventArgs) Handles _rigFreqTimer.Tick
         Dim vfoHz As Long = FormRemoteConnect.GetCurrentVfoHz()
-        Dim hertsToKhz As Double = vfoHz / 1000
-        If vfoHz <= 0 Then LblRigFreq.Text = "Rig: —" Else LblRigFreq.Text = $"Rig: {hertsToKhz:F1} kHz"
+        Dim vfoKhz As Double = vfoHz / 1000
+        If vfoHz <= 0 Then LblRigFreq.Text = "Rig: —" Else LblRigFreq.Text = $"Rig: {vfoKhz:F1} kHz"
         ' Rebuilds only when the VFO actually moves and a rig-dependent filter is on. A polled
         ' frequency that does not change costs nothing.
         If vfoHz <> _currentRigVfoHz Then
             _currentRigVfoHz = vfoHz
             ' A non-positive VFO means no rig, so the band is cleared and the band filters stop
             ' applying.
-            _currentRigBand = If(vfoHz > 0, ClassBandPlan.GetBand(hertsToKhz), "")
-            _currentRigBandEntry = If(vfoHz > 0, ClassBandPlan.GetNarrowestEntryForFreq(hertsToKhz), Nothing)
+            _currentRigBand = If(vfoHz > 0, ClassBandPlan.GetBand(vfoKhz), "")
+            _currentRigBandEntry = If(vfoHz > 0, ClassBandPlan.GetNarrowestEntryForFreq(vfoKhz), Nothing)
             If ChkBandFilter.Checked OrElse ChkModeRangeFilter.Checked Then
                 RebuildSpotListView()
             End If

@@ -21,7 +21,7 @@ Partial Public Class FormMain
         End Sub
 
         Friend Sub ShowReleaseNotes()
-            Dim vdDlg2 As New Form With {
+            Dim notesDialog As New Form With {
                  .Text = "Release Notes",
                  .Size = New Size(520, 400),
                  .MinimumSize = New Size(400, 260),
@@ -31,7 +31,7 @@ Partial Public Class FormMain
                  .MinimizeBox = False
             }
             ' DetectUrls is what turns URLs in the notes into links that raise LinkClicked below.
-            Dim vdRtb As New RichTextBox With {
+            Dim notesBox As New RichTextBox With {
                  .Dock = DockStyle.Fill,
                  .ReadOnly = True,
                  .DetectUrls = True,
@@ -44,12 +44,12 @@ Partial Public Class FormMain
             }
             ' UseShellExecute must be True so the link opens in the default browser; on .NET it
             ' defaults to False, and starting a URL directly then throws.
-            AddHandler vdRtb.LinkClicked, Sub(s, le) Process.Start(New ProcessStartInfo(le.LinkText) With {.UseShellExecute = True})
-            vdDlg2.Controls.Add(vdRtb)
-            vdDlg2.ShowDialog(Owner.Owner)
+            AddHandler notesBox.LinkClicked, Sub(s, le) Process.Start(New ProcessStartInfo(le.LinkText) With {.UseShellExecute = True})
+            notesDialog.Controls.Add(notesBox)
+            notesDialog.ShowDialog(Owner.Owner)
             ' A form shown with ShowDialog is hidden, not disposed, when it closes, so it is
             ' disposed here.
-            vdDlg2.Dispose()
+            notesDialog.Dispose()
         End Sub
     End Class
 
