@@ -49,8 +49,7 @@ Partial Public Class FormChat
 
         ' SwitchRoom may run off the UI thread, so the title update is marshalled to it.
         If InvokeRequired Then
-            Dim localUpdate As TitleUpdateHandler = uiUpdate
-            Invoke(localUpdate)
+            Invoke(uiUpdate)
         Else
             uiUpdate()
         End If
