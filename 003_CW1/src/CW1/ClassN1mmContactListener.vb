@@ -81,7 +81,7 @@ Public NotInheritable Class ClassN1mmContactListener
     Private Const EnableKey As String = "IsBroadcastContact"
     Private Const AddressKey As String = "BroadcastContactAddr"
 
-    Public Function Start(Optional ByVal port As Integer = 12060) As String
+    Public Function Start(Optional ByVal port As Integer = DefaultPort) As String
         StopListening()
         Try
             _udp = New UdpClient(New IPEndPoint(IPAddress.Loopback, port))
@@ -207,7 +207,7 @@ Public NotInheritable Class ClassN1mmContactListener
     ''' Returns True if N1MM Logger is already set up to broadcast contacts to port
     ''' (or no ini file was found in the folder given, meaning we cannot say either way).
     ''' </summary>
-    Public Shared Function IsBroadcastSetUp(ByVal userDir As String, Optional ByVal port As Integer = 12060) As Boolean
+    Public Shared Function IsBroadcastSetUp(ByVal userDir As String, Optional ByVal port As Integer = DefaultPort) As Boolean
         Try
             Dim ini = IO.Path.Combine(If(userDir, ""), IniFileName)
             Dim broadcast = ReadBroadcastIni(ini)
@@ -257,7 +257,7 @@ Public NotInheritable Class ClassN1mmContactListener
     ''' N1MM+ is open, since it keeps its ini in memory and writes it back out when
     ''' it closes — which would quietly undo the switch.
     ''' </summary>
-    Public Shared Function EnableContactBroadcast(ByVal userDir As String, Optional ByVal port As Integer = 12060) As String
+    Public Shared Function EnableContactBroadcast(ByVal userDir As String, Optional ByVal port As Integer = DefaultPort) As String
         Dim ini = IO.Path.Combine(If(userDir, ""), IniFileName)
         If Not IO.File.Exists(ini) Then
             Return "N1MM Logger.ini was not found in the N1MM+ user folder."

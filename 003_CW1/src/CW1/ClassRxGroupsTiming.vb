@@ -106,7 +106,7 @@ Public NotInheritable Class ClassRxGroupsTiming
     End Function
 
     Public Shared Function Build(candidateMessage As String, dotMs As Double,
-                                 spaceDotMs As Double, Optional limitMs As Double = 60000.0) As Transmission
+                                 spaceDotMs As Double, Optional limitMs As Double = MessageMilliseconds) As Transmission
         If dotMs <= 0 Then Throw New ArgumentOutOfRangeException(NameOf(dotMs))
         ' Spacing is never shorter than the character dot time.
         If spaceDotMs < dotMs Then spaceDotMs = dotMs
@@ -143,8 +143,8 @@ Public NotInheritable Class ClassRxGroupsTiming
 
             Dim prefixMs As Double = 0.0
             If visible.Length > 0 Then
-                prefixMs = If(pendingWordSpaces > 0, pendingWordSpaces * 7.0 * spaceDotMs,
-                              3.0 * spaceDotMs)
+                prefixMs = If(pendingWordSpaces > 0, pendingWordSpaces * SpaceUnits * spaceDotMs,
+                              LetterGapUnits * spaceDotMs)
             End If
 
             ' Stops at the first character whose last element would end more than limitMs after
@@ -170,7 +170,7 @@ Public NotInheritable Class ClassRxGroupsTiming
         result.MinuteEndMs = result.MessageStartMs + limitMs
 
         ' Complete the minute with word spaces before AR.
-        Dim wordSpaceMs As Double = 7.0 * spaceDotMs
+        Dim wordSpaceMs As Double = SpaceUnits * spaceDotMs
         ' Counts the whole word gaps needed to reach or pass the minute end, or none if it is
         ' already passed. The small offset avoids an extra gap when the division is exact, so 700
         ' ms left at 140 ms per gap gives 5.
@@ -197,13 +197,13 @@ Public NotInheritable Class ClassRxGroupsTiming
         For i As Integer = 0 To text.Length - 1
             Dim ch As Char = text(i)
             If ch = " "c Then
-                AddSegment(segments, t, 7.0 * spaceDotMs, False)
+                AddSegment(segments, t, SpaceUnits * spaceDotMs, False)
             Else
                 AddCharacter(segments, t, ch, dotMs)
                 ' The letter gap goes only between adjacent characters. Before a space, the word
                 ' gap alone is used, not 3 + 7.
                 If i + 1 < text.Length AndAlso text(i + 1) <> " "c Then
-                    AddSegment(segments, t, 3.0 * spaceDotMs, False)
+                    AddSegment(segments, t, LetterGapUnits * spaceDotMs, False)
                 End If
             End If
         Next

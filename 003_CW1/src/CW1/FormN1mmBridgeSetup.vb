@@ -157,8 +157,8 @@ Partial Class FormN1mmBridgeSetup
         If Not ClassN1mmBridgeInstaller.IsN1mmUserDir(dir) Then
             SetStatus(LblBroadcastStatus, "Choose the N1MM+ user folder first.", StatusTone.Neutral)
             BtnBroadcast.Enabled = False
-        ElseIf ClassN1mmContactListener.IsBroadcastSetUp(dir, 12060) Then
-            SetStatus(LblBroadcastStatus, $"On. N1MM+ sends every QSO you log to DX Arena (127.0.0.1:{12060}).", StatusTone.Good)
+        ElseIf ClassN1mmContactListener.IsBroadcastSetUp(dir, ClassN1mmContactListener.DefaultPort) Then
+            SetStatus(LblBroadcastStatus, $"On. N1MM+ sends every QSO you log to DX Arena (127.0.0.1:{ClassN1mmContactListener.DefaultPort}).", StatusTone.Good)
             BtnBroadcast.Enabled = False
         ElseIf ClassN1mmContactListener.IsN1mmRunning() Then
             SetStatus(LblBroadcastStatus,
@@ -212,7 +212,7 @@ Partial Class FormN1mmBridgeSetup
     End Sub
 
     Private Sub BtnBroadcast_Click(sender As Object, e As EventArgs) Handles BtnBroadcast.Click
-        Dim err = ClassN1mmContactListener.EnableContactBroadcast(CurrentUserDir, 12060)
+        Dim err = ClassN1mmContactListener.EnableContactBroadcast(CurrentUserDir, ClassN1mmContactListener.DefaultPort)
         If err.Length > 0 Then
             SetStatus(LblBroadcastStatus, err, StatusTone.Bad)
             Return
@@ -228,7 +228,7 @@ Partial Class FormN1mmBridgeSetup
     Private Sub CloseWhenComplete()
         Dim dir = CurrentUserDir
         If ClassN1mmBridgeInstaller.GetState(dir) = N1mmBridgeInstallState.Installed AndAlso
-           ClassN1mmContactListener.IsBroadcastSetUp(dir, 12060) Then
+           ClassN1mmContactListener.IsBroadcastSetUp(dir, ClassN1mmContactListener.DefaultPort) Then
             ' DialogResult is set before Close so the caller sees OK only when both steps are
             ' done.
             Me.DialogResult = DialogResult.OK
