@@ -107,12 +107,12 @@ Partial Module TestDxArenaRegression
             ' The state is forced to simulate a pending fill request without running the QRM
             ' exchange that would normally cause it.
             partner.State = QsoOperatorState.WaitingFillResend
-            Dim ost = waitEngine.BuildEsmState(Fields("WD0ENC"))
+            Dim esmState = waitEngine.BuildEsmState(Fields("WD0ENC"))
             ' FKeyIndexForAction is zero-based: index 1 is F2 here and index 2 is F3 below.
             ' Keys(7) in section 7 is F8 in the same way.
             Check("a pending fill request makes Enter re-send the exchange (F2)",
-                  ost.PartnerAwaitsFill AndAlso
-                  ClassCwMessageMacros.AdviseEnter(ost) = EsmActionKind.SendExch AndAlso
+                  esmState.PartnerAwaitsFill AndAlso
+                  ClassCwMessageMacros.AdviseEnter(esmState) = EsmActionKind.SendExch AndAlso
                   ClassCwMessageMacros.FKeyIndexForAction(EsmActionKind.SendExch) = 1)
             Dim ksatz = ClassCwMessageMacros.GetKeySet(standardStyle, True, Nothing)
             Dim loggedCount = 0

@@ -140,7 +140,7 @@ Partial Module TestDxArenaRegression
             ' Order matters here. The station is marked sounding before user TX starts, so the
             ' pool sees the TU keyed over it. SoundingEndedUtc is set 2 s ahead, so the station's
             ' transmission still outlasts the user's when the over is handled.
-            Dim firstTathers As Boolean = Await (Async Function()
+            Dim firstTuClosed As Boolean = Await (Async Function()
                                                       addressed.Sounding = True
                                                       poolTuLost.OnUserTxStateChanged(True)
                                                       addressed.Sounding = False
@@ -149,13 +149,13 @@ Partial Module TestDxArenaRegression
                                                       Return Await poolTuLost.HandleUserOverAsync(QsoUserActionKind.Tu, "", False, False, Nothing, False, False, Nothing, False)
                                                   End Function)()
             Check("a TU over the partner's exchange: it did not hear it and asks (OK? / ? / its exchange again) instead of completing",
-                  Not firstTathers AndAlso addressed.AwaitingTuConfirm AndAlso
+                  Not firstTuClosed AndAlso addressed.AwaitingTuConfirm AndAlso
                   addressed.Op.State <> QsoOperatorState.Done)
             ' Nothing marks the station as sounding this time, so this TU counts as sent in the
             ' clear.
-            Dim secondTathers As Boolean = Await poolTuLost.HandleUserOverAsync(QsoUserActionKind.Tu, "", False, False, Nothing, False, False, Nothing, False)
+            Dim secondTuClosed As Boolean = Await poolTuLost.HandleUserOverAsync(QsoUserActionKind.Tu, "", False, False, Nothing, False, False, Nothing, False)
             Check("the TU again, in the clear, completes the QSO",
-                  secondTathers AndAlso Not addressed.AwaitingTuConfirm)
+                  secondTuClosed AndAlso Not addressed.AwaitingTuConfirm)
         Finally
             EndFixture(enTuLost)
         End Try

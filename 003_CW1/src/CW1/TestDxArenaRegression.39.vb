@@ -175,10 +175,10 @@ Partial Module TestDxArenaRegression
         Friend Function BuildSampledRowPairs(r As Integer) As IEnumerable(Of (String, Boolean))
             Dim closure As RangeRowClosure = Nothing
             closure = New RangeRowClosure(closure)
-            closure.agcj = r
-            ' Select is deferred, so agck runs again on every enumeration. Each run yields ten
+            closure.Roll = r
+            ' Select is deferred, so OpeningAt runs again on every enumeration. Each run yields ten
             ' tuples, for indices 0 to 9, with r captured in the closure.
-            Return Enumerable.Range(0, 10).[Select](Of (String, Boolean))(AddressOf closure.agck)
+            Return Enumerable.Range(0, 10).[Select](Of (String, Boolean))(AddressOf closure.OpeningAt)
         End Function
 
         Friend Function IsNotRenredexEntry(o As (String, Boolean)) As Boolean
@@ -253,19 +253,19 @@ Partial Module TestDxArenaRegression
 
         Friend Function SampleFunctionValues(f As Func(Of Integer)) As List(Of Integer)
             Dim closure As New SampleClosure
-            closure.aggf = f
+            closure.Sample = f
             ' ToList forces all 400 selections now. Later checks then see one fixed list instead
             ' of a fresh sample each time it is enumerated.
-            Return Enumerable.Range(0, 400).[Select](Of Integer)(AddressOf closure.aggg).ToList()
+            Return Enumerable.Range(0, 400).[Select](Of Integer)(AddressOf closure.Draw).ToList()
         End Function
 
         Friend Function AllValuesInRange(values As List(Of Integer), lo As Integer, hi As Integer) As Boolean
             Dim closure As New BoundsClosure
-            closure.aggh = lo
-            closure.aggi = hi
+            closure.Low = lo
+            closure.High = hi
             ' All returns True for an empty list. An empty sample therefore passes whatever lo and
             ' hi are.
-            Return values.All(AddressOf closure.aggj)
+            Return values.All(AddressOf closure.IsWithin)
         End Function
 
         Friend Function IsNonContestStyle(s As QsoStyleDefinition) As Boolean

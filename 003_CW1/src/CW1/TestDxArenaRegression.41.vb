@@ -35,8 +35,8 @@ Partial Module TestDxArenaRegression
 
         Friend Function StationDbForEntrant(i As Integer) As Double
             ' Probe must be assigned before this runs, since the entrant's station level is
-            ' computed from its agmc.
-            Return ClassArenaContestEntrants.StationDbFor(New ClassArenaContestEntrants.Entrant() With {.ClassName = EntrantClassName, .Tier = EntrantTier}, Probe.agmc)
+            ' computed from its Rng.
+            Return ClassArenaContestEntrants.StationDbFor(New ClassArenaContestEntrants.Entrant() With {.ClassName = EntrantClassName, .Tier = EntrantTier}, Probe.Rng)
         End Function
     End Class
 

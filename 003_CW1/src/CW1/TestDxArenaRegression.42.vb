@@ -2,10 +2,10 @@ Namespace CW1
 Partial Module TestDxArenaRegression
 
     Partial Friend NotInheritable Class ProgramCaptionFilter
-        Public agry As String
+        Public CaptionProgramName As String
 
         Friend Function IsProgramCaption(l As String) As Boolean
-            Return l = "Program : " & agry
+            Return l = "Program : " & CaptionProgramName
         End Function
     End Class
 

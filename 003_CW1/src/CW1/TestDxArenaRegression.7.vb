@@ -135,15 +135,15 @@ Namespace CW1
                 ' The level is rolled, so 50 samples are taken on each side. Comparing the
                 ' quietest near sample with the loudest far sample proves the two ranges never
                 ' overlap.
-                Dim uclose = Enumerable.Range(0, 50).Select(New Func(Of Integer, Double)(AddressOf driver.NearLevel)).ToList()
+                Dim nearLevels = Enumerable.Range(0, 50).Select(New Func(Of Integer, Double)(AddressOf driver.NearLevel)).ToList()
                 ' .Value assumes a result, so the far persona must carry a locator. Only personas
                 ' without a locator get no result.
                 Dim omax = driver.Fixture.Engine.VhfCallerLevel(driver.FarPersona, False).Value
-                Dim ufar = Enumerable.Range(0, 50).Select(New Func(Of Integer, Double)(AddressOf driver.FarLevel)).ToList()
+                Dim farLevels = Enumerable.Range(0, 50).Select(New Func(Of Integer, Double)(AddressOf driver.FarLevel)).ToList()
                 Check($"VHF caller level: 31 km is louder than {omax.Item3} " &
-                      $"({ClassQsoContentGenerator.SMeter(uclose.Min())} vs {ClassQsoContentGenerator.SMeter(ufar.Max())}); " &
+                      $"({ClassQsoContentGenerator.SMeter(nearLevels.Min())} vs {ClassQsoContentGenerator.SMeter(farLevels.Max())}); " &
                       $"no locator, the usual roll",
-                      uclose.Min() > ufar.Max() AndAlso omax.Item3.EndsWith(" KM") AndAlso
+                      nearLevels.Min() > farLevels.Max() AndAlso omax.Item3.EndsWith(" KM") AndAlso
                       Not driver.Fixture.Engine.VhfCallerLevel(New QsoPersona With {.Callsign = "DL1ABC", .Locator = ""}, False).HasValue)
 
                 ClassVhfLocatorService.UseStationsForTests(New ClassVhfLocatorService.VhfStation() {
@@ -164,13 +164,13 @@ Namespace CW1
                 ' running a QSO.
                 GetField(Of List(Of QsoLogEntry))(driver.Fixture.Engine, "_sessionLog").Add(
                     New QsoLogEntry With {.Callsign = "DL1WRK"})
-                Dim oagain = Enumerable.Range(0, 400).Select(New Func(Of Integer, String)(AddressOf driver.Fixture.DrawCaller)).ToList()
-                Dim nagain = oagain.Where(Function(c) c = "DL1WRK").Count()
+                Dim drawsAfterLog = Enumerable.Range(0, 400).Select(New Func(Of Integer, String)(AddressOf driver.Fixture.DrawCaller)).ToList()
+                Dim workedDraws = drawsAfterLog.Where(Function(c) c = "DL1WRK").Count()
                 ' Both stations are in range, so only the dupe rule separates them. DL1WRK must
                 ' stay under 10% of draws and DL1NEW must win over 75%.
                 Check($"VHF pool: a station already in the log calls again only as the rare dupe " &
-                      $"({nagain} of 400 draws)",
-                      nagain < 40 AndAlso oagain.Where(Function(c) c = "DL1NEW").Count() > 300)
+                      $"({workedDraws} of 400 draws)",
+                      workedDraws < 40 AndAlso drawsAfterLog.Where(Function(c) c = "DL1NEW").Count() > 300)
             Finally
                 ' Nothing restores the normal pool. This runs even when a check throws.
                 ClassVhfLocatorService.UseStationsForTests(Nothing)

@@ -19,7 +19,7 @@ Partial Module TestDxArenaRegression
 
     Partial Friend Class ArenaMemberProbe
         ''' <summary>The random source an entrant's station level is drawn from.</summary>
-        Public agmc As New Random(7)
+        Public Rng As New Random(7)
     End Class
 
 End Module

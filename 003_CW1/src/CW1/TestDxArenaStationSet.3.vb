@@ -151,17 +151,17 @@ Partial Module TestDxArenaStationSet
             ' the bands, a quarter of them running
             Dim packing As Func(Of QsoPersona) = Function() ce.TryNextPersona()
             Dim bandsOrder = {160, 80, 40, 20, 15, 10}
-            Dim pj As Integer = 0
+            Dim joinTries As Integer = 0
             ' The 20000 cap ends the loop if joins stop growing the set; the check after the ticks
             ' still demands 2000 members.
-            Do While stationSet.Count < 2000 AndAlso pj < 20000
+            Do While stationSet.Count < 2000 AndAlso joinTries < 20000
                 ' Running on every fourth pass while the band index cycles through six, so running
-                ' members land only on 160, 40 and 15 m (pj Mod 6 is 0, 4 or 2 when pj Mod 4 is
+                ' members land only on 160, 40 and 15 m (joinTries Mod 6 is 0, 4 or 2 when joinTries Mod 4 is
                 ' 0); the other bands get only searchers.
-                Dim place = If(pj Mod 4 = 0, New ArenaMemberPlace(ArenaMemberState.Running, bandsOrder(pj Mod bandsOrder.Length), 0L),
-                               New ArenaMemberPlace(ArenaMemberState.Searching, bandsOrder(pj Mod bandsOrder.Length), 0L))
+                Dim place = If(joinTries Mod 4 = 0, New ArenaMemberPlace(ArenaMemberState.Running, bandsOrder(joinTries Mod bandsOrder.Length), 0L),
+                               New ArenaMemberPlace(ArenaMemberState.Searching, bandsOrder(joinTries Mod bandsOrder.Length), 0L))
                 stationSet.Join(packing.Invoke(), place, Nothing, Nothing, 30.0, False)
-                pj += 1
+                joinTries += 1
             Loop
             Dim tms As New List(Of Double)
             For j = 1 To 3

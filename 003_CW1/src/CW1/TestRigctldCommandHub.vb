@@ -435,7 +435,7 @@ Public Module TestRigctldCommandHub
         ' Two writes in a row.
         Dim sL00 As System.Threading.Tasks.Task(Of Byte()) =
             hub.SendRigctldAsciiCommandAsync("HubTest", "SL00;", False, 0, 1500)
-        Dim shear As System.Threading.Tasks.Task(Of Byte()) =
+        Dim sH08 As System.Threading.Tasks.Task(Of Byte()) =
             hub.SendRigctldAsciiCommandAsync("HubTest", "SH08;", False, 0, 1500)
         hub.NotifyTransportReady()
 
@@ -470,7 +470,7 @@ Public Module TestRigctldCommandHub
                     "W SH08; 0" & vbLf, If(wireAfter.Length > 1, wireAfter(1), ""))
 
         hub.HandleInboundData(New Byte(0) {})
-        Assert(output, passed, failed, "second write completes on its NUL", shear.Wait(500))
+        Assert(output, passed, failed, "second write completes on its NUL", sH08.Wait(500))
 
         hub.Reset()
     End Sub

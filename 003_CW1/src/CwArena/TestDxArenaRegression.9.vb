@@ -92,8 +92,8 @@ Partial Module TestDxArenaRegression
         End Try
 
         '=== a lone '?' to a one-station pile-up is QRZ?: others join, up to STATIONS ===
-        Dim rqr = New FarewellRouter()
-        Dim qsoEngine1 = TestDxArenaRegression.QsoEngine(rqr, standardStyle, QsoTrainerMode.RunMode, alwaysLevel, "RENREDEX", "OTTO", "KIEL")
+        Dim qrzRouter = New FarewellRouter()
+        Dim qsoEngine1 = TestDxArenaRegression.QsoEngine(qrzRouter, standardStyle, QsoTrainerMode.RunMode, alwaysLevel, "RENREDEX", "OTTO", "KIEL")
         Dim cfg1 = GetField(Of ContestArenaSessionConfig)(qsoEngine1, "_cfg")
         Try
             cfg1.Activity = 9
@@ -109,7 +109,7 @@ Partial Module TestDxArenaRegression
                 piledUp.Add(qsoEngine1.QsoPileUpSnapshot().Count)
             Next
             Check($"a lone '?' to the pile-up is QRZ?: the waiting station calls again and others join, up to STATIONS (pile-up {String.Join(" → ", piledUp)})",
-                  piledUp.Max() > 1 AndAlso piledUp.Max() <= 6 AndAlso rqr.PartnerMessages.Count > 2)
+                  piledUp.Max() > 1 AndAlso piledUp.Max() <= 6 AndAlso qrzRouter.PartnerMessages.Count > 2)
         Finally
             EndFixture(qsoEngine1)
         End Try

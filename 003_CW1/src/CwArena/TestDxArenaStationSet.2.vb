@@ -197,17 +197,17 @@ Partial Module TestDxArenaStationSet
 
             ' A worked member that CQs later on the band is the same member, a dupe.
             Dim ghost = workedStations.First(Function(m) homeFellows.Contains(m.Callsign))
-            Dim cueBm = band.FindFreeSpot(250, 0L).Value
+            Dim freeSpotHz = band.FindFreeSpot(250, 0L).Value
             ' Putting the worked member to Running on 20 m at a free spot makes it the candidate
             ' when the next band station is created.
-            stationSet.MoveFree(ghost, New ArenaMemberPlace(ArenaMemberState.Running, 20, cueBm))
+            stationSet.MoveFree(ghost, New ArenaMemberPlace(ArenaMemberState.Running, 20, freeSpotHz))
             Dim first = CType(InvokePrivate(engine, "CreateBandStation", cfg),
                               ClassArenaBandStation)
             check($"a worked caller CQing later on the band: the band station is the same " &
                   $"member ({first.Persona.Callsign} @ {ClassArenaVfo.Format(first.FrequencyHz)}), " &
                   $"a dupe for the spots and QSOB4",
                   first.Persona Is ghost.Persona AndAlso
-                  first.FrequencyHz = cueBm AndAlso
+                  first.FrequencyHz = freeSpotHz AndAlso
                   engine.IsDupe(first.Persona.Callsign) AndAlso
                   GetPrivate(Of ContestPoolConfig)(pool, "_cfg").IsWorked(first.Persona.Callsign))
         Finally
