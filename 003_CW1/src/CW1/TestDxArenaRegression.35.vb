@@ -5,7 +5,7 @@ Namespace CW1
 Partial Friend Module TestDxArenaRegression
 
     ''' <summary>
-    ''' QSO-Audit: the QSO style decides what the own QTH/REF sends, the activator
+    ''' The QSO style decides what the own QTH/REF sends, the activator
     ''' exchange carries the reference only when there is one, a CQing station in
     ''' S&amp;P / AUTO starts with clean ESM flags, an unanswered CQ keeps Auto running,
     ''' and a glued answer token is never sent back. The arena form keeps one band

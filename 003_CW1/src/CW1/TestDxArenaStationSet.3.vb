@@ -70,8 +70,8 @@ Partial Module TestDxArenaStationSet
         End Try
     End Function
 
-    ' --- The Q2 long run: two hours of a contest, including the minute ticks at a size of the
-    '     full set, and the bounded turnover (3000 multi-ops-sized set, CQ WW Q2/Q3) ----
+    ' --- The long run: two hours of a contest, including the minute ticks at a size of the
+    '     full set, and the bounded turnover (3000 multi-ops-sized set, CQ WW) ----
 
     Friend Async Function TestSetTickLongRunAsync(check As Action(Of String, Boolean)) As Task
         Dim cqww = ClassContestDefinition.BuiltIns().Single(Function(c) c.Id = "cqww")
@@ -84,32 +84,32 @@ Partial Module TestDxArenaStationSet
             Dim others = Await WaitForOtherBandsAsync(stationSet, {40, 80})
             ' Only the differences from these values count, so outcomes from before the ticks are
             ' left out.
-            Dim q2before = ce.FirstLegOutcomes, q2opBefore = ce.BandOperatorOutcomes
+            Dim firstLegBefore = ce.FirstLegOutcomes, bandOpBefore = ce.BandOperatorOutcomes
             ' The third stat is read again after the ticks, so the difference counts only the QRTs
             ' during these 120 minutes.
             Dim first = stationSet.Stats.Item3
             ' a minute tick for each minute, 120 minutes, directly after the start; every ten
             ' minutes the members on the air and the set size are noted.
-            Dim q2ticks As New List(Of Integer), setCount As New List(Of Integer)
-            Dim q2MaxTickMs As Double = 0.0
+            Dim onAirCounts As New List(Of Integer), setCount As New List(Of Integer)
+            Dim maxTickMs As Double = 0.0
             For m = 1 To 120
                 ' The ticks run back to back with no real delay, each one standing for a simulated
                 ' minute.
                 ce.StationSetTickOnce(cfg)
                 ' The slowest of the 120 ticks is only reported, not asserted.
-                q2MaxTickMs = Math.Max(q2MaxTickMs, ce.LastSetTickMs)
+                maxTickMs = Math.Max(maxTickMs, ce.LastSetTickMs)
                 If m Mod 10 = 0 Then
                     Dim inset = stationSet.Snapshot()
-                    q2ticks.Add(inset.Where(Function(x) x.State <> ArenaMemberState.Qrt).Count())
+                    onAirCounts.Add(inset.Where(Function(x) x.State <> ArenaMemberState.Qrt).Count())
                     setCount.Add(inset.Count)
                 End If
             Next
-            ' the Q2 operator split: during Q2, and over the whole Q1/Q2 band-operator share
-            Dim q2Now = ce.FirstLegOutcomes
-            Dim toBand As Integer = q2Now.Item1 - q2before.Item1
-            Dim toSP As Integer = q2Now.Item2 - q2before.Item2
-            Dim toCQ As Integer = q2Now.Item3 - q2before.Item3
-            Dim toQRT As Integer = q2Now.Item4 - q2before.Item4
+            ' the operator split over the two hours: single operators, then band operators of multi-ops
+            Dim firstLegNow = ce.FirstLegOutcomes
+            Dim toBand As Integer = firstLegNow.Item1 - firstLegBefore.Item1
+            Dim toSP As Integer = firstLegNow.Item2 - firstLegBefore.Item2
+            Dim toCQ As Integer = firstLegNow.Item3 - firstLegBefore.Item3
+            Dim toQRT As Integer = firstLegNow.Item4 - firstLegBefore.Item4
             Dim total As Integer = toBand + toSP + toCQ + toQRT
             ' Max(1, total) keeps the shares defined when nobody left.
             Dim shareOf As New Func(Of Integer, Double)(Function(n) n / Math.Max(1, total))
@@ -117,9 +117,9 @@ Partial Module TestDxArenaStationSet
             Dim bounds As New Func(Of Integer, Double, Boolean)(
                 Function(n, hi) ClassContestGenerator.IsWithinBoundedDistribution(
                     n, total, ClassContestGenerator.StayOnBandFloor, hi))
-            Dim q2opNow = ce.BandOperatorOutcomes
-            Dim opLeft As Integer = q2opNow.Item1 - q2opBefore.Item1 + (q2opNow.Item2 - q2opBefore.Item2) +
-                (q2opNow.Item3 - q2opBefore.Item3) + (q2opNow.Item4 - q2opBefore.Item4)
+            Dim bandOpNow = ce.BandOperatorOutcomes
+            Dim opLeft As Integer = bandOpNow.Item1 - bandOpBefore.Item1 + (bandOpNow.Item2 - bandOpBefore.Item2) +
+                (bandOpNow.Item3 - bandOpBefore.Item3) + (bandOpNow.Item4 - bandOpBefore.Item4)
             ' The fourth band-operator counter must not move: no band operator of a multi-op may
             ' leave its band.
             check.Invoke($"Q2 over two hours ({others} at the start): {total} single operators left " &
@@ -130,16 +130,16 @@ Partial Module TestDxArenaStationSet
                 total >= 100 AndAlso total + opLeft >= 150 AndAlso
                 bounds(toBand, 0.4) AndAlso bounds(toSP, 0.25) AndAlso
                 bounds(toCQ, 0.25) AndAlso bounds(toQRT, 0.1) AndAlso
-                q2opNow.Item4 = q2opBefore.Item4)
+                bandOpNow.Item4 = bandOpBefore.Item4)
 
-            ' Q3: the turnover. The minutes run for two hours — turnover on a watch makes
+            ' The turnover. The minutes run for two hours — turnover on a watch makes
             ' the key leave, others' change. Empirical contest-typical rate: ~15% an hour (of
             ' the average set membership). Bounded: not collapsing, not exploding.
             Dim turn2 = stationSet.Stats.Item3 - first
             ' QRTs per hour as a share of the average on-air count, e.g. 60 over two hours with
             ' 200 on the air gives 60 / 2 / 200 = 15 %.
-            Dim hourly = turn2 / 2.0 / Math.Max(1.0, q2ticks.Average())
-            check.Invoke($"Q3 turnover: {turn2} members went QRT in two hours of {q2ticks.Average():0} " &
+            Dim hourly = turn2 / 2.0 / Math.Max(1.0, onAirCounts.Average())
+            check.Invoke($"Q3 turnover: {turn2} members went QRT in two hours of {onAirCounts.Average():0} " &
                 $"on the air — {hourly:P0} an hour (about 15 %)", hourly > 0.07 AndAlso hourly < 0.3)
             ' The growth from the minute-70 sample (index 6 of 12) to the last may not exceed the
             ' larger of 60 and the growth from the first sample to minute 70; e.g. 500, 700, 780
@@ -169,7 +169,7 @@ Partial Module TestDxArenaStationSet
                 tms.Add(ce.LastSetTickMs)
             Next
             check.Invoke($"the minute tick on a {stationSet.Count}-member set: {tms.Average():0} ms " &
-                         $"(max {tms.Max():0} ms; the two hours' ticks at most {q2MaxTickMs:0} ms)",
+                         $"(max {tms.Max():0} ms; the two hours' ticks at most {maxTickMs:0} ms)",
                          stationSet.Count >= 2000 AndAlso tms.Max() < 250)
         Finally
             ce.StopSession()
