@@ -191,7 +191,7 @@ Partial Module TestDxArenaStationSet
         ' the check to mean anything.
         Parallel.For(0, 8,
             Sub(thread)
-                Dim test As New Random(1000 + CInt(thread))
+                Dim test As New Random(1000 + thread)
                 For x = 1 To 400
                     Dim t = big.Take(20, ArenaSetRole.Caller, ArenaMemberState.Searching, Nothing,
                                      Nothing, 5, 4)
