@@ -265,7 +265,7 @@ Public Module TestRxGroups
         Check(ClassRxGroupsScoring.ResultLine(four) = "Letters 120 CpM: 4 errors, score 116 CpM", "result line for a valid run")
         Check(ClassRxGroupsScoring.ResultLine(appendix) = "Figures 100 CpM: 6 errors, not scored (more than 5)", "result line for an invalid run")
         ' Hints per column.
-        Dim columnFor As StateFunc(Of ClassTrainerCopyDiff.CopyDiffState, ClassTrainerCopyDiff.CopyDiffColumn) =
+        Dim columnFor As Func(Of ClassTrainerCopyDiff.CopyDiffState, ClassTrainerCopyDiff.CopyDiffColumn) =
             Function(state As ClassTrainerCopyDiff.CopyDiffState) appendix.Columns.First(Function(c) c.State = state)
         Check(ClassRxGroupsScoring.ColumnHint(columnFor(ClassTrainerCopyDiff.CopyDiffState.Substituted), 1) = "Group 1: sent 3, you typed 2 (wrong)", "hint for a wrong mark")
         Check(ClassRxGroupsScoring.ColumnHint(columnFor(ClassTrainerCopyDiff.CopyDiffState.Extra), 2) = "Group 2: you typed 3, not sent (extra)", "hint for an extra mark")
