@@ -572,7 +572,7 @@ Namespace CW1
             ' the gaps between elements. While the key is down, the over counts only as leakage:
             ' it is marked unfinished and can never be chosen.
             If userOver IsNot Nothing AndAlso Not userKeyed AndAlso FilterFactor(userOver.OffsetHz) > 0.0 Then Return -1
-            Dim elapsedMs As New TimeFunc(Of DateTime, Double)(Function(t) (t - pileStartUtc).TotalMilliseconds)
+            Dim elapsedMs As New Func(Of DateTime, Double)(Function(t) (t - pileStartUtc).TotalMilliseconds)
             Dim callers As New List(Of ArenaPileCaller)
             Dim finished As New List(Of Boolean)
             Dim senderIx As New List(Of Integer)
