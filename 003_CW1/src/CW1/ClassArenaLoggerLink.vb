@@ -448,7 +448,7 @@ Public NotInheritable Class ClassArenaLoggerLink
         AddHandler _contacts.ContactReceived, AddressOf Contacts_ContactReceived
         ' A contacts port that will not open is not a failure of the link; the run falls back to
         ' auto log.
-        Dim contactsProblem = _contacts.Start(12060)
+        Dim contactsProblem = _contacts.Start(ClassN1mmContactListener.DefaultPort)
         If contactsProblem.Length > 0 Then
             ' The contacts port could not be opened: the arena logs with auto log.
             RaiseEvent Note($"{contactsProblem} — DX ARENA LOGS WITH AUTO LOG, NOT FROM THE LOGGER'S CONTACTS")
