@@ -7,9 +7,8 @@ Partial Public Class FormHardwareSettings
     ' SEND COMMAND
     ' ========================================
 
-    Private _lastSendFailed As Boolean
-
-    Private Async Function SendCommand(cmd As String, Optional logCommand As Boolean = True) As Task
+    ''' <summary>Sends one command; False when the send threw.</summary>
+    Private Async Function SendCommand(cmd As String, Optional logCommand As Boolean = True) As Task(Of Boolean)
         ' The Box restart drops every socket. While it reboots, the reconnect is
         ' still in flight and _isConnected may already read TRUE - so there is a
         ' window where the flag says "connected" but nothing receives data yet.
@@ -18,10 +17,9 @@ Partial Public Class FormHardwareSettings
             ' A held command is dropped, not queued; the full reload after the reconnect brings
             ' the form back in line with the device.
             AppendLog("Held while the Box restarts: " & cmd)
-            Return
+            Return True
         End If
 
-        _lastSendFailed = False
         Try
             ' The entry is written before the port checks, so it records the request, not a
             ' confirmed send.
@@ -32,13 +30,14 @@ Partial Public Class FormHardwareSettings
                     Await _network.WriteAsync(cmd & vbCrLf)
                 End If
             Else
-                If _serialPort Is Nothing OrElse Not _serialPort.IsOpen Then Return
+                If _serialPort Is Nothing OrElse Not _serialPort.IsOpen Then Return True
                 _serialPort.Write(cmd & vbCrLf)
             End If
         Catch ex As Exception
-            _lastSendFailed = True
             AppendLog("Send error: " & ex.Message)
+            Return False
         End Try
+        Return True
     End Function
 
 
@@ -194,8 +193,7 @@ Partial Public Class FormHardwareSettings
         Dim isChecked As Boolean = swWifiIpv6.Checked
         If isChecked = _wifiIpv6On Then Return
         Try
-            Await SendCommand("WIFI:IPV6:" & If(isChecked, "ON", "OFF"))
-            If _lastSendFailed Then Return
+            If Not Await SendCommand("WIFI:IPV6:" & If(isChecked, "ON", "OFF")) Then Return
             _wifiIpv6On = isChecked
             AppendLog(If(isChecked,
                 "IPv6 dual-stack ON — the box acquires a SLAAC address after each association.",
