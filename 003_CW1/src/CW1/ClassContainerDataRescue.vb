@@ -90,42 +90,37 @@ Public Class ClassContainerDataRescue
     End Sub
 
     Private Shared Function FindContainerDataFolder() As String
-        Try
-            Dim UserProfile As String = Environment.GetEnvironmentVariable("USERPROFILE")
+        Dim UserProfile As String = Environment.GetEnvironmentVariable("USERPROFILE")
 
-            If String.IsNullOrEmpty(UserProfile) Then
-                Return ""
-            End If
+        If String.IsNullOrEmpty(UserProfile) Then
+            Return ""
+        End If
 
-            Dim PackagesRoot As String = IO.Path.Combine(UserProfile, "AppData", "Local", "Packages")
+        Dim PackagesRoot As String = IO.Path.Combine(UserProfile, "AppData", "Local", "Packages")
 
-            If Not IO.Directory.Exists(PackagesRoot) Then
-                Return ""
-            End If
+        If Not IO.Directory.Exists(PackagesRoot) Then
+            Return ""
+        End If
 
-            Dim BestPath As String = ""
-            Dim BestTimestamp As DateTime = DateTime.MinValue
+        Dim BestPath As String = ""
+        Dim BestTimestamp As DateTime = DateTime.MinValue
 
-            ' When several package folders have a cache, the most recently written one wins. Ties
-            ' keep the first one enumerated.
-            For Each PackageDir In IO.Directory.EnumerateDirectories(PackagesRoot, PackageIdentityName & "_*")
-                Dim CacheDir As String = IO.Path.Combine(PackageDir, "LocalCache", "Local", "OpenShack")
+        ' When several package folders have a cache, the most recently written one wins. Ties
+        ' keep the first one enumerated.
+        For Each PackageDir In IO.Directory.EnumerateDirectories(PackagesRoot, PackageIdentityName & "_*")
+            Dim CacheDir As String = IO.Path.Combine(PackageDir, "LocalCache", "Local", "OpenShack")
 
-                If IO.Directory.Exists(CacheDir) Then
-                    Dim Timestamp As DateTime = IO.Directory.GetLastWriteTimeUtc(CacheDir)
+            If IO.Directory.Exists(CacheDir) Then
+                Dim Timestamp As DateTime = IO.Directory.GetLastWriteTimeUtc(CacheDir)
 
-                    If Timestamp > BestTimestamp Then
-                        BestTimestamp = Timestamp
-                        BestPath = CacheDir
-                    End If
+                If Timestamp > BestTimestamp Then
+                    BestTimestamp = Timestamp
+                    BestPath = CacheDir
                 End If
-            Next
+            End If
+        Next
 
-            Return BestPath
-
-        Catch ex As Exception
-            Throw
-        End Try
+        Return BestPath
     End Function
 
     Private Shared Function PathsAreEquivalent(a As String, b As String) As Boolean
