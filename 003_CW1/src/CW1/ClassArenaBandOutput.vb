@@ -140,11 +140,7 @@ Friend NotInheritable Class ClassArenaBandOutput
 						' is then released here.
 						Thread.MemoryBarrier()
 						If _disposed Then
-							Dim late = Interlocked.Exchange(_player, Nothing)
-							If late IsNot Nothing Then
-								RemoveHandler late.PlaybackStopped, AddressOf Player_PlaybackStopped
-								Try : late.Stop() : late.Dispose() : Catch : End Try
-							End If
+							ReleasePlayer(Interlocked.Exchange(_player, Nothing))
 							Return
 						End If
 						RaiseEvent Diagnostic($"AUDIO OUTPUT REOPENED (ATTEMPT {attempt}, SILENT FOR {clock.ElapsedMilliseconds / 1000.0:0.0} S)")
@@ -302,21 +298,20 @@ Friend NotInheritable Class ClassArenaBandOutput
 		If input IsNot Nothing Then _voices.RemoveMixerInput(input)
 	End Sub
 
+	''' <summary>Stops and disposes a player taken out of <c>_player</c>.</summary>
+	Private Sub ReleasePlayer(player As IWavePlayer)
+		If player Is Nothing Then Return
+		' The handler is removed before Stop, so that a deliberate stop is not taken as a lost
+		' device.
+		RemoveHandler player.PlaybackStopped, AddressOf Player_PlaybackStopped
+		Try : player.Stop() : player.Dispose() : Catch : End Try
+	End Sub
+
 	Public Sub Dispose() Implements IDisposable.Dispose
 		If Not _disposed Then
 			' Set first, so that the recovery loop and the stop handler stop.
 			_disposed = True
-			Dim player = Interlocked.Exchange(_player, Nothing)
-			Try
-				If player IsNot Nothing Then
-					' The handler is removed before Stop, so that a deliberate stop is not taken
-					' as a lost device.
-					RemoveHandler player.PlaybackStopped, AddressOf Player_PlaybackStopped
-					player.Stop()
-					player.Dispose()
-				End If
-			Catch
-			End Try
+			ReleasePlayer(Interlocked.Exchange(_player, Nothing))
 			' The inputs are copied before they are removed, so each owner still gets InputEnded
 			' for its input.
 			Dim pending = _voices.MixerInputs.ToList()
