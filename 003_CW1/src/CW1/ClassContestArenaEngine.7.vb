@@ -33,7 +33,7 @@ Namespace CW1
             End Sub
 
             Friend Function CallCallerAsync(c As ClassContestCaller) As Task
-                Return Engine.CallInFromPileUpAsync(c, ClassQsoContentGenerator.Instance.BuildTailEnd(c.Persona), _rnd.Next(RigTuningMaxHz), CancelToken)
+                Return Engine.CallInFromPileUpAsync(c, ClassQsoContentGenerator.Instance.BuildTailEnd(c.Persona), _rnd.Next(500), CancelToken)
             End Function
 
             ''' <summary>

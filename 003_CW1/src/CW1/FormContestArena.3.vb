@@ -380,7 +380,7 @@ Partial Public Class FormContestArena
         If _opModeShown AndAlso style.ShowComment Then
             ' Item6 is LblRit's home position; the boxes end 10 px before the buttons.
             Dim boxRight = h.Item6 - 10 - PnlOpMode.Width
-            TxtName.Width = RestackDelayMs
+            TxtName.Width = 150
             TxtQth.Left = TxtName.Right + 10
             TxtQth.Width = 110
             TxtComment.Left = TxtQth.Right + 10

@@ -284,7 +284,7 @@ Partial Class FormContestArena
         Me.CmbMode.DropDownStyle = ComboBoxStyle.DropDownList
         Me.CmbMode.Location = New Point(264, 28)
         Me.CmbMode.Name = "CmbMode"
-        Me.CmbMode.Size = New Size(RestackDelayMs, 23)
+        Me.CmbMode.Size = New Size(150, 23)
         Me.CmbMode.TabIndex = 3
         Me.CmbMode.TabStop = False
         '
@@ -1410,7 +1410,7 @@ Partial Class FormContestArena
         Me.LblKeyboard.AutoSize = True
         Me.LblKeyboard.Location = New Point(12, 4)
         Me.LblKeyboard.Name = "LblKeyboard"
-        Me.LblKeyboard.Size = New Size(RestackDelayMs, 15)
+        Me.LblKeyboard.Size = New Size(150, 15)
         Me.LblKeyboard.TabIndex = 0
         Me.LblKeyboard.Text = "FREE TX — TYPE + ENTER"
         '
@@ -1926,7 +1926,7 @@ Partial Class FormContestArena
         '
         ' BtnSummaryView
         '
-        Me.BtnSummaryView.Location = New Point(RestackDelayMs, 0)
+        Me.BtnSummaryView.Location = New Point(150, 0)
         Me.BtnSummaryView.Size = New Size(174, 30)
         Me.BtnSummaryView.Name = "BtnSummaryView"
         Me.BtnSummaryView.Text = "SESSION SUMMARY"

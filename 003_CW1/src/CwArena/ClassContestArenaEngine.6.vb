@@ -33,7 +33,7 @@ Partial Public Class ClassContestArenaEngine
                     End If
                 End If
                 ' A False result from the wait ends the watch without spawning.
-                If Not Await ClassArenaQuietWait.Slept(RigTuningMaxHz, StartToken) Then
+                If Not Await ClassArenaQuietWait.Slept(500, StartToken) Then
                     Exit Do
                 End If
             Loop
