@@ -64,6 +64,17 @@ Public Class ChatTests
             End Function)
     End Function
 
+    ''' <summary>The lobby's own name is no room: a join to it is refused, so room text cannot go
+    ''' out on the lobby's channel.</summary>
+    <Fact>
+    Public Function RoomNamedLobbyIsRefused() As Task
+        Return WithTwoChatSessions(
+            Async Function(sender, receiver)
+                Await sender.ConnectAsync()
+                Await Assert.ThrowsAsync(Of ArgumentException)(Function() sender.JoinRoomAsync("Lobby", "AA1AA"))
+            End Function)
+    End Function
+
     ''' <summary>Runs the body with two chat sessions (sender, receiver) on the backend stand-in,
     ''' the chat rules accepted; both leave and the stand-in stops after it.</summary>
     Private Shared Async Function WithTwoChatSessions(body As Func(Of ChatService, ChatService, Task)) As Task

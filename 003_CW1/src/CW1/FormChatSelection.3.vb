@@ -76,7 +76,7 @@ Partial Public Class FormChatSelection
         If Not ValidateCallsignInput(callsign) Then Return
         Me.SelectedCallsign = callsign
         Dim roomName = ClassChatRoomNames.Normalize(Me.TBNewChannelName.Text)
-        If String.IsNullOrEmpty(roomName) Then
+        If String.IsNullOrEmpty(roomName) OrElse ClassChatRoomNames.SameRoom(roomName, "Lobby") Then
             MessageBox.Show("Enter a room name of up to 128 characters. Lobby and the room: prefix are reserved; control characters are not allowed.")
             Return
         End If

@@ -15,6 +15,8 @@ Partial Public Class ChatService
     Public Async Function JoinChannelAsync(channelName As String) As Task
 
         If _isLeaving Then Exit Function
+        ' A room whose wire topic is the lobby's would share the lobby's channel.
+        If ClassChatRoomNames.Topic(channelName) = LobbyTopic Then Throw New ArgumentException("Lobby is reserved.", NameOf(channelName))
 
         ' Stopped before room state changes and restarted at the end of the join.
         StopRoomAccessPolling()
