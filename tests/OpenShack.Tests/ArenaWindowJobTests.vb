@@ -58,6 +58,39 @@ Public Class ArenaWindowJobTests
             End Sub)
     End Sub
 
+    ''' <summary>With the VFO and BANDS on, after a run a frequency typed in CALL and entered moves the
+    ''' next run there, as the VFO readout and the waterfall's show, and is not logged as a call.</summary>
+    <Fact>
+    Public Sub FrequencyTypedInCallAfterARunIsAQsy()
+        Dim priorLicense = FormContestArena.BandLicenseCheck
+        Dim saved = ClassContestArenaSettingsStore.Load()
+        FormContestArena.BandLicenseCheck = Function() True
+        Try
+            OnCqWwArena(
+                Sub(arena)
+                    For Each switch In {arena.ChkVfo, arena.ChkBands, arena.ChkWaterfall}
+                        switch.Checked = True
+                    Next
+                    arena.BtnStartStop.PerformClick()
+                    Assert.True(SelfTestReport.Pump(Function() arena.BtnStartStop.CapText = "STOP", 20000), arena.RtbConversation.Text)
+                    arena.BtnStartStop.PerformClick()
+                    Assert.True(SelfTestReport.Pump(Function() arena.BtnStartStop.CapText <> "STOP", 20000))
+                    arena.TxtCall.Text = "7025"
+                    arena.ActiveControl = arena.TxtCall
+                    GetType(FormContestArena).GetMethod("ProcessCmdKey", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(arena, {New Message(), Keys.Enter})
+                    Assert.Equal("", arena.TxtCall.Text)
+                    Assert.Equal(0, arena.DgvLog.Rows.Count)
+                    Dim qsy = ClassArenaVfo.Format(7025000)
+                    Assert.Equal(qsy, arena.SegVfo.DisplayText)
+                    Dim waterfall = Application.OpenForms.OfType(Of FormContestArenaWaterfall)().First(Function(f) Not f.IsDisposed)
+                    Assert.True(SelfTestReport.Pump(Function() waterfall.SegFreq.DisplayText = qsy, 5000), waterfall.SegFreq.DisplayText)
+                End Sub)
+        Finally
+            FormContestArena.BandLicenseCheck = priorLicense
+            ClassContestArenaSettingsStore.Save(saved)
+        End Try
+    End Sub
+
     ''' <summary>A CQ WW run in single calls, from DL1AAA at a raised speed, in a window of its own.</summary>
     Private Shared Sub OnCqWwArena(body As Action(Of FormContestArena))
         SelfTestReport.OnOwnUiThread(

@@ -419,9 +419,9 @@ Partial Public Class FormContestArena
 #End Region
 
     Private Function SplitReadouts(ByRef rxHz As Long, ByRef txHz As Long) As Boolean
-        ' a real VFO reports its own split; a DX-side panel uses the band's split
+        ' a real VFO reports its own split in a run; a DX-side panel uses the band's split
         Dim vfo = _engine.Vfo
-        If vfo IsNot Nothing Then
+        If vfo IsNot Nothing AndAlso _engine.IsRunning Then
             rxHz = vfo.RxHz
             txHz = vfo.TxHz
             Return vfo.Split

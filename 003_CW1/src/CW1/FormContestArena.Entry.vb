@@ -341,6 +341,7 @@ Partial Class FormContestArena
         If inEntry Then
             Select Case keyData
                 Case Keys.Enter
+                    If field Is TxtCall AndAlso TryQsyFromCall() Then Return True
                     If _esmEnabled Then RunEsmEnter() Else QuickTuLog()
                     Return True
                 Case Keys.Control Or Keys.Enter

@@ -414,7 +414,8 @@ Partial Public Class FormContestArenaWaterfall
         ' The timer can tick before Attach, so this covers a window that has no engine yet.
         If IsDisposed OrElse _engine Is Nothing Then Return  ' disposed/detached
         Dim band = _engine.Band
-        Dim vfo = _engine.Vfo
+        ' Between runs the engine's VFO is the last run's; the readout follows the next run's.
+        Dim vfo = If(_engine.IsRunning, _engine.Vfo, Nothing)
         Dim plan = _engine.CurrentBandPlan
         ' The segment is followed before the view window is set, so any clipping applies to the
         ' current segment.
@@ -430,7 +431,7 @@ Partial Public Class FormContestArenaWaterfall
             Waterfall.SetVfo(vfo.RxHz, vfo.TxHz, vfo.Split)
             ShowFrequency(vfo.RxHz)
         Else
-            ShowFrequency(_engine.VfoHz)  ' no engine VFO yet (initial sync)
+            ShowFrequency(_engine.VfoHz)  ' no engine VFO in a run (initial sync, between runs)
         End If
         ' With no active band, no row is pushed. Clearing _spotSource makes the first active tick
         ' rebuild the spots immediately.
